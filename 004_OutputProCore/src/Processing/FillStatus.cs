@@ -1,0 +1,11 @@
+namespace OutputPro.Core.Processing
+{
+    public enum FillStatus
+    {
+        Initialized,
+
+        Filled,
+
+        PdfsGenerated
+    }
+}

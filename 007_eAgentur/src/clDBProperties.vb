@@ -1,0 +1,352 @@
+Option Explicit On
+Option Strict On
+
+Imports eAgentur.Diagnostics
+Imports eAgentur.Versionierung
+
+Imports System.ComponentModel
+
+Imports System.Environment
+Imports System.Xml.Serialization
+
+Partial Public Class clDBProperties
+#Region "Properties"
+    Public WithEvents ReceiptsPath As clDBPropertyPath
+    Public WithEvents PatchVersionDB As clDBPropertyString
+    ''' <summary>
+    ''' Evaluated once, when the type is first used, so later writes to either version setting in
+    ''' the same process do not change it. It is True only when both PatchVersionDB and the setting
+    ''' named by VersionSettingName are null or empty. This means neither version marker has been
+    ''' stored in the global settings yet. Because it reads the database during type initialization,
+    ''' a failing read surfaces as a TypeInitializationException on first use of clDBProperties.
+    ''' </summary>
+    Friend Shared ReadOnly IsNewDb As Boolean = String.IsNullOrEmpty(Settings.LoadDBSetting("PatchVersionDB", Nothing, True, clSettings.enSettingType.enGlobalSetting)) AndAlso String.IsNullOrEmpty(Settings.LoadDBSetting(VersionSettingName, Nothing, True, clSettings.enSettingType.enGlobalSetting))
+
+    <Category("dalmeRia")>
+    <Description("Startwert für Planungskonten, sollte 9-stellig sein.")>
+    Public WithEvents CounterStartPlanType As clDBPropertyInt
+
+    <Category("dalmeRia")>
+    <Description("Startwert für Navkonten, sollte 9-stellig sein.")>
+    Public WithEvents CounterStartNavType As clDBPropertyInt
+
+    <Category("dalmeRia")>
+    <Description("Auflistung von anzuzeigenden Feldern im Strukturbaum des Beteiligungsmanagements")>
+    <ConfigmanagementSetting>
+    Public WithEvents MandatorStructureDisplayFields As clDBPropertyString
+
+    <Category("Allgemein")>
+    <Description("Anzahl von Tagen nach denen Dokumente im eService Archiv auf dem Webserver gelöscht werden")>
+    Public WithEvents ArchiveDeleteDocumentAfterDays As clDBPropertyInt
+
+    <Category("Allgemein")>
+    <Description("Gibt den Suffix für die Codeübertragung an. Interessant bei mehreren Datenbanken mit gleichem Owner aber unterschiedlichen Modulen. \Owner.Suffix\...")>
+    <WebSynchronize(False)>
+    Public WithEvents CodeManagerSuffix As clDBPropertyString
+
+    <Category("Allgemein")>
+    <Description("Manche Aktionen können bei einer Verbindung zu einem Terminalserver (RDP) auf dem lokalen Rechner ausgeführt werden, z.B. E-Mail in Outlook öffnen")>
+    Public WithEvents OpenOnRDPClient As clDBPropertyBoolean
+
+    <Category("Allgemein")>
+    <Description("Welche Operationen sollen bei einer Terminalserversitzung am Client ausgeführt werden? Mögliche Werte: Outlook, Dial, http und alle Dateiendungen wie xls doc")>
+    <WebSynchronize(False)>
+    Public WithEvents RDPRedirectToClientTypes As clDBPropertyString
+
+    <Category("Allgemein")>
+    <Description("Adressen werden in separater Tabelle (B0) gespeichert")>
+    <ConfigmanagementSetting>
+    Public WithEvents UseNewAddresses As clDBPropertyBoolean
+
+    <Category("Allgemein")>
+    <Description("Bankverbindungen werden in separater Tabelle (B2) gespeichert")>
+    <ConfigmanagementSetting>
+    Public WithEvents UseNewBankAccounts As clDBPropertyBoolean
+
+    <Category("Allgemein")>
+    <Description("Gibt an, ob schon auf Zweckbankverbindungen umgestellt wurde.")>
+    <ConfigmanagementSetting>
+    Public WithEvents UseNewBankAccountUsage As clDBPropertyBoolean
+
+    <Category("Allgemein")>
+    <Description("Gibt die Standardwährung für Bankverbindungen an.")>
+    <ConfigmanagementSetting>
+    Public WithEvents BankAccountDefaultCurrency As clDBPropertyString
+
+    <Category("Allgemein")>
+    <Description("Gibt an, ob die Berechnungen schon auf BR/BL umgestellt wurden.")>
+    <ConfigmanagementSetting>
+    Public WithEvents UseNewCalculation As clDBPropertyBoolean
+
+    <Category("Allgemein")>
+    <Description("Gibt an, ob die Zahlungen aus der Gebührenabrechnung mit dem neuen Modus ausgeführt wird.")>
+    <ConfigmanagementSetting>
+    Public WithEvents UseNewFondsCosts As clDBPropertyBoolean
+
+    <Category("Allgemein")>
+    <Description("Gibt an, ob die Provisionsbuchungen jetzt auch in der BD Tabelle landen.")>
+    <ConfigmanagementSetting>
+    Public WithEvents UseNewProvBookingSystem As clDBPropertyBoolean
+
+    <Category("Allgemein")>
+    <Description("Nutzung der Software")>
+    Public WithEvents CustomerType As clDBPropertyString
+
+    <Category("Allgemein")>
+    <Description("Script das die internen Abläufe der Software steuern kann.")>
+    <WebSynchronize(False)>
+    Public WithEvents InternalCode As clDBPropertyString
+
+    <Category("Allgemein")>
+    <Description("Name eines T62 Scripts. Script wird für die Verarbeitung der Fremderfassungsdaten benutzt. Typ=Importscript")>
+    Public WithEvents DataAcquisitionScript As clDBPropertyString
+
+    <Category("Allgemein")>
+    <Description("Schaltet die interne Cache-Funktion ab.")>
+    Public WithEvents NoDataCaching As clDBPropertyBoolean
+
+    ''' <summary>
+    ''' Holds the list as one CRLF-separated string. The grid edits it through the String() property
+    ''' below.
+    ''' </summary>
+    Friend WithEvents mstrDeDuplicateFilterFields As clDBPropertyString
+    <Category("Allgemein")>
+    <Description("Feldlisten die für die Duplikatssuche verwendet werden. Jede Zeile enthält eine Tabelle. Für die unscharfe Suche muss zusätzlich das Feld FL_Parameters mit den nötigen Suchoptionen (SearchMode/SearchWeight) gefüllt werden.")>
+    <Editor("System.Windows.Forms.Design.StringArrayEditor, System.Design, Version=2.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a", GetType(Drawing.Design.UITypeEditor))>
+    Public Property DeDuplicateFilterFields() As String()
+        Get
+            ' Splits only on CRLF and drops blank lines. "A" & vbCrLf & vbCrLf & "B" yields {"A",
+            ' "B"}, and lines separated by a lone LF stay as one entry.
+            Return mstrDeDuplicateFilterFields.Value.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        End Get
+        Set(value As String())
+            ' Joins with CRLF so the getter splits it back in the same order. Empty entries
+            ' written here are lost on the next read.
+            mstrDeDuplicateFilterFields.Value = String.Join(vbCrLf, value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Holds the list as one CRLF-separated string. The grid edits it through the String() property
+    ''' below.
+    ''' </summary>
+    Friend WithEvents mstrIgnoreFieldsForCloning As clDBPropertyString
+    <Category("Allgemein")>
+    <Description("Feldlisten die bei einer Duplizierung außer Acht gelassen werden. Jede Zeile enthält eine Tabelle.")>
+    <ConfigmanagementSetting>
+    <Editor("System.Windows.Forms.Design.StringArrayEditor, System.Design, Version=1.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a", GetType(Drawing.Design.UITypeEditor))>
+    Public Property IgnoreFieldsForCloning() As String()
+        Get
+            ' Same CRLF split as DeDuplicateFilterFields, so blank lines never come back as
+            ' entries.
+            Return mstrIgnoreFieldsForCloning.Value.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        End Get
+        Set(value As String())
+            ' Joins with CRLF so the getter splits it back in the same order. Empty entries
+            ' written here are lost on the next read.
+            mstrIgnoreFieldsForCloning.Value = String.Join(vbCrLf, value)
+        End Set
+    End Property
+
+    <Category("Allgemein")>
+    <Description("Maximale Anzahl angezeigte Ergebnisse bei Duplikatssuche")>
+    Public WithEvents DeDuplicateMaxRecords As clDBPropertyInt
+
+    <Category("Allgemein")>
+    <Description("Wenn aktiv, kann z.B. ein zweiter Kunde mit der gleichen Meldeadresse angelegt werden. Standard=Nein")>
+    <ConfigmanagementSetting>
+    Public WithEvents AllowAddNewRecordWithExistingPerson As clDBPropertyBoolean
+
+    <Category("Allgemein")>
+    <Description("Gibt an, ob alle Empfänger einer Kampagnen beim Öffnen der Kampagne automatisch aktiviert sind")>
+    <ConfigmanagementSetting>
+    Public WithEvents CampaignInitialRecipientChecked As clDBPropertyBoolean
+
+    <Category("Allgemein")>
+    <Description("Feldliste für zu anonymisierende Adressfelder")>
+    <ConfigmanagementSetting>
+    Public WithEvents FieldsToAnonymise As clDBPropertyString
+
+    <Category("Allgemein")>
+    <Description("Gibt an, ob der alte oder der neue Abfragedesigner verwendet werden soll.")>
+    <ConfigmanagementSetting>
+    Public WithEvents UseNewQueryDesigner As clDBPropertyBoolean
+
+    <Category("Allgemein")>
+    <Description("Gibt an, wie viele Elemente in die Vergleichs-Auswahl geladen werden sollen. -1 legt kein Limit fest.")>
+    <ConfigmanagementSetting>
+    Public WithEvents QueryDesignerCompareItemsMaxRecord As clDBPropertyInt
+
+    <Category("Allgemein")>
+    <Description("Ereignisse, Eigenschaften und Dateien werden in zentralen Tabellen (7K,7M,7Q) gespeichert")>
+    <ConfigmanagementSetting>
+    Public WithEvents UseCentralEvents As clDBPropertyBoolean
+
+    <Category("Allgemein")>
+    <Description("Gibt an, ob das System als PRODUCTION, STAGING oder DEV System genutzt wird")>
+    <TypeConverter(GetType(clEnvironmentTypeConverter))>
+    Public Property Environment As mdPublicEnums.enEnvironmentType
+        Get
+            ' A non-empty ENVIRONMENT process variable overrides the stored value. It is
+            ' upper-cased before conversion, so its case does not matter.
+            Dim envVar = MakeText(System.Environment.GetEnvironmentVariable("ENVIRONMENT")).ToUpper
+            ' The stored value is used only when the variable is empty or unset. While it is set,
+            ' writing this property changes the database but not what the getter returns.
+            Return clEnvironmentTypeConverter.Instance.ValueFromString(If(envVar.IsNotEmpty, envVar, _Environment.StringValue))
+        End Get
+        Set(value As mdPublicEnums.enEnvironmentType)
+            ' Stores the enum member name. The getter depends on
+            ' clEnvironmentTypeConverter.ValueFromString parsing that name back.
+            _Environment.Value = value.ToString
+        End Set
+    End Property
+
+    <Category("Allgemein")>
+    <Description("Feldliste für die Übersetzungskeys autogeneriert werden können")>
+    <ConfigmanagementSetting>
+    <Editor("System.Windows.Forms.Design.StringArrayEditor, System.Design, Version=2.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a", GetType(Drawing.Design.UITypeEditor))>
+    Public Property FieldsForTranslation() As String()
+        Get
+            ' Same CRLF split as DeDuplicateFilterFields, so blank lines never come back as
+            ' entries.
+            Return _FieldsForTranslation.Value.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        End Get
+        Set(value As String())
+            ' Joins with CRLF so the getter splits it back in the same order. Empty entries
+            ' written here are lost on the next read.
+            _FieldsForTranslation.Value = String.Join(vbCrLf, value)
+        End Set
+    End Property
+    Private WithEvents _FieldsForTranslation As clDBPropertyString
+
+    <Category("Allgemein")>
+    <Description("Gibt an, ob bei der Geldwäscheüberprüfung ein Ereignis angelegt wird, in dem die überprüften Listen hinterlegt sind")>
+    Public WithEvents CreatePepEventOnCheck As clDBPropertyBoolean
+
+    <Category("Allgemein")>
+    <Description("Gibt den Bericht an, der zusätzlich bei der Geldwäscheüberprüfung zum Ereignis gedruckt werden soll, in dem weitere Details enthalten sind.")>
+    Public WithEvents PepCheckReport As clDBPropertyString
+
+    <Category("System")>
+    <Description("Legt das aktuelle Farbschema fest")>
+    <HiddenSetting>
+    Public WithEvents ColorSchemeProperty As clDBPropertyString
+
+    ''' <summary>
+    ''' Read-only summary shown in the grid. Changes go through ColorSchemeSettingsEditor into the
+    ''' hidden ColorSchemeProperty.
+    ''' </summary>
+    <Category("Allgemein")>
+    <Description("Einstellungen für das Farbschema")>
+    <Editor("eAgentur.ColorSchemeSettingsEditor", GetType(Drawing.Design.UITypeEditor))>
+    Public ReadOnly Property ColorScheme As String
+        Get
+            ' Parses the XML on every read, so the text always reflects the current stored value.
+            Dim cScheme = clSettings.clColorScheme.FromXML(ColorSchemeProperty.Value)
+            Return $"Ausgewähltes Farbschema: {cScheme.ColorScheme},PerformanceMode: {cScheme.PerformanceMode}"
+        End Get
+    End Property
+
+#Region "Flächeneinheit"
+    ''' <summary>
+    ''' A plain String pass-through, so that clAreaUnitListTypeConverter can drive the grid's
+    ''' choice. Whatever string the converter produces is stored unchanged.
+    ''' </summary>
+    <Category("Assetmanagement")>
+    <Description("Standard Maßeinheit für Flächenangaben, z.B. die Fläche einer Wohnung oder einer Immobilie.")>
+    <TypeConverter(GetType(clAreaUnitListTypeConverter))>
+    Public Property DefaultAreaUnit() As String
+        Get
+            Return _DefaultAreaUnit.Value
+        End Get
+        Set(value As String)
+            _DefaultAreaUnit.Value = value
+        End Set
+    End Property
+#End Region
+
+#Region "Forecast"
+    <Category("Assetmanagement")>
+    <Description("Maximale Anzahl von parallelen Threads bei der Mietentwicklung-Forecast Berechnung.")>
+    Public WithEvents RentForecastCalcMaxThreads As clDBPropertyInt
+
+#End Region
+
+    <Category("Buchungssystem")>
+    <Description("Gibt an, ob der Buchungsexport gedrehte Vorzeichen liefern soll.")>
+    Public WithEvents ExportBuchungenNegieren As clDBPropertyBoolean
+
+    <Category("Buchungssystem")>
+    <Description("Gibt an, ob die Verbindlichkeiten ggü. den Anlegern positiv oder negativ sind. Basis für die Erstellung von Auszahlungen.")>
+    Public WithEvents VerbindlichkeitenAnlegerPositiv As clDBPropertyBoolean
+
+    <Category("Buchungssystem")>
+    <Description("Schaltet die GOBS-Prüfungen für die Datenbank ein.")>
+    Public WithEvents GOBSModus As clDBPropertyBoolean
+
+    <Category("Buchungssystem")>
+    <Description("Im GOBS-Modus sind Buchungen mit dem Wert 0 nicht erlaubt.")>
+    Public WithEvents GOBSEnforceAmountNonZero As clDBPropertyBoolean
+
+    <Category("Buchungssystem")>
+    <Description("Schaltet die Ratennummer bei Sollbuchungen ein.")>
+    Public WithEvents ShowNoOfRate As clDBPropertyBoolean
+
+    <Category("Buchungssystem")>
+    <Description("Zusätzliche Felder für den Export der Buchhaltungsdaten. (z.B. 20009,20003)")>
+    Public WithEvents AdditionalFieldsForExport As clDBPropertyString
+
+    <Category("Buchungssystem")>
+    <Description("Zusätzliche Felder, die in den Berechnungsparametern nach einem Berechnungslauf noch geändert werden dürfen (Achtung: nur CustomFelder verwenden). (z.B. 6I050,6I051)")>
+    <DeprecatedSetting>
+    <ConfigmanagementSetting>
+    Public WithEvents AdditonalAllowedChangeFieldsAfterCalcRun As clDBPropertyString
+
+    <Category("Buchungssystem")>
+    <Description("Schaltet die vereinfachte Verbuchung von Sollstellungen ein. (Zuweisung mit einer Importbuchung)")>
+    Public WithEvents SollTransSimpleMode As clDBPropertyBoolean
+
+    <Category("Buchungssystem")>
+    <Description("Wartezeit bei Fehlern im Autospeichern-Modus bei Buchungen zuweisen. (z.B. 5 Sekunden)")>
+    Public WithEvents AutoSaveTimeOut As clDBPropertyInt
+
+
+    ''' <summary>
+    ''' A plain String pass-through, so that clBookingReasonListTypeConverter can drive the grid's
+    ''' choice. The stored value is the lookup key, not a display text.
+    ''' </summary>
+    <Category("Buchungssystem")>
+    <Description("Standard Buchungsanlass für Buchungsdatensätze, setzt den Wert des Feldes BD_Anlass auf den eingestellten Key aus der Lookupliste ""BerechnungAnlass""")>
+    <TypeConverter(GetType(clBookingReasonListTypeConverter))>
+    Public Property StandardBookingReason() As String
+        Get
+            Return _StandardBookingReason.Value
+        End Get
+        Set(value As String)
+            _StandardBookingReason.Value = value
+        End Set
+    End Property
+
+    Private Shared Function LookupEntryToKeyString(lookupEntry As clLookupList.clLookupEntry) As String
+        Return lookupEntry.Key
+    End Function
+
+    <Category("Buchungssystem")>
+    <Description("Zeigt die Fremdwährungsfelder im Stapelbuchungsdialog an.")>
+    Public WithEvents ShowForeignCurrencyFields As clDBPropertyBoolean
+
+    <Category("Belege")>
+    <Description("Belege (z.B. Provisionsbelege) in der Datenbank ablegen (true) oder im Dateistystem unter %ReceiptsPath%")>
+    Public WithEvents StoreReceiptsInDatabase As clDBPropertyBoolean
+
+    <Category("Konfigurationsmanagement")>
+    <Description("Name der Produktionsart / Branches (z.B. master (=Produktion), test, dev)(Kommagetrennt sind mehrere Branches möglich), ändert den Modus der ""Anpassungs-Sicherung"" wenn befüllt")>
+    Public WithEvents ConfigurationType As clDBPropertyString
+
+    <Category("Konfigurationsmanagement")>
+    <Description("SHA1-Hash des letzten ausgecheckten Commits")>
+    Public WithEvents ConfigurationHead As clDBPropertyString
+
+
+#End Region
+End Class

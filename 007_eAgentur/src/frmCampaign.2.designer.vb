@@ -1,0 +1,55 @@
+Partial Class frmCampaign
+    Inherits eAgentur.frmDataPaneForm
+
+    Public WithEvents btnReloadData As MimevelControlsButton
+    Public WithEvents frEvent As eAgentur.ucCustomFormGroupBox
+    Friend WithEvents cfEventData As eAgentur.ucCustomFormControl
+    Public WithEvents frCheckML As eAgentur.ucCustomFormGroupBox
+    Friend WithEvents cfCheckMLData As eAgentur.ucCustomFormControl
+    Public WithEvents chkOpenMasterFile As eAgentur.ucCustomFormCheckBox
+    Friend WithEvents txtAllowedTables As eAgentur.ucCustomFormTextBox
+    Friend WithEvents frFileUpload As eAgentur.ucCustomFormGroupBox
+    Public WithEvents chkReportsIdenticalForAllRecipient As eAgentur.ucCustomFormCheckBox
+    Friend WithEvents txtUploadFileName As eAgentur.ucCustomFormTextBox
+    Friend WithEvents btnDateiauswahl As MimevelControlsButton
+    Friend WithEvents txtUploadSettingsXml As eAgentur.ucCustomFormTextBox
+    Friend WithEvents Label8 As Label
+    Friend WithEvents Label7 As Label
+    Friend WithEvents txtBetreff As eAgentur.ucCustomFormTextBox
+    Friend WithEvents cbDmsEventType As eAgentur.ucCustomFormComboBox
+    Friend WithEvents groupCreateEvent As eAgentur.ucCustomFormGroupBox
+    Friend WithEvents chkFileUploadCreateEvent As eAgentur.ucCustomFormCheckBox
+    Friend WithEvents Label1 As Label
+    Friend WithEvents txtDmsEventDescription As eAgentur.ucCustomFormTextBox
+    Friend WithEvents Label9 As Label
+    Public WithEvents frList As eAgentur.ucCustomFormGroupBox
+    Public WithEvents frStartScript As eAgentur.ucCustomFormGroupBox
+    Public WithEvents frStartProcess As eAgentur.ucCustomFormGroupBox
+    Friend WithEvents Label10 As Label
+    Friend WithEvents searchboxProcess As eAgentur.ucSearchBox
+    Friend WithEvents txtModulname As eAgentur.ucCustomFormTextBox
+    Friend WithEvents Label11 As Label
+    Friend WithEvents Label12 As Label
+    Friend WithEvents searchboxBearbeiter As eAgentur.ucSearchBox
+    Friend WithEvents txtMiscSettings As eAgentur.ucCustomFormTextBox
+    Friend WithEvents txtScriptname As eAgentur.ucCustomFormTextBox
+    Friend WithEvents lblMethode As Label
+    Friend WithEvents Label13 As Label
+    Friend WithEvents txtProcessAttributes As eAgentur.ucCustomFormTextBox
+    Friend WithEvents frKistam As eAgentur.ucCustomFormGroupBox
+    Friend WithEvents chkAnlassanfrage As eAgentur.ucCustomFormCheckBox
+    Friend WithEvents txtPrePostScript As eAgentur.ucCustomFormTextBox
+    Friend WithEvents lblPrePostScript As Label
+    Friend WithEvents btnEditAllowedTables As MimevelControlsButton
+    Friend WithEvents radioCSV As eAgentur.ucCustomFormRadioButton
+    Friend WithEvents txtData As eAgentur.ucCustomFormTextBox
+    Friend WithEvents cmdEditReport1 As eAgentur.ucCustomFormPictureButton
+    Friend WithEvents cmdEditReport5 As eAgentur.ucCustomFormPictureButton
+    Friend WithEvents cmdEditReport4 As eAgentur.ucCustomFormPictureButton
+    Friend WithEvents cmdEditReport3 As eAgentur.ucCustomFormPictureButton
+    Friend WithEvents cmdEditReport2 As eAgentur.ucCustomFormPictureButton
+    Friend WithEvents cmdEditCasyType As eAgentur.ucCustomFormPictureButton
+    Friend WithEvents btnRecipientDataDeleteSelectedRows As MimevelControlsButton
+    Friend WithEvents frPrintSpoolerDocuments As eAgentur.ucCustomFormGroupBox
+    Friend WithEvents chkPrintSpooledDocsCombineDocuments As eAgentur.ucCustomFormCheckBox
+End Class

@@ -1,0 +1,57 @@
+Partial Class frmCampaign
+    Inherits frmDataPaneForm
+
+    Friend WithEvents chkArchiveSMS As ucCustomFormCheckBox
+    Public WithEvents Frame1 As ucGroupBox
+    Public WithEvents Label2 As Label
+    Public WithEvents optTable0 As ucCustomFormRadioButton
+    Public WithEvents optTable1 As ucCustomFormRadioButton
+    Public WithEvents optTable2 As ucCustomFormRadioButton
+    Public WithEvents optTable3 As ucCustomFormRadioButton
+    Public WithEvents optTable4 As ucCustomFormRadioButton
+    Public WithEvents optTable5 As ucCustomFormRadioButton
+    Public WithEvents frPrint As ucCustomFormGroupBox
+    Public WithEvents chkArchive As ucCustomFormCheckBox
+    Public WithEvents cbReports1 As ucSearchBox
+    Public WithEvents cbPrinters As ucCustomFormComboBox
+    Friend WithEvents Progress As ucSpecialProgress
+    Friend WithEvents frProv As ucCustomFormGroupBox
+    Friend WithEvents txtExportDir As ucCustomFormTextBox
+    Friend WithEvents lblExportDir As ucCustomFormLabel
+    Friend WithEvents lblReports As Label
+    Friend WithEvents lblOutput As Label
+    Public WithEvents cbReports3 As ucSearchBox
+    Public WithEvents cbReports2 As ucSearchBox
+    Public WithEvents cbReports5 As ucSearchBox
+    Public WithEvents cbReports4 As ucSearchBox
+    Friend WithEvents gridRecipients As ucDataGridView
+    Friend WithEvents ID As DataGridViewTextBoxColumn
+    Friend WithEvents groupSelector As ucGroupBox
+    Friend WithEvents txtPartialStop As ucCustomFormTextBox
+    Friend WithEvents txtPartialStart As ucCustomFormTextBox
+    Friend WithEvents Label4 As Label
+    Friend WithEvents Label5 As Label
+    Friend WithEvents Label3 As Label
+    Public WithEvents btnCheckPartial As MimevelControlsButton
+    Public WithEvents btCheckAll As MimevelControlsButton
+    Public WithEvents btUncheckAll As MimevelControlsButton
+    Friend WithEvents Label6 As Label
+    Public WithEvents btnPartialSkip As MimevelControlsButton
+    Friend WithEvents lblCount As Label
+    Friend WithEvents ToolTip As ToolTip
+    Public WithEvents btnPartialSkipBack As MimevelControlsButton
+    Public WithEvents frSMS As ucCustomFormGroupBox
+    Friend WithEvents txtSMS As ucCustomFormTextBox
+    Friend WithEvents radioPredefinedQuery As ucCustomFormRadioButton
+    Friend WithEvents radioQuery As ucCustomFormRadioButton
+    Friend WithEvents searchReports As ucSearchBox
+    Friend WithEvents groupData As ucGroupBox
+    Friend WithEvents cmdEditQuery As MimevelControlsButton
+    Friend WithEvents groupTables As ucGroupBox
+    Friend WithEvents groupAction As ucGroupBox
+    Public WithEvents chkOpenFiles As ucCustomFormCheckBox
+    Friend WithEvents txtRecipientSource As ucCustomFormTextBox
+    Friend WithEvents txtRecipientTable As ucCustomFormTextBox
+    Friend WithEvents txtAction As ucCustomFormTextBox
+    Friend WithEvents txtSQL As ucCustomFormTextBox
+End Class

@@ -1,0 +1,53 @@
+Partial Class frmFondsCalculation
+    Inherits frmDataPaneForm
+
+    Public WithEvents Frame1 As ucGroupBox
+    Public WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents gridCalcItems As ucDataGridView
+    Friend WithEvents ID As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents groupSelector As ucGroupBox
+    Public WithEvents btCheckAll As MimevelControlsButton
+    Public WithEvents btUncheckAll As MimevelControlsButton
+    Friend WithEvents lblCount As System.Windows.Forms.Label
+    Friend WithEvents ToolTip As System.Windows.Forms.ToolTip
+    Friend WithEvents Navigator As ucDateNavigator
+    Friend WithEvents btRunAction As MimevelControlsButton
+    Friend WithEvents btTestFull As MimevelControlsButton
+    Public WithEvents btAddNew As MimevelControlsButton
+    Public WithEvents btCopy As MimevelControlsButton
+    Public WithEvents btDelete As MimevelControlsButton
+    Friend WithEvents btWerteEinbuchen As MimevelControlsButton
+    Friend WithEvents GroupBox3 As ucGroupBox
+    Public WithEvents btPrintOutSingle As MimevelControlsButton
+    Public WithEvents GroupBox2 As ucGroupBox
+    Public WithEvents btnDTAUS As MimevelControlsButton
+    Public WithEvents GroupBox1 As ucGroupBox
+    Friend WithEvents splitMain As ucSplitter
+    Public WithEvents btCopyPrevPeriod As MimevelControlsButton
+    Public WithEvents btPrintOutList As MimevelControlsButton
+    Friend WithEvents tabResults As ucStylableTabControl
+    Friend WithEvents tpValues As TabPage
+    Friend WithEvents gridValues As ucDataGridView
+    Friend WithEvents tpTransactions As TabPage
+    Friend WithEvents gridTrans As ucDataGridView
+    Friend WithEvents tpShareTrans As TabPage
+    Friend WithEvents gridShareTrans As ucDataGridView
+    Friend WithEvents tpReceipt As TabPage
+    Friend WithEvents gridReceipt As ucDataGridView
+    Public WithEvents btCalcStats As MimevelControlsButton
+    Friend WithEvents btTestSingleContract As MimevelControlsButton
+    Friend WithEvents GroupBox4 As ucGroupBox
+    Friend WithEvents SearchValuesTextBoxControl As ucTextBoxWithClearAndTimout
+    Public WithEvents btAddNewValue As MimevelControlsButton
+    Public WithEvents btStartCampaign As MimevelControlsButton
+    Friend WithEvents SearchTransTextBoxControl As ucTextBoxWithClearAndTimout
+    Friend WithEvents SearchShareTransTextBoxControl As ucTextBoxWithClearAndTimout
+    Friend WithEvents SearchReceiptTextBoxControl As ucTextBoxWithClearAndTimout
+    Friend WithEvents btAddNewValueToolTipPanel As Panel
+    Friend WithEvents tabEvents As TabPage
+    Friend WithEvents SearchEventsTextBoxControl As ucTextBoxWithClearAndTimout
+    Friend WithEvents gridEvents As ucDataGridView
+    Friend WithEvents btCopyOtherPeriod As MimevelControlsButton
+    Friend WithEvents btImport As MimevelControlsButton
+    Friend WithEvents btExport As MimevelControlsButton
+End Class

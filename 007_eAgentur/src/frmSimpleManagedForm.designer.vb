@@ -1,0 +1,4 @@
+Partial Class frmSimpleManagedForm
+	Inherits System.Windows.Forms.Form
+
+End Class

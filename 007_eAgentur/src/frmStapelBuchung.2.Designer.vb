@@ -1,0 +1,55 @@
+Partial Class frmStapelBuchung
+    Inherits eAgentur.frmManagedForm
+
+    Friend WithEvents cmdResetJournalingPeriod As MimevelControlsButton
+    Friend WithEvents cmdDeleteTransaction2 As MimevelControlsButton
+    Friend WithEvents cmdJournalTransactions As MimevelControlsButton
+    Friend WithEvents cmdSetJournalingPeriod As MimevelControlsButton
+    Friend WithEvents cmdStorno As MimevelControlsButton
+    Friend WithEvents filter_edit_Contract As ucStapelBuchungFilterAccountingTarget
+    Friend WithEvents filter_edit_Transaction As ucStapelBuchungFilterTransaction
+    Friend WithEvents filter_edit_Created As ucStapelBuchungFilterCreated
+    Friend WithEvents filter_edit_Description As ucStapelBuchungFilterDescription
+    Friend WithEvents filter_edit_Account As ucStapelBuchungFilterAccount
+    Friend WithEvents filter_edit_DocumentDate As ucStapelBuchungFilterDocumentDate
+    Friend WithEvents filter_edit_Journaled As ucStapelBuchungFilterJournaled
+    Friend WithEvents filter_edit_ForeignCurrency As ucStapelBuchungFilterForeignCurrency
+    Friend WithEvents lblAccount As System.Windows.Forms.Label
+    Friend WithEvents lblJournaled As System.Windows.Forms.Label
+    Friend WithEvents lblVAT As System.Windows.Forms.Label
+    Friend WithEvents lblComment As System.Windows.Forms.Label
+    Friend WithEvents lblValutaDate As System.Windows.Forms.Label
+    Friend WithEvents lblFondsID As System.Windows.Forms.Label
+    Friend WithEvents lblDescription As System.Windows.Forms.Label
+    Friend WithEvents lblAmount As System.Windows.Forms.Label
+    Friend WithEvents lblExported As System.Windows.Forms.Label
+    Friend WithEvents lblJournaledAt As System.Windows.Forms.Label
+    Friend WithEvents lblCreatedAt As System.Windows.Forms.Label
+    Friend WithEvents lblExportedAt As System.Windows.Forms.Label
+    Friend WithEvents lblJournaledBy As System.Windows.Forms.Label
+    Friend WithEvents lblExportedBy As System.Windows.Forms.Label
+    Friend WithEvents lblDocumentNo As System.Windows.Forms.Label
+    Friend WithEvents lblIndex As System.Windows.Forms.Label
+    Friend WithEvents lblDocumentDate As System.Windows.Forms.Label
+    Friend WithEvents lblVertragsNr As System.Windows.Forms.Label
+    Friend WithEvents lblBeteiligungsNr As System.Windows.Forms.Label
+    Friend WithEvents lblCreatedBy As System.Windows.Forms.Label
+    Friend WithEvents lblCreated As System.Windows.Forms.Label
+    Friend WithEvents lblTransactionNo As System.Windows.Forms.Label
+    Friend WithEvents tabMain As ucStylableTabControl
+    Friend WithEvents tabCreate As System.Windows.Forms.TabPage
+    Friend WithEvents tabEditDelete As System.Windows.Forms.TabPage
+    Friend WithEvents tabJournal As System.Windows.Forms.TabPage
+    Friend WithEvents cmdDeleteTransaction As MimevelControlsButton
+    Friend WithEvents cmdSave As MimevelControlsButton
+    Friend WithEvents ctlAccount As ucCustomFormComboBox
+    Friend WithEvents ctlContraAccount As ucCustomFormComboBox
+    Friend WithEvents ctlCurrency As ucCustomFormComboBox
+    Friend WithEvents ctlVertragsNr As ucCustomFormTextBox
+    Friend WithEvents ctlBeteiligungsNr As ucCustomFormTextBox
+    Friend WithEvents ctlTargetID As ucCustomFormTextBox
+    Friend WithEvents ctlTargetOwner As ucCustomFormTextBox
+    Friend WithEvents txtAccountingTargetTargetID As ucCustomFormTextBox
+    Friend WithEvents txtAccountingTargetRecordCaption As ucCustomFormTextBox
+    Friend WithEvents ctlVAT As ucCustomFormComboBox
+End Class

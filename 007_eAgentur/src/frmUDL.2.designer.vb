@@ -1,0 +1,51 @@
+Partial Class frmUDL
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents TabControlConnections As TabControl
+    Friend WithEvents TabSQLServer As TabPage
+    Friend WithEvents Label1 As Label
+    Friend WithEvents radNewSQLServerDB As RadioButton
+    Friend WithEvents radExistingSQLServerDB As RadioButton
+    Friend WithEvents PanelExistingSQLServerDB As Panel
+    Friend WithEvents btnKillSQLServer As Button
+    Friend WithEvents Panel1 As Panel
+    Friend WithEvents txtSearchSQLServerDatabase As TextBox
+    Friend WithEvents cboSQLServerDatabase As ComboBox
+    Friend WithEvents btnTestSQLServer As Button
+    Friend WithEvents Label2 As Label
+    Friend WithEvents PanelNewSQLDB As Panel
+    Friend WithEvents txtNewSQLServerDatabase As TextBox
+    Friend WithEvents btnNewSQLServerDB As Button
+    Friend WithEvents Label3 As Label
+    Friend WithEvents Panel2 As Panel
+    Friend WithEvents PanelSQLServerAuth As Panel
+    Friend WithEvents lblPassword As Label
+    Friend WithEvents lblUsername As Label
+    Friend WithEvents txtSQLUserName As TextBox
+    Friend WithEvents txtSQLPWD As TextBox
+    Friend WithEvents radSqlServerAuth As RadioButton
+    Friend WithEvents radIntegratedSecSQLServer As RadioButton
+    Friend WithEvents Label6 As Label
+    Friend WithEvents txtSQLServer As TextBox
+    Friend WithEvents TabPostgresql As TabPage
+    Friend WithEvents TabWebPostgresql As TabPage
+    Friend WithEvents cboSqlAuthMethod As ComboBox
+    Friend WithEvents Label4 As Label
+    Friend WithEvents radNewPostgresDB As RadioButton
+    Friend WithEvents radExistingPostgresDB As RadioButton
+    Friend WithEvents PanelExistingPostgresDB As Panel
+    Friend WithEvents btnKillPostgres As Button
+    Friend WithEvents Panel4 As Panel
+    Friend WithEvents txtSearchPostgresDatabase As TextBox
+    Friend WithEvents cboPostgresDatabase As ComboBox
+    Friend WithEvents btnTestPostgres As Button
+    Friend WithEvents Label5 As Label
+    Friend WithEvents PanelNewPostgresDB As Panel
+    Friend WithEvents txtNewPostgresDatabase As TextBox
+    Friend WithEvents btnNewPostgres As Button
+    Friend WithEvents Label7 As Label
+    Friend WithEvents Panel6 As Panel
+    Friend WithEvents PanelPostgresAuth As Panel
+    Friend WithEvents Label8 As Label
+    Friend WithEvents Label9 As Label
+End Class

@@ -1,0 +1,60 @@
+Partial Class frmUDL
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents txtPostgresUserName As TextBox
+    Friend WithEvents txtPostgresPWD As TextBox
+    Friend WithEvents lblPostgresAuth As Label
+    Friend WithEvents Label10 As Label
+    Friend WithEvents txtPostgresServer As TextBox
+    Friend WithEvents Label11 As Label
+    Friend WithEvents radNewWebDB As RadioButton
+    Friend WithEvents radExistingWebDB As RadioButton
+    Friend WithEvents PanelExistingWebDB As Panel
+    Friend WithEvents btnKillWeb As Button
+    Friend WithEvents Panel9 As Panel
+    Friend WithEvents txtSearchWebDatabase As TextBox
+    Friend WithEvents cboWebDatabase As ComboBox
+    Friend WithEvents btnTestWeb As Button
+    Friend WithEvents Label12 As Label
+    Friend WithEvents PanelNewWebDBD As Panel
+    Friend WithEvents txtNewWebDatabase As TextBox
+    Friend WithEvents btnNewWeb As Button
+    Friend WithEvents Label13 As Label
+    Friend WithEvents Panel11 As Panel
+    Friend WithEvents PanelWebAuth As Panel
+    Friend WithEvents Label14 As Label
+    Friend WithEvents Label15 As Label
+    Friend WithEvents txtWebUserName As TextBox
+    Friend WithEvents txtWebPWD As TextBox
+    Friend WithEvents lblWebAuth As Label
+    Friend WithEvents Label16 As Label
+    Friend WithEvents txtWebServer As TextBox
+    Friend WithEvents lblMethod As Label
+    Friend WithEvents frmSQLServerConnectionDetails As GroupBox
+    Friend WithEvents Label17 As Label
+    Friend WithEvents txtSQLServerConnectTimeout As TextBox
+    Friend WithEvents GroupBox1 As GroupBox
+    Friend WithEvents Label18 As Label
+    Friend WithEvents txtPostgresServerConnectTimeout As TextBox
+    Friend WithEvents GroupBox2 As GroupBox
+    Friend WithEvents Label19 As Label
+    Friend WithEvents txtWebPostgresConnectTimeout As TextBox
+    Friend WithEvents TabWebMimevelLiveRemoteDb As TabPage
+    Friend WithEvents btnCancel As Button
+    Friend WithEvents btnOK As Button
+    Friend WithEvents Label24 As Label
+    Friend WithEvents Label23 As Label
+    Friend WithEvents txtMimevelLiveRemoteDbUrl As TextBox
+    Friend WithEvents Panel3 As Panel
+    Friend WithEvents Label21 As Label
+    Friend WithEvents txtMimevelLiveApiKey As TextBox
+    Friend WithEvents Label22 As Label
+    Friend WithEvents Label25 As Label
+    Friend WithEvents btnMimevelLiveConnectionTest As Button
+    Friend WithEvents chkTrustServerCertificate As CheckBox
+    Friend WithEvents chkTransportEncryption As CheckBox
+    Friend WithEvents grpAzureTenant As GroupBox
+    Friend WithEvents chkAzureFixedTenant As CheckBox
+    Friend WithEvents txtAzureTenantID As TextBox
+
+End Class

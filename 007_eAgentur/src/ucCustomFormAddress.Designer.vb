@@ -1,0 +1,4 @@
+Partial Class ucCustomFormAddress
+    Inherits ucAddress
+
+End Class

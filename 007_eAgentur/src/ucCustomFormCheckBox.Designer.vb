@@ -1,0 +1,4 @@
+Partial Public Class ucCustomFormCheckBox
+    Inherits System.Windows.Forms.CheckBox
+
+End Class

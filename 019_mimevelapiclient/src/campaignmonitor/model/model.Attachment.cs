@@ -1,0 +1,8 @@
+using Newtonsoft.Json;
+
+namespace mimevel.apiclient.campaignmonitor.model
+{
+    public class Attachment
+    {
+    }
+}

@@ -1,0 +1,18 @@
+using Newtonsoft.Json.Linq;
+using mimevel.common;
+
+namespace mimevel.apiclient.cashlink.registrar.investors.post
+{
+    /// <summary>
+    /// Created investor plus HTTP status and error fields.
+    /// </summary>
+    public class Response : models.Investor
+    {
+        // http error code
+        public int status_code { get; set; }
+
+        public string[] error_codes { get; set; }
+
+        public JObject validation_errors { get; set; }
+    }
+}

@@ -1,0 +1,22 @@
+using mimevel.common;
+
+namespace mimevel.apiclient.elreMex
+{
+    /// <summary>
+    /// Document delivery events. UNKNOWN is last, so adding a value before it shifts the numeric
+    /// value of UNKNOWN.
+    /// </summary>
+    public enum DocumentEventCode {  DOCUMENT_CREATED,
+DOCUMENT_DELIVERED,
+DOCUMENT_IN_DELIVERY,
+DOCUMENT_PRINTER_WRAPPED,
+DOCUMENT_PROCESSED,
+DOCUMENT_PROCESSING_ADDRESS_EXTRACTING,
+DOCUMENT_REGISTERED_AT_SORTINGMACHINE,
+DOCUMENT_SENT_BACK,
+DOCUMENT_TRANSFERRED_TO_PARTNER,
+DOCUMENT_TRANSFERRED_TO_PRINTER,
+DOCUMENT_PROCESSED_DV,
+DOCUMENT_TRANSFERRING_TO_PRINTER,
+    UNKNOWN }
+}

@@ -1,0 +1,10 @@
+namespace mimevel.apiclient.gitlab.error
+{
+    /// <summary>
+    /// Error body; only the message is read.
+    /// </summary>
+    public class Error
+    {
+        public string message { get; set; }
+    }
+}

@@ -1,0 +1,7 @@
+namespace mimevel.apiclient.ident.postident.models
+{
+    public class ResultValue {
+        public string value { get; set; }
+        public string status { get; set; }
+    }
+}

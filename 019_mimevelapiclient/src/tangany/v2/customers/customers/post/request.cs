@@ -1,0 +1,14 @@
+using System.Net.Http;
+using System.Net.Http.Headers;
+
+using Newtonsoft.Json;
+
+namespace mimevel.apiclient.tangany.v2.customers.customers.post
+{
+    /// <summary>
+    /// Sent as the full Customer body.
+    /// </summary>
+    public class Request : mimevel.apiclient.tangany.v2.customers.models.Customer
+    { }
+        
+}

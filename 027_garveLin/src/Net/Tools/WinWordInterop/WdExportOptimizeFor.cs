@@ -1,0 +1,11 @@
+namespace garveLin.Net.Tools.WinWordInterop
+{
+    /// <summary>
+    /// Zero is print quality, one is screen quality.
+    /// </summary>
+    public enum WdExportOptimizeFor
+    {
+        wdExportOptimizeForPrint,
+        wdExportOptimizeForOnScreen
+    }
+}

@@ -1,0 +1,7 @@
+namespace SevenZip {
+    /// <summary>
+    /// Holds no test cases.
+    /// </summary>
+    public class Tests {
+    }
+}
