@@ -6,6 +6,10 @@ Friend Interface IA2AController
     ''' </summary>
     Delegate Sub NfyEventHandler(ByVal key As String, ByVal notify_params As Object)
     Delegate Sub Nfy_Edit_Tmpl_MnuIDEventHandler(ByVal mnuID As Integer)
+    Event Nfy As NfyEventHandler
+    Event Nfy_Edit_Tmpl_MnuID As Nfy_Edit_Tmpl_MnuIDEventHandler
+    Property TestMode() As Boolean
+    ReadOnly Property Sync_Merge_Result() As Object
 
     Sub Init(ByVal a_Pj As String, ByVal a_KdID As String, ByVal a_DbServer As String, Optional ByVal a_DbName As String = "", Optional ByVal a_hWnd As Integer = 0)
     Sub Process(ByVal a_params As Object)

@@ -26,6 +26,10 @@ namespace mimevel.IxbeRenProtocol
         /// </summary>
         public static bool MutexExists(string name)
         {
+            // Without kernel32 (Mono on Unix) named mutexes are not seen across processes; there
+            // a running receiver shows by the socket file of its pipe, which has the same name.
+            if (Environment.OSVersion.Platform != PlatformID.Win32NT)
+                return File.Exists(Path.Combine(Path.GetTempPath(), "CoreFxPipe_" + name));
             // https://msdn.microsoft.com/library/windows/desktop/ms684323.aspx
             // SYNCHRONIZE = 0x00100000
             // MUTEX_MODIFY_STATE = 0x00000001

@@ -20,10 +20,10 @@ namespace mimevel.IxbeRenProtocol
 
             if (args.Length == 2 && args[1].StartsWith("ixbeRen://", StringComparison.CurrentCultureIgnoreCase))
             {
-                // Strips the first 12 characters and prepends "/" so splitting yields an empty
+                // Strips "ixbeRen://" and prepends "/" so splitting yields an empty
                 // first element, putting owner, cmd and arguments at indices 1, 2 and onward as on
                 // the command line.
-                args = ("/" + args[1].Substring(12)).Split(new[] { '?', '&', '/' });
+                args = ("/" + args[1].Substring(10)).Split(new[] { '?', '&', '/' });
             }
 
             // Needs at least owner and cmd after the program name.

@@ -98,7 +98,7 @@ namespace mimevel.NetCore.Compatibility.Microsoft.CSharp
             var opts = new CSharpParseOptions(languageVersion: LanguageVersion.Default, documentationMode: DocumentationMode.None, preprocessorSymbols: null);
             // This tree comes first and holds a global using, which applies to every source file.
             // A referenced assembly must supply that namespace, or every compile reports an error.
-            trees.Add(CSharpSyntaxTree.ParseText(SourceText.From("global using garveLin.xtbl;",
+            trees.Add(CSharpSyntaxTree.ParseText(SourceText.From("global using eAgentur.xtbl;",
                     Encoding.ASCII, SourceHashAlgorithm.Sha1), opts,
                 path: "GlobalUsings.cs", cancellationToken: default));
             foreach (var sourceFile in sourceFiles)
@@ -223,7 +223,7 @@ namespace mimevel.NetCore.Compatibility.Microsoft.CSharp
                         }
                         else
                         {
-                            var existingRefAsmName = ((string)AppContext.GetData("TRUSTED_PLATFORM_ASSEMBLIES")).Split(';').Where(x => Path.GetFileName(x).Equals(reference, StringComparison.OrdinalIgnoreCase)).FirstOrDefault();
+                            var existingRefAsmName = ((string)AppContext.GetData("TRUSTED_PLATFORM_ASSEMBLIES") ?? "").Split(';').Where(x => Path.GetFileName(x).Equals(reference, StringComparison.OrdinalIgnoreCase)).FirstOrDefault();
                             if (existingRefAsmName != null)
                             {
                                 references.Add(MetadataReference.CreateFromFile(existingRefAsmName));

@@ -7,7 +7,6 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Reflection;
-using System.Runtime.Loader;
 using System.Text;
 using Microsoft.CodeAnalysis;
 using Microsoft.CodeAnalysis.Emit;
@@ -143,7 +142,7 @@ namespace mimevel.NetCore.Compatibility.Microsoft.VisualBasic
             var vbParseOptions = new VisualBasicParseOptions(LanguageVersion.VisualBasic14, DocumentationMode.None);
 
             // https://stackoverflow.com/q/14780466
-            var prePreprocSymbolPairs = new Dictionary<string, object>(vbParseOptions.PreprocessorSymbols);
+            var prePreprocSymbolPairs = vbParseOptions.PreprocessorSymbols.ToDictionary(x => x.Key, x => x.Value);
             string compilerOptions = options.CompilerOptions ?? string.Empty;
             
             // Options are split on single spaces, so a value that contains a space is cut apart.
@@ -290,7 +289,7 @@ namespace mimevel.NetCore.Compatibility.Microsoft.VisualBasic
                         {
                             // Reached only when the name is not a file in either directory. If
                             // Assembly.Load throws, control moves to the catch block.
-                            directPath = AssemblyLoadContext.Default.Assemblies
+                            directPath = AppDomain.CurrentDomain.GetAssemblies()
                                 .Where(x => System.IO.Path.GetFileName(x.Location).Equals(reference, StringComparison.OrdinalIgnoreCase))
                                 .Select(x => x.Location)
                                 .FirstOrDefault();
@@ -320,7 +319,7 @@ namespace mimevel.NetCore.Compatibility.Microsoft.VisualBasic
                             else
                             {
                                 //Last effort
-                                directPath = AppContext.GetData("TRUSTED_PLATFORM_ASSEMBLIES").ToString()
+                                directPath = (AppContext.GetData("TRUSTED_PLATFORM_ASSEMBLIES") ?? "").ToString()
                                     .Split(';')
                                     .Where(x => System.IO.Path.GetFileName(x).Equals(reference, StringComparison.OrdinalIgnoreCase))
                                     .FirstOrDefault();
@@ -344,7 +343,7 @@ namespace mimevel.NetCore.Compatibility.Microsoft.VisualBasic
             // deterministic output gives the same bytes for the same input.
             var compilation =
                 VisualBasicCompilation.Create(assemblyName, syntaxTrees: trees)
-                .WithReferences(references: metadataReferences)
+                .WithReferences(metadataReferences)
                 .WithOptions(
                     new VisualBasicCompilationOptions(
                         outputKind: OutputKind.DynamicallyLinkedLibrary,
