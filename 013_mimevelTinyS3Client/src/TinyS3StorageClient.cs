@@ -106,10 +106,10 @@ namespace mimevel.TinyS3Client
         /// <returns></returns>
         static HttpClient CreateHttpClient(int connectTimeoutMS)
         {
-            return new HttpClient(new SocketsHttpHandler()
+            // net48 has no SocketsHttpHandler, so connectTimeoutMS has no handler setting to go to.
+            return new HttpClient(new HttpClientHandler()
                     {
-                        ConnectTimeout = TimeSpan.FromMilliseconds(connectTimeoutMS),
-                        SslOptions = { RemoteCertificateValidationCallback = (sender, certificate, chain, sslPolicyErrors) => ServerCertificateCustomValidation(sender, (X509Certificate2)certificate, chain, sslPolicyErrors) },
+                        ServerCertificateCustomValidationCallback = (sender, certificate, chain, sslPolicyErrors) => ServerCertificateCustomValidation(sender, certificate, chain, sslPolicyErrors),
                         
 
                     }) { Timeout = TimeSpan.FromHours(1) };

@@ -21,6 +21,12 @@ Public Class clTristateString
         enOnlyNumbersKeepLeadingZeroes
         enBIC
         enTrim
+        ' The same modes under the names the bank tools use.
+        AlwaysChange = enOnlyClean
+        ChangeRegardingBaseValue = enOnlyNumbersRemoveLeadingZeroes
+        ChangeIfNotSet = enOnlyNumbersKeepLeadingZeroes
+        Append = enBIC
+        ChangeIfEmptyOrSubset = enTrim
     End Enum
 
     Public Sub SetValue(ByVal strValue As String, lMode As enTristateSetValueMode, Optional bIsCalced As Boolean = False)

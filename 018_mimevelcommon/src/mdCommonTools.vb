@@ -104,10 +104,12 @@ Public Module mdCommonTools
         End If
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function IsEmpty(strText As String) As Boolean
         Return String.IsNullOrEmpty(strText)
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function IsNotEmpty(strIn As String) As Boolean
         Return Not String.IsNullOrEmpty(strIn)
     End Function

@@ -82,6 +82,44 @@ Public Module mdCommonTypes
         End Try
     End Function
 
+    ''' <summary>
+    ''' Text of a value: "" for Nothing and DBNull, JValue by its value; usable as extension method
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
+    Public Function MakeText(oDing As Object) As String
+        If oDing Is Nothing OrElse Convert.IsDBNull(oDing) Then
+            Return ""
+        End If
+        If TypeOf oDing Is JValue Then
+            Return MakeText(CType(oDing, JValue).Value)
+        End If
+        If TypeOf oDing Is IConvertible Then
+            Return CStr(oDing)
+        End If
+        Return oDing.ToString()
+    End Function
+
+    ''' <summary>
+    ''' Boolean of a value: True, "true" and numbers other than 0 are True; Nothing, DBNull and any other text are False
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
+    Public Function MakeBool(oDing As Object) As Boolean
+        If IsBad(oDing) Then
+            Return False
+        End If
+        If TypeOf oDing Is JValue Then
+            Return MakeBool(CType(oDing, JValue).Value)
+        End If
+        If TypeOf oDing Is Boolean Then
+            Return CBool(oDing)
+        End If
+        Dim bValue As Boolean
+        If Boolean.TryParse(MakeText(oDing).Trim(), bValue) Then
+            Return bValue
+        End If
+        Return IsNumeric(oDing) AndAlso CDbl(oDing) <> 0
+    End Function
+
     Public Function MakeTextNullable(oDing As Object) As String
         If oDing Is Nothing Then
             Return Nothing

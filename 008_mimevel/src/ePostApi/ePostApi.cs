@@ -204,7 +204,20 @@ namespace mimevel.ePostApi
         public enum SystemType
         {
             Test,
-            Live
+            Live,
+            PostOne
+        }
+
+        /// <summary>
+        /// The statusID values of LetterStatus along the way of a letter.
+        /// </summary>
+        public enum LetterState
+        {
+            atAPIProvider = 1,
+            processing = 2,
+            atPrintPartner = 3,
+            inPrint = 4,
+            errorDuringProcessing = 5
         }
         public class LetterInfo
         {
@@ -220,6 +233,7 @@ namespace mimevel.ePostApi
         public enum enTestFlags
         {
             None = 0,
+            noFlags = None,
             TestMode = 0x01,
             ShowRestrictedArea = 0x02
         }

@@ -40,7 +40,7 @@ namespace mimevel.ePostApi
         {
             try
             {
-                var error = Newtonsoft.Json.JsonConvert.DeserializeObject<EPostError>(responseText);
+                var error = Newtonsoft.Json.JsonConvert.DeserializeObject<ePostApi.EPostError>(responseText);
                 responseText = $"{error.level}: {error.code} {error.description}";
             }
             catch

@@ -1,11 +1,23 @@
-namespace mimevel.apiclient
+namespace mimevel.interfaces.enums
 {
     public enum InterfaceLogHeaderAction
     {
         NoLog = 0,
         Log = 1,
-        Anonymise = 2
+        Anonymise = 2,
+        // Further names of the three actions, as the partner clients use them.
+        Hide = NoLog,
+        Replace = Log,
+        OnlyIDIncludeValue = Log,
+        Mask = Anonymise,
+        ObscureValue = Anonymise,
+        SuppressValue = Anonymise
     }
+}
+
+namespace mimevel.apiclient
+{
+    using mimevel.interfaces.enums;
 
     /// <summary>
     /// A request header paired with a rule for how it appears in a log line.
