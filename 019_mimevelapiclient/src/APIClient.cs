@@ -72,7 +72,7 @@ namespace mimevel.apiclient
 
         public virtual IAPIClientLogger LogProvider 
         { 
-            get { return mimevel.common.Services.APIClientLogger(); }
+            get { return Services.APIClientLogger(); }
         }
 
         /// <summary>
@@ -107,6 +107,14 @@ namespace mimevel.apiclient
                                 new NetworkCredential(userName, pwd)
                                 );
             request.Credentials = credentialCache;
+        }
+
+        /// <summary>
+        /// Basic auth with the token as the user part and an empty password.
+        /// </summary>
+        protected void AddBasicAuthToRequest(WebRequest request, string token)
+        {
+            AddBasicAuthToRequest(request, token, "");
         }
 
         protected void AddBearerAuthToRequest(WebRequest request, string token)

@@ -19,6 +19,10 @@ namespace mimevel.apiclient
         {
         }
 
+        public APIClientException(string strMessage, Exception oInnerException) : base(strMessage, oInnerException)
+        {
+        }
+
         public APIClientException(string strMessage, Exception oInnerException, int? nStatusCode, byte[] arrResponse, string strResponse) : base(strMessage, oInnerException)
         {
             this.statusCode = nStatusCode;

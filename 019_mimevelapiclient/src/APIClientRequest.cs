@@ -212,20 +212,22 @@ namespace mimevel.apiclient
         {
             this.spoolerId = spoolerId;
         }
-        public void AddPathParam(string name, string value)
+        public APIClientRequest AddPathParam(string name, string value)
         {
             // Braces are stripped and then put back on, so "id" and "{id" both become the key
             // "{id}"; adding the same name twice throws because it is a dictionary key.
             pathParameter.Add("{" + name.TrimStart('{').TrimEnd('{') + "}", Uri.EscapeDataString(value));
+            return this;
         }
 
-        public void AddPathParam(string name, int value)
+        public APIClientRequest AddPathParam(string name, int value)
         {
             // The int is not URL-escaped, since its text form holds no characters that need it.
-            pathParameter.Add("{" + name.TrimStart('{').TrimEnd('{') + "}", MakeText(value));
+            pathParameter.Add("{" + name.TrimStart('{').TrimEnd('{') + "}", mimevel.common.mdCommonTypes.MakeText(value));
+            return this;
         }
 
-        public void AddQueryParam(string name, string value, bool anonymise = false)
+        public APIClientRequest AddQueryParam(string name, string value, bool anonymise = false)
         {
             queryParams.Add(WebUtility.UrlEncode(name) + "=" + WebUtility.UrlEncode(value));
             if (anonymise)
@@ -236,9 +238,10 @@ namespace mimevel.apiclient
             {
                 queryParamsToLog.Add(WebUtility.UrlEncode(name) + "=" + WebUtility.UrlEncode(value));
             }
+            return this;
         }
 
-        public void AddQueryParam(string name, int value, bool anonymise = false)
+        public APIClientRequest AddQueryParam(string name, int value, bool anonymise = false)
         {
             queryParams.Add(WebUtility.UrlEncode(name) + "=" + value.ToString());
             if (anonymise)
@@ -249,13 +252,14 @@ namespace mimevel.apiclient
             {
                 queryParamsToLog.Add(WebUtility.UrlEncode(name) + "=" + value.ToString());
             }
+            return this;
         }
 
         /// <summary>
         /// A null value adds nothing to either list, so the parameter is left out of the URL
         /// entirely.
         /// </summary>
-        public void AddQueryParam(string name, int? value, bool anonymise = false)
+        public APIClientRequest AddQueryParam(string name, int? value, bool anonymise = false)
         {
             if (value.HasValue)
             {
@@ -269,6 +273,7 @@ namespace mimevel.apiclient
                     queryParamsToLog.Add(WebUtility.UrlEncode(name) + "=" + value.ToString());
                 }
             }
+            return this;
         }
 
         public void AddHeader(string name, string value, InterfaceLogHeaderAction logType)
@@ -822,7 +827,7 @@ namespace mimevel.apiclient
                 // OnlyErrors, when the DebugFlags setting has LOG_ALL_API_REQUESTS, when
                 // RELEASEMODE parses as true, or when a debugger is attached; every other request
                 // is only traced.
-                if (logLevel == RequestLogLevel.EveryRequest || (logLevel == RequestLogLevel.OnlyErrors && (!string.IsNullOrEmpty(errorMessage) || exception != null)) || ((string)Settings.GetMimevelSetting("DebugFlags")).Contains("LOG_ALL_API_REQUESTS") || MakeBool(Environment.GetEnvironmentVariable("RELEASEMODE")) || Debugger.IsAttached)
+                if (logLevel == RequestLogLevel.EveryRequest || (logLevel == RequestLogLevel.OnlyErrors && (!string.IsNullOrEmpty(errorMessage) || exception != null)) || ((string)Settings.GetMimevelSetting("DebugFlags")).Contains("LOG_ALL_API_REQUESTS") || mimevel.common.mdCommonTypes.MakeBool(Environment.GetEnvironmentVariable("RELEASEMODE")) || Debugger.IsAttached)
                 {
                     // LogRequest needs a relation, so a dummy one is used when none was set.
                     if (relation == null)
@@ -846,7 +851,7 @@ namespace mimevel.apiclient
             // Any non-empty error message throws, including an HTTP error whose body is empty but
             // was read. A request that got a response never fails silently, and logging always
             // happens before the throw.
-            if (IsNotEmpty(errorMessage))
+            if (mimevel.common.mdCommonTools.IsNotEmpty(errorMessage))
             {
                 throw new APIClientException(errorMessage, exception, responseCode, responseData, errorMessage);
             }
@@ -875,12 +880,12 @@ namespace mimevel.apiclient
                 json = json.Trim();
                 // Only text that starts with [ or { is parsed and re-indented; anything else, or a
                 // parse failure, comes back trimmed but otherwise unchanged.
-                if (json.StartsWith('['))
+                if (json.StartsWith("["))
                 {
                     return JArray.Parse(json).ToString(Newtonsoft.Json.Formatting.Indented);
                 }
                 else
-                if (json.StartsWith('{'))
+                if (json.StartsWith("{"))
                 {
                     return JObject.Parse(json).ToString(Newtonsoft.Json.Formatting.Indented);
                 }

@@ -186,6 +186,14 @@ namespace mimevel.apiclient.campaignmonitor
         }
 
         /// <summary>
+        /// Needs the username (the client ID in the paths) and the password (the API key).
+        /// </summary>
+        public override bool IsAvailable()
+        {
+            return mdCommonTools.IsNotEmpty(username) && mdCommonTools.IsNotEmpty(password);
+        }
+
+        /// <summary>
         /// Basic auth with the stored password as the user part and null as the second part.
         /// </summary>
         public override void AddAuthToRequest(WebRequest request)

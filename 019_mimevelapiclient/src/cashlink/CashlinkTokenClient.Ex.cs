@@ -22,7 +22,6 @@ using mimevel.apiclient.cashlink.token.pool.investor.delete;
 using mimevel.apiclient.cashlink.token.pool.investor.get;
 using mimevel.apiclient.cashlink.token.pool.investor.post;
 using mimevel.apiclient.cashlink.token.pool.post;
-using mimevel.apiclient.cashlink.token.result;
 using mimevel.common;
 using Contract = mimevel.apiclient.cashlink.token.models.Contract;
 

@@ -23,6 +23,14 @@ namespace mimevel.apiclient.coingecko
         public const string INTERFACE_NAME = "CoinGecko";
 
         /// <summary>
+        /// The free URL needs no credentials, so the client is usable once Init has set the URL.
+        /// </summary>
+        public override bool IsAvailable()
+        {
+            return !string.IsNullOrEmpty(baseUrl);
+        }
+
+        /// <summary>
         /// AuthNeeded is true, yet AddAuthToRequest adds nothing beyond the base class for the free
         /// URL.
         /// </summary>

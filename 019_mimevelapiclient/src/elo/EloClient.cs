@@ -27,6 +27,7 @@ using mimevel.apiclient.elo.models;
 using mimevel.apiclient.elo.upload.post;
 using mimevel.common;
 using mimevel.interfaces;
+using Sord = mimevel.apiclient.elo.models.Sord;
 
 namespace mimevel.apiclient.elo
 {
@@ -285,7 +286,7 @@ namespace mimevel.apiclient.elo
             // becomes "pdf", lower case and without the dot.
             if (mdCommonTypes.MakeText(fileName).Contains("."))
             {
-                request.document.docs[0].ext = Path.GetExtension(fileName.ToLower()).TrimStart('.').ToLower();
+                request.document.docs[0].ext = System.IO.Path.GetExtension(fileName.ToLower()).TrimStart('.').ToLower();
             }
             // The MIME type is derived from the file name even when it has no extension.
             request.document.docs[0].contentType = GetMimeType(fileName);

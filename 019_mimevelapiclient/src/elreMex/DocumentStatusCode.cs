@@ -26,5 +26,10 @@ namespace mimevel.apiclient.elreMex
         DELETED,
         SYSTEM_DELETED,
         UNKNOWN,
+        // Status names of the newer API version.
+        CREATED,
+        ACCEPTED_ERROR,
+        ERROR_ACCEPTED,
+        ERROR_HAS_ERROR,
     }
 }

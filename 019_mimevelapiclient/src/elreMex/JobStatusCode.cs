@@ -33,5 +33,20 @@ namespace mimevel.apiclient.elreMex
         BILLING_PROCESSING,
         DISTRIBUTION_PROCESSING,
         UNKNOWN,
+        // Status names of the newer API version.
+        SYSTEM_SENDING_REQUEST,
+        CLOSED,
+        DELETED,
+        READY_FOR_DISTRIBUTION,
+        CREATED,
+        GROUPING_RUNNING,
+        ORDERING_RUNNING,
+        ORDERING_ERROR_TASK_RESTART,
+        MAILING_RUNNING,
+        CANCELED,
+        INVOICE_CREATED,
+        INVOICE_EXPORTED,
+        PRINTING_RUNNING,
+        PRINTING_ERROR_RESTARTED,
     }
 }

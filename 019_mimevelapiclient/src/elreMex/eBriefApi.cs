@@ -47,7 +47,7 @@ public class eBriefApi
         }
 
         // The handler is owned by the client (true) and disposed with it.
-        this.httpClient = new HttpClient(new SocketsHttpHandler
+        this.httpClient = new HttpClient(new HttpClientHandler
         {
             Proxy = webProxy,
             UseProxy = (webProxy != null),

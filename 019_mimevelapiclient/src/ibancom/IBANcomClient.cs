@@ -65,7 +65,7 @@ namespace mimevel.apiclient.ibancom
 		#region API METHODS
 
 		[MethodImpl(MethodImplOptions.NoInlining)]
-		[APIClientRequestAttribute("POST", "/api/{version}/iban/", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
+		[APIClientRequest("POST", "/api/{version}/iban/", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
 		public string CheckIbanXML(string iban)
 		{
 			string tmpFormat = this.format;
@@ -81,7 +81,7 @@ namespace mimevel.apiclient.ibancom
 		}
 
 		[MethodImpl(MethodImplOptions.NoInlining)]
-		[APIClientRequestAttribute("POST", "/api/calc-api.php", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
+		[APIClientRequest("POST", "/api/calc-api.php", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
 		public string CalculateIbanXML(string country, string accountNo, string bankCode, string branch = null, string checkDigits = null, string prefix = null)
 		{
 			string tmpFormat = this.format;
@@ -113,7 +113,7 @@ namespace mimevel.apiclient.ibancom
 		}
 
     [MethodImpl(MethodImplOptions.NoInlining)]
-    [APIClientRequestAttribute("POST", "/api/calc-api.php", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
+    [APIClientRequest("POST", "/api/calc-api.php", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
     public string CalculateBicXML(string bic)
     {
       string tmpFormat = this.format;

@@ -43,8 +43,8 @@ public class MimevelLiveSocketClient
         var uri = BaseURL + url;
         // The scheme is switched to the websocket form while the rest of the address is kept;
         // https maps to wss and http maps to ws.
-        uri = uri.Replace("https://", "wss://", StringComparison.OrdinalIgnoreCase)
-            .Replace("http://", "ws://", StringComparison.OrdinalIgnoreCase);
+        uri = System.Text.RegularExpressions.Regex.Replace(uri, "https://", "wss://", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+        uri = System.Text.RegularExpressions.Regex.Replace(uri, "http://", "ws://", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
         using var client = new ClientWebSocket();
         AddAuthToClient(client);
         await client.ConnectAsync(new Uri(uri), CancellationToken.None);

@@ -126,7 +126,7 @@ namespace mimevel.apiclient.mimevelSign
             object oTemp;
             if (settings.TryGetValue(SETTING_ENVIRONMENT, out oTemp))
             {
-                switch (MakeText(oTemp))
+                switch (mimevel.common.mdCommonTypes.MakeText(oTemp))
                 {
                     case "Production":                        
                         // Only the presence of the key is checked, so useBackupSigner set to false

@@ -5,8 +5,6 @@ using System.Net;
 using System.Text;
 using mimevel.common;
 using mimevel.interfaces;
-using mimevel.io;
-using mimevel.utils;
 
 namespace mimevel.apiclient.next
 {

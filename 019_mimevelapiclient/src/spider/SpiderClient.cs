@@ -94,7 +94,7 @@ namespace mimevel.apiclient.spider
             // The response is the SHA-1 of key, mandator, user, password and challenge joined in
             // that order with no separator, in UTF-8; changing the order or encoding yields a
             // different hash the service will reject.
-            byte[] asBytes = SHA1.HashData(Encoding.UTF8.GetBytes(baseasString));
+            byte[] asBytes = SHA1.Create().ComputeHash(Encoding.UTF8.GetBytes(baseasString));
             // BitConverter gives "AB-01-..."; removing dashes and lowering gives the 40-character
             // lowercase hex form, e.g. bytes 0xAB 0x01 become "ab01".
             payload.response = BitConverter.ToString(asBytes).Replace("-", "").ToLower();

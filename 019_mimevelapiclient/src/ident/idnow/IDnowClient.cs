@@ -111,7 +111,7 @@ namespace mimevel.apiclient.ident.idnow
 		/// in order to find the request attribute on the calling method.
 		/// </summary>
 		[MethodImpl(MethodImplOptions.NoInlining)]
-		[APIClientRequestAttribute("POST", "/api/{version}/{CUSTOMER}/login", "application/json", RequestLogLevel.OnlyErrors, AuthNeeded = false)]
+		[APIClientRequest("POST", "/api/{version}/{CUSTOMER}/login", "application/json", RequestLogLevel.OnlyErrors, AuthNeeded = false)]
 		public mimevel.apiclient.ident.idnow.login.Response Authenticate()
 		{
 			// The first argument carries the real key; the second has the key masked and is the
@@ -135,7 +135,7 @@ namespace mimevel.apiclient.ident.idnow
 		/// and its every-request logging.
 		/// </summary>
 		[MethodImpl(MethodImplOptions.NoInlining)]
-		[APIClientRequestAttribute("POST", "/api/{version}/{CUSTOMER}/identifications/{TRANSACTION-NUMBER}/start", "application/json", RequestLogLevel.EveryRequest, AuthNeeded = true)]
+		[APIClientRequest("POST", "/api/{version}/{CUSTOMER}/identifications/{TRANSACTION-NUMBER}/start", "application/json", RequestLogLevel.EveryRequest, AuthNeeded = true)]
 		private mimevel.apiclient.ident.idnow.ident.create.Response CreateIdent_Int(string transactionNumber, mimevel.apiclient.ident.idnow.ident.create.Request payload, object relation, bool createAutomatedTest = false)
 		{
 			// The number is placed into the URL path, so anything outside letters, digits,
@@ -157,7 +157,7 @@ namespace mimevel.apiclient.ident.idnow
 		}
 
 		[MethodImpl(MethodImplOptions.NoInlining)]
-		[APIClientRequestAttribute("GET", "/api/{version}/{CUSTOMER}/identifications/{TRANSACTION-NUMBER}", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
+		[APIClientRequest("GET", "/api/{version}/{CUSTOMER}/identifications/{TRANSACTION-NUMBER}", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
 		public mimevel.apiclient.ident.idnow.ident.get.Response GetIdent(string transactionNumber, object relation)
 		{
 			APIClientRequest cb = APIClientRequest.Get(this, relation);
@@ -165,7 +165,7 @@ namespace mimevel.apiclient.ident.idnow
 			return cb.FetchJsonObject<mimevel.apiclient.ident.idnow.ident.get.Response>();
 		}
 
-		[APIClientRequestAttribute("GET", "/api/{version}/{CUSTOMER}/identifications/{TRANSACTION-NUMBER}.zip", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
+		[APIClientRequest("GET", "/api/{version}/{CUSTOMER}/identifications/{TRANSACTION-NUMBER}.zip", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
 		public byte[] DownloadIdentZip(string href, object relation)
 		{
 			APIClientRequest cb = APIClientRequest.Get(this, relation);
@@ -177,14 +177,14 @@ namespace mimevel.apiclient.ident.idnow
 		}
 
 		// https://documentation.idnow.de/rest/v1/reference/#DocumentDefinitionApi_getDocumentDefinitions
-		[APIClientRequestAttribute("GET", "/api/{version}/{CUSTOMER}/documentdefinitions", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
+		[APIClientRequest("GET", "/api/{version}/{CUSTOMER}/documentdefinitions", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
 		public mimevel.apiclient.ident.idnow.documentdefinition.get.Response[] GetDocumentDefinitions()
 		{
 			return APIClientRequest.Get(this).FetchJsonObject<mimevel.apiclient.ident.idnow.documentdefinition.get.Response[]>();
 		}
 
 		// https://documentation.idnow.de/rest/v1/reference/#DocumentDefinitionApi_getDocumentDefinition
-		[APIClientRequestAttribute("GET", "/api/{version}/{CUSTOMER}/documentdefinitions/{identifier}", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
+		[APIClientRequest("GET", "/api/{version}/{CUSTOMER}/documentdefinitions/{identifier}", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
 		public mimevel.apiclient.ident.idnow.documentdefinition.get.Response GetDocumentDefinition(string identifier)
 		{
 			APIClientRequest cb = APIClientRequest.Get(this);
@@ -193,7 +193,7 @@ namespace mimevel.apiclient.ident.idnow
 		}
 
 		// https://documentation.idnow.de/rest/v1/reference/#DocumentDefinitionApi_createDocumentDefinition
-		[APIClientRequestAttribute("POST", "/api/{version}/{CUSTOMER}/documentdefinitions", RequestLogLevel.EveryRequest, AuthNeeded = true, ContentType = "application/json")]
+		[APIClientRequest("POST", "/api/{version}/{CUSTOMER}/documentdefinitions", RequestLogLevel.EveryRequest, AuthNeeded = true, ContentType = "application/json")]
 		public void CreateDocumentDefinition(mimevel.apiclient.ident.idnow.documentdefinition.post.Request payload, object relation)
 		{
 			APIClientRequest cb = APIClientRequest.Get(this, relation);
@@ -203,7 +203,7 @@ namespace mimevel.apiclient.ident.idnow
 		}
 
 		// https://documentation.idnow.de/rest/v1/reference/#DocumentDefinitionApi_updateDocumentDefinition
-		[APIClientRequestAttribute("POST", "/api/{version}/{CUSTOMER}/documentdefinitions/{identifier}/data", RequestLogLevel.EveryRequest, AuthNeeded = true, ContentType = "application/json")]
+		[APIClientRequest("POST", "/api/{version}/{CUSTOMER}/documentdefinitions/{identifier}/data", RequestLogLevel.EveryRequest, AuthNeeded = true, ContentType = "application/json")]
 		public void UpdateDocumentDefinition(string identifier, mimevel.apiclient.ident.idnow.documentdefinition.post.Request payload, object relation)
 		{
 			APIClientRequest cb = APIClientRequest.Get(this, relation);
@@ -214,7 +214,7 @@ namespace mimevel.apiclient.ident.idnow
 		/// <summary>
 		/// Same route as UpdateDocumentDefinition, but it sends the raw zip bytes instead of JSON.
 		/// </summary>
-		[APIClientRequestAttribute("POST", "/api/{version}/{CUSTOMER}/documentdefinitions/{identifier}/data", RequestLogLevel.EveryRequest, AuthNeeded = true, ContentType = "application/zip")]
+		[APIClientRequest("POST", "/api/{version}/{CUSTOMER}/documentdefinitions/{identifier}/data", RequestLogLevel.EveryRequest, AuthNeeded = true, ContentType = "application/zip")]
 		public void UploadDefaultDocument(object relation, string identifier, byte[] data, string filename)
 		{
 			APIClientRequest cb = APIClientRequest.Get(this, relation);
@@ -223,7 +223,7 @@ namespace mimevel.apiclient.ident.idnow
 		}
 
 		// https://documentation.idnow.de/rest/v1/reference/#DocumentDefinitionApi_deleteDocumentDefinition
-		[APIClientRequestAttribute("DELETE", "/api/{version}/{CUSTOMER}/documentdefinitions/{identifier}", RequestLogLevel.EveryRequest, AuthNeeded = true)]
+		[APIClientRequest("DELETE", "/api/{version}/{CUSTOMER}/documentdefinitions/{identifier}", RequestLogLevel.EveryRequest, AuthNeeded = true)]
 		public void DeleteDocumentDefinition(string identifier)
 		{
 			APIClientRequest cb = APIClientRequest.Get(this);
@@ -233,7 +233,7 @@ namespace mimevel.apiclient.ident.idnow
 
 
 		// https://documentation.idnow.de/rest/v1/reference/#DocumentApi_getDocument
-		[APIClientRequestAttribute("GET", "/api/{version}/{CUSTOMER}/identifications/{transactionnumber}/documents/{documentDefinitionIdentifier}", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
+		[APIClientRequest("GET", "/api/{version}/{CUSTOMER}/identifications/{transactionnumber}/documents/{documentDefinitionIdentifier}", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
 		public mimevel.apiclient.ident.idnow.document.get.Response GetDocument(string transactionnumber, string documentDefinitionIdentifier)
 		{
 			APIClientRequest cb = APIClientRequest.Get(this);
@@ -244,7 +244,7 @@ namespace mimevel.apiclient.ident.idnow
 		}
 
 		// https://documentation.idnow.de/rest/v1/reference/#DocumentApi_getDocuments
-		[APIClientRequestAttribute("GET", "/api/{version}/{CUSTOMER}/identifications/{transactionnumber}/documents", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
+		[APIClientRequest("GET", "/api/{version}/{CUSTOMER}/identifications/{transactionnumber}/documents", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
 		public mimevel.apiclient.ident.idnow.document.get.Response[] GetDocuments(string transactionnumber)
 		{
 			APIClientRequest cb = APIClientRequest.Get(this);
@@ -253,7 +253,7 @@ namespace mimevel.apiclient.ident.idnow
 		}
 
 		// https://documentation.idnow.de/rest/v1/reference/#DocumentApi_getSignedDocument
-		[APIClientRequestAttribute("GET", "/api/{version}/{CUSTOMER}/identifications/{transactionnumber}/documents/{documentIdentifier}/signed", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
+		[APIClientRequest("GET", "/api/{version}/{CUSTOMER}/identifications/{transactionnumber}/documents/{documentIdentifier}/signed", RequestLogLevel.OnlyErrors, AuthNeeded = true)]
 		public byte[] GetSignedDocument(string transactionnumber, string documentIdentifier)
 		{
 			APIClientRequest cb = APIClientRequest.Get(this);
@@ -264,7 +264,7 @@ namespace mimevel.apiclient.ident.idnow
 		}
 
 		// https://documentation.idnow.de/rest/v1/reference/#DocumentApi_updateSingleDocument
-		[APIClientRequestAttribute("POST", "/api/{version}/{CUSTOMER}/identifications/{transactionnumber}/documents/{documentIdentifier}", RequestLogLevel.EveryRequest, AuthNeeded = true, ContentType = "application/json")]
+		[APIClientRequest("POST", "/api/{version}/{CUSTOMER}/identifications/{transactionnumber}/documents/{documentIdentifier}", RequestLogLevel.EveryRequest, AuthNeeded = true, ContentType = "application/json")]
 		public void UpdateSingleDocument(object relation, string transactionnumber, string documentIdentifier, mimevel.apiclient.ident.idnow.document.post.Request payload)
 		{
 			APIClientRequest cb = APIClientRequest.Get(this, relation);
@@ -274,7 +274,7 @@ namespace mimevel.apiclient.ident.idnow
 			cb.FetchBinary(this.SerializeObjectToJson(payload), this.SerializeObjectToJsonString(payload));
 		}
 
-		[APIClientRequestAttribute("POST", "/api/{version}/{CUSTOMER}/identifications/{transactionnumber}/documents/{documentIdentifier}/data", RequestLogLevel.EveryRequest, AuthNeeded = true, ContentType = "application/zip")]
+		[APIClientRequest("POST", "/api/{version}/{CUSTOMER}/identifications/{transactionnumber}/documents/{documentIdentifier}/data", RequestLogLevel.EveryRequest, AuthNeeded = true, ContentType = "application/zip")]
 		public void UploadSingleDocument(object relation, string transactionnumber, string documentIdentifier, byte[] data, string filename)
 		{
 			APIClientRequest cb = APIClientRequest.Get(this, relation);

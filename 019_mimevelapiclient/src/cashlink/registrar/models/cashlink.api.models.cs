@@ -8,6 +8,7 @@ namespace mimevel.apiclient.cashlink.registrar.models
 {
     public class NaturalPerson
     {
+        [JsonConverter(typeof(APIClientRequest.DateOnlyJsonConverter))]
         public DateTime? birth_date { get; set; }
 
         public string natural_person_id { get; set; }

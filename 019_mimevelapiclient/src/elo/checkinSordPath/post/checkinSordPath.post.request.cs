@@ -1,4 +1,4 @@
-using mimevel.apiclient.elo.getConstants.post.Response;
+using static mimevel.apiclient.elo.getConstants.post.Response;
 using mimevel.apiclient.elo.models;
 using System.Collections.Generic;
 

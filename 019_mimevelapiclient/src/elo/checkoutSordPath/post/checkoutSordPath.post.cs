@@ -169,6 +169,13 @@ namespace mimevel.apiclient.elo.checkoutSordPath.post
         public string tStampSync { get; set; }
     }
 
+    /// <summary>
+    /// The attachment version of a sord; it has the members of a document version.
+    /// </summary>
+    public class AttVersion : DocVersion
+    {
+    }
+
     public class FileData
     {
         public string contentType { get; set; }

@@ -5,6 +5,28 @@ using mimevel.apiclient.gitlab.commit.get;
 namespace mimevel.apiclient.gitlab.commit.post
 {
     /// <summary>
+    /// A commit as the API returns it after a commit and in commit lists.
+    /// </summary>
+    public class Response
+    {
+        public string id { get; set; }
+        public string short_id { get; set; }
+        public string title { get; set; }
+        public string message { get; set; }
+        public string author_name { get; set; }
+        public string author_email { get; set; }
+        public DateTime authored_date { get; set; }
+        public string committer_name { get; set; }
+        public string committer_email { get; set; }
+        public DateTime committed_date { get; set; }
+        public DateTime created_at { get; set; }
+        public string[] parent_ids { get; set; }
+        public string web_url { get; set; }
+        public string status { get; set; }
+        public PipeLine last_pipeline { get; set; }
+    }
+
+    /// <summary>
     /// Body for a commit. The actions are stored in a private list and exposed as an array.
     /// </summary>
     public class Request

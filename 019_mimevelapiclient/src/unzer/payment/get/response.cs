@@ -20,4 +20,16 @@ namespace mimevel.apiclient.unzer.payment.get
         public PaymentTransaction[] transactions { get; set; }
         #endregion
     }
+
+    /// <summary>
+    /// One transaction of a payment, e.g. type "charge" with status "success"; url points to it.
+    /// </summary>
+    public class PaymentTransaction
+    {
+        public string date { get; set; }
+        public string type { get; set; }
+        public string status { get; set; }
+        public string url { get; set; }
+        public string amount { get; set; }
+    }
 }

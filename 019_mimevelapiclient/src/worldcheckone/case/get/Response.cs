@@ -41,3 +41,23 @@ public class SecondaryField
     public string value { get; set; }
     public string dateTimeValue { get; set; }
 }
+
+/// <summary>
+/// The user who created the case.
+/// </summary>
+public class Creator
+{
+    public string userId { get; set; }
+    public string firstName { get; set; }
+    public string lastName { get; set; }
+    public string fullName { get; set; }
+    public string email { get; set; }
+    public string status { get; set; }
+}
+
+/// <summary>
+/// The user who last changed the case; the same shape as the creator.
+/// </summary>
+public class Modifier : Creator
+{
+}

@@ -5,7 +5,7 @@ namespace mimevel.apiclient.gitlab.project.member.post
     /// <summary>
     /// Has the same members as the model user, which it inherits.
     /// </summary>
-    public class Response : user
+    public class Response : model.user
     {
     }
 }

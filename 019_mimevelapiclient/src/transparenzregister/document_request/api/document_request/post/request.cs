@@ -23,4 +23,19 @@ namespace mimevel.apiclient.transparenzregister.document_request.api.document_re
 
         #endregion
     }
+
+    /// <summary>
+    /// The period a view request covers; either end may stay null.
+    /// </summary>
+    public class TimeRange
+    {
+        public TimeRange(DateTime? startDate, DateTime? endDate)
+        {
+            this.startDate = startDate;
+            this.endDate = endDate;
+        }
+
+        public DateTime? startDate { get; set; }
+        public DateTime? endDate { get; set; }
+    }
 }
