@@ -43,7 +43,7 @@ namespace mimevel.einvoice
       }
     }
 
-    public Attachment(Invoice.AdditionalReferencedDocument document)
+    public Attachment(cii.Invoice.AdditionalReferencedDocument document)
     {
       FileName = document.Name;
 
@@ -119,7 +119,7 @@ namespace mimevel.einvoice
       return result;
     } // GetAttachments
 
-    public static List<Attachment> GetAttachments(Invoice.AdditionalReferencedDocument[] documents)
+    public static List<Attachment> GetAttachments(cii.Invoice.AdditionalReferencedDocument[] documents)
     {
       var result = new List<Attachment>();
 

@@ -19,7 +19,7 @@ namespace mimevel.einvoice
     public string MobilePhoneNumber { get; set; }
     public string Fax { get; set; }
 
-    public Buyer(Invoice.BuyerTradeParty buyer)
+    public Buyer(cii.Invoice.BuyerTradeParty buyer)
     {
       InitializeBasic(buyer);
     }
@@ -75,7 +75,7 @@ namespace mimevel.einvoice
     /// Copies the CII buyer fields as they are; LineTwo and the phone fields are set only from here
     /// and the UBL path respectively.
     /// </summary>
-    private void InitializeBasic(Invoice.BuyerTradeParty buyer)
+    private void InitializeBasic(cii.Invoice.BuyerTradeParty buyer)
     {
       if (buyer != null)
       {

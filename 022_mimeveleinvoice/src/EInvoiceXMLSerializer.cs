@@ -35,7 +35,7 @@ namespace mimevel.einvoice
             string namespaceUri = "urn:un:unece:uncefact:data:standard:CrossIndustryInvoice:100";
             if (xmlStream != null)
             {
-                return DeserializeXmlToCrossIndustryInvoice<Invoice.CrossIndustryInvoice>(xmlStream, namespaceUri);
+                return DeserializeXmlToCrossIndustryInvoice<cii.Invoice.CrossIndustryInvoice>(xmlStream, namespaceUri);
             }
             return null;
         }

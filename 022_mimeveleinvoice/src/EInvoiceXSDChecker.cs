@@ -209,7 +209,7 @@ namespace mimevel.einvoice
                 // it counts as EN16931. For example
                 // "urn:cen.eu:en16931:2017#compliant#urn:xoev-de:kosit:standard:xrechnung_3.0"
                 // gives EN16931.
-                List<string> result2 = id.Split("#").ToList();
+                List<string> result2 = id.Split('#').ToList();
 
                 if (result2.Contains("urn:cen.eu:en16931:2017"))
                 {
@@ -309,7 +309,11 @@ namespace mimevel.einvoice
             { UBLType.CreditNote, new[] { "mimevel.einvoice.xsd.ubl.common.UBL-CommonAggregateComponents-2.1.xsd", "mimevel.einvoice.xsd.ubl.common.CCTS_CCT_SchemaModule-2.1.xsd", "mimevel.einvoice.xsd.ubl.common.UBL-UnqualifiedDataTypes-2.1.xsd", "mimevel.einvoice.xsd.ubl.common.UBL-CommonBasicComponents-2.1.xsd", "mimevel.einvoice.xsd.ubl.common.UBL-CommonExtensionComponents-2.1.xsd", "mimevel.einvoice.xsd.ubl.maindoc.UBL-CreditNote-2.1.xsd" } },
         };
 
-        public static string[] GetXsdResources(UBLType ublType) => unifiedBusinessLanguageXsdResources.TryGetValue(ublType, out var resources) ? resources : Array.Empty<string>();
+        /// <summary>
+        /// Only the UBL schemas embedded in this assembly are named, so a check without them reports
+        /// that no XSD resources are available.
+        /// </summary>
+        public static string[] GetXsdResources(UBLType ublType) => unifiedBusinessLanguageXsdResources.TryGetValue(ublType, out var resources) ? resources.Where(name => Assembly.GetExecutingAssembly().GetManifestResourceInfo(name) != null).ToArray() : Array.Empty<string>();
 
 
 

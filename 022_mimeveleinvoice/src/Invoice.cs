@@ -10,6 +10,7 @@ using static mimevel.einvoice.cii.Invoice;
 
 using System.Collections.Generic;
 using static mimevel.einvoice.cii.Invoice.CrossIndustryInvoice;
+using VAT = mimevel.einvoice.cii.VAT;
 
 namespace mimevel.einvoice
 {

@@ -8,7 +8,6 @@ using System.Numerics;
 using System.Security;
 using System.Text.Json;
 using mimevel.apiclient;
-using static mimevel.crypto.clServices;
 
 namespace mimevel.crypto
 {
@@ -38,13 +37,24 @@ namespace mimevel.crypto
         DateTime lockDown();
         string contractClass();
         decimal balanceOf(String issuer);
+        List<TransferHistory> GetTransferHistory();
+        List<string> GetAllowlist();
+
+    }
+
+    /// <summary>
+    /// Holders and balances derived from the transfer history of any token sale (net48 has no
+    /// default interface members).
+    /// </summary>
+    public static class TokenSaleExtensions
+    {
         /// <summary>
         /// Holders are every distinct recipient in the transfer history, so an address that later
         /// sent away all its tokens still appears, with a zero balance.
         /// </summary>
-        public String[] GetHolders()
+        public static String[] GetHolders(this ITokenSale tokenSale)
         {
-            return GetTransferHistory()
+            return tokenSale.GetTransferHistory()
             .Select(h => h.Recipient)
             .Distinct()
             .ToArray();
@@ -52,21 +62,17 @@ namespace mimevel.crypto
         /// <summary>
         /// Makes one balanceOf call per holder; an empty history gives an empty dictionary.
         /// </summary>
-        public Dictionary<string, decimal> GetBalances()
+        public static Dictionary<string, decimal> GetBalances(this ITokenSale tokenSale)
         {
             Dictionary<string, decimal> _balances = new();
-            foreach (string h in GetHolders())
+            foreach (string h in tokenSale.GetHolders())
             {
                 // Indexer assignment rather than Add, so a repeated key overwrites instead of
                 // throwing.
-                _balances[h] = balanceOf(h);
+                _balances[h] = tokenSale.balanceOf(h);
             }
             return _balances;
         }
-        
-        List<TransferHistory> GetTransferHistory();
-        List<string> GetAllowlist();
-
     }
 
     public class TransferHistory

@@ -152,7 +152,7 @@ namespace mimevel.crypto
 				From = Address,
 				To = strAddress,
 				GasPrice = new HexBigInteger(Nethereum.Web3.Web3.Convert.ToWei(stats.GetGasPrice(Chain),Nethereum.Util.UnitConversion.EthUnit.Gwei)),
-				Gas = new HexBigInteger(stats.GetGas(Chain)),
+				Gas = new HexBigInteger((System.Numerics.BigInteger)stats.GetGas(Chain)),
 				Value = new HexBigInteger(Nethereum.Web3.Web3.Convert.ToWei(nETH)),
 				Nonce = new HexBigInteger(GetNextNonce()),
 				ChainId = new Nethereum.Hex.HexTypes.HexBigInteger(Chain.EthereumChainId.Value)

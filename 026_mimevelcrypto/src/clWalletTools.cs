@@ -14,6 +14,7 @@ using System.Text.RegularExpressions;
 using System.Threading;
 using mimevel.common.Exceptions;
 using System.Diagnostics;
+using KeyPath = NBitcoin.KeyPath;
 
 namespace mimevel.crypto
 {

@@ -90,7 +90,7 @@ namespace mimevel.crypto
             StringBuilder builder = new StringBuilder();
             using (StringWriter textWriter = new StringWriter(builder))
             {
-                using (PemWriter pemWriter = new PemWriter(textWriter))
+                PemWriter pemWriter = new PemWriter(textWriter);
                 {
                     pemWriter.WriteObject(certificate);
                     pemWriter.Writer.Flush();
@@ -103,7 +103,7 @@ namespace mimevel.crypto
         {
             using (StringReader textReader = new StringReader(pemString))
             {
-                using (PemReader pemReader = new PemReader(textReader))
+                PemReader pemReader = new PemReader(textReader);
                 {
                     object pemObject = pemReader.ReadObject();
                     // Throws InvalidCastException if the first PEM block is not a certificate, and
@@ -118,7 +118,7 @@ namespace mimevel.crypto
             StringBuilder builder = new StringBuilder();
             using (StringWriter textWriter = new StringWriter(builder))
             {
-                using (PemWriter pemWriter = new PemWriter(textWriter))
+                PemWriter pemWriter = new PemWriter(textWriter);
                 {
                     // Private key first, so readers taking only the first block get the whole
                     // pair.
@@ -134,7 +134,7 @@ namespace mimevel.crypto
         {
             using (StringReader textReader = new StringReader(pemString))
             {
-                using (PemReader pemReader = new PemReader(textReader))
+                PemReader pemReader = new PemReader(textReader);
                 {
                     object pemObject = pemReader.ReadObject();
                     // Only the first block is read; a private key block gives the pair, a lone

@@ -8,7 +8,9 @@ public enum enConfirmationStatus
 {
     Pending,
     Confirmed,
-    Failed
+    Failed,
+    // The name the host program uses.
+    Denied = Failed
 }
 
 /// <summary>
@@ -36,5 +38,15 @@ public enum enTokenSaleActionType
     ClearTerms = 506,
     UpdateTerms = 507,
         
-    SyncFromChain = 600
+    SyncFromChain = 600,
+
+    // The names the host program uses for the same actions.
+    DeploySmartContract = Deploy,
+    IssueTransferToken = IssueTokens,
+    RedeemTransferToken = RedeemTokens,
+    ForceTransfer = ForceTransferToken,
+    ClearTermsHash = ClearTerms,
+    UpdateTermsHash = UpdateTerms,
+    SyncState = SyncFromChain,
+    SyncSharetransferFromBC = SyncFromChain
 }

@@ -11,8 +11,6 @@ using System.Text.Encodings.Web;
 using System.Text.Json;
 using mimevel.apiclient;
 using mimevel.common.Exceptions;
-using mimevel.crypto.IDE;
-using mimevel.crypto.vb.My.Resources;
 
 namespace mimevel.crypto
 {

@@ -13,12 +13,8 @@ using System.Text.Encodings.Web;
 using System.Text.Json;
 using System.Text.Json.Serialization;
 using mimevel.apiclient;
-using mimevel.Classes;
-using mimevel.crypto.IDE;
-using mimevel.crypto.vb.My.Resources;
 using static System.Collections.Specialized.BitVector32;
 using static System.Net.WebRequestMethods;
-using static mimevel.crypto.clServices;
 
 
 namespace mimevel.crypto

@@ -500,7 +500,7 @@ public class mimevelTokenSaleMinimalContract : ITokenSale
         // JobID holds comma-separated entries of the form "chain:txid" or "chain:txid_index".
         // Splitting on ':' and '_' into at most three parts puts the chain in parts[0] and the
         // transaction hash in parts[1].
-        var jobids = payload.JobID.Split(',', StringSplitOptions.TrimEntries);
+        var jobids = payload.JobID.Split(',').Select(jobid => jobid.Trim());
         foreach (var jobid in jobids)
         {
             // Entries marked "sync:done" carry no transaction, so they are skipped rather than
@@ -538,7 +538,7 @@ public class mimevelTokenSaleMinimalContract : ITokenSale
             throw new MimevelException("mimevelTokenSaleMinimalContract requires a valid cryptographic Offline Signature Blob to broadcast.");
 
         // Empty segments between ';' are dropped, so an empty allowlist batch sends nothing.
-        var raws = payload.SignatureBlob.Split(';', StringSplitOptions.RemoveEmptyEntries);
+        var raws = payload.SignatureBlob.Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries);
         var txIds = new List<string>();
 
         foreach (var raw in raws)

@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 
 namespace mimevel.einvoice.cii
 {
@@ -18,6 +19,21 @@ namespace mimevel.einvoice.cii
         public VAT(Invoice.ApplicableTradeTax vat)
         {
             InitializeBasic(vat);
+        }
+
+        /// <summary>
+        /// One UBL tax subtotal; the type code is read from the tax scheme as for an invoice line.
+        /// </summary>
+        public VAT(ubl.TaxSubtotalType vat)
+        {
+            if (vat != null)
+            {
+                CalculatedAmount = vat.TaxAmount?.Value.ToString(CultureInfo.InvariantCulture);
+                TypeCode = vat.TaxCategory?.TaxScheme?.TaxTypeCode?.Value;
+                BasisAmount = vat.TaxableAmount?.Value;
+                CategoryCode = vat.TaxCategory?.ID?.Value;
+                RatePercent = vat.TaxCategory?.Percent?.Value;
+            }
         }
 
         private void InitializeBasic(Invoice.ApplicableTradeTax vat)
