@@ -1254,7 +1254,7 @@ Public Class clCase
                         SetStatus(GetEnumDescription("clCase.enCaseStatus", enCaseStatus.enAssigned), "")
                         RaiseEvent CaseStatusChanged(Me)
                     Else
-                        ShowInfo(Nothing, _T(""), _TF("Der Status des Vorgangs enstpricht nicht dem Status des zugehörigen Vorgangsprozesses {0}", mProcessStep.Name), _T(""))
+                        ShowInfo(CType(Nothing, clFormWrapper), _T(""), _TF("Der Status des Vorgangs enstpricht nicht dem Status des zugehörigen Vorgangsprozesses {0}", mProcessStep.Name), _T(""))
                         Exit Sub
                     End If
                 Else

@@ -815,6 +815,30 @@ stable language sql as 'SELECT now()';"
 		}
 	End Function
 
+	''' <summary>
+	''' Sent as jsonb, an array of {"Key", "Value"} objects, so SQL can read it with
+	''' jsonb_to_recordset(...) AS t("Key" varchar, "Value" varchar).
+	''' </summary>
+	Public Overrides Function CreateKeyValuePairSqlDataRecord(strParameterName As String, oDict As Dictionary(Of String, String)) As Data.Common.DbParameter
+		Return New Npgsql.NpgsqlParameter() With {
+			.ParameterName = strParameterName,
+			.NpgsqlDbType = NpgsqlDbType.Jsonb,
+			.NpgsqlValue = Newtonsoft.Json.JsonConvert.SerializeObject(oDict.Select(Function(kvp) New With {kvp.Key, kvp.Value}))
+		}
+	End Function
+
+	''' <summary>
+	''' Sent as jsonb, an array of {"Id", "Owner"} objects, so SQL can read it with
+	''' jsonb_to_recordset(...) AS t("Id" varchar, "Owner" varchar).
+	''' </summary>
+	Public Overrides Function CreateIdOwnerListSqlDataRecord(strParameterName As String, oList As IEnumerable(Of clRowIdentifier)) As Data.Common.DbParameter
+		Return New Npgsql.NpgsqlParameter() With {
+			.ParameterName = strParameterName,
+			.NpgsqlDbType = NpgsqlDbType.Jsonb,
+			.NpgsqlValue = Newtonsoft.Json.JsonConvert.SerializeObject(oList.Select(Function(ri) New With {.Id = ri.Key, ri.Owner}))
+		}
+	End Function
+
 	Public Function GetByteArrayParam(strParamterName As String, arr() As Byte) As Data.Common.DbParameter
 		Return New Npgsql.NpgsqlParameter() With {
 				.ParameterName = strParamterName,

@@ -217,7 +217,7 @@ Partial Public Class clDBPatches
 				Dim bin = Encoding.Unicode.GetBytes(TODO)
 				Dim fn = mdTemporaryFiles.GetTemporaryFileName("txt", True, "", "")
 				If IO.Directory.Exists(fn.Path) Then
-					mdTools.WriteBinaryFile(fn.BuildUp(), bin)
+					Global.mimevel.common.mdCommonTools.WriteBinaryFile(fn.BuildUp(), bin)
 					mdTools.ShowFile(fn.BuildUp())
 				Else
 					mdTools.ShowError(_TF("Die Datei mit den Informationen zur Umstellung der Wechselkurse kann nicht geöffnet werden. Bitte kontaktieren Sie den Support.", fn.Path))

@@ -335,7 +335,7 @@ WHERE WE_VertragsNr != '' AND IsNull(WE_BetNr, '') = '' AND WE_Owner = '{0}' AND
 				sbFields.AppendFormat("{0}: {1} - {2}: {3}" & vbNewLine, _T("Tabelle"), MakeText(dr("table_name")), _T("Spalte"), MakeText(dr("column_name")))
 			Next
 			If sbFields.Length > 0 Then
-				ShowInfo(Nothing, _T("Überprüfung der Datenbankspalten"), _TF("Bei der Überprüfung der Datenbank wurde festgestellt, dass in einigen Tabellen Spalten vorhanden sind die nicht in der Fieldmap hinterlegt sind. Bitte wenden Sie sich an den mimevel Support, dass diese Spalten entweder gelöscht oder in die Fieldmap aufgenommen werden."), _T("Betroffene Tabellen und Spalten: " & vbNewLine & sbFields.ToString()))
+				ShowInfo(CType(Nothing, clFormWrapper), _T("Überprüfung der Datenbankspalten"), _TF("Bei der Überprüfung der Datenbank wurde festgestellt, dass in einigen Tabellen Spalten vorhanden sind die nicht in der Fieldmap hinterlegt sind. Bitte wenden Sie sich an den mimevel Support, dass diese Spalten entweder gelöscht oder in die Fieldmap aufgenommen werden."), _T("Betroffene Tabellen und Spalten: " & vbNewLine & sbFields.ToString()))
 			End If
 		End If
 	End Sub

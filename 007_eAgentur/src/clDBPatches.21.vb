@@ -154,7 +154,7 @@ Partial Public Class clDBPatches
 		Next
 
 		If sb.Length > 0 Then
-			ShowInfo(Nothing, _T(""), _T(""), _TF("Folgende Einträge sind betroffen: " & vbCrLf & "{0}", sb))
+			ShowInfo(CType(Nothing, clFormWrapper), _T(""), _T(""), _TF("Folgende Einträge sind betroffen: " & vbCrLf & "{0}", sb))
 		End If
 	End Sub
 

@@ -95,7 +95,7 @@ Partial Public Class clDBPatches
     Next
 
     If strChangedControls.Length > 0 Then
-      mdTools.ShowInfo(Nothing, "", "", _TF("Folgende Einträge sind betroffen: {0}{1}", vbNewLine, strChangedControls))
+      mdTools.ShowInfo(CType(Nothing, clFormWrapper), "", "", _TF("Folgende Einträge sind betroffen: {0}{1}", vbNewLine, strChangedControls))
     End If
   End Sub
 

@@ -55,7 +55,7 @@ Partial Public Class clDBProperties
     ''' Attribute um das Tabellenfeld anzugeben zu welchem die Konfiguration synchronisiert wird
     ''' </summary>
     <AttributeUsage(AttributeTargets.Property)>
-    Public Class WebSynchronize
+    Public Class WebSynchronizeAttribute
         Inherits Attribute
         Public ReadOnly Value As Boolean
         ''' <summary>

@@ -13,7 +13,6 @@ Partial Public Class clDBProperties
     ''' <summary>
     ''' Only modes 1, 2 and 3 are described, but the property itself accepts any integer.
     ''' </summary>
-    Private _ImportAssignFindContractMode As clDBPropertyInt
     ''' <summary>Suchmodus für die Zuweisung der Kontodaten (1: Vertragsnr/Regex im Text, 2: Konto/BLZ Rückwärtssuche (bei MT940 o.ä.), 3: ähnliche Importbuchungen in den letzten 100 Tagen suchen (langsam)</summary>
     <Description("Suchmodus für die Zuweisung der Kontodaten (1: Vertragsnr/Regex im Text, 2: Konto/BLZ Rückwärtssuche (bei MT940 o.ä.), 3: ähnliche Importbuchungen in den letzten 100 Tagen suchen (langsam)")>
     <Category("Import")>
@@ -26,7 +25,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _ImportAssignTransList As clDBPropertyBoolean
     ''' <summary>Automatische Anzeige einer Liste im "Kontodaten zuweisen" Dialog</summary>
     <Description("Automatische Anzeige einer Liste im ""Kontodaten zuweisen"" Dialog")>
     <Category("Import")>
@@ -44,7 +42,6 @@ Partial Public Class clDBProperties
     ''' Worked number: for a payment of 2,000, 1.5 % is 30, the same amount as the fixed example
     ''' threshold in ImportAssignFeeFix.
     ''' </summary>
-    Private _ImportAssignFeePercent As clDBPropertyDouble
     ''' <summary>Prozentsatz (Schwelle) für die automatische Berücksichtigung von RLS-Gebühren (z.B. 1,5%)</summary>
     <Description("Prozentsatz (Schwelle) für die automatische Berücksichtigung von RLS-Gebühren (z.B. 1,5%)")>
     <Category("Import")>
@@ -58,7 +55,6 @@ Partial Public Class clDBProperties
     End Property
 
 
-    Private _ImportAssignFeeFix As clDBPropertyDouble
     ''' <summary>Währungswert (Schwelle) für die automatische Berücksichtigung von RLS-Gebühren (z.B. 30€)</summary>
     <Description("Währungswert (Schwelle) für die automatische Berücksichtigung von RLS-Gebühren (z.B. 30€)")>
     <Category("Import")>
@@ -71,7 +67,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _ImportSTAWithConsistencyCheck As clDBPropertyBoolean
     ''' <summary>Beim Import von Bankdaten (MT940/STA/CAMT) werden nur Buchungen importiert die lückenlos an die bisherigen Daten anschließen.</summary>
     <Description("Beim Import von Bankdaten (MT940/STA/CAMT) werden nur Buchungen importiert die lückenlos an die bisherigen Daten anschließen.")>
     <Category("Import")>
@@ -88,7 +83,6 @@ Partial Public Class clDBProperties
     ''' The date is an eight-digit integer, year * 10000 + month * 100 + day. Comparing two such
     ''' values numerically orders them by date.
     ''' </summary>
-    Private _ImportSTAFromDate As clDBPropertyInt
     ''' <summary>Beim Import von Bankdaten (MT940/STA/CAMT) werden nur Buchungen ab diesem Datum importiert. (yyyyMMdd)</summary>
     <Description("Beim Import von Bankdaten (MT940/STA/CAMT) werden nur Buchungen ab diesem Datum importiert. (yyyyMMdd)")>
     <Category("Import")>
@@ -109,7 +103,6 @@ Partial Public Class clDBProperties
     ''' All SMTP settings live in this one string, which clSettings.clSMTPSettings parses. It is
     ''' edited through SMTPSettingsEditor rather than as plain text.
     ''' </summary>
-    Private _SMTPSettings As clDBPropertyString
     ''' <summary>Einstellungen für den Versand von Mails</summary>
     <Description("Einstellungen für den Versand von Mails")>
     <Category("Mailversand")>
@@ -136,7 +129,6 @@ Partial Public Class clDBProperties
         Return New clSettings.clSMTPSettings(SMTPSettings.StringValue)
     End Function
 
-    Private _AlwaysBCCTo As clDBPropertyString
     ''' <summary>Empfängeradresse für jegliche ausgehende Mail.</summary>
     <Description("Empfängeradresse für jegliche ausgehende Mail.")>
     <Category("Mailversand")>
@@ -149,7 +141,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _OutlookAllowedFromAddresses As clDBPropertyString
     ''' <summary>Liste mit Absender-E-Mail-Adressen, die von den Benutzern in Outlook verwendet werden können.</summary>
     <Description("Liste mit Absender-E-Mail-Adressen, die von den Benutzern in Outlook verwendet werden können.")>
     <Category("Mailversand")>
@@ -162,7 +153,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _SMSMaxBulkSize As clDBPropertyInt
     ''' <summary>Anzahl der SMS, die bei einem Aufruf übermittelt werden.</summary>
     <Description("Anzahl der SMS, die bei einem Aufruf übermittelt werden.")>
     <Category("Mailversand")>
@@ -175,7 +165,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _UseSpoolerToSendEMails As clDBPropertyBoolean
     ''' <summary>E-Mails nicht direkt per SMTP sondern über die Auftragsliste versenden</summary>
     <Description("E-Mails nicht direkt per SMTP sondern über die Auftragsliste versenden")>
     <Category("Mailversand")>
@@ -191,7 +180,6 @@ Partial Public Class clDBProperties
     ''' <summary>
     ''' The delay is given in seconds, so 900 is 15 minutes and 86400 is one day.
     ''' </summary>
-    Private _SpooledMailSendDelay As clDBPropertyInt
     ''' <summary>Standard-Verzögerung für den E-Mail-Versand über die Auftragsliste (UseSpoolerToSendEMails) in Sekunden. 3600 = 1 Stunde</summary>
     <Description("Standard-Verzögerung für den E-Mail-Versand über die Auftragsliste (UseSpoolerToSendEMails) in Sekunden. 3600 = 1 Stunde")>
     <Category("Mailversand")>
@@ -280,7 +268,6 @@ Partial Public Class clDBProperties
         End Get
     End Property
 
-    Private _DiscardWithoutQuestion As clDBPropertyBoolean
     ''' <summary>Schaltet die Sicherheitsabfrage bei nicht gespeicherten Änderungen aus.</summary>
     <Description("Schaltet die Sicherheitsabfrage bei nicht gespeicherten Änderungen aus.")>
     <Category("Oberfläche")>
@@ -293,7 +280,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _MasterDetailDeleteWithoutQuestion As clDBPropertyBoolean
     ''' <summary>Schaltet die Sicherheitsabfrage beim löschen von Datensätze in MasterDetail aus.</summary>
     <Description("Schaltet die Sicherheitsabfrage beim löschen von Datensätze in MasterDetail aus.")>
     <Category("Oberfläche")>
@@ -306,7 +292,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _ListChangesInSaveDialog As clDBPropertyBoolean
     ''' <summary>Schaltet die Anzeige der geänderten Daten im Speicherndialog ein und aus.</summary>
     <Description("Schaltet die Anzeige der geänderten Daten im Speicherndialog ein und aus.")>
     <Category("Oberfläche")>
@@ -319,7 +304,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _TreeExpandWhenLessThanItems As clDBPropertyInt
     ''' <summary>Gibt die Anzahl der Elemente des Suchbaums an bei denen der Baum im Standardverhalten aufgeklappt wird.</summary>
     <Description("Gibt die Anzahl der Elemente des Suchbaums an bei denen der Baum im Standardverhalten aufgeklappt wird.")>
     <Category("Oberfläche")>
@@ -332,7 +316,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _TreeInitialItemCount As clDBPropertyInt
     ''' <summary>Gibt die Anzahl der Elemente des Suchbaums an die beim Start geladen werden.</summary>
     <Description("Gibt die Anzahl der Elemente des Suchbaums an die beim Start geladen werden.")>
     <Category("Oberfläche")>
@@ -345,7 +328,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _MenuRecentItemsMax As clDBPropertyInt
     ''' <summary>Gibt die Anzahl der Elemente an die maximal im Menu "letzte Elemente" angzeigt werden.</summary>
     <Description("Gibt die Anzahl der Elemente an die maximal im Menu ""letzte Elemente"" angzeigt werden.")>
     <Category("Oberfläche")>
@@ -359,7 +341,6 @@ Partial Public Class clDBProperties
     End Property
 
 
-    Private _EnableQuickSearch As clDBPropertyBoolean
     ''' <summary>Steuert ob beim Tippen oder erst bei Bestätigung (Enter oder Suchbutton) gesucht wird.  true = Suche beim Tippen, false = Suche erst bei Bestätigung, nur für starke Server</summary>
     <Description("Steuert ob beim Tippen oder erst bei Bestätigung (Enter oder Suchbutton) gesucht wird.  true = Suche beim Tippen, false = Suche erst bei Bestätigung, nur für starke Server")>
     <Category("Oberfläche")>
@@ -372,7 +353,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _OptimizeSearchQueries As clDBPropertyBoolean
     ''' <summary>Optimiert die Suchabfragen auf SQL-Ebene</summary>
     <Description("Optimiert die Suchabfragen auf SQL-Ebene")>
     <Category("Oberfläche")>
@@ -385,7 +365,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _QuickFindCustomForm As clDBPropertyString
     ''' <summary>Custom-Form, die das Quick-Find Fenster ersetzt</summary>
     <Description("Custom-Form, die das Quick-Find Fenster ersetzt")>
     <Category("Oberfläche")>
@@ -398,7 +377,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _DiacriticTolerantSearching As clDBPropertyBoolean
     ''' <summary>Experimentell: Wenn aktiv, werden Zeichen mit Diakritische Zeichen wie Àà Èè Ìì Òò Ùù als identisch zu Aa Ee Ii Oo Uu behandelt, was die Suche vereinfacht</summary>
     <Description("Experimentell: Wenn aktiv, werden Zeichen mit Diakritische Zeichen wie Àà Èè Ìì Òò Ùù als identisch zu Aa Ee Ii Oo Uu behandelt, was die Suche vereinfacht")>
     <Category("Oberfläche")>
@@ -414,7 +392,6 @@ Partial Public Class clDBProperties
     ''' <summary>
     ''' This value is in milliseconds, unlike SpooledMailSendDelay, which is in seconds.
     ''' </summary>
-    Private _SearchTextBoxTimeout As clDBPropertyInt
     ''' <summary>Suchfelder: Zeit nach der automatisch gesucht wird (Millisekunden, Standard = 500ms)</summary>
     <Description("Suchfelder: Zeit nach der automatisch gesucht wird (Millisekunden, Standard = 500ms)")>
     <Category("Oberfläche")>
@@ -443,7 +420,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _LiveSystemPrimaryColor As clDBPropertyString
     ''' <summary>Systemfarbe für mimevelLive</summary>
     <Description("Systemfarbe für mimevelLive"), Category("Oberfläche")>
     Public Property LiveSystemPrimaryColor As clDBPropertyString
@@ -455,7 +431,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _LiveSystemSuccessColor As clDBPropertyString
     ''' <summary>Systemfarbe für mimevelLive-Erfolgsmeldungen</summary>
     <Description("Systemfarbe für mimevelLive-Erfolgsmeldungen"), Category("Oberfläche")>
     Public Property LiveSystemSuccessColor As clDBPropertyString
@@ -467,7 +442,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _LiveSystemErrorColor As clDBPropertyString
     ''' <summary>Systemfarbe für mimevelLive-Fehlermeldungen</summary>
     <Description("Systemfarbe für mimevelLive-Fehlermeldungen"), Category("Oberfläche")>
     Public Property LiveSystemErrorColor As clDBPropertyString
@@ -480,7 +454,6 @@ Partial Public Class clDBProperties
     End Property
 
 
-    Private _LiveSystemWarningColor As clDBPropertyString
     ''' <summary>Systemfarbe für mimevelLive-Warnmeldungen</summary>
     <Description("Systemfarbe für mimevelLive-Warnmeldungen"), Category("Oberfläche")>
     Public Property LiveSystemWarningColor As clDBPropertyString
@@ -492,7 +465,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _LiveSystemInfoColor As clDBPropertyString
     ''' <summary>Systemfarbe für mimevelLive-Info-Meldungen</summary>
     <Description("Systemfarbe für mimevelLive-Info-Meldungen"), Category("Oberfläche")>
     Public Property LiveSystemInfoColor As clDBPropertyString
@@ -504,7 +476,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _LiveChartColors As clDBPropertyString
     ''' <summary>mimevelLive-Diagrammfarben</summary>
     <Description("mimevelLive-Diagrammfarben"), Category("Oberfläche")>
     Public Property LiveChartColors As clDBPropertyString
@@ -516,7 +487,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _AdditionalDataConfiguration As clDBPropertyString
     ''' <summary>Konfiguration, welche Felder in den dafür vergesehenen Platzhaltern auf den Standardoberflächen angezeigt werden.</summary>
     <Description("Konfiguration, welche Felder in den dafür vergesehenen Platzhaltern auf den Standardoberflächen angezeigt werden."), Category("Oberfläche")>
     <Editor("eAgentur.AdditionalDataConfigurationEditor", GetType(UITypeEditor))>
@@ -530,7 +500,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _MimevelLiveAllowedDefaultLists As clDBPropertyString
     ''' <summary>Erlaubte Standard-Listen in mimevelLive. Diese Listen sind außerhalb von Apps zugänglich.</summary>
     <Description("Erlaubte Standard-Listen in mimevelLive. Diese Listen sind außerhalb von Apps zugänglich."), Category("Oberfläche")>
     Public Property MimevelLiveAllowedDefaultLists As clDBPropertyString
@@ -542,7 +511,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _SystemTitle As clDBPropertyString
     ''' <summary>Systemtitle für mimevelLive</summary>
     <Description("Systemtitle für mimevelLive"), Category("Oberfläche")>
     Public Property SystemTitle As clDBPropertyString
@@ -554,7 +522,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _CustomerName As clDBPropertyString
     ''' <summary>Kundenname für mimevelLive</summary>
     <Description("Kundenname für mimevelLive"), Category("Oberfläche")>
     Public Property CustomerName As clDBPropertyString
@@ -566,7 +533,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _CustomerLogoPath As clDBPropertyString
     ''' <summary>Kundenlogo für mimevelLive (Pfad)</summary>
     <Description("Kundenlogo für mimevelLive (Pfad)"), Category("Oberfläche")>
     Public Property CustomerLogoPath As clDBPropertyString
@@ -578,7 +544,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _CustomerLogoPathSmall As clDBPropertyString
     ''' <summary>Kleines Kundenlogo für mimevelLive bei eingeklapptem Menü (Pfad oder FileSequence)</summary>
     <Description("Kleines Kundenlogo für mimevelLive bei eingeklapptem Menü (Pfad oder FileSequence)"), Category("Oberfläche")>
     Public Property CustomerLogoPathSmall As clDBPropertyString
@@ -591,7 +556,6 @@ Partial Public Class clDBProperties
     End Property
 
 
-    Private _ValidationErrorsPreventSave As clDBPropertyBoolean
     ''' <summary>Wenn aktiv, kann die Maske nur gespeichert werden wenn keine Fehler oder Warnungen angezeigt werden.</summary>
     <Description("Wenn aktiv, kann die Maske nur gespeichert werden wenn keine Fehler oder Warnungen angezeigt werden."), Category("Oberfläche")>
     Public Property ValidationErrorsPreventSave As clDBPropertyBoolean
@@ -604,7 +568,6 @@ Partial Public Class clDBProperties
     End Property
 
 
-    Private _ShowDBName As clDBPropertyBoolean
     ''' <summary>Wenn deaktiviert wird der Datenbankname dem User nicht mehr angezeigt.</summary>
     <Description("Wenn deaktiviert wird der Datenbankname dem User nicht mehr angezeigt."), Category("Oberfläche")>
     Public Property ShowDBName As clDBPropertyBoolean
@@ -616,7 +579,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _DBAltName As clDBPropertyString
     ''' <summary>Alternativer Anzeigename anstatt Datenbankname in der Titelleiste.</summary>
     <Description("Alternativer Anzeigename anstatt Datenbankname in der Titelleiste."), Category("Oberfläche")>
     Public Property DBAltName As clDBPropertyString
@@ -628,7 +590,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _ShowFullUserName As clDBPropertyBoolean
     ''' <summary>Zeigt bei allen Benutzerfeldern den Benutzernamen statt dem Benutzerkürzel an.</summary>
     <Description("Zeigt bei allen Benutzerfeldern den Benutzernamen statt dem Benutzerkürzel an."), Category("Oberfläche")>
     Public Property ShowFullUserName As clDBPropertyBoolean
@@ -640,7 +601,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _UseDefaultReportingObligationCheck As clDBPropertyBoolean
     ''' <summary>Aktiviert oder deaktiviert die Standardüberprüfung (Fatca/CRS) zu Meldeverfahren beim Speichern von Personen.</summary>
     <Description("Aktiviert oder deaktiviert die Standardüberprüfung (Fatca/CRS) zu Meldeverfahren beim Speichern von Personen."), Category("Oberfläche"), DeprecatedSetting(), ConfigmanagementSetting()>
     Public Property UseDefaultReportingObligationCheck As clDBPropertyBoolean
@@ -655,7 +615,6 @@ Partial Public Class clDBProperties
 #End Region
 
 #Region "Pfade"
-    Private _UpdatePath As clDBPropertyPath
     ''' <summary>Verzeichnis in dem die Programmdateien für den Softwareupdate zwischengespeichert werden.</summary>
     <Description("Verzeichnis in dem die Programmdateien für den Softwareupdate zwischengespeichert werden."), Category("Pfade")>
     Public Property UpdatePath As clDBPropertyPath
@@ -667,7 +626,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _DataPath As clDBPropertyPath
     ''' <summary>Initiales Basisverzeichnis für alle Datenablagen (Kann als %DataPath% verwendet werden).</summary>
     <Description("Initiales Basisverzeichnis für alle Datenablagen (Kann als %DataPath% verwendet werden)."), Category("Pfade")>
     Public Property DataPath As clDBPropertyPath
@@ -679,7 +637,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _ReportPath As clDBPropertyPath
     ''' <summary>Verzeichnis in dem die Berichtsdateien liegen. Dieser Parameter ist für reine .NET-Datenbanken nicht mehr nötig.</summary>
     <Description("Verzeichnis in dem die Berichtsdateien liegen. Dieser Parameter ist für reine .NET-Datenbanken nicht mehr nötig."), Category("Pfade"), DeprecatedSetting()>
     Public Property ReportPath As clDBPropertyPath
@@ -691,7 +648,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _TempPath As clDBPropertyPathTemp
     ''' <summary>Verzeichnis in dem temporäre Dateien gespeichert werden. (z.B. beim Export von Daten)</summary>
     <Description("Verzeichnis in dem temporäre Dateien gespeichert werden. (z.B. beim Export von Daten)"), Category("Pfade")>
     Public Property TempPath As clDBPropertyPathTemp
@@ -703,7 +659,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _PaymentPath As clDBPropertyPath
     ''' <summary>Verzeichnis in dem Bank Dateien gespeichert werden. (z.B. DTA, Edifact ...)</summary>
     <Description("Verzeichnis in dem Bank Dateien gespeichert werden. (z.B. DTA, Edifact ...)"), Category("Pfade")>
     Public Property PaymentPath As clDBPropertyPath
@@ -726,7 +681,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _CMSPath As clDBPropertyPath
     ''' <summary>Verzeichnis in dem Dateien vom Content-System liegen.</summary>
     <Description("Verzeichnis in dem Dateien vom Content-System liegen."), Category("Pfade")>
     Public Property CMSPath As clDBPropertyPath
@@ -738,7 +692,6 @@ Partial Public Class clDBProperties
         End Set
     End Property
 
-    Private _ExportPath As clDBPropertyPath
     ''' <summary>Verzeichnis in dem exportierte Dateien liegen. (z.B. bei der Erstellung von DTA-Dateien)</summary>
     <Description("Verzeichnis in dem exportierte Dateien liegen. (z.B. bei der Erstellung von DTA-Dateien)"), Category("Pfade")>
     Public Property ExportPath As clDBPropertyPath
@@ -754,7 +707,6 @@ Partial Public Class clDBProperties
     ''' Unlike its neighbours this property has no XML summary, so the grid text comes only from the
     ''' Description attribute.
     ''' </summary>
-    Private _DefaultArchiveStorage As clDBPropertyString
     ''' <summary>
     ''' The property accepts any string, and nothing here checks the value against the keywords
     ''' listed in the description.

@@ -7,54 +7,10 @@ Partial Public Class clDBProperties
     ''' wrapper itself, except WebServerPortalEnableRights and ProxyExclusions, which expose a
     ''' String() view built from a string wrapper's Value.
     ''' </summary>
-    Private _LiveSessionIdleTimeout As clDBPropertyInt
-    Private _AllowedPasskeyAuthenticators As clDBPropertyString
-    Private _WebServerAddress As clDBPropertyString
-    Private _WebServerAddressVPPortal As clDBPropertyString
-    Private _WebServerAddressKDPortal As clDBPropertyString
-    Private _WebServerAddressMiddleware As clDBPropertyString
-    Private _AdditionalAllowedSSLCerts As clDBPropertyString
-    Private _AllowedTLSVersions As clDBPropertyInt
-    Private _TrustedIngressProxies As clDBPropertyString
-    Private _WebServerKDPortalResetPasswordRequestReport As clDBPropertyString
-    Private _WebServerKDPortalResetPasswordSendReport As clDBPropertyString
-    Private _WebServerVPPortalResetPasswordRequestReport As clDBPropertyString
-    Private _WebServerVPPortalResetPasswordSendReport As clDBPropertyString
-    Private _PasswordStrengthPolicy As clDBPropertyString
-    Private _EncryptPasswords As clDBPropertyBoolean
-    Private _CustomerWebLoginField As clDBPropertyString
-    Private _CarerWebLoginField As clDBPropertyString
-    Private _SendEventsToCustomerPortalInbox As clDBPropertyBoolean
-    Private _SendEventsToCarerPortalInbox As clDBPropertyBoolean
-    Private _WebServerSettings As clDBPropertyString
-    Private _MimevelOnlineAPIConfiguration As clDBPropertyString
-    Private _ActivationCodeExcludeChars As clDBPropertyString
-    Private _ForeignInboxElementCreation As clDBPropertyBoolean
-    Private _ProxyServer As clDBPropertyString
-    Private _Socks5Proxy As clDBPropertyString
     ''' <summary>
     ''' This is the only wrapper of the encrypted kind in this part of the class. The matching
     ''' property also carries PasswordPropertyText, so the property grid masks its text.
     ''' </summary>
-    Private _Socks5ProxyPassword As clDBEncryptedPropertyString
-    Private _SyncProcessThreads As clDBPropertyInt
-    Private _MaxHttpConnectRetries As clDBPropertyInt
-    Private _ExportTables As clDBPropertyString
-    Private _ImportTables As clDBPropertyString
-    Private _MasterTables As clDBPropertyString
-    Private _CommonTables As clDBPropertyString
-    Private _DownloadAdditionalOwners As clDBPropertyString
-    Private _UploadMaxRecords As clDBPropertyInt
-    Private _UploadMaxDeletedRecords As clDBPropertyInt
-    Private _UploadMaxRecordsWithDocuments As clDBPropertyInt
-    Private _UploadMaxRequestSizeWithDocuments As clDBPropertyInt
-    Private _UploadMaxRuns As clDBPropertyInt
-    Private _DownloadMaxRecords As clDBPropertyInt
-    Private _DownloadMaxRuns As clDBPropertyInt
-    Private _UploadMaxDocumentSize As clDBPropertyInt
-    Private _ConflictSolvingStrategy As clDBPropertyString
-    Private _ConflictSolvingStrategyNonLogTables As clDBPropertyString
-    Private _AlwaysCompleteTable As clDBPropertyBoolean
 
     ''' <summary>
     ''' The value is in minutes. The size limits under Synchronisation use MB and kB instead, so

@@ -248,7 +248,7 @@ Partial Public Class clDBProperties
     Public Class clDBPropertyString
         Inherits clDBProperty(Of String)
 
-        Public Sub New(ByVal Name As String, ByVal DefaultValue As String)
+        Public Sub New(ByVal Name As String, Optional ByVal DefaultValue As String = "")
             MyBase.New(Name, DefaultValue)
         End Sub
         Public Overrides Overloads Property Value() As String

@@ -11,8 +11,6 @@ Imports System.Xml.Serialization
 
 Partial Public Class clDBProperties
 #Region "Properties"
-    Public WithEvents ReceiptsPath As clDBPropertyPath
-    Public WithEvents PatchVersionDB As clDBPropertyString
     ''' <summary>
     ''' Evaluated once, when the type is first used, so later writes to either version setting in
     ''' the same process do not change it. It is True only when both PatchVersionDB and the setting
@@ -24,92 +22,87 @@ Partial Public Class clDBProperties
 
     <Category("dalmeRia")>
     <Description("Startwert für Planungskonten, sollte 9-stellig sein.")>
-    Public WithEvents CounterStartPlanType As clDBPropertyInt
+    Public Property CounterStartPlanType As New clDBPropertyInt("CounterStartPlanType", 800000000)
 
     <Category("dalmeRia")>
     <Description("Startwert für Navkonten, sollte 9-stellig sein.")>
-    Public WithEvents CounterStartNavType As clDBPropertyInt
+    Public Property CounterStartNavType As New clDBPropertyInt("CounterStartNavType", 700000000)
 
     <Category("dalmeRia")>
     <Description("Auflistung von anzuzeigenden Feldern im Strukturbaum des Beteiligungsmanagements")>
     <ConfigmanagementSetting>
-    Public WithEvents MandatorStructureDisplayFields As clDBPropertyString
+    Public Property MandatorStructureDisplayFields As New clDBPropertyString("MandatorStructureDisplayFields", "H0817,H0801,H1806,H1802,H1805,H1808,B0808,H1801")
 
     <Category("Allgemein")>
     <Description("Anzahl von Tagen nach denen Dokumente im eService Archiv auf dem Webserver gelöscht werden")>
-    Public WithEvents ArchiveDeleteDocumentAfterDays As clDBPropertyInt
+    Public Property ArchiveDeleteDocumentAfterDays As New clDBPropertyInt("ArchiveDeleteDocumentAfterDays", 3660)
 
     <Category("Allgemein")>
     <Description("Gibt den Suffix für die Codeübertragung an. Interessant bei mehreren Datenbanken mit gleichem Owner aber unterschiedlichen Modulen. \Owner.Suffix\...")>
     <WebSynchronize(False)>
-    Public WithEvents CodeManagerSuffix As clDBPropertyString
+    Public Property CodeManagerSuffix As New clDBPropertyString("CodeManagerSuffix", "")
 
     <Category("Allgemein")>
     <Description("Manche Aktionen können bei einer Verbindung zu einem Terminalserver (RDP) auf dem lokalen Rechner ausgeführt werden, z.B. E-Mail in Outlook öffnen")>
-    Public WithEvents OpenOnRDPClient As clDBPropertyBoolean
+    Public Property OpenOnRDPClient As New clDBPropertyBoolean("OpenOnRDPClient", False)
 
     <Category("Allgemein")>
     <Description("Welche Operationen sollen bei einer Terminalserversitzung am Client ausgeführt werden? Mögliche Werte: Outlook, Dial, http und alle Dateiendungen wie xls doc")>
     <WebSynchronize(False)>
-    Public WithEvents RDPRedirectToClientTypes As clDBPropertyString
+    Public Property RDPRedirectToClientTypes As New clDBPropertyString("RDPRedirectToClientTypes", "Outlook,Dial")
 
     <Category("Allgemein")>
     <Description("Adressen werden in separater Tabelle (B0) gespeichert")>
     <ConfigmanagementSetting>
-    Public WithEvents UseNewAddresses As clDBPropertyBoolean
+    Public Property UseNewAddresses As New clDBPropertyBoolean("UseNewAddresses", False, True)
 
     <Category("Allgemein")>
     <Description("Bankverbindungen werden in separater Tabelle (B2) gespeichert")>
     <ConfigmanagementSetting>
-    Public WithEvents UseNewBankAccounts As clDBPropertyBoolean
+    Public Property UseNewBankAccounts As New clDBPropertyBoolean("UseNewBankAccounts", False, True)
 
     <Category("Allgemein")>
     <Description("Gibt an, ob schon auf Zweckbankverbindungen umgestellt wurde.")>
     <ConfigmanagementSetting>
-    Public WithEvents UseNewBankAccountUsage As clDBPropertyBoolean
+    Public Property UseNewBankAccountUsage As New clDBPropertyBoolean("UseNewBankAccountUsage", True)
 
     <Category("Allgemein")>
     <Description("Gibt die Standardwährung für Bankverbindungen an.")>
     <ConfigmanagementSetting>
-    Public WithEvents BankAccountDefaultCurrency As clDBPropertyString
+    Public Property BankAccountDefaultCurrency As New clDBPropertyString("BankAccountDefaultCurrency", "EUR")
 
     <Category("Allgemein")>
     <Description("Gibt an, ob die Berechnungen schon auf BR/BL umgestellt wurden.")>
     <ConfigmanagementSetting>
-    Public WithEvents UseNewCalculation As clDBPropertyBoolean
+    Public Property UseNewCalculation As New clDBPropertyBoolean("UseNewCalculation", False, True)
 
     <Category("Allgemein")>
     <Description("Gibt an, ob die Zahlungen aus der Gebührenabrechnung mit dem neuen Modus ausgeführt wird.")>
     <ConfigmanagementSetting>
-    Public WithEvents UseNewFondsCosts As clDBPropertyBoolean
+    Public Property UseNewFondsCosts As New clDBPropertyBoolean("UseNewFondsCosts", True, True)
 
     <Category("Allgemein")>
     <Description("Gibt an, ob die Provisionsbuchungen jetzt auch in der BD Tabelle landen.")>
     <ConfigmanagementSetting>
-    Public WithEvents UseNewProvBookingSystem As clDBPropertyBoolean
+    Public Property UseNewProvBookingSystem As New clDBPropertyBoolean("UseNewProvBookingSystem", False, True)
 
     <Category("Allgemein")>
     <Description("Nutzung der Software")>
-    Public WithEvents CustomerType As clDBPropertyString
+    Public Property CustomerType As New clDBPropertyString("CustomerType", "Fondsverwaltung")
 
-    <Category("Allgemein")>
-    <Description("Script das die internen Abläufe der Software steuern kann.")>
-    <WebSynchronize(False)>
-    Public WithEvents InternalCode As clDBPropertyString
 
     <Category("Allgemein")>
     <Description("Name eines T62 Scripts. Script wird für die Verarbeitung der Fremderfassungsdaten benutzt. Typ=Importscript")>
-    Public WithEvents DataAcquisitionScript As clDBPropertyString
+    Public Property DataAcquisitionScript As New clDBPropertyString("DataAcquisitionScript", "")
 
     <Category("Allgemein")>
     <Description("Schaltet die interne Cache-Funktion ab.")>
-    Public WithEvents NoDataCaching As clDBPropertyBoolean
+    Public Property NoDataCaching As New clDBPropertyBoolean("NoDataCaching", False)
 
     ''' <summary>
     ''' Holds the list as one CRLF-separated string. The grid edits it through the String() property
     ''' below.
     ''' </summary>
-    Friend WithEvents mstrDeDuplicateFilterFields As clDBPropertyString
     <Category("Allgemein")>
     <Description("Feldlisten die für die Duplikatssuche verwendet werden. Jede Zeile enthält eine Tabelle. Für die unscharfe Suche muss zusätzlich das Feld FL_Parameters mit den nötigen Suchoptionen (SearchMode/SearchWeight) gefüllt werden.")>
     <Editor("System.Windows.Forms.Design.StringArrayEditor, System.Design, Version=2.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a", GetType(Drawing.Design.UITypeEditor))>
@@ -130,7 +123,6 @@ Partial Public Class clDBProperties
     ''' Holds the list as one CRLF-separated string. The grid edits it through the String() property
     ''' below.
     ''' </summary>
-    Friend WithEvents mstrIgnoreFieldsForCloning As clDBPropertyString
     <Category("Allgemein")>
     <Description("Feldlisten die bei einer Duplizierung außer Acht gelassen werden. Jede Zeile enthält eine Tabelle.")>
     <ConfigmanagementSetting>
@@ -150,37 +142,37 @@ Partial Public Class clDBProperties
 
     <Category("Allgemein")>
     <Description("Maximale Anzahl angezeigte Ergebnisse bei Duplikatssuche")>
-    Public WithEvents DeDuplicateMaxRecords As clDBPropertyInt
+    Public Property DeDuplicateMaxRecords As New clDBPropertyInt("DeDuplicateMaxRecords", 100)
 
     <Category("Allgemein")>
     <Description("Wenn aktiv, kann z.B. ein zweiter Kunde mit der gleichen Meldeadresse angelegt werden. Standard=Nein")>
     <ConfigmanagementSetting>
-    Public WithEvents AllowAddNewRecordWithExistingPerson As clDBPropertyBoolean
+    Public Property AllowAddNewRecordWithExistingPerson As New clDBPropertyBoolean("AllowAddNewRecordWithExistingPerson", False)
 
     <Category("Allgemein")>
     <Description("Gibt an, ob alle Empfänger einer Kampagnen beim Öffnen der Kampagne automatisch aktiviert sind")>
     <ConfigmanagementSetting>
-    Public WithEvents CampaignInitialRecipientChecked As clDBPropertyBoolean
+    Public Property CampaignInitialRecipientChecked As New clDBPropertyBoolean("CampaignInitialRecipientChecked", True)
 
     <Category("Allgemein")>
     <Description("Feldliste für zu anonymisierende Adressfelder")>
     <ConfigmanagementSetting>
-    Public WithEvents FieldsToAnonymise As clDBPropertyString
+    Public Property FieldsToAnonymise As New clDBPropertyString("FieldsToAnonymise", "B0870,B0871,B0804,B0805,B0806,B0807,B0808,B0809,B0810,B0812,B0813,B0815,B0816,B0817,B0818,B0819,B0820,B0821,B0822,B0823,B0824,B0825,B0826,B0831,B0832,B0834,B0854,B0890,B3800,B3801,B3802,B3803,B3804,B3805,B2800,B2801,B2802,B2803,B2804,B2805,B4804,6G801,6G803,6G804,6G805,6G806,6G807,50890,Q6002,Q6004,Q6005,Q6008,Q6011,Q6013,Q6014")
 
     <Category("Allgemein")>
     <Description("Gibt an, ob der alte oder der neue Abfragedesigner verwendet werden soll.")>
     <ConfigmanagementSetting>
-    Public WithEvents UseNewQueryDesigner As clDBPropertyBoolean
+    Public Property UseNewQueryDesigner As New clDBPropertyBoolean("UseNewQueryDesigner", True)
 
     <Category("Allgemein")>
     <Description("Gibt an, wie viele Elemente in die Vergleichs-Auswahl geladen werden sollen. -1 legt kein Limit fest.")>
     <ConfigmanagementSetting>
-    Public WithEvents QueryDesignerCompareItemsMaxRecord As clDBPropertyInt
+    Public Property QueryDesignerCompareItemsMaxRecord As New clDBPropertyInt("QueryDesignerCompareItemsMaxRecord", -1)
 
     <Category("Allgemein")>
     <Description("Ereignisse, Eigenschaften und Dateien werden in zentralen Tabellen (7K,7M,7Q) gespeichert")>
     <ConfigmanagementSetting>
-    Public WithEvents UseCentralEvents As clDBPropertyBoolean
+    Public Property UseCentralEvents As New clDBPropertyBoolean("UseCentralEvents", False, True)
 
     <Category("Allgemein")>
     <Description("Gibt an, ob das System als PRODUCTION, STAGING oder DEV System genutzt wird")>
@@ -217,20 +209,19 @@ Partial Public Class clDBProperties
             _FieldsForTranslation.Value = String.Join(vbCrLf, value)
         End Set
     End Property
-    Private WithEvents _FieldsForTranslation As clDBPropertyString
 
     <Category("Allgemein")>
     <Description("Gibt an, ob bei der Geldwäscheüberprüfung ein Ereignis angelegt wird, in dem die überprüften Listen hinterlegt sind")>
-    Public WithEvents CreatePepEventOnCheck As clDBPropertyBoolean
+    Public Property CreatePepEventOnCheck As New clDBPropertyBoolean("CreatePepEventOnCheck", False)
 
     <Category("Allgemein")>
     <Description("Gibt den Bericht an, der zusätzlich bei der Geldwäscheüberprüfung zum Ereignis gedruckt werden soll, in dem weitere Details enthalten sind.")>
-    Public WithEvents PepCheckReport As clDBPropertyString
+    Public Property PepCheckReport As New clDBPropertyString("PepCheckReport", "")
 
     <Category("System")>
     <Description("Legt das aktuelle Farbschema fest")>
     <HiddenSetting>
-    Public WithEvents ColorSchemeProperty As clDBPropertyString
+    Public Property ColorSchemeProperty As New clDBPropertyString("ColorScheme", "")
 
     ''' <summary>
     ''' Read-only summary shown in the grid. Changes go through ColorSchemeSettingsEditor into the
@@ -268,47 +259,47 @@ Partial Public Class clDBProperties
 #Region "Forecast"
     <Category("Assetmanagement")>
     <Description("Maximale Anzahl von parallelen Threads bei der Mietentwicklung-Forecast Berechnung.")>
-    Public WithEvents RentForecastCalcMaxThreads As clDBPropertyInt
+    Public Property RentForecastCalcMaxThreads As New clDBPropertyInt("RentForecastCalcMaxThreads", 8)
 
 #End Region
 
     <Category("Buchungssystem")>
     <Description("Gibt an, ob der Buchungsexport gedrehte Vorzeichen liefern soll.")>
-    Public WithEvents ExportBuchungenNegieren As clDBPropertyBoolean
+    Public Property ExportBuchungenNegieren As New clDBPropertyBoolean("ExportBuchungenNegieren", False)
 
     <Category("Buchungssystem")>
     <Description("Gibt an, ob die Verbindlichkeiten ggü. den Anlegern positiv oder negativ sind. Basis für die Erstellung von Auszahlungen.")>
-    Public WithEvents VerbindlichkeitenAnlegerPositiv As clDBPropertyBoolean
+    Public Property VerbindlichkeitenAnlegerPositiv As New clDBPropertyBoolean("VerbindlichkeitenAnlegerPositiv", True)
 
     <Category("Buchungssystem")>
     <Description("Schaltet die GOBS-Prüfungen für die Datenbank ein.")>
-    Public WithEvents GOBSModus As clDBPropertyBoolean
+    Public Property GOBSModus As New clDBPropertyBoolean("GOBSModus", True)
 
     <Category("Buchungssystem")>
     <Description("Im GOBS-Modus sind Buchungen mit dem Wert 0 nicht erlaubt.")>
-    Public WithEvents GOBSEnforceAmountNonZero As clDBPropertyBoolean
+    Public Property GOBSEnforceAmountNonZero As New clDBPropertyBoolean("GOBSEnforceAmountNonZero", True)
 
     <Category("Buchungssystem")>
     <Description("Schaltet die Ratennummer bei Sollbuchungen ein.")>
-    Public WithEvents ShowNoOfRate As clDBPropertyBoolean
+    Public Property ShowNoOfRate As New clDBPropertyBoolean("ShowNoOfRate", False)
 
     <Category("Buchungssystem")>
     <Description("Zusätzliche Felder für den Export der Buchhaltungsdaten. (z.B. 20009,20003)")>
-    Public WithEvents AdditionalFieldsForExport As clDBPropertyString
+    Public Property AdditionalFieldsForExport As New clDBPropertyString("AdditionalFieldsForExport")
 
     <Category("Buchungssystem")>
     <Description("Zusätzliche Felder, die in den Berechnungsparametern nach einem Berechnungslauf noch geändert werden dürfen (Achtung: nur CustomFelder verwenden). (z.B. 6I050,6I051)")>
     <DeprecatedSetting>
     <ConfigmanagementSetting>
-    Public WithEvents AdditonalAllowedChangeFieldsAfterCalcRun As clDBPropertyString
+    Public Property AdditonalAllowedChangeFieldsAfterCalcRun As New clDBPropertyString("AdditonalAllowedChangeFieldsAfterCalcRun")
 
     <Category("Buchungssystem")>
     <Description("Schaltet die vereinfachte Verbuchung von Sollstellungen ein. (Zuweisung mit einer Importbuchung)")>
-    Public WithEvents SollTransSimpleMode As clDBPropertyBoolean
+    Public Property SollTransSimpleMode As New clDBPropertyBoolean("SollTransSimpleMode", False, True)
 
     <Category("Buchungssystem")>
     <Description("Wartezeit bei Fehlern im Autospeichern-Modus bei Buchungen zuweisen. (z.B. 5 Sekunden)")>
-    Public WithEvents AutoSaveTimeOut As clDBPropertyInt
+    Public Property AutoSaveTimeOut As New clDBPropertyInt("AutoSaveTimeOut", 5)
 
 
     ''' <summary>
@@ -333,19 +324,19 @@ Partial Public Class clDBProperties
 
     <Category("Buchungssystem")>
     <Description("Zeigt die Fremdwährungsfelder im Stapelbuchungsdialog an.")>
-    Public WithEvents ShowForeignCurrencyFields As clDBPropertyBoolean
+    Public Property ShowForeignCurrencyFields As New clDBPropertyBoolean("ShowForeignCurrencyFields", False, True)
 
     <Category("Belege")>
     <Description("Belege (z.B. Provisionsbelege) in der Datenbank ablegen (true) oder im Dateistystem unter %ReceiptsPath%")>
-    Public WithEvents StoreReceiptsInDatabase As clDBPropertyBoolean
+    Public Property StoreReceiptsInDatabase As New clDBPropertyBoolean("StoreReceiptsInDatabase", False)
 
     <Category("Konfigurationsmanagement")>
     <Description("Name der Produktionsart / Branches (z.B. master (=Produktion), test, dev)(Kommagetrennt sind mehrere Branches möglich), ändert den Modus der ""Anpassungs-Sicherung"" wenn befüllt")>
-    Public WithEvents ConfigurationType As clDBPropertyString
+    Public Property ConfigurationType As New clDBPropertyString("ConfigurationType", "")
 
     <Category("Konfigurationsmanagement")>
     <Description("SHA1-Hash des letzten ausgecheckten Commits")>
-    Public WithEvents ConfigurationHead As clDBPropertyString
+    Public Property ConfigurationHead As New clDBPropertyString("ConfigurationHead", "")
 
 
 #End Region

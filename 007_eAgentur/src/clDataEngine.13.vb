@@ -632,7 +632,7 @@ Partial Public Class clDataEngine
             ' edition excludes further views.
             If notifyState = enState.InsideAlterTable AndAlso mlstStateStack.Count = 0 AndAlso mode = "commit" Then
                 ExecuteStoredProcedureIfAvailable(Pre & "tables")
-                If moDataEngine.DBInfo.DBType = enDBType.enMSSQLServer Then
+                If moDataEngine.DBInfo.DBType = enDBType.SQL_SQLSERVER Then
                     moDataEngine.ExecLayer.Execute("declare @sql nvarchar(max) =''
 						select @sql=@sql+'
 							exec sp_refreshview ''' + table_name + ''';' from INFORMATION_SCHEMA.VIEWS

@@ -491,10 +491,10 @@ Public Class clFondsCalcMassAction
 		Dim aParameter As New List(Of Data.Common.DbParameter)
 		aParameter.Add(DBLayer.NewParameter("@Owner", oDetails.Owner))
 		aParameter.Add(DBLayer.NewParameter("@UntilDate", If(oDetails.Startdatum, #1/1/1900#)))
-		aParameter.Add(mdTools.CreateIdListSqlDataRecord("@ArrayHoldingNo", oDetails.BewertungsCacheBN.Keys))
+		aParameter.Add(mdGlobals.DBLayer.CreateIdListSqlDataRecord("@ArrayHoldingNo", oDetails.BewertungsCacheBN.Keys))
 		' Source contracts of transfers are included so that contracts outside this run still get
 		' their former amounts.
-		aParameter.Add(mdTools.CreateIdListSqlDataRecord("@ArrayContractNo", oDetails.BewertungsCacheVT.Keys.Union(oDetails.Uebertragungen.Select(Function(oUT) oUT.QuellVertragsNr))))
+		aParameter.Add(mdGlobals.DBLayer.CreateIdListSqlDataRecord("@ArrayContractNo", oDetails.BewertungsCacheVT.Keys.Union(oDetails.Uebertragungen.Select(Function(oUT) oUT.QuellVertragsNr))))
 		aParameter.Add(DBLayer.NewParameter("ValueType", MakeText(oDetails.WertArt)))
 		aParameter.Add(DBLayer.NewParameter("ValueTypeHeritage", MakeText(oDetails.WertArtUebertragung)))
 		aParameter.Add(DBLayer.NewParameter("ValueTypeExt", MakeText(oDetails.WertArtZusatz)))
@@ -1342,7 +1342,7 @@ Public Class clFondsCalcMassAction
 			aParameter.Add(DBLayer.NewParameter("@FromDate", oDetails.Startdatum.Value))
 			aParameter.Add(DBLayer.NewParameter("@UntilDate", oDetails.Enddatum.Value))
 			aParameter.Add(DBLayer.NewParameter("@ValueType", oDetails.WertArt))
-			aParameter.Add(mdTools.CreateIdListSqlDataRecord("@ArrayID", From ri In arrRI Select ri.Key))
+			aParameter.Add(mdGlobals.DBLayer.CreateIdListSqlDataRecord("@ArrayID", From ri In arrRI Select ri.Key))
 			If oDetails.Typ.HasValue AndAlso oDetails.Typ.Value = enGewinnCalcType.enTransaction AndAlso oDetails.QuellTransaktion.HasValue Then aParameter.Add(DBLayer.NewParameter("@Transaction", oDetails.QuellTransaktion.Value))
 
 			Using oReader = DataBlock.ExecLayer.ExecuteDataReader(sql, aParameter, Nothing, True, True, -1, CommandBehavior.SequentialAccess)
@@ -1529,8 +1529,8 @@ Public Class clFondsCalcMassAction
 			aParameter.Add(DBLayer.NewParameter("@StartDate", If(oDetails.Startdatum, #1/1/1900#)))
 			aParameter.Add(DBLayer.NewParameter("@UntilDate", If(oDetails.Enddatum, #12/31/2999#)))
 
-			aParameter.Add(mdTools.CreateIdListSqlDataRecord("@ArrayHoldingNo", dictBN.Keys))
-			aParameter.Add(mdTools.CreateIdListSqlDataRecord("@ArrayContractNo", dictVT.Keys))
+			aParameter.Add(mdGlobals.DBLayer.CreateIdListSqlDataRecord("@ArrayHoldingNo", dictBN.Keys))
+			aParameter.Add(mdGlobals.DBLayer.CreateIdListSqlDataRecord("@ArrayContractNo", dictVT.Keys))
 
 			Dim sSumSql As String = ""
 			Dim FetchSumValueFromReader As Func(Of Data.Common.DbDataReader, Decimal) = Nothing
@@ -1657,7 +1657,7 @@ Public Class clFondsCalcMassAction
 								GROUP BY WE_BetNr, WE_VertragsNr, WE_BuchungsDatum, WE_WertArt								
 							</sql>.Value
 					Dim oHelper = ValueTypeParser(oDetails.BerechnungsWertArt)
-					aParameter.Add(mdTools.CreateIdListSqlDataRecord("@ArrayValueType", oHelper.Keys))
+					aParameter.Add(mdGlobals.DBLayer.CreateIdListSqlDataRecord("@ArrayValueType", oHelper.Keys))
 					aParameter.Add(DBLayer.NewParameter("ValueTypeExt", MakeText(oDetails.BerechnungsWertArtZusatz)))
 					aParameter.Add(DBLayer.NewParameter("ValueEvent", MakeText(oDetails.BerechnungsWertAnlass)))
 

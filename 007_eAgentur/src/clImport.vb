@@ -778,7 +778,7 @@ ORDER BY t.IB_Currency, t.rn, t.IB_BuchungsDatum DESC, t.IB_ID DESC
                         vbCrLf &
                         _TF("Die letzte Buchung im System: {0}",
                              oAk.GetAnschlussCurrencyInfo)
-                        ShowInfo(Nothing, strTitel, strMsg)
+                        ShowInfo(CType(Nothing, clFormWrapper), strTitel, strMsg)
                         oProgress.AddInfo(strTitel & vbCrLf & strMsg)
                     End If
                 End If

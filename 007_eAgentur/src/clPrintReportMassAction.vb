@@ -318,7 +318,7 @@ Public Class clPrintReportMassAction
                 ' The empty-result message is skipped when the A2A template declaration had no
                 ' name.
                 If Not bIgnoreEmptyPDFResults Then
-                    mdTools.ShowInfo(Nothing, _T("Druck"), _T("Das Ergebnisdokument ist leer."))
+                    mdTools.ShowInfo(CType(Nothing, clFormWrapper), _T("Druck"), _T("Das Ergebnisdokument ist leer."))
                 End If
             End If
         Catch ex As Exception

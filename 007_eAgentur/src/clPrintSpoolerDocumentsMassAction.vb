@@ -88,7 +88,7 @@ Public Class clPrintSpoolerDocumentsMassAction
             ' The owner of the first entry is used for the whole query, so selected entries of
             ' another owner are not loaded.
             colParams.Add(DBLayer.NewParameter("@Owner", oList.First.Owner))
-            colParams.Add(mdTools.CreateIdListSqlDataRecord("@ArrayID", oList.Select(Function(ri) ri.Key)))
+            colParams.Add(mdGlobals.DBLayer.CreateIdListSqlDataRecord("@ArrayID", oList.Select(Function(ri) ri.Key)))
 
             ' Sorting by address and AdditionalInfos fixes the order of the documents inside each
             ' merged PDF.

@@ -166,7 +166,7 @@ Public Class clRDPClientHelper
       If Not fileName.StartsWith("http") AndAlso IO.File.Exists(fileName) Then
          fstream = New IO.MemoryStream()
          Using fs As New IO.FileStream(fileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-            mdTools.CopyStream(fs, fstream)
+            Global.mimevel.common.mdCommonTools.CopyStream(fs, fstream)
          End Using
       End If
 

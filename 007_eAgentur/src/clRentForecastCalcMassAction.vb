@@ -1697,7 +1697,7 @@ Public Class clRentForecastCalcMassAction
 		''' time series point at the same unit.
 		''' </summary>
 		Friend Shared Sub GetUnitTimeSeries(oDataBlock As clDataBlock, oDetails As clRentForecastItem, arrID As IEnumerable(Of clRowIdentifier))
-			Dim parms As New List(Of DbParameter) From {CreateIdOwnerListSqlDataRecord("@Units", arrID)}
+			Dim parms As New List(Of DbParameter) From {mdGlobals.DBLayer.CreateIdOwnerListSqlDataRecord("@Units", arrID)}
 
 			Dim sql As New clSQLQueryNew(xtbl.TE.Table, enSqlFlags.None)
 			sql.Fields.AddRange({xtblTE.ID, xtblTE.Owner, xtblTE.ExtId, xtblTE.ExtOwner})

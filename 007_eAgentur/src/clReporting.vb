@@ -2121,7 +2121,7 @@ Partial Public Class clReporting
 		If mdTools.IsNotEmpty(oTransmissionFile.DocumentData) Then
 			If clArchiveStorage.DefaultStorage.IsRealFilesystem Then
 
-				mdTools.WriteBinaryFile(strFileName, System.Text.Encoding.UTF8.GetBytes(oTransmissionFile.DocumentData))
+				Global.mimevel.common.mdCommonTools.WriteBinaryFile(strFileName, System.Text.Encoding.UTF8.GetBytes(oTransmissionFile.DocumentData))
 
 				If strZipExtension = ".zip" Then
 					' A ".zip" archive replaces ".xml" in the path, while ".gz" is appended.

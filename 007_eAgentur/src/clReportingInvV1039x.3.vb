@@ -286,7 +286,7 @@ Partial Public Class clReportingInvV1039x
         Next
         oProg.Done(True)
         If lstFeedback Is Nothing Then
-            mdTools.ShowInfo(Nothing, _T(""), _T(""))
+            mdTools.ShowInfo(CType(Nothing, clFormWrapper), _T(""), _T(""))
         Else
             lstFeedback.Add(_T(""))
         End If

@@ -832,7 +832,7 @@ Public Class clSQLQuery
                 If (UBound(psTableNames) >= 0) OrElse (psJoinTables <> "") OrElse (psFromClause <> "") Then
 
                     sFinal.Append("SELECT ")
-                    If moDataEngine.DBInfo.DBType = clDataEngine.enDBType.SQL_MSSQL AndAlso plMaxRecords > 0 AndAlso piSQLType <> SQL_TYPE.SQL_TYPE_MySQL AndAlso piSQLType <> SQL_TYPE.SQL_TYPE_PostgreSQL Then
+                    If moDataEngine.DBInfo.DBType = clDataEngine.enDBType.SQL_SQLSERVER AndAlso plMaxRecords > 0 AndAlso piSQLType <> SQL_TYPE.SQL_TYPE_MySQL AndAlso piSQLType <> SQL_TYPE.SQL_TYPE_PostgreSQL Then
                         sFinal.Append(" TOP " & CStr(plMaxRecords) & " ")
                     End If
                     If pColFieldNames.Count = 0 Then

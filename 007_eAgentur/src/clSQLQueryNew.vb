@@ -323,7 +323,7 @@ Public Class clSQLQueryNew
 	Private Function SelectSQL(eSqlFlags As enSqlFlags) As String
 		Dim sbSelect As New StringBuilder
 		sbSelect.Append("SELECT ")
-		If Distinct = True Then sbSelect.Append("DISTINCT ")
+		If Distinct = True OrElse IsFlagSet(eSqlFlags, enSqlFlags.DistinctData) Then sbSelect.Append("DISTINCT ")
 		' TOP is used only without Page and Offset, which limit through FETCH NEXT instead.
 		' Any MaxRecords from 0 upwards emits TOP, so 0 returns no rows.
 		If Not Page.HasValue AndAlso Not Offset.HasValue AndAlso MaxRecords > -1 Then

@@ -127,7 +127,7 @@ Public Class clSearchEngine
 					' Otherwise the log is read from 1990-01-01.
 					If dLogFrom.Year < 1900 OrElse dLogFrom.Year > 2999 Then dLogFrom = New Date(1990, 1, 1)
 					Using DbDataReader = DataBlock.GetDataEngine.GetDataReaderFromQuery(SQLLog,
-																						New DbParameter() {New SqlParameter("From", dLogFrom.ToString("yyyy-MM-ddTHH:mm:ssZ", Globalization.CultureInfo.InvariantCulture)), mdTools.CreateIdListSqlDataRecord("@Tables", oIndex.WatchedTables)}, True, False, SQLTimeout)
+																						New DbParameter() {New SqlParameter("From", dLogFrom.ToString("yyyy-MM-ddTHH:mm:ssZ", Globalization.CultureInfo.InvariantCulture)), mdGlobals.DBLayer.CreateIdListSqlDataRecord("@Tables", oIndex.WatchedTables)}, True, False, SQLTimeout)
 						While DbDataReader?.Read
 							alIndexItems.Add(New clIndexItem(MakeText(DbDataReader.GetValue(0)), MakeText(DbDataReader.GetValue(1)), MakeText(DbDataReader.GetValue(2)), DbDataReader.GetDateTime(3)))
 						End While

@@ -296,7 +296,7 @@ Public Class clSettings
 			[Enum].TryParse(Of clDataEngine.enDBType)(LoadSetting("DBType", ""), eOldDBType)
 			If eOldDBType <> value Then
                 SaveSetting("DBType", value.ToString())
-                If value = clDataEngine.enDBType.SQL_Server Then
+                If value = clDataEngine.enDBType.SQL_SQLSERVER Then
                     mdGlobals.DBLayer = New clDBLayerSQLServer
                 ElseIf value = clDataEngine.enDBType.SQL_Postgres OrElse value = clDataEngine.enDBType.SQL_WebPostgres Then
                     mdGlobals.DBLayer = New clDBLayerPostgres(False)

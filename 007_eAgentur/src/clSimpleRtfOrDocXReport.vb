@@ -305,7 +305,7 @@ Public Class clSimpleRtfOrDocXReport
                     PageCount = 1
 
                 Case mdReport.enExportFormat.DOC
-                    mdTools.CopyStream(moReplacer.Result(), oOutStream)
+                    Global.mimevel.common.mdCommonTools.CopyStream(moReplacer.Result(), oOutStream)
 
                     ' The page count comes from the DOCX extended properties. If that part is
                     ' absent, the error is shown, and FileSize is not set.

@@ -247,7 +247,7 @@ Public Class clSollTransactionSet
         SubmittedBy = User.UserID
         Save()
 
-        ShowInfo(Nothing, _T(""), _TF("Die Übermittlung des Auftrags {0} zur Bank war erfolgreich.", TransactionID))
+        ShowInfo(CType(Nothing, clFormWrapper), _T(""), _TF("Die Übermittlung des Auftrags {0} zur Bank war erfolgreich.", TransactionID))
     End Sub
 
     Public Function GetSollTransactions(oDataBlock As clDataBlock, oProgress As clProgressCallback, bIncludeMaster As Boolean) As List(Of clSollTransaction)
@@ -1015,7 +1015,7 @@ Public Class clSollTransactionSet
 
                         Dim arrOptionalParams As New List(Of DbParameter) From
                         {
-                            mdTools.CreateIdListSqlDataRecord("@ArrayKVIDs", colBanks)
+                            mdGlobals.DBLayer.CreateIdListSqlDataRecord("@ArrayKVIDs", colBanks)
                         }
 
                         Dim strSQL As New clSQLQueryNew(xtbl.KV.Table, enSqlFlags.None)

@@ -77,7 +77,7 @@ MakeInt(enTransferCategory.enFinalization)
                     .Parts = {oPart},
                     .Style = New clUserInteraction.clStyle() With {.Icon = "warn"}})
             Else
-                mdTools.ShowInfo(Nothing, sTitle, sMessage, sDetails)
+                mdTools.ShowInfo(CType(Nothing, clFormWrapper), sTitle, sMessage, sDetails)
             End If
             Return False
         End If

@@ -263,7 +263,7 @@ Partial Public Class clUebertragung : Inherits clRowObjectsBase
       Dim arrParams As System.Collections.Generic.List(Of System.Data.Common.DbParameter) = New System.Collections.Generic.List(Of System.Data.Common.DbParameter)()
       ' The keys are passed as one table parameter read with SELECT Id, so the SQL text stays
       ' the same however many contracts are passed.
-      arrParams.Add(mdTools.CreateIdListSqlDataRecord("@ArrayVertragsNr", lContractKeys))
+      arrParams.Add(mdGlobals.DBLayer.CreateIdListSqlDataRecord("@ArrayVertragsNr", lContractKeys))
 
       ' OR logic lets a row match on either 6T620 or 6T320 when both flags are set.
       Dim oFilter As New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_SUB_OR)

@@ -1921,7 +1921,7 @@ WHERE OR_PLZ = @Zip
     ''' <param name="arrContentBytes">Dateiinhalt</param>
     ''' <remarks></remarks>
     Public Sub WriteBinaryFile(ByVal strFileName As String, ByVal arrContentBytes() As Byte)
-        mdTools.WriteBinaryFile(strFileName, arrContentBytes)
+        Global.mimevel.common.mdCommonTools.WriteBinaryFile(strFileName, arrContentBytes)
     End Sub
 
     ''' <summary>
@@ -2337,7 +2337,7 @@ WHERE OR_PLZ = @Zip
                 Else
                     ' oPair stays Nothing here while bWebLogin is True, so the portal callers stop
                     ' without opening anything.
-                    mdTools.ShowInfo(Nothing, _T("Kein echter Weblogin vorhanden."), _T("Es wurde kein passender Weblogin, mit dem sich eingeloggt werden kann, gefunden."))
+                    mdTools.ShowInfo(CType(Nothing, clFormWrapper), _T("Kein echter Weblogin vorhanden."), _T("Es wurde kein passender Weblogin, mit dem sich eingeloggt werden kann, gefunden."))
                 End If
 
             End If

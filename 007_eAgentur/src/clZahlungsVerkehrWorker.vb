@@ -167,7 +167,7 @@ Public Class clZahlungsVerkehrWorker
 
         Return DataBlock.GetDataEngine.GetDataTableFromQuery(strQuery, True,
                                                              {DBLayer.NewParameter("@CurrentDate", dDate),
-                                                             mdTools.CreateIdListSqlDataRecord("@ArrayOwner", lstAllowedAccountingMandators)}, -1)
+                                                             mdGlobals.DBLayer.CreateIdListSqlDataRecord("@ArrayOwner", lstAllowedAccountingMandators)}, -1)
     End Function
 
     Private Shared Function DeleteSBOP(DataBlock As clDataBlock, oBulkSave As clRowObjectsBulk, oSollbuchung As clSollTransaction) As List(Of String)

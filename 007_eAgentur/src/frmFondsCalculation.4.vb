@@ -420,7 +420,7 @@ Partial Public Class frmFondsCalculation
 							lnCount += 1
 						End While
 
-						mdTools.WriteBinaryFile(lsFilename, System.Text.Encoding.UTF8.GetBytes(loKey.Value))
+						Global.mimevel.common.mdCommonTools.WriteBinaryFile(lsFilename, System.Text.Encoding.UTF8.GetBytes(loKey.Value))
 					Next
 				End If
 			Else

@@ -10,6 +10,35 @@ Partial Public Class frmUDL
 
     Private WithEvents AutoCompleteList As ucSearchPopUp
 
+    Private dbType As clDataEngine.enDBType
+    Private strSQLServerUDL As String
+    Private strPostgresUDL As String
+    Private strWebPostgresUDL As String
+    Private strMimevelLiveRemoteDbUDL As String
+    ''' <summary>Databases created in this dialog; the one chosen among them is reported as new.</summary>
+    Private arrCreatedDBs As New List(Of String)
+    ''' <summary>The entries of cboSqlAuthMethod, in the designer's order.</summary>
+    Private dictIndexToAuthMethod As New Dictionary(Of Integer, SqlAuthenticationMethod) From {
+        {0, SqlAuthenticationMethod.SqlPassword}, {1, SqlAuthenticationMethod.NotSpecified},
+        {2, SqlAuthenticationMethod.ActiveDirectoryPassword}, {3, SqlAuthenticationMethod.ActiveDirectoryIntegrated},
+        {4, SqlAuthenticationMethod.ActiveDirectoryDefault}, {5, SqlAuthenticationMethod.ActiveDirectoryInteractive},
+        {6, SqlAuthenticationMethod.ActiveDirectoryManagedIdentity}, {7, SqlAuthenticationMethod.ActiveDirectoryServicePrincipal}}
+
+    ''' <summary>The connection chosen in the dialog.</summary>
+    Public Class clResult
+        Public DBType As clDataEngine.enDBType
+        Public SQLServerUDL As String
+        Public SQLPostgresUDL As String
+        Public SQLWebPostgresUDL As String
+        Public MimevelLiveRemoteDbUDL As String
+        Public IsNewDatabase As Boolean
+        Public AzureTenantId As String
+    End Class
+
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
 #Region "Form Load"
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
@@ -599,6 +628,74 @@ Partial Public Class frmUDL
         Finally
             btnTestPostgres.Enabled = True
         End Try
+    End Sub
+#End Region
+
+#Region "Connection parameters changed"
+    Private Sub cboSqlAuthMethod_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cboSqlAuthMethod.SelectedIndexChanged
+        If cboSqlAuthMethod.SelectedIndex > -1 Then SetSqlServerUsernameAndPasswordEnabledStatus(dictIndexToAuthMethod(cboSqlAuthMethod.SelectedIndex))
+        btnOK.Enabled = False
+    End Sub
+
+    Private Sub radSqlServerAuth_CheckedChanged(sender As Object, e As EventArgs) Handles radSqlServerAuth.CheckedChanged, radIntegratedSecSQLServer.CheckedChanged
+        PanelSQLServerAuth.Enabled = radSqlServerAuth.Checked
+        btnOK.Enabled = False
+    End Sub
+
+    Private Sub chkAzureFixedTenant_CheckedChanged(sender As Object, e As EventArgs) Handles chkAzureFixedTenant.CheckedChanged
+        txtAzureTenantID.Enabled = chkAzureFixedTenant.Checked
+        btnOK.Enabled = False
+    End Sub
+
+    Private Sub radExistingPostgresDB_CheckedChanged(sender As Object, e As EventArgs) Handles radExistingPostgresDB.CheckedChanged, radNewPostgresDB.CheckedChanged
+        PanelExistingPostgresDB.Enabled = radExistingPostgresDB.Checked
+        PanelNewPostgresDB.Enabled = radNewPostgresDB.Checked
+        If radExistingPostgresDB.Checked Then txtSearchPostgresDatabase.Focus() Else txtNewPostgresDatabase.Focus()
+        btnOK.Enabled = False
+    End Sub
+
+    Private Sub radExistingWebDB_CheckedChanged(sender As Object, e As EventArgs) Handles radExistingWebDB.CheckedChanged
+        PanelExistingWebDB.Enabled = radExistingWebDB.Checked
+        PanelNewWebDBD.Enabled = radNewWebDB.Checked
+        If radExistingWebDB.Checked Then txtSearchWebDatabase.Focus() Else txtNewWebDatabase.Focus()
+        btnOK.Enabled = False
+    End Sub
+
+    Private Sub txtSearchDatabase_KeyDown(sender As Object, e As KeyEventArgs) Handles txtSearchPostgresDatabase.KeyDown, txtSearchWebDatabase.KeyDown
+        Dim cboDatabase = If(sender Is txtSearchPostgresDatabase, cboPostgresDatabase, cboWebDatabase)
+        InitAutoCompleteList()
+        If e.KeyCode = Keys.Enter Then
+            cboDatabase.SelectedItem = CType(sender, TextBox).Text
+            If sender Is txtSearchPostgresDatabase Then btnTestPostgres.Focus() Else btnTestWeb.Focus()
+            e.SuppressKeyPress = True
+        ElseIf e.KeyCode = Keys.Escape Then
+            If AutoCompleteList IsNot Nothing AndAlso AutoCompleteList.Visible Then
+                AutoCompleteList.Visible = False
+            Else
+                cboDatabase.SelectedItem = CType(sender, TextBox).Text
+            End If
+        ElseIf e.KeyCode = Keys.Down AndAlso AutoCompleteList IsNot Nothing AndAlso AutoCompleteList.Items.Count > 0 Then
+            AutoCompleteList.FocusFirstItem()
+        End If
+    End Sub
+
+    Private Sub txtSearchDatabase_TextChanged(sender As Object, e As EventArgs) Handles txtSearchPostgresDatabase.TextChanged, txtSearchWebDatabase.TextChanged
+        InitAutoCompleteList()
+        Dim cboDatabase = If(sender Is txtSearchPostgresDatabase, cboPostgresDatabase, cboWebDatabase)
+        If MakeText(cboDatabase.SelectedItem) <> CType(sender, TextBox).Text AndAlso AutoCompleteList IsNot Nothing Then
+            AutoCompleteList.Filter()
+        End If
+    End Sub
+
+    ''' <summary>Server or login changed: the old test and database list no longer hold.</summary>
+    Private Sub ConnectionParameter_TextChanged(sender As Object, e As EventArgs) Handles txtSQLServer.TextChanged, txtSQLUserName.TextChanged, txtSQLPWD.TextChanged,
+            txtPostgresServer.TextChanged, txtPostgresUserName.TextChanged, txtPostgresPWD.TextChanged, txtWebServer.TextChanged, txtWebUserName.TextChanged, txtWebPWD.TextChanged
+        btnOK.Enabled = False
+        If AutoCompleteList IsNot Nothing Then
+            AutoCompleteList.Dispose()
+            AutoCompleteList = Nothing
+        End If
+        If sender Is txtWebServer Then PanelWebAuth.Enabled = IsNotEmpty(txtWebServer.Text)
     End Sub
 #End Region
 

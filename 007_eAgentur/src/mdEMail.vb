@@ -629,7 +629,7 @@ Public Module mdEMail
         For Each linkedres As LinkedResource In view.LinkedResources
           Dim cid As String = linkedres.ContentId
           Dim strInlineFile As String = strTempFolder & System.IO.Path.DirectorySeparatorChar & mdTools.FixFilename(cid)
-          mdTools.WriteBinaryFile(strInlineFile, linkedres.ContentStream)
+          Global.mimevel.common.mdCommonTools.WriteBinaryFile(strInlineFile, linkedres.ContentStream)
           If mdTools.FileExist(strInlineFile) Then
             att.Add(strInlineFile, Nothing, count, cid)
             count += 1
@@ -644,7 +644,7 @@ Public Module mdEMail
         Dim filename As String = imAttachment.Name
 
         Dim strAttachmentTempFile As String = strTempFolder & System.IO.Path.DirectorySeparatorChar & mdTools.FixFilename(filename)
-        mdTools.WriteBinaryFile(strAttachmentTempFile, imAttachment.ContentStream)
+        Global.mimevel.common.mdCommonTools.WriteBinaryFile(strAttachmentTempFile, imAttachment.ContentStream)
 
         If mdTools.FileExist(strAttachmentTempFile) Then
 

@@ -5,7 +5,6 @@ Imports LookupDict = System.Collections.Generic.Dictionary(Of String, eAgentur.m
 
 Partial Public Module mdFieldmap
 	Private moDummyTable As TableMap.Entry
-	Private gmoSyntheticFields As Dictionary(Of String, clFieldWithAlias)
 
 	Public Function DummyTable() As TableMap.Entry
 		' Built on the first call and reused after that. Every dummy row shares this one table.

@@ -439,7 +439,7 @@ Partial Public Module mdGlobals
 
         Dim oConfigHashCheck = New clDataChangeEvent_ConfigHash
         ' The field map table itself is checked together with all mapped tables.
-        For Each oTable In mdTools.AllEnumerables(Of mdFieldmap.TableMap.Entry)({mdFieldmap.FieldmapTable()}, TableMap.Values)
+        For Each oTable In mdTools.Append(Of mdFieldmap.TableMap.Entry)({mdFieldmap.FieldmapTable()}, TableMap.Values)
             If oTable.ContainsConfigHashColumn Then
                 DataChangeEventMgr.RegisterMessage2(oTable.TableID, clDataChangeEventMgr.enChangeEventMessageType.CoreFlags, oConfigHashCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ConfigHash)
             End If
@@ -1607,7 +1607,7 @@ Partial Public Module mdGlobals
         ''' </summary>
         Public Shared Widening Operator CType(oIForm As clFormWrapper) As Control
             If oIForm Is Nothing Then Return Nothing
-            Return DirectCast(oIForm, clWinformsParentForm).moForm
+            Return DirectCast(oIForm, clWinformsParentForm).Control
         End Operator
 
         Public MustOverride Function Invoke(value As Func(Of Object)) As Object
@@ -1625,63 +1625,6 @@ Partial Public Module mdGlobals
         ''' </summary>
         Public MustOverride ReadOnly Property Handle As IntPtr Implements IWin32Window.Handle
         Public MustOverride ReadOnly Property IsHandleCreated As Boolean
-
-        Private Class clWinformsParentForm
-            Inherits clFormWrapper
-
-            Public ReadOnly moForm As Control
-
-            Public Sub New(oForm As Control)
-                moForm = oForm
-            End Sub
-
-            Public Overrides Function Invoke(func As Func(Of Object)) As Object
-                Return moForm.Invoke(func)
-            End Function
-
-            Public Overrides ReadOnly Property Name As String
-                Get
-                    Return moForm.Name
-                End Get
-            End Property
-
-            ''' <summary>
-            ''' Represents the window handle.
-            ''' </summary>
-            Public Overrides ReadOnly Property Handle As IntPtr
-                Get
-                    Return moForm.Handle
-                End Get
-            End Property
-
-            Public Overrides ReadOnly Property IsHandleCreated As Boolean
-                Get
-                    Return moForm.IsHandleCreated
-                End Get
-            End Property
-
-            Public Overrides ReadOnly Property InvokeRequired As Boolean
-                Get
-                    Return moForm.InvokeRequired
-                End Get
-            End Property
-
-            Friend Overrides ReadOnly Property Control As Control
-                Get
-                    Return moForm
-                End Get
-            End Property
-
-            ''' <summary>
-            ''' Converts the wrapped control to Form. For a control that is not a Form this
-            ''' conversion fails.
-            ''' </summary>
-            Friend Overrides ReadOnly Property Form As Form
-                Get
-                    Return moForm
-                End Get
-            End Property
-        End Class
     End Class
 
     Public Class DalmeRiaServices

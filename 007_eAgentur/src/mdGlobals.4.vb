@@ -13,7 +13,7 @@ Public Module mdGlobals
     ''' Base class for handling different Windows Forms dialog parent types.
     ''' </summary>
 
-    Public MustInherit Class clFormWrapper : Implements Windows.Forms.IWin32Window
+    Partial Public MustInherit Class clFormWrapper : Implements Windows.Forms.IWin32Window
 
 #Region " Subclasses "
 

@@ -80,7 +80,7 @@ Public Module mdLicense
     End Function
 
     Public Function ActivationURL() As String
-        Return "https://lic.example/lic/?do=ac&tok=" & GetLicSystemToken()
+        Return Settings.LicenseServerUrl & "lic/?do=ac&tok=" & GetLicSystemToken()
     End Function
 
     Public Function ActivationSetKey(strKey As String) As Boolean
@@ -113,7 +113,7 @@ Public Module mdLicense
     End Function
 
     Public Function LicenseURL(Optional ByVal strCmd As String = "re", Optional ByVal strTok As String = Nothing, Optional ByVal strService As String = "lic") As String
-        Return "https://lic.example/" & strService & "/?do=" & strCmd & "&tok=" & If(IsNotEmpty(strTok), strTok, GetLicSystemToken())
+        Return Settings.LicenseServerUrl & strService & "/?do=" & strCmd & "&tok=" & If(IsNotEmpty(strTok), strTok, GetLicSystemToken())
     End Function
 
     Public Function LicenseRequest() As String
@@ -198,7 +198,7 @@ Public Module mdLicense
         Settings.DBProps.LicenseKey.Value = ""
         Settings.DBProps.LicenseData.Value = ""
         If bShowMessage Then
-            ShowInfo(Nothing,
+            ShowInfo(CType(Nothing, clFormWrapper),
                      _T("ACHTUNG: Ihre Lizenz-Daten enthalten fehlerhafte Eigenschaften. Bitte aktualisieren Sie die Lizenz.", Nothing),
                      _T("Aktivierung zurückgesetzt!", Nothing)
                     )
@@ -757,7 +757,7 @@ Public Module mdLicense
         Public ReadOnly Property LicenseValue As Decimal
             Get
                 If String.IsNullOrEmpty(Query) Then Return 0
-                Return mdGlobals.Settings.Item(Query)
+                Return mdGlobals.Settings(Query)
             End Get
         End Property
 
@@ -933,3 +933,12 @@ Public Module mdLicense
     End Class
 
 End Module
+
+Partial Public Class clSettings
+    ''' <summary>Base address of the licence server; the settings file may point it elsewhere.</summary>
+    Public ReadOnly Property LicenseServerUrl As String
+        Get
+            Return LoadSetting("LicenseServerUrl", "https://lic.example/")
+        End Get
+    End Property
+End Class

@@ -146,7 +146,7 @@ Public Module mdScriptCompiler
                                 End If
                             End If
                             strTempFilename &= GetFileExtension(nLanguage)
-                            Call mdTools.WriteBinaryFile(strTempFilename, oCode.Code)
+                            Call Global.mimevel.common.mdCommonTools.WriteBinaryFile(strTempFilename, oCode.Code)
                             Call arrTempFiles.Add(strTempFilename)
 
                         Next

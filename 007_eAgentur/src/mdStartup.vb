@@ -12,11 +12,9 @@ Module mdStartup
     Application.EnableVisualStyles()
     Application.SetCompatibleTextRenderingDefault(False)
 
-    Application.SetHighDpiMode(HighDpiMode.SystemAware)
     ' Unhandled exceptions on the UI thread go to Application.ThreadException instead of ending
     ' the process.
     Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException)
-    Application.SetDefaultFont(New Font("Segoe Ui", 8, FontStyle.Regular, GraphicsUnit.Point))
 
     Software = mdFieldmap.enSoftware.enIxbeRen
     ExeName = "eAgentur"
@@ -30,15 +28,19 @@ Module mdStartup
 
     Trace("Start", "Booting " & ExeName & " Version " & mdAutoUpdate.GetMyVersion(True))
 
-    ' We preload most of WPF here
-    Dim preload = New Integration.ElementHost
-    ' Only the side effect of loading is kept, and the host is discarded at once.
-    preload.CreateControl()
-    preload.Dispose()
+    ' We preload most of WPF here (not under Mono, which has no WPF)
+    If Type.GetType("Mono.Runtime") Is Nothing Then PreloadWpf()
 
     Dim boot As New cleAgentur
 
     boot.Boot()
+  End Sub
+
+  Private Sub PreloadWpf()
+    Dim preload = New Integration.ElementHost
+    ' Only the side effect of loading is kept, and the host is discarded at once.
+    preload.CreateControl()
+    preload.Dispose()
   End Sub
 
   Public Class cleAgentur

@@ -52,7 +52,7 @@ Public Class ucCustomFormLabel : Inherits ucCustomFormWindowlessLabel
 	End Property
 
 	Public Overloads Sub SetFocus() Implements ICustomFormControl.SetFocus
-		Select()
+		Me.Select()
 	End Sub
 End Class
 
@@ -106,7 +106,7 @@ Public Class ucCustomFormGroupBox : Inherits ucGroupBox
 	End Property
 
 	Public Overloads Sub SetFocus() Implements ICustomFormControl.SetFocus
-		Select()
+		Me.Select()
 	End Sub
 
 	Public Overloads Property Visible As Boolean
@@ -141,9 +141,9 @@ Public Class ucCustomFormGroupBox : Inherits ucGroupBox
 			Return
 		End If
 		If Not oFillBase.Created.HasValue OrElse oFillBase.Created.Value.AddHours(8) > Now Then
-			Readonly = RightsStateCreate = clRightsManagement.enRightsState.enDeny
+			Me.ReadOnly = RightsStateCreate = clRightsManagement.enRightsState.enDeny
 		Else
-			Readonly = RightsStateEdit = clRightsManagement.enRightsState.enDeny
+			Me.ReadOnly = RightsStateEdit = clRightsManagement.enRightsState.enDeny
 		End If
 	End Sub
 
@@ -259,7 +259,7 @@ Public Class ucCustomFormDateField : Inherits ucSftDate
 
 	Public Overloads Sub SetFocus() Implements ICustomFormControl.SetFocus
 		Me.ActivateEditMode()
-		Select()
+		Me.Select()
 	End Sub
 
 	Private mbValidate As clControlValidatorType = clControlValidatorType.enNone
@@ -577,7 +577,7 @@ Public Class ucCustomFormFileViewer : Inherits DMS.ucFileViewer
 	End Property
 
 	Public Shadows Sub SetFocus() Implements ICustomFormControl.SetFocus
-		Select()
+		Me.Select()
 	End Sub
 
 End Class

@@ -61,7 +61,7 @@ Public Class ucCustomFormHyperlink
 	End Property
 
 	Public Overloads Sub SetFocus() Implements ICustomFormControl.SetFocus
-		Select()
+		Me.Select()
 	End Sub
 End Class
 #End If

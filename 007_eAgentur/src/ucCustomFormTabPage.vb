@@ -32,7 +32,7 @@ Public Class ucCustomFormTabPage
         End Set
     End Property
 
-    Public Property Caption As String Implements ICustomFormControlContainer.Caption
+    Public Property Caption As String
         Get
             Return Text
         End Get
@@ -41,7 +41,7 @@ Public Class ucCustomFormTabPage
         End Set
     End Property
 
-    Public Overrides Property Text As String Implements ICustomFormControlContainer.Text, ICustomFormControl.Text
+    Public Overrides Property Text As String
         Get
             Return MyBase.Text
         End Get
@@ -56,7 +56,7 @@ Public Class ucCustomFormTabPage
         End Get
     End Property
 
-    Public Sub Zorder(o As Object) Implements ICustomFormControl.Zorder
+    Public Sub Zorder(o As Object) Implements ICustomFormControlContainer.Zorder
         BringToFront()
     End Sub
 
@@ -69,7 +69,7 @@ Public Class ucCustomFormTabPage
         End Set
     End Property
 
-    Public Overridable Property [ReadOnly] As Boolean Implements ICustomFormControlContainer.ReadOnly
+    Public Overridable Property [ReadOnly] As Boolean
         Get
             Return mbReadOnly
         End Get

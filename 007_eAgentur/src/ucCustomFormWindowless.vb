@@ -113,7 +113,7 @@ Public MustInherit Class ucCustomFormWindowlessTextBox
     Public Overridable Sub WindowlessMouseMove(ByVal e As MouseEventArgs) Implements IUcCustomFormWindowlessControl.WindowlessMouseMove
     End Sub
 
-    Protected ReadOnly Property CanCreateWindowless() As Boolean
+    Protected ReadOnly Property CanCreateWindowless() As Boolean Implements IUcCustomFormWindowlessControl.CanCreateWindowless
         Get
             If TypeOf Me.Parent Is ucCustomForm OrElse TypeOf Me.Parent Is ucGroupBox Then
                 If Me.Multiline Then Return False
@@ -372,7 +372,7 @@ Public MustInherit Class ucCustomFormWindowlessControlBase
     ''' </summary>
     Private Shared cachedBrushes As New Dictionary(Of Color, Brush)
 
-    Public MustOverride ReadOnly Property CanCreateWindowless As Boolean
+    Public MustOverride ReadOnly Property CanCreateWindowless As Boolean Implements IUcCustomFormWindowlessControl.CanCreateWindowless
 
     Protected Function GetBrushFromColor(color As Color) As Brush
         Dim cached As Brush = Nothing
@@ -707,7 +707,7 @@ Public Class ucCustomFormWindowlessDateControl
     Public Sub WindowlessMouseMove(ByVal e As MouseEventArgs) Implements IUcCustomFormWindowlessControl.WindowlessMouseMove
     End Sub
 
-    Protected ReadOnly Property CanCreateWindowless() As Boolean
+    Protected ReadOnly Property CanCreateWindowless() As Boolean Implements IUcCustomFormWindowlessControl.CanCreateWindowless
         Get
             If TypeOf Me.Parent Is ucCustomForm OrElse TypeOf Me.Parent Is ucGroupBox Then
                 If Me.Multiline Then Return False

@@ -459,7 +459,7 @@ Partial Public Class ucWinWord
         ' Only targets beginning with "http" are handed to the shell, which covers both http and
         ' https. Any other target, such as a file path, does nothing here.
         If (e.HypertextLink.Target.StartsWith("http")) Then
-            mdTools.StartProcessOnFile(e.HypertextLink.Target)
+            Global.mimevel.common.mdCommonTools.StartProcessOnFile(e.HypertextLink.Target)
         End If
     End Sub
 

@@ -31,7 +31,7 @@ Public Module Instances
 
                 If oValue Is Nothing Then
                     Throw New KeyNotFoundException($"Icon/Image {strName} not found")
-                ElseIf Not moInstances.TryAdd(strName, oValue) Then
+                Else
                     moInstances(strName) = oValue
                 End If
             End If

@@ -26,6 +26,13 @@ namespace mimevel.common.csharp
             return args == null || args.Length == 0 || text == null ? text : string.Format(text, args);
         }
 
+        /// <summary>Puts a prefix such as "4 WARN" in front of the text in every language.</summary>
+        public void setErrorPrefix(string prefix)
+        {
+            foreach (string language in new List<string>(errorMessages.Keys))
+                errorMessages[language] = prefix + " " + errorMessages[language];
+        }
+
         public string getMessage()
         {
             return getMessage(ReturnMessageLanguage);

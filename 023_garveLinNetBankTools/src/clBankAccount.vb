@@ -131,7 +131,7 @@ Public Class clBankAccount
         ' This becomes True only when an IBAN is passed and its country has an IBAN structure.
         ' Without that, the values below are only stored: nothing is derived or checked.
         Dim blnBankVerbindungGeprueft As Boolean = False
-        If InhaberAdresse(True) Then moError.SetError(New mimevelError("BT-10000", strInitErrorDe & "Name des Kontoinhabers fehlt!", strInitErrorEn & "accountholder is missing!"))
+        If InhaberAdresse.NameEmpty(True) Then moError.SetError(New mimevelError("BT-10000", strInitErrorDe & "Name des Kontoinhabers fehlt!", strInitErrorEn & "accountholder is missing!"))
 
         ' A "*LEER*" marker in town or country is passed on as it is instead of being joined.
         If String.IsNullOrEmpty(InhaberAdresse.TownAndCountry) Then
@@ -541,7 +541,7 @@ Public Class clBankAccount
     Public Function GetHolder() As clTristateString
         GetHolder = New clTristateString
         ' HolderAddress must be set. An empty name leads to BT-10310.
-        GetHolder.SetValue(HolderAddress.Name, (clTristateString.enTristateSetValueMode.ChangeIfEmptyOrSubset), HolderAddress(False))
+        GetHolder.SetValue(HolderAddress.Name, (clTristateString.enTristateSetValueMode.ChangeIfEmptyOrSubset), HolderAddress.NameEmpty(False))
         If GetHolder.IsEmpty Then
             GetHolder.SetError(New mimevelError("BT-10310", "Name des Kontoinhabers fehlt!", "Name of accountholder not set!"))
         End If

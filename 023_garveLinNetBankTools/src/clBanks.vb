@@ -111,7 +111,7 @@ Public Class clBanks
     Public Overridable Function GetBLZ(strPLZ As String, strName As String) As String
         For Each clBank As clBankEntry In Me
             If clBank.PLZ_Ort.StartsWith(strPLZ) Then
-                Dim Banknames = clBank.KreditInstitut.Split(" "c, StringSplitOptions.RemoveEmptyEntries)
+                Dim Banknames = clBank.KreditInstitut.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
                 If strName.ToLower.StartsWith(Banknames(0).ToLower) Then
                     Return clBank.BLZ
                 End If
@@ -382,7 +382,7 @@ Public Class clBanksAT
             Dim banken As New SortedList(Of String, clBankEntry)
 
             While Not sr.EndOfStream
-                Dim vzeile As String() = sr.ReadLine.Split(";"c, StringSplitOptions.None)
+                Dim vzeile As String() = sr.ReadLine.Split({";"c}, StringSplitOptions.None)
                 Try
                     Dim bankentry As clBankEntry = Nothing
                     ' Rows with too few fields throw here and are skipped by the catch.

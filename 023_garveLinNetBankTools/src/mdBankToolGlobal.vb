@@ -220,6 +220,14 @@ Public Module mdBankToolGlobal
             End Get
         End Property
 
+        ''' <summary>
+        ''' True when the named part is empty; Address-1 is the name line.
+        ''' </summary>
+        Public Function HasNot(strPart As String) As Boolean
+            If strPart <> "Address-1" Then Throw New ArgumentException(strPart)
+            Return NameEmpty()
+        End Function
+
     End Class
 
     Class clTristateString
@@ -441,6 +449,7 @@ Public Module mdBankToolGlobal
     ''' candidates are skipped. For value types such as DayOfWeek or Date, neither check ever
     ''' triggers.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function IsOneOf(Of T As IComparable)(ByVal o As T, ByVal ParamArray v() As T) As Boolean
         If o Is Nothing Then Return False
         For Each x In v

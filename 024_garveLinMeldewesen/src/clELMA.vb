@@ -194,7 +194,7 @@ Public Class clELMA
     End Function
 
     Public Sub SignFile(inputFilePath As String, SignedFile As String)
-        Dim ByteArray() As Byte = IO.File.ReadAllBytes(inputFilePath)
+        Dim ByteArray() As Byte = System.IO.File.ReadAllBytes(inputFilePath)
         SignFile(ByteArray, SignedFile)
     End Sub
 
@@ -548,7 +548,7 @@ Public Class clELMA
                                 ' lstTransmissions, so list entries must be upper case. Names
                                 ' with fewer than five parts, or with a fifth part of nine
                                 ' characters or fewer, are downloaded without filtering.
-                                Dim aParts = o.Name.Split("_"c, StringSplitOptions.RemoveEmptyEntries)
+                                Dim aParts = o.Name.Split({"_"c}, StringSplitOptions.RemoveEmptyEntries)
                                 If aParts.Length > 4 Then
                                     Dim TSN = aParts(4)
                                     If TSN.Length > 9 Then
@@ -573,11 +573,11 @@ Public Class clELMA
                             Dim ba = ms.ToArray
                             Try
                                 If bRealFileSystem Then
-                                    System.IO.File.WriteAllBytes(exportPath & IO.Path.DirectorySeparatorChar & o.Name, ba)
+                                    System.IO.File.WriteAllBytes(exportPath & System.IO.Path.DirectorySeparatorChar & o.Name, ba)
                                 End If
                                 Dim strContents As String = System.Text.Encoding.UTF8.GetString(ba)
                                 ' FilePath is filled in even when nothing is written to disk.
-                                oLst.Add(New clElmaKiStAM.clContentsWithName With {.FileName = o.Name, .Contents = strContents, .FilePath = exportPath & IO.Path.DirectorySeparatorChar & o.Name})
+                                oLst.Add(New clElmaKiStAM.clContentsWithName With {.FileName = o.Name, .Contents = strContents, .FilePath = exportPath & System.IO.Path.DirectorySeparatorChar & o.Name})
                                 TraceInfo("clELMA.DownloadResponses", "lösche Datei " & o.Name, Nothing)
                                 ' The server copy is deleted only after it has been written
                                 ' locally (if requested) and added to the list. A failure
@@ -587,7 +587,7 @@ Public Class clELMA
                                 sftp.Delete(o.Name)
                             Catch ex As Exception
                                 TraceInfo("clELMA.DownloadResponses", "downloading " & o.Name, Nothing)
-                                Throw New ELMAException("Fehler beim herunterladen oder löschen der Datei " & o.Name & " nach " & exportPath & IO.Path.DirectorySeparatorChar & o.Name, ex)
+                                Throw New ELMAException("Fehler beim herunterladen oder löschen der Datei " & o.Name & " nach " & exportPath & System.IO.Path.DirectorySeparatorChar & o.Name, ex)
                             End Try
                         End If
                     End If
@@ -671,9 +671,15 @@ Public Class clELMA
         ' Create the XmlSchemaSet object.
         Dim sc As Xml.Schema.XmlSchemaSet = New Xml.Schema.XmlSchemaSet
         sc.XmlResolver = New XSDResourceResolver()
-        sc.Add(strXsdRootNamespace, strRootXsdPath)
 
         Dim lstMessages As New List(Of String)
+        ' A schema that is not embedded is reported as the check's message.
+        Try
+            sc.Add(strXsdRootNamespace, strRootXsdPath)
+        Catch ex As XmlException
+            lstMessages.Add(ex.Message)
+            Return lstMessages
+        End Try
 
         ' Set the validation settings.
         Xml.Schema.Extensions.Validate(xdoc, sc, New Xml.Schema.ValidationEventHandler(
@@ -685,7 +691,7 @@ Public Class clELMA
         ' the temp folder for inspection.
         If lstMessages.Count > 0 Then
             TraceInfo("clELMA.ValidateXmlAccordingXSD: Fehler in XSD", lstMessages(0), Nothing)
-            File.WriteAllBytes(Path.GetTempPath() & IO.Path.DirectorySeparatorChar & Path.GetRandomFileName & ".xml", GetBytesFromXMLDocument(xdoc))
+            File.WriteAllBytes(Path.GetTempPath() & System.IO.Path.DirectorySeparatorChar & Path.GetRandomFileName & ".xml", GetBytesFromXMLDocument(xdoc))
         End If
 
         Return lstMessages
@@ -706,9 +712,9 @@ Public Class clELMA
             ' parts are dropped, so includes are looked up by file name alone under
             ' garveLin.Meldewesen. A missing resource is traced and returned as Nothing.
             If absoluteUri.AbsoluteUri.StartsWith("resource:") Then
-                Dim str As String = IO.Path.GetFileName(absoluteUri.AbsoluteUri.Substring(9))
+                Dim str As String = System.IO.Path.GetFileName(absoluteUri.AbsoluteUri.Substring(9))
 
-                Dim oStream As IO.Stream = Me.GetType().Assembly.GetManifestResourceStream("garveLin.Meldewesen." & str)
+                Dim oStream As System.IO.Stream = Me.GetType().Assembly.GetManifestResourceStream("garveLin.Meldewesen." & str)
                 If oStream Is Nothing Then
                     Trace.TraceWarning("xsd not found: " & absoluteUri.ToString())
                     TraceInfo("clELMA.ValidateXmlAccordingXSD: Fehler in XSD", "xsd not found: " & absoluteUri.ToString(), Nothing)

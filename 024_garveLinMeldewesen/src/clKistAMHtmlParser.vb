@@ -100,7 +100,7 @@ Public Class clKistAMHtmlParser
         End Select
     End Function
     Private Shared Function SplitCSVLine(strLine As String) As String()
-        Return regexSplitCSV.Matches(strLine) _
+        Return regexSplitCSV.Matches(strLine).Cast(Of Match)() _
                 .Select(Function(oMatch) oMatch) _
                 .Select(Function(oMatch As Match) oMatch.Groups("value").Captures(0).Value) _
                 .ToArray()

@@ -14,7 +14,7 @@ Imports System.Net.Http.Json
 Imports System.ComponentModel.Design
 Imports garveLin.riester
 
-Namespace Global.garveLin
+Namespace Global.eAgentur
 Partial Public Class clDBProperties
 #Region "Member"
 

@@ -12,7 +12,7 @@ Imports garveLin.xtbl
 Imports garveLin.Net.Tools
 Imports mimevel
 
-Namespace Global.garveLin
+Namespace Global.eAgentur
 '***************************************************************
 ' Allgemeine Datenfunktionen für den Datenzugriff
 '***************************************************************

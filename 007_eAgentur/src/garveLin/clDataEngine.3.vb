@@ -11,11 +11,10 @@ Imports System.Xml.Linq
 Imports garveLin.DB
 Imports garveLin.Utils
 
-Namespace Global.garveLin
+Namespace Global.eAgentur
     Partial Public Class clDataEngine
         Implements IDisposable
 
-        Public Const constSystemOwner As String = "System"
 
         ''' <summary>
         ''' Throws if the field ID is unknown, before the right is checked. Changes the cached entry

@@ -9,11 +9,10 @@ Imports System.Runtime.InteropServices
 Imports mimevel.common
 Imports Newtonsoft.Json
 
-Namespace Global.garveLin
+Namespace Global.eAgentur
 Partial Public Class clDataEngine
     Implements IDisposable
 
-    Public DBInfo As clDataEngine.stuctDBInfo
 
     Public Function ChangeOwner(ByVal strOldOwner As String, ByVal strNewOwner As String, ByVal lOwnerType As enOwnerType, Optional ByVal oProgress As clProgressCallback = Nothing) As Boolean
 
@@ -231,7 +230,7 @@ Partial Public Class clDataEngine
         Dim oRS As System.Data.DataRow = Nothing
 
         ' Only MSSQL fills oRS. For every other DBType this function returns enFieldNotFound.
-        If DBInfo.DBType = enDBType.enDBType_MSSQL Then
+        If DBInfo.DBType = enDBType.SQL_SQLSERVER Then
             Dim strSQL As String = "SELECT DISTINCT TABLE_NAME + '.' + COLUMN_NAME, DATA_TYPE, CHARACTER_MAXIMUM_LENGTH, IS_NULLABLE FROM information_schema.COLUMNS WHERE table_schema='dbo'"
             ' Static keeps this dictionary across calls on the same instance. Keys are upper-cased
             ' "TABLE.COLUMN", limited to schema dbo, and the lookup is case-insensitive.

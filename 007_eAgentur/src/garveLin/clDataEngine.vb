@@ -4,14 +4,11 @@ Imports System.Text
 Imports System.Threading
 Imports mimevel.common.Exceptions
 
-Namespace Global.garveLin
+Namespace Global.eAgentur
 Partial Public Class clDataEngine
   Implements IDisposable
 
 #Region "Members"
-  Public EnableChangeObserver As Boolean
-  Public ExecLayer As clExecLayer
-  Private Shared moCache As clCache
 #End Region
 
 #Region "Data Functions"

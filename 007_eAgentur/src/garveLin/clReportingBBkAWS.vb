@@ -1,11 +1,10 @@
 Imports eAgentur
 Imports garveLin.Meldewesen
 
-Namespace Global.garveLin
+Namespace Global.eAgentur
     Partial Public Class clReportingBBkAWS
         Inherits clReportingBBk
 
-        Public MeldungsTeile() As clBBkAWS_Kx
 
         Private Const quote As String = """"
 

@@ -7,12 +7,11 @@ Imports Microsoft.Extensions.Logging
 Imports Nethereum
 Imports Newtonsoft.Json
 
-Namespace Global.garveLin
+Namespace Global.eAgentur
 
     Partial Public Class clUebertragung
         Inherits clRowObjectsBase
 
-        Private Shared soTargetOposCache As Dictionary(Of String, clOpos)
 
         ''' <summary>
         ''' Returns the key of the open item for a booking, creating and saving it once per owner,
@@ -92,9 +91,6 @@ Namespace Global.garveLin
 
         End Function
 
-        Private Shared soTransferedValues As Dictionary(Of clRowIdentifier, List(Of clRowData))
-        Private Shared soTransferTransactionTypes As Dictionary(Of clRowIdentifier, clFondsTransactionType)
-        Private Shared soMissingTransferTransactionTypes As List(Of clRowIdentifier)
 
         Private Shared Function CreateTransferTransactions(
                 oDataBlock As clDataBlock,

@@ -5,7 +5,7 @@ Imports garveLin.Fi
 Imports mimevel
 Imports mimevel.apiclient
 
-Namespace Global.garveLin
+Namespace Global.eAgentur
 Partial Public Class frmConfigurationManagement
     Inherits frmManagedForm
 

@@ -2,17 +2,13 @@ Imports eAgentur
 Imports xpExtender
 Imports xpExtender.Data.Extensions
 
-Namespace Global.garveLin
+Namespace Global.eAgentur
 Partial Public Class frmDataExplorerForm
   Inherits frmManagedForm
   Implements IMessageFilter
 
-  Public Actions As Dictionary(Of String, clAction)
-  Public Shortcuts As Dictionary(Of Keys, String)
 
-  Public WithEvents moWiedervorlageList As clWiedervorlageList
 
-  Protected mbWiedervorlageEnabled As Boolean
 
 #Region "Form load and menu setup"
 
@@ -607,7 +603,6 @@ Partial Public Class frmDataExplorerForm
     End Using
   End Sub
 
-  Dim mbPopUpActivated As Boolean
   Public Sub ToggleReminderPopUp(Optional bSave As Boolean = True)
     If Not Me.mbWiedervorlageEnabled Then Exit Sub
     mbPopUpActivated = Not mbPopUpActivated
@@ -641,8 +636,6 @@ Partial Public Class frmDataExplorerForm
     StartupProgress.Done()
   End Sub
 
-  Dim mdtLastTimeItemSelected As Date
-  Dim mridLastTimeItemSelectedRowIdentifier As clRowIdentifier
   Private Sub frmDataExplorerForm_ItemSelected(Sender As ucDataExplorer, e As clRowIdentifier) Handles Me.ItemSelected
     If Not Me.mbWiedervorlageEnabled Then Return
     If Me.mridLastTimeItemSelectedRowIdentifier Is Nothing OrElse Not (Me.mridLastTimeItemSelectedRowIdentifier = e) OrElse Now.Subtract(Me.mdtLastTimeItemSelected).TotalMilliseconds > 500 Then

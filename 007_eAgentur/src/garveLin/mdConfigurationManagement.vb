@@ -2,7 +2,7 @@ Imports eAgentur
 Imports System.Text.RegularExpressions
 Imports garveLin.xtbl
 
-Namespace Global.garveLin
+Namespace Global.eAgentur
 Partial Public Module mdConfigurationManagement
 
 

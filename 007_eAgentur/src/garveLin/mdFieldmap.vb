@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Xml
 
-Namespace Global.garveLin
+Namespace Global.eAgentur
 Partial Public Module mdFieldmap
 
 #Region "Konstanten"

@@ -1,0 +1,17 @@
+Partial Public Class clExecLayer
+
+    ''' <summary>
+    ''' Eine Transaktion von BeginTrans oder TryBeginTrans. IsOwner ist False, wenn sie an einer
+    ''' schon laufenden Transaktion nur teilnimmt.
+    ''' </summary>
+    Public Class clSqlTransaction
+        Public ReadOnly ExecLayer As clExecLayer
+        Public ReadOnly IsOwner As Boolean
+
+        Friend Sub New(ByVal oExecLayer As clExecLayer, ByVal bIsOwner As Boolean)
+            ExecLayer = oExecLayer
+            IsOwner = bIsOwner
+        End Sub
+    End Class
+
+End Class

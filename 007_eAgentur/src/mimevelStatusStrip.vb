@@ -1,0 +1,4 @@
+''' <summary>Status bar of the data explorer windows.</summary>
+Public Class mimevelStatusStrip
+    Inherits StatusStrip
+End Class
