@@ -9,7 +9,6 @@ using Veldevik.Syntax.Parsers.Lsp.Detail;
 using Veldevik.Syntax.Parsers.TextMate;
 
 using OmniSharp.Extensions.LanguageServer.Client;
-using OmniSharp.Extensions.LanguageServer.Client.WindowProgress;
 using OmniSharp.Extensions.LanguageServer.Protocol;
 using OmniSharp.Extensions.LanguageServer.Protocol.Client;
 using OmniSharp.Extensions.LanguageServer.Protocol.Document;

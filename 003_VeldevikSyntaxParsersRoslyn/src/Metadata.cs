@@ -92,7 +92,7 @@ namespace Veldevik.Syntax.Parsers.Roslyn
 
         public ScriptSourceFileResolver(
             IRoslynSolution solution,
-            IEnumerable<string> searchPaths, string? baseDirectory) : base(searchPaths, baseDirectory)
+            IEnumerable<string> searchPaths, string? baseDirectory = null) : base(searchPaths, baseDirectory)
         {
             this.solution = solution;
         }

@@ -13,7 +13,6 @@ using System.Xml;
 
 using Veldevik.Common;
 using Veldevik.Syntax.CodeCompletion;
-using Veldevik.Syntax.Snippets;
 
 using AC = Veldevik.Syntax.Parsers.Roslyn.CodeCompletion;
 

@@ -3,12 +3,12 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
 using System.Linq;
+using Microsoft.CodeAnalysis;
 using Microsoft.CodeAnalysis.Text;
 using VisualBasic = Microsoft.CodeAnalysis.VisualBasic;
 using Veldevik.Parse;
 using Veldevik.Common;
 using Veldevik.Syntax.Parsers.Roslyn.CodeCompletion;
-using Veldevik.Drawing;
 using Veldevik.Syntax.CodeCompletion;
 
 namespace Veldevik.Syntax.Parsers.Roslyn

@@ -25,7 +25,7 @@ namespace Veldevik.Syntax.Parsers.Roslyn
         /// <summary>
         /// Initializes a new instance of the <see cref="CsParser"/> class.
         /// </summary>
-        public CsParser() : this(CodeCompletion.CsSolution.DefaultSolution)
+        public CsParser() : this(Roslyn.CodeCompletion.CsSolution.DefaultSolution)
         {
         }
 

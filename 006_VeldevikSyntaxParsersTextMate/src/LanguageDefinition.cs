@@ -84,7 +84,7 @@ namespace Veldevik.Syntax.Parsers.TextMate
         {
             // The registry reads its theme from these options, so the theme object and the raw
             // theme both describe the same named theme.
-            var options = new RegistryOptions(themeName);
+            var options = new RegistryOptions(themeName.ToRegistryTheme());
             var registry = new Registry(options);
             theme = registry.GetTheme();
             rawTheme = options.GetDefaultTheme();
@@ -100,7 +100,7 @@ namespace Veldevik.Syntax.Parsers.TextMate
         {
             // The theme passed here only satisfies the registry constructor; this method never
             // sets the theme fields.
-            var options = new RegistryOptions(ThemeName.Dark);
+            var options = new RegistryOptions(TextMateSharp.Grammars.ThemeName.Dark);
             var registry = new Registry(options);
             // When the extension maps to a language, its scope is resolved by language ID;
             // otherwise the scope is looked up from the extension directly.
@@ -152,11 +152,11 @@ namespace Veldevik.Syntax.Parsers.TextMate
                     string? grammarPath = Path.Combine(Path.GetDirectoryName(path)!, defn.Path);
 
                     // Create registry options and grammar registry:
-                    RegistryOptions options = new(ThemeName.Dark);
+                    RegistryOptions options = new(TextMateSharp.Grammars.ThemeName.Dark);
                     Registry registry = new(options);
 
                     // Load grammar synchronously from the grammar path:
-                    grammar = registry.LoadGrammarFromPathSync(grammarPath);
+                    grammar = registry.LoadGrammarFromPathSync(grammarPath, 0, null);
                 }
             }
 
@@ -232,7 +232,7 @@ namespace Veldevik.Syntax.Parsers.TextMate
             {
                 // Without options, Dark+ settings are used when building the theme from the raw
                 // data.
-                options ??= new RegistryOptions(ThemeName.DarkPlus);
+                options ??= new RegistryOptions(TextMateSharp.Grammars.ThemeName.DarkPlus);
 
                 using StreamReader reader = new(stream);
                 // The raw theme is assigned before the theme is built, so if building fails the

@@ -937,7 +937,7 @@ public class TextMateParser : SyntaxParser
                     backColorId = tokenAttribute.background;
 
                 if (fontStyle == -1 && tokenAttribute.fontStyle > 0)
-                    fontStyle = tokenAttribute.fontStyle;
+                    fontStyle = (int)tokenAttribute.fontStyle;
             }
 
             var bkColor = GetColor(backColorId, theme);

@@ -564,7 +564,7 @@ namespace Veldevik.Syntax.Parsers.XAML
             if (member != null && !string.IsNullOrEmpty(member.Values))
             {
                 // Empty entries are dropped, so "Left,,Right" gives two items.
-                var values = member.Values.Split(',', StringSplitOptions.RemoveEmptyEntries);
+                var values = member.Values.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries);
                 foreach (var value in values)
                 {
                     CreateListMember(list, value, EnumIndex, string.Empty);

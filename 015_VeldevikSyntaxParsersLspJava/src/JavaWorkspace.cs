@@ -17,7 +17,7 @@ public class JavaWorkspace : LspWorkspace
     {
         // Must be Application mode, since JavaServerLocator throws NotSupportedException for
         // embedded and system deployment.
-        ServerDeploymentOptions.Mode = ServerDeploymentMode.Application;
+        ServerDeploymentOptions.Mode = ServerDeploymentMode.ApplicationDefined;
     }
 
     /// <summary>

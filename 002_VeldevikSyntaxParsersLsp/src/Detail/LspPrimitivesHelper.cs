@@ -14,19 +14,19 @@ public static class LspPrimitivesHelper
     /// <summary>
     /// Converts LSP position to a point object.
     /// </summary>
-    public static Point LspPositionToPoint(Position value)
+    public static Point LspPositionToPoint(this Position value)
         => new(value.Character, value.Line);
 
     /// <summary>
     /// Converts point to LSP position object.
     /// </summary>
-    public static Position PointToLspPosition(Point value)
+    public static Position PointToLspPosition(this Point value)
         => new(value.Y, value.X);
 
     /// <summary>
     /// Converts DiagnosticCode LSP object to string.
     /// </summary>
-    public static string LspDiagnosticCodeToString(DiagnosticCode value)
+    public static string LspDiagnosticCodeToString(this DiagnosticCode value)
         => value.IsString
             ? value.String ?? throw new InvalidOperationException()
             : value.Long.ToString();
@@ -34,13 +34,13 @@ public static class LspPrimitivesHelper
     /// <summary>
     /// Converts LSP range object to range object.
     /// </summary>
-    public static IRange LspRangeToRange(OmniSharp.Extensions.LanguageServer.Protocol.Models.Range value)
+    public static IRange LspRangeToRange(this OmniSharp.Extensions.LanguageServer.Protocol.Models.Range value)
         => new Common.Range { StartPoint = LspPositionToPoint(value.Start), EndPoint = LspPositionToPoint(value.End) };
 
     /// <summary>
     /// Converts LSP location object to file range object.
     /// </summary>
-    public static IFileRange LspLocationToFileRange(Location value, string sourceText = "")
+    public static IFileRange LspLocationToFileRange(this Location value, string sourceText = "")
         => new FileRange(
             LspPositionToPoint(value.Range.Start),
             LspPositionToPoint(value.Range.End),
@@ -50,7 +50,7 @@ public static class LspPrimitivesHelper
     /// <summary>
     /// Converts LSP folding range object to outline range object.
     /// </summary>
-    public static IOutlineRange LspFoldingRangeToOutlineRange(FoldingRange value)
+    public static IOutlineRange LspFoldingRangeToOutlineRange(this FoldingRange value)
         => new OutlineRange()
         {
             StartPoint = new Point(value.StartCharacter ?? 0, value.StartLine),
@@ -62,7 +62,7 @@ public static class LspPrimitivesHelper
     /// <summary>
     /// Converts LSP diagnostic severity object to error type object.
     /// </summary>
-    public static SyntaxErrorType LspSeverityToErrorType(DiagnosticSeverity severity)
+    public static SyntaxErrorType LspSeverityToErrorType(this DiagnosticSeverity severity)
     {
         // Information and Hint both map to Hint; any other value throws.
         return severity switch
@@ -77,7 +77,7 @@ public static class LspPrimitivesHelper
     /// <summary>
     /// Converts LSP location object to Symbol value.
     /// </summary>
-    public static Common.SymbolLocation LspLocationToSymbolLocation(LocationOrLocationLink value)
+    public static Common.SymbolLocation LspLocationToSymbolLocation(this LocationOrLocationLink value)
     {
         // Uses the start of Range; the end is dropped.
         if (value.IsLocation)

@@ -1468,7 +1468,7 @@ namespace Veldevik.Syntax.Parsers.Roslyn.CodeCompletion
                 {
                     if (!string.IsNullOrWhiteSpace(str))
                     {
-                        var res = $"/// <summary> {str.Trim().TrimStart("///")}";
+                        var res = $"/// <summary> {str.Trim().TrimStart('/')}";
                         return LimitCommentText(res);
                     }
                 }

@@ -1345,7 +1345,7 @@ namespace Veldevik.Syntax.Parsers.Roslyn.CodeCompletion
                         // TrimStart here takes a string argument, which resolves to an extension
                         // from the project's common library. It removes the leading doc-comment
                         // marker before the line is re-prefixed.
-                        string s = $"''' <summary> {line.Trim().TrimStart("'''")}";
+                        string s = $"''' <summary> {line.Trim().TrimStart('\'')}";
 
                         return LimitCommentText(s);
                     }

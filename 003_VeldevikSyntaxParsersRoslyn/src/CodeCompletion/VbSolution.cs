@@ -165,7 +165,7 @@ namespace Veldevik.Syntax.Parsers.Roslyn.CodeCompletion
             {
                 // A substring match also accepts full paths or other names that contain
                 // "Microsoft.VisualBasic.dll", in any case.
-                if (value.Contains("Microsoft.VisualBasic.dll", StringComparison.OrdinalIgnoreCase))
+                if (value.IndexOf("Microsoft.VisualBasic.dll", StringComparison.OrdinalIgnoreCase) >= 0)
                 {
                     return values;
                 }
