@@ -390,7 +390,7 @@ Partial Public Class clA2AReport
         ' The "data_" or "tmp_" part of the name decides the table's lifetime: DropTempTable never
         ' drops names starting with xp_a2a_data, so persistent tables outlive the report. The name
         ' is built from the table ID, a yyMMdd_HHmmss stamp, the process ID and a counter.
-        mstrTempTableName = "xp_a2a_" & (If(persistent, "data_", "tmp_")) & strPriTable & "__" & DateTime.Now.ToString("yyMMdd_HHmmss") & Environment.ProcessId & "_" & nUniq
+        mstrTempTableName = "xp_a2a_" & (If(persistent, "data_", "tmp_")) & strPriTable & "__" & DateTime.Now.ToString("yyMMdd_HHmmss") & System.Diagnostics.Process.GetCurrentProcess.Id & "_" & nUniq
         ' The "##" prefix makes this a SQL Server global temporary table, visible to other
         ' connections. The merge engine reads it through "sqltbl:##" plus the name.
         Dim strAsInsertInto = "   INTO ##" & mstrTempTableName

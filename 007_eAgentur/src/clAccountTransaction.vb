@@ -828,9 +828,9 @@ Public Class clAccountTransaction
                 Dim oBeteiligung As New clRowIdentifier(mdTypes.MakeText(oRow(0)), mdTypes.MakeText(oRow(1)), xtbl.BN.Table)
                 Dim oVertrag As New clRowIdentifier(mdTypes.MakeText(oRow(2)), mdTypes.MakeText(oRow(3)), xtbl.VT.Table)
 
-                If IsNotEmpty(oVertrag.Key) AndAlso oVertrag.Owner.IsOneOf(strAllowedFonds) Then
+                If IsNotEmpty(oVertrag.Key) AndAlso oVertrag.Owner.IsAnyOf(strAllowedFonds) Then
                     PossibleContracts.Add(oVertrag)
-                ElseIf IsNotEmpty(oBeteiligung.Key) AndAlso oBeteiligung.Owner.IsOneOf(strAllowedFonds) Then
+                ElseIf IsNotEmpty(oBeteiligung.Key) AndAlso oBeteiligung.Owner.IsAnyOf(strAllowedFonds) Then
                     PossibleContracts.Add(oBeteiligung)
                 End If
             Next oRow

@@ -301,6 +301,10 @@ Public Class clDBLayerPostgres
 stable language sql as 'SELECT now()';"
 			oExLayer.ExecuteScalarThrowingErrorsNoReplaceNoTrace(extcurrency, Nothing, -1)
 			oExLayer.ExecuteScalarThrowingErrorsNoReplaceNoTrace(DBLayer.SQL_CREATE_FUZZYSTRMATCH_EXTENSION, Nothing, -1)
+			' Without PL/Java its functions (convertTSQL, ...) come from the PL/pgSQL stand-in shipped with the program.
+			Using sr As New IO.StreamReader(Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("eAgentur.convertTSQL.sql"))
+				oExLayer.ExecuteScalarThrowingErrorsNoReplaceNoTrace(sr.ReadToEnd(), Nothing, -1)
+			End Using
 		End If
 		If WebPostgres() Then
 			' Apostrophes are doubled because the values are embedded in SQL string literals.

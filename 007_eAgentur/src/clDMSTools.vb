@@ -537,7 +537,7 @@ Public Class clDMSTools
                     Directory.CreateDirectory(strDir)
                 End If
                 For Each strFileToProcess As String In Directory.GetFiles(strDir)
-                    If Path.GetExtension(strFileToProcess).ToLower().IsOneOf(AllowedExtensions) Then
+                    If Path.GetExtension(strFileToProcess).ToLower().IsAnyOf(AllowedExtensions) Then
                         If Not File.Exists(strFileToProcess & "_SKIP") Then
                             Add(New clScanJob(strFileToProcess))
                         End If
@@ -681,7 +681,7 @@ Public Class clDMSTools
                 ' a check digit is not verified.
                 Dim strs() As String = strCode.Substring(2).Split("$"c)
                 Dim strTable As String = strCode.Left(2)
-                If strTable.IsOneOf(TableMap.DocumentTables) AndAlso TableMap.ContainsKey(strTable) Then
+                If strTable.IsAnyOf(TableMap.DocumentTables) AndAlso TableMap.ContainsKey(strTable) Then
                     Dim oTableEntry = TableMap(strTable)
                     Dim oVal = MakeText(DataBlock.GetDom(oTableEntry.OwnerField.FieldID, enDOMFunction.DOMFirst, clDataEngine.WhereCollectionFactory({New String() {strTable & "800", strs(0)}}), Nothing))
                     If IsNotEmpty(oVal) Then
@@ -700,7 +700,7 @@ Public Class clDMSTools
             ElseIf strCode.Length > 4 AndAlso strCode.IndexOfAny("+=#@%;,^~".ToCharArray()) > 3 Then
                 Dim strTable As String = strCode.Left(2)
                 Dim strs() As String = strCode.Substring(2).Split("+=#@%;,^~".ToCharArray())
-                If Not TableMap.ContainsKey(strTable) AndAlso (TableMap.ContainsKey(strTable) OrElse Not Settings.DBProps.UseCentralEvents.Value OrElse Not strTable.IsOneOf(TableMap.EventTables)) Then Return Nothing
+                If Not TableMap.ContainsKey(strTable) AndAlso (TableMap.ContainsKey(strTable) OrElse Not Settings.DBProps.UseCentralEvents.Value OrElse Not strTable.IsAnyOf(TableMap.EventTables)) Then Return Nothing
                 Dim strOwner As String = strs(1).Replace("-", "_")
                 Dim oTableEntry As mdFieldmap.TableMap.Entry = Nothing
                 If TableMap.ContainsKey(strTable) Then
@@ -709,7 +709,7 @@ Public Class clDMSTools
 
                 Dim oSQL = New clSQLQueryNew()
 
-                If Settings.DBProps.UseCentralEvents.Value AndAlso strTable.IsOneOf(TableMap.EventTables) Then
+                If Settings.DBProps.UseCentralEvents.Value AndAlso strTable.IsAnyOf(TableMap.EventTables) Then
 
                     oSQL.From.Table = LK.Table
                     oSQL.Fields.Add("C4800")
@@ -1004,7 +1004,7 @@ Public Class clDMSTools
                         Else
                             Return _T("Angefragtes Dokument soll nicht ersetzt werden")
                         End If
-                    ElseIf oIdentifier.Table.TableID.IsOneOf(TableMap.ObjectTables) Then
+                    ElseIf oIdentifier.Table.TableID.IsAnyOf(TableMap.ObjectTables) Then
                         Archive = New clArchiveManager(DataBlock, oIdentifier)
                         Archive.Init()
                         If InitialFileName.ToLower().EndsWith(".eml") OrElse InitialFileName.ToLower().EndsWith(".msg") Then
@@ -1130,7 +1130,7 @@ Public Class clDMSTools
                         Else
                             clDataEngine.UpdateData(DataBlock, oRow)
                         End If
-                        If oIdentifier.Table.TableID.IsOneOf(TableMap.EventTables) Then
+                        If oIdentifier.Table.TableID.IsAnyOf(TableMap.EventTables) Then
                             Archive = New clArchiveManager(DataBlock, oRow)
                         Else
                             If Not oRow.FieldData("7Q67K", Nothing).Empty Then

@@ -42,14 +42,14 @@ Public Class clDirectDebitMandate
     oMandateInfo.MandateSigned = MandateSigned
     oMandateInfo.CreditorID = CreditorID
     If FormerMandate Is Nothing Then
-      oMandateInfo.Sequence = enSEPASequence.FirstOne
+      oMandateInfo.Sequence = enSEPASequence.FRST
       oMandateInfo.AmendmentIndicator = False
     ElseIf Compare(DebitType, FormerMandate.DebitType) Then
-      oMandateInfo.Sequence = enSEPASequence.FirstOne
+      oMandateInfo.Sequence = enSEPASequence.FRST
       oMandateInfo.AmendmentIndicator = False
     ElseIf Compare(MandateSigned.ToString, FormerMandate.MandateSigned.ToString) OrElse
            cmpTrim(DebitorName, FormerMandate.DebitorName) Then
-      oMandateInfo.Sequence = enSEPASequence.FirstOne
+      oMandateInfo.Sequence = enSEPASequence.FRST
       oMandateInfo.AmendmentIndicator = False
     ElseIf Compare(CreditorID, FormerMandate.CreditorID) OrElse
           Compare(CreditorName, FormerMandate.CreditorName) OrElse
@@ -60,7 +60,7 @@ Public Class clDirectDebitMandate
       ' former value. Creditor IBAN, creditor BIC and debtor BIC are not checked here, so a change
       ' to them alone gives a plain recurring collection.
       oMandateInfo.AmendmentIndicator = True
-      oMandateInfo.Sequence = enSEPASequence.LastOneRepeated
+      oMandateInfo.Sequence = enSEPASequence.RCUR
       If Compare(CreditorID, FormerMandate.CreditorID) Then
         oMandateInfo.AmendmentDetails.OriginalCreditorId = FormerMandate.CreditorID
       End If
@@ -74,7 +74,7 @@ Public Class clDirectDebitMandate
         oMandateInfo.AmendmentDetails.OriginalMandateReference = FormerMandate.MandateReference
       End If
     Else
-      oMandateInfo.Sequence = enSEPASequence.LastOneRepeated
+      oMandateInfo.Sequence = enSEPASequence.RCUR
       oMandateInfo.AmendmentIndicator = False
     End If
 

@@ -174,7 +174,6 @@ Partial Public Class clExecLayer
         Dim oCommand As DbCommand = Nothing
         SyncLock moConnectionLock
             Try
-                WaitForIdle()
                 oCommand = PrepareCommand(strSQL, arrParams, nTimeout, True)
                 If oChangeHandler IsNot Nothing AndAlso TypeOf oCommand Is Microsoft.Data.SqlClient.SqlCommand Then
                     Dim oDependency As New Microsoft.Data.SqlClient.SqlDependency(DirectCast(oCommand, Microsoft.Data.SqlClient.SqlCommand))

@@ -113,13 +113,13 @@ Public Class clFondsCalcItem
 	Public Function GetModule(DataBlock As clDataBlock) As mdBaseScripts.BaseFondsCalculation
 		If Typ.Value = mdFondsCalc.enGewinnCalcType.enModule Then
 			Select Case BerechnungsModul
-				Case mdFondsCalc.enCalcModule.enCalcModuleStgDe15
+				Case mdFondsCalc.enCalcModule.enModuleTaxDeEstg15
 					Return New clFondsCalcModuleTaxDeEstg15(Me.BerechnungsModulParameter)
-				Case mdFondsCalc.enCalcModule.enCalcModuleKestDe
+				Case mdFondsCalc.enCalcModule.enModuleTaxDeKeSt
 					Return New clFondsCalcModuleTaxDeKest(Me.BerechnungsModulParameter)
-				Case mdFondsCalc.enCalcModule.enCalcModuleAbschreibung
+				Case mdFondsCalc.enCalcModule.enModuleDepreciation
 					Return New clFondsCalcModuleAbschreibung(Me.BerechnungsModulParameter)
-				Case mdFondsCalc.enCalcModule.enCalcModuleSharePurchase
+				Case mdFondsCalc.enCalcModule.enModuleSharePurchase
 					Return New clFondsCalcModuleSharePurchase(Me.BerechnungsModulParameter)
 			End Select
 		ElseIf mdTools.IsNotEmpty(Prozedur) Then
@@ -531,13 +531,13 @@ Public Class clFondsCalcItem
 				End If
 
 				Select Case BerechnungsModul
-					Case mdFondsCalc.enCalcModule.enCalcModuleStgDe15
+					Case mdFondsCalc.enCalcModule.enModuleTaxDeEstg15
 						errors.AddRange(New clFondsCalcModuleTaxDeEstg15(Me.BerechnungsModulParameter).CheckRun(DataBlock, Me))
-					Case mdFondsCalc.enCalcModule.enCalcModuleKestDe
+					Case mdFondsCalc.enCalcModule.enModuleTaxDeKeSt
 						errors.AddRange(New clFondsCalcModuleTaxDeKest(Me.BerechnungsModulParameter).CheckRun(DataBlock, Me))
-					Case mdFondsCalc.enCalcModule.enCalcModuleAbschreibung
+					Case mdFondsCalc.enCalcModule.enModuleDepreciation
 						errors.AddRange(New clFondsCalcModuleAbschreibung(Me.BerechnungsModulParameter).CheckRun(DataBlock, Me))
-					Case mdFondsCalc.enCalcModule.enCalcModuleSharePurchase
+					Case mdFondsCalc.enCalcModule.enModuleSharePurchase
 						errors.AddRange(New clFondsCalcModuleSharePurchase(Me.BerechnungsModulParameter).CheckRun(DataBlock, Me))
 				End Select
 			End If

@@ -69,7 +69,7 @@ Public Class clFondsCalcModuleTaxDeEstg15
 			' non-paid transfers dated within the period are kept.
 			SyncLock (Me.SpecialParams)
 				If (Not Me.SpecialParams.ContainsKey("Uebertragungen")) Then
-					Me.SpecialParams("Uebertragungen") = clUebertragung.GetUebertragungen(Me.DataBlock, Me.oParams.BewertungsCacheVT.Values.Select(Function(v) v.Contract.Identifier), True, True).Where(Function(u) u.VertragsUebergang >= oParams.Startdatum.Value AndAlso u.VertragsUebergang <= oParams.Enddatum.Value AndAlso u.Typ.IsOneOf(clUebertragung.GetTransferTypes(DataBlock, clUebertragung.enTransferPayType.enNonPayed).ToArray())).ToList()
+					Me.SpecialParams("Uebertragungen") = clUebertragung.GetUebertragungen(Me.DataBlock, Me.oParams.BewertungsCacheVT.Values.Select(Function(v) v.Contract.Identifier), True, True).Where(Function(u) u.VertragsUebergang >= oParams.Startdatum.Value AndAlso u.VertragsUebergang <= oParams.Enddatum.Value AndAlso u.Typ.IsAnyOf(clUebertragung.GetTransferTypes(DataBlock, clUebertragung.enTransferPayType.enNonPayed).ToArray())).ToList()
 				End If
 			End SyncLock
 
@@ -175,11 +175,11 @@ Public Class clFondsCalcModuleTaxDeEstg15
 	End Sub
 
 	Private Function GetUebertragungenQuell(arrVertragsNr As String()) As List(Of clUebertragung)
-		Return CType(Me.SpecialParams("Uebertragungen"), List(Of clUebertragung)).Where(Function(u) u.QuellVertragsNr.IsOneOf(arrVertragsNr)).ToList()
+		Return CType(Me.SpecialParams("Uebertragungen"), List(Of clUebertragung)).Where(Function(u) u.QuellVertragsNr.IsAnyOf(arrVertragsNr)).ToList()
 	End Function
 
 	Private Function GetUebertragungenZiel(arrVertragsNr As String()) As List(Of clUebertragung)
-		Return CType(Me.SpecialParams("Uebertragungen"), List(Of clUebertragung)).Where(Function(u) u.ZielVertragsNr.IsOneOf(arrVertragsNr)).ToList()
+		Return CType(Me.SpecialParams("Uebertragungen"), List(Of clUebertragung)).Where(Function(u) u.ZielVertragsNr.IsAnyOf(arrVertragsNr)).ToList()
 	End Function
 
 

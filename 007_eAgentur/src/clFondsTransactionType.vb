@@ -32,6 +32,7 @@ Public Class clFondsTransactionType
         <Description("Debitor")> enDebitor = 16
         <Description("Planungskonto")> enPlan = 32
         <Description("Verrechnungskonto")> enOffsetAccount = 64
+        none = 0
     End Enum
 
     ''' <summary>

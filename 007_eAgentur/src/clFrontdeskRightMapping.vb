@@ -62,7 +62,7 @@ Public Class clFrontdeskRightMapping
 
     Public Shared Function GetMappingsForTarget(oDatablock As clDataBlock, oTargetRowIdentifier As clRowIdentifier, oPortalTypeFilterList As List(Of String)) As List(Of clFrontdeskRightMapping)
         ' The check runs before the active rights are looked up or cached.
-        ArgumentNullException.ThrowIfNull(oTargetRowIdentifier, NameOf(oTargetRowIdentifier))
+        If oTargetRowIdentifier Is Nothing Then Throw New ArgumentNullException(NameOf(oTargetRowIdentifier))
 
         ' The portal type filter only decides which rights count as active, and mappings are
         ' not filtered by portal type directly.

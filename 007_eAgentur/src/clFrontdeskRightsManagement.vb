@@ -211,7 +211,7 @@ Public Class clFrontdeskRightsManagement
         ' However default access levels might be setted lower
 
         ' Null check: Ensure the target is not null
-        ArgumentNullException.ThrowIfNull(oTarget, NameOf(oTarget))
+        If oTarget Is Nothing Then Throw New ArgumentNullException(NameOf(oTarget))
 
         ' An empty list still runs the loop below and removes every stored right of the
         ' target. Only Nothing skips the whole update, including the target check.

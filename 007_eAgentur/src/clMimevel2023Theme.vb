@@ -199,7 +199,7 @@ Public Class clMimevel2023Theme
     ''' <param name="ctlReadOnly"></param>
     ''' <param name="ctlFocused"></param>
     ''' <param name="ctlEnabled"></param>
-    Public Sub DrawDateField(gfx As Graphics, ctlSize As System.Drawing.Size, ctlBorderStyle As System.Windows.Forms.BorderStyle, ctlReadOnly As Boolean, ctlFocused As Boolean, ctlEnabled As Boolean)
+    Public Sub DrawDateField(gfx As Graphics, ctlSize As System.Drawing.Size, ctlBorderStyle As System.Windows.Forms.BorderStyle, ctlReadOnly As Boolean, ctlFocused As Boolean, ctlEnabled As Boolean) Implements IWinformsThemeDrawer.DrawDateField
 
         Dim rcClient = New Rectangle(0, 0, ctlSize.Width, ctlSize.Height)
         Dim bgColor As Color

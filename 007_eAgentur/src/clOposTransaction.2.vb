@@ -415,7 +415,7 @@ Partial Public Class clOposTransaction
         If (arrAdditionalBNorVTFields Is Nothing) Then arrAdditionalBNorVTFields = New List(Of mdFieldmap.FieldMap.Entry)
 
         Dim strAdditionalFields As String = String.Join(vbNewLine,
-                                                        From oField As mdFieldmap.FieldMap.Entry In arrAdditionalBNorVTFields Where oField.TableID.IsOneOf("20", "80") And (String.IsNullOrEmpty(strAggregateTable) OrElse oField.TableID.IsOneOf(strAggregateTable, "80"))
+                                                        From oField As mdFieldmap.FieldMap.Entry In arrAdditionalBNorVTFields Where oField.TableID.IsAnyOf("20", "80") And (String.IsNullOrEmpty(strAggregateTable) OrElse oField.TableID.IsAnyOf(strAggregateTable, "80"))
                                                         Select If(oField.TableID = "20", "    , " + oField.RealFieldName + " = (SELECT " + oField.GetSQL + " FROM Agentur_VT_Vertraege   WHERE VT_Vertragsnr = IsNull(BD_Vertragsnr, '') AND VT_Owner = BD_Owner)",
                                                                                        "    , " + oField.RealFieldName + " = (SELECT " + oField.GetSQL + " FROM Fonds_BN_Beteiligungen WHERE BN_BetNr      = IsNull(BD_BetNr, '')      AND BN_Owner = BD_Owner)"))
 

@@ -31,7 +31,7 @@ Public Class clPaymentFileWorker
 
     Public Shared Function ChangeType(mPaymentFile As clPaymentFile, newType As mdBankToolGlobal.enZahlungsverkehrsart) As String
         mPaymentFile.PaymentType = newType
-        If mPaymentFile.PaymentType = mdBankToolGlobal.enZahlungsverkehrsart.None Then
+        If mPaymentFile.PaymentType = mdBankToolGlobal.enZahlungsverkehrsart.LEER Then
             Return ""
         Else
             Return mPaymentFile.CheckTransactions()
@@ -40,10 +40,10 @@ Public Class clPaymentFileWorker
 
     Public Shared Function CheckExecutionDate(mPaymentfile As clPaymentFile) As String
         Dim leftDays As Integer = mdBankToolGlobal.CountBankWorkDays(Date.Today, mPaymentfile.ExecutionDate)
-        If (mPaymentfile.PaymentType = mdBankToolGlobal.enZahlungsverkehrsart.SEPADirectDebit OrElse mPaymentfile.PaymentType = mdBankToolGlobal.enZahlungsverkehrsart.SEPACore) Then
+        If (mPaymentfile.PaymentType = mdBankToolGlobal.enZahlungsverkehrsart.SEPA_LASTSCHRIFT OrElse mPaymentfile.PaymentType = mdBankToolGlobal.enZahlungsverkehrsart.SEPA_LASTSCHRIFT) Then
             If leftDays < 0 Then Return _T("Das Buchungsdatum liegt in der Vergangenheit", Nothing)
         End If
-        If mPaymentfile.PaymentType = mdBankToolGlobal.enZahlungsverkehrsart.BankTransfer Then
+        If mPaymentfile.PaymentType = mdBankToolGlobal.enZahlungsverkehrsart.SEPA_UEBERWEISUNG Then
             If leftDays = 0 Then Return _T("Überweisungen lt. Finanzamt nicht noch am Tag des Transfers möglich", Nothing)
         End If
         Return ""

@@ -252,7 +252,7 @@ Partial Public Class clPrintJob
 
 				' The address is derived only when none is set yet and the person lies in a person
 				' table. Its locale comes from B0408 and falls back to "de-DE".
-				If RecipientAddress Is Nothing AndAlso RecipientPerson IsNot Nothing AndAlso RecipientPerson.TableID.IsOneOf(mdGlobals.TableMap.PersonTables) Then
+				If RecipientAddress Is Nothing AndAlso RecipientPerson IsNot Nothing AndAlso RecipientPerson.TableID.IsAnyOf(mdGlobals.TableMap.PersonTables) Then
 					RecipientAddress = New clAddress(DataBlock, DataBlock.GetRow(RecipientPerson))
 					Locale = Coalesce(RecipientAddress.GetFieldData("B0408").ValueString, "de-DE")
 				End If
@@ -279,11 +279,11 @@ Partial Public Class clPrintJob
 				' An archive that already exists is kept. Recipient tables not handled below leave
 				' Archive as Nothing.
 				If Archive Is Nothing Then
-					If Value.TableID.IsOneOf(mdGlobals.TableMap.EventTables) Then
+					If Value.TableID.IsAnyOf(mdGlobals.TableMap.EventTables) Then
 						Archive = New clArchiveManager(DataBlock, Value)
 					ElseIf Value.TableID = "45" Then
 						Archive = New clArchiveManager(DataBlock, FindPerson(Value))
-					ElseIf Value.TableID.IsOneOf({"80", "B0"}) Then
+					ElseIf Value.TableID.IsAnyOf({"80", "B0"}) Then
 						Archive = New clArchiveManager(DataBlock, Value)
 					ElseIf objectGuess IsNot Nothing Then
 						Archive = New clArchiveManager(DataBlock, objectGuess)
@@ -366,7 +366,7 @@ Partial Public Class clPrintJob
 	End Function
 
 	Private Function FindObjectInternal(value As clRowIdentifier, strReportArchiveTableId As String) As clRowIdentifier
-		If value.TableID.IsOneOf(mdGlobals.TableMap.ObjectTables) Then
+		If value.TableID.IsAnyOf(mdGlobals.TableMap.ObjectTables) Then
 			Return value
 		ElseIf value.TableID = "B0" Then
 			Return value
@@ -469,7 +469,7 @@ Partial Public Class clPrintJob
 	''' Returns Nothing when no person can be derived. Table 80 reuses its own key as a KU key.
 	''' </summary>
 	Private Function FindPerson(value As clRowIdentifier) As clRowIdentifier
-		If value.TableID.IsOneOf(mdGlobals.TableMap.PersonTables) Then
+		If value.TableID.IsAnyOf(mdGlobals.TableMap.PersonTables) Then
 			Return value
 		ElseIf value.TableID = "20" Then
 			Dim fd = DataBlock.GetRow(value).FieldData(mdGlobals.FieldMap("20610"))

@@ -159,7 +159,7 @@ Public Class clReceiptTools
             Return Nothing
 
         Else
-            Dim iBuchungsart As Integer = If(bEingehend, clFondsTransactionType.enAccountingType.enKreditor, clFondsTransactionType.enAccountingType.enDebitor)
+            Dim iBuchungsart As Integer = If(bEingehend, clFondsTransactionType.enAccountingType.enCreditor, clFondsTransactionType.enAccountingType.enDebitor)
             Dim iKonto As Integer
             Dim sIBAN As String = ""
 
@@ -230,7 +230,7 @@ Public Class clReceiptTools
 
             ' Applies only to a creditor-side credit note without the "Rechnung" tag; the user
             ' then chooses between creditor and debtor booking.
-            If iBuchungsart = clFondsTransactionType.enAccountingType.enKreditor AndAlso bIsGutschrift AndAlso Not bIsRechnung Then
+            If iBuchungsart = clFondsTransactionType.enAccountingType.enCreditor AndAlso bIsGutschrift AndAlso Not bIsRechnung Then
                 Dim iKonto2 As Integer = MakeInt(oMe.vb.DOM("61000", enDOMFunction.DOMFirst,
                                       DomCond("61999", "selralia",
                                               "61010", "bit" & CStr(MakeInt(clFondsTransactionType.enAccountingType.enDebitor)),
@@ -270,14 +270,14 @@ Public Class clReceiptTools
                 ' A result of 1 means no account of this type exists yet for the mandator.
                 ' Numbering then starts at 70000 for creditors and 10000 for debtors; otherwise it
                 ' is max + 1, e.g. 70012 gives 70013.
-                If iKonto = 1 Then iKonto = If(iBuchungsart = clFondsTransactionType.enAccountingType.enKreditor, 70000, 10000)
+                If iKonto = 1 Then iKonto = If(iBuchungsart = clFondsTransactionType.enAccountingType.enCreditor, 70000, 10000)
 
                 Dim row = clRowData.GetRowForAddNew(oMe.DataBlock, xtbl.BT.Table, strMandator)
                 ' The running number doubles as the row key.
                 row.Key = iKonto.ToString
                 row.SetFieldData("616B0", AdressID.SelectedKey)
                 row.SetFieldData("61000", iKonto)    'Laufnummer
-                row.SetFieldData("61001", If(iBuchungsart = clFondsTransactionType.enAccountingType.enKreditor, "Kreditor", "Debitor") & " " & Use(New clAddress(oMe.DataBlock, AdressID.SelectedKey)).Suchname)
+                row.SetFieldData("61001", If(iBuchungsart = clFondsTransactionType.enAccountingType.enCreditor, "Kreditor", "Debitor") & " " & Use(New clAddress(oMe.DataBlock, AdressID.SelectedKey)).Suchname)
                 'B.1816 benutzer beim Fibu_OP/SB/Journal
                 row.SetFieldData("61816", True)
                 row.SetFieldData("61818", True)

@@ -181,7 +181,7 @@ Public Class clSecuPay
             End If
 
             oSollListItem.PaymentFile = New clPaymentFile
-            oSollListItem.PaymentFile.PaymentType = mdBankToolGlobal.enZahlungsverkehrsart.Secupay_Ausschüttung
+            oSollListItem.PaymentFile.PaymentType = mdBankToolGlobal.enZahlungsverkehrsart.SECUPAY_PAYOUT
 
             For Each oSollTRX As clSollTransaction In oSollListItem.Sollbuchungen
                 oProgress.IncrementQuick()
@@ -298,7 +298,7 @@ Public Class clSecuPay
                 If (oSollListItem.Checked AndAlso
                       oSollListItem.Geprüft AndAlso
                       IsEmpty(oSollListItem.Fehler) AndAlso
-                      oSollListItem.PaymentFile.PaymentType = mdBankToolGlobal.enZahlungsverkehrsart.Secupay_Ausschüttung) Then
+                      oSollListItem.PaymentFile.PaymentType = mdBankToolGlobal.enZahlungsverkehrsart.SECUPAY_PAYOUT) Then
 
                     ' The lock carries the next set ID in Tag. It is released after the set is
                     ' saved, or in the Catch, and it stays held while the purpose prompt below

@@ -101,7 +101,7 @@ Public Class clSessionInfo
             strAction = GetDescription(mnAction) & mstrTag
 
             strSQL = "INSERT INTO Config_AS_ActionStatus (AS_Action, AS_Owner, AS_SessionID, AS_Changed, AS_Created, AS_CreatedBy, AS_HostName, AS_ProcessID)" _
-                & " SELECT '" & QuoteSQL(strAction) & "', '" & QuoteSQL(mstrOwner) & "', '" & QuoteSQL(mstrSessionID) & "', -1, GetDate(), '" & QuoteSQL(mdGlobals.User.UserID) & "', '" & QuoteSQL(System.Net.Dns.GetHostName) & "', " & Environment.ProcessId _
+                & " SELECT '" & QuoteSQL(strAction) & "', '" & QuoteSQL(mstrOwner) & "', '" & QuoteSQL(mstrSessionID) & "', -1, GetDate(), '" & QuoteSQL(mdGlobals.User.UserID) & "', '" & QuoteSQL(System.Net.Dns.GetHostName) & "', " & System.Diagnostics.Process.GetCurrentProcess.Id _
                 & vbNewLine & "WHERE 0 = (SELECT COUNT(*) FROM Config_AS_ActionStatus WHERE AS_Action = '" & QuoteSQL(strAction) & "' AND AS_Owner = '" & QuoteSQL(mstrOwner) & "')"
 
             moDataEngine.ExecLayer.Execute(strSQL, True, -1, True)

@@ -298,10 +298,10 @@ Public Class clSollTransaction
    ''' general key.
    ''' </summary>
    Public Function GetAggregate(oType As enZahlungsverkehrsart, nTransaction As Integer) As String
-      If oType = enZahlungsverkehrsart.XetP_Pain04800107 OrElse oType = enZahlungsverkehrsart.XetP_Pain04800108 Then
+      If oType = enZahlungsverkehrsart.SECUPAY_PAYIN OrElse oType = enZahlungsverkehrsart.SECUPAY_PAYOUT Then
          Return Me.TransactionDueDate.ToString("yyyyMMdd") &
                 "_" & If(Settings.DBProps.ImportAssignForMultipleProductsAtOnce.Value, Gesellschaft, FondsID) &
-                "_" & Me.DateiTyp() & "_" & If(oType = enZahlungsverkehrsart.XetP_Pain04800107, "SECUPAY+PAYIN", "SECUPAY+PAYOUT") & "_" & Me.GegenKonto.ToString &
+                "_" & Me.DateiTyp() & "_" & If(oType = enZahlungsverkehrsart.SECUPAY_PAYIN, "SECUPAY+PAYIN", "SECUPAY+PAYOUT") & "_" & Me.GegenKonto.ToString &
                 "_" & Coalesce(Of String)(Me.TransactionCurrency, "EUR") &
                 If(Not Me.Zahlungsart(), "_" & If(MandatSequenzStart, "FRST", "RCUR"), "") &
                 If(Zahlsperre, "_Zahlsperre", "")

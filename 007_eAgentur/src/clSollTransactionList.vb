@@ -326,8 +326,8 @@ Public Class clSollTransactionList
         End If
         ' All SEPA types need IBAN and BIC of the booking key; the creditor ID is only required
         ' for direct debits.
-        If IsOneOf(DateiTyp, clPaymentFile.GetFileNamePrefix(enZahlungsverkehrsart.SEPA_DirectDebit), clPaymentFile.GetFileNamePrefix(enZahlungsverkehrsart.SEPA_CreditTransfer), clPaymentFile.GetFileNamePrefix(enZahlungsverkehrsart.SEPA_InstantCreditTransfer)) Then
-            If String.IsNullOrEmpty(oMandator.SepaCreditorID) AndAlso DateiTyp = clPaymentFile.GetFileNamePrefix(enZahlungsverkehrsart.SEPA_DirectDebit) Then
+        If IsOneOf(DateiTyp, clPaymentFile.GetFileNamePrefix(enZahlungsverkehrsart.SEPA_LASTSCHRIFT), clPaymentFile.GetFileNamePrefix(enZahlungsverkehrsart.SEPA_UEBERWEISUNG), clPaymentFile.GetFileNamePrefix(enZahlungsverkehrsart.SEPA_EIL_UEBERWEISUNG)) Then
+            If String.IsNullOrEmpty(oMandator.SepaCreditorID) AndAlso DateiTyp = clPaymentFile.GetFileNamePrefix(enZahlungsverkehrsart.SEPA_LASTSCHRIFT) Then
                 Fehler += _TF("Fehler: Die CreditorID des Buchhaltungsmandanten ({0}) ist nicht eingetragen.", oMandator.Key)
                 Return Nothing
             End If
@@ -345,7 +345,7 @@ Public Class clSollTransactionList
             Dim isLegacySEPAInTA As Boolean = False
             ' A DTAZV file that has creditor ID, IBAN and BIC skips the account number and bank
             ' code checks below.
-            If DateiTyp = clPaymentFile.GetFileNamePrefix(enZahlungsverkehrsart.DTAZV) AndAlso
+            If DateiTyp = clPaymentFile.GetFileNamePrefix(enZahlungsverkehrsart.DTAZV_UEBERWEISUNG) AndAlso
                 IsNotEmpty(oMandator.SepaCreditorID) AndAlso IsNotEmpty(oBankAccount.IBAN) AndAlso IsNotEmpty(oBankAccount.BIC) Then
                 ' DTAZV -> SEPA
                 isLegacySEPAInTA = True
@@ -509,7 +509,7 @@ Public Class clSollTransactionList
                 oPaymentTrans.EndToEndID = oB.Key
                 ' An unset cost type falls back to shared in the new usage mode, otherwise to the
                 ' DTAZV setting.
-                oPaymentTrans.KostenverrechnungsschlüsselDTAZV = If(Not oB.CostCalculationType.HasValue, If(Settings.DBProps.UseNewBankAccountUsage.Value, enKostenverrechnungsschlüsselDTAZV.geteilt, Settings.DBProps.DTAZVCostCalculationType.Value), oB.CostCalculationType.Value)
+                oPaymentTrans.KostenverrechnungsschlüsselDTAZV = If(Not oB.CostCalculationType.HasValue, If(Settings.DBProps.UseNewBankAccountUsage.Value, enKostenverrechnungsschlüsselDTAZV.GETEILTE_GEBÜHREN, Settings.DBProps.DTAZVCostCalculationType.Value), oB.CostCalculationType.Value)
                 PaymentFile.Transactions.Add(oPaymentTrans)
             End If
         Next
@@ -556,7 +556,7 @@ Public Class clSollTransactionList
                     If oSB.Mandate IsNot Nothing Then
                         oSB.Mandate.DebitType = DateiTyp
                         oSB.MandatID = oSB.Mandate.SaveIfNeccessary
-                        oSB.MandatSequenzStart = oSB.MandateInfo.Sequence = enSEPASequence.FirstRecurring
+                        oSB.MandatSequenzStart = oSB.MandateInfo.Sequence = enSEPASequence.FRST
                     End If
                     oSB.Save()
                     ' Children of a type 101 master take over its state and set, so they are
@@ -699,8 +699,8 @@ Public Class clSollTransactionList
             ' It is restored further down, but only on the normal path; an exception in between
             ' leaves the CSV type set.
             nPaymentTypeBak = PaymentFile.PaymentType
-            If Not IsOneOf(PaymentFile.PaymentType, enZahlungsverkehrsart.CSV_CreditTransfer, enZahlungsverkehrsart.CSV_DirectDebit) Then
-                PaymentFile.PaymentType = If(PaymentFile.Zahlungsart, enZahlungsverkehrsart.CSV_CreditTransfer, enZahlungsverkehrsart.CSV_DirectDebit)
+            If Not IsOneOf(PaymentFile.PaymentType, enZahlungsverkehrsart.CSV_UEBERWEISUNG, enZahlungsverkehrsart.CSV_LASTSCHRIFT) Then
+                PaymentFile.PaymentType = If(PaymentFile.Zahlungsart, enZahlungsverkehrsart.CSV_UEBERWEISUNG, enZahlungsverkehrsart.CSV_LASTSCHRIFT)
                 Dim oFCSV As clFile = GetPaymentBaseFile() ' Calculate File Name also for CSV Format
                 oFCSV.FileType = PaymentFile.GetFileNameSuffix()
                 'Special use Case because GUI needs files to store in a physical path
@@ -872,17 +872,17 @@ Public Class clSollTransactionList
         Else
             oZV = PaymentFile.PaymentType
         End If
-        If oZV = enZahlungsverkehrsart.DTAZV_InhouseSEPA AndAlso IsNotEmpty(Settings.DBProps.DTAZVFileNameTemplate.Value) Then
+        If oZV = enZahlungsverkehrsart.DTAZV_UEBERWEISUNG AndAlso IsNotEmpty(Settings.DBProps.DTAZVFileNameTemplate.Value) Then
             Dim strFileName = GetAggregateDescription(Settings.DBProps.DTAZVFileNameTemplate.Value, nTransaction)
 
             Return strFileName
-        ElseIf (oZV = enZahlungsverkehrsart.SEPA_DirectDebit OrElse oZV = enZahlungsverkehrsart.SEPA_CreditTransfer OrElse oZV = enZahlungsverkehrsart.SEPA_InstantCreditTransfer) AndAlso IsNotEmpty(Settings.DBProps.SEPAFileNameTemplate.Value) Then
+        ElseIf (oZV = enZahlungsverkehrsart.SEPA_LASTSCHRIFT OrElse oZV = enZahlungsverkehrsart.SEPA_UEBERWEISUNG OrElse oZV = enZahlungsverkehrsart.SEPA_EIL_UEBERWEISUNG) AndAlso IsNotEmpty(Settings.DBProps.SEPAFileNameTemplate.Value) Then
             Dim strFileName = GetAggregateDescription(Settings.DBProps.SEPAFileNameTemplate.Value, nTransaction)
             Return strFileName
 
         ElseIf Sollbuchungen IsNot Nothing AndAlso Sollbuchungen.Count > 0 Then
 
-            If PaymentFile IsNot Nothing AndAlso (PaymentFile.PaymentType = enZahlungsverkehrsart.VerrechnungsScheck_Euro OrElse PaymentFile.PaymentType = enZahlungsverkehrsart.VerrechnungsScheck_Fremd) Then
+            If PaymentFile IsNot Nothing AndAlso (PaymentFile.PaymentType = enZahlungsverkehrsart.SECUPAY_PAYIN OrElse PaymentFile.PaymentType = enZahlungsverkehrsart.SECUPAY_PAYOUT) Then
                 Return Sollbuchungen(0).GetAggregate(PaymentFile.PaymentType, nTransaction)
             End If
             Return Sollbuchungen(0).GetAggregate(nTransaction)
@@ -934,7 +934,7 @@ Public Class clSollTransactionList
             Return True
         End If
 
-        If oZV = enZahlungsverkehrsart.DTAZV_InhouseSEPA AndAlso Settings.DBProps.UseNewBankAccountUsage.Value Then
+        If oZV = enZahlungsverkehrsart.DTAZV_UEBERWEISUNG AndAlso Settings.DBProps.UseNewBankAccountUsage.Value Then
             If GetCostCalculationTypeStats().CountUnset > 0 Then
                 Return False
             End If
@@ -952,9 +952,9 @@ Public Class clSollTransactionList
     Friend Function GetCostCalculationTypeStats() As clCostCalculationTypeStats
         Dim oCCTS As New clCostCalculationTypeStats
         oCCTS.CountUnset = Me.Sollbuchungen.BaseList.FindAll(Function(x) Not x.CostCalculationType.HasValue).Count
-        oCCTS.CountGeteilt = Me.Sollbuchungen.BaseList.FindAll(Function(x) x.CostCalculationType.HasValue AndAlso x.CostCalculationType.Value = enKostenverrechnungsschlüsselDTAZV.geteilt).Count
-        oCCTS.CountAuftraggeber = Me.Sollbuchungen.BaseList.FindAll(Function(x) x.CostCalculationType.HasValue AndAlso x.CostCalculationType.Value = enKostenverrechnungsschlüsselDTAZV.Auftraggeber).Count
-        oCCTS.CountEmpfaenger = Me.Sollbuchungen.BaseList.FindAll(Function(x) x.CostCalculationType.HasValue AndAlso x.CostCalculationType.Value = enKostenverrechnungsschlüsselDTAZV.Empfänger).Count
+        oCCTS.CountGeteilt = Me.Sollbuchungen.BaseList.FindAll(Function(x) x.CostCalculationType.HasValue AndAlso x.CostCalculationType.Value = enKostenverrechnungsschlüsselDTAZV.GETEILTE_GEBÜHREN).Count
+        oCCTS.CountAuftraggeber = Me.Sollbuchungen.BaseList.FindAll(Function(x) x.CostCalculationType.HasValue AndAlso x.CostCalculationType.Value = enKostenverrechnungsschlüsselDTAZV.ALL_GEBÜHREN_TO_AUFTRAGGEBER).Count
+        oCCTS.CountEmpfaenger = Me.Sollbuchungen.BaseList.FindAll(Function(x) x.CostCalculationType.HasValue AndAlso x.CostCalculationType.Value = enKostenverrechnungsschlüsselDTAZV.ALL_GEBÜHREN_TO_EMPFÄNGER).Count
         Return oCCTS
     End Function
 

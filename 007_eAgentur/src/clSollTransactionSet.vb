@@ -221,7 +221,7 @@ Public Class clSollTransactionSet
             Case "SEPA_COR1_LS"
                 nTask = clFinTSSession.enTaskType.enSubmitSEPACD1
             Case "SEPA_ZLG"
-                nTask = If(hasVoP, clFinTSSession.enTaskType.enSubmitSEPABatchTransferVOPSingle, clFinTSSession.enTaskType.enSubmitSEPABatchTransferSingle)
+                nTask = If(hasVoP, clFinTSSession.enTaskType.enSubmitSEPACTV, clFinTSSession.enTaskType.enSubmitSEPACCT)
             Case "DTAZV_ZLG"
                 nTask = clFinTSSession.enTaskType.enSubmitDTAZV
             Case Else

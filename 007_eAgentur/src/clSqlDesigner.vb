@@ -71,7 +71,7 @@ Public Class clSqlDesigner
     Private Sub UpdateAggregateFunctionsForSelectedFieldsWithoutGroupBy(ByVal sender As Object, ByVal e As EventArgs)
         For Each nextSelectedField As clSqlDesignerSelectedFieldBase In moListOfSelectedFields
             If ((Not (nextSelectedField.IsGroupBy())) _
-                    AndAlso (nextSelectedField.GetAggregateFunction() = clSqlDesignerSelectedFieldBase.enAggregateFunction.NO_AGGREGATE_FUNCTION) _
+                    AndAlso (nextSelectedField.GetAggregateFunction() = clSqlDesignerSelectedFieldBase.AggregateFunktion.NONE) _
                     AndAlso (Not (TypeOf (nextSelectedField) Is clSqlDesignerSelectedSubSelectField)) _
                     AndAlso (Not (TypeOf (nextSelectedField) Is clSqlDesignerSelectedCustomField))) Then
                 nextSelectedField.SetGroupByStatus(True)
@@ -564,12 +564,12 @@ Public Class clSqlDesigner
                     End If
                 End If
 
-                If (selectedField.GetSortStatus <> clSqlDesignerSelectedFieldBase.enSortStatus.NO_SORT) Then
+                If (selectedField.GetSortStatus <> clSqlDesignerSelectedFieldBase.SortStatus.NONE) Then
                     Dim sSorter As String = ""
 
                     ' Aggregated columns sort by their quoted column name instead of the field
                     ' expression.
-                    If selectedField.GetAggregateFunction() <> clSqlDesignerSelectedFieldBase.enAggregateFunction.NO_AGGREGATE_FUNCTION Then
+                    If selectedField.GetAggregateFunction() <> clSqlDesignerSelectedFieldBase.AggregateFunktion.NONE Then
                         sSorter = """" & selectedField.GetColumnName & """"
                     Else
                         If (TypeOf (selectedField) Is aSqlDesignerSelectedExtendedField) Then

@@ -58,7 +58,7 @@ Public Class clSqlDesignerSelectedCustomField
             Result = ""
         Else
             Result = Me.strCustomizedSelect
-            If Not Me.eAggreagateFunction = enumAggregateFunctions.None Then
+            If Not Me.eAggreagateFunction = AggregateFunktion.NONE Then
                 Result = WrapSelectedAggregationFunction(Result)
             End If
         End If
@@ -98,7 +98,7 @@ Public Class clSqlDesignerSelectedCustomField
         Else
             strColumnName = strGeneratedSqlName
 
-            If Me.GetAggregateFunction() <> enumAggregateFunctions.None Then
+            If Me.GetAggregateFunction() <> AggregateFunktion.NONE Then
                 strColumnName &= " " & Me.GetSelectedAggregateFunctionAsSql()
             End If
         End If
@@ -200,7 +200,7 @@ Public Class clSqlDesignerSelectedField
 
         ' An alias is written only for a custom name or an aggregate; otherwise the bare column
         ' keeps its real field name as the result column.
-        If Not String.IsNullOrEmpty(Me.strCustomizedColumnName) OrElse Not Me.eAggreagateFunction = enumAggregateFunctions.None Then
+        If Not String.IsNullOrEmpty(Me.strCustomizedColumnName) OrElse Not Me.eAggreagateFunction = AggregateFunktion.NONE Then
             If Not moField.IsCalculatedField Then
                 sBuilder = sBuilder & " AS """ & Me.GetColumnName() & """"
             End If
@@ -273,7 +273,7 @@ Public Class clSqlDesignerSelectedField
 
         If Not String.IsNullOrEmpty(Me.strCustomizedColumnName) Then
             result = strCustomizedColumnName
-        ElseIf Not Me.eAggreagateFunction = enumAggregateFunctions.None Then
+        ElseIf Not Me.eAggreagateFunction = AggregateFunktion.NONE Then
             result = result & " " & Me.GetSelectedAggregateFunctionAsSql()
         End If
 

@@ -117,19 +117,19 @@ Public MustInherit Class clSqlDesignerSelectedConditionBase
     End Function
 
     Protected Function GetValueTypeAsEnum(strValueType As String) As ValueType
-        Return [Enum].Parse(Of ValueType)(strValueType)
+        Return CType([Enum].Parse(GetType(ValueType), strValueType), ValueType)
     End Function
 
     Protected Function GetValueTypeAsSql(valueType As ValueType) As String
-        Return [Enum].GetName(Of ValueType)(valueType)
+        Return [Enum].GetName(valueType.GetType, valueType)
     End Function
 
     Protected Function GetCombinationStatusAsEnum(strCombination As String) As CombinationOperator
-        Return [Enum].Parse(Of CombinationOperator)(strCombination)
+        Return CType([Enum].Parse(GetType(CombinationOperator), strCombination), CombinationOperator)
     End Function
 
     Friend Function GetCombinationStatusAsSql() As String
-        Return [Enum].GetName(Of CombinationOperator)(combination)
+        Return [Enum].GetName(combination.GetType, combination)
     End Function
 
     Protected Function AddBasePropertiesToXml(xElement As XElement) As XElement

@@ -167,7 +167,7 @@ Public MustInherit Class clSqlDesignerSelectedFieldBase
     End Sub
 
     Friend Function GetSelectedAggregateFunctionAsSql() As String
-        Return [Enum].GetName(eAggreagateFunction)
+        Return [Enum].GetName(eAggreagateFunction.GetType, eAggreagateFunction)
     End Function
 
     Friend Function GetAggregateFunctionAsEnum(strAggregateFunction As String) As AggregateFunktion
@@ -176,17 +176,17 @@ Public MustInherit Class clSqlDesignerSelectedFieldBase
         End If
         ' Parsing is case-sensitive and throws on a name outside the enum. An empty value maps to
         ' NONE.
-        Return [Enum].Parse(Of AggregateFunktion)(strAggregateFunction)
+        Return CType([Enum].Parse(GetType(AggregateFunktion), strAggregateFunction), AggregateFunktion)
     End Function
 
     Friend Function GetSelectedSortStatusAsSql() As String
-        Return [Enum].GetName(eSortStatus)
+        Return [Enum].GetName(eSortStatus.GetType, eSortStatus)
     End Function
     Friend Function GetSortStatusAsEnum(strSortStatus As String) As SortStatus
         If mdTools.IsEmpty(strSortStatus) Then
             Return SortStatus.NONE
         End If
-        Return [Enum].Parse(Of SortStatus)(strSortStatus)
+        Return CType([Enum].Parse(GetType(SortStatus), strSortStatus), SortStatus)
     End Function
 
     Protected Function WrapSelectedAggregationFunction(strSql As String) As String

@@ -98,7 +98,7 @@ Partial Public Class clSyncSystem
     Public Shared Function MakeXmlTransferTempLogFileName(strTableID As String, strOwner As String, strActionName As String) As String
         ' The thread name and process ID keep concurrent syncs from writing the same temp file.
         ' Table ID and owner are cut to 30 characters each.
-        Dim strFileName As String = Path.GetTempPath() & Path.DirectorySeparatorChar & mdGlobals.SoftwareName & "_xmltransfer_" & mdToolsPrivate.Left(strTableID, 30) & "_" & mdToolsPrivate.Left(strOwner, 30) & "_" & strActionName & "_" & Thread.CurrentThread.Name & "-pid" & Environment.ProcessId
+        Dim strFileName As String = Path.GetTempPath() & Path.DirectorySeparatorChar & mdGlobals.SoftwareName & "_xmltransfer_" & mdToolsPrivate.Left(strTableID, 30) & "_" & mdToolsPrivate.Left(strOwner, 30) & "_" & strActionName & "_" & Thread.CurrentThread.Name & "-pid" & System.Diagnostics.Process.GetCurrentProcess.Id
         ' With the debug flag set, a timestamp and tick count make each run's file unique, so
         ' earlier logs are not overwritten.
         If mdTools.IsNotEmpty(mdTools.GetDebugFlag("XMLTRANSFER_DEBUG")) Then

@@ -73,7 +73,7 @@ Public Class clTagResultBulk
 
 			If True Then
 				Dim oTagsAgent As IEnumerable(Of clTag) = Nothing
-				Dim astr_ADIDs = Me.Objects.Where(Function(ri) ri.TableID.IsOneOf("21", "80", "20")).Select(Function(ri) ri.Owner).Distinct.ToArray
+				Dim astr_ADIDs = Me.Objects.Where(Function(ri) ri.TableID.IsAnyOf("21", "80", "20")).Select(Function(ri) ri.Owner).Distinct.ToArray
 				If astr_ADIDs.Length > 0 Then
 					Dim oCL = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_AND)
 					oCL.AddSimplePart("2F621", astr_ADIDs, enClause_Operator.Clause_IN)

@@ -230,7 +230,7 @@ Public Class clTicket
         ' Load all tickets
         Dim colTickets As List(Of clTicket) = oQuery.GetRows(Of clTicket)(oDataBlock, Function(db, rd) New clTicket(db, rd))
         ' Fetch all tickets that are not completed
-        Dim oRemoteList As List(Of clTicket) = mdEService.GetTicketList(oDataBlock, colTickets.Where(Function(x) Not x.Status.IsOneOf(clTicket.enStatus.enFixed, clTicket.enStatus.enInvalid)).Select(Function(x) x.TicketNr))
+        Dim oRemoteList As List(Of clTicket) = mdEService.GetTicketList(oDataBlock, colTickets.Where(Function(x) Not x.Status.IsAnyOf(clTicket.enStatus.enFixed, clTicket.enStatus.enInvalid)).Select(Function(x) x.TicketNr))
         ' Do batch save
         Dim oLocalList As New clRowObjectsBulk
         For Each oTicket As clTicket In colTickets.ToList()

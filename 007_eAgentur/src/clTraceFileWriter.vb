@@ -28,7 +28,7 @@ Public Class clTraceFileWriter
         If Not String.IsNullOrEmpty(path) Then
             strFileName = path
         Else
-            strFileName = CommandLine.ApplicationDir & IO.Path.DirectorySeparatorChar & IO.Path.GetFileNameWithoutExtension(Environment.ProcessPath) & ".log"
+            strFileName = CommandLine.ApplicationDir & IO.Path.DirectorySeparatorChar & IO.Path.GetFileNameWithoutExtension(System.Reflection.Assembly.GetEntryAssembly.Location) & ".log"
         End If
 
         ' An existing log is deleted, so each writer starts a new file even though it is

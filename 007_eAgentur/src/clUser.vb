@@ -88,7 +88,7 @@ Public Class clUser
 
     ReadOnly Property Groups As String()
         Get
-            Return mdTools.Add(Me.GroupsInternal, Me.GroupsExternal).ToArray()
+            Return mdTools.Append(Me.GroupsInternal, Me.GroupsExternal).ToArray()
         End Get
     End Property
 
@@ -586,8 +586,8 @@ Public Class clUser
     Return GetChallenge(LogonUserID)
   End Function
   Public Shared Function GetChallenge(userId As String) As Byte()
-    Dim PwdHash As Byte() = Convert.FromHexString(mdCrypto.CreateHashSHA256(userId))
-    Dim Salt As Byte() = Convert.FromHexString(mdCrypto.CreateHashSHA256(mdGlobals.Settings.UID))
+    Dim PwdHash As Byte() = clBLOB.FromHex(mdCrypto.CreateHashSHA256(userId))
+    Dim Salt As Byte() = clBLOB.FromHex(mdCrypto.CreateHashSHA256(mdGlobals.Settings.UID))
 
     Using rfc As Rfc2898DeriveBytes = New Rfc2898DeriveBytes(PwdHash, Salt, iterations:=1024, hashAlgorithm:=HashAlgorithmName.SHA512)
       Return rfc.GetBytes(128)

@@ -353,7 +353,7 @@ Public Class clWikiImporter
                     Dim propIDs As String() = attachment.ContentPropertyIds.ToArray
 
 
-                    Dim prop = allContentProperties.Where(Function(e) e.Id.IsOneOf(propIDs)).Where(Function(e) e.Name = "MEDIA_TYPE").FirstOrDefault
+                    Dim prop = allContentProperties.Where(Function(e) e.Id.IsAnyOf(propIDs)).Where(Function(e) e.Name = "MEDIA_TYPE").FirstOrDefault
                     If prop IsNot Nothing Then
                         oFile.DMSType = prop.StringValue
                     End If
@@ -478,9 +478,9 @@ Public Class clWikiImporter
                 Dim dictRoles As New Dictionary(Of String, List(Of String))
 
                 Dim setIDs = ccs.Elements.Select(Function(e) e.Ids.FirstOrDefault?.Value).ToArray
-                For Each cps In allPermissionSets.Where(Function(p) p.Id.IsOneOf(setIDs))
+                For Each cps In allPermissionSets.Where(Function(p) p.Id.IsAnyOf(setIDs))
                     Dim permissionIds = cps.GetCollection("contentPermissions")?.Elements.Select(Function(e) e.Ids.FirstOrDefault?.Value).ToArray
-                    For Each cp In allPermissions.Where(Function(p) p.Id.IsOneOf(permissionIds))
+                    For Each cp In allPermissions.Where(Function(p) p.Id.IsAnyOf(permissionIds))
                         Dim userId = cp.GetPropertyId("userSubject")
                         Dim userName As String
                         If Not String.IsNullOrEmpty(userId) Then
@@ -515,7 +515,7 @@ Public Class clWikiImporter
                 Dim dictRoles As New Dictionary(Of String, List(Of String))
 
                 Dim setIDs = ccs.Elements.Select(Function(e) e.Ids.FirstOrDefault?.Value).ToArray
-                For Each cps In allSpacePermissions.Where(Function(p) p.Id.IsOneOf(setIDs))
+                For Each cps In allSpacePermissions.Where(Function(p) p.Id.IsAnyOf(setIDs))
                     Dim userId = cps.GetPropertyId("userSubject")
                     Dim userName As String
                     If Not String.IsNullOrEmpty(userId) Then
@@ -586,7 +586,7 @@ Public Class clWikiImporter
             c.Created = MakeDate(page.LastModificationDate, Nothing)
             Dim labelIds = allLabeling.Where(Function(l) l.LabelableId = page.Id).ToList.Select(Function(l) l.LabelID).ToArray
             If labelIds IsNot Nothing Then
-                Dim labels = allLabels.Where(Function(l) l.Id.IsOneOf(labelIds)).ToList.Select(Function(l) l.Name).Distinct
+                Dim labels = allLabels.Where(Function(l) l.Id.IsAnyOf(labelIds)).ToList.Select(Function(l) l.Name).Distinct
                 c.Tags.AddRange(labels)
             End If
 

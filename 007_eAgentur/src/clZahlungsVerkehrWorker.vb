@@ -207,7 +207,7 @@ Public Class clZahlungsVerkehrWorker
         oResult.ContainsSubTrans = False
 
         For Each oCurSollList In mDataSoll
-            If oCurSollList.Checked AndAlso oCurSollList.Transaktion Is Nothing AndAlso oCurSollList.Sollbuchungen(0)?.DateiTypNumeric() = enZahlungsverkehrsart.Gesamtdatei Then
+            If oCurSollList.Checked AndAlso oCurSollList.Transaktion Is Nothing AndAlso oCurSollList.Sollbuchungen(0)?.DateiTypNumeric() = enZahlungsverkehrsart.SEPA_UEBERWEISUNG Then
                 oResult.CanBeSet = True
 
                 For Each oSollbuchung In oCurSollList.Sollbuchungen
@@ -233,7 +233,7 @@ Public Class clZahlungsVerkehrWorker
             Next
 
             For Each oCurSollList In mDataSoll
-                If oCurSollList.Checked AndAlso oCurSollList.Transaktion Is Nothing AndAlso oCurSollList.Sollbuchungen(0)?.DateiTypNumeric() = enZahlungsverkehrsart.Gesamtdatei Then
+                If oCurSollList.Checked AndAlso oCurSollList.Transaktion Is Nothing AndAlso oCurSollList.Sollbuchungen(0)?.DateiTypNumeric() = enZahlungsverkehrsart.SEPA_UEBERWEISUNG Then
                     For Each oSollbuchung In oCurSollList.Sollbuchungen
                         If oSollbuchung.TransactionType = 101 Then
                             If bSetInSub = True Then
@@ -377,7 +377,7 @@ Public Class clZahlungsVerkehrWorker
 
     Public Shared Function ContainsSepaTransfer(mDataSoll As clBindingListView(Of clSollTransactionList)) As Boolean
         For Each oCurSollList In mDataSoll
-            If oCurSollList.Transaktion Is Nothing AndAlso oCurSollList.Sollbuchungen(0)?.DateiTypNumeric() = enZahlungsverkehrsart.Gesamtdatei Then
+            If oCurSollList.Transaktion Is Nothing AndAlso oCurSollList.Sollbuchungen(0)?.DateiTypNumeric() = enZahlungsverkehrsart.SEPA_UEBERWEISUNG Then
                 Return True
             End If
         Next

@@ -288,7 +288,7 @@ Partial Public Class frmDataExplorerForm
       If Me.DataExplorer.ActiveTab.SelectedItem IsNot Nothing Then
          Try
             Dim iContractID As clRowIdentifier = Me.DataExplorer.ActiveTab.SelectedItem
-            If iContractID IsNot Nothing AndAlso Not iContractID.IsEmpty AndAlso iContractID.TableID.IsOneOf("20", "10") Then
+            If iContractID IsNot Nothing AndAlso Not iContractID.IsEmpty AndAlso iContractID.TableID.IsAnyOf("20", "10") Then
                If iContractID.TableID = "20" Then
                   Dim iSQL As New clSQLQueryNew(xtbl.CA.Table, enSqlFlags.None)
                   iSQL.Fields.AddRange(xtbl.CA.Table.Fields)
@@ -329,7 +329,7 @@ Partial Public Class frmDataExplorerForm
       Try
          Static sLastForm As String = ""
          Dim iContractID As clRowIdentifier = Me.DataExplorer.ActiveTab.SelectedItem
-         If iContractID IsNot Nothing AndAlso Not iContractID.IsEmpty AndAlso iContractID.TableID.IsOneOf("20", "80") Then
+         If iContractID IsNot Nothing AndAlso Not iContractID.IsEmpty AndAlso iContractID.TableID.IsAnyOf("20", "80") Then
             Dim iKundenIdent = frmComboBoxBox.AskCustomer(Me.DataBlock, Me, sLastForm)
             sLastForm = iKundenIdent
 

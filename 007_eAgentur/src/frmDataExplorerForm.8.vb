@@ -486,41 +486,41 @@ Partial Public Class frmDataExplorerForm
 
     Public Shared Function GetForm(DataBlock As clDataBlock, strTableID As String) As frmDataExplorerForm
         Dim frm As frmDataExplorerForm = Nothing
-        If strTableID.IsOneOf("21", "23", "2A", "29") Then
+        If strTableID.IsAnyOf("21", "23", "2A", "29") Then
             frm = frmFrameFirmaProdukt.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
-        ElseIf strTableID.IsOneOf("A0", "98", "9D") Then
+        ElseIf strTableID.IsAnyOf("A0", "98", "9D") Then
             frm = frmFrameProzesse.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
-        ElseIf strTableID.IsOneOf("91") Then
+        ElseIf strTableID.IsAnyOf("91") Then
             frm = frmFrameCustomForms.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
-        ElseIf strTableID.IsOneOf("97", "90", "B1", "7F", "7E") Then
+        ElseIf strTableID.IsAnyOf("97", "90", "B1", "7F", "7E") Then
             frm = frmFrameBerichtsdesigner.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
-        ElseIf strTableID.IsOneOf("9E", "9G") Then
+        ElseIf strTableID.IsAnyOf("9E", "9G") Then
             frm = frmFrameCampaign.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"), False)
-        ElseIf strTableID.IsOneOf("6F", "6A") Then
+        ElseIf strTableID.IsAnyOf("6F", "6A") Then
             frm = frmFrameFondsCalc.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
-        ElseIf strTableID.IsOneOf("99", "6A") Then
+        ElseIf strTableID.IsAnyOf("99", "6A") Then
             frm = frmFrameFondsCalc.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
-        ElseIf strTableID.IsOneOf("R7", "R6") Then
+        ElseIf strTableID.IsAnyOf("R7", "R6") Then
             frm = frmFrameRisiko.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
-        ElseIf strTableID.IsOneOf("P0") Then
+        ElseIf strTableID.IsAnyOf("P0") Then
             frm = frmFramePlan.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
-        ElseIf strTableID.IsOneOf("89") Then
+        ElseIf strTableID.IsAnyOf("89") Then
             frm = frmFrameCommon.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
-        ElseIf strTableID.IsOneOf("8E", "8F") Then
+        ElseIf strTableID.IsAnyOf("8E", "8F") Then
             If LicenseCheckPositive(enLicenseTask.StartIxbeRenMaterialManagement) Then
                 frm = frmFrameMaterialManagement.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
             Else
                 mdTools.ShowInfo(_T(""), Nothing)
             End If
-        ElseIf strTableID.IsOneOf("2F", "2G") Then
+        ElseIf strTableID.IsAnyOf("2F", "2G") Then
             frm = frmFrameTag.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
-        ElseIf strTableID.IsOneOf("7S") Then
+        ElseIf strTableID.IsAnyOf("7S") Then
             If LicenseCheckPositive(enLicenseTask.StartIxbeRenCaseManagement) Then
                 frm = frmFrameCase.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
             Else
                 mdTools.ShowInfo(_T(""), Nothing)
             End If
-        ElseIf strTableID.IsOneOf("08", "06", "64", "7M", "79", "02", "01", "04", "07") Then
+        ElseIf strTableID.IsAnyOf("08", "06", "64", "7M", "79", "02", "01", "04", "07") Then
             frm = frmFrameCommon.GetInstance(DataBlock.GetDataEngine().GetNewDataBlock("clVBA:SetSelectedRecord"))
         Else
             frm = GetRunningMainForm()

@@ -58,7 +58,7 @@ Partial Public Class frmFondsCalculation
 																New clBankAccountLight(DataBlock,
 																													New clFondsTransactionType(DataBlock,
 																																								 New clRowIdentifier(oRun.Gegenkonto.ToString(), oRun.Owner, xtbl.BT.Table))).CreateBankAccount())
-			oPayFle.PaymentType = enZahlungsverkehrsart.enDTAUS
+			oPayFle.PaymentType = enZahlungsverkehrsart.DTA_ÜBERWEISUNG
 			oPayFle.Zahlungsart = True 'Überweisung (Gutschrift)
 			oPayFle.ExecutionDate = mDueDate
 			oPayFle.MessageId = oRun.TransaktionsID.Value.ToString()

@@ -354,10 +354,10 @@ Public Class frmFrameBerichtsdesigner
         Dim mimevelLiveWebDevPath As String = "C:\src\apps\mimevelLive.frontend\src\apps\reports\"
 
         'Get possible Reposotory folders for reports
-        If IO.Path.Exists(localDevPath) Then
+        If (IO.File.Exists(localDevPath) OrElse IO.Directory.Exists(localDevPath)) Then
             possiblePaths.Add(localDevPath)
         End If
-        If IO.Path.Exists(mimevelLiveWebDevPath) Then
+        If (IO.File.Exists(mimevelLiveWebDevPath) OrElse IO.Directory.Exists(mimevelLiveWebDevPath)) Then
             possiblePaths.Add(mimevelLiveWebDevPath)
         End If
 
@@ -380,7 +380,7 @@ Public Class frmFrameBerichtsdesigner
                                   Dim folderName As String = strPathPrefix + ReportFile.Value.Key.Substring(0, folderNameCutIndex)
                                   ' A missing subfolder is created before the file is written into
                                   ' it.
-                                  If Not IO.Path.Exists(folderName) Then
+                                  If Not (IO.File.Exists(folderName) OrElse IO.Directory.Exists(folderName)) Then
                                       IO.Directory.CreateDirectory(folderName)
                                   End If
 

@@ -241,7 +241,7 @@ Partial Public Class frmFrameCustomForms
     Private Sub UpdateToolbarEnabledStates()
         If Not Me.btnDefault Is Nothing Then
             Me.btnDefault.Enabled = Not DataExplorer.ActiveTab.SelectedItem Is Nothing AndAlso DataExplorer.ActiveTab.SelectedItem.Table.TableID = "91" 'TableID of 'Command'
-            If Not Me.DataExplorer.ActiveTab.SelectedItem Is Nothing AndAlso MakeText(Me.DataExplorer.ActiveTab.SelectedItem.Key).ToLower.IsOneOf({"main_start", "kundevertragmitarbeiter_main"}) Then
+            If Not Me.DataExplorer.ActiveTab.SelectedItem Is Nothing AndAlso MakeText(Me.DataExplorer.ActiveTab.SelectedItem.Key).ToLower.IsAnyOf({"main_start", "kundevertragmitarbeiter_main"}) Then
                 Me.btnSplitMainXml.Enabled = Not Me.DataBlock.GetRow(Me.DataExplorer.ActiveTab.SelectedItem, False, False).FieldData("91001", Nothing).ValueString.Contains("TabDefinition Include=")
             Else
                 Me.btnSplitMainXml.Enabled = False

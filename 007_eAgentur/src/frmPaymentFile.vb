@@ -90,7 +90,7 @@ Public Class frmPaymentFile
 		data.AddColumn("Mandat vom", "MandateSigned", GetType(Date), "dd.MM.yyyy")
 		data.AddColumn("Fehler", "Errors", GetType(String))
 		' The Secupay container column is shown only for the two Secupay payment types.
-		If mPaymentFile.PaymentType = enZahlungsverkehrsart.enSecupaySEPA OrElse mPaymentFile.PaymentType = enZahlungsverkehrsart.enSecupayBasis Then
+		If mPaymentFile.PaymentType = enZahlungsverkehrsart.SECUPAY_PAYIN OrElse mPaymentFile.PaymentType = enZahlungsverkehrsart.SECUPAY_PAYOUT Then
 			data.AddColumn("Secupay Container ID", "SECUPAYCONTAINERID", GetType(String))
 		End If
 
@@ -120,7 +120,7 @@ Public Class frmPaymentFile
 		' changes the type. Save stays disabled unless the checks below pass.
 		If (DirectCast(sender, RadioButtonPaymentType).Checked) AndAlso mPaymentFile IsNot Nothing Then
 			Dim strErrors = clPaymentFileWorker.ChangeType(mPaymentFile, DirectCast(sender, RadioButtonPaymentType).PaymentType)
-			If mPaymentFile.PaymentType <> enZahlungsverkehrsart.enNone Then
+			If mPaymentFile.PaymentType <> enZahlungsverkehrsart.LEER Then
 				If Not String.IsNullOrEmpty(strErrors) Then
 					mdTools.ShowInfo(Me, _T("Fehler in Datenprüfung"), _T("Die Datei kann nicht erstellt werden. Bei den problematischen Buchungen wurde der Haken entfernt.") & vbCrLf & vbCrLf & strErrors)
 					' This re-enters the handler with Checked False, which only disables save

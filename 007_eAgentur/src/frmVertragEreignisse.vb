@@ -197,7 +197,7 @@ Public Class frmVertragEreignisse
         Dim strParents As New List(Of String)
         strParents.AddRange(arrParentRowIDs.Select(Function(oId) oId.TableID))
 
-        If strParents.Any(Function(strTableId) strTableId.IsOneOf("10", "80", "20", "B0", "H0", "50")) Then
+        If strParents.Any(Function(strTableId) strTableId.IsAnyOf("10", "80", "20", "B0", "H0", "50")) Then
             mcolAddOptions.Add(_Option("Adresse", 1000))
         End If
 

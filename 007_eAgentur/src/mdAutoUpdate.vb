@@ -39,7 +39,7 @@ Public Module mdAutoUpdate
     Public Function IsNormalVersion() As Boolean
         ' The update copy runs as "<ExecutableName>.upd.exe". Any other process path counts as
         ' the normal version.
-        Return Not Environment.ProcessPath.EndsWithCI(".upd.exe")
+        Return Not System.Reflection.Assembly.GetEntryAssembly.Location.EndsWithCI(".upd.exe")
     End Function
 
     Public Sub AutoUpdateClassic(strNewExe As String, oProgress As clProgressCallback, bForceCheckFieldmap As Boolean, forceUpdateWithoutAsking As Boolean)

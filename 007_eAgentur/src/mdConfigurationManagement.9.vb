@@ -135,7 +135,7 @@ WHERE (CS_TargetID In (Select GS_Kuerzel FROM Agentur_GS_Gesellschaften With (NO
       If moXMLFieldMap Is Nothing Then
          moXMLFieldMap = GetFMEntries()
       End If
-      Dim xnFM As XElement = GetFMEntries2.Descendants("Field").FirstOrDefault(Function(oField) oField.Attribute("FieldID")?.Value = strFieldID AndAlso oField.Element("Column")?.Value = strColumn)
+      Dim xnFM As XElement = GetFMEntries2.Descendants("Field").FirstOrDefault(Function(oField) oField.Attribute("ID")?.Value = strFieldID AndAlso oField.Attribute("RealName")?.Value = strColumn)
       Dim xnTable As XmlNode = Nothing
       For Each xnStdTable As XmlNode In moXMLFieldMap.GetElementsByTagName("Table")
          ' The table is chosen by the first two characters of the field ID. For example, "7Q809"
@@ -151,7 +151,7 @@ WHERE (CS_TargetID In (Select GS_Kuerzel FROM Agentur_GS_Gesellschaften With (NO
       If xnFM Is Nothing Then
          ' The column belongs to some standard field (case-insensitive), so only the map entry may
          ' go, never the column.
-         xnFM = GetFMEntries2.Descendants("Field").FirstOrDefault(Function(oField) StringComparer.OrdinalIgnoreCase.Compare(oField.Element("Column")?.Value, strColumn) = 0)
+         xnFM = GetFMEntries2.Descendants("Field").FirstOrDefault(Function(oField) StringComparer.OrdinalIgnoreCase.Compare(oField.Attribute("RealName")?.Value, strColumn) = 0)
          If xnFM IsNot Nothing Then
             If ShowInfo(Nothing, _T("Referenz auf den Feldnamen eines Standardfeldes"), _TF("Das Löschen der Spalte {0} ist nicht möglich da sie die Spalte eines Standardfeldes referenziert." & vbCrLf &
               "Soll der Field-Map Eintrag gelöscht werden, ohne das die Spalte in der Datenbank gelöscht wird?", strColumn), Nothing, Nothing, {_Option("FieldMap Eintrag löschen", 1000), _Option("Keine Daten löschen", 2000)}, TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then

@@ -180,7 +180,7 @@ Public Module mdCustomForm
   Public Function GetAutoControl(oField As FieldMap.Entry) As XElement
     ' Index 2 of the field ID picks the control. "3" or "6" gives a search box listing
     ' characters 4 and 5, e.g. "AB312" gives list "12". IDs need at least five characters.
-    If oField.FieldID.Substring(2, 1).IsOneOf("3", "6") Then
+    If oField.FieldID.Substring(2, 1).IsAnyOf("3", "6") Then
       Return <item Type="SearchBox" Left="1545" Width="2550" Height="300">
                  <tag Type="get" Value=<%= oField.FieldID %>></tag>
                  <tag Type="set" Value=<%= oField.FieldID %>></tag>

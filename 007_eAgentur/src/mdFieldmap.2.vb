@@ -237,7 +237,7 @@ Partial Public Module mdFieldmap
 		''' <summary>
 		''' Rückgabe, ob Feld erlaubt ist
 		''' </summary>
-		Default Public Shadows ReadOnly Property FieldType(strFieldID As String) As enFieldType
+		Public Shadows ReadOnly Property FieldType(strFieldID As String) As enFieldType
 			Get
 				Return Me.Item(strFieldID).FieldType
 			End Get

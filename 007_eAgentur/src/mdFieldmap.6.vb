@@ -124,7 +124,7 @@ Partial Public Module mdFieldmap
       Public Function GetRelevantJoin(oField As FieldMap.Entry) As JoinMapEntry
         For Each jme As JoinMapEntry In JoinMap
           ' The field may sit on either side of the join.
-          If oField.FieldID.IsOneOf(jme.Field1, jme.Field2) Then
+          If oField.FieldID.IsAnyOf(jme.Field1, jme.Field2) Then
             Return jme
           End If
         Next

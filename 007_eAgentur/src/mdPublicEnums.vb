@@ -48,10 +48,10 @@ Public Module mdPublicEnums
 	''' gives "%abc%", StartsWith gives "abc%" and EndsWith gives "%abc".
 	''' </summary>
 	Public Function TransformSQLOpParamPrefix(oP As eAgentur.enClause_Operator) As String
-		Return If(oP.IsOneOf(enClause_Operator.Clause_EndsWith, enClause_Operator.Clause_Contains), "%", "")
+		Return If(oP.IsAnyOf(enClause_Operator.Clause_EndsWith, enClause_Operator.Clause_Contains), "%", "")
 	End Function
 	Public Function TransformSQLOpParamPostfix(oP As eAgentur.enClause_Operator) As String
-		Return If(oP.IsOneOf(enClause_Operator.Clause_StartsWith, enClause_Operator.Clause_Contains), "%", "")
+		Return If(oP.IsAnyOf(enClause_Operator.Clause_StartsWith, enClause_Operator.Clause_Contains), "%", "")
 	End Function
 	Public Function TransformSQLOp(ByVal oP As eAgentur.enClause_Operator) As String
 		' Modifier_NOT is masked off before matching, so Clause_Like Or Modifier_NOT (&H404) still

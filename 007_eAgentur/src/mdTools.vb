@@ -552,18 +552,6 @@ Public Module mdTools
         End Using
     End Function
 
-    ''' <summary> Kopiert, ohne einen Fehler zu werfen; liefert den Erfolg.
-    ''' </summary>
-    Public Function TryCopy(ByVal strSource As String, ByVal strDest As String, Optional ByVal bOverwrite As Boolean = True) As Boolean
-        Try
-            File.Copy(FixPath(strSource), FixPath(strDest), bOverwrite)
-            Return True
-        Catch ex As Exception
-            TraceErr("TryCopy", ex.Message)
-            Return False
-        End Try
-    End Function
-
     ''' <summary> Öffnet eine Datei oder URL mit dem zugeordneten Programm.
     ''' </summary>
     Public Sub ShowFile(ByVal strFileName As String)
@@ -720,6 +708,12 @@ Public Module mdTools
         Return oTo.PointToClient(oFrom.PointToScreen(oPoint))
     End Function
 
+    ''' <summary> Reicht eine Fenstermeldung an ein anderes Fenster weiter (Windows).
+    ''' </summary>
+    <DllImport("user32.dll")>
+    Public Function SendMessage(ByVal hWnd As HandleRef, ByVal nMsg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
+    End Function
+
     ''' <summary> Ist die Taste gerade gedrückt (Umschalt-, Steuerungs- und Alt-Taste)?
     ''' </summary>
     Public Function KeyIsDown(ByVal eKey As Keys) As Boolean
@@ -832,6 +826,33 @@ Public Module mdTools
 
 #End Region
 
+#Region "Kennwörter"
+
+    Private Const cstrBCryptPrefix As String = "$BCRYPT$"
+    Private Const cstrMD5Prefix As String = "$MD5$"
+
+    ''' <summary>
+    ''' Gespeicherte Form eines Kennworts: "$BCRYPT$" und der bcrypt-Hash, solange die Einstellung
+    ''' EncryptPasswords nicht aus ist. Schon verschlüsselte Werte ($BCRYPT$ oder $MD5$) bleiben.
+    ''' </summary>
+    Public Function EncryptPassword(ByVal strPassword As String) As String
+        If IsEmpty(strPassword) OrElse strPassword.StartsWith(cstrBCryptPrefix) OrElse strPassword.StartsWith(cstrMD5Prefix) Then Return strPassword
+        If mdGlobals.Settings?.DBProps IsNot Nothing AndAlso Not mdGlobals.Settings.DBProps.EncryptPasswords.Value Then Return strPassword
+        Return cstrBCryptPrefix & BCrypt.Net.BCrypt.HashPassword(strPassword)
+    End Function
+
+    ''' <summary>
+    ''' Passt das Kennwort zur gespeicherten Form (bcrypt, MD5 oder noch unverschlüsselt)?
+    ''' </summary>
+    Public Function CheckPassword(ByVal strPassword As String, ByVal strStored As String) As Boolean
+        If strPassword Is Nothing OrElse IsEmpty(strStored) Then Return False
+        If strStored.StartsWith(cstrBCryptPrefix) Then Return BCrypt.Net.BCrypt.Verify(strPassword, strStored.Substring(cstrBCryptPrefix.Length))
+        If strStored.StartsWith(cstrMD5Prefix) Then Return String.Equals(clCryptoAPI.CreateHash(strPassword), strStored.Substring(cstrMD5Prefix.Length), StringComparison.OrdinalIgnoreCase)
+        Return strPassword = strStored
+    End Function
+
+#End Region
+
 #Region "Texte und Aufzählungen"
 
     ''' <summary> Die Description eines Enum-Werts, sonst dessen Name; andere Werte als Text.
@@ -911,6 +932,13 @@ Public Module mdTools
     Public Function GetDeclaresForParameters(ByVal arrParams As IEnumerable(Of System.Data.Common.DbParameter)) As String
         If arrParams Is Nothing Then Return ""
         Return String.Concat(arrParams.Select(Function(p) mdGlobals.DBLayer.GetDeclareForParameter(p)))
+    End Function
+
+    ''' <summary> Je geändertem Feld eine Zeile "Feldname: alter Wert -> neuer Wert".
+    ''' </summary>
+    Public Function ChangedDataInformation(ByVal oDataBlock As clDataBlock, ByVal colChanged As IEnumerable(Of clRowData.clFieldData)) As String
+        If colChanged Is Nothing Then Return ""
+        Return String.Join(vbCrLf, colChanged.Select(Function(f) mdGlobals.FieldMap.FriendlyName(f.FieldID) & ": " & MakeText(oDataBlock(f.FieldID).Value) & " -> " & MakeText(f.Value)))
     End Function
 
     ''' <summary> Zerlegt eine Liste an strDelimiter, ohne leere Einträge und Leerzeichen.

@@ -131,6 +131,7 @@ BEGIN
   s := regexp_replace(s, '\mISNULL\s*\(', 'COALESCE(', 'gi');
   s := regexp_replace(s, '\mGETDATE\s*\(\s*\)', 'LOCALTIMESTAMP', 'gi');
   s := regexp_replace(s, '\mLEN\s*\(', 'LENGTH(', 'gi');
+  s := regexp_replace(s, '(?<!AS\s)(?<!AS)\mN?CHAR\s*\(\s*(\d+)\s*\)', 'chr(\1)', 'gi');
   s := regexp_replace(s, '\mNEWID\s*\(\s*\)', 'gen_random_uuid()', 'gi');
   s := regexp_replace(s, '(\mSCOPE_IDENTITY\s*\(\s*\)|@@IDENTITY\M)', 'lastval()', 'gi');
   s := regexp_replace(s, '\m(DATEADD|DATEDIFF|DATEPART|DATENAME)\s*\(\s*(\w+)\s*,', '\1(''\2'',', 'gi');
@@ -191,8 +192,8 @@ BEGIN
   -- 6. '+' between strings becomes '||': next to a literal, then along the chain it starts.
   LOOP
     prev := s;
-    s := regexp_replace(s, '(\x01\d+\x02)\s*\+', '\1 ||', 'g');
-    s := regexp_replace(s, '\+\s*(\x01\d+\x02)', '|| \1', 'g');
+    s := regexp_replace(s, '(\x01\d+\x02|\mchr\(\d+\))\s*\+', '\1 ||', 'g');
+    s := regexp_replace(s, '\+\s*(\x01\d+\x02|\mchr\(\d+\))', '|| \1', 'g');
     s := regexp_replace(s, '(\|\|\s*' || operand || ')\s*\+', '\1 ||', 'g');
     s := regexp_replace(s, '\+\s*(' || operand || '\s*\|\|)', '|| \1', 'g');
     EXIT WHEN s = prev;

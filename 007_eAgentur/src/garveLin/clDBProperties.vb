@@ -9,12 +9,6 @@ Partial Public Class clDBProperties
     Public Const cstrSettingsNotificationKey As String = "Settings"
 #End Region
 #Region "CounterStart"
-    ''' <summary>
-    ''' None of these fields is initialised here, so each stays Nothing until it is assigned, and
-    ''' reading one of its members before then throws a NullReferenceException.
-    ''' clDBProperties.clDBPropertyInt and the bare clDBPropertyInt name the same nested type; the
-    ''' prefix changes nothing inside this class.
-    ''' </summary>
 #End Region
     ''' <summary>
     ''' Soll das Open per Rechtsklick (auf Dokumente) auf einem RDP-Server den Client aufrufen?

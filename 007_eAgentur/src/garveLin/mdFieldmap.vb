@@ -179,7 +179,7 @@ Partial Public Module mdFieldmap
         If xmlFieldmap Is Nothing Then xmlFieldmap = GetFMEntries2()
 
         ' alle Gruppen durchsuchen
-        fieldElement = (From x In xmlFieldmap.Descendants("Field") Where x.Attribute("FieldID").Value = strFieldID).FirstOrDefault
+        fieldElement = (From x In xmlFieldmap.Descendants("Field") Where x.Attribute("ID").Value = strFieldID).FirstOrDefault
 
         rowData = New clRowData
 

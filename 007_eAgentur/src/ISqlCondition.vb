@@ -1,0 +1,2 @@
+Public Interface ISqlCondition
+End Interface

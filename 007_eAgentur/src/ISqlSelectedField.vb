@@ -1,0 +1,2 @@
+Public Interface ISqlSelectedField
+End Interface

@@ -1,0 +1,56 @@
+Imports System.IO
+Imports System.Runtime.CompilerServices
+
+Namespace Global.eAgentur.NetFrameworkExtensions
+
+''' <summary>
+''' Members of newer .NET versions that the code calls and .NET Framework 4.8 lacks, with the same
+''' behaviour: String.Split with one separator, Stream.ReadExactly, Dictionary.TryAdd and
+''' GetValueOrDefault. In a namespace of its own (imported by the project), so that calls without a
+''' receiver still find mdToolsPrivate.Split.
+''' </summary>
+Public Module mdNetFrameworkExtensions
+
+    <Extension()>
+    Public Function Split(ByVal str As String, ByVal cSeparator As Char, ByVal nCount As Integer, Optional ByVal eOptions As StringSplitOptions = StringSplitOptions.None) As String()
+        Return str.Split(New Char() {cSeparator}, nCount, eOptions)
+    End Function
+
+    <Extension()>
+    Public Function Split(ByVal str As String, ByVal cSeparator As Char, ByVal eOptions As StringSplitOptions) As String()
+        Return str.Split(New Char() {cSeparator}, eOptions)
+    End Function
+
+    <Extension()>
+    Public Function Split(ByVal str As String, ByVal strSeparator As String, ByVal eOptions As StringSplitOptions) As String()
+        Return str.Split(New String() {strSeparator}, eOptions)
+    End Function
+
+    ''' <summary> Liest genau nCount Bytes; endet der Stream vorher, wird EndOfStreamException geworfen.
+    ''' </summary>
+    <Extension()>
+    Public Sub ReadExactly(ByVal oStream As Stream, ByVal arrBuffer As Byte(), ByVal nOffset As Integer, ByVal nCount As Integer)
+        While nCount > 0
+            Dim nRead = oStream.Read(arrBuffer, nOffset, nCount)
+            If nRead = 0 Then Throw New EndOfStreamException()
+            nOffset += nRead
+            nCount -= nRead
+        End While
+    End Sub
+
+    <Extension()>
+    Public Function TryAdd(Of TKey, TValue)(ByVal dict As Dictionary(Of TKey, TValue), ByVal oKey As TKey, ByVal oValue As TValue) As Boolean
+        If dict.ContainsKey(oKey) Then Return False
+        dict.Add(oKey, oValue)
+        Return True
+    End Function
+
+    <Extension()>
+    Public Function GetValueOrDefault(Of TKey, TValue)(ByVal dict As Dictionary(Of TKey, TValue), ByVal oKey As TKey, Optional ByVal oDefault As TValue = Nothing) As TValue
+        Dim oValue As TValue = Nothing
+        Return If(dict.TryGetValue(oKey, oValue), oValue, oDefault)
+    End Function
+
+End Module
+
+End Namespace
