@@ -709,6 +709,38 @@ Public MustInherit Class clDBLayer
     Public MustOverride Function UpdateForderungenExec(ByVal strOwner As String, vb As clVBA) As DataTable Implements IDBLayer.UpdateForderungenExec
 
     ''' <summary>
+    ''' The claims overview of UpdateForderungenExec from the rows (saldo type, sum) of SaldoList.
+    ''' </summary>
+    Protected Shared Function BuildForderungenTable(saldo As DataTable, vb As clVBA) As DataTable
+        Dim Res As New DataTable
+        Res.Columns.Add("Typ", GetType(String))
+        Res.Columns.Add("gesamt", GetType(Double))
+        Res.Columns.Add("nicht eingef.", GetType(Double))
+        Res.Columns.Add("eingefordert", GetType(Double))
+        Res.Columns.Add("bezahlt", GetType(Double))
+        Res.Columns.Add("offen", GetType(Double))
+
+        ' "nicht eingef." is always 0, and "eingefordert" repeats "gesamt". The open amount is
+        ' negated once more.
+        Res.Rows.Add("Einlage Gesamt", getSaldo(saldo, "22"), 0, getSaldo(saldo, "22"), getSaldo(saldo, "10"), -vb.ToDouble(getSaldo(saldo, "15"), Nothing))
+        Res.Rows.Add("Einlage Einmal", getSaldo(saldo, "20"), 0, getSaldo(saldo, "20"), getSaldo(saldo, "18"), -vb.ToDouble(getSaldo(saldo, "13"), Nothing))
+        Res.Rows.Add("Einlage Rate", getSaldo(saldo, "21"), 0, getSaldo(saldo, "21"), getSaldo(saldo, "19"), -vb.ToDouble(getSaldo(saldo, "14"), Nothing))
+        Res.Rows.Add("Agio", getSaldo(saldo, "23"), 0, getSaldo(saldo, "23"), getSaldo(saldo, "12"), -vb.ToDouble(getSaldo(saldo, "16"), Nothing))
+        Return Res
+    End Function
+    ''' <summary>
+    ''' Returns the first row whose code matches case-insensitively, or Nothing if none does.
+    ''' </summary>
+    Private Shared Function getSaldo(oSalden As DataTable, strSaldotype As String) As Object
+        For Each oRow As DataRow In oSalden.Rows
+            If oRow(0).ToString.EqualsCI(strSaldotype) Then
+                Return oRow(1)
+            End If
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
     ''' Reports whether the character at nIndex lies inside a single-quoted SQL literal by scanning
     ''' from the start and flipping a flag at every quote. A doubled quote flips the flag twice, so
     ''' in 'it''s' the s still counts as inside. For "a='x' AND b", index 3 (the x) gives True and

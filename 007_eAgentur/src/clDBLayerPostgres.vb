@@ -1053,32 +1053,7 @@ stable language sql as 'SELECT now()';"
 		' Column 0 is the saldo type code and column 1 the negated sum. An owner of Nothing is
 		' sent as ''.
 		Dim saldo As DataTable = vb.GetDataTableFromQuery("SELECT Saldo, -Summe AS Summe FROM public.SaldoList(NULL, '" & If(strOwner, "").Replace("'", "''") & "', NULL, NULL) ")
-		Dim Res As New DataTable
-		Res.Columns.Add("Typ", GetType(String))
-		Res.Columns.Add("gesamt", GetType(Double))
-		Res.Columns.Add("nicht eingef.", GetType(Double))
-		Res.Columns.Add("eingefordert", GetType(Double))
-		Res.Columns.Add("bezahlt", GetType(Double))
-		Res.Columns.Add("offen", GetType(Double))
-
-		' "nicht eingef." is always 0, and "eingefordert" repeats "gesamt". The open amount is
-		' negated once more.
-		Res.Rows.Add("Einlage Gesamt", getSaldo(saldo, "22"), 0, getSaldo(saldo, "22"), getSaldo(saldo, "10"), -vb.ToDouble(getSaldo(saldo, "15"), Nothing))
-		Res.Rows.Add("Einlage Einmal", getSaldo(saldo, "20"), 0, getSaldo(saldo, "20"), getSaldo(saldo, "18"), -vb.ToDouble(getSaldo(saldo, "13"), Nothing))
-		Res.Rows.Add("Einlage Rate", getSaldo(saldo, "21"), 0, getSaldo(saldo, "21"), getSaldo(saldo, "19"), -vb.ToDouble(getSaldo(saldo, "14"), Nothing))
-		Res.Rows.Add("Agio", getSaldo(saldo, "23"), 0, getSaldo(saldo, "23"), getSaldo(saldo, "12"), -vb.ToDouble(getSaldo(saldo, "16"), Nothing))
-		Return Res
-	End Function
-	''' <summary>
-	''' Returns the first row whose code matches case-insensitively, or Nothing if none does.
-	''' </summary>
-	Private Function getSaldo(oSalden As DataTable, strSaldotype As String) As Object
-		For Each oRow As DataRow In oSalden.Rows
-			If oRow(0).ToString.EqualsCI(strSaldotype) Then
-				Return oRow(1)
-			End If
-		Next
-		Return Nothing
+		Return BuildForderungenTable(saldo, vb)
 	End Function
 
 	'https://www.npgsql.org/doc/types/basic.html 

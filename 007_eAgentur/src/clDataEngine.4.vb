@@ -217,10 +217,10 @@ Partial Public Class clDataEngine
                         Else
                             strField = Left(vGetFields1(i), 5)
                         End If
-                        If FieldMap(strField) <> enFieldType.enDate AndAlso FieldMap(strField) <> enFieldType.enTimeStamp AndAlso FieldMap(strField) <> enFieldType.enBLOB Then
+                        If FieldMap.FieldType(strField) <> enFieldType.enDate AndAlso FieldMap.FieldType(strField) <> enFieldType.enTimeStamp AndAlso FieldMap.FieldType(strField) <> enFieldType.enBLOB Then
 
                             If SearchWild Then
-                                Select Case FieldMap(strField)
+                                Select Case FieldMap.FieldType(strField)
                                     Case enFieldType.enString, enFieldType.enMemo
 
                                         If vGetFields1(i) Like "#####(#####|#####)" Then
@@ -262,9 +262,9 @@ Partial Public Class clDataEngine
                                 strField = Left(vGetFields2(i), 5)
                             End If
 
-                            If FieldMap(strField) <> enFieldType.enDate AndAlso FieldMap(strField) <> enFieldType.enTimeStamp AndAlso FieldMap(strField) <> enFieldType.enBLOB Then
+                            If FieldMap.FieldType(strField) <> enFieldType.enDate AndAlso FieldMap.FieldType(strField) <> enFieldType.enTimeStamp AndAlso FieldMap.FieldType(strField) <> enFieldType.enBLOB Then
                                 If SearchWild Then
-                                    Select Case FieldMap(strField)
+                                    Select Case FieldMap.FieldType(strField)
                                         Case enFieldType.enString, enFieldType.enMemo
 
 

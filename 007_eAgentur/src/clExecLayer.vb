@@ -275,6 +275,14 @@ Partial Public Class clExecLayer
         Return moTransaction IsNot Nothing
     End Function
 
+    ''' <summary> Die laufende Transaktion der Verbindung, etwa für SqlBulkCopy; Nothing ohne eine.
+    ''' </summary>
+    Public ReadOnly Property CurrentTransaction As DbTransaction
+        Get
+            Return moTransaction
+        End Get
+    End Property
+
     ''' <summary> Beginnt eine Transaktion; läuft schon eine, wird eine Ausnahme geworfen.
     ''' </summary>
     Public Function BeginTrans(Optional ByVal eIsolationLevel As IsolationLevel = IsolationLevel.Unspecified) As clSqlTransaction

@@ -63,7 +63,7 @@ Public Class clReportingBBkAWZEL
 
         ' The firm name is cut to 80 characters. In MELDETERMIN every M of the period becomes a
         ' dash, and MELDUNGSREF is endgueltig or Fehlanzeige depending on bFehl.
-        Dim xmlMeldung = <MELDUNG xmlns=<%= BBKAWZELNamespace %>
+        Dim xmlMeldung = <MELDUNG xmlns="http://www.bundesbank.de/xmw/2003-01-01"
                                    erstellzeit=<%= Meldung.LieferungErstelltAm.ToString("yyyy-MM-ddTHH:mm:ss") %>>
                              <%= New XComment("Allgemein mimevel://" & Produkt.Row.Identifier.ToString() & " | Meldung://" & Meldung.Identifier.Key) %>
                              <MELDEPFLICHTIGER>
@@ -87,17 +87,17 @@ Public Class clReportingBBkAWZEL
 
                              <MELDETERMIN><%= Meldung.LieferungPeriode.Replace("M", "-") %></MELDETERMIN>
                              <%= If(Not bFehl,
-                                 <MELDUNGSREF xmlns=<%= BBKAWZELNamespace %>>endgueltig</MELDUNGSREF>,
-                                 <MELDUNGSREF xmlns=<%= BBKAWZELNamespace %>>Fehlanzeige</MELDUNGSREF>) %>
+                                 <MELDUNGSREF xmlns="http://www.bundesbank.de/xmw/2003-01-01">endgueltig</MELDUNGSREF>,
+                                 <MELDUNGSREF xmlns="http://www.bundesbank.de/xmw/2003-01-01">Fehlanzeige</MELDUNGSREF>) %>
 
                              <%= oMeldungsTeil.GetVDR04(bFehl) %>
-                             <%= oMeldungsTeil.GetVDRPosten(<VDR_08 xmlns=<%= BBKAWZELNamespace %>></VDR_08>, {1, 2}, "Z8_POSTEN", bFehl) %>
-                             <%= oMeldungsTeil.GetVDRPosten(<VDR_10 xmlns=<%= BBKAWZELNamespace %>></VDR_10>, {3, 4}, "Z10_POSTEN_WP", bFehl) %>
-                             <%= oMeldungsTeil.GetVDRPosten(<VDR_11 xmlns=<%= BBKAWZELNamespace %>></VDR_11>, {3, 4}, "Z11_POSTEN", bFehl) %>
-                             <%= oMeldungsTeil.GetVDRPosten(<VDR_12 xmlns=<%= BBKAWZELNamespace %>></VDR_12>, {1, 2}, "Z12_POSTEN", bFehl) %>
-                             <%= oMeldungsTeil.GetVDRPosten(<VDR_13 xmlns=<%= BBKAWZELNamespace %>></VDR_13>, {1, 2}, "Z13_POSTEN", bFehl) %>
-                             <%= oMeldungsTeil.GetVDRBetrag(<VDR_14 xmlns=<%= BBKAWZELNamespace %>></VDR_14>, "Z14_POSTEN", bFehl) %>
-                             <%= oMeldungsTeil.GetVDRBetrag(<VDR_15 xmlns=<%= BBKAWZELNamespace %>></VDR_15>, "Z15_POSTEN", bFehl) %>
+                             <%= oMeldungsTeil.GetVDRPosten(<VDR_08 xmlns="http://www.bundesbank.de/xmw/2003-01-01"></VDR_08>, {1, 2}, "Z8_POSTEN", bFehl) %>
+                             <%= oMeldungsTeil.GetVDRPosten(<VDR_10 xmlns="http://www.bundesbank.de/xmw/2003-01-01"></VDR_10>, {3, 4}, "Z10_POSTEN_WP", bFehl) %>
+                             <%= oMeldungsTeil.GetVDRPosten(<VDR_11 xmlns="http://www.bundesbank.de/xmw/2003-01-01"></VDR_11>, {3, 4}, "Z11_POSTEN", bFehl) %>
+                             <%= oMeldungsTeil.GetVDRPosten(<VDR_12 xmlns="http://www.bundesbank.de/xmw/2003-01-01"></VDR_12>, {1, 2}, "Z12_POSTEN", bFehl) %>
+                             <%= oMeldungsTeil.GetVDRPosten(<VDR_13 xmlns="http://www.bundesbank.de/xmw/2003-01-01"></VDR_13>, {1, 2}, "Z13_POSTEN", bFehl) %>
+                             <%= oMeldungsTeil.GetVDRBetrag(<VDR_14 xmlns="http://www.bundesbank.de/xmw/2003-01-01"></VDR_14>, "Z14_POSTEN", bFehl) %>
+                             <%= oMeldungsTeil.GetVDRBetrag(<VDR_15 xmlns="http://www.bundesbank.de/xmw/2003-01-01"></VDR_15>, "Z15_POSTEN", bFehl) %>
                          </MELDUNG>
 
         ' Prüfung auf leere Meldungen
@@ -156,7 +156,7 @@ Public Class clReportingBBkAWZEL
             ' GetMeldung may return Nothing for a part. Null content is ignored when added to an
             ' XElement, so such parts simply leave no MELDUNG.
             Dim xmlDoc As XDocument = <?xml version="1.0" encoding="UTF-8"?>
-                                      <LIEFERUNG-AWZEL xmlns:xsi="http://www.w3.org/2001/XMLSchema-instance" xmlns=<%= BBKAWZELNamespace %>
+                                      <LIEFERUNG-AWZEL xmlns:xsi="http://www.w3.org/2001/XMLSchema-instance" xmlns="http://www.bundesbank.de/xmw/2003-01-01"
                                           xsi:schemaLocation="http://www.bundesbank.de/xmw/2003-01-01 BbkXmwAwzel.xsd"
                                           version="1.0"
                                           erstellzeit=<%= Meldung.LieferungErstelltAm.ToString("yyyy-MM-ddTHH:mm:ss") %>
@@ -285,7 +285,7 @@ WHERE MK_ID = @MeldungsKopfID
             ' Each embedded XML literal is a separate element and does not inherit the parent's
             ' default namespace. Every element created in this class therefore states
             ' BBKAWZELNamespace itself so that it validates against the schema.
-            Dim oVDR As XElement = <VDR_04 xmlns=<%= BBKAWZELNamespace %>></VDR_04>
+            Dim oVDR As XElement = <VDR_04 xmlns="http://www.bundesbank.de/xmw/2003-01-01"></VDR_04>
             Dim lstPP As List(Of clRowData) = GetPP()
 
             ' In nil-report mode no amounts are read. With no postings at all, the empty VDR_04 is
@@ -309,7 +309,7 @@ WHERE MK_ID = @MeldungsKopfID
 
             For Each rowPG As clRowData In lst
                 Dim dic As New Dictionary(Of String, XElement)
-                For Each data In lstPP
+                For Each data As clRowData In lstPP
                     If data.FieldData("P16P5", Nothing).ValueString = "Z4_DIKAP" Then
                         If data.FieldData("P1831", Nothing).ValueInteger = rowPG.FieldData("P6802", Nothing).ValueInteger Then 'Belegart
                             If data.FieldData("P1832", Nothing).ValueInteger = rowPG.FieldData("P6801", Nothing).ValueInteger Then 'Kennzahl
@@ -319,7 +319,7 @@ WHERE MK_ID = @MeldungsKopfID
                                 ' purpose under another belegart or kennzahl gives a separate
                                 ' posten.
                                 If Not dic.ContainsKey(data.FieldData("P1833", Nothing).ValueString) Then
-                                    Dim xml = <DIKAPPOSTEN xmlns=<%= BBKAWZELNamespace %>></DIKAPPOSTEN>
+                                    Dim xml = <DIKAPPOSTEN xmlns="http://www.bundesbank.de/xmw/2003-01-01"></DIKAPPOSTEN>
                                     With xml
                                         .RemoveAttributes
                                         .Add(New XAttribute("belegart", data.FieldData("P1831", Nothing).ValueInteger))
@@ -358,10 +358,10 @@ WHERE MK_ID = @MeldungsKopfID
             ' Each PG row (belegart and kennzahl) yields at most one TRANSITPOSTEN. Its attributes
             ' come from the first matching posting, and every match adds one TRANSIT.
             For Each row In lst
-                Dim xml = <TRANSITPOSTEN xmlns=<%= BBKAWZELNamespace %>></TRANSITPOSTEN>
+                Dim xml = <TRANSITPOSTEN xmlns="http://www.bundesbank.de/xmw/2003-01-01"></TRANSITPOSTEN>
                 With xml
                     .RemoveAttributes()
-                    For Each data In lstPP
+                    For Each data As clRowData In lstPP
                         If data.FieldData("P16P5", Nothing).ValueString = "Z4_TRANSIT" Then
                             If data.FieldData("P1831", Nothing).ValueInteger = row.FieldData("P6802", Nothing).ValueInteger Then 'Belegart
 
@@ -392,10 +392,10 @@ WHERE MK_ID = @MeldungsKopfID
             lst = query.GetRowDataList(Me.DataBlock)
 
             For Each row In lst
-                Dim xml = <DIRINVPOSTEN xmlns=<%= BBKAWZELNamespace %>></DIRINVPOSTEN>
+                Dim xml = <DIRINVPOSTEN xmlns="http://www.bundesbank.de/xmw/2003-01-01"></DIRINVPOSTEN>
                 With xml
                     .RemoveAttributes()
-                    For Each data In lstPP
+                    For Each data As clRowData In lstPP
                         If data.FieldData("P16P5", Nothing).ValueString = "Z4_DIRINV" Then
                             If data.FieldData("P1831", Nothing).ValueInteger = row.FieldData("P6802", Nothing).ValueInteger Then 'Belegart
 
@@ -429,7 +429,7 @@ WHERE MK_ID = @MeldungsKopfID
             ' In nil-report mode the empty container is returned if at least one posting of this
             ' type exists. No amounts are written.
             If bFehl Then
-                For Each data In lst
+                For Each data As clRowData In lst
                     If data.FieldData("P16P5", Nothing).ValueString = strPPTyp Then
                         Return oVDR
                     End If
@@ -442,10 +442,10 @@ WHERE MK_ID = @MeldungsKopfID
             query.Where.AddSimplePart("P6802", arrBelegarten, mdPublicEnums.enClause_Operator.Clause_IN)
             Dim lstPG As List(Of clRowData) = query.GetRowDataList(Me.DataBlock)
             For Each row In lstPG
-                Dim xml = <POSTEN xmlns=<%= BBKAWZELNamespace %>></POSTEN>
+                Dim xml = <POSTEN xmlns="http://www.bundesbank.de/xmw/2003-01-01"></POSTEN>
                 With xml
                     .RemoveAttributes()
-                    For Each data In lst
+                    For Each data As clRowData In lst
                         If data.FieldData("P16P5", Nothing).ValueString = strPPTyp Then
                             If data.FieldData("P1831", Nothing).ValueInteger = row.FieldData("P6802", Nothing).ValueInteger Then 'Belegart
                                 If data.FieldData("P1832", Nothing).ValueInteger = row.FieldData("P6801", Nothing).ValueInteger Then 'Kennzahl
@@ -482,7 +482,7 @@ WHERE MK_ID = @MeldungsKopfID
             Dim lst As List(Of clRowData) = GetPP()
 
             If bFehl Then
-                For Each data In lst
+                For Each data As clRowData In lst
                     If data.FieldData("P16P5", Nothing).ValueString = strPPTyp Then
                         Return oVDR
                     End If
@@ -492,7 +492,7 @@ WHERE MK_ID = @MeldungsKopfID
 
             ' Z14 and Z15 amounts go directly under the section, with no POSTEN and no PG lookup.
             ' Every posting of the type adds its own BETRAG.
-            For Each data In lst
+            For Each data As clRowData In lst
                 If data.FieldData("P16P5", Nothing).ValueString = strPPTyp Then
                     oVDR.Add(GetBetrag(data))
                 End If
@@ -550,12 +550,12 @@ WHERE MK_ID = @MeldungsKopfID
             If strNumber = String.Empty OrElse MakeInt(strNumber) = 0 Then Return Nothing
 
             If IsEmpty(strVerrkz) Then
-                Return <BETRAG xmlns=<%= BBKAWZELNamespace %>
+                Return <BETRAG xmlns="http://www.bundesbank.de/xmw/2003-01-01"
                             land=<%= rdPP.FieldData("P1608", Nothing).ValueString %>
                             betragsref=<%= rdPP.FieldData("P1802", Nothing).ValueString %>><%= strNumber %></BETRAG>
             End If
 
-            Return <BETRAG xmlns=<%= BBKAWZELNamespace %>
+            Return <BETRAG xmlns="http://www.bundesbank.de/xmw/2003-01-01"
                             land=<%= rdPP.FieldData("P1608", Nothing).ValueString %>
                             betragsref=<%= rdPP.FieldData("P1802", Nothing).ValueString %>
                             verrkz=<%= strVerrkz %>><%= strNumber %></BETRAG>
@@ -589,12 +589,12 @@ WHERE MK_ID = @MeldungsKopfID
             If strNumber = String.Empty Then Return Nothing
 
             If IsEmpty(strVerrkz) Then
-                Return <BETRAG xmlns=<%= BBKAWZELNamespace %>
+                Return <BETRAG xmlns="http://www.bundesbank.de/xmw/2003-01-01"
                             wrg=<%= rdPP.FieldData("P1808", Nothing).ValueString %>
                             betragsref=<%= rdPP.FieldData("P1802", Nothing).ValueString %>><%= strNumber %></BETRAG>
             End If
 
-            Return <BETRAG xmlns=<%= BBKAWZELNamespace %>
+            Return <BETRAG xmlns="http://www.bundesbank.de/xmw/2003-01-01"
                             wrg=<%= rdPP.FieldData("P1808", Nothing).ValueString %>
                             betragsref=<%= rdPP.FieldData("P1802", Nothing).ValueString %>
                             verrkz=<%= strVerrkz %>><%= strNumber %></BETRAG>
@@ -605,7 +605,7 @@ WHERE MK_ID = @MeldungsKopfID
             Dim xBetrag As XElement = GetBetrag(rdPP)
             If xBetrag Is Nothing Then Return Nothing
 
-            Dim xml As XElement = <TRANSIT xmlns=<%= BBKAWZELNamespace %>
+            Dim xml As XElement = <TRANSIT xmlns="http://www.bundesbank.de/xmw/2003-01-01"
                                        warencode=<%= rdPP.FieldData("P1834", Nothing).ValueString %>>
                                       <%= xBetrag %>
                                   </TRANSIT>
@@ -625,7 +625,7 @@ And BD_Owner = @Owner
 And BD_BuchungsDatum = @LieferungZeitraum"
             Dim nVal As Integer = MakeInt(DataBlock.DataEngine.GetValueFromQuery(strSQL, False, New Data.Common.DbParameter() {DBLayer.NewParameter("BuchungsSchluessel", rdPP.FieldData("P1802", Nothing).ValueString), DBLayer.NewParameter("Owner", rdPP.FieldData("P1999", Nothing).ValueString), DBLayer.NewParameter("LieferungZeitraum", LieferungZeitraum.LastDate)}, True))
 
-            Dim xml As XElement = <WERTPAPIER xmlns=<%= BBKAWZELNamespace %>
+            Dim xml As XElement = <WERTPAPIER xmlns="http://www.bundesbank.de/xmw/2003-01-01"
                                        isin=<%= rdPP.FieldData("P1826", Nothing).ValueString %>
                                        bezeichnung=<%= rdPP.FieldData("P1833", Nothing).ValueString %>>
                                       <STUECK><%= nVal %></STUECK>
@@ -672,7 +672,7 @@ And BD_BuchungsDatum = @LieferungZeitraum"
                 Return Nothing
             End If
 
-            Dim xml As XElement = <WERTPAPIER xmlns=<%= BBKAWZELNamespace %>
+            Dim xml As XElement = <WERTPAPIER xmlns="http://www.bundesbank.de/xmw/2003-01-01"
                                        isin=<%= rdPP.FieldData("P1826", Nothing).ValueString %>
                                        bezeichnung=<%= rdPP.FieldData("P1833", Nothing).ValueString %>>
                                       <NOMINAL_STUECK s-oder-n=<%= If(rdPP.FieldData("P1836", Nothing).ValueBoolean, "N", "S") %>><%= If(rdPP.FieldData("P1836", Nothing).ValueBoolean, ParseThousandValue(dcWert), MakeInt(dcWert).ToString()) %></NOMINAL_STUECK>

@@ -48,8 +48,11 @@ Public Class clRightElement
         PrepareRow(DataBlock).Save(DataBlock)
     End Sub
 
-    Public Sub SaveBulk(ByVal DataBlock As clDataBlock, ByVal oBulk As clRowObjectsBulk)
-        PrepareRow(DataBlock).SaveBulk(oBulk)
+    Public Sub SaveBulk(ByVal oBulk As clRowObjectsBulk)
+        ' Only the counter key of a new row needs a data block here; the bulk saves with its own.
+        Using oLease As clDataBlockPool.Lease = clDataBlockPool.Acquire("clRightElement.SaveBulk")
+            PrepareRow(oLease.DataBlock).SaveBulk(oBulk)
+        End Using
     End Sub
 
     Public Sub DeleteBulk(ByVal oBulk As clRowObjectsBulk)

@@ -288,4 +288,10 @@ Friend Class WindowlessActivatableControlManager
     MyBase.New(ctl)
 
   End Sub
+
+  'a click into the windowless painted control shows the real control for editing
+  Public Sub WindowlessMouseDown(e As MouseEventArgs)
+    ActivateEditMode()
+    owner.Focus()
+  End Sub
 End Class

@@ -330,8 +330,10 @@ Public Module mdTools
 
     ''' <summary> Auswahl unter arrOptions, liefert deren Rückgabewert.
     ''' </summary>
-    Public Function Ask(ByVal oParent As IWin32Window, ByVal strTitle As String, ByVal strMainMessage As String, ByVal ParamArray arrOptions() As mdGlobals._TextWithValue) As Integer
-        Return ShowInfo(oParent, strTitle, strMainMessage, buttons:=arrOptions.Select(Function(o) o.ToTaskDialogOptionString).ToArray, eIcon:=TaskDialogIcon.None)
+    Public Function Ask(ByVal oParent As IWin32Window, ByVal strTitle As String, ByVal strMainMessage As String, ByVal arrOptions() As mdGlobals._TextWithValue,
+                        Optional ByVal eIcon As TaskDialogIcon = TaskDialogIcon.None, Optional ByVal bCancelable As Boolean = False,
+                        Optional ByVal nTimeoutMs As Integer = -1, Optional ByVal nTimeoutResult As Integer = -1) As Integer
+        Return ShowInfo(oParent, strTitle, strMainMessage, Nothing, Nothing, arrOptions.Select(Function(o) o.ToTaskDialogOptionString).ToArray, eIcon, bCancelable, nTimeoutMs, nTimeoutResult)
     End Function
 
     Public Sub ShowHint(ByVal strHint As String)
@@ -774,6 +776,17 @@ Public Module mdTools
         Dim oThread As New Threading.Thread(action) With {.IsBackground = True, .Name = strName}
         oThread.Start()
         Return oThread
+    End Function
+
+    ''' <summary> Wartet höchstens nTimeoutMs Millisekunden auf oTask und lässt dabei die Oberfläche weiterlaufen; True, wenn er fertig ist.
+    ''' </summary>
+    Public Function WaitWithEvents(ByVal oTask As Task, ByVal nTimeoutMs As Integer) As Boolean
+        Dim oWatch = Stopwatch.StartNew
+        While Not oTask.IsCompleted AndAlso oWatch.ElapsedMilliseconds < nTimeoutMs
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+        Return oTask.IsCompleted
     End Function
 
     ''' <summary> Führt action nach nDelayMs Millisekunden auf dem Thread von oControl aus.

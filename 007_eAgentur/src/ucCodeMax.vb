@@ -9,6 +9,11 @@ Public Class ucCodeMax
     ''' <summary>Reserved words of VB.NET; a control name equal to one must be bracketed in code.</summary>
     Public Shared ReadOnly glstVBNetKeywords As String() = {"AddHandler", "AddressOf", "Alias", "And", "AndAlso", "As", "Boolean", "ByRef", "Byte", "ByVal", "Call", "Case", "Catch", "CBool", "CByte", "CChar", "CDate", "CDbl", "CDec", "Char", "CInt", "Class", "CLng", "CObj", "Const", "Continue", "CSByte", "CShort", "CSng", "CStr", "CType", "CUInt", "CULng", "CUShort", "Date", "Decimal", "Declare", "Default", "Delegate", "Dim", "DirectCast", "Do", "Double", "Each", "Else", "ElseIf", "End", "EndIf", "Enum", "Erase", "Error", "Event", "Exit", "False", "Finally", "For", "Friend", "Function", "Get", "GetType", "GetXMLNamespace", "Global", "GoSub", "GoTo", "Handles", "If", "Implements", "Imports", "In", "Inherits", "Integer", "Interface", "Is", "IsNot", "Let", "Lib", "Like", "Long", "Loop", "Me", "Mod", "Module", "MustInherit", "MustOverride", "MyBase", "MyClass", "NameOf", "Namespace", "Narrowing", "New", "Next", "Not", "Nothing", "NotInheritable", "NotOverridable", "Object", "Of", "On", "Operator", "Option", "Optional", "Or", "OrElse", "Overloads", "Overridable", "Overrides", "ParamArray", "Partial", "Private", "Property", "Protected", "Public", "RaiseEvent", "ReadOnly", "ReDim", "REM", "RemoveHandler", "Resume", "Return", "SByte", "Select", "Set", "Shadows", "Shared", "Short", "Single", "Static", "Step", "Stop", "String", "Structure", "Sub", "SyncLock", "Then", "Throw", "To", "True", "Try", "TryCast", "TypeOf", "UInteger", "ULong", "UShort", "Using", "Variant", "Wend", "When", "While", "Widening", "With", "WithEvents", "WriteOnly", "Xor"}
 
+    ''' <summary>Raised when the text changes.</summary>
+    Public Event Change(Sender As Object, e As EventArgs)
+    ''' <summary>A key pressed in the editor (query analyser shortcuts); Handled stops the editor's own action.</summary>
+    Public Shadows Event KeyPress(sender As Object, e As KeyEventArgs)
+
     Public WithEvents ctrCodeEditor As New ucSyntaxEdit With {.Dock = DockStyle.Fill}
     Private ReadOnly moExtension As New clCustomFormControlExtension(Me)
     Private mstrLanguage As String
@@ -81,6 +86,14 @@ Public Class ucCodeMax
             End Select
         End Set
     End Property
+
+    Private Sub ctrCodeEditor_SourceStateChanged(sender As Object, e As Veldevik.Editor.TextSource.NotifyEventArgs) Handles ctrCodeEditor.SourceStateChanged
+        If (e.State And Veldevik.Editor.TextSource.NotifyState.ModifiedText) <> 0 Then RaiseEvent Change(Me, EventArgs.Empty)
+    End Sub
+
+    Private Sub ctrCodeEditor_KeyDown(sender As Object, e As KeyEventArgs) Handles ctrCodeEditor.KeyDown
+        RaiseEvent KeyPress(Me, e)
+    End Sub
 
 #Region "ICustomFormControl"
     Public ReadOnly Property Extension As clCustomFormControlExtension Implements ICustomFormControl.Extension

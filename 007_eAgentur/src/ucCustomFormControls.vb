@@ -463,13 +463,13 @@ Partial Public Class ucCustomFormTabControl
 		End If
 	End Sub
 
-	Shadows ReadOnly Property Extension As clCustomFormControlExtension
+	Shadows ReadOnly Property Extension As clCustomFormControlExtension Implements ICustomFormControl.Extension
 		Get
 			Return moExtension
 		End Get
 	End Property
 
-	Public Property Data As Object
+	Public Property Data As Object Implements ICustomFormControl.Data
 		Get
 			' Data is the Enabled state of the tab control, not any field content.
 			Return Me.Enabled
@@ -487,16 +487,16 @@ Partial Public Class ucCustomFormTabControl
 		End Set
 	End Property
 	<System.ComponentModel.Browsable(False)>
-	Public ReadOnly Property TypeName As String
+	Public ReadOnly Property TypeName As String Implements ICustomFormControl.TypeName
 		Get
 			Return "TabControl"
 		End Get
 	End Property
 
-	Public Sub Zorder(Optional ByVal o As Object = -1)
+	Public Sub Zorder(Optional ByVal o As Object = -1) Implements ICustomFormControlContainer.Zorder
 		Me.BringToFront()
 	End Sub
-	Public Property ControlName As String
+	Public Property ControlName As String Implements ICustomFormControl.ControlName
 		Get
 			Return Me.Extension.Name
 		End Get
@@ -505,7 +505,7 @@ Partial Public Class ucCustomFormTabControl
 		End Set
 	End Property
 
-	Public Sub SetFocus()
+	Public Sub SetFocus() Implements ICustomFormControl.SetFocus
 		Me.Select()
 	End Sub
 

@@ -874,7 +874,7 @@ Public Class ucCustomFormTextBox
       If m.Msg = WM_NCCALCSIZE Then
         If Me.BorderStyle = BorderStyle.Fixed3D Then
           MyBase.WndProc(m)
-          Dim rc As RECT = CType(m.GetLParam(GetType(RECT)), RECT)
+          Dim rc As Win32.RECT = CType(m.GetLParam(GetType(Win32.RECT)), Win32.RECT)
           Dim borderSize As Padding = clTheme.Current.GetNcAreaBorderSizes(Me)
           rc.top += borderSize.Top
           rc.left += borderSize.Left
@@ -894,7 +894,7 @@ Public Class ucCustomFormTextBox
         If m.Msg = WM_NCCALCSIZE Then
           If m.WParam = IntPtr.Zero Then
             If drawDefault Then MyBase.WndProc(m)  ' passes WM_NCCALCSIZE
-            Dim rc As RECT = CType(m.GetLParam(GetType(RECT)), RECT)
+            Dim rc As Win32.RECT = CType(m.GetLParam(GetType(Win32.RECT)), Win32.RECT)
 
             Dim marginRect As Rectangle = GetValidationIconRect(rc.left, rc.top, rc.right - rc.left, rc.bottom - rc.top)
             Me.moIcon.Left = (rc.right - rc.left - marginRect.Width)

@@ -336,7 +336,7 @@ Public Class clMimeDocument
 								currentPartInfo.contentDisposition = line.Substring(20).TrimStart.Split(";"c)(0)
 								For Each kvp As String In line.Substring(20).TrimStart.Split(";"c)
 									If kvp.Trim.StartsWith("filename=") Then
-										currentPartInfo.fileName = DecodeQuotedPrintable(kvp.Split("="c, 2)(1).Trim.Trim(""""c))
+										currentPartInfo.fileName = DecodeQuotedPrintable(kvp.Split({"="c}, 2)(1).Trim.Trim(""""c))
 									End If
 								Next
 

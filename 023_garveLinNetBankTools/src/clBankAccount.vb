@@ -116,6 +116,13 @@ Public Class clBankAccount
     End Sub
 
     ''' <summary>
+    ''' Eine Bankverbindung aus Bankleitzahl und Kontonummer, ohne IBAN und BIC
+    ''' </summary>
+    Public Sub New(InhaberAdresse As clAddress, BankAdresse As clAddress, strBankleitzahl As String, strKontonummer As String)
+        Me.New(InhaberAdresse, BankAdresse, strBankleitzahl, strKontonummer, "", "", "", "", Nothing)
+    End Sub
+
+    ''' <summary>
     ''' Eine Bankverbindung beschreibt ein D+K-Konto
     ''' </summary>
     ''' <param name="InhaberAdresse">Adresse des Kontoinhabers</param>

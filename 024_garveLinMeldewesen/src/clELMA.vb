@@ -12,6 +12,7 @@ Imports System.Text.RegularExpressions
 Imports System.Net
 Imports Renci.SshNet
 Imports Renci.SshNet.Sftp
+Namespace Global.eAgentur.Meldewesen
 
 Public Class clELMA
 
@@ -758,3 +759,4 @@ Public Class clELMA
     End Class
 
 End Class
+End Namespace

@@ -1,6 +1,7 @@
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Xml
 Imports System.Xml.Linq
+Namespace Global.eAgentur.Meldewesen
 
 ''' <summary>
 ''' Builds the version 2 ELMA envelope for KISTA data: a header block followed by a KISTARoot
@@ -105,3 +106,4 @@ Public Class clElmaKiStAMEnvelope _
     End Function
 
 End Class
+End Namespace

@@ -7,6 +7,7 @@ Imports <xmlns:crs="urn:oecd:ties:crs:v2">
 Imports <xmlns:cfc="urn:oecd:ties:commontypesfatcacrs:v2">
 Imports <xmlns:stf="urn:oecd:ties:crsstf:v5">
 Imports <xmlns:xsi="http://www.w3.org/2001/XMLSchema-instance">
+Namespace Global.eAgentur.Meldewesen
 
 ''' <summary>
 ''' Builds the CRS XML for Germany, either bare or inside the DIP envelope, or for Luxembourg inside
@@ -732,3 +733,4 @@ Public Class clElmaCRS
     End Function
 
 End Class
+End Namespace

@@ -1,4 +1,5 @@
 Imports mimevel.common
+Namespace Global.eAgentur.Meldewesen
 
 ''' <summary>
 ''' DAC6 report (cross-border tax arrangements) for the BZSt over ELMA: the report model in
@@ -241,3 +242,4 @@ Public Class clElmaDAC6
     End Function
 
 End Class
+End Namespace

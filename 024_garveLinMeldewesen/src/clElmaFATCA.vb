@@ -10,6 +10,7 @@ Imports <xmlns:sfa="urn:oecd:ties:stffatcatypes:v2">
 Imports <xmlns:fatca="urn:lu:etat:acd:fatca:v2.0">
 Imports <xmlns:stffatcatypes="urn:oecd:ties:stffatcatypes:v2">
 Imports <xmlns:aeoi_lux_fatca="urn:lu:etat:acd:aeoi_fatca:v3.0">
+Namespace Global.eAgentur.Meldewesen
 
 ''' <summary>
 ''' Builds the FATCA message for the German or the Luxembourg recipient, chosen once in the
@@ -907,3 +908,4 @@ Public Class clElmaFATCA
 #End Region 'Creation
 
 End Class
+End Namespace

@@ -2,6 +2,7 @@ Imports System.Text.RegularExpressions
 Imports mimevel.common.Exceptions
 Imports <xmlns:xsi="http://www.w3.org/2001/XMLSchema-instance">
 Imports <xmlns:fs="http://www.itzbund.de/FSAK/FS/01.01">
+Namespace Global.eAgentur.Meldewesen
 
 Public Class clElmaFSAK
     Inherits clELMA
@@ -269,3 +270,4 @@ Public Class clElmaFSAK
     End Class
 
 End Class
+End Namespace

@@ -3,6 +3,7 @@ Imports System.Globalization
 Imports System.Text
 Imports mimevel.common
 Imports <xmlns:elan="http://www.itzbund.de/elan/elemente">
+Namespace Global.eAgentur.Meldewesen
 
 ''' <summary>
 ''' Collects church-tax attribute queries, wraps them in the transmission envelope, exports them as
@@ -608,3 +609,4 @@ Ordnungskriterium,Anfragedatum *,Grund der Anfrage,Titel,Name *,Vorname,Namensvo
                   strFeldname & " " & strText & " enthält mindestens ein ungültiges Zeichen. Erlaubt sind nur Buchstaben, Satzzeichen, Leerzeichen, Ziffern")
     End Sub
 End Class
+End Namespace

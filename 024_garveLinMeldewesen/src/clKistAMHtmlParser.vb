@@ -4,6 +4,7 @@ Imports System.Xml.Linq
 Imports System.Globalization
 Imports System.Text.RegularExpressions
 Imports mimevel.common
+Namespace Global.eAgentur.Meldewesen
 
 Public Class clKistAMHtmlParser
     Private Shared regexSplitCSV As New Regex("(?:^|;)(?:\s*""(?<value>(?>[^""]+|"""" )*)""\s*|\s*(?<value>[^"";]*)\s*)", RegexOptions.ExplicitCapture Or RegexOptions.IgnorePatternWhitespace)
@@ -248,3 +249,4 @@ Public Class clKiStAMResponseDocument
     End Sub
 
 End Class
+End Namespace

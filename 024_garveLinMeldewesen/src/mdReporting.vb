@@ -1,4 +1,5 @@
 Imports System.ComponentModel
+Namespace Global.eAgentur.Meldewesen
 
 Public Module mdReporting
 
@@ -91,3 +92,4 @@ Public Module mdReporting
     End Function
 
 End Module
+End Namespace

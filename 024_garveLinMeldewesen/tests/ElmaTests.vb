@@ -1,5 +1,5 @@
 Imports System.Xml.Linq
-Imports garveLin.Meldewesen
+Imports eAgentur.Meldewesen
 Imports Xunit
 
 Public Class ElmaTests

@@ -38,6 +38,8 @@ namespace garveLin
         /// <returns></returns>
         public static bool WaitWithEvents(this ManualResetEvent This, int millisecondsTimeout)
         {
+            if (!IsWindows)
+                return WaitPumpingMessages(This, millisecondsTimeout);
             int index = -1;
             // 0x08 and 0x10 are the COWAIT flags for dispatching COM calls and window messages, so
             // the message loop keeps running during the wait. Only one handle is passed, so a
@@ -48,6 +50,25 @@ namespace garveLin
             if (result == 0x00000000 && index == 0)
                 return true;
             return false;
+        }
+
+        private static bool IsWindows => Environment.OSVersion.Platform == PlatformID.Win32NT;
+
+        /// <summary>
+        /// Where ole32 is missing (Mono on Linux), waits in short steps and lets a thread that runs
+        /// a message loop handle its window messages in between.
+        /// </summary>
+        private static bool WaitPumpingMessages(ManualResetEvent waitHandle, int millisecondsTimeout)
+        {
+            var watch = System.Diagnostics.Stopwatch.StartNew();
+            while (!waitHandle.WaitOne(10))
+            {
+                if (millisecondsTimeout >= 0 && watch.ElapsedMilliseconds >= millisecondsTimeout)
+                    return false;
+                if (Application.MessageLoop)
+                    Application.DoEvents();
+            }
+            return true;
         }
 
         /// <summary>
@@ -68,6 +89,8 @@ namespace garveLin
         /// </returns>
         public static bool WaitBlocking(this ManualResetEvent This, int millisecondsTimeout)
         {
+            if (!IsWindows)
+                return This.WaitOne(millisecondsTimeout);
             // A zero return means the event was signaled. Timeout and failure codes both map to
             // false.
             if (WaitForSingleObject(This.SafeWaitHandle, millisecondsTimeout) == 0x00000000)

@@ -123,7 +123,7 @@ namespace SevenZip {
                 this.inputStream.Position = (long)this.src_start;
                 var available = this.inputStream.Length - this.inputStream.Position;
                 var size = this.UncompressedSize.Value;
-                if (available < 0 || size > (ulong)available || size > (ulong)Array.MaxLength) {
+                if (available < 0 || size > (ulong)available || size > (ulong)0x7FFFFFC7) {
                     throw new IOException("entry size exceeds the archive data");
                 }
                 input = this.inputStream.ReadBytes((int)size);

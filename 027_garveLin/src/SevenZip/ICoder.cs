@@ -34,3 +34,33 @@ public interface IWriteCoderProperties
 {
     void WriteCoderProperties(System.IO.Stream outStream);
 }
+
+/// <summary>
+/// Decodes (or encodes) inStream into outStream. A size of -1 means unknown.
+/// </summary>
+public interface ICoder
+{
+    void Code(System.IO.Stream inStream, System.IO.Stream outStream, long inSize, long outSize, ICodeProgress progress);
+}
+
+/// <summary>
+/// The coder properties that ISetCoderProperties can set.
+/// </summary>
+public enum CoderPropID
+{
+    DefaultProp = 0,
+    DictionarySize,
+    UsedMemorySize,
+    Order,
+    BlockSize,
+    PosStateBits,
+    LitContextBits,
+    LitPosBits,
+    NumFastBytes,
+    MatchFinder,
+    MatchFinderCycles,
+    NumPasses,
+    Algorithm,
+    NumThreads,
+    EndMarker
+}

@@ -48,7 +48,7 @@ namespace garveLin.Net.Tools
 
         public static void CreatePrintDocFromWord(string docPath, string resultPdfPath, int exportFormat)
         {
-            Type type = Type.GetTypeFromProgID("Word.Document");
+            Type type = ProgIdTypes.GetTypeFromProgID("Word.Document");
             dynamic wordDoc = null;
             try
             {
@@ -189,7 +189,7 @@ namespace garveLin.Net.Tools
                     if (MimevelThreadWrapper.CurrentThread != null)
                         MimevelThreadWrapper.CurrentThread.ThreadExit += new MimevelThreadWrapper.ThreadExitHandler(CurrentThread_ThreadExit);
 
-                    var wordAppType = Type.GetTypeFromProgID("Word.Application");
+                    var wordAppType = ProgIdTypes.GetTypeFromProgID("Word.Application");
                     var newApp = Activator.CreateInstance(wordAppType);
                     if (threadToWinWordAppInstanceMap.ContainsKey(threadID))
                         threadToWinWordAppInstanceMap[threadID] = new ThreadLocalWordApp() {WordApp = newApp };

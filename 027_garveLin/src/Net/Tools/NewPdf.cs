@@ -24,7 +24,7 @@ namespace garveLin.Net.Tools {
 		}
 
 		public NewPdf(Stream resultStream, RectangleF pageSize) {
-			new Pdf(null);
+			new Pdf((byte[])null);
 			// Only the width and height of pageSize are used; the page always starts at the origin
 			// (0, 0).
 			this.pdfDocument = new Document(new Rectangle(0, 0, pageSize.Width, pageSize.Height));

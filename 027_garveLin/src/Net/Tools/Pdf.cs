@@ -510,6 +510,8 @@ namespace garveLin.Net.Tools {
             Gray = 1,
             RGB = 2,
             RGBA = 3,
+            FullyColored = RGB,
+            AlphaBlended = RGBA,
         }
 
         /// <summary>
@@ -1487,12 +1489,6 @@ enPdfBlockLevelFlags pdfBlockLevelFlags
                     // with the process default code page.
                     if (Font != null && Font.Subset)
                     {
-                        var cmd = Font as CMapAwareDocumentFont;
-                        if (cmd != null)
-                        {
-                            return cmd.Decode(textBytes, start, length);
-                        }
-
                         if (start == 0 && length == textBytes.Length)
                             return PdfEncodings.ConvertToString(textBytes, Font.Encoding);
 
@@ -1508,7 +1504,7 @@ enPdfBlockLevelFlags pdfBlockLevelFlags
 
                 internal DocumentFont CreateDocumentFont(PrIndirectReference refFont)
                 {
-                    return new CMapAwareDocumentFont(refFont);
+                    return (DocumentFont)BaseFont.CreateFont(refFont);
                 }
 
                 /// <summary>

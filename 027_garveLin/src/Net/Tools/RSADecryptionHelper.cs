@@ -12,7 +12,7 @@ namespace garveLin.Net.Tools
         {
             var keyParams = (AsymmetricKeyParameter) new PemReader(new System.IO.StringReader(cert)).ReadObject();
 
-            var rsa = (RsaEngine) new Pkcs1Encoding(new RsaEngine()).UnderlyingCipher;
+            var rsa = (RsaEngine) new Pkcs1Encoding(new RsaEngine()).GetUnderlyingCipher();
 
             rsa.Init(false, keyParams);
 

@@ -6,7 +6,7 @@ using System.Xml;
 using System.Xml.Serialization;
 using mimevel.common.Exceptions;
 
-namespace eAgentur.Net.Tools;
+namespace garveLin.Net.Tools;
 
 public class Excel2003XMLDocument
 {

@@ -3,7 +3,7 @@ using System.CodeDom.Compiler;
 using System.Collections.Generic;
 using System.IO;
 
-namespace eAgentur.Net.Tools
+namespace garveLin.Net.Tools
 {
     public class TemporaryFile : IDisposable
     {

@@ -1,7 +1,7 @@
 namespace eAgentur.ProcessDesigner.Controls.StateMachineItemsDesigners
 {
     using System.Windows;
-    using Prozess.Model;
+    using garveLin.ProcessDesigner.Controls.StateMachineItemsDesigners;
 
     public partial class ConnectionAction_button : StateMachineActionItemsDesignerBase
     {

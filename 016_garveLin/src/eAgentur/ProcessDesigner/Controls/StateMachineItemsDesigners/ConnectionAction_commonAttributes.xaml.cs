@@ -7,7 +7,7 @@ namespace eAgentur.ProcessDesigner.Controls.StateMachineItemsDesigners
     using System.Windows.Controls;
     using System.Windows.Input;
     using System.Windows.Media;
-    using Prozess.Model;
+    using garveLin.ProcessDesigner.Controls.StateMachineItemsDesigners;
 
     public partial class ConnectionAction_commonAttributes : StateMachineActionItemsDesignerBase
     {

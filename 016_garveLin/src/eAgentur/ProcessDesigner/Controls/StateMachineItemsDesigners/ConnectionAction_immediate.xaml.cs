@@ -2,6 +2,7 @@ namespace eAgentur.ProcessDesigner.Controls.StateMachineItemsDesigners
 {
     using System.Runtime.InteropServices;
     using System.Windows;
+    using garveLin.ProcessDesigner.Controls.StateMachineItemsDesigners;
     using System.Windows.Input;
 
     public partial class ConnectionAction_immediate : StateMachineActionItemsDesignerBase

@@ -4,6 +4,7 @@ namespace eAgentur.ProcessDesigner.Controls.StateMachineItemsDesigners
     using System.Collections.ObjectModel;
     using System.Linq;
     using System.Windows;
+    using garveLin.ProcessDesigner.Controls.StateMachineItemsDesigners;
     using mimevel.common.csharp;
 
     public partial class ConnectionAction_report : StateMachineActionItemsDesignerBase

@@ -1,10 +1,4 @@
-using garveLin.ProcessDesigner.DataModel;
-using garveLin.ProcessDesigner.DataModel.Exceptions;
-using garveLin.ProcessDesigner.DataModel.StateMachine;
-using garveLin.ProcessDesigner.FormulaEvaluation;
-using garveLin.ProcessDesigner.FormulaEvaluation.VBNet;
 using garveLin.ProcessDesigner.Misc;
-using garveLin.ProcessDesigner.ScriptEditorForms;
 using garveLin.ProcessDesigner.Controls.StateMachineItemsDesigners;
 
 using System.Windows;

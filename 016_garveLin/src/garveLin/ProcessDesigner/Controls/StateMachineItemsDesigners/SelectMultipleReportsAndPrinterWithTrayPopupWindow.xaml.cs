@@ -1,4 +1,3 @@
-using garveLin.ProcessDesigner.Components;
 using garveLin.ProcessDesigner.Misc;
 using mimevel.common.csharp;
 using System;
