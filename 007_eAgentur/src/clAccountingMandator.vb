@@ -6,7 +6,7 @@ Imports eAgentur.xtbl
 ''' <summary>
 ''' accounting mandator
 ''' </summary>
-<TableIDAttribute("24")>
+<TableID("24")>
 Public Class clAccountingMandator
     Inherits clRowObjectsBase
 
@@ -23,46 +23,46 @@ Public Class clAccountingMandator
         MyBase.New(oDataBlock, oRow)
     End Sub
 
-    <FieldIDAttribute("24664")>
+    <FieldID("24664")>
     Public Property Currency As String
 
-    <FieldIDAttribute("24364")>
+    <FieldID("24364")>
     Public Property HomeCurrency As String
 
-    <FieldIDAttribute("24800")>
+    <FieldID("24800")>
     Public Property AccountChart As String
 
-    <FieldIDAttribute("24801")>
+    <FieldID("24801")>
     Public Property SubAccounts As String
 
-    <FieldIDAttribute("24802")>
+    <FieldID("24802")>
     Public Property ParkAccount As Integer?
 
-    <FieldIDAttribute("24803")>
+    <FieldID("24803")>
     Public Property OposClearingAccount As Integer?
 
-    <FieldIDAttribute("24804")>
+    <FieldID("24804")>
     Public Property JournalUntil As Date?
 
-    <FieldIDAttribute("24805")>
+    <FieldID("24805")>
     Public Property Regexp As String
 
-    <FieldIDAttribute("24806")>
+    <FieldID("24806")>
     Public Property DebitProc As String
 
-    <FieldIDAttribute("24807")>
+    <FieldID("24807")>
     Public Property SepaCreditorID As String
 
-    <FieldIDAttribute("24808")>
+    <FieldID("24808")>
     Public Property ImportProc As String
 
-    <FieldIDAttribute("24809")>
+    <FieldID("24809")>
     Public Property ExchangeRateSource As String
 
-    <FieldIDAttribute("24810")>
+    <FieldID("24810")>
     Public Property AccountingClient As String
 
-    <FieldIDAttribute("24811")>
+    <FieldID("24811")>
     Public Property CurrencyAdjustmentAccount As Integer?
 
     Public Function GetTransactionTypes(Optional ByVal bOnlyOpos As Boolean = False, Optional ByVal nType As clFondsTransactionType.enAccountingType = clFondsTransactionType.enAccountingType.none) As Dictionary(Of Integer, clFondsTransactionType)

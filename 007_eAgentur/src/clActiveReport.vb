@@ -18,6 +18,15 @@ Partial Public Class clActiveReport
 
 	Public Prepared As Boolean = False
 
+	''' <summary>
+	''' Layout printer entry that lays out without a printer (see ActiveReportsLayoutPrinterName).
+	''' </summary>
+	Private Const c_strEmptyLayoutPrinter As String = "<Ohne Drucker layouten>"
+
+	Public Name As String
+	Public HeaderReport As String
+	Public FooterReport As String
+
 	Event DataInitialize(sender As Object, e As EventArgs)
 	Event PageEnd(sender As Object, e As EventArgs)
 	Event PageStart(sender As Object, e As EventArgs)
@@ -103,123 +112,6 @@ Partial Public Class clActiveReport
 
 	Private moExportedPdfStreamWithQrCodeAndStationary As System.IO.MemoryStream = Nothing
 
-	Sub New(oDataBlock As clDataBlock, oFillBasis As clRowData, oJob As clPrintJob, oParentReport As mdReport.IParentReportInfo, bNonInteractive As Boolean, oParameterCache As mdReport.ReportParameterCache)
-
-
-		MyBase.New(oDataBlock)
-
-		moJob = oJob
-
-		' ReportType must be set before InitializeComponent, which creates either SectionReport or
-		' PageReport depending on it.
-		_ReportType = oFillBasis.FieldData("90801", Nothing).ValueInteger
-		InitializeComponent()
-
-
-		moFillBasis = oFillBasis.Identifier.Clone
-
-
-		mdTracer.Trace("clActiveReport-Timing: clActiveReport.New() ", "", "")
-
-		SetDummyPrinter()
-
-		mdTracer.Trace("clActiveReport-Timing:  -> nach SetDummyPrinter", "", "")
-
-		'Setzt die Parameter-Cache, oder ReportLevel
-		If oParameterCache IsNot Nothing Then ParameterCache = oParameterCache
-		' A parent report's cache replaces any cache passed in, and sub-reports run one level
-		' deeper.
-		If oParentReport IsNot Nothing Then
-			ParameterCache = oParentReport.ParameterCache
-			ReportLevel = oParentReport.ReportLevel + 1
-		End If
-		Dim strQuery As String
-		Select Case ReportType
-			Case mdReport.enReportType.enRT_ActiveReports
-				' An empty layout produces a placeholder report with one Detail section. The early
-				' exit also skips name, header, footer and query setup.
-				If MakeText(oFillBasis.FieldData("90800", Nothing).ValueString) = "" Then
-					'Dummy Report Entry?
-					Dim oDetail = New SectionReportModel.Detail
-					oDetail.Name = "Detail"
-					SectionReport.Sections.Add(oDetail)
-					SectionReport.PrintWidth = 8.2
-					SectionReport.ScriptLanguage = "VB.NET"
-					SectionReport.Script = "'VB.NET"
-					Exit Sub
-				Else
-					SetHexString(oFillBasis.FieldData("90800", Nothing).ValueString)
-					SectionReport.Document.Name = oFillBasis.FieldData("90001", Nothing).ValueString
-					SectionReport.Name = BeautifyName(oFillBasis.FieldData("90001", Nothing).ValueString, True)
-				End If
-			Case mdReport.enReportType.enRT_ActivePageReports
-				' An empty page layout keeps the default page report from the embedded resource.
-				If MakeText(oFillBasis.FieldData("90800", Nothing).ValueString) = "" Then Exit Sub
-				SetHexString(oFillBasis.FieldData("90800", Nothing).ValueString)
-		End Select
-		Name = BeautifyName(oFillBasis.FieldData("90001", Nothing).ValueString, True)
-
-		HeaderReport = oFillBasis.FieldData("90006", Nothing).ValueString
-		FooterReport = oFillBasis.FieldData("90007", Nothing).ValueString
-		mbThumbExists = Not String.IsNullOrEmpty(oFillBasis.FieldData("90811", Nothing).ValueString)
-
-		If DataBlock IsNot Nothing Then
-
-			Select Case ReportType
-				Case mdReport.enReportType.enRT_ActiveReports
-					FixDateFields()
-					FixHeaderAndFooter()
-			End Select
-
-			strQuery = oFillBasis.FieldData("90003", Nothing).ValueString
-
-			Try
-				SetSQL(strQuery, oFillBasis.FieldData("90004", Nothing).ValueString, moJob.Documentnumber, bNonInteractive)
-			Catch ex As Exception
-				ShowError(ex, _T("Die Abfrage des Berichts konnte nicht gesetzt werden, bitte korrigieren Sie die Abfrage:", Nothing) & vbNewLine & vbNewLine & strQuery, True)
-				' After a broken query the report is bound to a one-row query so it can still run
-				' and show the error column.
-				SetSQL("select Fehler='Query ist fehlerhaft'", Nothing, Nothing, True)
-
-			End Try
-
-		End If
-
-	End Sub
-
-	''' <summary>
-	''' Date and timestamp fields without a format get dd.MM.yyyy. In .NET format strings lower-case
-	''' mm means minutes, so the listed day/month patterns are rewritten to MM and to dots. Example:
-	''' "dd/mm/yyyy" becomes "dd.MM.yyyy".
-	''' </summary>
-	Private Sub FixDateFields()
-		For Each oSection As SectionReportModel.Section In SectionReport.Sections
-			For Each oControl In oSection.Controls
-				If TypeOf oControl Is SectionReportModel.TextBox Then
-					Dim oTextBox As SectionReportModel.TextBox = oControl
-
-					If String.IsNullOrEmpty(oTextBox.OutputFormat) Then
-						If Not String.IsNullOrEmpty(oTextBox.DataField) Then
-							Dim strFieldID = FieldMap.FieldIDbyRealName(oTextBox.DataField)
-							If Not String.IsNullOrEmpty(strFieldID) Then
-								Select Case FieldMap(strFieldID).FieldType
-									Case mdFieldmap.enFieldType.enDate, mdFieldmap.enFieldType.enTimeStamp
-										oTextBox.OutputFormat = "dd.MM.yyyy"
-								End Select
-							End If
-						End If
-					Else
-						If oTextBox.OutputFormat.EqualsCI("dd/mm/yyyy") Then oTextBox.OutputFormat = "dd.MM.yyyy"
-						If oTextBox.OutputFormat.EqualsCI("dd.mm.yyyy") Then oTextBox.OutputFormat = "dd.MM.yyyy"
-						If oTextBox.OutputFormat.EqualsCI("dd/mm/yy") Then oTextBox.OutputFormat = "dd.MM.yy"
-						If oTextBox.OutputFormat.EqualsCI("dd.mm.yy") Then oTextBox.OutputFormat = "dd.MM.yy"
-					End If
-
-				End If
-			Next
-		Next
-	End Sub
-
 	''' <summary>
 	''' Only the page header's rptHeader and the page footer's rptFooter are bound to HeaderReport
 	''' and FooterReport, and they keep a fixed size. Every other subreport may grow and shrink.
@@ -286,104 +178,10 @@ Partial Public Class clActiveReport
 
 	End Sub
 
-
-	Private Sub InitializeComponent()
-
-		Select Case ReportType
-			Case mdReport.enReportType.enRT_ActiveReports
-				SectionReport = New GrapeCity.ActiveReports.SectionReport
-				SectionReport.ScriptLanguage = "VB.NET"
-				SectionReport.PageSettings.PaperKind = GrapeCity.ActiveReports.Printing.PaperKind.A4
-				SectionReport.PageSettings.Margins.Top = 0
-				SectionReport.PageSettings.Margins.Bottom = 0
-				SectionReport.PageSettings.Margins.Left = 0
-				SectionReport.PageSettings.Margins.Right = 0
-				SectionReport.PageSettings.Orientation = Document.Section.PageOrientation.Portrait
-				SetDummyPrinter() 'setzt centainen defaultdrucker, damit das layouten besser funktioniert (PRO-771)
-
-			Case mdReport.enReportType.enRT_ActivePageReports
-
-				PageReport = New GrapeCity.ActiveReports.PageReport()
-				PageReport.Load(New System.IO.StreamReader(Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("eAgentur.DefaultPageReport.xml")))
-		End Select
-
-	End Sub
-
 #Region "Trace"
 	Public Sub DebugTraceFetchData(strLog As String)
 	End Sub
 #End Region
-
-	''' <summary>
-	''' Resolves a field by its lower-cased name. In a group header the value comes from the row
-	''' cache stored in that group section's Tag. In a group footer it comes from the row before the
-	''' last fetch. In any other section, or when no section is formatting or the header has no
-	''' cache, the live report field is used. A missing field is shown and the exception is
-	''' rethrown.
-	''' </summary>
-	Public Function GetField(strFieldName As String) As Object
-
-		strFieldName = strFieldName.ToLower
-		Dim oField As GrapeCity.ActiveReports.Data.Field
-		Try
-			' No formatting section is treated like the report header, which falls through to the
-			' live field lookup.
-			Select Case If(moReportEventHandler.FormatingSection?.Type, Document.Section.SectionType.ReportHeader)
-				Case Document.Section.SectionType.GroupHeader
-					If moCurrentGroupSection IsNot Nothing Then
-						Dim dctLastRowCache = TryCast(moCurrentGroupSection.Tag, Dictionary(Of String, Object))
-						If dctLastRowCache Is Nothing Then Exit Select
-
-						Dim oValue As Object = Nothing
-						dctLastRowCache.TryGetValue(strFieldName, oValue)
-						Return oValue
-
-					End If
-				Case Document.Section.SectionType.GroupFooter
-					Return moLastButOneRowCacheForGroupFooter(strFieldName)
-			End Select
-
-			oField = SectionReport.Fields(strFieldName)
-			If oField Is Nothing OrElse IsDBNull(oField.Value) Then
-				Return Nothing
-
-			Else
-				Return oField.Value
-
-			End If
-		Catch ex As Exception
-			ShowError(ex, _TF("Das Feld ""{0}"" wurde nicht gefunden.", MakeText(strFieldName)), True)
-			Throw
-		End Try
-
-
-	End Function
-
-	''' <summary>
-	''' Target of converted VBScript calls. Throws and shows an error when the section or control
-	''' does not exist.
-	''' </summary>
-	Public Function GetControl(strSection As String, Optional strControlName As String = Nothing) As Object
-		Try
-			Dim oSec = SectionReport.Sections(strSection)
-			If oSec Is Nothing Then Throw New mimevel.common.Exceptions.MimevelException("Section does not exist.")
-
-			If IsNotEmpty(strControlName) Then
-
-				Dim oControl = SectionReport.Sections(strSection).Controls(strControlName)
-				If oControl Is Nothing Then Throw New mimevel.common.Exceptions.MimevelException("Control does not exist.")
-
-				Return oControl
-			Else
-				Return oSec
-			End If
-		Catch ex As Exception
-			ShowError(ex, _TF("Das Element ""{1}"" in der Sektion ""{0}"" wurde nicht gefunden.", MakeText(strSection),
-							  MakeText(strControlName)), True)
-			Throw
-		End Try
-
-	End Function
 
 #Region "Editinterface"
 	''' <summary>
@@ -414,106 +212,6 @@ Partial Public Class clActiveReport
 		oBLOB.BinaryData = oStm.ToArray
 		Return oBLOB.HexString
 	End Function
-
-	''' <summary>
-	''' Loads a stored layout from its hex form. Old VBScript layouts are converted to VB.NET while
-	''' loading. Any error is shown and not rethrown, so the report keeps whatever layout it had
-	''' before.
-	''' </summary>
-	Public Sub SetHexString(strHexString As String)
-
-		Dim oBLOB As New clBLOB
-		Dim strScript As String = ""
-		Dim changedVBScriptToVBNeT As Boolean = False
-
-		oBLOB.HexString = strHexString
-		Try
-			Select Case ReportType
-				Case mdReport.enReportType.enRT_ActiveReports
-
-					Dim oXmlDoc As New XmlDocument
-					Dim oStm As New IO.MemoryStream
-
-					oXmlDoc.Load(oBLOB.Stream)
-
-					If oXmlDoc.DocumentElement.Attributes.GetNamedItem("ScriptLang").Value = "VBScript" Then
-						changedVBScriptToVBNeT = True
-						oXmlDoc.DocumentElement.Attributes.GetNamedItem("ScriptLang").Value = "VB.NET"
-						For Each oNode As XmlElement In oXmlDoc.DocumentElement.GetElementsByTagName("Script")
-							Dim strCode As String
-							Dim strSectionName As String
-							Dim oParent = oNode.ParentNode
-
-							' Each script block has its VBScript event names renamed to VB.NET
-							' handler names prefixed by the owning section. Example: "onformat" in
-							' section "Detail" becomes "Detail_Format". Replacements are
-							' case-insensitive substring matches, so the text is replaced wherever
-							' it occurs, even inside other words.
-							strCode = oNode.InnerText.Trim
-							strCode = Replace(strCode, "option explicit", "", StringComparison.InvariantCultureIgnoreCase)
-
-							If oParent.Name.EqualsCI("section") Then
-								strSectionName = BeautifyName(oParent.Attributes.Item("Name").Value, True)
-							Else
-								strSectionName = "ActiveReport"
-							End If
-
-							strCode = Replace(strCode, "onreportstart", strSectionName & "_ReportStart", StringComparison.InvariantCultureIgnoreCase)
-							strCode = Replace(strCode, "onreportstop", strSectionName & "_ReportStop", StringComparison.InvariantCultureIgnoreCase)
-							strCode = Replace(strCode, "onpagestart", strSectionName & "_PageStart", StringComparison.InvariantCultureIgnoreCase)
-							strCode = Replace(strCode, "onpagestop", strSectionName & "_PageStop", StringComparison.InvariantCultureIgnoreCase)
-							strCode = Replace(strCode, "Ondatainitialize", strSectionName & "_DataInitialize", StringComparison.InvariantCultureIgnoreCase)
-							strCode = Replace(strCode, "onformat", strSectionName & "_Format", StringComparison.InvariantCultureIgnoreCase)
-							strCode = Replace(strCode, "onbeforeprint", strSectionName & "_BeforePrint", StringComparison.InvariantCultureIgnoreCase)
-							strCode = Replace(strCode, "onafterprint", strSectionName & "_AfterPrint", StringComparison.InvariantCultureIgnoreCase)
-
-							' Turns rpt.sections(x).controls(y) into GetControl(x,y), which
-							' resolves the same section and control at run time.
-							strCode = Replace(strCode, "rpt.sections(", "GetControl(", StringComparison.InvariantCultureIgnoreCase)
-							strCode = Replace(strCode, ").controls(", ",", StringComparison.InvariantCultureIgnoreCase)
-
-							If Not String.IsNullOrEmpty(strCode) Then
-								' Converted blocks are joined, each under a comment line naming
-								' its section. Empty blocks are skipped.
-								strScript &= "'----- " & strSectionName & vbNewLine
-								strScript &= strCode & vbNewLine
-							End If
-						Next
-					End If
-
-					' Chart data sources are patched before LoadLayout, so the loaded charts
-					' already carry the new connection.
-					PreLoadPatchReportXml(oXmlDoc)
-
-					oXmlDoc.Save(oStm)
-
-					oStm.Position = 0
-
-					Dim oXMLReader As XmlReader = New XmlTextReader(oStm)
-
-					SectionReport.LoadLayout(oXMLReader)
-
-				Case mdReport.enReportType.enRT_ActivePageReports
-
-					Dim oStreamReader As New IO.StreamReader(oBLOB.Stream)
-					PageReport.Load(oStreamReader)
-
-			End Select
-
-			If changedVBScriptToVBNeT Then FixImages()
-
-			' The script is assigned after LoadLayout so the converted script is not overwritten
-			' by the layout's own script.
-			If Not String.IsNullOrEmpty(strScript) Then
-				SectionReport.Script = strScript
-			End If
-
-
-		Catch ex As Exception
-			ShowError(ex, Nothing, True)
-		End Try
-
-	End Sub
 
 	Public ReadOnly Property CurrentSqlQuery As String
 		Get
@@ -1003,164 +701,6 @@ Partial Public Class clActiveReport
 
 	End Function
 
-
-	Public Shared Function SetPrinter(Document As System.Drawing.Printing.PrintDocument, strPrinter As String) As Boolean
-		'<----------------------------------------------------------------------
-		'| Setzt den Drucker einer Reportinstanz
-		'|--->
-		'| Rückgabe:
-		'|   [boolean Status (True = O.K., False = Fehler)]
-		'>----------------------------------------------------------------------	
-
-		mdTracer.Trace("clActiveReport-Timing: SetPrinter start. strPrinter =" & strPrinter, "", "")
-
-		Dim strPrinterName As String = Mid(strPrinter, 10, Integer.MaxValue).Split(New Char() {";"c}, StringSplitOptions.None)(0)
-
-
-		If strPrinter.StartsWith("Drucker: Auswahldialog") Then
-			Dim dlgPrint As New PrintDialog()
-			If dlgPrint.PrinterSettings.PrinterName <> mdReport.clDefaultPrinterManager.GetDefaultPrinterName Then
-				dlgPrint.PrinterSettings.PrinterName = mdReport.clDefaultPrinterManager.GetDefaultPrinterName
-			End If
-			' Binding the document makes the dialog work on its settings, so the user's choice
-			' applies to that PrintDocument. Cancelling returns False.
-			dlgPrint.Document = Document
-			dlgPrint.PrinterSettings = dlgPrint.PrinterSettings
-			dlgPrint.UseEXDialog = True ' Vista-Druckdialog einsetzen
-			dlgPrint.AllowPrintToFile = False
-			dlgPrint.AllowCurrentPage = False
-			dlgPrint.AllowSelection = False
-			dlgPrint.AllowSomePages = True
-			If dlgPrint.ShowDialog() <> DialogResult.OK Then
-				Return False
-			End If
-
-		ElseIf strPrinter.StartsWith("Drucker: Standarddrucker") Then
-			Document.PrinterSettings.PrinterName = mdReport.clDefaultPrinterManager.GetDefaultPrinterName
-		ElseIf strPrinterName.StartsWith(c_strEmptyLayoutPrinter) Then
-			Document.PrinterSettings.PrinterName = String.Empty
-			Document.PrinterSettings.DefaultPageSettings.PaperSize = New System.Drawing.Printing.PaperSize("Custom", 10, 10)
-			mdTracer.Trace("clActiveReport-Timing: SetPrinter 2a ", "", "")
-		Else
-
-			Document.PrinterSettings.PrinterName = strPrinterName
-			mdTracer.Trace("clActiveReport-Timing: SetPrinter 2 ", "", "")
-			Dim lowerCasedPrinter = strPrinter.ToLower
-			Try
-				If lowerCasedPrinter.Contains(";duplex") OrElse lowerCasedPrinter.Contains(";simplex") Then
-					If Document.PrinterSettings.CanDuplex Then
-						If lowerCasedPrinter.Contains(";duplex") Then
-							Document.PrinterSettings.Duplex = System.Drawing.Printing.Duplex.Vertical
-						ElseIf lowerCasedPrinter.Contains(";simplex") Then
-							Document.PrinterSettings.Duplex = System.Drawing.Printing.Duplex.Simplex
-						End If
-					End If
-				End If
-			Catch ex As Exception
-				mdTracer.Trace("clActiveReport-Error: Exception when setting duplex. strPrinter=" & strPrinter & vbNewLine & "Exception:" & ex.ToString, "", "")
-			End Try
-
-			Try
-				If lowerCasedPrinter.Contains(";color") OrElse lowerCasedPrinter.Contains(";bw") Then
-					If Document.PrinterSettings.SupportsColor Then
-						If lowerCasedPrinter.Contains(";color") Then
-							Document.DefaultPageSettings.Color = True
-						ElseIf lowerCasedPrinter.Contains(";bw") Then
-							Document.DefaultPageSettings.Color = False
-						End If
-					End If
-				End If
-
-			Catch ex As Exception
-				mdTracer.Trace("clActiveReport-Error: Exception when setting color. strPrinter=" & strPrinter & vbNewLine & "Exception:" & ex.ToString, "", "")
-			End Try
-
-			If lowerCasedPrinter.Contains(";tray") Then
-
-				Dim blnSet = False
-				For i As Integer = 0 To Document.PrinterSettings.PaperSources.Count - 1
-					If lowerCasedPrinter.Contains(";tray" & i.ToString) Then
-						Document.DefaultPageSettings.PaperSource = Document.PrinterSettings.PaperSources(i)
-						blnSet = True
-					End If
-				Next
-
-				If blnSet = False Then
-					TraceWarn("Printer does not have tray specified in output. Ignoring tray selection. strOutput=" & strPrinter)
-				End If
-			End If
-			If lowerCasedPrinter.Contains(";copies") Then
-				Document.PrinterSettings.Collate = True
-				For i As Short = 1 To 9
-					If lowerCasedPrinter.Contains(";copies" & i.ToString) Then
-						Document.PrinterSettings.Copies = i
-					End If
-				Next
-			End If
-
-		End If
-
-		' Runs only for this PrintDocument variant, not for the report's own printer in
-		' SetGrapecityReportPrinter.
-		fixEasyPrintingPaperBug(Document)
-
-		mdTracer.Trace("clActiveReport-Timing: SetPrinter end ", "", "")
-
-		Return True
-
-	End Function
-
-	Public Overrides Function Print(strPrinter As String, lFirstPages As Integer) As Boolean
-
-		Dim lngResult As Boolean = False
-
-		Select Case ReportType
-			Case mdReport.enReportType.enRT_ActiveReports
-
-				' Drops pages beyond the first lFirstPages. Example: 5 pages with lFirstPages 2
-				' removes index 2 three times.
-				If lFirstPages > 0 Then
-					Do While SectionReport.Document.Pages.Count > lFirstPages
-						SectionReport.Document.Pages.RemoveAt(lFirstPages)
-					Loop
-					SectionReport.MaxPages = lFirstPages
-				End If
-
-				SetBarcodeToDocument()
-
-				mdTracer.Trace("clActiveReport-Timing: >>document.print ", "", "")
-
-				' Section reports are printed from the generated PDF, so the printout carries the
-				' same QR code and stationary as the export.
-				clPdfPrinter.PrintPdf(GetAsPdfStream, Nothing, strPrinter, moJob, lFirstPages, False)
-
-				mdTracer.Trace("clActiveReport-Timing: <<fertig: document.print ", "", "")
-
-			Case mdReport.enReportType.enRT_ActivePageReports
-				SetBarcodeToDocument()
-				mdTracer.Trace("clActiveReport-Timing: >>document.print ", "", "")
-
-				'Drucken durch .NET PrintExtension über Report
-				Dim oPrinterSettings As GrapeCity.ActiveReports.PrinterSettings = New GrapeCity.ActiveReports.PrinterSettings
-
-				oPrinterSettings.ShowPrintDialog = False
-				oPrinterSettings.ShowPrintProgressDialog = True
-				oPrinterSettings.UsePrintingThread = False
-
-				SetPrinter(oPrinterSettings.Printer, strPrinter)
-				oPrinterSettings.Printer.PrintController = New clActiveReportAddStationaryBackdropPrintController(stationary)
-
-				lngResult = PrintExtension.Print(PageReport.Document, oPrinterSettings)
-
-
-				mdTracer.Trace("clActiveReport-Timing: <<fertig: document.print ", "", "")
-
-		End Select
-
-		Return lngResult
-
-	End Function
-
 	Private Sub SetBarcodeToDocument()
 		If moJob IsNot Nothing AndAlso
 			(moJob.ReportData.PrintFlags And mdReport.enPrintFlags.DontPrintDMSBarcode) = 0 AndAlso
@@ -1496,114 +1036,12 @@ Partial Public Class clActiveReport
 
 	End Function
 
-	''' <summary>
-	''' Druckt den Bericht als Metafile in die angegebene Datei und gibt das Metafile zurück.
-	''' </summary>
-	''' <param name="strFN">Dateiname der Metafile</param>
-	''' <param name="lFirstPages">Drucke nur die ersten n Seiten</param>
-	''' <returns>Ein Metafile mit dem gerenderten Bericht. Wenn der Bericht keine sichtbaren Seiten hat, wird Nothing zurück gegeben.</returns>
-	Public Function PrintToMetafile(Optional strFN As String = Nothing, Optional lFirstPages As Integer? = Nothing) As Metafile
-
-		SetBarcodeToDocument()
-
-		If Not String.IsNullOrEmpty(strFN) Then
-			' Any existing file at the target path is removed first.
-			TryKill(strFN, 3)
-		End If
-
-		Dim nCount As Integer = SectionReport.Document.Pages.Count
-		If lFirstPages.HasValue AndAlso lFirstPages.Value < nCount Then
-			nCount = lFirstPages.Value
-		End If
-		If nCount = 0 Then
-			Return Nothing
-		End If
-
-		' Pages are stacked vertically: the width is the widest page and the height is the sum.
-		' Example: two 8.27 x 11.69 in pages give 8.27 x 23.38 in, framed as 827 x 2338 pixels at
-		' 100 per inch.
-		Dim sizeAll As New RectangleF
-		For i As Integer = 0 To nCount - 1
-			Dim page = SectionReport.Document.Pages(i)
-			If sizeAll.IsEmpty Then
-				sizeAll = New RectangleF(0, 0, page.Size.Width, page.Size.Height)
-			Else
-				If page.Size.Width > sizeAll.Width Then
-					sizeAll.Width = page.Size.Width
-				End If
-				sizeAll.Height += page.Size.Height
-			End If
-		Next
-
-		Using oGtr As Graphics = Graphics.FromHwndInternal(IntPtr.Zero)
-
-			Dim imgRes As New Size(100, 100)
-			Dim oImf As Metafile
-			If Not String.IsNullOrEmpty(strFN) Then
-				oImf = New Metafile(strFN, oGtr.GetHdc, New RectangleF(0, 0, sizeAll.Width * imgRes.Width, sizeAll.Height * imgRes.Height),
-										MetafileFrameUnit.Pixel, EmfType.EmfPlusDual, "eAgentur Report")
-			Else
-				oImf = New Metafile(oGtr.GetHdc, New RectangleF(0, 0, sizeAll.Width * imgRes.Width, sizeAll.Height * imgRes.Height),
-										MetafileFrameUnit.Pixel, EmfType.EmfPlusDual, "eAgentur Report")
-			End If
-			Using oGr = Graphics.FromImage(oImf)
-				Dim nPageOffset As Single = 0.0
-				oGr.PageUnit = GraphicsUnit.Pixel
-
-				For i As Integer = 0 To nCount - 1
-					Dim page = SectionReport.Document.Pages(i)
-					Dim rectPage = New RectangleF(0, 0, page.Size.Width, page.Size.Height)
-					rectPage.Offset(0, nPageOffset)
-					Document.Section.PageExtensions.Draw(page, oGr, rectPage, 1, 1, True)
-					nPageOffset += rectPage.Height
-				Next
-
-			End Using
-
-			' The caller owns the returned metafile.
-			Return oImf
-
-		End Using
-
-	End Function
-
 #End Region
 
 #End Region
 
 	Private Sub SectionReport_DataInitialize(sender As Object, e As EventArgs) Handles SectionReport.DataInitialize
 		RaiseEvent DataInitialize(sender, e)
-	End Sub
-
-	Private Sub clActiveReport_FetchData(sender As Object, eArgs As GrapeCity.ActiveReports.SectionReport.FetchEventArgs) Handles SectionReport.FetchData
-		'Für Dateneditor
-
-		moLastButOneRowCacheForGroupFooter = moLastRowCache
-
-		moLastRowCache = New Dictionary(Of String, Object)
-		For Each oField As GrapeCity.ActiveReports.Data.Field In SectionReport.Fields
-			' DBNull becomes Nothing and string values pass through mdDeEncode.Decode before they
-			' are cached, so scripts and placeholders see decoded values.
-			If IsDBNull(oField.Value) Then oField.Value = Nothing
-			If oField.Value IsNot Nothing AndAlso TypeOf oField.Value Is String Then
-				oField.Value = mdDeEncode.Decode(CType(oField.Value, String))
-			End If
-			' Keys are lower-cased to match GetField, which lower-cases its argument. Two fields
-			' whose names differ only in case make Add throw.
-			moLastRowCache.Add(oField.Name.ToLower, oField.Value)
-
-		Next
-
-		' The stationary ID comes from the first row that has a non-empty value, and only when the
-		' job has none yet. clActiveReport_PageStart reads it to load the stationary.
-		If SectionReport.Fields.Contains(mdReport.cstrConst_ReportStationaryID) Then
-			Dim strStationaryReportID = MakeText(GetField(mdReport.cstrConst_ReportStationaryID))
-			If Not String.IsNullOrEmpty(strStationaryReportID) AndAlso String.IsNullOrEmpty(moJob.ReportStationaryID) Then
-				moJob.ReportStationaryID = strStationaryReportID
-			End If
-		End If
-
-
 	End Sub
 
 	''' <summary>
@@ -1724,45 +1162,6 @@ Partial Public Class clActiveReport
 			Return ReportLevel
 		End Get
 	End Property
-
-	''' <summary>
-	''' HTML export for e-mail. Image references that start with "index" are rewritten to cid:
-	''' links. Each extra file becomes a linked resource whose content id is its file name, and is
-	''' deleted once read. Failure to remove the folder is ignored.
-	''' </summary>
-	Public Overrides Function ExportAsEMail() As AlternateView
-		Dim strFolder As String = mdTemporaryFiles.GetTemporaryFileName("Folder", True, "", "").BuildUp() & IO.Path.DirectorySeparatorChar
-		Dim strIndexFile As String = strFolder & "index.htm"
-		IO.Directory.CreateDirectory(strFolder)
-
-		Dim oExport As New GrapeCity.ActiveReports.Export.Html.Section.HtmlExport With {
-			.OutputType = GrapeCity.ActiveReports.Export.Html.Section.HtmlOutputType.RawHtml,
-			.CharacterSet = GrapeCity.ActiveReports.Export.Html.Section.HtmlCharacterSet.UTF8}
-		oExport.Export(SectionReport.Document, strIndexFile)
-
-		Dim oView As AlternateView = AlternateView.CreateAlternateViewFromString(IO.File.ReadAllText(strIndexFile, System.Text.Encoding.UTF8).Replace("<img src=""index", "<img src=""cid:index"), System.Text.Encoding.GetEncoding("utf-8"), "text/html")
-		oView.TransferEncoding = System.Net.Mime.TransferEncoding.QuotedPrintable
-
-		For Each strFile In IO.Directory.GetFiles(strFolder, "index*")
-			If strFile <> strIndexFile AndAlso IO.File.Exists(strFile) Then
-				Dim strContentId As String = IO.Path.GetFileName(strFile)
-				Dim oStm As New IO.MemoryStream(LoadFile(strFile, Integer.MaxValue))
-				IO.File.Delete(strFile)
-				Dim oResource As New LinkedResource(oStm)
-				oResource.ContentId = strContentId
-				oView.LinkedResources.Add(oResource)
-			End If
-		Next
-
-		Try
-			IO.File.Delete(strIndexFile)
-			IO.Directory.Delete(strFolder)
-		Catch ex As Exception
-			SilentlyIgnoreException(ex)
-		End Try
-
-		Return oView
-	End Function
 
 
 	Public Shared Function GetSupportedExportFormats() As mdReport.enExportFormat()
@@ -2096,6 +1495,13 @@ Partial Public Class clActiveReport
 		Return clPDFReport.CreateStationaryPagesPdf(oStm.ToArray(), nFirstPage, nMaxLastPage)
 	End Function
 
+	Private Function ConvertImage(oBitmap As Image) As Document.Drawing.Image
+		Dim oStm = New System.IO.MemoryStream(1024 * 1024)
+		oBitmap.Save(oStm, ImageFormat.Png)
+		Return Document.Drawing.Image.FromStream(oStm)
+	End Function
+
+
 
 	''' <summary>
 	''' The stationary is loaded once, on the first page start after the job has a stationary ID.
@@ -2110,12 +1516,6 @@ Partial Public Class clActiveReport
 
 		RaiseEvent PageStart(sender, e)
 	End Sub
-
-	Private Function ConvertImage(oBitmap As Image) As Document.Drawing.Image
-		Dim oStm = New System.IO.MemoryStream(1024 * 1024)
-		oBitmap.Save(oStm, ImageFormat.Png)
-		Return Document.Drawing.Image.FromStream(oStm)
-	End Function
 
 
 	''' <summary>
@@ -2351,34 +1751,5 @@ Partial Public Class clActiveReport
 		End Try
 
 	End Sub
-
-	''' <summary>
-	''' For every chart control with an SqlDbDataSource, the ConnectF and ConnectE attributes are
-	''' removed and Connect is set to the current connection string, so charts query the same
-	''' database as the report. Errors are logged and loading goes on.
-	''' </summary>
-	Protected Overridable Sub PreLoadPatchReportXml(oXMLDoc As XmlDocument)
-		Try
-			For Each oControlNode As XmlNode In oXMLDoc.DocumentElement.SelectNodes("Sections/Section/Control[@Type='AR.ChartControl']")
-				Dim oDataSourceNode As XmlNode = oControlNode.SelectSingleNode("DataSources/SqlDbDataSource")
-				If oDataSourceNode IsNot Nothing Then
-					oDataSourceNode.Attributes.RemoveNamedItem("ConnectF")
-					oDataSourceNode.Attributes.RemoveNamedItem("ConnectE")
-					Dim oAttribute As XmlAttribute = oXMLDoc.CreateAttribute("Connect")
-					oAttribute.Value = DataBlock.DataEngine.DBInfo.ConnectionString
-					oDataSourceNode.Attributes.Append(oAttribute)
-				End If
-			Next
-		Catch ex As Exception
-			LogException("clActiveReport.PreLoadPatchReportXml", ex)
-		End Try
-	End Sub
-
-	''' <summary>
-	''' Controls without a DataField attribute are excluded as well as those with an empty one.
-	''' </summary>
-	Public Shared Function GetFields(oXML As XmlDocument) As List(Of String)
-		Return oXML.DocumentElement.SelectNodes("./Sections/Section/Control[@Type='AR.Field' and @DataField!='']").Cast(Of Object)().Select(Function(x) MakeText(CType(x, XmlElement).Attributes("DataField").Value)).ToList()
-	End Function
 
 End Class

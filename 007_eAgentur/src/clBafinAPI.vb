@@ -925,7 +925,7 @@ Public Class clBafinAPI
             For Each strCategory In arrCategories
                 ' Enum.Parse is case-sensitive. An unknown name throws ArgumentException
                 ' before any request is sent. The same applies to every list parsed below.
-                oCategories.Add([Enum].Parse(Of bafin.inbox.categoryIdType)(strCategory))
+                oCategories.Add(CType([Enum].Parse(GetType(bafin.inbox.categoryIdType), strCategory), bafin.inbox.categoryIdType))
             Next
             oMessageFilter.categoryId = oCategories.ToArray
         End If
@@ -933,7 +933,7 @@ Public Class clBafinAPI
         If arrReportingTypes IsNot Nothing Then
             Dim oReportingTypes As New List(Of bafin.inbox.specialisedProcedureIdType)
             For Each strReportingType In arrReportingTypes
-                oReportingTypes.Add([Enum].Parse(Of bafin.inbox.specialisedProcedureIdType)(strReportingType))
+                oReportingTypes.Add(CType([Enum].Parse(GetType(bafin.inbox.specialisedProcedureIdType), strReportingType), bafin.inbox.specialisedProcedureIdType))
             Next
             oMessageFilter.specialisedProcedureId = oReportingTypes.ToArray
         End If
@@ -947,7 +947,7 @@ Public Class clBafinAPI
         If arrReportingChannels IsNot Nothing Then
             Dim oReportingChannels As New List(Of bafin.inbox.reportingChannelIdType)
             For Each strReportingChannel In arrReportingChannels
-                oReportingChannels.Add([Enum].Parse(Of bafin.inbox.reportingChannelIdType)(strReportingChannel))
+                oReportingChannels.Add(CType([Enum].Parse(GetType(bafin.inbox.reportingChannelIdType), strReportingChannel), bafin.inbox.reportingChannelIdType))
             Next
             oMessageFilter.reportingChannelId = oReportingChannels.ToArray
         End If
@@ -999,7 +999,7 @@ Public Class clBafinAPI
         If arrReportingTypes IsNot Nothing Then
             Dim oReportingTypes As New List(Of bafin.protokoll.verfahrenIdType?)
             For Each strReportingType In arrReportingTypes
-                oReportingTypes.Add([Enum].Parse(Of bafin.protokoll.verfahrenIdType)(strReportingType))
+                oReportingTypes.Add(CType([Enum].Parse(GetType(bafin.protokoll.verfahrenIdType), strReportingType), bafin.protokoll.verfahrenIdType))
             Next
             req.suchkriterien.verfahrenId = oReportingTypes.ToArray
         End If
@@ -1009,7 +1009,7 @@ Public Class clBafinAPI
         If arrSubMissionIds IsNot Nothing AndAlso arrSubMissionIds.Length > 0 Then
             Dim oReportingTypes As New List(Of bafin.protokoll.einreichungIdType?)
             For Each strReportingType In arrSubMissionIds
-                oReportingTypes.Add([Enum].Parse(Of bafin.protokoll.einreichungIdType)(strReportingType))
+                oReportingTypes.Add(CType([Enum].Parse(GetType(bafin.protokoll.einreichungIdType), strReportingType), bafin.protokoll.einreichungIdType))
             Next
             req.suchkriterien.einreichungId = oReportingTypes.ToArray
         End If
@@ -1017,7 +1017,7 @@ Public Class clBafinAPI
         If arrStatus IsNot Nothing AndAlso arrStatus.Length > 0 Then
             Dim oReportingTypes As New List(Of bafin.protokoll.statusIdType?)
             For Each strReportingType In arrStatus
-                oReportingTypes.Add([Enum].Parse(Of bafin.protokoll.statusIdType)(strReportingType))
+                oReportingTypes.Add(CType([Enum].Parse(GetType(bafin.protokoll.statusIdType), strReportingType), bafin.protokoll.statusIdType))
             Next
             req.suchkriterien.statusId = oReportingTypes.ToArray
         End If
@@ -1025,7 +1025,7 @@ Public Class clBafinAPI
         If arrReportingChannels IsNot Nothing AndAlso arrReportingChannels.Length > 0 Then
             Dim oReportingTypes As New List(Of bafin.protokoll.meldewegIdType?)
             For Each strReportingType In arrReportingChannels
-                oReportingTypes.Add([Enum].Parse(Of bafin.protokoll.meldewegIdType)(strReportingType))
+                oReportingTypes.Add(CType([Enum].Parse(GetType(bafin.protokoll.meldewegIdType), strReportingType), bafin.protokoll.meldewegIdType))
             Next
             req.suchkriterien.meldewegId = oReportingTypes.ToArray
         End If

@@ -24,7 +24,7 @@ Public Class BbkKonfigurationEditor
     ''' <summary>
     ''' Modal makes the property grid show an ellipsis button that calls EditValue.
     ''' </summary>
-    Public Overrides Function GetEditStyle(context As ComponentModel.ITypeDescriptorContext) As Drawing.Design.UITypeEditorEditStyle
+    Public Overrides Function GetEditStyle(context As ITypeDescriptorContext) As Drawing.Design.UITypeEditorEditStyle
 
         Return System.Drawing.Design.UITypeEditorEditStyle.Modal
 
@@ -33,7 +33,7 @@ Public Class BbkKonfigurationEditor
     ''' <summary>
     ''' False keeps the grid from drawing a value preview box.
     ''' </summary>
-    Public Overrides Function GetPaintValueSupported(context As ComponentModel.ITypeDescriptorContext) As Boolean
+    Public Overrides Function GetPaintValueSupported(context As ITypeDescriptorContext) As Boolean
 
         Return False
 
@@ -48,7 +48,7 @@ Public Class BbkINVVKonfigurationEditor
 
     End Sub
 
-    Public Overrides Function EditValue(context As ComponentModel.ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
+    Public Overrides Function EditValue(context As ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
 
         If provider IsNot Nothing Then
 
@@ -83,7 +83,7 @@ Public Class BbkAWSKonfigurationEditor
 
     End Sub
 
-    Public Overrides Function EditValue(context As ComponentModel.ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
+    Public Overrides Function EditValue(context As ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
 
         If provider IsNot Nothing Then
 
@@ -109,7 +109,7 @@ End Class
 Public Class BbkAWZELKonfigurationEditor
     Inherits BbkKonfigurationEditor
 
-    Public Overrides Function EditValue(context As ComponentModel.ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
+    Public Overrides Function EditValue(context As ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
 
         If provider IsNot Nothing Then
 
@@ -135,7 +135,7 @@ End Class
 Public Class BbkAUSWIKonfigurationEditor
     Inherits BbkKonfigurationEditor
 
-    Public Overrides Function EditValue(context As ComponentModel.ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
+    Public Overrides Function EditValue(context As ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
 
         If provider IsNot Nothing Then
 

@@ -1,4 +1,4 @@
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 Imports System.Data.Common
 
 Partial Public Class clDBPatches

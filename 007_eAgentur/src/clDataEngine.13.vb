@@ -16,7 +16,7 @@ Imports System.Xml.Serialization
 Imports System.Threading
 
 
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 Imports System.Drawing.Printing
 Imports System.Linq
 

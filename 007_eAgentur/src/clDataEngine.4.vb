@@ -3,7 +3,7 @@ Option Compare Text
 Imports System.Data.Common
 Imports mimevel.common
 
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 
 Partial Public Class clDataEngine
     Implements IDisposable

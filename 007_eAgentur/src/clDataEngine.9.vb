@@ -1,6 +1,6 @@
 Option Compare Text
 Imports eAgentur.mdLogging
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 Imports System.Text.RegularExpressions
 Imports System.Text
 Imports eAgentur.mdSQL

@@ -252,6 +252,30 @@ Partial Public MustInherit Class clEBriefSftpMitWeisszeileCommonBase
         MyBase.InternalAddSpoolerEntry(spoolerEntry)
     End Sub
 
+    ''' <summary>
+    ''' SFTP-Verbindung mit Passwort und/oder privatem Schlüssel aus der Konfiguration
+    ''' </summary>
+    Friend Shared Function CreateSftpClient(config As SFTPDruckConfig) As SftpClient
+        Dim lstAuth As New List(Of AuthenticationMethod)
+        If IsNotEmpty(config.SFTPPrivateKeyFile) Then
+            Dim oKey = If(IsEmpty(config.SFTPPrivateKeyPassword), New PrivateKeyFile(config.SFTPPrivateKeyFile), New PrivateKeyFile(config.SFTPPrivateKeyFile, config.SFTPPrivateKeyPassword))
+            lstAuth.Add(New PrivateKeyAuthenticationMethod(config.SFTPUsername, oKey))
+        End If
+        If IsNotEmpty(config.SFTPPassword) Then lstAuth.Add(New PasswordAuthenticationMethod(config.SFTPUsername, config.SFTPPassword))
+        Return New SftpClient(New ConnectionInfo(config.SFTPServer, config.SFTPUsername, lstAuth.ToArray()))
+    End Function
+
+    ''' <summary>
+    ''' Prüft die Zugangsdaten durch An- und Abmelden am SFTP-Server; Fehler werden geworfen
+    ''' </summary>
+    Friend Shared Sub CheckCredentials(config As SFTPDruckConfig)
+        Using oClient = CreateSftpClient(config)
+            oClient.Connect()
+            oClient.Disconnect()
+        End Using
+        ShowInfo(_T("Die Anmeldung am SFTP-Server war erfolgreich.", Nothing))
+    End Sub
+
     Friend Function DownloadDocument(strBatchID As String, strLetterID As String) As Byte()
         Return CType(GetEBriefHelperInstanceByBatchId(strBatchID), clSftpMitWeisszeileDruckereiHelperImpl).DownloadDocument(strBatchID, strLetterID)
     End Function
@@ -656,6 +680,11 @@ Partial Public MustInherit Class clEBriefSftpMitWeisszeileCommonBase
         Protected Overrides Sub Dispose(disposing As Boolean)
             DisconnectSftp()
             MyBase.Dispose(disposing)
+        End Sub
+
+        Private Sub ConnectSftp()
+            mSftpConnection = CreateSftpClient(SFTPDruckConfig.Instance)
+            mSftpConnection.Connect()
         End Sub
 
         Private Sub DisconnectSftp()

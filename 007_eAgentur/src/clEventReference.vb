@@ -49,13 +49,13 @@ Public Class clEventReference
         Dim oEventRow As clRowData = Row.SubRows.FirstOrDefault(Function(oTestRow) oTestRow.TableID = xtbl.EE.TableID)
         If oEventRow IsNot Nothing Then
             mEvent = New clEvent_New(DataBlock, oEventRow)
-        ElseIf Not String.IsNullOrEmpty(EventID) Then
-            mEvent = New clEvent_New(DataBlock, New clRowIdentifier(EventID, xtbl.EE.Table.DefaultOwner(), xtbl.EE.TableID))
+        ElseIf Not String.IsNullOrEmpty(EreignisID) Then
+            mEvent = New clEvent_New(DataBlock, New clRowIdentifier(EreignisID, xtbl.EE.Table.DefaultOwner(), xtbl.EE.TableID))
         End If
     End Sub
 
 #Region "Data columns"
-    <FieldID(xtbl.ER.EventID)> <mdColumnStyle.NoColumn> Public Property EventID As String
+    <FieldID(xtbl.ER.EventID)> <mdColumnStyle.NoColumn> Public Property EreignisID As String
     <FieldID(xtbl.ER.TargetTable)> <mdColumnStyle.NoColumn> Public Property TargetTable As String
     <FieldID(xtbl.ER.TargetID)> <mdColumnStyle.NoColumn> Public Property TargetID As String
     <FieldID(xtbl.ER.TargetOwner)> <mdColumnStyle.NoColumn> Public Property TargetOwner As String
@@ -76,7 +76,7 @@ Public Class clEventReference
         End Get
         Set(value As clEvent_New)
             mEvent = value
-            EventID = If(value Is Nothing, Nothing, value.Key)
+            EreignisID = If(value Is Nothing, Nothing, value.Key)
         End Set
     End Property
 

@@ -380,6 +380,76 @@ Partial Public Class clExecLayer
 
 #End Region
 
+#Region "XML-Export"
+    ''' <summary>
+    ''' Führt eine Export-Abfrage im Stil von FOR XML EXPLICIT aus (Spalten Tag, Parent und [row!1!Name]) und
+    ''' schreibt jede Zeile als Element row mit einem Attribut je Spalte; lstFields nennt die Felder der
+    ''' Spalten in ihrer Reihenfolge und bestimmt das Format der Werte. Leere Werte entfallen.
+    ''' </summary>
+    Public Function ExportXml(ByVal strTableID As String, ByVal lstFields As List(Of mdFieldmap.FieldMap.Entry), ByVal strSQL As String, ByVal nTimeout As Integer) As String
+        Return ExportXmlCore(lstFields, strSQL, nTimeout, False)
+    End Function
+
+    ''' <summary>
+    ''' Wie ExportXml, im Format, das der XML-Transferserver ausliefert und clSyncSystem einliest: die Texte
+    ''' sind nicht kodiert (info StringEncoding="None"), leere Werte stehen als [[NULL]], und am Ende nennt
+    ''' result rows die Zahl der Zeilen.
+    ''' </summary>
+    Public Function ExportXmltransferServerXml(ByVal strTableID As String, ByVal lstFields As List(Of mdFieldmap.FieldMap.Entry), ByVal strSQL As String, ByVal nTimeout As Integer) As String
+        Return ExportXmlCore(lstFields, strSQL, nTimeout, True)
+    End Function
+
+    Private Function ExportXmlCore(ByVal lstFields As List(Of mdFieldmap.FieldMap.Entry), ByVal strSQL As String, ByVal nTimeout As Integer, ByVal bTransferServer As Boolean) As String
+        Dim oText As New IO.StringWriter(Globalization.CultureInfo.InvariantCulture)
+        Dim nRows As Integer = 0
+        Using oWriter = Xml.XmlWriter.Create(oText, New Xml.XmlWriterSettings With {.OmitXmlDeclaration = True})
+            oWriter.WriteStartElement("root")
+            If bTransferServer Then
+                oWriter.WriteStartElement("info")
+                oWriter.WriteAttributeString("StringEncoding", "None")
+                oWriter.WriteEndElement()
+            End If
+            Using oReader = ExecuteDataReader(strSQL, Nothing, Nothing, True, True, nTimeout)
+                Do While oReader.Read()
+                    nRows += 1
+                    oWriter.WriteStartElement("row")
+                    Dim nField As Integer = 0
+                    For i As Integer = 0 To oReader.FieldCount - 1
+                        Dim strName As String = oReader.GetName(i)
+                        If Not strName.StartsWith("row!", StringComparison.OrdinalIgnoreCase) Then Continue For
+                        Dim oField As mdFieldmap.FieldMap.Entry = If(lstFields IsNot Nothing AndAlso nField < lstFields.Count, lstFields(nField), Nothing)
+                        nField += 1
+                        strName = strName.Substring(strName.LastIndexOf("!"c) + 1)
+                        If oReader.IsDBNull(i) Then
+                            If bTransferServer Then oWriter.WriteAttributeString(strName, "[[NULL]]")
+                        Else
+                            oWriter.WriteAttributeString(strName, FormatXmlValue(oReader.GetValue(i), oField))
+                        End If
+                    Next
+                    oWriter.WriteEndElement()
+                Loop
+            End Using
+            If bTransferServer Then
+                oWriter.WriteStartElement("result")
+                oWriter.WriteAttributeString("rows", nRows.ToString(Globalization.CultureInfo.InvariantCulture))
+                oWriter.WriteEndElement()
+            End If
+            oWriter.WriteEndElement()
+        End Using
+        Return oText.ToString()
+    End Function
+
+    ''' <summary> Werte wie FOR XML: Datum ISO 8601, Zahlen invariant, Wahrheitswerte 1/0, Bytes Base64.
+    ''' </summary>
+    Private Shared Function FormatXmlValue(ByVal oValue As Object, ByVal oField As mdFieldmap.FieldMap.Entry) As String
+        If TypeOf oValue Is Date Then Return CDate(oValue).ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
+        If TypeOf oValue Is Boolean Then Return If(CBool(oValue), "1", "0")
+        If TypeOf oValue Is Byte() Then Return Convert.ToBase64String(CType(oValue, Byte()))
+        If oField IsNot Nothing AndAlso oField.FieldType = mdFieldmap.enFieldType.enBool AndAlso IsNumeric(oValue) Then Return If(CDbl(oValue) <> 0, "1", "0")
+        Return Convert.ToString(oValue, Globalization.CultureInfo.InvariantCulture)
+    End Function
+#End Region
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If mbHoly Then Return
         RollbackTransIfTransRunning()

@@ -22,7 +22,7 @@ Public Class clFile
         If IsEmpty(strFileSequence) Then : Return New clFile(DataBlock, New clRowIdentifier(xtbl.FI.Table.GetCounterValue(DataBlock), xtbl.FI.Table))
         Else
             Dim query = New clSQLQueryNew(xtbl.FI.Table, enSqlFlags.None)
-            query.Where.AddSimplePart(xtbl.FI.fiSequenceId, strFileSequence)
+            query.Where.AddSimplePart(xtbl.FI.Sequence, strFileSequence)
             query.Where.AddSimplePart(xtbl.FI.Obsolete, False)
             Dim oRow As clRowData = query.GetFirstRowData(DataBlock)
             If oRow Is Nothing Then : Return New clFile(DataBlock, New clRowIdentifier(xtbl.FI.Table.GetCounterValue(DataBlock), xtbl.FI.Table))
@@ -375,7 +375,7 @@ Public Class clFile
     <FieldID(FIFields._SequenceID)>
     Public Property [SequenceID]() As String
         Get
-            If String.IsNullOrEmpty(_SequenceID) Then _SequenceID = DataBlock.GetDataEngine().CounterValue(DataBlock, xtbl.FI.fiSequenceId)
+            If String.IsNullOrEmpty(_SequenceID) Then _SequenceID = DataBlock.GetDataEngine().CounterValue(DataBlock, xtbl.FI.Sequence)
             Return _SequenceID
         End Get
         Set(value As String)
@@ -822,7 +822,7 @@ Public Class clFile
 
     Private Shared Function GetCurrentFile(oDataBlock As clDataBlock, riTarget As clRowIdentifier) As clRowData
         Dim query = New clSQLQueryNew(xtbl.FI.Table, enSqlFlags.None)
-        query.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.FI.fiSequenceId, xtbl.FI.TargetOwner))
+        query.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.FI.Sequence, xtbl.FI.TargetOwner))
         query.Where.AddSimplePart(xtbl.FI.Obsolete, False)
         Return query.GetFirstRowData(oDataBlock)
     End Function
@@ -844,7 +844,7 @@ Public Class clFile
         clCache.clCacheDurations.RelatedFile,
         Function()
             Dim query = New clSQLQueryNew(xtbl.FI.Table, enSqlFlags.None)
-            query.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(New clRowIdentifier(riTarget), xtbl.FI.fiSequenceId, xtbl.FI.TargetOwner, xtbl.FI.TargetTable))
+            query.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(New clRowIdentifier(riTarget), xtbl.FI.Sequence, xtbl.FI.TargetOwner, xtbl.FI.TargetTable))
             query.Sort.Add(xtbl.FI.Created, False)
             Dim oFiles = query.GetRows(Of clFile)(oDataBlock, Function(ab As clDataBlock, bb As clRowData) New clFile(ab, bb))
             Dim sorted As List(Of clFile) = oFiles.OrderBy(Function(f) If(f.Created, #1/1/1900#)).ToList()

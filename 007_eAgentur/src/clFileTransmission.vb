@@ -1691,7 +1691,7 @@ Partial Public Class clFileTransmission
     End Function
 
     Private Function SubmitBafin(ByRef strError As String) As Boolean
-        Dim oActConf = clBafinAPI.clBafinAccountConfiguration.GetConfiguration(GetIssuerKey)
+        Dim oActConf = clBafinAPI.clBafinAccountConfiguration.GetConfiguration(enTransmissionType.enAIFMD, GetIssuerKey)
 
         Dim oReportUploadResult As clBafinAPI.clReportUploadResult
         Dim lInProgress As Boolean = True

@@ -561,9 +561,9 @@ Public Class clFondsCalcItem
 	End Function
 	Public Sub CalcDateDiffs()
 		Me.ZinsTageGesamt = DateDiffForFondsCalc(True, New Date(1900, 1, 1), Me.Startdatum, Me.Enddatum, Me.Methode)
-		If ZinsGueltigkeit = enZinsZeitraum.enJahr Then ' pro Jahr
+		If ZinsGueltigkeit = enZinsZeitraum.enYearly Then ' pro Jahr
 			ZinsTageJahr = ZinsTageGesamt
-		ElseIf ZinsGueltigkeit = enZinsZeitraum.enPeriode Then ' pro Zeitraum
+		ElseIf ZinsGueltigkeit = enZinsZeitraum.enPeriod Then ' pro Zeitraum
 
 			If New Date(Startdatum.Value.AddYears(1).AddDays(-1).Ticks) = Enddatum.Value Then
 				Me.ZinsTageJahr = DateDiffForFondsCalc(True, New Date(1900, 1, 1), Me.Startdatum, Me.Enddatum, Me.Methode)
@@ -787,11 +787,11 @@ Public Class clFondsCalcItem
 
 	Public Function RoundValue(nWert As Decimal) As Decimal
 		If RundungStelle IsNot Nothing Then
-			If RundungModus = enRundungsMode.enKaufmaennischerRunden Then
+			If RundungModus = enRundungsMode.enNormal Then
 				Return mdTools.RoundKfmDec(nWert, RundungStelle.Value)
-			ElseIf RundungModus = enRundungsMode.enAufrunden Then
+			ElseIf RundungModus = enRundungsMode.enCeiling Then
 				Return mdTools.FloorCeiling(nWert, RundungStelle.Value, False)
-			ElseIf RundungModus = enRundungsMode.enAbrunden Then
+			ElseIf RundungModus = enRundungsMode.enFloor Then
 				Return mdTools.FloorCeiling(nWert, RundungStelle.Value, True)
 			End If
 		End If

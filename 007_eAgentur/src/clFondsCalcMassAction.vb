@@ -293,7 +293,7 @@ Public Class clFondsCalcMassAction
 					Dim sAppendWay As String = ""
 
 					Select Case oDetails.GleichstellungModus
-						Case enEqualizingMode.enModeOne
+						Case enEqualizingMode.enTotal
 
 							sAppendWay = _TF("Gleichvereilung (Gesamt): #{0} Alt {2:N2}{1} {5}= {3:N4}% (lfd. {4:N4} % )", Inc(nCount, 1), sCurrency, nAlt, nProzentFinanziertNeu * 100, nProzentGesamtNeu * 100, sAppendCurrentSum)
 
@@ -314,7 +314,7 @@ Public Class clFondsCalcMassAction
 								oFondsValue.Bewertung = 0
 							End If
 
-						Case enEqualizingMode.enModeYear
+						Case enEqualizingMode.enYearByYear
 							' -- Immer den aktuellen Beitrag als Entscheidungsgrundlage nehmen.
 							' -- Nicht auf dem Gesamtanteil aufbauen.
 							' -- Praktisch ein Startsaldo mit jedem Jahr 0, aber der Gesamtanteil steht in der SQL und wird NUR als Startsaldo bei alle Neuen verwendet.

@@ -182,7 +182,7 @@ Public Class clFondsCreateSmartcontractInteraction
 		}
 		' The production environment is offered only when the license allows StartTokenSale,
 		' and staging is always offered.
-		If LicenseCheck(enLicenseTask.StartTokenSale, False) = enLicenseResult.Allowed Then environments.Add("prod", "Produktionsumgebung")
+		If LicenseCheck(enLicenseTask.StartTokenSale, False) = enLicense.enLicValid Then environments.Add("prod", "Produktionsumgebung")
 		Dim environment = New clUserInteraction.clPart("environment") With {
 	.Title = _T("Umgebung", Nothing),
 	.Message = _T("Bitte wählen sie die Umgebung aus auf der der Smartcontract erzeugt werden soll?", Nothing),

@@ -12,7 +12,7 @@ Imports mimevel.common.Exceptions
 ''' Other reports can supply its header, footer and styles, and it can be saved, exported as
 ''' HTML or turned into an e-mail body.
 ''' </summary>
-Public Class clHTMLReport
+Partial Public Class clHTMLReport
     Inherits clReportBase
     Implements IEmailReport, IDataAccessor, IParentReportInfo
 
@@ -129,96 +129,6 @@ Public Class clHTMLReport
         Return mstrSQL
     End Function
 
-
-    Public Sub FillHTMLDoc()
-        Try
-            Dim oMhtml As New System.IO.StreamReader(MHTML.Stream)
-            Dim oMhtmldoc As New clMimeDocument()
-            oMhtmldoc.ParseMHT(oMhtml.ReadToEnd)
-
-            oMhtml.Close()
-            oMhtml = Nothing
-
-            Dim oVBA As New clVBA(DataBlock, "clHtmlReport:FillHTMLDoc")
-
-            Dim htmlOutput As String = oMhtmldoc.GetHtmlPart()
-
-            Dim strDetailTemplate As String = String.Empty
-            Dim strFooterTemplate As String = String.Empty
-
-            Dim lDetailStart As Integer = htmlOutput.IndexOf("<detail>", StringComparison.CurrentCultureIgnoreCase)
-
-            If lDetailStart > 0 Then
-                Dim lDetailEnd As Integer = htmlOutput.IndexOf("</detail>", StringComparison.CurrentCultureIgnoreCase)
-                If lDetailEnd < 0 Then
-                    mdTools.ShowError(mdGlobals._T("FillHTMLDoc der Tag ""</detail>"" wurde nicht gefunden.", Nothing))
-                End If
-
-                ' The offsets 8 and 9 are the lengths of "<detail>" and "</detail>". For
-                ' example, with "<detail>" at 100 and "</detail>" at 150, the detail template
-                ' is characters 108 to 149 and the footer template starts at 159.
-                strDetailTemplate = htmlOutput.Substring(lDetailStart + 8, lDetailEnd - lDetailStart - 8)
-                strFooterTemplate = htmlOutput.Substring(lDetailEnd + 9)
-                htmlOutput = htmlOutput.Left(lDetailStart)
-            End If
-
-            moData = DataBlock.GetDataEngine.GetDataTableFromQuery(mstrSQL, True, Nothing, -1)
-
-            ' Nothing is written unless the query returned at least one row. With no rows,
-            ' MHTML keeps the unfilled template and FileSize is left unchanged.
-            If moData.IsInitialized Then
-                If moData.Rows.Count > 0 Then
-                    Dim oRow = moData.Rows(0)
-
-                    Dim out As New System.Text.StringBuilder()
-
-                    out.Append(FillHTMLPart(oVBA, htmlOutput, moData))
-
-                    If Not String.IsNullOrEmpty(strDetailTemplate) Then
-                        For Each oRow In moData.Rows
-                            out.Append(FillHTMLPart(oVBA, strDetailTemplate, moData))
-                        Next
-                    End If
-
-                    out.Append(FillHTMLPart(oVBA, strFooterTemplate, moData))
-
-                    Dim strHeader As String = mdTypes.MakeText(DataBlock.GetFieldData("90006"))
-                    Dim strFooter As String = mdTypes.MakeText(DataBlock.GetFieldData("90007"))
-                    Dim strMetaID As String = mdTypes.MakeText(DataBlock.GetFieldData("90819"))
-
-                    Dim html = out.ToString()
-
-                    ' The order is styles into HEAD, then header after the BODY opening tag,
-                    ' then footer before the closing tag. Each step searches the output of the
-                    ' previous one.
-                    If strMetaID.IsNotEmpty Then
-                        html = InsertHtmlBlockFromHtmlReportInMeta(oMhtmldoc, html, strMetaID)
-                    End If
-
-                    If strHeader.IsNotEmpty Then
-                        html = InsertHtmlBlockFromHtmlReportAtHead(oMhtmldoc, html, strHeader)
-                    End If
-
-                    If strFooter.IsNotEmpty Then
-                        html = InsertHtmlBlockFromHtmlReportAtEnd(oMhtmldoc, html, strFooter)
-                    End If
-
-                    oMhtmldoc.SetHtmlPart(html)
-
-                    ' Stored as UTF-8. MHTMLDocument and ExportAsEMail decode with UTF-8, so
-                    ' both sides must keep the same encoding.
-                    MHTML.BinaryData = Encoding.UTF8.GetBytes(oMhtmldoc.GetMHT())
-
-                    ' HTML output always counts as one page.
-                    FileSize = MHTML.BinaryData.Length
-                    PageCount = 1
-                End If
-            End If
-        Catch ex As Exception
-            mdTracer.TraceInfo("Error in HtmlReport.Fill: " & ex.Message)
-        End Try
-    End Sub
-
     Private Function InsertHtmlBlockFromHtmlReportAtHead(oMhtmldoc As clMimeDocument, strHtmlOutput As String, strReportID As String) As String
         Dim insertPosition As Integer = strHtmlOutput.IndexOfPattern("\< *BODY.*?\>", False, False)
         Return InsertHtmlBlockFromHtmlReportBody(oMhtmldoc, strHtmlOutput, strReportID, insertPosition)
@@ -227,14 +137,6 @@ Public Class clHTMLReport
     Private Function InsertHtmlBlockFromHtmlReportAtEnd(oMhtmldoc As clMimeDocument, strHtmlOutput As String, strReportID As String) As String
         Dim insertPosition As Integer = strHtmlOutput.IndexOfPattern("\< */ *BODY\>", False, True)
         Return InsertHtmlBlockFromHtmlReportBody(oMhtmldoc, strHtmlOutput, strReportID, insertPosition)
-    End Function
-
-    Private Function InsertHtmlBlockFromHtmlReportInMeta(oMhtmldoc As clMimeDocument, strHtmlOutput As String, strReportID As String) As String
-        Dim insertPosition As Integer = strHtmlOutput.IndexOfPattern("\< */ *HEAD\>", False, True)
-        ' The STYLE block is inserted first and the link tags are then inserted at the same
-        ' position. They end up in front of it, and each later link lands before the earlier
-        ' ones.
-        Return InsertHtmlStyleLinksFromHtmlReportInMeta(InsertHtmlBlockFromHtmlReportMeta(oMhtmldoc, strHtmlOutput, strReportID, insertPosition), strReportID, insertPosition)
     End Function
 
     Private Function InsertHtmlStyleLinksFromHtmlReportInMeta(strHtmlOutput As String, strReportID As String, insertPos As Integer) As String
@@ -263,31 +165,6 @@ Public Class clHTMLReport
         Next
 
         Return strHtmlOutput
-    End Function
-
-    Private Function GetHtmlPart(oHtmlReport As clHTMLReport, strOuterElement As String, bWithOuterElement As Boolean) As String
-        Dim oMhtmldoc As New clMimeDocument
-
-        Using oMhtml As New IO.StreamReader(oHtmlReport.MHTML.Stream)
-            oMhtmldoc.ParseMHT(oMhtml.ReadToEnd())
-        End Using
-
-        Dim strHtml As String = oMhtmldoc.GetHtmlPart()
-
-        Dim startInsertPos = strHtml.IndexOfPattern("\< *" + strOuterElement + ".*?\>", False, bWithOuterElement)
-        Dim endInsertPos = strHtml.IndexOfPattern("\< */ *" + strOuterElement + "\>", False, Not bWithOuterElement)
-
-        Dim strPart As String
-
-        ' Both tags must be found and in order. Otherwise an error is shown and an empty part
-        ' is returned, so nothing visible is inserted.
-        If startInsertPos > 0 AndAlso endInsertPos > startInsertPos Then
-            strPart = strHtml.Substring(startInsertPos, endInsertPos - startInsertPos)
-        Else
-            mdTools.ShowError(mdGlobals._T("clHtmlReport Header/Footer/Style: could not determine html part for insert", Nothing))
-            strPart = ""
-        End If
-        Return strPart
     End Function
 
     Private Function InsertHtmlBlockFromHtmlReportBody(oMhtmldoc As clMimeDocument, strHtml As String, strReportID As String, insertPos As Integer) As String
@@ -387,14 +264,14 @@ Public Class clHTMLReport
     End Function
 
 
-    Friend Function FillHTMLPart(oVBA As clVBA, htmlOutput As String, oRS As DataTable) As String
+    Friend Overloads Function FillHTMLPart(oVBA As clVBA, htmlOutput As String, oRS As DataTable) As String
         Return FillHTMLPart(DataBlock, oVBA, htmlOutput, oRS, Me, moJob.Language, moJob.DefaultLanguage, moJob.Locale, moJob)
     End Function
 
     ''' <summary>
     ''' Built HTML from template and data set
     ''' </summary>
-    Friend Shared Function FillHTMLPart(DataBlock As clDataBlock,
+    Friend Overloads Shared Function FillHTMLPart(DataBlock As clDataBlock,
                                         oVBA As clVBA,
                                         htmlOutput As String,
                                         oRS As DataTable,
@@ -403,124 +280,6 @@ Public Class clHTMLReport
                                         Optional ByVal strDefaultLanguage As String = "de",
                                         Optional ByVal strLocale As String = "DE") As String
         Return FillHTMLPart(DataBlock, oVBA, htmlOutput, oRS, (New DataRowAccessor(oRow)), strLanguage, strDefaultLanguage, strLocale, Nothing)
-    End Function
-
-    ''' <summary>
-    ''' Built HTML from template and data set
-    ''' </summary>
-    Friend Shared Function FillHTMLPart(DataBlock As clDataBlock,
-                                        oVBA As clVBA,
-                                        htmlOutput As String,
-                                        oRS As DataTable,
-                                        oRow As mdReport.IDataAccessor,
-                                        Optional ByVal strLanguage As String = "de",
-                                        Optional ByVal strDefaultLanguage As String = "de",
-                                        Optional ByVal strLocale As String = "DE",
-                                        Optional ByVal oPrintJob As clPrintJob = Nothing) As String
-        ' An empty template yields an empty string before the table is checked.
-        If String.IsNullOrEmpty(htmlOutput) Then
-            Return String.Empty
-        End If
-
-        If oRS Is Nothing Then
-            Throw New MimevelException("FillHTMLPart: oRS is Nothing")
-        End If
-
-        If oRS.Columns Is Nothing Then
-            Throw New MimevelException("FillHTMLPart: oRS is Nothing")
-        End If
-
-        htmlOutput = Replacei18nTags(DataBlock, htmlOutput, mdTools.Coalesce(strLocale, strLanguage), strDefaultLanguage)
-
-        If oRS.Columns Is Nothing Then
-            Throw New MimevelException($"FillHTMLPart: htmlOutput is Nothing after Replacei18nTags with strLanguage={strLanguage} strDefaultLanguage={strDefaultLanguage}")
-        End If
-
-        For Each strPlaceholder In GetFields(htmlOutput)
-            If Not String.IsNullOrEmpty(strPlaceholder) Then
-                Dim strActualFieldname As String = Nothing
-                Dim strActualFieldFormat As String = Nothing
-                Dim strPlaceholderWithoutFormat = strPlaceholder
-                ' Only the text between the first and second colon is used as the format. For
-                ' example, "Price:N2" gives field "Price" with format "N2".
-                If strPlaceholderWithoutFormat.Contains(":") Then
-                    strActualFieldFormat = strPlaceholderWithoutFormat.Split(":"c)(1)
-                    strPlaceholderWithoutFormat = strPlaceholderWithoutFormat.Split(":"c)(0)
-                End If
-
-                'Von einem Platzhalter ohne Tabelle ausgegangen und nun noch versucht eine Tabelle mit Spaltenangabe zu finden
-                Dim parts = strPlaceholderWithoutFormat.ToLower().Split(".")
-                For Each item In DataBlock.FieldMap
-                    ' A "table.field" placeholder is matched case-insensitively against
-                    ' friendly names. If several map entries match, the last one wins.
-                    If parts.Length = 2 Then
-                        If item.Value.Table.FriendlyName.EqualsCI(parts(0)) AndAlso item.Value.FriendlyName.EqualsCI(parts(1)) Then
-                            strActualFieldname = item.Value.RealFieldName
-                        End If
-                    End If
-                Next
-
-                If strActualFieldname Is Nothing Then
-                    ' A placeholder that is a field ID maps to its real column name only when
-                    ' that column exists and the placeholder is not itself a column name.
-                    If FieldMap.ContainsKey(strPlaceholderWithoutFormat) AndAlso oRS.Columns.Contains(FieldMap(strPlaceholderWithoutFormat).RealFieldName) AndAlso Not oRS.Columns.Contains(strPlaceholderWithoutFormat) Then
-                        strActualFieldname = FieldMap(strPlaceholderWithoutFormat).RealFieldName
-                    Else
-                        strActualFieldname = strPlaceholderWithoutFormat
-                    End If
-                End If
-
-                Dim value As Object
-                If oRS.Columns.Contains(strActualFieldname) Then
-                    value = oRow(strActualFieldname)
-                    Dim id = DataBlock.FieldMap.FieldIDbyRealName(strActualFieldname)
-                    Dim strFormat As String = strActualFieldFormat 'Kann aus dem Platzhalter definiert werden
-                    If mdTools.IsNotEmpty(id) Then
-                        ' A format from the field definition replaces the placeholder's format
-                        ' here. Below, a non-empty placeholder format wins again once a value
-                        ' exists.
-                        strFormat = DataBlock.FieldMap(id)?.FieldFormat 'Wird aus der Definition des Positionsfeldes verwendet
-                    End If
-                    If value IsNot Nothing Then
-                        'Bei einer Definition mit dem Symbol | wird nur der Teil vor dem Symbol als Format verwendet
-                        If Not String.IsNullOrEmpty(strActualFieldFormat) Then
-                            strFormat = strActualFieldFormat
-                            If strFormat.Contains("|") Then
-                                ' For example, "N2|x" uses just "N2".
-                                strFormat = strFormat.Split("|"c)(0)
-                            End If
-                        End If
-
-                        If mdTools.IsNotEmpty(strLanguage) AndAlso mdTools.IsNotEmpty(strLocale) AndAlso mdTools.IsNotEmpty(strFormat) Then
-                            ' The culture is built from language and locale, for example "de"
-                            ' and "DE" give "de-DE".
-                            value = Format(value, strFormat, $"{strLanguage}-{strLocale}")
-                        ElseIf Not String.IsNullOrEmpty(strFormat) Then
-                            value = Format(value, strFormat, Nothing)
-                        End If
-                    End If
-                ElseIf strActualFieldname.StartsWith("="c) Then
-                    strActualFieldname = clReportEventHandler.FixExpression(strActualFieldname, "FetchData", Nothing)
-                    ' Expression placeholders starting with "=" are evaluated as report code.
-                    ' A referenced field that is not a column becomes a quoted text stating it
-                    ' was not found.
-                    value = mdReport.EvaluateReportCode(oVBA, strActualFieldname, Function(f) If(oRS.Columns.Contains(f), mdTypes.MakeText(oRow(f)), $"""<<Feld {f} nicht gefunden>>"""), oPrintJob)
-                Else
-                    value = ""
-                    'Handelt es sich um ein zusätzliches Feld?
-                    If oPrintJob IsNot Nothing AndAlso oPrintJob.AdditionalFillValues IsNot Nothing AndAlso oPrintJob.AdditionalFillValues.ContainsKey(strPlaceholder) Then
-                        value = oPrintJob.AdditionalFillValues(strPlaceholder)
-                    End If
-                End If
-
-                Dim replace As String = mdDeEncode.Decode(mdTypes.MakeText(value))
-                ' This replaces every occurrence of the placeholder, so repeated placeholders
-                ' in the template all get the same value.
-                htmlOutput = htmlOutput.Replace("%[" + strPlaceholder + "]%", replace)
-            End If
-        Next
-
-        Return htmlOutput
     End Function
 
     Public Function FillPlaceholders(text As String) As String Implements IEmailReport.FillPlaceholders
@@ -653,91 +412,6 @@ Public Class clHTMLReport
         moBaseEmailReportScript.AfterEMailCreated(Me, New mdBaseScripts.BaseEmailReport.AfterEmailCreatedEventArgs(oView))
 
         Return oView
-    End Function
-
-    Public Shared Function CreateEMailFromMHTDocument(mhtmlDoc As clMimeDocument) As AlternateView
-        Dim en As String = "utf-8"
-
-        ' A double-quoted src or href is rewritten to "cid:" when a resource part's base URI
-        ' ends with "/" plus the link target. Part 0 is the HTML itself, so the search starts
-        ' at 1. Links with no matching part are left unchanged.
-        Dim str = Regex.Replace(mhtmlDoc.GetHtmlPart(), "(src|href)\s*=""(.*?)""", Function(match As Match)
-                                                                                       Dim strLinktarget = "/" & match.Groups(2).Value
-
-                                                                                       For i = 1 To mhtmlDoc.PartCount - 1
-                                                                                           Dim oPart As AlternateView = CType(mhtmlDoc.GetPart(i), Global.System.Net.Mail.AlternateView)
-
-                                                                                           If oPart.BaseUri.OriginalString.EndsWith(strLinktarget) Then
-                                                                                               Return match.Groups(1).Value & "=""cid:" & oPart.ContentId & """"
-                                                                                           End If
-                                                                                       Next
-
-                                                                                       Return match.Value
-                                                                                   End Function)
-
-        ' The offset 20 is the length of the quoted text "text/html; charset=". The charset
-        ' name runs up to the next double quote. Any name outside the listed patterns falls
-        ' back to utf-8.
-        Dim nEncIndex = str.IndexOf("""text/html; charset=")
-
-        If nEncIndex > 0 Then
-            en = str.Substring(nEncIndex + 20, 50).Split(""""c)(0)
-
-            If Not (en Like "windows-1252" OrElse
-                    en Like "utf-8" OrElse
-                    en Like "iso-8859*" OrElse
-                    en Like "us-ascii") Then
-
-                'Ungültiger Zeichensatz
-                en = "utf-8"
-
-            End If
-        End If
-
-        Dim view = AlternateView.CreateAlternateViewFromString(str, Encoding.GetEncoding(en), "text/html")
-        ' Quoted-printable keeps the HTML body mostly readable and keeps line lengths within
-        ' mail limits.
-        view.TransferEncoding = Net.Mime.TransferEncoding.QuotedPrintable
-
-        Dim basePath = mhtmlDoc.GetAlternateViewPart(0).BaseUri.AbsoluteUri
-
-        ' For file URIs the base is cut back to its directory, so resource keys below can be
-        ' made relative to the HTML part.
-        If basePath.StartsWith("file:") Then
-            basePath = basePath.Left(basePath.LastIndexOf("/"c))
-        End If
-
-        For i = 1 To mhtmlDoc.PartCount - 1
-            Dim oPart As AlternateView = CType(mhtmlDoc.GetPart(i), Global.System.Net.Mail.AlternateView)
-
-            Dim resource As New LinkedResource(oPart.ContentStream, oPart.ContentType.MediaType.ToString)
-            resource.ContentType.MediaType = resource.ContentType.MediaType.ToString
-            resource.ContentId = oPart.ContentId
-
-            Dim strKey = oPart.BaseUri.AbsoluteUri
-
-            ' These three helper files are never attached as linked resources.
-            If Not strKey.EndsWith("/themedata.thmx") AndAlso 'PowerPoint Bug 
-               Not strKey.EndsWith("/colorschememapping.xml") AndAlso 'PowerPoint Bug 
-               Not strKey.EndsWith("/filelist.xml") Then 'PowerPoint Bug 
-
-                If strKey.StartsWith("file:") Then
-                    If strKey.StartsWith(basePath) Then
-                        ' The +1 also drops the slash after the base path, so the key becomes
-                        ' a relative path under it.
-                        strKey = strKey.Substring(basePath.Length + 1)
-                    Else
-                        strKey = strKey.Substring(strKey.LastIndexOf(":/") + 2)
-                    End If
-                End If
-
-                resource.ContentLink = New Uri(strKey, UriKind.RelativeOrAbsolute)
-
-                view.LinkedResources.Add(resource)
-            End If
-        Next
-
-        Return view
     End Function
 
     ''' <summary>

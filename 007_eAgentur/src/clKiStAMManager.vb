@@ -81,7 +81,7 @@ Public Class clKiStAMManager
         End If
         'Load db row into object
         Dim oContract As New clContract(DataBlock, ridContract)
-        If oContract.Row.Status <> enStatus.Loaded Then
+        If oContract.Row.Status <> clRowData.enRowStatus.enReady Then
             Throw New mimevel.common.Exceptions.MimevelException($"Vertrag '{ridContract.Key}/{ridContract.Owner}' wurde nicht gefunden")
         End If
 
@@ -216,12 +216,12 @@ Public Class clKiStAMManager
         Else
             Try
                 'prüfung
-                CType(oElmaKiStaM, clELMA).CreateRequestDocument(bValidateSchema:=True)
+                CType(oElmaKiStaM, clELMA).CreateRequestDocument(bFailOnValidationError:=True)
             Catch ex As Exception
                 ' When schema validation fails, choosing 2000 ("send anyway") rebuilds the
                 ' document without validation. Any other choice rethrows the validation error.
                 If mdTools.ShowInfo(Nothing, Nothing, _T("Fehler bei der XSD-Prüfung"), ex.Message, Nothing, {_T("Abbrechen") & "|1000", _T("Trotzdem senden") & "|2000"}, 65533) = 2000 Then
-                    CType(oElmaKiStaM, clELMA).CreateRequestDocument(bValidateSchema:=False)
+                    CType(oElmaKiStaM, clELMA).CreateRequestDocument(bFailOnValidationError:=False)
                 Else
                     Throw
                 End If
@@ -233,8 +233,8 @@ Public Class clKiStAMManager
     Private Shared Sub AddSingleSpoolEntryToDocument(oElmaKiStaM As clElmaKiStAM, entry As clKiStAMSpooler.clKiStAMSpoolEntry, newStatus As String,
                                                      oRequestingCompanyAccount As clKiStAMRequestingCompany, finishedCallback As Action(Of clKiStAMSpooler.clKiStAMSpoolEntry, Boolean, String))
         Dim oData = entry.RequestDetails
-        Dim enAbfrageart As clElmaKiStAM.enAbfrageart = clElmaKiStAM.enAbfrageart.Steuererhebende_Organisation
-        Dim enGrund As clElmaKiStAM.enGrund = clElmaKiStAM.enGrund.neu
+        Dim enAbfrageart As clElmaKiStAM.enAbfrageart = clElmaKiStAM.enAbfrageart.KiStAm
+        Dim enGrund As clElmaKiStAM.enGrund = clElmaKiStAM.enGrund.BegruendungGeschaeftsbeziehung
 
         Try
 
@@ -244,7 +244,7 @@ Public Class clKiStAMManager
             If Not Regex.IsMatch(oData.SteuerID, "^\d{11}$") Then
                 mdTracer.TraceWarn($"clKiStAM: lösche SteuerID {strSteuerID} weil sie nicht dem erwarteteten Format entspricht")
                 strSteuerID = Nothing
-                enAbfrageart = clElmaKiStAM.enAbfrageart.Steuerliche_Identifikationsnummer Or clElmaKiStAM.enAbfrageart.Steuererhebende_Organisation
+                enAbfrageart = clElmaKiStAM.enAbfrageart.IdNr Or clElmaKiStAM.enAbfrageart.KiStAm
             End If
 
 
@@ -260,14 +260,14 @@ Public Class clKiStAMManager
             If Not oData.GebDatum.HasValue Then
                 entry.JobStatus = "300 - Fehler: Geburtsdatum Fehlt"
                 finishedCallback(entry, False, entry.JobStatus)
-            ElseIf enAbfrageart <> clElmaKiStAM.enAbfrageart.Steuerliche_Identifikationsnummer AndAlso Not String.IsNullOrEmpty(strSteuerID) Then
+            ElseIf enAbfrageart <> clElmaKiStAM.enAbfrageart.IdNr AndAlso Not String.IsNullOrEmpty(strSteuerID) Then
                 oElmaKiStaM.AddKiStAMRequest(enAbfrageart, enGrund, oData.Anlassanfrage, strOrdnungsbegriff, oData.SteuerID, oData.GebDatum.GetValueOrDefault())
                 entry.JobStatus = newStatus
                 finishedCallback(entry, True, "OK")
             Else
                 ' With no stored tax ID, the person request must also ask for the ID.
                 If String.IsNullOrEmpty(oData.SteuerID) Then
-                    enAbfrageart = enAbfrageart Or clElmaKiStAM.enAbfrageart.Steuerliche_Identifikationsnummer
+                    enAbfrageart = enAbfrageart Or clElmaKiStAM.enAbfrageart.IdNr
                 End If
                 oElmaKiStaM.AddKiStAMRequestByPerson(enAbfrageart, enGrund, oData.Anlassanfrage, strOrdnungsbegriff, oData.Titel, oData.Vorname, oData.Nachname,
                                                      oData.Namenszusatz, oData.GebDatum.GetValueOrDefault(Date.MinValue), oData.Strasse, oData.Hausnummer, oData.HausnummerZusatz, oData.Plz, oData.Ort, oData.Land, Nothing)
@@ -531,9 +531,9 @@ Public Class clKiStAMManager
                                             ' Only one result is copied back. The tax ID wins when
                                             ' the ID was requested, and the organisation ID is
                                             ' kept only otherwise.
-                                            If (oReq.Abfrageart And clElmaKiStAM.enAbfrageart.Steuerliche_Identifikationsnummer) <> 0 Then
+                                            If (oReq.Abfrageart And clElmaKiStAM.enAbfrageart.IdNr) <> 0 Then
                                                 oReq.SteuerID = entry.IdNr
-                                            ElseIf (oReq.Abfrageart And clElmaKiStAM.enAbfrageart.Steuererhebende_Organisation) <> 0 Then
+                                            ElseIf (oReq.Abfrageart And clElmaKiStAM.enAbfrageart.KiStAm) <> 0 Then
                                                 oReq.SteuerOrgaId = entry.IdDerSteuererhebendenOrganisation
                                             End If
                                             spoolEntry.JobStatus = "900 - Abgeschlossen"
@@ -707,7 +707,7 @@ Public Class clKiStAMManager
         Private Sub Init()
             ' Defaults are set only for new rows, so loading an existing batch keeps its status
             ' and start date.
-            If Row.Status <> enStatus.Loaded Then
+            If Row.Status <> clRowData.enRowStatus.enReady Then
                 Providertyp = c_strSpoolEntryKiStAM_Batch
 
                 Startdatum = Date.Now
@@ -1007,7 +1007,7 @@ Public Class clKiStAMManager
         End Function
         Private Shared Function GetSerializer() As XmlSerializer
             Return GetCachedXmlSerializer(GetType(clKiStAMManager.clElmaAccountConfiguration), Nothing,
-                                                         {GetType(clElmaAccountConfiguration.clElmaIssuerAccountConfiguration)}, New XmlRootAttribute("config"))
+                                                         {GetType(clElmaAccountConfiguration.clElmaIssuerAccountConfiguration)}, New XmlRootAttribute("config"), Nothing, Nothing)
         End Function
 
     End Class

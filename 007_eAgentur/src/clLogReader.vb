@@ -1,5 +1,5 @@
 Imports System.Xml
-Imports eAgentur.mdFieldmap.FieldMap
+Imports garveLin.mdFieldmap.FieldMap
 Imports eAgentur.xtbl
 
 Public Class clLogReader

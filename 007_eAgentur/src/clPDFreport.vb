@@ -1,7 +1,7 @@
 Imports System.Xml
 Imports eAgentur.Net.Tools
 
-Public Class clPDFReport
+Partial Public Class clPDFReport
 
     Inherits mdReport.clReportBase
     Implements mdReport.IEmailReport
@@ -164,45 +164,6 @@ Public Class clPDFReport
 
     Public Sub SaveAs(ByVal strFileName As String)
         PDF.SaveFile(strFileName)
-    End Sub
-
-    Public Overloads Sub Save()
-        Dim theRow As New clRowData(moFillBasis.Identifier)
-        theRow.Status = clRowData.enRowStatus.enReady
-        ' 90800 is cleared first and then overwritten below with the settings XML. After Save,
-        ' 90818 holds the bytes and 90800 holds the settings.
-        theRow.SetFieldData(DataBlock.FieldMap("90800"), Nothing) 'Alter Stuff von 90800 löschen
-        theRow.SetFieldData(DataBlock.FieldMap("90818"), PDF.BinaryData)
-        theRow.SetFieldData(DataBlock.FieldMap("90821"), mstrCode)
-
-        If TemplateFile <> "" Then
-            theRow.SetFieldData(DataBlock.FieldMap("90002"), TemplateFile)
-        Else
-            TemplateFile = theRow.FieldData("90002", Nothing).ValueString
-            ' The case-insensitive check keeps ".PDF" from gaining a second extension.
-            If Not TemplateFile.EndsWith(".pdf", StringComparison.CurrentCultureIgnoreCase) Then
-                TemplateFile &= ".pdf"
-            End If
-            theRow.SetFieldData(DataBlock.FieldMap("90002"), TemplateFile)
-        End If
-
-        Dim xmlDoc As New XDocument(
-            New XDeclaration("1.0", Nothing, Nothing),
-            <settings>
-                <ProtectResultPdf><%= If(ProtectResultPdf, 1, 0) %></ProtectResultPdf>
-                <CMS>
-                    <Context><%= CMSContext %></Context>
-                    <Key><%= CMSKey %></Key>
-                </CMS>
-            </settings>
-        )
-        theRow.SetFieldData(DataBlock.FieldMap("90800"), xmlDoc.ToString())
-        ' The editable field list is written back so the next fill keeps the same fields editable.
-        theRow.SetFieldData("90823", editableFieldsList, False)
-        clDataEngine.UpdateData(DataBlock, theRow, Nothing, Nothing)
-
-        ' The thumbnail is created once. InvalidateThumbnail forces a new one on the next Save.
-        If Not mbThumbExists Then CreateThumb()
     End Sub
 
     Public Function GetSQL() As String
@@ -395,36 +356,6 @@ Public Class clPDFReport
     End Function
     Private ReadOnly _AvailableExportFormats As mdReport.enExportFormat() = GetSupportedExportFormats()
 
-    Public Overrides Sub Export(lType As mdReport.enExportFormat, oStream As IO.Stream, eExportIntention As mdReport.enExportIntention)
-        ' PDF is the only export format.
-        If Not AvailableExportFormats.Contains(lType) Then Throw New Exception("clMetaReport: Der Export von PDF Berichten ist ausschließlich als PDF möglich!")
-
-        Try
-            Select Case lType
-                Case mdReport.enExportFormat.enPDFFile
-                    ' Stamping requires three things: the DontPrintDMSBarcode flag is clear, the
-                    ' job prints barcodes, and a barcode key exists.
-                    If (moJob.ReportData.PrintFlags And mdReport.enPrintFlags.DontPrintDMSBarcode) = 0 AndAlso moJob.PrintBarcode AndAlso Not String.IsNullOrEmpty(moJob.DMSBarCodeKey) Then
-                        ' QRmarker-Informationen verarbeiten um dann das Barcode zu drucken
-                        If QRBarcodeLocations IsNot Nothing Then
-                            Dim qrms = New IO.MemoryStream
-                            Dim pdfPassword = If(ProtectResultPdf, mdGlobals.Settings.DBProps.PdfProtectionPassword.StringValue, "")
-                            PdfFormFiller.AddQRBarcode(PDF.Stream, qrms, clActiveReport.GetQRCode(moJob.DMSBarCodeKey), QRBarcodeLocations, pdfPassword)
-                            PDF.BinaryData = qrms.ToArray
-                        End If
-
-                        'Markierungen auf den Seiten entfernen zum Drucken.
-                        QRBarcodeLocations = New Net.Tools.QRBarcodeLocation(0) {}
-                        QRBarcodeLocations(0) = New Net.Tools.QRBarcodeLocation(-1, RectangleF.Empty)
-                    End If
-
-                    oStream.Write(PDF.BinaryData, 0, PDF.BinaryData.Length)
-            End Select
-        Catch ex As Exception
-            mdTools.ShowError(ex, Nothing, True)
-        End Try
-    End Sub
-
     Public Overrides ReadOnly Property DataEmpty As Boolean
         Get
             Return mbDataEmpty
@@ -492,34 +423,6 @@ Public Class clPDFReport
         Return bmpScale
     End Function
 
-    Private Sub CreateThumb()
-        Try
-            ' An empty PDF gives no thumbnail.
-            If PDF.Empty Then Exit Sub
-
-            ' Thumbnails are written only for rows that already exist in the database.
-            If DataBlock.GetDataEngine.CheckIDExists(moFillBasis) Then
-                Dim bmp = CreateImage(page:=1, width:=200, height:=200)
-
-                Dim thumbStream As New IO.MemoryStream()
-                bmp.Save(thumbStream, Imaging.ImageFormat.Jpeg)
-                Dim oBlob As New clBLOB
-                oBlob.MimeType = "png"
-                oBlob.Stream = thumbStream
-                Dim theRow As New clRowData(moFillBasis.Identifier)
-                theRow.Status = clRowData.enRowStatus.enReady
-
-                theRow.SetFieldData(DataBlock.FieldMap("90810"), oBlob)
-                theRow.SetFieldData(DataBlock.FieldMap("90811"), oBlob.MimeType)
-
-                ' Rows without a key are not written.
-                If theRow.Identifier.Key IsNot Nothing Then clDataEngine.UpdateData(DataBlock, theRow, Nothing, Nothing)
-            End If
-        Catch ex As Exception
-            mdTools.ShowError(ex, mdGlobals._T("clPdfReport.CreateThumb failed. Thumbnail konnte nicht gespeichert werden", Nothing), True)
-        End Try
-    End Sub
-
     Public Overrides Sub DisposeObjects()
         ' ParameterCache may be the parent's cache. Only this reference is dropped.
         ParameterCache = Nothing
@@ -533,15 +436,6 @@ Public Class clPDFReport
 
     Public Overrides Function ExportAsEMail() As System.Net.Mail.AlternateView Implements mdReport.IEmailReport.ExportAsEMail
         Return Nothing
-    End Function
-
-    Public Function GetFields() As String()
-        'AcroFields.GetFields retours all AcroFields which are editable. 
-        ' Only the ones with a page assigned to it are in fact correct AcroFields. The ones with no assigned page are non-filled editable manually created fields by the author.
-        'Wir wollen ja genau die AcroFields, daher erhalten wir bei GetAvailableFields nur Felder mit Pagenumber > 0
-        If PDF.Empty() Then Return {}
-        Dim r = PdfFormFiller.GetAvailableFields(PDF.Stream)
-        Return r
     End Function
 
     Public Sub InvalidateThumbnail()
@@ -626,13 +520,6 @@ Public Class clPDFReport
         Dim oRow As DataRow = moData.Rows(0)
         Dim oVBA = New clVBA(DataBlock, "clPdfReport.FillPlaceholders")
         Return clHTMLReport.FillHTMLPart(DataBlock, oVBA, text, moData, oRow, "de", "de", "DE")
-    End Function
-
-    Public Function ShouldSign(strSignatureFieldName As String) As Boolean
-        Dim pb As String = strSignatureFieldName & "_Condition"
-        ' Signing requires a "<field>_Condition" column whose first-row value converts to True.
-        ' Without data the result is False.
-        Return moData IsNot Nothing AndAlso moData.IsInitialized AndAlso moData.Rows.Count > 0 AndAlso moData.Columns.Contains(pb) AndAlso mdTypes.MakeBool(moData.Rows(0)(pb))
     End Function
 
     ' IDisposable

@@ -279,7 +279,7 @@ Public Class clProcessDesignerUIListProvider
     End Sub
 
     Public Sub EditTranslation(strTableID As String, strID As String)
-        If IsEmpty(GetTranslationContext(strTableID)) Then
+        If IsEmpty(mdLocalizer.GetTranslationContext(strTableID)) Then
             ShowInfo(_T("clProcessDesignerUIListProvider.EditTranslation", Nothing), _T("clProcessDesignerUIListProvider.EditTranslation", Nothing))
             Exit Sub
         End If

@@ -59,6 +59,60 @@ Partial Public Class clReporting
     End Function
 
     ''' <summary>
+    ''' Writes the file of a report header (Q3), of one report (Q0) or, for a cancellation, correction,
+    ''' change or deletion, of the report behind a file transmission (C6) with the writer of the
+    ''' recipient, and saves the header. Returns the path of the file, or Nothing when none was written.
+    ''' </summary>
+    Public Shared Function CreateDatei(ByVal DataBlock As clDataBlock, ByVal oRI As clRowIdentifier, ByVal strReportingType As String, ByVal oPatchType As eAgentur.Meldewesen.mdReporting.enSubmissionType) As String
+        Dim oFile As clFileTransmission = Nothing
+        Dim oMeldung As clRowIdentifier = oRI
+        If oRI.TableID = "C6" Then
+            oFile = New clFileTransmission(DataBlock, oRI)
+            oMeldung = New clRowIdentifier(oFile.MeldungsID, oFile.Owner, xtbl.ML.Table)
+        End If
+        Dim oKopf As clRowData = GetKopf(DataBlock, oMeldung)
+        Dim oGesellschaft As clRowData = DataBlock.QueryRow(New clRowIdentifier(oKopf.FieldData("Q362A", Nothing).ValueString, oKopf.FieldData("Q3999", Nothing).ValueString, xtbl.GS.Table), False)
+        Dim oKonzern As clRowData = Nothing
+        If mdTools.IsNotEmpty(oKopf.FieldData("Q332A", Nothing).ValueString) Then
+            oKonzern = DataBlock.QueryRow(New clRowIdentifier(oKopf.FieldData("Q332A", Nothing).ValueString, oKopf.FieldData("Q3999", Nothing).ValueString, xtbl.GS.Table), False)
+        End If
+        Dim arrBestandteile As clRowData() = GetReports(DataBlock, oKopf, oMeldung).ToArray()
+        Try
+            Dim strPath As String = Settings.DBProps.ExportPath.FixedPathValue & "Meldungen\"
+            mdTools.CheckPath(strPath, True, Nothing)
+            AppendGenericFilename(strPath, strReportingType, oKopf, strReportingType.StartsWith("BBk_"))
+            Dim strResult As String = Nothing
+            Select Case strReportingType
+                Case BBk_InvV
+                    strResult = ReportingBbk_Invv(DataBlock, oKopf, oGesellschaft, oKonzern, arrBestandteile, strPath)
+                Case BBk_AWS
+                    strResult = ReportingBBk_AWS(DataBlock, oKopf, oGesellschaft, oKonzern, arrBestandteile, strPath)
+                Case BBk_AWZEL
+                    strResult = ReportingBbk_AWZEL(DataBlock, oKopf, oGesellschaft, oKonzern, arrBestandteile, strPath)
+                Case BBk_AUSWI
+                    strResult = ReportingBbk_AUSWI(DataBlock, oKopf, oGesellschaft, oKonzern, arrBestandteile, strPath)
+                Case AIFMD
+                    strResult = ReportingAIFMD(DataBlock, oKopf, oGesellschaft, oKonzern, arrBestandteile, strPath)
+                Case BZSt_CRS
+                    strResult = ReportingCrs(DataBlock, oKopf, oGesellschaft, oKonzern, arrBestandteile, strPath, oFile, oPatchType)
+                Case BZSt_FATCA
+                    strResult = ReportingFATCA(DataBlock, oKopf, oGesellschaft, oKonzern, arrBestandteile, strPath, oFile, oPatchType)
+                Case BZSt_FSAK
+                    strResult = ReportingFSAK(DataBlock, oKopf, oGesellschaft, oKonzern, arrBestandteile, strPath, oFile, oPatchType)
+                Case BZSt_DAC6
+                    strResult = ReportingDAC6(DataBlock, oKopf, oGesellschaft, oKonzern, arrBestandteile, strPath, oFile, oPatchType)
+                Case BaFin_InfoReg
+                    strResult = ReportingInfoReg(DataBlock, oKopf, strPath)
+            End Select
+            If mdTools.IsEmpty(strResult) Then Return Nothing
+            oKopf.Save(DataBlock, Nothing, Nothing)
+            Return strResult
+        Catch exReportAbort As clReportingAbortException
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Returns Nothing when the dialog is cancelled, and callers treat that as an abort. The dialog
     ''' is saved only on OK.
     ''' </summary>

@@ -136,6 +136,31 @@ Partial Public Class clReportingAIFMD
     End Function
 
     ''' <summary>
+    ''' One of the five principal markets of the AIFM (M026 - M029); an empty rank is numbered by its slot.
+    ''' </summary>
+    Private Function GetXMLAIFM_AIFMPrincipalMarkets(Detail As KeyValuePair(Of Integer, clAIFMD_AIFM_Details)) As XElement
+        Return <AIFMFivePrincipalMarket>
+                   <%= ElementOrNothing("Ranking", MakeText(Detail.Value.M026_MarketRanking), Detail.Key.ToString) %>
+                   <MarketIdentification>
+                       <%= ElementOrNothing("MarketCodeType", Detail.Value.M027_MarketCodeType, "NOT") %>
+                       <%= ElementOrNothing("MarketCode", Detail.Value.M028_MICCode) %>
+                   </MarketIdentification>
+                   <%= ElementOrNothing("AggregatedValueAmount", Detail.Value.M029_AggregatedValueMarket) %>
+               </AIFMFivePrincipalMarket>
+    End Function
+
+    ''' <summary>
+    ''' One of the five principal instruments of the AIFM (M030 - M032).
+    ''' </summary>
+    Private Function GetXMLAIFM_AIFMPrincipalInstruments(Detail As KeyValuePair(Of Integer, clAIFMD_AIFM_Details)) As XElement
+        Return <AIFMPrincipalInstrument>
+                   <%= ElementOrNothing("Ranking", MakeText(Detail.Value.M030_InstrumentsRanking), Detail.Key.ToString) %>
+                   <%= ElementOrNothing("SubAssetType", Detail.Value.M031_SubAssetTypeCode, "NTA_NTA_NOTA") %>
+                   <%= ElementOrNothing("AggregatedValueAmount", Detail.Value.M032_AggregatedValueSubAsset) %>
+               </AIFMPrincipalInstrument>
+    End Function
+
+    ''' <summary>
     ''' True when at least one ML row has Q06Q3 equal to the header Key. This lets M021 report "no
     ''' reporting" even if the stored flag is unset.
     ''' </summary>

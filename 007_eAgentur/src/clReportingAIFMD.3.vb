@@ -544,7 +544,7 @@ Partial Public Class clReportingAIFMD
                                                                             .F181_PercPortLiqui31to90,
                                                                             .F182_PercPortLiqui91to180,
                                                                             .F183_PercPortLiqui181to365,
-                                                                            .F184_PercPortLiquiOver365}),
+                                                                            .F184_PercPortLiquiOver365}, False),
                                                                  Nothing,
                                                                  <Error BafinID="CAF-" Info="Die Felder in PortfolioLiquidityProfile müssen zusammen genau 100% ergeben."/>) %>
                                                          </PortfolioLiquidityProfile>

@@ -122,7 +122,7 @@ Partial Public Class clReportingAIFMD
         ''' enumeration.
         ''' </summary>
         Friend Function GetDetails(ByVal strGroup As String) As IEnumerable(Of clAIFMD_AIF_Details)
-            Return Details.Where(Function(x) String.Equals(x.F24_AreaGroup, strGroup))
+            Return Details.Where(Function(x) String.Equals(x.Group, strGroup))
         End Function
 
         ''' <summary>
@@ -135,7 +135,7 @@ Partial Public Class clReportingAIFMD
             For i As Integer = 1 To nMinCount
                 ' If several rows in the group share an ID, only the first in Details order is
                 ' used.
-                Dim oFound = Details.Where(Function(x) String.Equals(x.F24_AreaGroup, strGroup) AndAlso x.F10_ID = i).FirstOrDefault
+                Dim oFound = Details.Where(Function(x) String.Equals(x.Group, strGroup) AndAlso x.F10_ID = i).FirstOrDefault
                 If oFound Is Nothing Then
                     ' The empty placeholder is not added to Details, so values set on it stay out
                     ' of the Details list and out of later GetDetails calls.

@@ -135,6 +135,14 @@ WHERE ML_ID = @MeldungsID",
         End Sub
         <FieldID("Q4800")> Public Property Group As String
         <FieldID("Q46Q0")> Public Property MeldungID As String
+        ''' <summary>
+        ''' The rank of the row within its group: each group fills its own ranking field.
+        ''' </summary>
+        Public ReadOnly Property F10_ID As Integer
+            Get
+                Return mdTools.Coalesce({F064_Ranking, F094_Ranking, F103_Ranking, F114_Ranking, F160_RankingAIFtoCP, F166_RankingCPtoAIF, F173_RankingCCP, F296_Ranking, CType(0, Integer?)}).Value
+            End Get
+        End Property
         <FieldID("Q4001")> Public Property F014_QuestionNumber As Integer?
         <FieldID("Q4002")> Public Property F015_AssumptionDesc As String
         <FieldID("Q4003")> Public Property F034_SCNatCode As String

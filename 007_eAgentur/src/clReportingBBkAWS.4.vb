@@ -36,8 +36,8 @@ Partial Public Class clReportingBBkAWS
                         neu=<%= NeuMeldungGrund %>>
                         <%= New XComment("K3 mimevel://" & Identifier.FullID) %>
                         <FIRMA>
-                            <NAME><%= FixString(FirmaName) %></NAME>
-                            <SITZ><%= FixString(FirmaSitz) %></SITZ>
+                            <NAME><%= clReporting.FixString(FirmaName) %></NAME>
+                            <SITZ><%= clReporting.FixString(FirmaSitz) %></SITZ>
                             <WIRTSCHAFTSZWEIG><%= FirmaWirtschaftszweig %></WIRTSCHAFTSZWEIG>
                             <INTERNEFNR><%= FirmaInterneFNr %></INTERNEFNR>
                             <LAND><%= FirmaLand %></LAND>
@@ -75,8 +75,8 @@ Partial Public Class clReportingBBkAWS
                         neu=<%= NeuMeldungGrund %>>
                         <%= New XComment("K3 mimevel://" & Identifier.FullID) %>
                         <FIRMA>
-                            <NAME><%= FixString(FirmaName) %></NAME>
-                            <SITZ><%= FixString(FirmaSitz) %></SITZ>
+                            <NAME><%= clReporting.FixString(FirmaName) %></NAME>
+                            <SITZ><%= clReporting.FixString(FirmaSitz) %></SITZ>
                             <WIRTSCHAFTSZWEIG><%= FirmaWirtschaftszweig %></WIRTSCHAFTSZWEIG>
                             <INTERNEFNR><%= FirmaInterneFNr %></INTERNEFNR>
                             <LAND><%= FirmaLand %></LAND>
@@ -131,9 +131,9 @@ Partial Public Class clReportingBBkAWS
                             <%= GetBilanzEintrag("P53", P53_K3_EkVeraenderungen) %>
                             <%= GetBilanzEintrag("P54", P54_MelderAnteilP13) %>
                             <%= GetBilanzEintrag("P55", P55_UmbFirmaAnteilP13) %>
-                            <VORABAUSSCHUETTUNG><%= FixString(RemoveVbCrLf(Vorabausschuettung)) %></VORABAUSSCHUETTUNG>
-                            <RECHNUNGSLEGUNG><%= FixString(RemoveVbCrLf(Rechnungslegung)) %></RECHNUNGSLEGUNG>
-                            <ERLAEUTERUNG><%= FixString(RemoveVbCrLf(Erlaeuterung)) %></ERLAEUTERUNG>
+                            <VORABAUSSCHUETTUNG><%= clReporting.FixString(RemoveVbCrLf(Vorabausschuettung)) %></VORABAUSSCHUETTUNG>
+                            <RECHNUNGSLEGUNG><%= clReporting.FixString(RemoveVbCrLf(Rechnungslegung)) %></RECHNUNGSLEGUNG>
+                            <ERLAEUTERUNG><%= clReporting.FixString(RemoveVbCrLf(Erlaeuterung)) %></ERLAEUTERUNG>
                         </BILANZ>
                     </K3>
 

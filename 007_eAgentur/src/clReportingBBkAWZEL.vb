@@ -342,7 +342,7 @@ WHERE MK_ID = @MeldungsKopfID
                     End If
                 Next
 
-                For Each str In dic.Values
+                For Each str As XElement In dic.Values
                     ' A DIKAPPOSTEN whose postings all had zero amounts has no BETRAG and is not
                     ' added.
                     If str.HasElements Then oVDR.Add(str)

@@ -46,7 +46,7 @@ Public Class clReportingCRS
         PatchType = oPatchType
 
 
-        If PatchType.IsAnyOf(mdReporting.enSubmissionType.CRS_Delete, mdReporting.enSubmissionType.CRS_Delete_Test) Then
+        If PatchType.IsAnyOf(mdReporting.enSubmissionType.enDeleteReport, mdReporting.enSubmissionType.enTestDeleteReport) Then
             If mdTools.ShowInfo(Nothing, _T("Löschmeldung"), _T("Bei einer Löschmeldung wird aktuell eine Löschmeldung für alle Konten erstellt." & vbCrLf & "Soll die Löschmeldung wirklich erstellt werden?"), Nothing, Nothing, {_T("Ja") & "|1000", _T("Abbrechen") & "|2000"}, Net.Tools.TaskDialog.TaskDialogIcon.Question, False, -1, -1) = 2000 Then Throw New clReportingAbortException
         End If
 
@@ -752,7 +752,7 @@ Public Class clReportingCRS
             ' file carries no account reports. This runs after RequestType was chosen and
             ' after the empty-part check, and both of those still saw the original account
             ' count.
-            If oElmaCRS.MeldungLand = "DE" AndAlso Me.PatchType.IsAnyOf({mdReporting.enSubmissionType.CRS702, mdReporting.enSubmissionType.CRS702_Test}) Then
+            If oElmaCRS.MeldungLand = "DE" AndAlso Me.PatchType.IsAnyOf({mdReporting.enSubmissionType.enPatchReport, mdReporting.enSubmissionType.enTestPatchReport}) Then
                 RowFile.Details.Clear()
             End If
             For Each Account In RowFile.Details
@@ -1021,11 +1021,11 @@ Public Class clReportingCRS
             oFile.SubmissionType = Me.PatchType                                                            ' Typ des Patches
             ' Without an explicit PatchType, a test report with RequestType OECD1 becomes
             ' CRS101_Test and every other file becomes CRS101.
-            If oFile.SubmissionType = mdReporting.enSubmissionType.None Then
+            If oFile.SubmissionType = mdReporting.enSubmissionType.enNothing Then
                 If Me.Meldung.LieferungTestMeldung AndAlso (oElmaCRS.RequestType = "OECD1") Then
-                    oFile.SubmissionType = mdReporting.enSubmissionType.CRS101_Test
+                    oFile.SubmissionType = mdReporting.enSubmissionType.enTestNewReport
                 Else
-                    oFile.SubmissionType = mdReporting.enSubmissionType.CRS101
+                    oFile.SubmissionType = mdReporting.enSubmissionType.enNewReport
                 End If
             End If
             If strXsdErrors.Count > 0 Then oFile.Errortext = _T("Fehler bei der Dateierstellung:") & vbCrLf & String.Join(vbCrLf, strXsdErrors.ToArray)                                             ' Eventuell aufgetretener Fehler beim Erzeugen der Datei

@@ -4,7 +4,7 @@ Imports eAgentur.Fachverfahren
 Imports eAgentur.Meldewesen
 Imports eAgentur.Meldewesen.mdReporting
 
-<clRowData.TableID("Q0")>
+<TableID("Q0")>
 Public Class clReportingCreateReportInteraction
     Inherits clInteractionTask
 
@@ -12,7 +12,7 @@ Public Class clReportingCreateReportInteraction
     ''' While this stays UNDEFINED, the Select Case in WorkAsync matches no branch. The transmission
     ''' is then neither confirmed nor saved.
     ''' </summary>
-    Public Property enSubmissionTypeValue As Meldewesen.mdReporting.enSubmissionType = Meldewesen.mdReporting.enSubmissionType.UNDEFINED
+    Public Property enSubmissionTypeValue As Meldewesen.mdReporting.enSubmissionType = Meldewesen.mdReporting.enSubmissionType.enNothing
     Private Property riDU As clRowIdentifier
     Public Property rowType As String
     Public Sub New(oProgress As clProgressCallback, oRI As clRowIdentifier)
@@ -80,7 +80,7 @@ Public Class clReportingCreateReportInteraction
             ' transmission row. Every lookup below depends on this.
             Me.RowIdentifer = New clRowIdentifier(ftTrans.MeldungsID, ftTrans.Owner, xtbl.ML.Table)
             Select Case Me.enSubmissionTypeValue
-                Case Meldewesen.mdReporting.enSubmissionType.CANCELED, Meldewesen.mdReporting.enSubmissionType.FIL_CANCELED
+                Case Meldewesen.mdReporting.enSubmissionType.enStornoReport, Meldewesen.mdReporting.enSubmissionType.enTestStornoReport
                     ' These checks fail silently: no title is set and Terminate is not called.
                     If Not ftTrans.CanRevoke Then
                         Return False
@@ -107,7 +107,7 @@ Public Class clReportingCreateReportInteraction
                     ftTrans.Invalidated = Now
                     ftTrans.InvalidatedBy = User.UserID
                     ftTrans.Save()
-                Case Meldewesen.mdReporting.enSubmissionType.DELETED, Meldewesen.mdReporting.enSubmissionType.FIL_DELETED
+                Case Meldewesen.mdReporting.enSubmissionType.enDeleteReport, Meldewesen.mdReporting.enSubmissionType.enTestDeleteReport
                     If Not ftTrans.CanDelete Then
                         Return False
                     End If
@@ -128,7 +128,7 @@ Public Class clReportingCreateReportInteraction
                         Return False
                     End If
                     ftTrans.Save()
-                Case Meldewesen.mdReporting.enSubmissionType.CORRECTION, Meldewesen.mdReporting.enSubmissionType.FIL_CORRECTION
+                Case Meldewesen.mdReporting.enSubmissionType.enPatchReport, Meldewesen.mdReporting.enSubmissionType.enTestPatchReport
                     If Not ftTrans.CanCorrect Then
                         Return False
                     End If

@@ -196,13 +196,13 @@ Public Class clReportingFATCA
                 ' values 1100, 1050 and 1060 are accepted alongside the enum members, so a type
                 ' already in test form maps the same way.
                 If Meldung.LieferungTestMeldung Then
-                    If PatchType = Meldewesen.mdReporting.enSubmissionType.Patch100 OrElse PatchType = 1100 Then typeOfPatches = "13"
-                    If PatchType = Meldewesen.mdReporting.enSubmissionType.Patch50 OrElse PatchType = 1050 Then typeOfPatches = "12"
-                    If PatchType = Meldewesen.mdReporting.enSubmissionType.Patch60 OrElse PatchType = 1060 Then typeOfPatches = "14"
+                    If PatchType = Meldewesen.mdReporting.enSubmissionType.enStornoReport OrElse PatchType = 1100 Then typeOfPatches = "13"
+                    If PatchType = Meldewesen.mdReporting.enSubmissionType.enPatchReport OrElse PatchType = 1050 Then typeOfPatches = "12"
+                    If PatchType = Meldewesen.mdReporting.enSubmissionType.enPatchCorrectReport OrElse PatchType = 1060 Then typeOfPatches = "14"
                 Else
-                    If PatchType = Meldewesen.mdReporting.enSubmissionType.Patch100 OrElse PatchType = 1100 Then typeOfPatches = "3"
-                    If PatchType = Meldewesen.mdReporting.enSubmissionType.Patch50 OrElse PatchType = 1050 Then typeOfPatches = "2"
-                    If PatchType = Meldewesen.mdReporting.enSubmissionType.Patch60 OrElse PatchType = 1060 Then typeOfPatches = "4"
+                    If PatchType = Meldewesen.mdReporting.enSubmissionType.enStornoReport OrElse PatchType = 1100 Then typeOfPatches = "3"
+                    If PatchType = Meldewesen.mdReporting.enSubmissionType.enPatchReport OrElse PatchType = 1050 Then typeOfPatches = "2"
+                    If PatchType = Meldewesen.mdReporting.enSubmissionType.enPatchCorrectReport OrElse PatchType = 1060 Then typeOfPatches = "4"
                 End If
 
                 ' Any other PatchType leaves the code empty. The part is then skipped with an
@@ -344,13 +344,13 @@ Public Class clReportingFATCA
             If AncestorFile IsNot Nothing Then
 
                 If Meldung.LieferungTestMeldung Then
-                    If PatchType = Meldewesen.mdReporting.enSubmissionType.Patch100 OrElse PatchType = 1100 Then oFileTransmission.SubmissionType = Meldewesen.mdReporting.enSubmissionType.Patch1100
-                    If PatchType = Meldewesen.mdReporting.enSubmissionType.Patch50 OrElse PatchType = 1050 Then oFileTransmission.SubmissionType = Meldewesen.mdReporting.enSubmissionType.Patch1050
-                    If PatchType = Meldewesen.mdReporting.enSubmissionType.Patch60 OrElse PatchType = 1060 Then oFileTransmission.SubmissionType = Meldewesen.mdReporting.enSubmissionType.Patch1060
+                    If PatchType = Meldewesen.mdReporting.enSubmissionType.enStornoReport OrElse PatchType = 1100 Then oFileTransmission.SubmissionType = Meldewesen.mdReporting.enSubmissionType.enTestStornoReport
+                    If PatchType = Meldewesen.mdReporting.enSubmissionType.enPatchReport OrElse PatchType = 1050 Then oFileTransmission.SubmissionType = Meldewesen.mdReporting.enSubmissionType.enTestPatchReport
+                    If PatchType = Meldewesen.mdReporting.enSubmissionType.enPatchCorrectReport OrElse PatchType = 1060 Then oFileTransmission.SubmissionType = Meldewesen.mdReporting.enSubmissionType.enTestPatchCorrectReport
                 Else
-                    If PatchType = Meldewesen.mdReporting.enSubmissionType.Patch100 OrElse PatchType = 1100 Then oFileTransmission.SubmissionType = Meldewesen.mdReporting.enSubmissionType.Patch100
-                    If PatchType = Meldewesen.mdReporting.enSubmissionType.Patch50 OrElse PatchType = 1050 Then oFileTransmission.SubmissionType = Meldewesen.mdReporting.enSubmissionType.Patch50
-                    If PatchType = Meldewesen.mdReporting.enSubmissionType.Patch60 OrElse PatchType = 1060 Then oFileTransmission.SubmissionType = Meldewesen.mdReporting.enSubmissionType.Patch60
+                    If PatchType = Meldewesen.mdReporting.enSubmissionType.enStornoReport OrElse PatchType = 1100 Then oFileTransmission.SubmissionType = Meldewesen.mdReporting.enSubmissionType.enStornoReport
+                    If PatchType = Meldewesen.mdReporting.enSubmissionType.enPatchReport OrElse PatchType = 1050 Then oFileTransmission.SubmissionType = Meldewesen.mdReporting.enSubmissionType.enPatchReport
+                    If PatchType = Meldewesen.mdReporting.enSubmissionType.enPatchCorrectReport OrElse PatchType = 1060 Then oFileTransmission.SubmissionType = Meldewesen.mdReporting.enSubmissionType.enPatchCorrectReport
                 End If
 
             End If

@@ -62,7 +62,7 @@ Public Class clReportingFileAction
 
 				Dim part = New clUserInteraction.clPart("approve")
 				part.Title = _T("Datei freigeben")
-				part.Message = _TF("Soll die Datei {0} freigegeben werden?", Tools.FixPath(oFile.DocumentPath))
+				part.Message = _TF("Soll die Datei {0} freigegeben werden?", mdTools.FixPath(oFile.DocumentPath))
 				part.PartType = clUserInteraction.clPart.enInteractionPartType.SelectOption
 				part.Options = {
 					New KeyValuePair(Of String, String)(_T("Datei freigeben"), _T("Datei freigeben")),
@@ -83,7 +83,7 @@ Public Class clReportingFileAction
 					If oFile.Approve() Then
 						part = New clUserInteraction.clPart("success")
 						part.Title = _T("Datei freigeben")
-						part.Message = _TF("Die Datei {0} wurde erfolgreich freigegeben", Tools.FixPath(oFile.DocumentPath))
+						part.Message = _TF("Die Datei {0} wurde erfolgreich freigegeben", mdTools.FixPath(oFile.DocumentPath))
 						part.PartType = clUserInteraction.clPart.enInteractionPartType.TextOnly
 						Await Progress.ShowUserActionAsync(New clUserInteraction With {.Parts = {part}, .Style = New clUserInteraction.clStyle With {.Icon = "info"}})
 
@@ -92,12 +92,12 @@ Public Class clReportingFileAction
 						End If
 
 					Else
-						Progress.AddError(_TF("Bei der Freigabe der Datei {0} ist ein Fehler aufgetreten.", Tools.FixPath(oFile.DocumentPath)))
+						Progress.AddError(_TF("Bei der Freigabe der Datei {0} ist ein Fehler aufgetreten.", mdTools.FixPath(oFile.DocumentPath)))
 						Return False
 					End If
 
 				Catch ex As Exception
-					Progress.AddError(_TF("Bei der Freigabe der Datei {0} ist ein Fehler aufgetreten. {1}", Tools.FixPath(oFile.DocumentPath), ex))
+					Progress.AddError(_TF("Bei der Freigabe der Datei {0} ist ein Fehler aufgetreten. {1}", mdTools.FixPath(oFile.DocumentPath), ex))
 					Return False
 				End Try
 
@@ -157,7 +157,7 @@ Public Class clReportingFileAction
 							Dim strError As String = ""
 							' Checked before Submit so that a missing file gets its own message
 							' instead of a transmission error.
-							If Not Tools.FileExist(Tools.FixPath(oFile.DocumentPath)) Then
+							If Not mdTools.FileExist(mdTools.FixPath(oFile.DocumentPath)) Then
 								Progress.AddError(_T("Die Datei konnte nicht gefunden werden. Bitte überprüfen Sie, ob die Datei noch vorhanden ist."))
 								Return False
 							End If
@@ -165,7 +165,7 @@ Public Class clReportingFileAction
 							If oFile.Submit(strError) = True Then
 								part = New clUserInteraction.clPart("success")
 								part.Title = _T("Datei hochladen")
-								part.Message = _TF("Die Meldung {0} wurde erfolgreich übertragen", Tools.FixPath(oFile.DocumentPath))
+								part.Message = _TF("Die Meldung {0} wurde erfolgreich übertragen", mdTools.FixPath(oFile.DocumentPath))
 								part.PartType = clUserInteraction.clPart.enInteractionPartType.TextOnly
 								Await Progress.ShowUserActionAsync(New clUserInteraction With {.Parts = {part}, .Style = New clUserInteraction.clStyle With {.Icon = "info"}})
 
@@ -176,7 +176,7 @@ Public Class clReportingFileAction
 								End If
 
 							Else
-								Progress.AddError(_TF("Bei der Übertragung der Datei {0} ist ein Fehler aufgetreten: {1}", Tools.FixPath(oFile.DocumentPath), strError))
+								Progress.AddError(_TF("Bei der Übertragung der Datei {0} ist ein Fehler aufgetreten: {1}", mdTools.FixPath(oFile.DocumentPath), strError))
 								Return False
 							End If
 
@@ -195,7 +195,7 @@ Public Class clReportingFileAction
 							End Select
 
 						Catch ex As Exception
-							Progress.AddError(_TF("Bei der Übertragung der Meldung ist ein Fehler aufgetreten. Bitte Zugangsdaten und Zertifikat überprüfen. {1}", Tools.FixPath(oFile.DocumentPath), ex))
+							Progress.AddError(_TF("Bei der Übertragung der Meldung ist ein Fehler aufgetreten. Bitte Zugangsdaten und Zertifikat überprüfen. {1}", mdTools.FixPath(oFile.DocumentPath), ex))
 							Return False
 						End Try
 					End Using
@@ -205,8 +205,8 @@ Public Class clReportingFileAction
 					' returns True whether or not the mail goes out.
 					oFile.Submitted = Now
 					oFile.Save(Me.DataBlock)
-					Dim oFN As New clFileName(Tools.FixPath(oFile.DocumentPath))
-					Tools.ShellExecute("OPEN", oFN.Path, Nothing)
+					Dim oFN As New clFileName(mdTools.FixPath(oFile.DocumentPath))
+					mdTools.ShellExecute("OPEN", oFN.Path, Nothing)
 					clReportingFileAction.SendSubmissionMail(DataBlock, _T("eingereicht"), oFile, Progress)
 				End If
 				Return True
@@ -338,11 +338,11 @@ Public Class clReportingFileAction
 		Dim intSubmissionType As Integer = 0
 
 		Select Case Me.ActionType
-			Case enReportingFileAction.enCreate : IIf(bTest, intSubmissionType = mdReporting.enSubmissionType.Normal, intSubmissionType = mdReporting.enSubmissionType.TestNormal)
-			Case enReportingFileAction.enCreateCorrectionFile : intSubmissionType = mdReporting.enSubmissionType.Correction
-			Case enReportingFileAction.enCreateChangeFile : intSubmissionType = mdReporting.enSubmissionType.Change
-			Case enReportingFileAction.enCreateCancelationFile : intSubmissionType = mdReporting.enSubmissionType.Cancelation
-			Case enReportingFileAction.enCreateDeletionFile : intSubmissionType = mdReporting.enSubmissionType.Deletion
+			Case enReportingFileAction.enCreate : IIf(bTest, intSubmissionType = mdReporting.enSubmissionType.enNewReport, intSubmissionType = mdReporting.enSubmissionType.enTestNewReport)
+			Case enReportingFileAction.enCreateCorrectionFile : intSubmissionType = mdReporting.enSubmissionType.enPatchReport
+			Case enReportingFileAction.enCreateChangeFile : intSubmissionType = mdReporting.enSubmissionType.enPatchCorrectReport
+			Case enReportingFileAction.enCreateCancelationFile : intSubmissionType = mdReporting.enSubmissionType.enStornoReport
+			Case enReportingFileAction.enCreateDeletionFile : intSubmissionType = mdReporting.enSubmissionType.enDeleteReport
 			Case Else : Return CType(0, mdReporting.enSubmissionType)
 		End Select
 
@@ -358,7 +358,7 @@ Public Class clReportingFileAction
 	''' </summary>
 	Private Function GetReportingType(Optional ByVal oDataBlock As clDataBlock = Nothing, Optional ByVal oRI As clRowIdentifier = Nothing) As String
 		If oDataBlock Is Nothing Then oDataBlock = GetRunningMainForm.DataBlock
-		If oDataBlock.Rows.ContainsKey(MK.Table) Then
+		If oDataBlock.Rows.ContainsKey(xtbl.MK.Table) Then
 			Return oDataBlock("Q3815").ValueString
 		ElseIf oRI.TableID = "Q3" Then
 			Dim oRowdata As New clRowData

@@ -20,39 +20,39 @@ Partial Public Class clReportingInvV1039x
                                        <%= New XComment("Allgemein 10389 mimevel://" & Produkt.Row.Identifier.ToString) %>
                                        <bbk:MELDER>
                                            <BBK_INSTITUTS_ID><%= Produkt.BundesbankID %></BBK_INSTITUTS_ID>
-                                           <bbk:NAME><%= FixString(Limit(Produkt.GetAddress.Firma, 80)) %></bbk:NAME>
-                                           <bbk:STRASSE><%= FixString(Limit(Produkt.GetAddress.Strasse, 80)) %></bbk:STRASSE>
+                                           <bbk:NAME><%= clReporting.FixString(Limit(Produkt.GetAddress.Firma, 80)) %></bbk:NAME>
+                                           <bbk:STRASSE><%= clReporting.FixString(Limit(Produkt.GetAddress.Strasse, 80)) %></bbk:STRASSE>
                                            <bbk:PLZ><%= MakeText(Limit(Produkt.GetAddress.PLZ, 20)) %></bbk:PLZ>
-                                           <bbk:ORT><%= FixString(Limit(Produkt.GetAddress.Wohnort, 80)) %></bbk:ORT>
+                                           <bbk:ORT><%= clReporting.FixString(Limit(Produkt.GetAddress.Wohnort, 80)) %></bbk:ORT>
                                            <bbk:LAND><%= MakeText(Produkt.GetAddress.Land) %></bbk:LAND>
                                            <bbk:KONTAKT>
                                                <%= New XComment("Kontakt 10389 mimevel://" & Meldung.Row.Identifier.ToString()) %>
-                                               <bbk:ZUNAME><%= FixString(Meldung.InstKontaktName) %></bbk:ZUNAME>
+                                               <bbk:ZUNAME><%= clReporting.FixString(Meldung.InstKontaktName) %></bbk:ZUNAME>
                                                <bbk:TELEFON><%= Meldung.InstKontaktTel.Replace(" ", "") %></bbk:TELEFON>
                                                <bbk:EMAIL><%= Meldung.InstKontaktMail %></bbk:EMAIL>
                                                <bbk:EXTRANET-ID><%= Meldung.InstKontaktExtranetID %></bbk:EXTRANET-ID>
                                            </bbk:KONTAKT>
                                        </bbk:MELDER>
-                                       <%= clInvV_1039x.ElementOrNothing("bbk:KOMMENTAR", FixString(Meldung.LieferungKommentar)) %>
+                                       <%= clInvV_1039x.ElementOrNothing("bbk:KOMMENTAR", clReporting.FixString(Meldung.LieferungKommentar)) %>
                                        <bbk:MELDETERMIN><%= Meldung.LieferungPeriode.Replace("M", "-") %></bbk:MELDETERMIN>
                                        <ALLGEMEIN_GESELLSCHAFT>
                                            <GESELLSCHAFT>
                                                <BBK_INSTITUTS_ID><%= Produkt.BundesbankID %></BBK_INSTITUTS_ID>
                                                <%= clInvV_1039x.ElementOrNothing("BAFIN_ID", Produkt.BaFinID) %>
                                                <%= clInvV_1039x.ElementOrNothing("LEI", Produkt.GetAddress.LegalEntityID) %>
-                                               <NAME><%= Limit(FixString(Produkt.GetAddress.Firma), 150) %></NAME>
+                                               <NAME><%= Limit(clReporting.FixString(Produkt.GetAddress.Firma), 150) %></NAME>
                                                <ANSCHRIFT>
-                                                   <STRASSE><%= FixString(Produkt.GetAddress.Strasse) %></STRASSE>
+                                                   <STRASSE><%= clReporting.FixString(Produkt.GetAddress.Strasse) %></STRASSE>
                                                    <PLZ><%= Produkt.GetAddress.PLZ %></PLZ>
                                                    <ORT><%= Produkt.GetAddress.Wohnort %></ORT>
                                                </ANSCHRIFT>
                                                <LAND><%= Produkt.GetAddress.Land %></LAND>
                                                <KONTAKTPERSON>
                                                    <%= New XComment("Kontakt 10389 mimevel://" & Meldung.Row.Identifier.ToString()) %>
-                                                   <ANREDE><%= FixString(Meldung.InstKontaktAnrede) %></ANREDE>
-                                                   <VORNAME><%= FixString(Meldung.InstKontaktVorname) %></VORNAME>
-                                                   <ZUNAME><%= FixString(Meldung.InstKontaktName) %></ZUNAME>
-                                                   <ABTEILUNG><%= FixString(Meldung.InstKontaktAbteilung) %></ABTEILUNG>
+                                                   <ANREDE><%= clReporting.FixString(Meldung.InstKontaktAnrede) %></ANREDE>
+                                                   <VORNAME><%= clReporting.FixString(Meldung.InstKontaktVorname) %></VORNAME>
+                                                   <ZUNAME><%= clReporting.FixString(Meldung.InstKontaktName) %></ZUNAME>
+                                                   <ABTEILUNG><%= clReporting.FixString(Meldung.InstKontaktAbteilung) %></ABTEILUNG>
                                                    <TELEFON><%= Meldung.InstKontaktTel.Replace(" ", "") %></TELEFON>
                                                    <FAX><%= Meldung.InstKontaktTelefax.Replace(" ", "") %></FAX>
                                                    <EMAIL><%= Meldung.InstKontaktMail %></EMAIL>

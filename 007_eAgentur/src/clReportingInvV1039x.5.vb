@@ -68,7 +68,7 @@ Partial Public Class clReportingInvV1039x
             Return <MONATLICH_INVV xmlns="http://www.bundesbank.de/statistik/invv/v1">
                        <%= New XComment("Monatliche Meldung 10391 mimevel://" & Row.Identifier.ToString & " " & Produkt) %>
                        <BBK_INSTITUTS_ID><%= MakeText(oFonds.BundesbankID) %></BBK_INSTITUTS_ID>
-                       <INVV_NAME><%= FixString(MakeText(oFonds.GetAddress.Firma)) %></INVV_NAME>
+                       <INVV_NAME><%= clReporting.FixString(MakeText(oFonds.GetAddress.Firma)) %></INVV_NAME>
                        <%= If(IsNotEmpty(oFonds.ISIN),
                            If(Not bNew2026Scheme, <bbk:ISIN xmlns:bbk="http://www.bundesbank.de/xmw/2003-01-01"><%= oFonds.ISIN %></bbk:ISIN>, <ISIN><%= oFonds.ISIN %></ISIN>),
                            If(Not bNew2026Scheme, <invv:INTERNE_KNR xmlns:invv="http://www.bundesbank.de/statistik/invv/v1"><%= MakeText(oFonds.BundesbankID).PadLeft(12, "0"c) %></invv:INTERNE_KNR>, <INTERNE_KNR><%= MakeText(oFonds.BundesbankID) %></INTERNE_KNR>)) %>

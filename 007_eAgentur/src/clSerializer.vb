@@ -1,6 +1,6 @@
 Imports System.Text.Json
 Imports System.Text.Json.Serialization
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 Imports mimevel.common.csharp
 
 Public Class clSerializer
@@ -26,7 +26,7 @@ Public Class clSerializer
     End Sub
 
     Public Class FieldMapEntryConverter
-        Inherits SystemTextJsonConverterVBAdapter(Of eAgentur.mdFieldmap.FieldMap.Entry)
+        Inherits SystemTextJsonConverterVBAdapter(Of garveLin.mdFieldmap.FieldMap.Entry)
 
         Public Overrides Function ConvertRead(value As String) As FieldMap.Entry
             Return FieldMap(value)
@@ -38,7 +38,7 @@ Public Class clSerializer
     End Class
 
     Public Class TableMapEntryConverter
-        Inherits SystemTextJsonConverterVBAdapter(Of eAgentur.mdFieldmap.TableMap.Entry)
+        Inherits SystemTextJsonConverterVBAdapter(Of garveLin.mdFieldmap.TableMap.Entry)
 
         Public Overrides Function ConvertRead(value As String) As TableMap.Entry
             ' Keys shorter than two characters, including empty text, read as no table.

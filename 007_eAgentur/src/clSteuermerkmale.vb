@@ -94,7 +94,7 @@ Public Class clSteuermerkmale
 
         Dim lstRet As New List(Of clSteuermerkmale)
         If aryRows IsNot Nothing Then
-            For Each row In aryRows
+            For Each row As clRowData In aryRows
                 lstRet.Add(New clSteuermerkmale(oDataBlock, row))
             Next
         End If

@@ -1,4 +1,4 @@
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 Imports eAgentur.mdPublicEnums
 Imports eAgentur.mdTools
 Partial Public Class clTimeSeries

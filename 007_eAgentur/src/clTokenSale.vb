@@ -25,7 +25,7 @@ Public Class clTokenSale
             Case “cashlink”
                 Return False
             Case “mimevel”
-                Return action <> enTokenSaleActionType.WhenListed AndAlso action <> enTokenSaleActionType.WhenDelisted
+                Return action <> enTokenSaleActionType.AddToAllowlist AndAlso action <> enTokenSaleActionType.RemoveFromAllowlist
             Case Else
                 Return True
         End Select

@@ -1,7 +1,7 @@
 Imports System.Runtime.Serialization
 Imports System.Web
 Imports eAgentur.Fields
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 Imports eAgentur.mdGlobals
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq

@@ -50,7 +50,7 @@ Public Class FieldIDs
     Inherits Attribute
 
     Private arrFields As String()
-    Public Sub New(FieldIDs As String())
+    Public Sub New(ParamArray FieldIDs As String())
         arrFields = FieldIDs
     End Sub
     ''' <summary>

@@ -5,7 +5,7 @@ Imports System.ComponentModel
 Imports eAgentur.mdPublicEnums
 Imports eAgentur.clRowData
 Imports eAgentur.clLookupList
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 Imports eAgentur.clSQLQueryNew
 Imports eAgentur.Agenturen
 Imports eAgentur.AgenturBasis

@@ -1,4 +1,4 @@
-Imports eAgentur.mdFieldmap.TableMap
+Imports garveLin.mdFieldmap.TableMap
 Imports System.Runtime.InteropServices
 Imports eAgentur.clContributionCalculator
 Imports eAgentur.clGesellschaft.stWechselinfo
@@ -9,7 +9,7 @@ Imports mimevel.rest
 Imports System.Text.Json
 Imports System.Text.Json.Serialization
 Imports System.Net.Http
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 ''' <summary>
 ''' class for Dataexplorer Form (central window)
 ''' </summary>

@@ -402,10 +402,10 @@ Partial Public Class frmDataExplorerForm
     ''' An elementary item of a recently used objects's back-history was selected. 
     ''' </summary>
     ''' <param name="sender">the selected item within a particular mru-history</param>
-    Public Sub mnuFileRecentObjects_ItemSelected(ByVal sender As clAction)
+    Public Sub mnuFileRecentObjects_SelectionChanged(ByVal sender As clAction)
         Try
             Dim oSelectedItem = sender.SelectedItem
-
+            clMRUList.Navigate(Me.DataBlock, oSelectedItem)
         Catch ex As Exception
             ShowError(ex, Nothing, True)
         End Try
@@ -490,6 +490,102 @@ Partial Public Class frmDataExplorerForm
         End If
 
         UpdateWatcher(oIdentifier)
+    End Sub
+
+    ''' <summary>
+    ''' A row for the drop-down list of a menu action: the record with its caption as first column.
+    ''' </summary>
+    Private Function ActionListRow(ByVal oIdentifier As clRowIdentifier, ByVal strCaption As String) As clRowData
+        Dim rd As New clRowData(oIdentifier.Table) With {.Key = oIdentifier.Key}
+        rd.SetFieldData(DummyTable.KeyField, strCaption)
+        rd.Owner = oIdentifier.Owner
+        Return rd
+    End Function
+
+    ''' <summary>
+    ''' A report of the report list was chosen: it is remembered for this kind of record and shown.
+    ''' </summary>
+    Public Sub mnuReports_SelectionChanged(ByVal sender As clAction)
+        Try
+            If sender.SelectedItem Is Nothing OrElse moSelectedRecord Is Nothing Then Exit Sub
+            mdRegistry.SetSetting("MainDlgReport" & FormatReportsTag(moSelectedRecord), sender.SelectedItem.Col1Text, "")
+            BerichtAnzeigen(sender.SelectedItem.Col1Text)
+        Catch ex As Exception
+            ShowError(ex, Nothing, True)
+        End Try
+    End Sub
+
+    Public Sub mnuFileRecentObjects_DropDownOpening(ByVal sender As clAction)
+        sender.LoadWithArray(MRUList(SoftwareName & Me.GetType.Name).GetList(Me.DataBlock))
+    End Sub
+
+    Public Sub mnuFileFavorites_DropDownOpening(ByVal sender As clAction)
+        Dim oUser As New clRowIdentifier(User.LogonUserID, xtbl.US.Table)
+        sender.LoadWithArray(FAVList.Where(Function(oLink As clLink) oLink.Typ = 4 AndAlso oLink.ConcernIdentifier IsNot Nothing AndAlso oLink.TargetIdentifier.Equals(oUser)) _
+                                    .Select(Function(oLink As clLink) ActionListRow(oLink.ConcernIdentifier, DataBlock.GetRecordCaption(oLink.ConcernIdentifier))).ToList)
+    End Sub
+
+    ''' <summary>
+    ''' Opens the chosen favourite in its explorer.
+    ''' </summary>
+    Public Sub mnuFileFavorites_SelectionChanged(ByVal sender As clAction)
+        Try
+            clMRUList.Navigate(Me.DataBlock, sender.SelectedItem)
+        Catch ex As Exception
+            ShowError(ex, Nothing, True)
+        End Try
+    End Sub
+
+    Public Sub mnuObserver_DropDownOpening(ByVal sender As clAction)
+        sender.LoadWithArray(ObserverList.Where(Function(oLink As clLink) oLink.ConcernIdentifier IsNot Nothing) _
+                                    .Select(Function(oLink As clLink) ActionListRow(oLink.ConcernIdentifier, DataBlock.GetRecordCaption(oLink.ConcernIdentifier))).ToList)
+    End Sub
+
+    ''' <summary>
+    ''' Opens the chosen observed record in its explorer.
+    ''' </summary>
+    Public Sub mnuObserver_SelectionChanged(ByVal sender As clAction)
+        Try
+            clMRUList.Navigate(Me.DataBlock, sender.SelectedItem)
+        Catch ex As Exception
+            ShowError(ex, Nothing, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Lists the notifications of the user, unread ones marked with "*".
+    ''' </summary>
+    Public Sub mnuNotifications_DropDownOpening(ByVal sender As clAction)
+        UpdateNotifications()
+        sender.LoadWithArray(NotificationList.Items.Select(Function(n As clNotification) ActionListRow(n.Row, If(n.IsRead, "", "* ") & n.Subject)).ToList)
+    End Sub
+
+    ''' <summary>
+    ''' Opens the target of the chosen notification, which marks it read.
+    ''' </summary>
+    Public Sub mnuNotifications_SelectionChanged(ByVal sender As clAction)
+        Try
+            Dim oNotification As clNotification = NotificationList.Find(sender.SelectedItem)
+            If oNotification Is Nothing Then Exit Sub
+            oNotification.ShowTarget()
+            UpdateNotificationsBadge(NotificationList.GetBadgeCount(DataBlock))
+        Catch ex As Exception
+            ShowError(ex, Nothing, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A right click on a notification switches it between read and unread.
+    ''' </summary>
+    Public Sub mnuNotifications_DropDownCheckBoxRightClick(ByVal sender As clAction)
+        Try
+            Dim oNotification As clNotification = NotificationList.Find(sender.SelectedItem)
+            If oNotification Is Nothing Then Exit Sub
+            If oNotification.IsRead Then oNotification.SetUnRead() Else oNotification.SetRead(Now)
+            UpdateNotificationsBadge(NotificationList.GetBadgeCount(DataBlock))
+        Catch ex As Exception
+            ShowError(ex, Nothing, True)
+        End Try
     End Sub
 
     Public Sub mnuFileExit(ByVal sender As Object)

@@ -3,7 +3,7 @@ Option Strict On
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Class frmEBriefBCDruckereiAccountConfiguration
-    Inherits eAgentur.frmEBriefSftpMitWeisszeileBaseAccountConfiguration
+    Inherits eAgentur.frmEBriefDatevPrintAccountConfiguration
 
     'Das Formular überschreibt den Löschvorgang, um die Komponentenliste zu bereinigen.
     <System.Diagnostics.DebuggerNonUserCode()>

@@ -2,9 +2,14 @@ Option Explicit On
 Option Strict On
 
 ''' <summary>
-''' Adds nothing; all behaviour comes from the SFTP base dialog.
+''' The SFTP account dialog (shared with DATEV print) under its own title.
 ''' </summary>
 Friend Class frmEBriefBCDruckereiAccountConfiguration
-    Inherits eAgentur.frmEBriefSftpMitWeisszeileBaseAccountConfiguration
+    Inherits eAgentur.frmEBriefDatevPrintAccountConfiguration
+
+    Protected Overrides Sub OnLoad(e As EventArgs)
+        MyBase.OnLoad(e)
+        Me.Text = _T("BC-Druckerei-Account", Nothing)
+    End Sub
 
 End Class

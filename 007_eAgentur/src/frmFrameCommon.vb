@@ -74,7 +74,7 @@ Public Class frmFrameCommon
                 End If
             End If
 
-            If IsEmpty(GetTranslationContext(row.TableID)) Then
+            If IsEmpty(mdLocalizer.GetTranslationContext(row.TableID)) Then
                 ShowInfo(_T(""), _T(""))
                 Return
             End If

@@ -14,6 +14,11 @@ Public Class frmFrameMeldungen
     Private strRecipient As String
     Private strToken As String
 
+    ' Answers of ShowInfo: the first, second and third choice.
+    Protected Const IDOK As Integer = mdTools.enButtons.Button1
+    Protected Const IDYES As Integer = mdTools.enButtons.Button2
+    Protected Const IDCANCEL As Integer = mdTools.enButtons.Button3
+
     Public ReadOnly Property Recipient As String
         Get
             Return strRecipient
@@ -478,7 +483,7 @@ Public Class frmFrameMeldungen
         End Select
     End Sub
 
-    Public Sub AnonymisePerson(ri As clRowIdentifier, bAskSave As Boolean)
+    Public Overloads Sub AnonymisePerson(ri As clRowIdentifier, bAskSave As Boolean)
         Select Case ri.TableID
             ' Person and address tables are handled by the base implementation.
             Case "B0", "10", "50"

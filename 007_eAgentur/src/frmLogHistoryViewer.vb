@@ -1,5 +1,5 @@
 Imports System.ComponentModel
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 
 Public Class frmLogHistoryViewer
 

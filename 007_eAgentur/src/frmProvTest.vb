@@ -78,7 +78,7 @@ Public Class frmProvTest
     ''' </summary>
     Public Sub RunProcedure(nRunType As enRunType, arrItems() As clRowIdentifier, oCalcItem As clFondsCalcItem)
         mnRunType = nRunType
-        Dim sb As New Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
         Dim oProgress = If(moProgress, New clProgressCallback(arrItems.Length, Me))
         For Each oRI In arrItems
             sb.AppendLine(_TF("{0} / {1}:", oRI.Key, oRI.Owner))
@@ -110,7 +110,7 @@ Public Class frmProvTest
     ''' <summary>
     ''' Lists a result: rows by their filled fields, lists item by item, other values as text
     ''' </summary>
-    Private Sub AppendResult(sb As Text.StringBuilder, oResult As Object, strIndent As String)
+    Private Sub AppendResult(sb As System.Text.StringBuilder, oResult As Object, strIndent As String)
         If oResult Is Nothing Then
             sb.AppendLine(strIndent & _T("kein Ergebnis", Nothing))
         ElseIf TypeOf oResult Is clProvision Then
@@ -132,7 +132,7 @@ Public Class frmProvTest
         End If
     End Sub
 
-    Private Sub AppendRow(sb As Text.StringBuilder, oRow As clRowData, strIndent As String)
+    Private Sub AppendRow(sb As System.Text.StringBuilder, oRow As clRowData, strIndent As String)
         For Each oField In oRow.ToFieldDataArray()
             If Not oField.Empty Then sb.AppendLine(strIndent & oField.Field.FriendlyName & ": " & oField.ValueString)
         Next

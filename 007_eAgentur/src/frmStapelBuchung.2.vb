@@ -7,7 +7,6 @@ Imports mimevel.interfaces
 Partial Public Class frmStapelBuchung
 	Inherits eAgentur.frmManagedForm
 
-    Private WithEvents CurrentTrans As clFondsTransaction_new
     Friend WithEvents filter_journal_Transaction As eAgentur.ucStapelBuchungFilterTransaction
     Friend WithEvents filter_journal_Contract As eAgentur.ucStapelBuchungFilterAccountingTarget
     Friend WithEvents filter_journal_DocumentDate As eAgentur.ucStapelBuchungFilterDocumentDate

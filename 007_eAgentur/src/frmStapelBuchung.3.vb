@@ -447,15 +447,6 @@ Partial Public Class frmStapelBuchung
         Return sChanges
     End Function
 
-    Private Property CurrentTrans() As clFondsTransaction_new
-        Get
-            Return Me._CurrentTrans
-        End Get
-        Set(ByVal value As clFondsTransaction_new)
-            Me._CurrentTrans = value
-        End Set
-    End Property
-
 
     Private Sub ctlValutaDate_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles ctlValutaDate.GotFocus
         If Not Me.ctlValutaDate.DateValue.HasValue Then

@@ -24,8 +24,6 @@ Partial Public Class frmStapelBuchung
     ''' </summary>
     Private mCurrentJournalPeriod As Date
 
-    Private Property CurrentTrans As clFondsTransaction_new
-
 #Region "Main Tabs"
 
     Private Sub cmdStorno_Click(sender As Object, e As EventArgs) Handles cmdStorno.Click

@@ -8,11 +8,6 @@ Partial Public Class frmStapelBuchung
         enExport = 3
     End Enum
 
-    Private Enum enFileStyle As Integer
-        enSingleLine = 0
-        enDoubleLine = 1
-    End Enum
-
 
     Private Sub cmdShowJournalHistory_MouseDown(sender As Object, e As MouseEventArgs) Handles cmdShowJournalHistory.MouseDown
         Dim oMenu As New ContextMenuStrip()

@@ -1,6 +1,8 @@
 Partial Class frmStapelBuchung
     Inherits eAgentur.frmManagedForm
 
+    Private components As System.ComponentModel.IContainer
+
     '''<summary>
     '''Required method for Designer support - do not modify
     '''the contents of this method with the code editor.

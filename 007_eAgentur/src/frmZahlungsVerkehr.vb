@@ -21,12 +21,12 @@ Public Class frmZahlungsVerkehr
         InitializeComponent()
         moMandator = riMandator
         If arrMandators IsNot Nothing Then mlstAllowedMandators = arrMandators.ToList()
+        SetTitle(_TF("Zahlungsverkehr {0}", riMandator?.Key))
+        AddColumns()
         Initialized = True
     End Sub
 
-    Protected Overrides Sub OnLoad(e As EventArgs)
-        MyBase.OnLoad(e)
-        SetTitle(_TF("Zahlungsverkehr {0}", moMandator?.Key))
+    Private Sub AddColumns()
         dataSoll.AddColumn("", "Checked", GetType(Boolean), "")
         dataSoll.AddColumn(_T("Produkt", Nothing), "Produkt", GetType(String), "")
         dataSoll.AddColumn(_T("Dateityp", Nothing), "DateiTyp", GetType(String), "")

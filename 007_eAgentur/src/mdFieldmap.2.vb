@@ -1,7 +1,10 @@
 Imports System.Xml, System.Xml.Linq, System.IO
 Imports System.Text.RegularExpressions
 Imports mimevel.common.Exceptions
-Imports LookupDict = System.Collections.Generic.Dictionary(Of String, eAgentur.mdFieldmap.TableMap.Entry)
+Imports LookupDict = System.Collections.Generic.Dictionary(Of String, garveLin.mdFieldmap.TableMap.Entry)
+Imports eAgentur
+
+Namespace Global.garveLin
 
 Partial Public Module mdFieldmap
 	Private moDummyTable As TableMap.Entry
@@ -273,7 +276,7 @@ Partial Public Module mdFieldmap
 					' message names the new field ID when GetNewFieldID finds one.
 					Return MyBase.Item(strFieldID)
 				Catch oEx As Exception
-					Dim strNewFieldID As String = eAgentur.mdFieldmap.GetNewFieldID(strFieldID)
+					Dim strNewFieldID As String = garveLin.mdFieldmap.GetNewFieldID(strFieldID)
 					If String.IsNullOrEmpty(strNewFieldID) Then
 						Throw New FieldNotFoundException("Die FieldID " & strFieldID & " existiert nicht in der Fieldmap!")
 					Else
@@ -287,7 +290,7 @@ Partial Public Module mdFieldmap
 		End Property
 
 		Private Sub EnumerateReplacementFieldList(fn As Action(Of String(), XmlNode))
-			Dim oXmlDoc = eAgentur.mdFieldmap.GetFMEntries()
+			Dim oXmlDoc = garveLin.mdFieldmap.GetFMEntries()
 			For Each oXmlNode As XmlNode In oXmlDoc.GetElementsByTagName("Table")
 				For Each oXmlNodeField As XmlNode In oXmlNode.SelectNodes("./Field")
 					Dim oXmlAttrib As XmlAttribute = oXmlNodeField.Attributes("Replaces")
@@ -351,7 +354,7 @@ Partial Public Module mdFieldmap
 		''' Es werden nur gelesene Felder aufgezählt (Delete oder Skipped werden ausgelassen)
 		''' Für FrontOffice irrelevante Tabellen und Felder werden abgeschnitten </summary>
 		Public Function GetDifferencesFromDefaultFieldMap() As String
-			Dim ignore1 As New List(Of eAgentur.mdFieldmap.TableMap.Entry), ignore2 As New List(Of eAgentur.mdFieldmap.FieldMap.Entry), ignore3 As New List(Of eAgentur.mdFieldmap.FieldMap.Entry)
+			Dim ignore1 As New List(Of garveLin.mdFieldmap.TableMap.Entry), ignore2 As New List(Of garveLin.mdFieldmap.FieldMap.Entry), ignore3 As New List(Of garveLin.mdFieldmap.FieldMap.Entry)
 			Return GetDifferencesFromDefaultFieldMap(ignore1, ignore2, ignore3)
 		End Function
 
@@ -378,11 +381,11 @@ Partial Public Module mdFieldmap
 			oRootNode.Attributes.Append(xmlFieldMap.CreateAttribute("Customer")).InnerText = eAgentur.mdGlobals.Settings.UID
 			oRootNode.AppendChild(xmlFieldMap.CreateComment("Hier sind alle Customtabellen, Customfelder und veränderten/abweichenden Standardfelder gespeichert. Veränderte Realfieldnames werden beim Pull nicht behandelt"))
 
-			Dim oDefaultFieldMap As XDocument = eAgentur.mdFieldmap.GetFMEntries2()
+			Dim oDefaultFieldMap As XDocument = garveLin.mdFieldmap.GetFMEntries2()
 			Dim arrTablePaths As New Dictionary(Of String, XmlNode), arrDeprecatedTableIDs As New List(Of String)
 
 			' The field-map table and the dummy table "0Z" are never reported.
-			For Each oTableEntry As eAgentur.mdFieldmap.TableMap.Entry In eAgentur.mdGlobals.TableMap.Values.Where(Function(oTbl) Not oTbl.TableID.IsAnyOf(eAgentur.enTID_FieldMap, "0Z"))
+			For Each oTableEntry As garveLin.mdFieldmap.TableMap.Entry In eAgentur.mdGlobals.TableMap.Values.Where(Function(oTbl) Not oTbl.TableID.IsAnyOf(garveLin.enTID_FieldMap, "0Z"))
 				Dim xeTable = oDefaultFieldMap.Root.Elements("Table").FirstOrDefault(Function(e) e.Attribute("ID").Value = oTableEntry.TableID)
 				' Tables that are missing from the defaults, or marked Deprecated there, are
 				' reported as whole tables.
@@ -410,7 +413,7 @@ Partial Public Module mdFieldmap
 				arrFields.Add(xeField.@ID, xeField)
 			Next
 			' add custom fields
-			For Each oFieldEntry As eAgentur.mdFieldmap.FieldMap.Entry In eAgentur.mdGlobals.FieldMap.Values.Where(Function(oFld) Not oFld.FieldID.StartsWith(eAgentur.enTID_FieldMap))
+			For Each oFieldEntry As garveLin.mdFieldmap.FieldMap.Entry In eAgentur.mdGlobals.FieldMap.Values.Where(Function(oFld) Not oFld.FieldID.StartsWith(garveLin.enTID_FieldMap))
 				Dim fld As XElement = Nothing
 				arrFields.TryGetValue(oFieldEntry.FieldID, fld)
 				' A field missing from the defaults is custom. Its table element is created on
@@ -484,3 +487,4 @@ Partial Public Module mdFieldmap
 	End Class
 
 End Module
+End Namespace

@@ -1,4 +1,7 @@
 Imports System.Text.RegularExpressions
+Imports eAgentur
+
+Namespace Global.garveLin
 
 Partial Public Module mdFieldmap
   Partial Public Class FieldMap
@@ -569,3 +572,4 @@ Partial Public Module mdFieldmap
     End Class
   End Class
 End Module
+End Namespace

@@ -1,5 +1,8 @@
 Imports System.Text.RegularExpressions
 Imports System.Xml
+Imports eAgentur
+
+Namespace Global.garveLin
 
 Partial Public Module mdFieldmap
     Partial Public Class FieldMap
@@ -359,3 +362,4 @@ Partial Public Module mdFieldmap
 
 
 End Module
+End Namespace

@@ -2,6 +2,9 @@ Imports System.Xml.Linq
 Imports eAgentur.Net.Tools
 Imports Newtonsoft.Json.Linq
 Imports eAgentur.eAgenturEnums
+Imports eAgentur
+
+Namespace Global.garveLin
 
 Partial Public Module mdFieldmap
 
@@ -618,3 +621,4 @@ Partial Public Module mdFieldmap
 
 #End Region
 End Module
+End Namespace

@@ -6,6 +6,9 @@ Imports System.Xml.XPath
 Imports mimevel.common.Exceptions
 Imports ICSharpCode.SharpZipLib
 Imports eAgentur.Fido.DynFilter
+Imports eAgentur
+
+Namespace Global.garveLin
 
 Partial Public Module mdFieldmap
 
@@ -532,3 +535,4 @@ Partial Public Module mdFieldmap
 #End Region
 
 End Module
+End Namespace

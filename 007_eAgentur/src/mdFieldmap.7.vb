@@ -1,5 +1,8 @@
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 Imports eAgentur.clExecLayer
+Imports eAgentur
+
+Namespace Global.garveLin
 
 Partial Public Module mdFieldmap
 
@@ -203,3 +206,4 @@ Partial Public Module mdFieldmap
     End Enum
 
 End Module
+End Namespace

@@ -6,6 +6,9 @@ Imports com.eAgentur.Common.Enums
 Imports eAgentur.Net
 Imports eAgentur.Net.ExtensionclassesKt
 Imports mimevel.common.Exceptions
+Imports eAgentur
+
+Namespace Global.garveLin
 
 Partial Public Module mdFieldmap
 
@@ -354,3 +357,4 @@ GROUP BY FL_FieldName HAVING COUNT(*) > 1", True)
 #End Region
 
 End Module
+End Namespace

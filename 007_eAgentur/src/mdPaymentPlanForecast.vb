@@ -24,11 +24,13 @@ Public Module mdPaymentPlanForecast
         <Description("Ratenbetrag aller Folgeraten kürzen")> ReduceAmount
         <Description("Raten am Ende küzen")> ReduceLastRates
         <Description("Folgende Raten aussetzen")> ReduceNextRates
+        <Description("keine Anpassung")> nix
     End Enum
     Public Enum enPaymentPlanSuspendedPaymentCorrectionMethods
         <Description("Ratenbetrag aller Folgeraten erhöhen")> IncreaseAmount
         <Description("Raten am Ende hinzufügen")> AddAfterLastRate
         <Description("Ratenbetrag in Anzahl der ausgesetzten Raten erhöhen")> DoubleRates
+        <Description("keine Anpassung")> nix
     End Enum
 #End Region 'Enumerations
 

@@ -1,6 +1,6 @@
 Imports System.Data.Common
 Imports System.Text
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 Imports Microsoft.Data.SqlClient
 Imports mimevel.common.Exceptions
 Imports System.Xml.Linq

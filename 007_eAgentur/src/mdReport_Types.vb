@@ -393,6 +393,25 @@ Partial Public Module mdReport
     End Class
 
     ''' <summary>
+    '''   Seiten eines Berichts als Metafiles; Dispose gibt alle frei
+    ''' </summary>
+    Public Class clPageMetafiles
+        Inherits List(Of Drawing.Imaging.Metafile)
+        Implements IDisposable
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            For Each oMetafile In Me
+                oMetafile.Dispose()
+            Next
+            Clear()
+        End Sub
+    End Class
+
+    Public Interface IExportPageAsEMF
+        Function CreatePageMetafiles(nFirstPage As Integer, nMaxLastPage As Integer) As clPageMetafiles
+    End Interface
+
+    ''' <summary>
     '''   Beinhaltet die Ergebnisse des Druckvorgangs
     ''' </summary>
     ''' <remarks>
@@ -496,6 +515,30 @@ Partial Public Module mdReport
 
         Protected FileSize As Long
         Protected PageCount As Integer
+
+        ''' <summary>
+        '''   Name, Vorlage, Abfrage und Bedingung des Berichts (Felder 90001 bis 90004)
+        ''' </summary>
+        Public ReportName As String
+        Public TemplateFile As String
+        Public QueryString As String
+        Public WhereClause As String
+
+        Protected moJob As clPrintJob
+        Protected moFillBasis As clRowData
+        Protected mstrSQL As String
+        Protected moData As DataTable
+        Protected mbDataEmpty As Boolean
+
+        ''' <summary>
+        '''   Ob die Berichtsabfrage keine Zeilen geliefert hat
+        ''' </summary>
+        Public MustOverride ReadOnly Property DataEmpty() As Boolean
+
+        ''' <summary>
+        '''   Die von diesem Bericht anbietbaren Formate
+        ''' </summary>
+        Public MustOverride ReadOnly Property AvailableExportFormats() As enExportFormat()
 
         ''' <summary>
         '''   Typ des Berichts

@@ -179,6 +179,10 @@ Public Module mdTracer
         Trace(LogLevel.Error, strErrorCategory, strMessage)
     End Sub
 
+    Public Sub TraceError(strErrorCategory As String, ex As Exception)
+        Trace(LogLevel.Error, strErrorCategory, ex.ToString)
+    End Sub
+
     Public Sub TraceWarn(strMessage As String)
         'Sentinel: Trace-Collection is not deactivated by EnableTraceCollection, because it is essential for the user
         Trace(LogLevel.Warning, strMessage)

@@ -53,7 +53,7 @@ Public Class ucCustomDataGridView
 	End Property
 
 	Public Overloads Sub SetFocus() Implements ICustomFormControl.SetFocus
-		Select()
+		Me.Select()
 	End Sub
 
 	Private Sub Grid_DataError(ByVal sender As Object, ByVal e As DataGridViewDataErrorEventArgs) Handles MyBase.DataError

@@ -493,7 +493,7 @@ Partial Public Class ucCustomFormTabControl
 		End Get
 	End Property
 
-	Public Sub Zorder(Optional ByVal o As Object = -1) Implements ICustomFormControlContainer.Zorder
+	Public Sub Zorder(ByVal o As Object) Implements ICustomFormControlContainer.Zorder
 		Me.BringToFront()
 	End Sub
 	Public Property ControlName As String Implements ICustomFormControl.ControlName

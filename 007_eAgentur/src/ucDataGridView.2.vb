@@ -44,15 +44,6 @@ Partial Public Class ucDataGridView
 
   '=======================================================
 
-  <DefaultValue("Aktuell sind keine Datensätze markiert")>
-  Public Property SelectedZeroRowsText As String
-
-  <DefaultValue("Aktuell ist ein Datensatz markiert")>
-  Public Property SelectedOneRowText As String
-
-  <DefaultValue("Aktuell sind {0} Datensätze markiert")>
-  Public Property SelectedManyRowsText As String
-
   <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
   Property CheckedRows As Integer
     Get

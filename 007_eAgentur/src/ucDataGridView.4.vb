@@ -422,12 +422,6 @@ Partial Public Class ucDataGridView
 
 #End Region
 
-    ''' <summary>
-    ''' The attribute only tells the designer which value need not be serialized. It does not
-    ''' initialise the property.
-    ''' </summary>
-    <DefaultValue("#,##0.######")>
-    Public Property DefaultNumberFormat As String
 
 
 End Class

@@ -90,8 +90,11 @@ Partial Public Class ucDataGridView
         End Set
     End Property
     Private searchBoxTextChangedDelayTimer As Timer = Nothing
+    <DefaultValue("Aktuell sind keine Datensätze markiert")>
     Public Property SelectedZeroRowsText As String = "Aktuell sind keine Datensätze markiert"
+    <DefaultValue("Aktuell ist ein Datensatz markiert")>
     Public Property SelectedOneRowText As String = "Aktuell ist ein Datensatz markiert"
+    <DefaultValue("Aktuell sind {0} Datensätze markiert")>
     Public Property SelectedManyRowsText As String = "Aktuell sind {0} Datensätze markiert"
 
     Private mnCheckedRows As Integer
@@ -114,6 +117,7 @@ Partial Public Class ucDataGridView
     ''' Groups thousands and shows up to six decimals without trailing zeros. For example, 1234.5
     ''' shows as "1,234.5" under an English culture and as "1.234,5" under a German one.
     ''' </summary>
+    <DefaultValue("#,##0.######")>
     Public Property DefaultNumberFormat As String = "#,##0.######"
     Private mbAutoGenerateColumns As Boolean = True
 
@@ -344,6 +348,39 @@ Partial Public Class ucDataGridView
 #Region " Summary Row "
 
     Private moSummaryRowStyle As DataGridViewCellStyle = Nothing
+
+    ''' <summary>
+    ''' The summary row of a clExtendedDataTable behind the grid row, or Nothing.
+    ''' </summary>
+    Friend Shared Function GetSummaryRowFromRow(ByVal oRow As DataGridViewRow) As clExtendedDataTable.clSummaryDataRow
+        Dim oView = TryCast(oRow.DataBoundItem, DataRowView)
+        Return If(oView Is Nothing, Nothing, TryCast(oView.Row, clExtendedDataTable.clSummaryDataRow))
+    End Function
+
+    Friend Shared Function IsSummaryRow(ByVal oRow As DataGridViewRow) As Boolean
+        Dim oGridRow = TryCast(oRow, ucDataGridViewRow)
+        If oGridRow IsNot Nothing AndAlso oGridRow.IsSummaryRow.HasValue Then Return oGridRow.IsSummaryRow.Value
+        Return oRow.Index >= 0 AndAlso GetSummaryRowFromRow(oRow) IsNot Nothing
+    End Function
+
+    ''' <summary>
+    ''' Summary rows are drawn in bold.
+    ''' </summary>
+    Private Sub Me_CellPainting(sender As Object, e As DataGridViewCellPaintingEventArgs) Handles Me.CellPainting
+        If e.RowIndex < 0 OrElse e.RowIndex >= Rows.Count OrElse Not IsSummaryRow(Rows(e.RowIndex)) Then Exit Sub
+        If moSummaryRowStyle Is Nothing Then moSummaryRowStyle = New DataGridViewCellStyle With {.Font = New Font(Font, FontStyle.Bold)}
+        e.CellStyle.ApplyStyle(moSummaryRowStyle)
+    End Sub
+
+    ''' <summary>
+    ''' A value the grid can't show or take is logged and marked at its cell instead of the
+    ''' framework's message box.
+    ''' </summary>
+    Private Sub Me_DataError(sender As Object, e As DataGridViewDataErrorEventArgs) Handles Me.DataError
+        e.ThrowException = False
+        LogException("ucDataGridView.DataError", e.Exception)
+        If e.RowIndex >= 0 AndAlso e.RowIndex < Rows.Count AndAlso e.ColumnIndex >= 0 Then Rows(e.RowIndex).Cells(e.ColumnIndex).ErrorText = e.Exception.Message
+    End Sub
 
 #End Region
 

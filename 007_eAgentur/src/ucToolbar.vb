@@ -5,7 +5,7 @@ Imports System.Threading.Thread
 Imports System.Windows.Forms
 Imports eAgentur.Fapi
 Imports eAgentur.mdGlobals
-Imports eAgentur.mdFieldmap
+Imports garveLin.mdFieldmap
 
 Public Class ucToolbar
     Inherits ucToolStrip

@@ -15,7 +15,7 @@ Namespace Global.eAgentur
                 Me.Konzern = New clCorporation(oDataBlock, oKonzern)
             End If
             Me.Meldung = New clBBk(Me.DataBlock, oMeldungsKopf)
-            MeldungsTeile = arrMeldungen.Select(Function(x) New clBBkAWS_Kx(oDataBlock, Meldung, x)).ToArray
+            MeldungsTeile = arrMeldungen.Select(Function(x) New clBBkAWS_Kx(oDataBlock, x)).ToArray
             Meldung.SetDefaults()
         End Sub
 

@@ -106,7 +106,7 @@ Public Class clSQLOptimizer
                     ' filter's OR logic.
                     oFilter.Parts.Add(New clSQLQueryNew.clConditionComplex($"{strKey & oQuery.Key}.SEARCH_KEY IS NOT NULL"))
 
-                    oSQL.From.SpecialJoins &= String.Format("LEFT JOIN {0} ON {0}.SEARCH_KEY = {1} AND  {0}.SEARCH_OWNER = {2}", strKey & oQuery.Key, TableMap(oQuery.Key).KeyField.GetSQL, TableMap(oQuery.Key).OwnerField.GetSQL) & vbNewLine
+                    oSQL.From.SpecialJoins &= String.Format("LEFT JOIN {0} ON {0}.SEARCH_KEY = {1} AND  {0}.SEARCH_OWNER = {2}", strKey & oQuery.Key, mdGlobals.TableMap(oQuery.Key).KeyField.GetSQL, mdGlobals.TableMap(oQuery.Key).OwnerField.GetSQL) & vbNewLine
                 Next
 
 
@@ -120,8 +120,8 @@ Public Class clSQLOptimizer
 
     Private Shared Function OptimizeProxyFields(strSQL As String) As String
         Try
-            If FieldMap.ContainsKey("70500") Then
-                Dim oFld = FieldMap("70500")
+            If mdGlobals.FieldMap.ContainsKey("70500") Then
+                Dim oFld = mdGlobals.FieldMap("70500")
 
                 Dim strParams = oFld.Parameters
 
@@ -151,13 +151,13 @@ Public Class clSQLOptimizer
         End Try
         For Each strCol In {"20930", "10930"}
             ' These lookups sit outside the Try, so a failure reaches the caller.
-            Dim oFld = FieldMap(strCol)
+            Dim oFld = mdGlobals.FieldMap(strCol)
             'First we substitute the Adresstyp with parent Adressen
             Dim strParams = oFld.Parameters
             If strSQL.Contains(strParams) Then
                 ' The last five characters of ParametersOriginal are used as the parent field key.
                 Dim strOriginalColumn = oFld.ParametersOriginal.Right(5)
-                Dim oFldParent = FieldMap(strOriginalColumn)
+                Dim oFldParent = mdGlobals.FieldMap(strOriginalColumn)
                 ' The alias comes from both table IDs, so each table pair is joined once.
                 Dim strOrigAdrressTyp = "PROXYOPTIMIZER" & oFld.TableID & oFldParent.TableID
                 If strSQL.Contains(strOrigAdrressTyp) = False Then

@@ -12,6 +12,17 @@ Partial Public Class frmDataExplorerForm
 
 #Region "Form load and menu setup"
 
+  ''' <summary>
+  ''' Places the WPF ribbon of a "ribbon" entry in the tool strip and fills it. Kept apart from
+  ''' CreateBar so that Mono never compiles a method that uses the WPF type.
+  ''' </summary>
+  Private Sub CreateRibbon(xeEntry As XElement, oBase As Object)
+    Dim oRibbon As ucRibbon = CType(oBase, ucToolStrip).AddRibbon((Coalesce(AttrVal(xeEntry, "stretch"), "") = "fill"))
+    oRibbon.ribbon.Name = Coalesce(AttrVal(xeEntry, "name"), "ribbon")
+    CreateBar(xeEntry, oRibbon, Nothing, AttrVal(xeEntry, "name"))
+    oRibbon.SelectFirstEnabledTab()
+  End Sub
+
   Public Sub CreateBar(MenuEntries As XElement,
                        oBase As Object,
                        oParent As clAction.clElement,
@@ -102,12 +113,11 @@ Partial Public Class frmDataExplorerForm
         Select Case xeEntry.Name
           Case "toolitem" : eType = clAction.enElementType.enToolbarElement
           Case "menuitem" : eType = clAction.enElementType.enMenuElement
-          Case "ribbonitem" : eType = clAction.enElementType.enRibbonElement
+          ' Ribbon items put into a tool strip (under Mono) become its tool-strip items.
+          Case "ribbonitem" : eType = If(TypeOf oBase Is ToolStrip, clAction.enElementType.enToolbarElement, clAction.enElementType.enRibbonElement)
           Case "ribbon"
-            Dim oRibbon As ucRibbon = CType(oBase, ucToolStrip).AddRibbon((Coalesce(AttrVal(xeEntry, "stretch"), "") = "fill"))
-            oRibbon.ribbon.Name = Coalesce(AttrVal(xeEntry, "name"), "ribbon")
-            CreateBar(xeEntry, oRibbon, Nothing, AttrVal(xeEntry, "name"))
-            oRibbon.SelectFirstEnabledTab()
+            ' Mono has no WPF: there the ribbon's items go into the tool strip itself.
+            If Type.GetType("Mono.Runtime") Is Nothing Then CreateRibbon(xeEntry, oBase) Else CreateBar(xeEntry, oBase, Nothing, AttrVal(xeEntry, "name"))
             Continue For
         End Select
 
@@ -281,7 +291,7 @@ Partial Public Class frmDataExplorerForm
 
     If xEntry.Name = "ribbonitem" Then
       Dim eType As clAction.enElementType
-      eType = clAction.enElementType.enRibbonElement
+      eType = If(TypeOf oBase Is ToolStrip, clAction.enElementType.enToolbarElement, clAction.enElementType.enRibbonElement)
 
       Dim bChecked As Boolean = False
 

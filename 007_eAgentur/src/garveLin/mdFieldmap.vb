@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Xml
 
-Namespace Global.eAgentur
+Namespace Global.garveLin
 Partial Public Module mdFieldmap
 
 #Region "Konstanten"
