@@ -4,8 +4,8 @@ Public Class MusterPdfReport
 
     Public Overrides Sub Report_Start(sender As clPDFReport, e As mdBaseScripts.BasePdfReport.PdfReportEventArgs)
 
-        Dim oPDF As eAgentur.Net.Tools.WritablePdf
-        Dim oPage As eAgentur.Net.Tools.WritablePdfPage
+        Dim oPDF As garveLin.Net.Tools.WritablePdf
+        Dim oPage As garveLin.Net.Tools.WritablePdfPage
         ' The upper bound is PageCount, so slot 0 stays 0. With 3 pages, slots 1 to 3 hold 3, 2,
         ' 1.
         Dim pageIndexes(e.Pdf.PageCount) As Integer
@@ -18,7 +18,7 @@ Public Class MusterPdfReport
     End Sub
 
     Public Overrides Sub Report_Postprocess(sender As clPDFReport, e As mdBaseScripts.BasePdfReport.PdfReportEventArgs)
-        Dim oPage As eAgentur.Net.Tools.WritablePdfPage
+        Dim oPage As garveLin.Net.Tools.WritablePdfPage
         oPage = e.Pdf.Page(1)
 
         oPage.SetColor(Color.Red)

@@ -93,7 +93,7 @@ Partial Friend Class ScriptRendererImpl
 
         Dim flags = Core.StringAnalysisFlags.GlyphIndices
 
-        Dim ssa = eAgentur.Net.Tools.Uniscribe.USP.ScriptStringAnalyse(
+        Dim ssa = garveLin.Net.Tools.Uniscribe.USP.ScriptStringAnalyse(
                 data.hdc,
                 str, 'text
                 UTF16_CHARSET, 'cch

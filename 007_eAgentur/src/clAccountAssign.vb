@@ -131,24 +131,24 @@ Public Class clAccountAssign
 			If Not bRetoure AndAlso Type = clAccountTransaction.enTextCodeType.enUeberweisung Then
 				listOPOS = clOposTransaction.QueryOpos(DataBlock, False, Nothing, moCurrentTrans.ObjektID, Nothing, Nothing, Nothing, Nothing, Nothing, True, moCurrentTrans.TargetID, moCurrentTrans.TargetOwner)
 				If oForm IsNot Nothing AndAlso Not listOPOS.Any Then
-					ShowInfo(oForm, _T("offene Posten suchen", Nothing), _T("Es sind keine offenen Posten für diese Beteiligung/diesen Vertrag vorhanden.", Nothing), Nothing, Nothing, Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+					ShowInfo(oForm, _T("offene Posten suchen", Nothing), _T("Es sind keine offenen Posten für diese Beteiligung/diesen Vertrag vorhanden.", Nothing), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
 				End If
 			ElseIf bRetoure Then
 				listOPOS = clOposTransaction.QueryOpos(DataBlock, False, Nothing, moCurrentTrans.ObjektID, Nothing, Nothing, Nothing, Nothing, Nothing, False, moCurrentTrans.TargetID, moCurrentTrans.TargetOwner)
 				If oForm IsNot Nothing AndAlso Not listOPOS.Any Then
-					ShowInfo(oForm, _T("geschlossene Posten suchen", Nothing), _T("Es sind keine geschlossenen Posten für diese Beteiligung/diesen Vertrag vorhanden.", Nothing), Nothing, Nothing, Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+					ShowInfo(oForm, _T("geschlossene Posten suchen", Nothing), _T("Es sind keine geschlossenen Posten für diese Beteiligung/diesen Vertrag vorhanden.", Nothing), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
 				End If
 			End If
 		ElseIf moCurrentTrans.ObjektID IsNot Nothing AndAlso IsOneOf(moCurrentTrans.ObjektID.TableID, "6W") Then
 			If Not bRetoure AndAlso Type = clAccountTransaction.enTextCodeType.enUeberweisung Then
 				listOPOS = clOposTransaction.QueryOpos(DataBlock, False, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, True, moCurrentTrans.TargetID, moCurrentTrans.TargetOwner)
 				If oForm IsNot Nothing AndAlso Not listOPOS.Any Then
-					ShowInfo(oForm, _T("offene Posten suchen", Nothing), _TF("Es sind keine offenen Posten für dieses Buchhaltungsziel vorhanden."), Nothing, Nothing, Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+					ShowInfo(oForm, _T("offene Posten suchen", Nothing), _TF("Es sind keine offenen Posten für dieses Buchhaltungsziel vorhanden."), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
 				End If
 			ElseIf bRetoure Then
 				listOPOS = clOposTransaction.QueryOpos(DataBlock, False, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, False, moCurrentTrans.TargetID, moCurrentTrans.TargetOwner)
 				If oForm IsNot Nothing AndAlso Not listOPOS.Any Then
-					ShowInfo(oForm, _T("geschlossene Posten suchen", Nothing), _T("Es sind keine geschlossenen Posten für dieses Buchhaltungsziel vorhanden.", Nothing), Nothing, Nothing, Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+					ShowInfo(oForm, _T("geschlossene Posten suchen", Nothing), _T("Es sind keine geschlossenen Posten für dieses Buchhaltungsziel vorhanden.", Nothing), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
 				End If
 			End If
 		ElseIf oForm IsNot Nothing Then
@@ -509,7 +509,7 @@ Public Class clAccountAssign
 					If dAmountOpen = 0 Then
 						Return Nothing
 					End If
-					ShowInfo(oForm, _T("Sollstellung auflösen", Nothing), _T("Die Summe der gewählten Sollstellung entspricht nicht der Summe der Buchung.", Nothing), Nothing, Nothing, Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+					ShowInfo(oForm, _T("Sollstellung auflösen", Nothing), _T("Die Summe der gewählten Sollstellung entspricht nicht der Summe der Buchung.", Nothing), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
 				Else
 					If bOnlyNewStyle AndAlso MsgBox(_T("Das System hat den zugehörigen Sammelauftrag gefunden. Möchten Sie die Aufsplittung sofort starten?", Nothing), vbYesNo, Nothing) = MsgBoxResult.No Then
 						Return Nothing

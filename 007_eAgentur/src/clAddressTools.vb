@@ -71,7 +71,7 @@ Public Class clAddressTools
                                     _TF("Gefundene Adresse:" & vbNewLine & "{0}", oAnswer.FullAddress),
                                     Nothing,
                                     New String() {_T("Ja", Nothing), _T("Nein", Nothing)},
-                                    eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+                                    garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
                                     False, -1, -1) = 1000 Then
                     If mdTools.IsNotEmpty(oAnswer.Street) Then
                         txtStreet.Text = oAnswer.Street
@@ -91,7 +91,7 @@ Public Class clAddressTools
                                      Nothing,
                                      _TF("Zur Adresse {0} konnte der Ort erfolgreich verifiziert werden. Die PLZ oder Straße wurde jedoch nicht gefunden.", strQuery),
                                      Nothing,
-                                     eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+                                     garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
                                      False, -1, -1)
                 Else
                     mdTools.ShowInfo(oForm,
@@ -100,7 +100,7 @@ Public Class clAddressTools
                                      Nothing,
                                      _TF("Die Adresse {0} wurde erfolgreich verifiziert.", strQuery),
                                      Nothing,
-                                     eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+                                     garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
                                      False, -1, -1)
                 End If
             End If
@@ -111,7 +111,7 @@ Public Class clAddressTools
                              Nothing,
                              _TF("Die Adresse {0} wurde nicht gefunden.", strQuery),
                              Nothing,
-                             eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+                             garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
                              False, -1, -1)
         End If
 
@@ -140,7 +140,7 @@ Public Class clAddressTools
                              strText,
                              Nothing,
                              Nothing,
-                             eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+                             garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
                              False, -1, -1)
         End If
 
@@ -243,7 +243,7 @@ Public Class clAddressTools
                                _T("Die E-Mail-Adresse wird von einem bestehenden WebLogin verwendet.", Nothing),
                                Nothing,
                                New String() {_Option("Ja", 1000), _Option("Abbrechen", 2000)},
-                               eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+                               garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
                                False, -1, -1) = 1000 Then
                             bReturn = True
                             strMailAddress = strNewMail
@@ -274,7 +274,7 @@ Public Class clAddressTools
                                            Nothing,
                                            Nothing,
                                            New String() {_Option("Ja", 1000), _Option("Nein", 2000), _Option("Abbrechen", 3000)},
-                                           eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+                                           garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
                                            False, -1, -1)
                     Else
                         intSuggestion = mdTools.ShowInfo(oDialogParent,
@@ -283,7 +283,7 @@ Public Class clAddressTools
                                          Nothing,
                                          Nothing,
                                          New String() {_Option("Ja", 1000), _Option("Nein", 2000), _Option("Abbrechen", 3000)},
-                                         eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+                                         garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
                                          False, -1, -1)
                     End If
                     If intSuggestion = 1000 Then

@@ -648,7 +648,7 @@ checkNext:
         Try
             Dim fileSize = clArchiveStorage.GetFileSize(oFN.BuildUp)
             If mdGlobals.Settings.DBProps.UploadMaxRequestSizeWithDocuments.Value * 1024 * 1024 < fileSize Then
-                If mdTools.ShowInfo(Nothing, _T("Datei zu groß"), _TF("Die Dateigröße {0:0.00} MB ist größer als die Maximal erlaubte Größe {1} MB für den Dateiupload. Die Datei ist zu groß. Die Prüfung bezieht sich auf den Wert in der Einstellung ""UploadMaxRequestSizeWithDocuments""." & vbCrLf & "Dies könnte zu Syncproblemen führen.", fileSize / (1024 * 1024), mdGlobals.Settings.DBProps.UploadMaxRequestSizeWithDocuments.Value), _T("Datei zu groß"), Nothing, New String() {CStr(_Option("Datei trotzdem kopieren", 1000)), CStr(_Option("Abbrechen", 2000))}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 2000 Then
+                If mdTools.ShowInfo(Nothing, _T("Datei zu groß"), _TF("Die Dateigröße {0:0.00} MB ist größer als die Maximal erlaubte Größe {1} MB für den Dateiupload. Die Datei ist zu groß. Die Prüfung bezieht sich auf den Wert in der Einstellung ""UploadMaxRequestSizeWithDocuments""." & vbCrLf & "Dies könnte zu Syncproblemen führen.", fileSize / (1024 * 1024), mdGlobals.Settings.DBProps.UploadMaxRequestSizeWithDocuments.Value), _T("Datei zu groß"), Nothing, New String() {CStr(_Option("Datei trotzdem kopieren", 1000)), CStr(_Option("Abbrechen", 2000))}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 2000 Then
                     Return Nothing
                 End If
             End If

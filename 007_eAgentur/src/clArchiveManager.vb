@@ -38,7 +38,7 @@ Public Class clArchiveManager
             ' other status keeps the 7U identifier.
             If oIdentifier.TableID = "7U" Then
                 Dim rowER As clRowData = oDataBlock.GetRow(oIdentifier, False, False)
-                If rowER.Status = clRowData.enRowStatus.enNormal Then
+                If rowER.Status = clRowData.enRowStatus.enReady Then
                     oIdentifier = New clRowIdentifier(rowER.FieldData("7U805", Nothing).ValueString, rowER.FieldData("7U807", Nothing).ValueString, rowER.FieldData("7U806", Nothing).ValueString)
                 End If
             End If
@@ -542,7 +542,7 @@ Public Class clArchiveManager
                         clSQL.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(mArchive.Identifier, mArchive.Config.SourceIDFieldID, mArchive.Config.SourceOwnerFieldID, mArchive.Config.SourceTableFieldID))
                         clSQL.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(mArchive.Config.ModifiedFieldID, False))
                     End If
-                ElseIf mEventReference.Event.Row.Status = clRowData.enRowStatus.enNormal Then
+                ElseIf mEventReference.Event.Row.Status = clRowData.enRowStatus.enReady Then
                     clSQL.From.Table = xtbl.EE.Table
                     clSQL.Where.AddSimplePart("7K67K", mEventReference.Event.Key)
                     clSQL.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry("7K907", False))

@@ -26,11 +26,11 @@ Public Class clBankAccountTools
 
     Select Case nAccountKind
       Case 1 ' IBAN
-        oErrors = eAgentur.Net.BankTools.clBankAccount.CheckBankAccountMimevelErrors(strCountry, strBankCode, "", "", strBIC)
+        oErrors = garveLin.Net.BankTools.clBankAccount.CheckBankAccountMimevelErrors(strCountry, strBankCode, "", "", strBIC)
       Case 2 ' Wien-String
-        oErrors = eAgentur.Net.BankTools.clBankAccount.CheckBankAccountMimevelErrors(strCountry, "", "", "", "")
+        oErrors = garveLin.Net.BankTools.clBankAccount.CheckBankAccountMimevelErrors(strCountry, "", "", "", "")
       Case Else ' 0 - kompletter Check
-        oErrors = eAgentur.Net.BankTools.clBankAccount.CheckBankAccountMimevelErrors(strCountry, strBankCode, strAccountnumber, strIBAN, strBIC)
+        oErrors = garveLin.Net.BankTools.clBankAccount.CheckBankAccountMimevelErrors(strCountry, strBankCode, strAccountnumber, strIBAN, strBIC)
     End Select
 
     ' Starts as an error. It turns into a warning as soon as one collected message is marked WARN,
@@ -173,7 +173,7 @@ Public Class clBankAccountTools
     Dim strIBANCountryCode As String
     ' The country comes from the first two characters of a valid IBAN, e.g. "DE..." gives "DE".
     ' Otherwise the given country is returned as it is.
-    If IsNotEmpty(strIBAN) AndAlso eAgentur.Net.BankTools.clBanks.CheckIBAN(strIBAN) Then
+    If IsNotEmpty(strIBAN) AndAlso garveLin.Net.BankTools.clBanks.CheckIBAN(strIBAN) Then
       strIBANCountryCode = strIBAN.Substring(0, 2)
     Else
       strIBANCountryCode = strCoutry

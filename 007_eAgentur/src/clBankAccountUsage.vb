@@ -253,7 +253,7 @@ Partial Public Class clBankAccountUsage
 
 		If Not oBankAccountRow.FieldData("B2802", Nothing).Empty Then
 			sDetails = _TF("Für folgendes Konto - IBAN: '{0}'  BIC: '{1}'", oBankAccountRow.FieldData("B2802", Nothing).ValueString, oBankAccountRow.FieldData("B2801", Nothing).ValueString)
-			If Not eAgentur.Net.BankTools.clBanks.CheckIBAN(oBankAccountRow.FieldData("B2802", Nothing).ValueString) Then
+			If Not garveLin.Net.BankTools.clBanks.CheckIBAN(oBankAccountRow.FieldData("B2802", Nothing).ValueString) Then
 				oError.Invalid(oOposTrans, _TF("Die IBAN der Personen-Bankverbindung ist fehlerhaft."), sDetails, oLink)
 				nNoErrors = False
 			End If

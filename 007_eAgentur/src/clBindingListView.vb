@@ -212,7 +212,7 @@ Public Class clBindingListView(Of T)
 
         ' All missing fields of one refresh are shown together in a single dialog.
         If errors.Count > 0 Then
-            ShowInfo(Nothing, _T("Warnung in clBindingListView.RefreshList", Nothing), String.Join(vbCrLf, errors.Values), Nothing, Nothing, Nothing, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+            ShowInfo(Nothing, _T("Warnung in clBindingListView.RefreshList", Nothing), String.Join(vbCrLf, errors.Values), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
         End If
 
         ' Sorting happens after filtering and uses all stored sort fields, primary first.

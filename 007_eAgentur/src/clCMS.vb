@@ -299,7 +299,7 @@ Public Class clCms
                 Continue For
             End If
 
-            Dim arrFoundFields As String() = Net.Tools.PdfFormFiller.GetAvailableFields(oPDFContent.Stream)
+            Dim arrFoundFields As String() = garveLin.Net.Tools.PdfFormFiller.GetAvailableFields(oPDFContent.Stream)
 
             ' Expected fields missing from the PDF are listed as they are. Contains compares
             ' strings exactly and case-sensitively, and a field given twice is listed twice.

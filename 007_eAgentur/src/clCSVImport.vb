@@ -511,11 +511,11 @@ Public Class clCSVImport
     End Function
 
     Private Function GetRecordsetFromExcel2003XML() As DataTable
-        Return GetRecordsetFromExcel2003XML(eAgentur.Net.Tools.Excel2003XMLDocument.LoadExcelXMLDoc(FileName, 0, False))
+        Return GetRecordsetFromExcel2003XML(garveLin.Net.Tools.Excel2003XMLDocument.LoadExcelXMLDoc(FileName, 0, False))
     End Function
 
     Private Function GetRecordsetFromExcel2003XML(oStream As System.IO.Stream) As DataTable
-        Return GetRecordsetFromExcel2003XML(eAgentur.Net.Tools.Excel2003XMLDocument.LoadExcelXMLDoc(New StreamReader(oStream), 0, False))
+        Return GetRecordsetFromExcel2003XML(garveLin.Net.Tools.Excel2003XMLDocument.LoadExcelXMLDoc(New StreamReader(oStream), 0, False))
     End Function
 
     Private Function GetRecordsetFromExcel2003XML(oWS As DataTable) As DataTable

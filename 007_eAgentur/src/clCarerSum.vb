@@ -299,7 +299,7 @@ Public Class clCarerSum
             Using oTransactionInteraction = New clFondsTransactionDeleteInteraction(New clProgressCallback(0, Nothing), oTrans.ID)
                 oTransactionInteraction.Run()
                 If Not oTransactionInteraction.Progress.Success Then
-                    ShowInfo(Nothing, _T("Fehler", Nothing), _T("Löschen der Transaktion fehlgeschlagen", Nothing), oTransactionInteraction.Progress.GetErrorMessage(), Nothing, Nothing, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                    ShowInfo(Nothing, _T("Fehler", Nothing), _T("Löschen der Transaktion fehlgeschlagen", Nothing), oTransactionInteraction.Progress.GetErrorMessage(), Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
                     Return False
                 End If
             End Using

@@ -728,7 +728,7 @@ Public Class clCase
                                 oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry("78813", False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
                                 oQuery.MaxRecords = 1
                                 Dim oState As New clProcessState(DataBlock, oQuery.GetFirstRowData(DataBlock))
-                                If oState.Row.Status <> clRowData.enRowStatus.enUnchanged Then
+                                If oState.Row.Status <> clRowData.enRowStatus.enReady Then
                                     ShowInfo(_T(""), _T(""))
                                     Exit Sub
                                 End If

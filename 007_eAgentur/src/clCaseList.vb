@@ -52,13 +52,13 @@ Public Class clCaseList
                                     Dim bReturnResult = True
 
                                     If f.moCF.IsDirty Then
-                                        If ShowInfo(oParent, _T("", Nothing), _TF("Soll die Änderung zum aktuell offenen Vorgang {0} verknüpft werden ?", strSubject), Nothing, Nothing, {_T("", Nothing) + "|1000", _T("", Nothing) + "|2000"}, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) <> 1000 Then bReturnResult = False
+                                        If ShowInfo(oParent, _T("", Nothing), _TF("Soll die Änderung zum aktuell offenen Vorgang {0} verknüpft werden ?", strSubject), Nothing, Nothing, {_T("", Nothing) + "|1000", _T("", Nothing) + "|2000"}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) <> 1000 Then bReturnResult = False
                                     End If
                                     If bReturnResult Then
                                         Add(oCase)
                                         Return oCase
                                     End If
-                                ElseIf ShowInfo(oParent, _T("", Nothing), _TF("Soll die Änderung zum aktuell offenen Vorgang {0} verknüpft werden ?", strSubject), _T("", Nothing), Nothing, {_T("", Nothing) + "|1000", _T("", Nothing) + "|2000"}, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
+                                ElseIf ShowInfo(oParent, _T("", Nothing), _TF("Soll die Änderung zum aktuell offenen Vorgang {0} verknüpft werden ?", strSubject), _T("", Nothing), Nothing, {_T("", Nothing) + "|1000", _T("", Nothing) + "|2000"}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
                                     Add(oCase)
                                     Return oCase
                                 End If
@@ -72,7 +72,7 @@ Public Class clCaseList
                     End Try
                 Next
 
-                Dim iAnswer As Integer = ShowInfo(oParent, _T("", Nothing), _TF("Die Änderung am Datensatz {0} {1} benötigt eine Dokumentation oder eine Freigabe in einem aktiven Vorgang.", riOwner.Table.FriendlyName, riOwner.Key), _T("", Nothing), Nothing, (From oValue In oButtonDefinitions Select oValue.ToTaskDialogOptionString).ToArray, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                Dim iAnswer As Integer = ShowInfo(oParent, _T("", Nothing), _TF("Die Änderung am Datensatz {0} {1} benötigt eine Dokumentation oder eine Freigabe in einem aktiven Vorgang.", riOwner.Table.FriendlyName, riOwner.Key), _T("", Nothing), Nothing, (From oValue In oButtonDefinitions Select oValue.ToTaskDialogOptionString).ToArray, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
                 Select Case iAnswer
                     Case 1000
                         Exit While
@@ -109,7 +109,7 @@ Public Class clCaseList
                                         Return oFoundCase
                                     End If
                                 Else
-                                    ShowInfo(oParent, _T("", Nothing), _T("", Nothing), Nothing, Nothing, Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                                    ShowInfo(oParent, _T("", Nothing), _T("", Nothing), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
                                 End If
                             End If
                         End If
@@ -125,9 +125,9 @@ Public Class clCaseList
                         Dim nCase As New clCase(oDataBlock, oDataBlock.QueryRow(cases(strAnswer).Clone, False))
 
                         If nCase.Status = clCase.enCaseStatus.enVerificationNeeded Then
-                            ShowInfo(oParent, _T("", Nothing), _T("", Nothing), Nothing, Nothing, Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                            ShowInfo(oParent, _T("", Nothing), _T("", Nothing), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
                         ElseIf nCase.Status = clCase.enCaseStatus.enCompleted Then
-                            ShowInfo(oParent, _T("", Nothing), _T("", Nothing), Nothing, Nothing, Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                            ShowInfo(oParent, _T("", Nothing), _T("", Nothing), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
                         Else
                             Add(nCase)
                             Return nCase

@@ -44,7 +44,7 @@ Public Class clControlValidator
             Case clControlValidatorType.enIBAN
                 ' Spaces are stripped first so grouped input such as "DE89 3704 ..." is checked as
                 ' one IBAN. Blank input also fails this check and gets its own message.
-                If eAgentur.Net.BankTools.clBanks.CheckIBAN(StripSpaces(strData)) Then
+                If garveLin.Net.BankTools.clBanks.CheckIBAN(StripSpaces(strData)) Then
                     oResult.Message = _T("IBAN ist korrekt")
                     oResult.Result = clControlValidatorResult.enValidationResult.enOK
                 Else

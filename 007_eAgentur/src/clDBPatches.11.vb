@@ -267,7 +267,7 @@ Partial Public Class clDBPatches
         Dim BerechnungenIndividuellerZinssatz = MakeInt(ExecLayer.ExecuteScalar("SELECT COUNT(*) FROM Fonds_BR_Berechnungen WHERE BR_IndividuellerZinssatz = 1 AND BR_Prozente IS NOT NULL"))
 
         If BerechnungenIndividuellerZinssatz > 0 Then
-            ShowInfo(Nothing, _T(""), _TF("Beim Update wurde festgestellt, dass bei {0} Berechnungen sowohl das Flag Individueller Zinssatz gesetzt ist, als auch Prozente für die Berechnung festgelegt sind.", BerechnungenIndividuellerZinssatz), _T(""), Nothing, Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+            ShowInfo(Nothing, _T(""), _TF("Beim Update wurde festgestellt, dass bei {0} Berechnungen sowohl das Flag Individueller Zinssatz gesetzt ist, als auch Prozente für die Berechnung festgelegt sind.", BerechnungenIndividuellerZinssatz), _T(""), Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
 
         End If
     End Sub

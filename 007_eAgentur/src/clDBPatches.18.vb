@@ -126,17 +126,17 @@ Partial Public Class clDBPatches
 	Private Sub Patch_1_19_133()
 		Using job As clDataEngine.clAlterTablesTransaction = DataEngine.BeginAlterTables
 			If FieldMap.ContainsKey("Q0016") Then _
-				job.ChangeFieldmapField(job, "Q0016", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q0016", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q0021") Then _
-				job.ChangeFieldmapField(job, "Q0021", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q0021", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q3828") Then _
-				job.ChangeFieldmapField(job, "Q3828", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q3828", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q3829") Then _
-				job.ChangeFieldmapField(job, "Q3829", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q3829", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q5004") Then _
-				job.ChangeFieldmapField(job, "Q5004", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q5004", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q5007") Then _
-				job.ChangeFieldmapField(job, "Q5007", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q5007", "", "", "", "", enFieldType.enFloat, "", "")
 		End Using
 	End Sub
 
@@ -180,29 +180,29 @@ Partial Public Class clDBPatches
 	Private Sub Patch_1_19_141()
 		Using job As clDataEngine.clAlterTablesTransaction = DataEngine.BeginAlterTables
 			If FieldMap.ContainsKey("Q4032") Then _
-				job.ChangeFieldmapField(job, "Q4032", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q4032", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q4038") Then _
-				job.ChangeFieldmapField(job, "Q4038", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q4038", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q4048") Then _
-				job.ChangeFieldmapField(job, "Q4048", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q4048", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q4056") Then _
-				job.ChangeFieldmapField(job, "Q4056", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q4056", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q4058") Then _
-				job.ChangeFieldmapField(job, "Q4058", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q4058", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q4059") Then _
-				job.ChangeFieldmapField(job, "Q4059", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q4059", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q4060") Then _
-				job.ChangeFieldmapField(job, "Q4060", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q4060", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q4062") Then _
-				job.ChangeFieldmapField(job, "Q4062", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q4062", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q4063") Then _
-				job.ChangeFieldmapField(job, "Q4063", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q4063", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q4065") Then _
-				job.ChangeFieldmapField(job, "Q4065", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q4065", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q4066") Then _
-				job.ChangeFieldmapField(job, "Q4066", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q4066", "", "", "", "", enFieldType.enFloat, "", "")
 			If FieldMap.ContainsKey("Q4106") Then _
-				job.ChangeFieldmapField(job, "Q4106", "", "", "", "", enFieldType.enDecimal, "", "")
+				job.ChangeFieldmapField(job, "Q4106", "", "", "", "", enFieldType.enFloat, "", "")
 		End Using
 	End Sub
 
@@ -250,7 +250,7 @@ Partial Public Class clDBPatches
 	Private Sub Patch_1_19_144()
 		Using job As clDataEngine.clAlterTablesTransaction = DataEngine.BeginAlterTables
 			If FieldMap.ContainsKey("Q4018") Then _
-				job.ChangeFieldmapField(job, "Q4032", "", "", "", "", enFieldType.enDecimal, "N2", "")
+				job.ChangeFieldmapField(job, "Q4032", "", "", "", "", enFieldType.enFloat, "N2", "")
 		End Using
 	End Sub
 
@@ -455,7 +455,7 @@ Partial Public Class clDBPatches
 	Private Sub Patch_1_23_187()
 		If mdGlobals.FieldMap.ContainsKey("2C000") Then
 			Using job As clDataEngine.clAlterTablesTransaction = DataEngine.BeginAlterTables
-				job.ChangeFieldmapField("2C000", "", "", "", "", enFieldType.enDateTime, "", "", "", Nothing, True, Nothing, Nothing)
+				job.ChangeFieldmapField("2C000", "", "", "", "", enFieldType.enTimeStamp, "", "", "", Nothing, True, Nothing, Nothing)
 			End Using
 		End If
 	End Sub

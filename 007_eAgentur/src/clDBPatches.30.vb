@@ -227,7 +227,7 @@ Partial Public Class clDBPatches
 
     Private Shared Sub UpdateAifConfigRecords()
         Try
-            If mdTools.ShowInfo(Nothing, mdGlobals._T("", Nothing), mdGlobals._T("", Nothing), mdGlobals._T("", Nothing), Nothing, New String() {mdGlobals._Option("Datensätze sofort aktualisieren", 1000), mdGlobals._Option("Datensätze später aktualisieren", 2000)}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
+            If mdTools.ShowInfo(Nothing, mdGlobals._T("", Nothing), mdGlobals._T("", Nothing), mdGlobals._T("", Nothing), Nothing, New String() {mdGlobals._Option("Datensätze sofort aktualisieren", 1000), mdGlobals._Option("Datensätze später aktualisieren", 2000)}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
                 Using oDataEngine As clDataEngine = mdGlobals.DataEngineFactory("Patch_4.23.0538_01")
                     Using oDataBlock As New clDataBlock(oDataEngine, New clCache(), "Patch_4.23.0538_01")
                         mdConfigurationManagement.UpdateConfigElementRecords(oDataBlock, mdGlobals.StartupProgress, mdConfigurationManagement.enConfigType.enAifConfig)
@@ -317,7 +317,7 @@ Partial Public Class clDBPatches
 
     Private Shared Sub UpdateConfigRecords()
         Try
-            If mdTools.ShowInfo(Nothing, mdGlobals._T("", Nothing), mdGlobals._T("", Nothing), mdGlobals._T("", Nothing), Nothing, New String() {mdGlobals._Option("Datensätze sofort aktualisieren", 1000), mdGlobals._Option("Datensätze später aktualisieren", 2000)}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
+            If mdTools.ShowInfo(Nothing, mdGlobals._T("", Nothing), mdGlobals._T("", Nothing), mdGlobals._T("", Nothing), Nothing, New String() {mdGlobals._Option("Datensätze sofort aktualisieren", 1000), mdGlobals._Option("Datensätze später aktualisieren", 2000)}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
                 Using oDataEngine As clDataEngine = mdGlobals.DataEngineFactory("Patch_1.23.0207")
                     Using oDataBlock As New clDataBlock(oDataEngine, New clCache(), "Patch_1.23.0207")
                         mdConfigurationManagement.UpdateConfigElementRecords(oDataBlock, mdGlobals.StartupProgress)

@@ -284,13 +284,13 @@ Partial Public Class clDBProperties
     <clDBProperties.ConfigmanagementSetting>
     <Description("Statt nur Systemlog-Eintrag eine Exception werfen wenn die hochzuladende Datei lokal nicht existiert")>
     <TypeConverter(GetType(clSepaFormatTypeConverter))>
-    Public Property SEPAPaymentFormatVersion As eAgentur.Net.BankTools.clPaymentSEPA.enSepaFormat
+    Public Property SEPAPaymentFormatVersion As garveLin.Net.BankTools.clPaymentSEPA.enSepaFormat
         Get
             ' Stored as the member name of enSepaFormat and parsed back through the converter, so
             ' the same renaming rule applies as for DistributionLockAction.
             Return clSepaFormatTypeConverter.Instance.ValueFromString(_SEPAPaymentFormatVersion.StringValue)
         End Get
-        Set(value As eAgentur.Net.BankTools.clPaymentSEPA.enSepaFormat)
+        Set(value As garveLin.Net.BankTools.clPaymentSEPA.enSepaFormat)
             _SEPAPaymentFormatVersion.Value = value.ToString()
         End Set
     End Property

@@ -1345,7 +1345,7 @@ Public Class clDMSTools
 
                                 Do While nDecision = 1000
                                     nDecision = ShowInfo(Nothing, title,
-                                                         text, Nothing, Nothing, options, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Warning)
+                                                         text, Nothing, Nothing, options, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Warning)
 
                                     Select Case nDecision
                                         Case 1000
@@ -1399,7 +1399,7 @@ Public Class clDMSTools
                                                              _T("Der Stimmzettel wurd nach Abgabefrist gescannt. Wie wollen Sie fortfahren?"), Nothing, Nothing,
                                {_T("Gescannten Stimmzettel übernehmen, auswerten und Teilnehmer als verspätet markieren|1000"),
                                 _T("Gescannten Stimmzettel hinterlegen, nicht Auswerten und Teilnehmer als verspätet markieren|2000"),
-                                _T("Abbruch")}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information)
+                                _T("Abbruch")}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information)
 
                                     Select Case nDecision
                                         Case 1000   ' Auswerten und Teilnehmer als verspätet markieren

@@ -496,6 +496,46 @@ Public Class clDataChangeEventMgr
 		enUpdateArchiveMetaData = 35
 	End Enum
 
+	''' <summary>
+	''' Reihenfolge der Handler einer Tabelle und eines Nachrichtentyps (lSequence von RegisterMessage2):
+	''' kleinere Werte laufen zuerst. Die Werte folgen der Reihenfolge der Anmeldung in mdGlobals, in
+	''' Zehnerschritten, damit die automatisch vergebenen Nummern dazwischen Platz finden.
+	''' </summary>
+	Public Enum enChangeEventHandlerPriority As Integer
+		Compliance = 10
+		ComplianceFrontdesk = 20
+		AddressUpdate = 30
+		BTRGOBS = 40
+		BTRGOBSUnits = 50
+		FondsTransaction = 60
+		MLM = 70
+		GenesisWorld = 80
+		Datasanity = 90
+		TransferAddress = 100
+		DatasanityAddressFields = 110
+		DatasanityAddressIDRules = 120
+		ArchiveFiles = 130
+		Events = 140
+		ConfigFields = 150
+		CaseGrid = 160
+		Link = 170
+		Newsletter = 180
+		ChangeReport = 190
+		Settings = 200
+		Payment = 210
+		SalesQuota = 220
+		PropertyValue = 230
+		CheckOwner = 240
+		DelayedAdd = 250
+		ProcessRules = 260
+		Rights = 270
+		Notification = 280
+		ChangeMinder = 290
+		ConfigHash = 300
+		Logger = 310
+		AutomaticToDo = 320
+	End Enum
+
 	Public Enum enChangeEventMessageType As Integer
 		Before = 1
 		After = 2

@@ -335,7 +335,7 @@ Public Class clDataChangeEvent_ConfigHash
                             Else
                                 oRow = oDataBlock.QueryRow(New clRowIdentifier(oConfigRow.FieldData(strField).ValueString, oConfigRow.FieldData(strOwner).ValueString, oElementTable), False)
                             End If
-                            If oRow.Status = clRowData.enRowStatus.enOK Then
+                            If oRow.Status = clRowData.enRowStatus.enReady Then
                                 CreateElementConfig(oDataBlock, oRow, clDataChangeEventMgr.enChangeEventMessageType.Update)
                             End If
                         End If
@@ -519,7 +519,7 @@ Public Class clDataChangeEvent_ConfigHash
             End If
             ' A 77 row is re-hashed through the PZ row named in 776A0, not on its own.
             Dim oParams As clRowData = oDataBlock.QueryRow(New clRowIdentifier(oConfigRow.FieldData("776A0").ValueString, PZ.Table), False)
-            If oParams.Status = clRowData.enRowStatus.enOK Then
+            If oParams.Status = clRowData.enRowStatus.enReady Then
                 CreateElementConfig(oDataBlock, oParams, lType)
             End If
 

@@ -111,7 +111,7 @@ Public Class clDataChangeEvent_TimeseriesData
                                 qRU.Where.AddSimplePart("R86R7", oTI.FieldData("I26R7").ValueString)
                                 Dim oRA As clRowData = qRU.GetFirstRowData(DataBlock)
                                 If oRA IsNot Nothing Then
-                                    If Not oRA.FieldData("R8910").Empty AndAlso mdTools.ShowInfo(mdForm.GetRunningMainForm, _T("Achtung"), _T("Der zu löschende Wert wurde schon von einem Benutzer bestätigt. Möchten Sie den Wert dennoch löschen?"), Nothing, Nothing, {"Ja", "Nein"}, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 2000 Then
+                                    If Not oRA.FieldData("R8910").Empty AndAlso mdTools.ShowInfo(mdForm.GetRunningMainForm, _T("Achtung"), _T("Der zu löschende Wert wurde schon von einem Benutzer bestätigt. Möchten Sie den Wert dennoch löschen?"), Nothing, Nothing, {"Ja", "Nein"}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 2000 Then
                                         Return Nothing
                                     End If
                                     oRA.Delete(DataBlock)

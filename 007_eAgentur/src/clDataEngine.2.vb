@@ -20,7 +20,7 @@ Partial Public Class clDataEngine
         ' unless the ForceFieldmapUpdate switch is set. Clearing IsLocalCustomerDevDB at the end
         ' means recursive Init calls do not ask again.
         If (DBInfo.IsLocalCustomerDevDB AndAlso (bCheckDB OrElse bForceCheckFieldMap)) And Not CommandLine.SwitchUsed("ForceFieldmapUpdate") Then
-            Dim nShowInfoReturn As Integer = mdTools.ShowInfo(Nothing, _T("testdb oder checkfieldmap"), _TF("Start der lokalen DEV Datenbank mit Switch ""{0}"". Soll der Switch mit allen Auswirkungen (Fieldmap Update, Ausführung von Patches, etc.) durchgeführt werden ?", If(bCheckDB, "testdb", "checkfieldmap")), , , New String() {_T("Ja"), _T("Ohne Switch"), _T("Nein")}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, 2000)
+            Dim nShowInfoReturn As Integer = mdTools.ShowInfo(Nothing, _T("testdb oder checkfieldmap"), _TF("Start der lokalen DEV Datenbank mit Switch ""{0}"". Soll der Switch mit allen Auswirkungen (Fieldmap Update, Ausführung von Patches, etc.) durchgeführt werden ?", If(bCheckDB, "testdb", "checkfieldmap")), , , New String() {_T("Ja"), _T("Ohne Switch"), _T("Nein")}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, 2000)
             ' Button results are 1000, 2000 and 3000 in the order of the button texts.
             If nShowInfoReturn = 3000 Then
                 ExitApplication()

@@ -201,7 +201,7 @@ Partial Public Class clDataEngine
                     Next
                 Next
 
-                If rowXdNew.Status = clRowData.enRowStatus.enPrepared Then
+                If rowXdNew.Status = clRowData.enRowStatus.enPreparedForAdding Then
                     If Me.FieldMap.ContainsKey(Obsolete_BN_ExtBetNr) Then
                         rowXdNew.SetFieldData(Obsolete_BN_ExtBetNr, ArrayTools.JoinNotEmpty(",", New String() {rowXdNew.FieldData(Obsolete_BN_ExtBetNr).ValueStringNullable, recRecord.FieldData(Obsolete_BN_ExtBetNr).ValueStringNullable}))
                     End If

@@ -150,7 +150,7 @@ Partial Public Class clDataEngine
             ' For user-owned tables, the first reference join to a product-owned table supplies
             ' the owner column used for the product exclusion. If that join is optional, rows with
             ' an empty owner also pass.
-            If objTable.OwnerType = enOwnerType.enOwnerUser Then
+            If objTable.OwnerType = enOwnerType.enOwnerVertrieb Then
 
                 ' Suchen, ob als gf Mandant = enOwnerProdukt angegeben ist
                 For Each tJoinMap As JoinMapEntry In objTable.JoinMap

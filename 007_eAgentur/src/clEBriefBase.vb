@@ -456,7 +456,7 @@ Public MustInherit Class clEBriefBase
                     LogInfo("clEBriefSpooler.ShowUploadErrorRetryDialog", mainMessage, subMessage)
                     ' The dialog closes itself after 30000 ms with VerifyQuestion, which is
                     ' handled like retry, so an unattended send keeps retrying.
-                    Dim aktion = ShowInfo(Nothing, _T("Brief-Spooler", Nothing), mainMessage, subMessage, detail, {_T("Erneut versuchen", Nothing), _T("Dieses Dokument überspringen", Nothing), _T("Sendevorgang komplett abbrechen", Nothing)}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, 30000, enTaskAnswers.VerifyQuestion)
+                    Dim aktion = ShowInfo(Nothing, _T("Brief-Spooler", Nothing), mainMessage, subMessage, detail, {_T("Erneut versuchen", Nothing), _T("Dieses Dokument überspringen", Nothing), _T("Sendevorgang komplett abbrechen", Nothing)}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, 30000, enTaskAnswers.VerifyQuestion)
                     LogInfo("clEBriefSpooler.ShowUploadErrorRetryDialog", "Answer=" & aktion.ToString & " (1000=retry,1500=autoretry, 2000=ignore, 3000=abbrechen", Nothing)
                     Select Case aktion
                         Case enTaskAnswers.RetryQuestion, enTaskAnswers.VerifyQuestion

@@ -171,7 +171,7 @@ Public Class clEBriefDatevPrint
           UploadHelper.MarkOutboxResultCsvFinished(strFileKey)
         End If
       Next
-      If IsNotEmpty(strTempFolder) AndAlso CheckPath(strTempFolder, False, Nothing) AndAlso mdTools.ShowInfo(Nothing, _T("", Nothing), _T("", Nothing), Nothing, Nothing, {_Option("Ja", 1000), _Option("Nein", 2000)}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
+      If IsNotEmpty(strTempFolder) AndAlso CheckPath(strTempFolder, False, Nothing) AndAlso mdTools.ShowInfo(Nothing, _T("", Nothing), _T("", Nothing), Nothing, Nothing, {_Option("Ja", 1000), _Option("Nein", 2000)}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
         ShellExecute("OPEN", strTempFolder, Nothing)
       End If
       mbResultCSVsValidUntil = Date.Now.AddSeconds(10)
@@ -300,8 +300,8 @@ Public Class clEBriefDatevPrint
 
       TraceInfo($"Weisszeile {wl}")
 
-      Dim p As New eAgentur.Net.Tools.Pdf(fileBytes)
-      Dim p1 As eAgentur.Net.Tools.WritablePdfPage = p.Page(1)
+      Dim p As New garveLin.Net.Tools.Pdf(fileBytes)
+      Dim p1 As garveLin.Net.Tools.WritablePdfPage = p.Page(1)
       If IsDebugFlagTrue("SFTP_DRUCK_WEISSZEILE_VISIBLE", False) Then
         p1.SetColor(System.Drawing.Color.Red)
         p1.SetFillColor(System.Drawing.Color.Red)
@@ -309,7 +309,7 @@ Public Class clEBriefDatevPrint
         p1.SetColor(System.Drawing.Color.White)
         p1.SetFillColor(System.Drawing.Color.White)
       End If
-      p1.DrawText(wl, eAgentur.Net.Tools.Pdf.MMtoPdf(18.0F), p1.Size.Height - eAgentur.Net.Tools.Pdf.MMtoPdf(5.0F), "Arial", 2.0)
+      p1.DrawText(wl, garveLin.Net.Tools.Pdf.MMtoPdf(18.0F), p1.Size.Height - garveLin.Net.Tools.Pdf.MMtoPdf(5.0F), "Arial", 2.0)
 
       moUploadZipStream.PutNextEntry(New ZipEntry(clSftpMitWeisszeileDruckereiHelperImpl.MakeFileName(name)))
       Dim bytes As Byte() = p.GetResultPdfBytes

@@ -473,7 +473,7 @@ Partial Friend Class clEPostApiMultiUseWrapper
                         config.password = newPw
                         config.secret = secret
                         config.Save()
-                        ShowInfo(frmParent, _T("Registrierung Erfolgreich", Nothing), _T("Die Änderungen wurden erfolgreich gespeichert", Nothing), Nothing, Nothing, Nothing, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                        ShowInfo(frmParent, _T("Registrierung Erfolgreich", Nothing), _T("Die Änderungen wurden erfolgreich gespeichert", Nothing), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
                         Return True
                     Else
                         ShowError(frmParent, _T("Registrierung fehlgeschlagen", Nothing))

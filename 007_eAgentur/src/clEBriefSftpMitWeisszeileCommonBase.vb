@@ -705,8 +705,8 @@ Partial Public MustInherit Class clEBriefSftpMitWeisszeileCommonBase
             'Weisszeile als Text im generierten pdf
             mdTracer.TraceInfo($"Weisszeile {strWeisszeile}")
 
-            Dim oPdf As New eAgentur.Net.Tools.Pdf(fileBytes)
-            Dim oPdfPage As eAgentur.Net.Tools.WritablePdfPage = oPdf.Page(1)
+            Dim oPdf As New garveLin.Net.Tools.Pdf(fileBytes)
+            Dim oPdfPage As garveLin.Net.Tools.WritablePdfPage = oPdf.Page(1)
             If mdTools.IsDebugFlagTrue("SFTP_DRUCK_WEISSZEILE_VISIBLE") Then
                 oPdfPage.SetColor(System.Drawing.Color.Red)
                 oPdfPage.SetFillColor(System.Drawing.Color.Red)

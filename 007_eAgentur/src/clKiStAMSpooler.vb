@@ -314,7 +314,7 @@ Public Class clKiStAMSpooler
     End Function
 
     Private Shared Sub ShowKiStWarning(strMessage As String)
-        ShowInfo(GetActiveForm, _T("Achtung: Kirchensteuermerkmale", Nothing), strMessage, Nothing, Nothing, Nothing, Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+        ShowInfo(GetActiveForm, _T("Achtung: Kirchensteuermerkmale", Nothing), strMessage, Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
     End Sub
 
     Private Shared Sub ShowError(ex As Exception, Optional strReadableErrorMsg As String = Nothing, Optional bThrowExceptionInBatchMode As Boolean = True)

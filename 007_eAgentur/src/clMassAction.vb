@@ -286,7 +286,7 @@ Public MustInherit Class clMassActionGeneric(Of T, TAdditionalInfos As Class)
         End Sub
 
         Public Sub StartInThread(ByVal lNumber As Integer)
-            Dim oThread As New Net.Tools.MimevelThreadWrapper(AddressOf Me.DoWork, "Worker" & lNumber.ToString(), ThreadPriority.BelowNormal)
+            Dim oThread As New garveLin.Net.Tools.MimevelThreadWrapper(AddressOf Me.DoWork, "Worker" & lNumber.ToString(), ThreadPriority.BelowNormal)
             oThread.SetApartmentState(ApartmentState.STA)
             oThread.Start()
 

@@ -505,7 +505,7 @@ Public MustInherit Class clOpenDataObject
             For Each oField In Me.GetFields(oSettings, riTarget)
                 ' An existing row keeps an ext-id value it already holds: a differing incoming
                 ' value is skipped, not written. An empty stored value is filled.
-                If oRow.Status = clRowData.enRowStatus.enExisting AndAlso oField.FieldID = oRow.Table.ExtIDField.FieldID Then
+                If oRow.Status = clRowData.enRowStatus.enReady AndAlso oField.FieldID = oRow.Table.ExtIDField.FieldID Then
                     'oField must not be different from existing one
                     Dim oFieldDataRow = oRow.FieldData(oField.Field)
                     If Not oFieldDataRow.Empty Then

@@ -647,7 +647,7 @@ Public Class clOpenDataPerson
                 ' Only rows already stored are checked. Their first stored 19610 and 19720
                 ' values must stay equal. A stored 19620 may be cleared but not replaced with
                 ' a different value.
-                If oRow.Status = clRowData.enRowStatus.enAdded Then
+                If oRow.Status = clRowData.enRowStatus.enPreparedForAdding Then
                     Dim strNaturalKey As String = MakeText(oSettings.DataBlock.GetDom("19610", enDOMFunction.DOMFirst, oRow.Identifier))
                     Dim strIntermediateKey As String = MakeText(oSettings.DataBlock.GetDom("19720", enDOMFunction.DOMFirst, oRow.Identifier))
                     Dim strBusinessKey As String = MakeText(oSettings.DataBlock.GetDom("19620", enDOMFunction.DOMFirst, oRow.Identifier))

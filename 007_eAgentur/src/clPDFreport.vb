@@ -21,7 +21,7 @@ Partial Public Class clPDFReport
     Private mbThumbExists As Boolean = False   'Schaut lediglich, ob ein Bild im Datenblock drin ist. Inhaltlich wird es nicht geprüft
 
     Public PDF As New clBLOB
-    Public QRBarcodeLocations As Net.Tools.QRBarcodeLocation()
+    Public QRBarcodeLocations As garveLin.Net.Tools.QRBarcodeLocation()
 
     Private editableFieldsList As String = Nothing
     Private Property CMSContext As String = String.Empty
@@ -237,11 +237,11 @@ Partial Public Class clPDFReport
             If editableFieldsList = "*" Then fieldsToFlatten = Nothing
 
             'Im 1. Schritt wird entschieden, welches PDF benutzt wird.
-            Dim resultPdf As Net.Tools.Pdf = Nothing
+            Dim resultPdf As garveLin.Net.Tools.Pdf = Nothing
             ' The content store is consulted only when a context or a key is set. Otherwise the
             ' stored template is used.
             If mdTools.IsEmpty(CMSContext) AndAlso mdTools.IsEmpty(CMSKey) Then
-                resultPdf = New Net.Tools.Pdf(PDF.BinaryData) 'Die Vorlage ist immer, soweit nicht anders angegeben
+                resultPdf = New garveLin.Net.Tools.Pdf(PDF.BinaryData) 'Die Vorlage ist immer, soweit nicht anders angegeben
             Else
                 Try
                     Dim context As clRowIdentifier = Nothing
@@ -254,7 +254,7 @@ Partial Public Class clPDFReport
                     If mdTools.IsEmpty(CMSKey) Then
                         mdTools.ShowError(mdGlobals._TF("Es ist kein CMS-Key zum CMS-Context {0} im Bericht hinterlegt" & vbCrLf &
                                                         "Es wird die Berichtsvorlage verwendet.", CMSContext))
-                        resultPdf = New Net.Tools.Pdf(PDF.BinaryData) 'Die Vorlage als Fallback
+                        resultPdf = New garveLin.Net.Tools.Pdf(PDF.BinaryData) 'Die Vorlage als Fallback
                     Else
                         Dim cmsFile = clCms.GetFileForKey(DataBlock, context, CMSKey, moJob.Language, moJob.DefaultLanguage)
 
@@ -265,13 +265,13 @@ Partial Public Class clPDFReport
                         If clArchiveStorage.Exists(cmsFileName) AndAlso cmsFileName.EndsWithCI(".pdf") Then
                             PDF.BinaryData = clArchiveStorage.ReadAllBytes(cmsFileName)
                         End If
-                        resultPdf = New Net.Tools.Pdf(PDF.BinaryData)
+                        resultPdf = New garveLin.Net.Tools.Pdf(PDF.BinaryData)
                     End If
 
                 Catch ex As Exception
                     mdTools.ShowError(ex, mdGlobals._TF("Fehler beim Laden des PDF's aus dem Content-System (Context: {0}, CMS-Key: {1}.)" & vbCrLf &
                                                         "Es wird die Berichtsvorlage verwendet.", CMSContext, CMSKey), True)
-                    resultPdf = New Net.Tools.Pdf(PDF.BinaryData) 'Fallback auf die Vorlage
+                    resultPdf = New garveLin.Net.Tools.Pdf(PDF.BinaryData) 'Fallback auf die Vorlage
                 End Try
             End If
 
@@ -300,12 +300,12 @@ Partial Public Class clPDFReport
                     ' on a new Pdf built from it.
                     PDF.BinaryData = memStream.ToArray()
 
-                    'Wenn der Bericht kein "echtes" PDF mehr enthält (das sollte man vermeiden) bricht im 2. Schritt eAgentur.Net.Tools.Pdf mit diesem Fehler ab: HTTP 422 (Unprocessable Entity): {"error":"The specified file can not be opened as PDF"}
-                    resultPdf = New Net.Tools.Pdf(PDF.BinaryData)
+                    'Wenn der Bericht kein "echtes" PDF mehr enthält (das sollte man vermeiden) bricht im 2. Schritt garveLin.Net.Tools.Pdf mit diesem Fehler ab: HTTP 422 (Unprocessable Entity): {"error":"The specified file can not be opened as PDF"}
+                    resultPdf = New garveLin.Net.Tools.Pdf(PDF.BinaryData)
 
                     ' The filler's QR locations are kept for Print and Export.
                     If resultAdditional.ContainsKey("QRBarcodeLocations") Then
-                        QRBarcodeLocations = CType(resultAdditional("QRBarcodeLocations"), Net.Tools.QRBarcodeLocation())
+                        QRBarcodeLocations = CType(resultAdditional("QRBarcodeLocations"), garveLin.Net.Tools.QRBarcodeLocation())
                     End If
 
                     'Nach dem Script
@@ -549,7 +549,7 @@ Partial Public Class clPrintJob
 
     Public Class PdfGeneratedEventArgs
         Inherits clMetaReport.PdfPostprocessEventArgs
-        Friend Sub New(oPdf As Net.Tools.Pdf)
+        Friend Sub New(oPdf As garveLin.Net.Tools.Pdf)
             MyBase.New(oPdf, clMetaReport.PdfPostprocessEventArgs.enReason.Other)
         End Sub
     End Class
@@ -595,7 +595,7 @@ Partial Public Module mdBaseScripts
 
         Public Class PdfReportEventArgs
             Inherits clMetaReport.PdfPostprocessEventArgs
-            Friend Sub New(oPdf As Net.Tools.Pdf)
+            Friend Sub New(oPdf As garveLin.Net.Tools.Pdf)
                 MyBase.New(oPdf, clMetaReport.PdfPostprocessEventArgs.enReason.Other)
             End Sub
         End Class

@@ -7,7 +7,7 @@ Imports mimevel.common.Exceptions
 Friend Class clIMap4Client
     Implements ISimpleMailClient
 
-    Private moImap4Client As New eAgentur.Net.Tools.Imap.Imap
+    Private moImap4Client As New garveLin.Net.Tools.Imap.Imap
     Private mstrServerx As String
     Private mstrUser As String
 
@@ -44,7 +44,7 @@ Friend Class clIMap4Client
         mstrServerx = strServerx
         mstrUser = strUser
 
-        Dim objImap As New eAgentur.Net.Tools.Imap.Imap
+        Dim objImap As New garveLin.Net.Tools.Imap.Imap
         Const DEFAULT_PORT_NORMAL = 143
         Const DEFAULT_PORT_SECURE = 993
         Dim SHPI = clFetchEMailHelper.ParseServerHostWithParams(strServerx)
@@ -99,7 +99,7 @@ Friend Class clIMap4Client
         moImap4Client.LogOut()
     End Sub
 
-    Public Function Idle(keepAliveInterval As TimeSpan) As eAgentur.Net.Tools.Imap.Imap.Imap4IdleNotification
+    Public Function Idle(keepAliveInterval As TimeSpan) As garveLin.Net.Tools.Imap.Imap.Imap4IdleNotification
         Return moImap4Client.Idle(keepAliveInterval)
     End Function
 

@@ -312,7 +312,7 @@ Public Class clPackageManagementService
          ' A row that is not yet stored gets 1.0.0, the not-installed marker, so no old
          ' dependencies are compared. The owner is set only on such rows; an existing package
          ' keeps its owner.
-         If oPackage.Row.Status <> clRowData.enRowStatus.enUnchanged Then
+         If oPackage.Row.Status <> clRowData.enRowStatus.enReady Then
             oPackage.PackageVersion = DEFAULT_VERSION
             If IsNotEmpty(strPackageOwner) Then
                oPackage.Owner = strPackageOwner
@@ -739,7 +739,7 @@ Public Class clPackageManagementService
 
             'Check if the target field is stateful or stateless
             If eFieldType = mdFieldmap.enFieldType.enAutoCounterXP Then
-               If oPackage.Row.Status = clRowData.enRowStatus.enUnchanged Then
+               If oPackage.Row.Status = clRowData.enRowStatus.enReady Then
                   oApp1Row.Identifier = oPackage.Target
                   CheckPackageTargetRow(oPackage.Key, oApp1Row, bForceInstall)
                Else

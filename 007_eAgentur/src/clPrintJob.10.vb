@@ -337,21 +337,21 @@ Public Class clRandomDataGenerator
 
     Private Const Land = "DE"
     Private oRandom As Random
-    Private oBanks As eAgentur.Net.BankTools.clBanks
+    Private oBanks As garveLin.Net.BankTools.clBanks
 
 
     Public Sub New()
         ' Seeding from the millisecond gives only 1000 possible sequences, and two instances
         ' made in the same millisecond produce the same data.
         oRandom = New Random(Date.Now.Millisecond)
-        oBanks = eAgentur.Net.BankTools.clBanks.GetAccountChecker(Land)
+        oBanks = garveLin.Net.BankTools.clBanks.GetAccountChecker(Land)
     End Sub
 
     Public Function RandomAddress() As clAddress
         Return Nothing
     End Function
 
-    Public Function RandomBankAccount(plz As String) As eAgentur.Net.BankTools.clBankAccount
+    Public Function RandomBankAccount(plz As String) As garveLin.Net.BankTools.clBankAccount
         ' Picks the n-th matching bank, n between 1 and 19; the bank list is walked again
         ' until n matches have been counted.
         Dim cntBank As Integer = oRandom.Next(1, 20)
@@ -371,8 +371,8 @@ Public Class clRandomDataGenerator
                             accNr = nUniqNr.ToString
                         Loop Until oBanks.CheckAccountNo(bank.BLZ, accNr)
 
-                        Return New eAgentur.Net.BankTools.clBankAccount(New Net.BankTools.clAddress(),
-                                                                            New Net.BankTools.clAddress With {.CountryCode = Land},
+                        Return New garveLin.Net.BankTools.clBankAccount(New garveLin.Net.BankTools.clAddress(),
+                                                                            New garveLin.Net.BankTools.clAddress With {.CountryCode = Land},
                                                                             bank.BLZ,
                                                                             accNr,
                                                                             Nothing, Nothing, Nothing, Nothing, Nothing)

@@ -210,7 +210,7 @@ Partial Public Class clPrintJob
           ' The dialog result is divided by 1000 and reduced by one to index the reason list. For
           ' example, 2000 picks the second entry, at index 1. The dialog is only shown outside
           ' mass actions and only when no reason is set.
-          Me.LetterReason = oReasons(CInt(ShowInfo(Nothing, _T("Postkorb nicht gesetzt", Nothing), _T("In welchen Postkorb soll der Bericht beim Sammeldruck gelegt werden ?", Nothing), Nothing, Nothing, (From oEntry As clLookupList.clLookupEntry In oReasons Select oEntry.Caption).ToArray, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) / 1000) - 1).Key
+          Me.LetterReason = oReasons(CInt(ShowInfo(Nothing, _T("Postkorb nicht gesetzt", Nothing), _T("In welchen Postkorb soll der Bericht beim Sammeldruck gelegt werden ?", Nothing), Nothing, Nothing, (From oEntry As clLookupList.clLookupEntry In oReasons Select oEntry.Caption).ToArray, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) / 1000) - 1).Key
         End If
 
         DoExportForPrinting()

@@ -54,7 +54,7 @@ Partial Public Class clPrintJob
 		If Not ConsoleOnly Then
 			Select Case ShowInfo(Nothing, _T("", Nothing), _TF("Der Empfänger {0} mit der Address-ID {1} hat eine Versandsperre", recipientAddress.Suchname, recipientAddress.Identifier.Key),
 								Nothing, "Empfänger = " & Recipient.FullID & vbCrLf & "Empfänger AdressID = " & recipientAddress.Identifier.FullID, New String() {_T("", Nothing), _T("", Nothing)},
-								eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Warning, False, -1, -1)
+								garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Warning, False, -1, -1)
 
 				Case 1000
 					Return False

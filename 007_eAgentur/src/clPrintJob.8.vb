@@ -180,7 +180,7 @@ Partial Public Class clPrintJob
 
             ' Every page is added with its own size. The first page only sets the document's
             ' initial size, so a PDF with no pages throws here and the error is shown.
-            Dim newPdf As New Net.Tools.NewPdf(oOutStream, New System.Drawing.RectangleF(0, 0, oDocument.Pages.Item(0).MediaBox.Width, oDocument.Pages.Item(0).MediaBox.Height))
+            Dim newPdf As New garveLin.Net.Tools.NewPdf(oOutStream, New System.Drawing.RectangleF(0, 0, oDocument.Pages.Item(0).MediaBox.Width, oDocument.Pages.Item(0).MediaBox.Height))
             For Each page As TallComponents.PDF.Rasterizer.Page In oDocument.Pages
                 ' Pixels = points / 72 * resolution, rounded. For example, an A4 page of 595 x 842
                 ' pt at 150 dpi gives 1239.58 and 1754.17, which become 1240 x 1755.

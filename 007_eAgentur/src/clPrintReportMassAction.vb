@@ -258,7 +258,7 @@ Public Class clPrintReportMassAction
             End If
             ' Caches are released only after every report has run, so all reports share them.
             clStationaryPdfPages.ExpireCache(1)
-            eAgentur.Net.Tools.DocXTools.ReleaseCachedWordApps()
+            garveLin.Net.Tools.DocXTools.ReleaseCachedWordApps()
 
             If strPrinter = "Datei: PDF Export" Then
                 ' A master file is only built for PDF export, and only when it was requested.
@@ -341,7 +341,7 @@ Public Class clPrintReportMassAction
         End If
 
         ' Input files are read through archive storage, where job results are kept.
-        eAgentur.Net.Tools.Pdf.CombinePDFs(oFiles, Function(strInputFileName) clArchiveStorage.OpenArchiveFileStreamForReading(strInputFileName, True),
+        garveLin.Net.Tools.Pdf.CombinePDFs(oFiles, Function(strInputFileName) clArchiveStorage.OpenArchiveFileStreamForReading(strInputFileName, True),
                                            strExportTo)
 
         mdTools.ShowFile(strExportTo)

@@ -249,7 +249,7 @@ Public Class clPrintSpoolerDocumentsMassAction
                     Using oOutputStream As FileStream = File.Create(strPdfPath, 65536)
                         ' Sources are opened through the archive storage reader, so document paths
                         ' may point into the archive.
-                        eAgentur.Net.Tools.Pdf.CombinePDFs(colSingleDocumentPath.ToArray, AddressOf clArchiveStorage.OpenArchiveFileStreamForReading, oOutputStream)
+                        garveLin.Net.Tools.Pdf.CombinePDFs(colSingleDocumentPath.ToArray, AddressOf clArchiveStorage.OpenArchiveFileStreamForReading, oOutputStream)
                     End Using
                 Else
                     'Verwende das komplette PDF direkt zum Druck

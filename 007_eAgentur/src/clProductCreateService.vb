@@ -458,7 +458,7 @@ Public Class clProductCreateService
         Else
             i = mdTools.ShowInfo(frmParent, mdGlobals._T("Produkt auch am Webserver anlegen?", Nothing), mdGlobals._TF("Soll das Produkt {0} auch am Webserver angelegt werden", strProductOwner),
                                  Nothing, Nothing, New String() {mdGlobals._T("Ja, auch am Webserver anlegen", Nothing), mdGlobals._T("Nein, nur lokal anlegen - trotzdem synchronisieren (Bei zweitem Standort)", Nothing), mdGlobals._T("Nein, nur lokal anlegen - es ist keine Synchronisierung des Produkts nötig", Nothing)},
-                                 eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                                 garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
         End If
 
         If i = 1000 Then

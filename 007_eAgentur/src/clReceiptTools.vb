@@ -85,7 +85,7 @@ Public Class clReceiptTools
         Dim sLand = clBankAccountTools.GetCountryCodeFromIBAN("", sIBAN)
         row.SetFieldData("B2806", sLand)
         If IsEmpty(sBIC) Then
-            sBIC = eAgentur.Net.BankTools.AccountChecker(sLand).GetBIC(sIBAN, sLand)
+            sBIC = garveLin.Net.BankTools.AccountChecker(sLand).GetBIC(sIBAN, sLand)
         End If
 
         row.SetFieldData("B2801", sBIC)
@@ -95,7 +95,7 @@ Public Class clReceiptTools
         Dim sBankname As String = MakeText(oMe.DataBlock.GetDom("01803", enDOMFunction.DOMFirst,
                                                                     "01804," & sBIC & "&01805," & sLand))
         If IsEmpty(sBankname) AndAlso IsNotEmpty(sLand) Then
-            sBankname = eAgentur.Net.BankTools.AccountChecker(sLand).GetBankName(sBIC)
+            sBankname = garveLin.Net.BankTools.AccountChecker(sLand).GetBankName(sBIC)
         End If
 
         row.SetFieldData("B2803", sBankname)
@@ -317,7 +317,7 @@ Public Class clReceiptTools
                 ' because several rows can point to the same OPOS. Other rows subtract their
                 ' total. Example: two rows of one OPOS with 100 open and one other row of 30 give
                 ' 70.
-                If IsNotEmpty(oOpos.OposID) AndAlso oOpos.Opos.Row.Status = clRowData.enRowStatus.enIsRow Then
+                If IsNotEmpty(oOpos.OposID) AndAlso oOpos.Opos.Row.Status = clRowData.enRowStatus.enReady Then
                     ' Soll booking IDs are collected for every stored row and then summed in a
                     ' single query below.
                     If IsNotEmpty(oOpos.FondsTransaction.SollBuchungsID) Then sbSB.Append(","c).Append(oOpos.FondsTransaction.SollBuchungsID)
@@ -507,7 +507,7 @@ Public Class clReceiptTools
         For Each rowID As clRowIdentifier In ListOpos.Rows.Keys
             Dim oOpos As New clOposTransaction(oMe.DataBlock, rowID)
             ' Only stored OPOS rows are saved, and only when UpdateOpenAmount returns True.
-            If IsNotEmpty(oOpos.OposID) AndAlso oOpos.Opos.Row.Status = clRowData.enRowStatus.enIsRow AndAlso oOpos.Opos.UpdateOpenAmount() Then
+            If IsNotEmpty(oOpos.OposID) AndAlso oOpos.Opos.Row.Status = clRowData.enRowStatus.enReady AndAlso oOpos.Opos.UpdateOpenAmount() Then
                 oOpos.Opos.Save()
             End If
         Next

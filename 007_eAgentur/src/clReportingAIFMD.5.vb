@@ -135,7 +135,7 @@ Partial Public Class clReportingAIFMD
 
     ' The dialog appears only after a cancel, and only button 1000 ("Ja") saves. The count shown
     ' covers updates and inserts, not deletes.
-    If Not oProgress.UserTerminated OrElse mdTools.ShowInfo(GetRunningMainForm(), _T("Aktion abgebrochen", Nothing), _T("Sollen die aktualisierten Werte trotz Benutzerabbruch gespeichert werden?", Nothing), _TF("Betroffene Datensätze: {0}", oRowBulk.UpdateList.Count + oRowBulk.AddNewList.Count), Nothing, {_T("Ja", Nothing) & "|1000", _T("Nein", Nothing) & "|2000"}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
+    If Not oProgress.UserTerminated OrElse mdTools.ShowInfo(GetRunningMainForm(), _T("Aktion abgebrochen", Nothing), _T("Sollen die aktualisierten Werte trotz Benutzerabbruch gespeichert werden?", Nothing), _TF("Betroffene Datensätze: {0}", oRowBulk.UpdateList.Count + oRowBulk.AddNewList.Count), Nothing, {_T("Ja", Nothing) & "|1000", _T("Nein", Nothing) & "|2000"}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
       oRowBulk.Save(oDataBlock, Nothing, Nothing, True, Nothing)
     End If
 

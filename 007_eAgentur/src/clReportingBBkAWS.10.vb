@@ -85,7 +85,7 @@ Partial Public Class clReportingBBkAWS
 					_T("Die XML-Datei konnte nicht erstellt werden. Es traten folgende Fehler auf:", Nothing) & vbCrLf & strError,
 					Nothing, Nothing,
 					{"Datei mit Fehlern erzeugen", "Abbrechen"},
-					eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
+					garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
 						Return oFT
 					End If
 

@@ -192,7 +192,7 @@ Public Class clReportingBBkAWZEL
                 If mdTools.ShowInfo(mdForm.GetRunningMainForm(), mdGlobals._T("Datei erzeugen", Nothing),
                                     mdGlobals._T("Die XML-Datei konnte nicht erstellt werden. Es traten folgende Fehler auf:", Nothing) & vbCrLf & strErrors,
                                     Nothing, Nothing, {"Datei mit Fehlern erzeugen", "Abbrechen"},
-                                    Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
+                                    garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000 Then
                     Return oTransmission
                 End If
             Else
@@ -206,7 +206,7 @@ Public Class clReportingBBkAWZEL
                              mdGlobals._T("Fehler bei der XSD-Prüfung" & vbCrLf & "Bitte verwenden Sie die Prüfberichte, um genauere Informationen zu den fehlerhaften Daten zu erhalten." & vbCrLf & "Alternativ können die Details angezeigt werden.", Nothing),
                              mdGlobals._T("Die Prüfberichte können in den Berichtsvorlagen heruntergeladen werden", Nothing),
                              mdGlobals._T("Hinweis: Bei Wertpapieren müssen Anteile, Währung und Kaufpreis in den Details angegeben werden.", Nothing),
-                             Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                             Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
         End Try
 
         Return Nothing

@@ -47,7 +47,7 @@ Public Class clReportingCRS
 
 
         If PatchType.IsAnyOf(mdReporting.enSubmissionType.enDeleteReport, mdReporting.enSubmissionType.enTestDeleteReport) Then
-            If mdTools.ShowInfo(Nothing, _T("Löschmeldung"), _T("Bei einer Löschmeldung wird aktuell eine Löschmeldung für alle Konten erstellt." & vbCrLf & "Soll die Löschmeldung wirklich erstellt werden?"), Nothing, Nothing, {_T("Ja") & "|1000", _T("Abbrechen") & "|2000"}, Net.Tools.TaskDialog.TaskDialogIcon.Question, False, -1, -1) = 2000 Then Throw New clReportingAbortException
+            If mdTools.ShowInfo(Nothing, _T("Löschmeldung"), _T("Bei einer Löschmeldung wird aktuell eine Löschmeldung für alle Konten erstellt." & vbCrLf & "Soll die Löschmeldung wirklich erstellt werden?"), Nothing, Nothing, {_T("Ja") & "|1000", _T("Abbrechen") & "|2000"}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Question, False, -1, -1) = 2000 Then Throw New clReportingAbortException
         End If
 
         ' The parts are loaded with no last-creation date, so clCRS_File shows none of its
@@ -210,12 +210,12 @@ Public Class clReportingCRS
             If oRow.FieldData("B0857").ValueIntegerNullable Is Nothing Then
                 If oRow.FieldData("B0851").ValueDateNullable Is Nothing Then
                     If mdTools.ShowInfo(Nothing, _T(strLabel), _TF("Es wurden Informationen erfasst (AD_Land = ""{0}""), die eine CRS-Meldepflicht vermuten lassen.{1}{2}Zudem wurde kein Datum bei ""Selbstauskunft"" erfasst. Soll der Status ""Meldepflicht aufgrund fehlender Selbstauskunft"" gesetzt werden?", oRow.FieldData("B0808").ValueString, vbCrLf, vbCrLf),
-                 Nothing, Nothing, {_T("Ja"), _T("Nein")}, Net.Tools.TaskDialog.TaskDialogIcon.Question, False) = 1000 Then
+                 Nothing, Nothing, {_T("Ja"), _T("Nein")}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Question, False) = 1000 Then
                         oRow.SetFieldData("B0857", intMeldepflichtLand)
                     End If
                 Else
                     If mdTools.ShowInfo(Nothing, _T(strLabel), _TF("Es wurden Informationen erfasst (AD_Land = ""{0}""), die eine CRS-Meldepflicht vermuten lassen.{1}{2}Zudem wurde ein Datum bei ""Selbstauskunft"" eingetragen, aber kein Wert bei ""Status CRS"" erfasst. Soll der Status ""Meldepflicht gemäß Selbstauskunft"" gesetzt werden?", oRow.FieldData("B0808").ValueString, vbCrLf, vbCrLf),
-                 Nothing, Nothing, {_T("Ja"), _T("Nein")}, Net.Tools.TaskDialog.TaskDialogIcon.Question, False) = 1000 Then
+                 Nothing, Nothing, {_T("Ja"), _T("Nein")}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Question, False) = 1000 Then
                         oRow.SetFieldData("B0857", 1)
                     End If
                 End If
@@ -468,10 +468,10 @@ Public Class clReportingCRS
                     ' all changed, there is no dialog and all are loaded. Cancelling throws
                     ' clReportingAbortException.
                     If lngCount2 = 0 AndAlso lngCount > 0 Then
-                        Result = mdTools.ShowInfo(Nothing, _TF("{0}", mdTools.GetDescription(FileType)), _TF("Seit der letzten Meldungserstellung wurden keine zu meldenden Konten angepasst." & vbCrLf & "Soll die {0} mit den gleichen Daten erstellt werden?", mdTools.GetDescription(FileType)), Nothing, Nothing, {_T("Ja") & "|1000", _T("Abbrechen") & "|9000"}, Net.Tools.TaskDialog.TaskDialogIcon.Question, False)
+                        Result = mdTools.ShowInfo(Nothing, _TF("{0}", mdTools.GetDescription(FileType)), _TF("Seit der letzten Meldungserstellung wurden keine zu meldenden Konten angepasst." & vbCrLf & "Soll die {0} mit den gleichen Daten erstellt werden?", mdTools.GetDescription(FileType)), Nothing, Nothing, {_T("Ja") & "|1000", _T("Abbrechen") & "|9000"}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Question, False)
                         If Result = 9000 Then Throw New clReportingAbortException
                     ElseIf lngCount > lngCount2 Then
-                        Result = mdTools.ShowInfo(Nothing, _TF("{0}", mdTools.GetDescription(FileType)), _TF("Seit der letzten Meldungserstellung wurden {0} von {1} zu meldenden Konten angepasst." & vbCrLf & "Sollen alle Konten oder nur die geänderten Konten in der {2} enthalten sein?", lngCount2, lngCount, mdTools.GetDescription(FileType)), Nothing, Nothing, {_T("Alle Konten") & "|1000", _T("Nur geänderte Konten") & "|2000", _T("Abbrechen") & "|9000"}, Net.Tools.TaskDialog.TaskDialogIcon.Question, False)
+                        Result = mdTools.ShowInfo(Nothing, _TF("{0}", mdTools.GetDescription(FileType)), _TF("Seit der letzten Meldungserstellung wurden {0} von {1} zu meldenden Konten angepasst." & vbCrLf & "Sollen alle Konten oder nur die geänderten Konten in der {2} enthalten sein?", lngCount2, lngCount, mdTools.GetDescription(FileType)), Nothing, Nothing, {_T("Alle Konten") & "|1000", _T("Nur geänderte Konten") & "|2000", _T("Abbrechen") & "|9000"}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Question, False)
                         If Result = 9000 Then Throw New clReportingAbortException
                     End If
 
@@ -818,7 +818,7 @@ Public Class clReportingCRS
             If arrAdditionalErrors.Count > 0 Then
                 If oProgress Is Nothing Then
                     If mdTools.ShowInfo(mdForm.GetRunningMainForm(), _T("Fehlerhafte Daten"), _T("Es sind fehlerhafte Datensätze vorhanden." & vbCrLf &
-                                           "Soll die Dateierzeugung trotzdem fortgesetzt werden?"), String.Join(vbCrLf, arrAdditionalErrors.ToArray), Nothing, {_T("Ja") & "|1000", _T("Abbrechen") & "|2000"}, Net.Tools.TaskDialog.TaskDialogIcon.Question) <> 1000 Then
+                                           "Soll die Dateierzeugung trotzdem fortgesetzt werden?"), String.Join(vbCrLf, arrAdditionalErrors.ToArray), Nothing, {_T("Ja") & "|1000", _T("Abbrechen") & "|2000"}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Question) <> 1000 Then
                         Return oFiles
                     Else
                         ' Without the debug flag ADD_OPTION_CREATE_REPORT_WITH_ERRORS,
@@ -827,13 +827,13 @@ Public Class clReportingCRS
                         ' file built despite these errors.
                         If mdTools.IsDebugFlagTrue("ADD_OPTION_CREATE_REPORT_WITH_ERRORS", False) Then
                             If mdTools.ShowInfo(Nothing, Nothing, _T("Fehler bei der XSD-Prüfung" & vbCrLf & "Bitte verwenden Sie die Prüfberichte, um genauere Informationen zu den fehlerhaften Daten zu erhalten." & vbCrLf & "Alternativ können die Details angezeigt werden."), _T("Die Prüfberichte können in den Berichtsvorlagen heruntergeladen werden"),
-                            _T("Technische Fehlermeldung:") & vbCrLf & String.Join(vbCrLf, arrAdditionalErrors.ToArray), {_T("Abbrechen") & "|1000", _T("Trotzdem erzeugen") & "|2000"}, Net.Tools.TaskDialog.TaskDialogIcon.Question, False) <> 1000 Then
+                            _T("Technische Fehlermeldung:") & vbCrLf & String.Join(vbCrLf, arrAdditionalErrors.ToArray), {_T("Abbrechen") & "|1000", _T("Trotzdem erzeugen") & "|2000"}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Question, False) <> 1000 Then
                             Else
                                 Return oFiles
                             End If
                         Else
                             mdTools.ShowInfo(Nothing, Nothing, _T("Fehler bei der XSD-Prüfung" & vbCrLf & "Bitte verwenden Sie die Prüfberichte, um genauere Informationen zu den fehlerhaften Daten zu erhalten." & vbCrLf & "Alternativ können die Details angezeigt werden."), _T("Die Prüfberichte können in den Berichtsvorlagen heruntergeladen werden"),
-                            _T("Technische Fehlermeldung:") & vbCrLf & String.Join(vbCrLf, arrAdditionalErrors.ToArray), Nothing, Net.Tools.TaskDialog.TaskDialogIcon.Question, False)
+                            _T("Technische Fehlermeldung:") & vbCrLf & String.Join(vbCrLf, arrAdditionalErrors.ToArray), Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Question, False)
                             Return oFiles
                         End If
 
@@ -963,7 +963,7 @@ Public Class clReportingCRS
             If strXsdErrors.Count > 0 Then
                 If oProgress Is Nothing Then
                     If mdTools.ShowInfo(Nothing, Nothing, _T("Fehler bei der XSD-Prüfung" & vbCrLf & "Bitte verwenden Sie die Prüfberichte, um genauere Informationen zu den fehlerhaften Daten zu erhalten."), _T("Die Prüfberichte können in den Berichtsvorlagen heruntergeladen werden.") & vbCrLf & vbCrLf & String.Join(vbCrLf, arrSoftErrors.ToArray),
-                                    _T("Technische Fehlermeldung:") & vbCrLf & String.Join(vbCrLf, strXsdErrors.ToArray), {_T("Abbrechen") & "|1000", _T("Trotzdem erzeugen") & "|2000"}, Net.Tools.TaskDialog.TaskDialogIcon.Question, False) <> 1000 Then
+                                    _T("Technische Fehlermeldung:") & vbCrLf & String.Join(vbCrLf, strXsdErrors.ToArray), {_T("Abbrechen") & "|1000", _T("Trotzdem erzeugen") & "|2000"}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Question, False) <> 1000 Then
                     Else
                         Continue For
                     End If

@@ -322,7 +322,7 @@ Public Class clReportingDAC6
                                         mdGlobals._T("Technische Fehlermeldung:", Nothing) & vbNewLine & String.Join(vbNewLine, arrErrorsString.ToArray()),
                                         New String() {mdGlobals._T("Abbrechen", Nothing) & "|1000",
                                                       mdGlobals._T("Trotzdem erzeugen", Nothing) & "|2000"},
-                                        eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+                                        garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
                                         False,
                                         -1,
                                         -1) = 1000 Then
@@ -337,7 +337,7 @@ Public Class clReportingDAC6
                                      mdGlobals._T("Die Prüfberichte können in den Berichtsvorlagen heruntergeladen werden", Nothing),
                                      mdGlobals._T("Technische Fehlermeldung:", Nothing) & vbNewLine & String.Join(vbNewLine, arrErrorsString.ToArray()),
                                      Nothing,
-                                     eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+                                     garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
                                      False,
                                      -1,
                                      -1)
@@ -402,7 +402,7 @@ Public Class clReportingDAC6
                                         mdGlobals._T("Technische Fehlermeldung:", Nothing) & vbNewLine & String.Join(vbNewLine, arrErrorsString.ToArray()),
                                         New String() {mdGlobals._T("Abbrechen", Nothing) & "|1000",
                                                       mdGlobals._T("Trotzdem erzeugen", Nothing) & "|2000"},
-                                        eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+                                        garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
                                         False,
                                         -1,
                                         -1) = 1000 Then
@@ -417,7 +417,7 @@ Public Class clReportingDAC6
                                         mdGlobals._T("Die Prüfberichte können in den Berichtsvorlagen heruntergeladen werden", Nothing),
                                         mdGlobals._T("Technische Fehlermeldung:", Nothing) & vbNewLine & String.Join(vbNewLine, arrErrorsString.ToArray()),
                                         Nothing,
-                                        eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+                                        garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
                                         False,
                                         -1,
                                         -1)

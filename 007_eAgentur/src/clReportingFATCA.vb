@@ -241,7 +241,7 @@ Public Class clReportingFATCA
                         ' "Abbrechen" returns the files finished for earlier parts, and the
                         ' current part and all later ones are dropped. "Trotzdem erzeugen" keeps
                         ' the person as entered.
-                        If mdTools.ShowInfo(Nothing, Nothing, _TF("Beim Personendatensatz ""{0}"" ({1}) muss als Steuerland ""US"" angegeben werden. Alternativ müssen zwei TINs (Steuernummer des Nicht-US-Landes sowie neunstelliger IRS-Code, z. B. ""999999999"" für ""TIN-Struktur ungültig/unbekannt"") kommagetrennt im Steuernummernfeld angegeben werden.", If(oAccountPerson.IsNaturalPerson, oAccountPerson.FirstName & " " & oAccountPerson.LastName, oAccountPerson.CompanyName), oAccountPerson.Key), Nothing, Nothing, New String() {_T("Abbrechen") & "|" & mdTools.enButtons.Button1, _T("Trotzdem erzeugen") & "|" & mdTools.enButtons.Button2}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information) = mdTools.enButtons.Button1 Then Return lstFiles
+                        If mdTools.ShowInfo(Nothing, Nothing, _TF("Beim Personendatensatz ""{0}"" ({1}) muss als Steuerland ""US"" angegeben werden. Alternativ müssen zwei TINs (Steuernummer des Nicht-US-Landes sowie neunstelliger IRS-Code, z. B. ""999999999"" für ""TIN-Struktur ungültig/unbekannt"") kommagetrennt im Steuernummernfeld angegeben werden.", If(oAccountPerson.IsNaturalPerson, oAccountPerson.FirstName & " " & oAccountPerson.LastName, oAccountPerson.CompanyName), oAccountPerson.Key), Nothing, Nothing, New String() {_T("Abbrechen") & "|" & mdTools.enButtons.Button1, _T("Trotzdem erzeugen") & "|" & mdTools.enButtons.Button2}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information) = mdTools.enButtons.Button1 Then Return lstFiles
                     End If
 
                     oAccountRecord.Persons.Add(New eAgentur.Meldewesen.clElmaFATCA.clFATCAAccount.clFATCAPersons With {
@@ -294,7 +294,7 @@ Public Class clReportingFATCA
                 ' is then saved with the XSD messages in Errortext. Without the flag such a part
                 ' is always skipped.
                 If mdTools.IsDebugFlagTrue("ADD_OPTION_CREATE_REPORT_WITH_ERRORS", False) Then
-                    If mdTools.ShowInfo(Nothing, Nothing, _T("Fehler bei der XSD-Prüfung" & vbNewLine & "Bitte verwenden Sie die Prüfberichte, um genauere Informationen zu den fehlerhaften Daten zu erhalten."), _T("Die Prüfberichte können in den Berichtsvorlagen heruntergeladen werden.") & vbNewLine & vbNewLine & String.Join(vbNewLine, lstErrors.ToArray), _T("Technische Fehlermeldung:") & vbNewLine & String.Join(vbNewLine, listErrors.ToArray), {_T("Abbrechen") & "|" & mdTools.enButtons.Button1, _T("Trotzdem erzeugen") & "|" & mdTools.enButtons.Button2}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information) = mdTools.enButtons.Button1 Then
+                    If mdTools.ShowInfo(Nothing, Nothing, _T("Fehler bei der XSD-Prüfung" & vbNewLine & "Bitte verwenden Sie die Prüfberichte, um genauere Informationen zu den fehlerhaften Daten zu erhalten."), _T("Die Prüfberichte können in den Berichtsvorlagen heruntergeladen werden.") & vbNewLine & vbNewLine & String.Join(vbNewLine, lstErrors.ToArray), _T("Technische Fehlermeldung:") & vbNewLine & String.Join(vbNewLine, listErrors.ToArray), {_T("Abbrechen") & "|" & mdTools.enButtons.Button1, _T("Trotzdem erzeugen") & "|" & mdTools.enButtons.Button2}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information) = mdTools.enButtons.Button1 Then
                         Continue For
                     End If
                 Else
@@ -730,7 +730,7 @@ Public Class clReportingFATCA
         If oRow.FieldData("B0891").ValueInteger <> 0 Then Return
 
         If Not oRow.FieldData("B0851").ValueDateNullable.HasValue OrElse Not oRow.FieldData("B0856").ValueIntegerNullable.HasValue Then
-            If mdTools.ShowInfo(Nothing, _T("Speichen der Adressdaten"), _T("Es wurden Informationen erfasst (AD_Land / AD_Gebland / AD_Staat), die eine FATCA-Meldepflicht vermuten lassen." & vbNewLine & vbNewLine & "Es wurden jedoch keine Werte bei ""Selbstauskunft"" und ""Status FATCA"" erfasst. Soll bei ""Status FATCA"" der Wert ""Meldepflicht aufgrund Indizien"" und bei ""Selbstauskunft"" das heutige Datum gesetzt werden"), Nothing, Nothing, New String() {_T("Ja"), _T("Nein")}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information) = mdTools.enButtons.Button1 Then
+            If mdTools.ShowInfo(Nothing, _T("Speichen der Adressdaten"), _T("Es wurden Informationen erfasst (AD_Land / AD_Gebland / AD_Staat), die eine FATCA-Meldepflicht vermuten lassen." & vbNewLine & vbNewLine & "Es wurden jedoch keine Werte bei ""Selbstauskunft"" und ""Status FATCA"" erfasst. Soll bei ""Status FATCA"" der Wert ""Meldepflicht aufgrund Indizien"" und bei ""Selbstauskunft"" das heutige Datum gesetzt werden"), Nothing, Nothing, New String() {_T("Ja"), _T("Nein")}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information) = mdTools.enButtons.Button1 Then
                 oRow.SetFieldData("B0856", 2)
                 oRow.SetFieldData("B0851", Date.Now)
             End If

@@ -186,12 +186,12 @@ Public Class clReportingFSAK
 
                 If mdTools.IsDebugFlagTrue("ADD_OPTION_CREATE_REPORT_WITH_ERRORS", False) Then
 
-                    Dim oResult = mdTools.ShowInfo(Nothing, Nothing, mdGlobals._T("Create Report with validation errors", Nothing), mdGlobals._T("There are one or more validationerror.", Nothing), mdGlobals._T("Do you want proceed to generate this file?", Nothing) & vbNewLine & String.Join(vbNewLine, oErrorls.ToArray), {mdGlobals._T("Ja, create report now and sending it in production ", Nothing) & "|1000", mdGlobals._T("No, I have to correct first ", Nothing) & "|2000"}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                    Dim oResult = mdTools.ShowInfo(Nothing, Nothing, mdGlobals._T("Create Report with validation errors", Nothing), mdGlobals._T("There are one or more validationerror.", Nothing), mdGlobals._T("Do you want proceed to generate this file?", Nothing) & vbNewLine & String.Join(vbNewLine, oErrorls.ToArray), {mdGlobals._T("Ja, create report now and sending it in production ", Nothing) & "|1000", mdGlobals._T("No, I have to correct first ", Nothing) & "|2000"}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
                     If oResult = 1000 Then
                         Continue For
                     End If
                 Else
-                    mdTools.ShowInfo(Nothing, Nothing, mdGlobals._T("Create Report with validation errors", Nothing), mdGlobals._T("There are one or more validationerror.", Nothing), mdGlobals._T("Unable to create AnalysisReport. Contact support.", Nothing) & vbNewLine & String.Join(vbNewLine, oErrorls.ToArray), Nothing, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                    mdTools.ShowInfo(Nothing, Nothing, mdGlobals._T("Create Report with validation errors", Nothing), mdGlobals._T("There are one or more validationerror.", Nothing), mdGlobals._T("Unable to create AnalysisReport. Contact support.", Nothing) & vbNewLine & String.Join(vbNewLine, oErrorls.ToArray), Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
                     Continue For
                 End If
             End Try

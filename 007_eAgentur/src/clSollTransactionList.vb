@@ -315,7 +315,7 @@ Public Class clSollTransactionList
         Fehler = ""
 
         If Status = "gezahlt" Then
-            If ShowInfo(ParentForm, _T("Transaktion mit Status ""gezahlt"""), _TF("Die Transaktion  wurde schon auf Status ""gezahlt"" gestellt.", Transaktion), Nothing, Nothing, {_T("Datei nochmals erstellen"), _T("Datei nicht erstellen")}, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False) = 2000 Then
+            If ShowInfo(ParentForm, _T("Transaktion mit Status ""gezahlt"""), _TF("Die Transaktion  wurde schon auf Status ""gezahlt"" gestellt.", Transaktion), Nothing, Nothing, {_T("Datei nochmals erstellen"), _T("Datei nicht erstellen")}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False) = 2000 Then
                 Fehler += _T("Fehler: Diese Transaktion wurde schon auf ""gezahlt"" gestellt.")
                 Return Nothing
             End If
@@ -377,7 +377,7 @@ Public Class clSollTransactionList
                 Return Nothing
             End If
             Dim oCont As clContract = Nothing
-            Dim oTargetDestination As Net.BankTools.clBankAccount = Nothing
+            Dim oTargetDestination As garveLin.Net.BankTools.clBankAccount = Nothing
             ' The target account comes from the booking's bank connection, referenced to its
             ' contract, participation or address. Without a connection it comes from the contract
             ' only in the old usage mode. With the new usage mode and no connection it stays

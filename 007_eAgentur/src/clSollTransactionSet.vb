@@ -259,7 +259,7 @@ Public Class clSollTransactionSet
         If Not bIncludeMaster Then oQry.Where.AddSimplePart("65666", 101, enClause_Operator.Clause_NotEqual)
 
         If Settings.DBProps.ImportAssignForMultipleProductsAtOnce.Value Then
-            Dim oParentCorp As clFonds = clFonds.GetCorporation(DataBlock, Owner)
+            Dim oParentCorp As clCorporation = clFonds.GetCorporation(DataBlock, Owner)
             If oParentCorp IsNot Nothing Then
                 oQry.Where.Parts.Add(New clSQLQueryNew.clConditionIn(DataBlock.FieldMap.Item("65999"), oParentCorp.GetProducts.ToArray()))
             Else

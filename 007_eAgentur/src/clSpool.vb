@@ -142,7 +142,7 @@ Public Class clSpool
             Dim arrInputFiles As String() = spoolerItems.Select(Function(x) x.DocumentPath).ToArray
             ' NOTE: It would be better if the function would take enumerables, so we don't have to create arrays for intermediate files.
             ' Merge files
-			eAgentur.Net.Tools.Pdf.CombinePDFs(DirectCast(arrInputFiles, String()),
+			garveLin.Net.Tools.Pdf.CombinePDFs(DirectCast(arrInputFiles, String()),
 						 Function(strInputFileName As String) clArchiveStorage.OpenArchiveFileStreamForReading(strInputFileName, True),
 						 pdfOutputPath)
 

@@ -228,7 +228,7 @@ Partial Public Class clSyncSystem
 
         Try
             Using oCurrentData As clRowData = Datablock.QueryRow(Identifier, False)
-            If oCurrentData.Status = clRowData.enRowStatus.enOK Then
+            If oCurrentData.Status = clRowData.enRowStatus.enReady Then
                 Log.Add("Info: alten Datensatz gelöscht")
                 oCurrentData.Delete(Datablock)
             Else
@@ -307,7 +307,7 @@ Partial Public Class clSyncSystem
             rLocal1.Save(Datablock)
 
             'rInserted wurde mit Status enPreparedForAdding gespeichert
-            'nun ins cache neu laden lassen mit Status eAgentur.clRowData.enRowStatus.enOK
+            'nun ins cache neu laden lassen mit Status eAgentur.clRowData.enRowStatus.enReady
             Dim rLocal2 = Datablock.QueryRow(Identifier, False)
             ' A record recreated under a deleted key must inherit the deletion's replication date
             ' and be marked changed, so the next sync uploads it.
@@ -383,7 +383,7 @@ Partial Public Class clSyncSystem
                 Log.Add("Test7 failed: side 2, download, changed flag should not be set")
                 Exit Try
             End If
-            If rServer4.Status <> clRowData.enRowStatus.enOK Then
+            If rServer4.Status <> clRowData.enRowStatus.enReady Then
                 Log.Add("Test7 failed: record on side 2 does not exist")
                 Exit Try
             End If

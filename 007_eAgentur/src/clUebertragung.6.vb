@@ -166,7 +166,7 @@ Partial Public Class clUebertragung
                     ' This blocks until the user has answered the prompt.
                     Dim result = oProgress.ShowUserActionAsync(New clUserInteraction With {.Parts = {msgPart}, .Style = New clUserInteraction.clStyle With {.Icon = "warn"}}).Result
                 Else
-                    ShowInfo(Nothing, strCaption, strInstruction, strMsg, Nothing, Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                    ShowInfo(Nothing, strCaption, strInstruction, strMsg, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
                 End If
 
             End Try

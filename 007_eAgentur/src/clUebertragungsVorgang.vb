@@ -96,7 +96,7 @@ Public Class clUebertragungsVorgang
 				liItems.Add(_T(strCancelOption, Nothing))
 			End If
 
-			Dim intAns As Integer = mdTools.ShowInfo([ParentForm], _T("", Nothing), _T("", Nothing), Nothing, Nothing, liItems.ToArray, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+			Dim intAns As Integer = mdTools.ShowInfo([ParentForm], _T("", Nothing), _T("", Nothing), Nothing, Nothing, liItems.ToArray, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
 			If mdTools.IsEmpty(strCancelOption) OrElse intAns < liItems.Count * 1000 Then
 				strResult = dctTransTypes.Keys(MakeInt(intAns / 1000) - 1)
 			End If
@@ -458,7 +458,7 @@ Public Class clUebertragungsVorgang
 									Nothing,
 									Nothing,
 									New String() {_Option("Ja", 1000), _Option("Nein", 2000)},
-									eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information,
+									garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information,
 									False,
 									-1,
 									-1)

@@ -1550,25 +1550,25 @@ WHERE OR_PLZ = @Zip
     Public Function CheckAccountInfo(vBLZ As String, vKontoNr As String) As Integer
         ' The result codes are 0 valid, 1 bank code invalid, and 2 account number invalid for that
         ' bank code. The bank code is checked first.
-        If Not Net.BankTools.mdBankToolGlobal.AccountChecker("DE").CheckBLZ(vBLZ) Then
+        If Not garveLin.Net.BankTools.mdBankToolGlobal.AccountChecker("DE").CheckBLZ(vBLZ) Then
             Return 1
-        ElseIf Not Net.BankTools.mdBankToolGlobal.AccountChecker("DE").CheckAccountNo(vBLZ, vKontoNr) Then
+        ElseIf Not garveLin.Net.BankTools.mdBankToolGlobal.AccountChecker("DE").CheckAccountNo(vBLZ, vKontoNr) Then
             Return 2
         End If
         Return 0
     End Function
 
     Public Function CheckAccountInfoSEPAMimevelErrors(strCountry As String, strBankCode As String, strAccountNo As String, strIBAN As String, strBIC As String) As MimevelError()
-        Return Net.BankTools.clBankAccount.CheckBankAccountMimevelErrors(Me.Trim(strCountry), Me.Trim(strBankCode), Me.Trim(strAccountNo), Me.Trim(strIBAN), Me.Trim(strBIC))
+        Return garveLin.Net.BankTools.clBankAccount.CheckBankAccountMimevelErrors(Me.Trim(strCountry), Me.Trim(strBankCode), Me.Trim(strAccountNo), Me.Trim(strIBAN), Me.Trim(strBIC))
     End Function
 
     Public Function CheckIbanBicMimevelError(strIBAN As String, strBIC As String) As MimevelError
-        Return Net.BankTools.clBankAccount.CheckIbanBicMimevelError(Me.Trim(strIBAN), Me.Trim(strBIC))
+        Return garveLin.Net.BankTools.clBankAccount.CheckIbanBicMimevelError(Me.Trim(strIBAN), Me.Trim(strBIC))
     End Function
 
     <Obsolete("Use CheckAccountInfoSEPAMimevelErrors() instead")>
     Public Function CheckAccountInfoSEPA(strCountry As String, strBankCode As String, strAccountNo As String, strIBAN As String, strBIC As String) As String()
-        Dim arrErrors As MimevelError() = Net.BankTools.clBankAccount.CheckBankAccountMimevelErrors(Me.Trim(strCountry), Me.Trim(strBankCode), Me.Trim(strAccountNo), Me.Trim(strIBAN), Me.Trim(strBIC))
+        Dim arrErrors As MimevelError() = garveLin.Net.BankTools.clBankAccount.CheckBankAccountMimevelErrors(Me.Trim(strCountry), Me.Trim(strBankCode), Me.Trim(strAccountNo), Me.Trim(strIBAN), Me.Trim(strBIC))
         Return arrErrors.Select(Function(oError As MimevelError) oError.getMessage()).ToArray
     End Function
 
@@ -1578,24 +1578,24 @@ WHERE OR_PLZ = @Zip
     End Function
 
     Public Function CheckIBAN(ByVal strIBAN As String) As Boolean
-        Return Net.BankTools.clBanks.CheckIBAN(strIBAN)
+        Return garveLin.Net.BankTools.clBanks.CheckIBAN(strIBAN)
     End Function
 
 
     Public Function GenerateIBAN(strCountryCode As String, strBLZ As String, strKontoNr As String) As String
-        Return Net.BankTools.mdBankToolGlobal.AccountChecker(strCountryCode).CalculateIBAN(strKontoNr, strBLZ, strCountryCode)
+        Return garveLin.Net.BankTools.mdBankToolGlobal.AccountChecker(strCountryCode).CalculateIBAN(strKontoNr, strBLZ, strCountryCode)
     End Function
 
 
     Public Function GetBICForIBAN(strCountryCode As String, strIBAN As String) As String
-        Return Net.BankTools.mdBankToolGlobal.AccountChecker(strCountryCode).GetBIC(strIBAN, strCountryCode)
+        Return garveLin.Net.BankTools.mdBankToolGlobal.AccountChecker(strCountryCode).GetBIC(strIBAN, strCountryCode)
     End Function
 
     Public Function GetBICForBankCode(ByVal strCountryCode As String, ByVal strBLZ As String) As String
         ' Countries the bank tools know are resolved there. Others fall back to the first 01804
         ' value in table 01 for this bank code and country.
-        If Net.BankTools.clBanks.KnownCountry(strCountryCode) Then
-            Return Net.BankTools.mdBankToolGlobal.AccountChecker(strCountryCode).GetBIC(strBLZ)
+        If garveLin.Net.BankTools.clBanks.KnownCountry(strCountryCode) Then
+            Return garveLin.Net.BankTools.mdBankToolGlobal.AccountChecker(strCountryCode).GetBIC(strBLZ)
         Else
             Return MakeText(DOM("01804", enDOMFunction.DOMFirst, "01000," & strBLZ & "&01805," & strCountryCode))
         End If
@@ -1606,17 +1606,17 @@ WHERE OR_PLZ = @Zip
     Public Function CreateCarerLastschrift_Temp(ByVal strBLZ As String, ByVal strKto As String, ByVal strKtoInhaber As String, ByVal strMessageID As String, ByVal dValue() As Double, ByVal strText() As String, ByVal Carer() As String) As String
         Dim strFileName As String = GetTemporaryFileName("dta")
 
-        Dim colPayment As New List(Of Net.BankTools.clPaymentTransaction)
+        Dim colPayment As New List(Of garveLin.Net.BankTools.clPaymentTransaction)
 
         'Bankinfo des Zahlers für den der Vorgang ist - immer dazu notwendig
-        Dim oAddrPayer As New Net.BankTools.mdBankToolGlobal.clAddress
+        Dim oAddrPayer As New garveLin.Net.BankTools.mdBankToolGlobal.clAddress
         oAddrPayer.CountryCode = "DE"
         oAddrPayer.Name1 = strKtoInhaber
 
-        Dim oAddrPayerBank As New Net.BankTools.mdBankToolGlobal.clAddress
+        Dim oAddrPayerBank As New garveLin.Net.BankTools.mdBankToolGlobal.clAddress
         oAddrPayerBank.CountryCode = "DE"
 
-        Dim oAccOfPayer As New Net.BankTools.clBankAccount(oAddrPayer, oAddrPayerBank, strBLZ, strKto)
+        Dim oAccOfPayer As New garveLin.Net.BankTools.clBankAccount(oAddrPayer, oAddrPayerBank, strBLZ, strKto)
 
         Dim bInitial = Settings.DBProps.SEPABatchBooking.Value
 
@@ -1627,7 +1627,7 @@ WHERE OR_PLZ = @Zip
 
             ' Each payment is in EUR with today's date. The Double amount is converted to Decimal,
             ' and the text is split on '|' into separate lines.
-            Dim payment As New Net.BankTools.clPaymentTransaction(
+            Dim payment As New garveLin.Net.BankTools.clPaymentTransaction(
                 ocarer.BankAccount.CreateBankAccount(),
                 Date.Today,
                 CDec(dValue(nCarer)),
@@ -1637,13 +1637,13 @@ WHERE OR_PLZ = @Zip
             colPayment.Add(payment)
         Next
 
-        Dim OP As New Net.BankTools.clPaymentFile(False, Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.DTALastschriftBetreuer, oAccOfPayer, colPayment, Date.Today, strMessageID, bInitial)
+        Dim OP As New garveLin.Net.BankTools.clPaymentFile(False, garveLin.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.DTALastschriftBetreuer, oAccOfPayer, colPayment, Date.Today, strMessageID, bInitial)
 
 
         'Write File
 
         OP.SepaFormat = Me.Settings.DBProps.SEPAPaymentFormatVersion
-        Dim sepaWriter As New Net.BankTools.clPaymentSEPA(OP)
+        Dim sepaWriter As New garveLin.Net.BankTools.clPaymentSEPA(OP)
         Dim strContent As String = sepaWriter.CreateContent()
 
         If Not sepaWriter.Errors.IsError() Then

@@ -173,7 +173,7 @@ Public Class clWinWord2007Report
             ' Only the first row is used. With no rows, resultWordDoc is not created, and Print
             ' then prints nothing.
             If existingDT.IsInitialized AndAlso existingDT.Rows.Count > 0 Then
-                Dim newFields As New List(Of Net.Tools.WinWordHosting.WinWord2007DocumentFieldDescription)
+                Dim newFields As New List(Of garveLin.Net.Tools.WinWordHosting.WinWord2007DocumentFieldDescription)
                 For Each WordField In moWordFileHandler.GetFields
                     ' Teste, ob der Name des Controls im Recordset vorliegt
                     ' Wenn ja, dann füllen..
@@ -250,7 +250,7 @@ Public Class clWinWord2007Report
                 Dim ms As New IO.MemoryStream
                 ' The filled copy is built from the template stream into a separate blob, so the
                 ' loaded template stays unfilled for editing and Save.
-                Net.Tools.DocXTools.CreateFilledWordDoc(DocumentBlob.Stream, newFields, ms)
+                garveLin.Net.Tools.DocXTools.CreateFilledWordDoc(DocumentBlob.Stream, newFields, ms)
                 resultWordDoc.Stream = ms
 
             End If
@@ -271,8 +271,8 @@ Public Class clWinWord2007Report
             Dim marginBottom As Single = (mdGlobals.Settings.DBProps.DMSBarCodeMarginMMBottom.Value * 100) / 25.4
             Dim barcodeImg As Bitmap = clActiveReport.GetQRCode(moJob.DMSBarCodeKey)
             If resultWordDoc IsNot Nothing Then
-                Dim viewer As Net.Tools.XPSViewer.WinformsXpsViewerControl = New Net.Tools.XPSViewer.WinformsXpsViewerControl
-                Using xpsDoc As Net.Tools.TemporaryFile = Net.Tools.DocXTools.CreateXPSFromWord(resultWordDoc.Stream, -1)
+                Dim viewer As garveLin.Net.Tools.XPSViewer.WinformsXpsViewerControl = New garveLin.Net.Tools.XPSViewer.WinformsXpsViewerControl
+                Using xpsDoc As garveLin.Net.Tools.TemporaryFile = garveLin.Net.Tools.DocXTools.CreateXPSFromWord(resultWordDoc.Stream, -1)
                     ' Printer names may arrive with a display prefix, which is removed before
                     ' printing.
                     If strPrinter.StartsWith("Drucker: ") Then strPrinter = strPrinter.Substring("Drucker: ".Length)
@@ -317,7 +317,7 @@ Public Class clWinWord2007Report
             ' reads from the current position.
             msDoc.Write(resultWordDoc.BinaryData, 0, resultWordDoc.BinaryData.Length)
             msDoc.Position = 0
-            Net.Tools.DocXTools.UpdateDMSBarcodeObject(msDoc, barCodeImg)
+            garveLin.Net.Tools.DocXTools.UpdateDMSBarcodeObject(msDoc, barCodeImg)
             resultWordDoc.Stream = msDoc
         Catch ex As Exception
             ShowError(ex, _T("Word 2007/2010 Export Fehler bei der Barcodeersetzung", Nothing), True)
@@ -334,9 +334,9 @@ Public Class clWinWord2007Report
                 Case mdReport.enExportFormat.XLS, mdReport.enExportFormat.CSV, mdReport.enExportFormat.XLSX
                     Throw New mimevel.common.Exceptions.MimevelException("clWinword2007Report: WinWord2007/2010 Berichte können nicht nach Excel exportiert werden!")
                 Case mdReport.enExportFormat.PDF
-                    Net.Tools.DocXTools.CreatePDFFromWord(Me.resultWordDoc.Stream, stm, -1)
+                    garveLin.Net.Tools.DocXTools.CreatePDFFromWord(Me.resultWordDoc.Stream, stm, -1)
                 Case mdReport.enExportFormat.HTML
-                    Net.Tools.DocXTools.CreateHtml(Me.resultWordDoc.Stream, stm)
+                    garveLin.Net.Tools.DocXTools.CreateHtml(Me.resultWordDoc.Stream, stm)
             End Select
             ' stm must support Length, which is read after writing.
             Me.FileSize = stm.Length
@@ -386,7 +386,7 @@ Public Class clWinWord2007Report
     End Function
 
     Public Function GetResult() As TemporaryFile
-        Return Net.Tools.DocXTools.CreateXPSFromWord(resultWordDoc.Stream, 1)
+        Return garveLin.Net.Tools.DocXTools.CreateXPSFromWord(resultWordDoc.Stream, 1)
     End Function
 
     Public Shared Function GetSupportedExportFormats() As mdReport.enExportFormat()

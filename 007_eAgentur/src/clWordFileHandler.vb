@@ -454,7 +454,7 @@ Partial Public Class clWordFileHandler
                     End Using
                 End Using
 
-                If eAgentur.Net.Tools.Pdf.isEmptyPdf(strFileName) Then
+                If garveLin.Net.Tools.Pdf.isEmptyPdf(strFileName) Then
                     Throw New Exceptions.MimevelException("Achtung! Das erzeugte PDF ist leer!")
                 End If
             End SyncLock

@@ -63,7 +63,7 @@ Public Class clZahlungsVerkehrWorker
                             Dim oDialogResult As DialogResult = Await oProgress.ShowUserActionAsync(New clUserInteraction With {.Parts = {oPart}, .Style = New clUserInteraction.clStyle With {.Icon = "info"}})
                             bDeleteSub = (oDialogResult = DialogResult.OK)
                         Else
-                            bDeleteSub = (mdTools.ShowInfo(oProgress.Parent, strTitle, strMessage, Nothing, Nothing, New String() {_Option("Ja", 1000), _Option("Nein", 2000)}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000)
+                            bDeleteSub = (mdTools.ShowInfo(oProgress.Parent, strTitle, strMessage, Nothing, Nothing, New String() {_Option("Ja", 1000), _Option("Nein", 2000)}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1) = 1000)
                         End If
                     End If
 

@@ -302,7 +302,7 @@ Public Class frmAdresseRollen
                     Dim OtherRow As ucMultiRowControl.clMasterDetailRow = FindBetAddressesWithUsage(ucBetAdressenMasterDetail, oNewRow.Identifier, FieldData("B0891").ValueStringNullable, nNewVerwendung, FieldData("B0720").ValueStringNullable, FieldData("B0620").ValueStringNullable)
 
                     If Not OtherRow Is Nothing Then
-                        Select Case mdTools.ShowInfo(Me, _T("Doppelte Adressverwendung"), _T("Es existiert bereits eine Anschrift mit der gleichen Verwendung auf der gleichen Beteiligungs- oder Vertragsebene"), CStr(Nothing), _TF("Adresse {0}", OtherRow.Identifier.Key), {_T("Verwendung dieser Anschrift weiter bearbeiten"), _T("Verwendung aus anderer Anschrift entfernen")}, Net.Tools.TaskDialog.TaskDialogIcon.Information)
+                        Select Case mdTools.ShowInfo(Me, _T("Doppelte Adressverwendung"), _T("Es existiert bereits eine Anschrift mit der gleichen Verwendung auf der gleichen Beteiligungs- oder Vertragsebene"), CStr(Nothing), _TF("Adresse {0}", OtherRow.Identifier.Key), {_T("Verwendung dieser Anschrift weiter bearbeiten"), _T("Verwendung aus anderer Anschrift entfernen")}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information)
                             Case 1000
                                 ' Stores the entered values so the reopened dialog shows them
                                 ' again.
@@ -369,7 +369,7 @@ jump1:
                     End If
 
                     If Not OtherRow Is Nothing Then
-                        Select Case mdTools.ShowInfo(oParentWindow, _T("Doppelte Adressverwendung"), _T("Es existiert bereits eine Anschrift mit der gleichen Verwendung auf der gleichen Beteiligungs- oder Vertragsebene"), CStr(Nothing), _TF("Adresse {0}", OtherRow.Identifier.Key), {_T("Verwendung dieser Anschrift weiter bearbeiten"), _T("Verwendung aus anderer Anschrift entfernen")}, Net.Tools.TaskDialog.TaskDialogIcon.Information)
+                        Select Case mdTools.ShowInfo(oParentWindow, _T("Doppelte Adressverwendung"), _T("Es existiert bereits eine Anschrift mit der gleichen Verwendung auf der gleichen Beteiligungs- oder Vertragsebene"), CStr(Nothing), _TF("Adresse {0}", OtherRow.Identifier.Key), {_T("Verwendung dieser Anschrift weiter bearbeiten"), _T("Verwendung aus anderer Anschrift entfernen")}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information)
                             Case 1000
                                 oDataBlock.GetRow(oEditedRow.Identifier).SetFieldData(FD)
                                 finished = False

@@ -561,7 +561,7 @@ Partial Public Class frmDataExplorerForm
 		End If
 		eti.ToolTipText = _T(oMenu.Tooltip, Nothing)
 		eti.Intent = Sub(sender As clAction)
-						 ShowImportForm(oMenu)
+						 DynamicMenuButton_Click(Me, oMenu)
 					 End Sub
 
 		Return eti

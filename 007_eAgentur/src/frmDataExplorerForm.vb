@@ -503,16 +503,73 @@ Partial Public Class frmDataExplorerForm
     End Function
 
     ''' <summary>
-    ''' A report of the report list was chosen: it is remembered for this kind of record and shown.
+    ''' A report of the report list was chosen: it is remembered for this kind of record, and the
+    ''' print and preview buttons take it (DoPrintReport).
     ''' </summary>
     Public Sub mnuReports_SelectionChanged(ByVal sender As clAction)
         Try
             If sender.SelectedItem Is Nothing OrElse moSelectedRecord Is Nothing Then Exit Sub
             mdRegistry.SetSetting("MainDlgReport" & FormatReportsTag(moSelectedRecord), sender.SelectedItem.Col1Text, "")
-            BerichtAnzeigen(sender.SelectedItem.Col1Text)
         Catch ex As Exception
             ShowError(ex, Nothing, True)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Fills the printer list of the toolbar with the printers of this machine and preselects the
+    ''' one used last. Runs on its own thread; the list is filled on the window's thread.
+    ''' </summary>
+    Private Sub InitAvailableReports()
+        Dim arrPrinters As New List(Of String)
+        For Each strPrinter As String In Drawing.Printing.PrinterSettings.InstalledPrinters
+            arrPrinters.Add(strPrinter)
+        Next
+        Dim strLast As String = mdRegistry.GetSetting("MainDlgPrinter", New Drawing.Printing.PrinterSettings().PrinterName, "")
+        Me.InvokeIfRequired(Sub()
+                                Dim oAction As clAction = Actions("mnuPrinters")
+                                Dim colRows = arrPrinters.Select(Function(s) ActionListRow(New clRowIdentifier(s, "", DummyTable), s)).ToList
+                                oAction.LoadWithArray(colRows)
+                                oAction.SelectedItem = colRows.FirstOrDefault(Function(r) r.Key = strLast)
+                                CurrentPrinter = oAction.SelectedKey()
+                                AddHandler oAction.SelectionChanged, Sub(a As clAction) CurrentPrinter = a.SelectedKey()
+                            End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Switches the archiving of printed reports and keeps the choice for the next start.
+    ''' </summary>
+    Private Sub ArchiveReport(ByVal sender As clAction)
+        CurrentArchiveReport = Not CurrentArchiveReport
+        sender.Checked = CurrentArchiveReport
+        mdRegistry.SetSetting("frmMain_archive", If(CurrentArchiveReport, "1", "0"), "")
+    End Sub
+
+    Private moLiveSearchMenu As ContextMenuStrip
+
+    ''' <summary>
+    ''' Searches the text of the live-search box (three characters or more) on the server and lists
+    ''' the hits under the box; a chosen hit opens in its explorer.
+    ''' </summary>
+    Public Sub mnuLiveSearch_TextChanged(ByVal sender As clAction)
+        If moLiveSearchMenu Is Nothing Then moLiveSearchMenu = New ContextMenuStrip
+        moLiveSearchMenu.Close()
+        moLiveSearchMenu.Items.Clear()
+        Dim strText As String = MakeText(sender.Text)
+        Dim oItem As ToolStripItem = sender.ToolbarElement?.BaseElement
+        If strText.Length < 3 OrElse oItem Is Nothing OrElse oItem.Owner Is Nothing Then Exit Sub
+        For Each oResult In MimevelLiveClient.Search(strText)
+            Dim oRI As clRowIdentifier = oResult.RowIdentifier
+            moLiveSearchMenu.Items.Add(oResult.title, Nothing, Sub() clMRUList.Navigate(Me.DataBlock, oRI))
+        Next
+        If moLiveSearchMenu.Items.Count > 0 Then moLiveSearchMenu.Show(oItem.Owner, New Point(oItem.Bounds.Left, oItem.Bounds.Bottom))
+    End Sub
+
+    ''' <summary>
+    ''' Reads the follow-ups again and reminds of the due ones.
+    ''' </summary>
+    Private Sub WiedervorlageTimerElapsed(sender As Object, e As EventArgs)
+        moWiedervorlageList.BeginAsynchronousRequery(False)
+        ShowReminder()
     End Sub
 
     Public Sub mnuFileRecentObjects_DropDownOpening(ByVal sender As clAction)

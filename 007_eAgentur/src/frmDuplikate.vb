@@ -50,7 +50,7 @@ Public Class frmDuplikate
         For zaehl As Integer = 0 To choices.Length - 1
             choices(zaehl) = _T(choices(zaehl))
         Next
-        intDialogResult = mdTools.ShowInfo(Parent, _T(""), _T(""), Nothing, Nothing, choices, Net.Tools.TaskDialog.TaskDialogIcon.Information)
+        intDialogResult = mdTools.ShowInfo(Parent, _T(""), _T(""), Nothing, Nothing, choices, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information)
         If intDialogResult < 1000 OrElse intDialogResult = choices.Length * 1000 Then Return
         intDialogResult = ((intDialogResult - 1000) \ 1000)
 
@@ -151,7 +151,7 @@ Public Class frmDuplikate
             strServerRecordKey = strRecordKeyB
         End If
 
-        If rdOldData.Status <> clRowData.enRowStatus.enOK OrElse rdNewData.Status <> clRowData.enRowStatus.enOK Then
+        If rdOldData.Status <> clRowData.enRowStatus.enReady OrElse rdNewData.Status <> clRowData.enRowStatus.enReady Then
             ShowError(_T(""))
             cmdRefresh.StartAsyncClick()
             Exit Sub

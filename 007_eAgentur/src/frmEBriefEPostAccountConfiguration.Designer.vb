@@ -16,6 +16,7 @@ Partial Class frmEBriefEPostAccountConfiguration
 
     Friend WithEvents btnOK As MimevelControlsButton
     Friend WithEvents btnCancel As MimevelControlsButton
+    Friend WithEvents btnTest As MimevelControlsButton
     Friend WithEvents lblEKP As System.Windows.Forms.Label
     Friend WithEvents txtEKP As ucCustomFormTextBox
     Friend WithEvents lblPassword As System.Windows.Forms.Label
@@ -30,6 +31,7 @@ Partial Class frmEBriefEPostAccountConfiguration
     Private Sub InitializeComponent()
         Me.btnOK = New MimevelControlsButton()
         Me.btnCancel = New MimevelControlsButton()
+        Me.btnTest = New MimevelControlsButton()
         Me.lblEKP = New System.Windows.Forms.Label()
         Me.txtEKP = New ucCustomFormTextBox()
         Me.lblPassword = New System.Windows.Forms.Label()
@@ -92,6 +94,15 @@ Partial Class frmEBriefEPostAccountConfiguration
         Me.btnOK.TabIndex = 5
         Me.btnOK.Text = "OK"
         '
+        'btnTest
+        '
+        Me.btnTest.Anchor = System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left
+        Me.btnTest.Location = New System.Drawing.Point(105, 113)
+        Me.btnTest.Name = "btnTest"
+        Me.btnTest.Size = New System.Drawing.Size(88, 27)
+        Me.btnTest.TabIndex = 6
+        Me.btnTest.Text = "TEST"
+        '
         'btnCancel
         '
         Me.btnCancel.Anchor = System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right
@@ -115,6 +126,7 @@ Partial Class frmEBriefEPostAccountConfiguration
         Me.Controls.Add(Me.txtSecret)
         Me.Controls.Add(Me.btnOK)
         Me.Controls.Add(Me.btnCancel)
+        Me.Controls.Add(Me.btnTest)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
         Me.MinimizeBox = False

@@ -20,6 +20,15 @@ Public Class frmEBriefEPostAccountConfiguration
         txtSecret.Text = config.secret
     End Sub
 
+    Private Sub btnTest_Click(sender As Object, e As EventArgs) Handles btnTest.Click
+        Try
+            clEPostApiMultiUseWrapper.CheckCredentials(New clEBriefEPost.EPostConfig With {.ekp = txtEKP.Text, .password = txtPassword.Text, .secret = txtSecret.Text})
+            ShowInfo(_T("Die Anmeldung bei E-POST war erfolgreich.", Nothing))
+        Catch ex As Exception
+            ShowError(ex, Nothing, True)
+        End Try
+    End Sub
+
     Private Sub btnOK_Click(sender As Object, e As EventArgs) Handles btnOK.Click
         Dim config = clEBriefEPost.EPostConfig.Instance
         config.ekp = txtEKP.Text

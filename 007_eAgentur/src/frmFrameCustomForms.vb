@@ -512,7 +512,7 @@ Partial Public Class frmFrameCustomForms
             Dim strNewXML As String = System.Text.Encoding.Default.GetString(memoryStream.ToArray)
             Dim rowMainXml As clRowData = DataBlock.GetRow(New clRowIdentifier(strMainXmlName, CF.Table.DefaultOwner, CF.Table), False, False).Clone
             Dim ridBackup As New clRowIdentifier(strMainXmlName & "_Backup", CF.Table.DefaultOwner, CF.Table)
-            If rowMainXml.Status = clRowData.enRowStatus.enOK AndAlso Not DataBlock.GetDataEngine.CheckIDExists(ridBackup) Then
+            If rowMainXml.Status = clRowData.enRowStatus.enReady AndAlso Not DataBlock.GetDataEngine.CheckIDExists(ridBackup) Then
                 rowMainXml.CloneForAddNew(ridBackup.Key).Save(DataBlock, Nothing, Nothing)
             End If
             rowMainXml.SetFieldData("91001", strNewXML, False)

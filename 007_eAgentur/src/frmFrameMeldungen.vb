@@ -278,7 +278,7 @@ Public Class frmFrameMeldungen
             ' A warning appears only if that row carries an error text. When no file row is found,
             ' the success message is shown.
             If oDatei IsNot Nothing AndAlso IsNotEmpty(oDatei.Errortext) Then
-                mdTools.ShowInfo(GetRunningMainForm(), _T("Datei erzeugen"), _T("Die Datei/en wurde/n mit Fehler/n erzeugt."), Nothing, Nothing, Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Warning)
+                mdTools.ShowInfo(GetRunningMainForm(), _T("Datei erzeugen"), _T("Die Datei/en wurde/n mit Fehler/n erzeugt."), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Warning)
             Else
                 mdTools.ShowInfo(_T("Datei erzeugen"), _T("Die Datei/en wurde/n erfolgreich erzeugt."))
             End If

@@ -245,7 +245,7 @@ Public Class frmNewData
                         End If
 
                         If DataBlock.Rows.ContainsKey(xtbl.AD.Table) AndAlso
-                            DataBlock.Rows(xtbl.AD.Table).Status = clRowData.enRowStatus.enUndefined Then
+                            DataBlock.Rows(xtbl.AD.Table).Status = clRowData.enRowStatus.enEmpty Then
 
                             DataBlock.Rows(xtbl.AD.Table) = DataBlock.CloneRowForAddNew(xtbl.AD.Table)
                         End If

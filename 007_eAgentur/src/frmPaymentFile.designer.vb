@@ -98,7 +98,7 @@ Partial Class frmPaymentFile
         Me.radioSEPALS.AutoSize = True
         Me.radioSEPALS.Location = New System.Drawing.Point(9, 19)
         Me.radioSEPALS.Name = "radioSEPALS"
-        Me.radioSEPALS.PaymentType = Global.eAgentur.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.SEPA_LASTSCHRIFT
+        Me.radioSEPALS.PaymentType = garveLin.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.SEPA_LASTSCHRIFT
         Me.radioSEPALS.Size = New System.Drawing.Size(53, 17)
         Me.radioSEPALS.TabIndex = 0
         Me.radioSEPALS.Text = "SEPA"
@@ -109,7 +109,7 @@ Partial Class frmPaymentFile
         Me.radioCSVLS.AutoSize = True
         Me.radioCSVLS.Location = New System.Drawing.Point(9, 42)
         Me.radioCSVLS.Name = "radioCSVLS"
-        Me.radioCSVLS.PaymentType = Global.eAgentur.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.CSV_LASTSCHRIFT
+        Me.radioCSVLS.PaymentType = garveLin.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.CSV_LASTSCHRIFT
         Me.radioCSVLS.Size = New System.Drawing.Size(46, 17)
         Me.radioCSVLS.TabIndex = 0
         Me.radioCSVLS.Text = "CSV"
@@ -145,7 +145,7 @@ Partial Class frmPaymentFile
         Me.radioSEPAZLG.AutoSize = True
         Me.radioSEPAZLG.Location = New System.Drawing.Point(9, 19)
         Me.radioSEPAZLG.Name = "radioSEPAZLG"
-        Me.radioSEPAZLG.PaymentType = Global.eAgentur.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.SEPA_UEBERWEISUNG
+        Me.radioSEPAZLG.PaymentType = garveLin.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.SEPA_UEBERWEISUNG
         Me.radioSEPAZLG.Size = New System.Drawing.Size(53, 17)
         Me.radioSEPAZLG.TabIndex = 0
         Me.radioSEPAZLG.Text = "SEPA"
@@ -156,7 +156,7 @@ Partial Class frmPaymentFile
         Me.radioCSVZLG.AutoSize = True
         Me.radioCSVZLG.Location = New System.Drawing.Point(9, 65)
         Me.radioCSVZLG.Name = "radioCSVZLG"
-        Me.radioCSVZLG.PaymentType = Global.eAgentur.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.CSV_UEBERWEISUNG
+        Me.radioCSVZLG.PaymentType = garveLin.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.CSV_UEBERWEISUNG
         Me.radioCSVZLG.Size = New System.Drawing.Size(46, 17)
         Me.radioCSVZLG.TabIndex = 0
         Me.radioCSVZLG.Text = "CSV"
@@ -167,7 +167,7 @@ Partial Class frmPaymentFile
         Me.radioDTAZV.AutoSize = True
         Me.radioDTAZV.Location = New System.Drawing.Point(9, 42)
         Me.radioDTAZV.Name = "radioDTAZV"
-        Me.radioDTAZV.PaymentType = Global.eAgentur.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.DTAZV_UEBERWEISUNG
+        Me.radioDTAZV.PaymentType = garveLin.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.DTAZV_UEBERWEISUNG
         Me.radioDTAZV.Size = New System.Drawing.Size(61, 17)
         Me.radioDTAZV.TabIndex = 0
         Me.radioDTAZV.Text = "DTAZV"

@@ -13,7 +13,7 @@ Public Class frmPaymentFile
 		SetTitle(_T("Zahlungsdatei erstellen"))
 	End Sub
 
-	Public Shared Sub LoadDialog(ByVal oDataBlock As Global.eAgentur.clDataBlock, oPaymentFile As Net.BankTools.clPaymentFile,
+	Public Shared Sub LoadDialog(ByVal oDataBlock As Global.eAgentur.clDataBlock, oPaymentFile As garveLin.Net.BankTools.clPaymentFile,
 						  ByVal strMandator As String, Optional bHideHeader As Boolean = False, Optional oEditCallBack As Action(Of clPaymentTransaction) = Nothing, Optional frmParent As Form = Nothing)
 
 		Dim frm = New frmPaymentFile(oDataBlock)
@@ -53,7 +53,7 @@ Public Class frmPaymentFile
 		If mEditCallBack Is Nothing Then
 			data.AddColumn("Icon", "Icon", GetType(Image))
 		Else
-			data.AddColumn("Icon", "Icon", New aa(Of DataGridViewRow)(Sub(oRow As DataGridViewRow)
+			data.AddColumn("Icon", "Icon", New Action(Of DataGridViewRow)(Sub(oRow As DataGridViewRow)
 				Try
 					Dim oCurrent As clPaymentTransaction = TryCast(oRow.DataBoundItem, clPaymentTransaction)
 					If oCurrent IsNot Nothing Then

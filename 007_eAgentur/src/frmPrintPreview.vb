@@ -1095,7 +1095,7 @@ Public Class frmPrintPreview
 
                     ' General tables use their default owner. All other tables use the key of the
                     ' selected product, which may be Nothing.
-                    Dim strOwner = If(mdGlobals.TableMap(strTableID).OwnerType = enOwnerType.enOwnerAllgemein, mdGlobals.TableMap(strTableID).DefaultOwner, DirectCast(cbProdukt.SelectedItem, clRowData)?.Key)
+                    Dim strOwner = If(mdGlobals.TableMap(strTableID).OwnerType = enOwnerType.enOwnerSystem, mdGlobals.TableMap(strTableID).DefaultOwner, DirectCast(cbProdukt.SelectedItem, clRowData)?.Key)
 
                     RequerySearchBoxList(controlNum, strTableID, strOwner)
 

@@ -157,7 +157,7 @@ Partial Public Class frmStapelBuchung
 
             ' Only an already stored booking whose fund was changed in the form takes this path.
             ' New bookings just get the owner through the normal property copy.
-            If Me.CurrentTrans.Row.Status = clRowData.enRowStatus.enExistingAndComplete _
+            If Me.CurrentTrans.Row.Status = clRowData.enRowStatus.enReady _
                                    AndAlso Me.ctlFondsID.Text <> Me.CurrentTrans.Owner Then
 
                 'special case: change owner of transaction => 
@@ -207,7 +207,7 @@ Partial Public Class frmStapelBuchung
                 Dim rImportbuchung As clRowData = Me.DataBlock.QueryRow(New clRowIdentifier(Me.CurrentTrans.ImportbuchungsID, Me.CurrentTrans.Owner, "68"), False)
 
                 ' An import booking that no longer exists is skipped and does not block the save.
-                If rImportbuchung.Status = clRowData.enRowStatus.enExistingAndComplete Then
+                If rImportbuchung.Status = clRowData.enRowStatus.enReady Then
                     'wenn die alte Importbuchung noch vorhanden ist
                     Dim tImportbuchung As New clAccountTransaction(DataBlock, rImportbuchung)
                     ' Stays -1 when the references already match, so the save continues without

@@ -387,7 +387,7 @@ Partial Public Class frmUDL
                 ' Disabled after success so the same name is not created twice. Only the failure
                 ' paths enable it again.
                 btnNewSQLServerDB.Enabled = False
-                ShowInfo(Me, _T("Datenbank angelegt", Nothing), _TF("Die Datenbank {0} wurde erfolgreich angelegt.", strDBName), Nothing, Nothing, Nothing, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                ShowInfo(Me, _T("Datenbank angelegt", Nothing), _TF("Die Datenbank {0} wurde erfolgreich angelegt.", strDBName), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
 
             Catch ex As Exception
                 ShowError(Me, ex, _T("Beim Erzeugen der Datenbank ist ein Fehler aufgetreten.", Nothing), True)
@@ -423,7 +423,7 @@ Partial Public Class frmUDL
                 btnOK.Enabled = True
                 btnOK.Focus()
                 btnNewPostgres.Enabled = False
-                ShowInfo(Me, _T("Datenbank angelegt", Nothing), _TF("Die Datenbank {0} wurde erfolgreich angelegt.", strDBName), Nothing, Nothing, Nothing, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                ShowInfo(Me, _T("Datenbank angelegt", Nothing), _TF("Die Datenbank {0} wurde erfolgreich angelegt.", strDBName), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
             Catch ex As Exception
                 ShowError(Me, ex, _T("Beim Erzeugen der Datenbank ist ein Fehler aufgetreten.", Nothing), True)
                 btnNewPostgres.Enabled = True
@@ -528,7 +528,7 @@ Partial Public Class frmUDL
                         ' 5.4 warns, and the Major part is never checked.
                         If dbVersion.Minor < myVersion.Minor Then
                             Dim taskResult As Integer = 0
-                            taskResult = ShowInfo(Me, "Abweichende Version", $"Es wurde die {SoftwareName}-Version {strMyVersion} gestartet. Diese ist allerdings aktueller als die bisher verwendete Version {strDBVersion}. Ein Start mit der neueren {SoftwareName}-Version {strMyVersion} führt unweigerlich zu einem Update der Datenbank auf diese Version. Dadurch kann die Datenstruktur verändert werden, was erhebliche manuelle Folgearbeiten nach sich ziehen kann.", Nothing, Nothing, New String() {CStr(_Option("Ja, ich möchte trotzdem starten.", 1000)), CStr(_Option("Abbrechen", 2000))}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                            taskResult = ShowInfo(Me, "Abweichende Version", $"Es wurde die {SoftwareName}-Version {strMyVersion} gestartet. Diese ist allerdings aktueller als die bisher verwendete Version {strDBVersion}. Ein Start mit der neueren {SoftwareName}-Version {strMyVersion} führt unweigerlich zu einem Update der Datenbank auf diese Version. Dadurch kann die Datenstruktur verändert werden, was erhebliche manuelle Folgearbeiten nach sich ziehen kann.", Nothing, Nothing, New String() {CStr(_Option("Ja, ich möchte trotzdem starten.", 1000)), CStr(_Option("Abbrechen", 2000))}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
 
                             ' Choosing "Abbrechen" (2000) leaves before btnOK is enabled, so the
                             ' dialog cannot be confirmed until a test is accepted. The Finally
@@ -551,7 +551,7 @@ Partial Public Class frmUDL
                             dbColl <> "Latin1_General_CI_AS" Then
                         Dim taskResult As Integer = ShowInfo(Me, "Abweichende Datenbankcollation", String.Format("Die Datenbank wurde mit der Collation {0} eingerichtet. Diese weicht von der Examplecorp Standard-Collation {1} ab.", dbColl, "Latin1_General_CI_AS"),
                             _T("Solange die Datenbank noch nicht initialisiert wurde, wird bei anlegen der Tabellen versucht die Collation auf den Standard zu ändern. Solange alle Text Spalten die gleiche Collation haben, funktioniert die Software problemlos, nur bei abweichenden Collations kann es zu Problemen bei Vergleichen von Spalten mit unterschiedlichen Collations kommen. Überprüfen Sie dazu Ihre Datenbank.", Nothing),
-                            Nothing, New String() {CStr(_Option("Ja, ich möchte trotzdem starten.", 1000)), CStr(_Option("Abbrechen", 2000))}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                            Nothing, New String() {CStr(_Option("Ja, ich möchte trotzdem starten.", 1000)), CStr(_Option("Abbrechen", 2000))}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
 
                         If taskResult = 2000 Then
                             Exit Sub
@@ -607,7 +607,7 @@ Partial Public Class frmUDL
 
                         If dbVersion.Minor < myVersion.Minor Then
                             Dim taskResult As Integer = 0
-                            taskResult = ShowInfo(Me, "Abweichende Version", $"Es wurde die {SoftwareName}-Version {strMyVersion} gestartet. Diese ist allerdings aktueller als die bisher verwendet Version {strDBVersion}. Ein Start mit der neueren ExamplecorpPro-Version{strMyVersion} führt unweigerlich zu einem Update der Datenbank auf diese Version. Dadurch kann die Datenstruktur verändert werden, was erhebliche manuelle Folgearbeiten nach sich ziehen kann.", Nothing, Nothing, New String() {CStr(_Option("Ja, ich möchte trotzdem starten.", 1000)), CStr(_Option("Abbrechen", 2000))}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                            taskResult = ShowInfo(Me, "Abweichende Version", $"Es wurde die {SoftwareName}-Version {strMyVersion} gestartet. Diese ist allerdings aktueller als die bisher verwendet Version {strDBVersion}. Ein Start mit der neueren ExamplecorpPro-Version{strMyVersion} führt unweigerlich zu einem Update der Datenbank auf diese Version. Dadurch kann die Datenstruktur verändert werden, was erhebliche manuelle Folgearbeiten nach sich ziehen kann.", Nothing, Nothing, New String() {CStr(_Option("Ja, ich möchte trotzdem starten.", 1000)), CStr(_Option("Abbrechen", 2000))}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
 
                             If taskResult = 2000 Then
                                 Exit Sub

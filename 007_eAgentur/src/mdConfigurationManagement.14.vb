@@ -392,7 +392,7 @@ Partial Public Module mdConfigurationManagement
         Dim bOK = True
         Dim colDeletedAutoCounterBaseSQLs = New List(Of String)
         For Each sTableID In BaseConfigTableIDs
-            If mdGlobals.TableMap.ContainsKey(sTableID) AndAlso mdGlobals.TableMap(sTableID).KeyField.FieldType = enFieldType.enAutoCounterXP AndAlso (mdGlobals.TableMap(sTableID).OwnerType = enOwnerType.enOwnerSystem OrElse mdGlobals.TableMap(sTableID).OwnerType = enOwnerType.enOwnerUnknown) Then
+            If mdGlobals.TableMap.ContainsKey(sTableID) AndAlso mdGlobals.TableMap(sTableID).KeyField.FieldType = enFieldType.enAutoCounterXP AndAlso (mdGlobals.TableMap(sTableID).OwnerType = enOwnerType.enOwnerSystem OrElse mdGlobals.TableMap(sTableID).OwnerType = enOwnerType.enUnknown) Then
 
                 Dim sRootPath As String = TablePathMapping(mdGlobals.TableMap(sTableID)) & "/"
 

@@ -30,7 +30,7 @@ Partial Public Module mdConfigurationManagement
             ' keep their owner.
             If strNewOwner <> ConfigurationOwner Then
                 Select Case oRow.Table.OwnerType
-                    Case enOwnerType.enOwnerUser
+                    Case enOwnerType.enOwnerVertrieb
                         oRow.Owner = Settings.UID
                     Case enOwnerType.enOwnerSystem
                         oRow.Owner = "System"
@@ -66,7 +66,7 @@ Partial Public Module mdConfigurationManagement
                             Not TableMap(TableID).OwnerType = enOwnerType.enOwnerMandant Then
                             If strNewOwner <> ConfigurationOwner Then
                                 Select Case TableMap(TableID).OwnerType
-                                    Case enOwnerType.enOwnerUser
+                                    Case enOwnerType.enOwnerVertrieb
                                         oRow.SetFieldData(oField.Key, Settings.UID, False)
                                     Case enOwnerType.enOwnerSystem
                                         oRow.SetFieldData(oField.Key, "System", False)
@@ -134,7 +134,7 @@ Partial Public Module mdConfigurationManagement
                         Dim stIdentifier As clRowIdentifier = Nothing
                         If strIdentifier.Contains(DC._TAB) Then
                             stIdentifier = clRowIdentifier.DeSerialize(strIdentifier)
-                            If stIdentifier.Table.OwnerType = enOwnerType.enOwnerUser Then
+                            If stIdentifier.Table.OwnerType = enOwnerType.enOwnerVertrieb Then
                                 ' Unlike the row owner, user-owned references receive strNewOwner
                                 ' as given, not Settings.UID.
                                 stIdentifier.Owner = strNewOwner
@@ -581,7 +581,7 @@ Partial Public Module mdConfigurationManagement
 
                     ' Only rows already stored with Normal status are overwritten and queued in
                     ' the bulk.
-                    If Not oFieldMandatorList Is Nothing AndAlso Not oRowDest Is Nothing AndAlso oRowDest.Status = clRowData.enRowStatus.Normal Then
+                    If Not oFieldMandatorList Is Nothing AndAlso Not oRowDest Is Nothing AndAlso oRowDest.Status = clRowData.enRowStatus.enReady Then
                         'nur überschreiben, wenn die daten bereits vorhanden sind
                         oRowDest.SetFieldData(oFieldMandatorList, String.Join(",", arrMandators))
                         oRowDest.SaveBulk(oBulk)

@@ -298,7 +298,7 @@ Partial Public Module mdConfigurationManagement
   Friend Function GetDefaultConfigQuery(oTable As mdFieldmap.TableMap.Entry, arrSubtables() As mdFieldmap.TableMap.Entry) As clSQLQueryNew
     Dim datSQL As New clSQLQueryNew(oTable, enSqlFlags.None)
 
-    If oTable.OwnerType = enOwnerType.enOwnerStandard Then
+    If oTable.OwnerType = enOwnerType.enOwnerSystem Then
       datSQL.Where.AddSimplePart(oTable.OwnerField, oTable.DefaultOwner)
     End If
     datSQL.Sort.Add(oTable.KeyField.FieldID, True)

@@ -116,7 +116,7 @@ WHERE (CS_TargetID In (Select GS_Kuerzel FROM Agentur_GS_Gesellschaften With (NO
    Friend Sub ReplaceConfigurationOwnerInRow(oRow As clRowData)
       If oRow.Table.OwnerType = enOwnerType.enOwnerSystem Then
          Call ChangeOwnerInConfigurationRow(oRow, "System")
-      ElseIf oRow.Table.OwnerType = enOwnerType.enOwnerGlobal Then
+      ElseIf oRow.Table.OwnerType = enOwnerType.enOwnerVertrieb Then
          Call ChangeOwnerInConfigurationRow(oRow, Settings.UID)
       ElseIf oRow.Table.OwnerType = enOwnerType.enOwnerProdukt Then
          Call ChangeOwnerInConfigurationRow(oRow, oRow.Owner)

@@ -31,7 +31,7 @@ Public Module mdCustomForm
         ' additional name.
         RowIdentifier = New clRowIdentifier(strName & IIf(String.IsNullOrEmpty(strAdditionalName), "", "_" & strAdditionalName), .DefaultOwner(Nothing), xtbl.CF.Table)
         Row = DataBlock.QueryRow(RowIdentifier, False)
-        If Row.Status = clRowData.enRowStatus.enOK Then
+        If Row.Status = clRowData.enRowStatus.enReady Then
           XML = Row.FieldData(FieldMap("91001"), Nothing).Text
           Ergebnis.RealName = RowIdentifier.Key
         Else
@@ -40,7 +40,7 @@ Public Module mdCustomForm
           ' On fallback RealName is the base key even when that row is missing, since that row
           ' is then added.
           Ergebnis.RealName = DefaultRowIdentifier.Key
-          If DefaultRow.Status = clRowData.enRowStatus.enOK Then
+          If DefaultRow.Status = clRowData.enRowStatus.enReady Then
             XML = DefaultRow.FieldData(FieldMap("91001"), Nothing).Text
           Else
             ' Only when neither row exists is the default registered, under the base key;

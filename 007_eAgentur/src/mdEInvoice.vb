@@ -72,7 +72,7 @@ Public Module mdEInvoice
 
         End If
 
-        Dim Attachments As List(Of Byte()) = Net.Tools.PdfFormFiller.GetAttachments(oPDFStream, -1, False, "xml")
+        Dim Attachments As List(Of Byte()) = garveLin.Net.Tools.PdfFormFiller.GetAttachments(oPDFStream, -1, False, "xml")
 
         If Attachments.Count = 1 Then
 

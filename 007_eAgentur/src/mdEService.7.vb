@@ -193,7 +193,7 @@ Partial Public Module mdEService
 		' Server rows take the table's default owner before the comparison.
 		rdServerRow.Owner = rdServerRow.Table.DefaultOwner
 		Dim rdLocalRow As clRowData = EvaluateRowDiff(DataBlock, rdServerRow)
-		If rdLocalRow.Status = clRowData.enRowStatus.enOK Then
+		If rdLocalRow.Status = clRowData.enRowStatus.enReady Then
 			' Existing rows keep their local replication date.
 			rdServerRow.ReplicationDate = rdLocalRow.ReplicationDate
 		Else

@@ -204,7 +204,7 @@ Partial Public Module mdFieldmap
       <ColumnStyle(Width:=30)>
       Public ReadOnly Property SearchMode As enSearchMode
         Get
-          Return GetIntParameter("SearchMode", enSearchMode.Word)
+          Return GetIntParameter("SearchMode", enSearchMode.enDefault)
         End Get
       End Property
 

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 
-Public Class mdFondsCalc
+Public Module mdFondsCalc
     Enum enGewinnMode
         ''' <summary>
         ''' Later members take 11 to 15 implicitly, so inserting or reordering members changes their
@@ -26,7 +26,7 @@ Public Class mdFondsCalc
         Return mdTools.GetDescription(lMode)
     End Function
 
-    Public Shared Function ShowModuleConfig(oDataBlock As clDataBlock, Parent As Form, oFillBase As clRowIdentifier, nModule As enCalcModule, strXML As String) As String
+    Public Function ShowModuleConfig(oDataBlock As clDataBlock, Parent As Form, oFillBase As clRowIdentifier, nModule As enCalcModule, strXML As String) As String
         Dim strFormName As String = ""
         Dim dicData As Dictionary(Of String, Object)
         Dim dlg As frmCustomFormDialog
@@ -156,4 +156,4 @@ Public Class mdFondsCalc
         End With
     End Function
 
-End Class
+End Module

@@ -443,7 +443,7 @@ Partial Public Module mdGlobals
             If oTable.ContainsConfigHashColumn Then
                 DataChangeEventMgr.RegisterMessage2(oTable.TableID, clDataChangeEventMgr.enChangeEventMessageType.CoreFlags, oConfigHashCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ConfigHash)
             End If
-            If oTable.LogType <> mdFieldmap.enLogType.None Then
+            If oTable.LogType <> mdFieldmap.enLogType.enNone Then
                 DataChangeEventMgr.RegisterMessage2(oTable.TableID, clDataChangeEventMgr.enChangeEventMessageType.Logger, oLogCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Logger)
             End If
         Next

@@ -1187,7 +1187,7 @@ Public Module mdReport
     End Function
 
     Friend Function AddStationaryToPdf(pdfBytes As Byte(), stationary As clStationaryPdfPages) As Byte()
-        Using oPdf As New eAgentur.Net.Tools.Pdf(pdfBytes)
+        Using oPdf As New garveLin.Net.Tools.Pdf(pdfBytes)
             ' Every output page gets a stationary page as an underlay layer. Page 1 uses the
             ' first, even pages the second, and odd pages from 3 on the third, limited by the
             ' stationary's page count.

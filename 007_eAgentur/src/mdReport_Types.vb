@@ -176,7 +176,7 @@ Partial Public Module mdReport
         ''' </summary>
         Private mnRefCnt As Integer = 1
         Private pdfBytes As Byte() = Nothing
-        Private moStationaryPdf As eAgentur.Net.Tools.Pdf = Nothing
+        Private moStationaryPdf As garveLin.Net.Tools.Pdf = Nothing
         Private moPageImages As Image() = Nothing
 
         Private Shared gmCache As New Dictionary(Of String, clStationaryPdfPages)
@@ -192,7 +192,7 @@ Partial Public Module mdReport
         Public Sub New(pdfBytes As Byte())
             Me.pdfBytes = pdfBytes
             ' Keeps the bytes and opens the PDF once; both are used until full disposal.
-            moStationaryPdf = New eAgentur.Net.Tools.Pdf(pdfBytes)
+            moStationaryPdf = New garveLin.Net.Tools.Pdf(pdfBytes)
         End Sub
 
         Public ReadOnly Property Count As Integer

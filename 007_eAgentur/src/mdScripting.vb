@@ -292,7 +292,7 @@ Module mdScripting
             strMsg &= ex.Errors(0).Message & vbNewLine & vbNewLine
             strMsg &= _T("Code Auszug:", Nothing) & vbNewLine
             strMsg &= strCodeSnippet
-            If ShowInfo(Nothing, _T("Scriptfehler", Nothing), _TF("Fehler im Script {0}", strScriptName), If(ex.InnerException Is Nothing, ex.Message, ex.InnerException.Message), strMsg, {_T("Schließen", Nothing), _T("Codedatei im Codecenter anzeigen", Nothing)}, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Error, False, -1, -1) = 2000 Then
+            If ShowInfo(Nothing, _T("Scriptfehler", Nothing), _TF("Fehler im Script {0}", strScriptName), If(ex.InnerException Is Nothing, ex.Message, ex.InnerException.Message), strMsg, {_T("Schließen", Nothing), _T("Codedatei im Codecenter anzeigen", Nothing)}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Error, False, -1, -1) = 2000 Then
                 With frmCodeCenter.GetInstance
                     Dim arrScript = strScriptName.Split("."c)
                     ' The code center gets the 1-based line from the script error and no
@@ -305,7 +305,7 @@ Module mdScripting
             ' code center is then opened at the procedure named after the dot instead of at a
             ' line.
             LogException("mdScripting.ShowScriptError", ex)
-            If ShowInfo(Nothing, _T("Scriptfehler", Nothing), _TF("Fehler im Script {0}", strScriptName), If(ex.InnerException Is Nothing, ex.Message, ex.InnerException.Message), ex.Message, {_T("Schließen", Nothing), _T("Codedatei im Codecenter anzeigen", Nothing)}, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Error, False, -1, -1) = 2000 Then
+            If ShowInfo(Nothing, _T("Scriptfehler", Nothing), _TF("Fehler im Script {0}", strScriptName), If(ex.InnerException Is Nothing, ex.Message, ex.InnerException.Message), ex.Message, {_T("Schließen", Nothing), _T("Codedatei im Codecenter anzeigen", Nothing)}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Error, False, -1, -1) = 2000 Then
                 With frmCodeCenter.GetInstance
                     Dim arrScript = strScriptName.Split("."c)
                     .ShowScript(arrScript(0), -1, If(arrScript.Length > 1, arrScript(1), Nothing))

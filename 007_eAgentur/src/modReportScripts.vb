@@ -150,7 +150,7 @@ Partial Public Class clPDFReport
             Return New String() {}
         End If
 
-        Return eAgentur.Net.Tools.PdfFormFiller.GetAvailableFields(PDF.Stream)
+        Return garveLin.Net.Tools.PdfFormFiller.GetAvailableFields(PDF.Stream)
     End Function
 
 

@@ -105,7 +105,7 @@ Partial Public Class ucCustomFormHtmlEditBox
         IsTinyMceInitialized = False
         If WebBrowser1.Document Is Nothing OrElse WebBrowser1.Document.Body Is Nothing Then Return False
 
-        Dim famh = TryCast(WebBrowser1.Document.Window.DomWindow, eAgentur.Net.Tools.COMInterfaces.IDispatch_Nothrow)
+        Dim famh = TryCast(WebBrowser1.Document.Window.DomWindow, garveLin.Net.Tools.COMInterfaces.IDispatch_Nothrow)
 
         Dim dispid(0) As Integer
         ' A dispid of "eval" that is zero or below is treated as "script not ready". Calling eval

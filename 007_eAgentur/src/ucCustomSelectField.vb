@@ -22,7 +22,7 @@ Public Class ucCustomSelectField
                                     ,
                                     {_T("Berechnetes Feld"),
                                      _T("Unterabfrage"),
-                                     _T("Abbrechen|-1")}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information)
+                                     _T("Abbrechen|-1")}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information)
             ' Any other result, including cancel, raises no event, but the select panel is still
             ' refreshed below.
             Case 1000

@@ -1362,7 +1362,7 @@ Public Class ucDataExplorer
         ' set.
         Throw
       Catch ex As NoCaseSelectedException
-        ShowInfo(ParentForm, _T("Speichern nicht möglich"), ex.Message, _T("Achtung: Änderungen wurden nicht gespeichert." & vbCrLf & "Es wurde kein Vorgang ausgewählt/erstellt."), Nothing, Nothing, CType(65535, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon))
+        ShowInfo(ParentForm, _T("Speichern nicht möglich"), ex.Message, _T("Achtung: Änderungen wurden nicht gespeichert." & vbCrLf & "Es wurde kein Vorgang ausgewählt/erstellt."), Nothing, Nothing, CType(65535, garveLin.Net.Tools.TaskDialog.TaskDialogIcon))
         ' On these failures Dirty stays set, so the user is asked again before leaving the record.
         Saving = False
         Exit Sub
@@ -1667,7 +1667,7 @@ Public Class ucDataExplorer
                     _T("Ungespeicherte Änderungen"),
                     _T("Die Daten sind nicht gespeichert, soll jetzt gespeichert werden?") & strChangeInfo,
                     vbNullString, vbNullString,
-                    New String() {_T("Ja"), _T("Nein")}, CType(65533, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon)) = 1000 Then
+                    New String() {_T("Ja"), _T("Nein")}, CType(65533, garveLin.Net.Tools.TaskDialog.TaskDialogIcon)) = 1000 Then
           ' There is no reselect, since the selection is about to change.
           Save(False)
         Else 'user does not want to save

@@ -114,7 +114,7 @@ Partial Public Class ucDataGridView
 	  ByVal strCaption As String,
 	  ByVal strProperty As String,
 	  ByVal lType As Object,
-	  ByVal strFormat As String,
+	Optional ByVal strFormat As String = "",
 	Optional ByVal strAdditionalParameters As String = "") As DataGridViewColumn
 
 		Return AddColumn(New mdColumnStyle.ColumnStyleAttribute() With {

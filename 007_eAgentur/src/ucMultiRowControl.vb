@@ -405,7 +405,7 @@ Partial Public MustInherit Class ucMultiRowControl
                         Me.AddKeyFields(loRow.LinkRow, loRow)
                         If Me.LinkTable.OwnerType = Me.Table.OwnerType AndAlso loRow.Table.ContainsConfigGroupColumn AndAlso loRow.Fields.Contains(loRow.Table.ConfigGroupField) AndAlso Me.LinkTable.ContainsConfigGroupColumn Then
                             loRow.LinkRow.ConfigGroup = loRow.ConfigGroup
-                        ElseIf Me.LinkTable.OwnerType = mdFieldmap.enOwnerType.enOwnerGlobal AndAlso mdTools.IsEmpty(loRow.LinkRow.Owner) Then
+                        ElseIf Me.LinkTable.OwnerType = mdFieldmap.enOwnerType.enOwnerVertrieb AndAlso mdTools.IsEmpty(loRow.LinkRow.Owner) Then
                             loRow.LinkRow.Owner = loRow.LinkRow.Table.DefaultOwner
                         End If
                     End If
@@ -506,7 +506,7 @@ Partial Public MustInherit Class ucMultiRowControl
                     Me.DeleteRow(Me.ActiveRow)
 
                     If Me.AddRow() Is Nothing Then
-                        ShowInfo(CType(Me.ParentForm, clFormWrapper), _T("Aktuell können keine neuen Datensätze erstellt werden."), _T(""), Nothing, Nothing, Nothing, Global.eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                        ShowInfo(CType(Me.ParentForm, clFormWrapper), _T("Aktuell können keine neuen Datensätze erstellt werden."), _T(""), Nothing, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
                         Try
                             If ActiveRow IsNot Nothing Then
                                 DisplayRow(ActiveRow)
@@ -981,7 +981,7 @@ Partial Public MustInherit Class ucMultiRowControl
 
             moWrapper.SelectedRow = oNewRow
 
-            If Me.FillBase.Table.OwnerType = mdFieldmap.enOwnerType.enOwnerGlobal AndAlso oNewRow.Table.OwnerType = mdFieldmap.enOwnerType.enOwnerProdukt AndAlso oNewRow.Owner <> Me.FillBase.Table.DefaultOwner Then
+            If Me.FillBase.Table.OwnerType = mdFieldmap.enOwnerType.enOwnerVertrieb AndAlso oNewRow.Table.OwnerType = mdFieldmap.enOwnerType.enOwnerProdukt AndAlso oNewRow.Owner <> Me.FillBase.Table.DefaultOwner Then
             End If
             Return oNewRow
         End If
@@ -1136,7 +1136,7 @@ Partial Public MustInherit Class ucMultiRowControl
                 row.SetFieldData(loFieldData)
             Next
 
-            If MyBase.DataBlock.GetRow(row.Table).Identifier = row.Identifier AndAlso MyBase.DataBlock.GetRow(row.Identifier, False, False).Status <> row.Status AndAlso row.Status = clRowData.enRowStatus.enPreparedForAdding AndAlso MyBase.DataBlock.GetRow(row.Table).Status = clRowData.enRowStatus.enLoadedFromDatabase Then
+            If MyBase.DataBlock.GetRow(row.Table).Identifier = row.Identifier AndAlso MyBase.DataBlock.GetRow(row.Identifier, False, False).Status <> row.Status AndAlso row.Status = clRowData.enRowStatus.enPreparedForAdding AndAlso MyBase.DataBlock.GetRow(row.Table).Status = clRowData.enRowStatus.enReady Then
                 row.Action = mdPublicEnums.enRowAction.enChanged
                 row.Status = MyBase.DataBlock.GetRow(row.Table).Status
                 row.OriginalRow = MyBase.DataBlock.GetRow(row.Table)
@@ -1245,7 +1245,7 @@ Partial Public MustInherit Class ucMultiRowControl
         Me.AddRow()
     End Sub
     Private Sub DeleteCurrentRow()
-        If Me.ActiveRow IsNot Nothing AndAlso (mdGlobals.Settings.DBProps.MasterDetailDeleteWithoutQuestion.Value OrElse Me.ActiveRow.Status <> clRowData.enRowStatus.enLoadedFromDatabase OrElse MsgBox(_T("Sind Sie sicher, dass Sie diesen Datensatz löschen möchten?"), MsgBoxStyle.YesNo Or MsgBoxStyle.Exclamation, _T("Löschen")) <> MsgBoxResult.No) Then
+        If Me.ActiveRow IsNot Nothing AndAlso (mdGlobals.Settings.DBProps.MasterDetailDeleteWithoutQuestion.Value OrElse Me.ActiveRow.Status <> clRowData.enRowStatus.enReady OrElse MsgBox(_T("Sind Sie sicher, dass Sie diesen Datensatz löschen möchten?"), MsgBoxStyle.YesNo Or MsgBoxStyle.Exclamation, _T("Löschen")) <> MsgBoxResult.No) Then
             Me.DeleteRow(Me.ActiveRow)
         End If
     End Sub
@@ -1361,7 +1361,7 @@ Partial Public MustInherit Class ucMultiRowControl
                 If retVal.Status = clRowData.enRowStatus.enPreparedForAdding Then
                     retVal.Action = mdPublicEnums.enRowAction.enAdded
                 End If
-                If retVal.Status = enRowStatus.enLoadedFromDatabase Then
+                If retVal.Status = enRowStatus.enReady Then
                     retVal.Action = mdPublicEnums.enRowAction.enFilled
                 End If
                 Me.SubData(oSubDataKey).Add(retVal)

@@ -793,9 +793,9 @@ Public Class ucQueryAnalyzer
 
 									Dim oRow As clRowData = Me.DataBlock.QueryRow(oChanges.GetChangedRowIdentifier, False)
 
-									' Only rows that currently report enPreviewed get their old
+									' Only rows that currently report enReady get their old
 									' values back. Others are skipped without a message.
-									If oRow.Status = clRowData.enRowStatus.enPreviewed Then
+									If oRow.Status = clRowData.enRowStatus.enReady Then
 
 										For Each rfPair In oChanges
 											oRow.SetFieldData(rfPair.Key, rfPair.Value.AlterWert)
@@ -1221,7 +1221,7 @@ Public Class ucQueryAnalyzer
 					Next
 				Next
 				Try
-					Dim oSQLBeautyfier As New eAgentur.Net.Tools.SQLBeautyfier()
+					Dim oSQLBeautyfier As New garveLin.Net.Tools.SQLBeautyfier()
 					ctrCodeEditor.SelectAll()
 					ctrCodeEditor.ReplaceSelectionBlock(oSQLBeautyfier.Beautify(ctrCodeEditor.Text, oNames))
 				Catch ex As Exception

@@ -28,7 +28,7 @@ Public Class ucSearchBox
     <StructLayout(LayoutKind.Sequential)>
     Public Structure NCCALCSIZE_PARAMS
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=3)>
-        Public rgrc() As eAgentur.Net.Tools.COMInterfaces.RECT
+        Public rgrc() As garveLin.Net.Tools.COMInterfaces.RECT
         Public lppos As WINDOWPOS
     End Structure
 
@@ -628,7 +628,7 @@ Public Class ucSearchBox
                     MyBase.WndProc(m)
 
 
-                    Dim rc As eAgentur.Net.Tools.COMInterfaces.RECT = CType(m.GetLParam(GetType(eAgentur.Net.Tools.COMInterfaces.RECT)), eAgentur.Net.Tools.COMInterfaces.RECT)
+                    Dim rc As garveLin.Net.Tools.COMInterfaces.RECT = CType(m.GetLParam(GetType(garveLin.Net.Tools.COMInterfaces.RECT)), garveLin.Net.Tools.COMInterfaces.RECT)
                     moIcon_Width = rc.bottom - rc.top
                     m.Result = New IntPtr(1)
                     Marshal.StructureToPtr(rc, m.LParam, True)

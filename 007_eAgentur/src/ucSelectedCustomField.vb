@@ -15,7 +15,7 @@ Public Class ucSelectedCustomField
             Sub()
                 Dim strQuery = frmCalculateEditor.GetFormel()
                 If MakeText(strQuery).Contains(","c) Then
-                    Dim response = ShowInfo(frmCalculateEditor, _T("Warnung:", Nothing), _T("Es wurde ein Komma in der SQL-Select-Anweisung gefunden. Dies kann ein Hinweis darauf sein, dass mehrere Spalten abgefragt werden. Aus diesem Grund ist mit Fehlern zu rechnen. Ziehen Sie für komplexe Abfragesituationen die Abfrage als Sub-Abfrage als Spalte in Betracht.", Nothing), Nothing, Nothing, New String() {_Option("Ja", 1000), _Option("Formel übernehmen", 2000)}, eAgentur.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                    Dim response = ShowInfo(frmCalculateEditor, _T("Warnung:", Nothing), _T("Es wurde ein Komma in der SQL-Select-Anweisung gefunden. Dies kann ein Hinweis darauf sein, dass mehrere Spalten abgefragt werden. Aus diesem Grund ist mit Fehlern zu rechnen. Ziehen Sie für komplexe Abfragesituationen die Abfrage als Sub-Abfrage als Spalte in Betracht.", Nothing), Nothing, Nothing, New String() {_Option("Ja", 1000), _Option("Formel übernehmen", 2000)}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
                     If response = 1000 Then Return
                 End If
 

@@ -133,7 +133,7 @@ Partial Public Class clDataEngine
                         'Es wurde nicht richtig geladen. Keine weitere(n) DL-Eintrag/Einträge erzeugen, auch keine Done/deleted (Lösch)-Einträge vornehmen!
                         If oDeleteRecord.Status = clRowData.enRowStatus.enPreparedForAdding Then
                             Continue For
-                        ElseIf oDeleteRecord.Status <> clRowData.enRowStatus.enLoadedFromDB Then
+                        ElseIf oDeleteRecord.Status <> clRowData.enRowStatus.enReady Then
                             Throw New MimevelException("Der Datensatz " & DirectCast(oDeleteRecord, clRowIdentifier).ToString() & " konnte nicht oder nur unvollständig aus der Datenbank geladen werden." & vbNewLine &
                                                       "Der Löscheintrag konnte nicht erzeugt werden. Die gesamte Lösch-Transaktion wird nun rückgängig gemacht.")
                         End If

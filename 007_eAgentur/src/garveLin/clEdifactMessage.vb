@@ -1,5 +1,5 @@
 Imports eAgentur
-Imports garveLin.clDTAUS
+Imports eAgentur.clDTAUS
 
 Namespace Global.garveLin
 Public Class clEdifactMessage

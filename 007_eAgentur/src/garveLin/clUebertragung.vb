@@ -280,7 +280,7 @@ Namespace Global.eAgentur
                     }).Result
                 Else
                     ' Without a progress callback the warning falls back to an information dialog.
-                    ShowInfo(Nothing, sTitle, sMsg, sDetails, Nothing, Nothing, Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
+                    ShowInfo(Nothing, sTitle, sMsg, sDetails, Nothing, Nothing, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Information, False, -1, -1)
                 End If
             End If
 
