@@ -123,7 +123,7 @@ Public Class frmFrameMeldungCrs : Inherits frmFrameMeldungen
 						If MakeInt(DataBlock.DataEngine.GetValueFromQuery("SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '" & Replace(DataBlock("Q3000").ValueString, "'", "''") & "'" &
 																		  vbTab & "AND ML_PlanID = '" & Replace(rdProduct.FieldData("P0000", Nothing).ValueString, "'", "''") & "'", False, Nothing, True)) = 0 Then
 
-							Dim rdML As New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, ML.Table.TableID), ML.Table.DefaultOwner(Nothing), ML.Table.TableID))
+							Dim rdML As New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, ML.Table.TableID), ML.Table.DefaultOwner(), ML.Table.TableID))
 							rdML.SetFieldData("Q06Q3", DataBlock("Q3000"), False)
 							rdML.SetFieldData("Q06P0", rdProduct.FieldData("P0000", Nothing), False)
 							rdML.Status = clRowData.enRowStatus.enPreparedForAdding
@@ -273,7 +273,7 @@ Public Class frmFrameMeldungFATCA : Inherits frmFrameMeldungen
 						If MakeInt(DataBlock.DataEngine.GetValueFromQuery("SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '" & Replace(DataBlock("Q3000").ValueString, "'", "''") & "'" &
 																		  vbTab & "AND ML_PlanID = '" & Replace(rdProduct.FieldData("P0000", Nothing).ValueString, "'", "''") & "'", False, Nothing, True)) = 0 Then
 
-							Dim rdML As New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, ML.Table.TableID), ML.Table.DefaultOwner(Nothing), ML.Table.TableID))
+							Dim rdML As New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, ML.Table.TableID), ML.Table.DefaultOwner(), ML.Table.TableID))
 							rdML.SetFieldData("Q06Q3", DataBlock("Q3000"), False)
 							rdML.SetFieldData("Q06P0", rdProduct.FieldData("P0000", Nothing), False)
 							rdML.Status = clRowData.enRowStatus.enPreparedForAdding
@@ -425,7 +425,7 @@ Public Class frmFrameMeldungFSAK : Inherits frmFrameMeldungen
 						If MakeInt(DataBlock.DataEngine.GetValueFromQuery("SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '" & Replace(DataBlock("Q3000").ValueString, "'", "''") & "'" &
 																		  vbTab & "AND ML_PlanID = '" & Replace(rdProduct.FieldData("P0000", Nothing).ValueString, "'", "''") & "'", False, Nothing, True)) = 0 Then
 
-							Dim rdML As New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, ML.Table.TableID), ML.Table.DefaultOwner(Nothing), ML.Table.TableID))
+							Dim rdML As New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, ML.Table.TableID), ML.Table.DefaultOwner(), ML.Table.TableID))
 							rdML.SetFieldData("Q06Q3", DataBlock("Q3000"), False)
 							rdML.SetFieldData("Q06P0", rdProduct.FieldData("P0000", Nothing), False)
 							rdML.Status = clRowData.enRowStatus.enPreparedForAdding

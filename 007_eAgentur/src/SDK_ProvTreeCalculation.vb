@@ -42,7 +42,7 @@ Public Class SDK_ProvTreeCalculation
 					Dim oTargetCarer As New clCarer(vb.GetDataBlock(), oProv.StrukturBetreuerNr)
 
 					' Erkennung ob Quelle und Vertrag eine Struktur
-					If MakeInt(oSourceCarer.StatusID) > MakeInt(oTargetCarer.StatusID) Then
+					If MakeInt(oSourceCarer.Status) > MakeInt(oTargetCarer.Status) Then
 						Dim rProzent As Double = 100.0 - rSumme
 						If rProzent < 0.0 Then rProzent = 0.0
 

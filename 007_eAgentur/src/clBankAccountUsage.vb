@@ -77,7 +77,7 @@ Partial Public Class clBankAccountUsage
 		Dim oQuery As New clSQLQueryNew(eAgentur.xtbl.ZK.Table, enSqlFlags.None)
 		oQuery.From.AddTable(eAgentur.xtbl.KV.Table, JOIN_TYPE.LEFT_JOIN)
 
-		oQuery.Where.AddSimplePart("19999", eAgentur.xtbl.KU.Table.DefaultOwner(Nothing))
+		oQuery.Where.AddSimplePart("19999", eAgentur.xtbl.KU.Table.DefaultOwner())
 		oQuery.Where.AddSimplePart("19720", oOposTrans.Owner)
 
 		If IsNotEmpty(oOposTrans.BeteiligungsNr) AndAlso IsEmpty(oOposTrans.TargetID) AndAlso IsEmpty(oOposTrans.TargetOwner) Then
@@ -370,7 +370,7 @@ CheckApproval:
 												ORDER BY IsNull(ZK_QuoteTyp, 0), ZK_Quote
 										  </sql>.Value
 				Dim oDT As DataTable = oDataBlock.GetDataEngine().GetDataTableFromQuery(sSQL, True, {mdGlobals.DBLayer.NewParameter("@CustomerNo", If(IsNotEmpty(oOposTrans.BeteiligungsNr), CObj(oOposTrans.BeteiligungsNr), DBNull.Value)),
-																									  mdGlobals.DBLayer.NewParameter("@Owner", xtbl.KU.Table.DefaultOwner(Nothing)),
+																									  mdGlobals.DBLayer.NewParameter("@Owner", xtbl.KU.Table.DefaultOwner()),
 																									  mdGlobals.DBLayer.NewParameter("@UsageBitNo", nUsageBitNo),
 																									  mdGlobals.DBLayer.NewParameter("@DueDate", dDue),
 																									  mdGlobals.DBLayer.NewParameter("@Product", MakeText(oOposTrans.Owner)),
@@ -437,7 +437,7 @@ CheckApproval:
 																				"  AND IsNull([fidB2809], '') IN ('', @Currency)", enSqlFlags.None)
 
 				Dim oDT As DataTable = oDataBlock.GetDataEngine.GetDataTableFromQuery(sSqlUser, True, {mdGlobals.DBLayer.NewParameter("@CustomerNo", mdTypes.MakeText(oOposTrans.BeteiligungsNr)),
-																								mdGlobals.DBLayer.NewParameter("@Owner", xtbl.KU.Table.DefaultOwner(Nothing)),
+																								mdGlobals.DBLayer.NewParameter("@Owner", xtbl.KU.Table.DefaultOwner()),
 																								mdGlobals.DBLayer.NewParameter("@Currency", mdTypes.MakeText(oOposTrans.Currency))}, -1)
 
 				If oDT.Rows.Count = 1 Then

@@ -164,7 +164,7 @@ Public Class clBaseSpooler
     ' finish its work with the entries before it returns.
     Using dataBlock As clDataBlock = clDataEngine.GetNewDataBlock("clBaseSpooler:GetSpoolerEntries")
 
-      Using lockAction = SessionInfo.CreateLockAction(dataBlock.GetDataEngine, clSessionInfo.enLockAction.enEBriefSpooler, xtbl.SP.Table.DefaultOwner(Nothing), "EBrief-Spooler")
+      Using lockAction = SessionInfo.CreateLockAction(dataBlock.GetDataEngine, clSessionInfo.enLockAction.enEBriefSpooler, xtbl.SP.Table.DefaultOwner(), "EBrief-Spooler")
         ' If the lock cannot be taken, the user is warned, the progress target is finished and
         ' False is returned without querying entries.
         If lockAction.LockAction(8) = False Then

@@ -457,7 +457,7 @@ Skip:
 
         If oData IsNot Nothing AndAlso oData.Rows.Count > 0 Then
             For Each oRow In oData.Rows
-                Dim oLockAction As clSessionInfo.clLockAction = SessionInfo.CreateLockAction(DataBlock.GetDataEngine(), clSessionInfo.enLockAction.enBatchJob, xtbl.BJ.Table.DefaultOwner(Nothing), oRow.Key)
+                Dim oLockAction As clSessionInfo.clLockAction = SessionInfo.CreateLockAction(DataBlock.GetDataEngine(), clSessionInfo.enLockAction.enBatchJob, xtbl.BJ.Table.DefaultOwner(), oRow.Key)
                 If oLockAction.LockAction(8) OrElse includeLockedJobs Then
                     oJob = New clBatchJob(DataBlock, oRow)
                     If Not oLockAction.Success Then

@@ -28,7 +28,7 @@ Public Class clCarer
 
 	Overrides ReadOnly Property TableID As String
 		Get
-			Return xtbl.BE.Table.ID
+			Return xtbl.BE.Table.TableID
 		End Get
 	End Property
 
@@ -235,7 +235,7 @@ Public Class clCarer
 	End Function
 
 	Public Sub CurrentCarer()
-		Me.SetCarer(DataBlock.GetRow(xtbl.BE.Table.ID, False))
+		Me.SetCarer(DataBlock.GetRow(xtbl.BE.Table.TableID, False))
 	End Sub
 
 	Public Sub SetCarer(ByVal strBeNr As String)
@@ -947,7 +947,7 @@ Public Class clCarer
 					strBeNr = oDataBlock.DataEngine.GetStrFromQuery(oQuery2)
 
 				End If
-			Case xtbl.VT.Table.ID
+			Case xtbl.VT.Table.TableID
 				strBeNr = mdTypes.MakeText(oDataBlock.GetDomFirst(xtbl.VT.Field.BeNr, New String()() {
 					{xtbl.VT.Field.PrimKey, riTarget.Key},
 					{xtbl.VT.Field.Owner, riTarget.Owner}
@@ -958,7 +958,7 @@ Public Class clCarer
 					Return Nothing
 				End If
 
-			Case xtbl.BN.Table.ID
+			Case xtbl.BN.Table.TableID
 				Dim oQuery As New clSQLQueryNew(xtbl.VT.Table, enSqlFlags.None)
 				oQuery.From.AddTable(xtbl.BN.Table, JOIN_TYPE.INNER_JOIN)
 				oQuery.Fields.Add(xtbl.VT.Field.BeNr)      'Name des Veranstalters aus dem Vertrag noch ermitteln

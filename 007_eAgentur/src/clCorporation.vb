@@ -17,7 +17,7 @@ Public Class clCorporation
     End Sub
     Public Sub New(oDataBlock As clDataBlock, strID As String)
         ' Only the ID string is given, so the identifier takes the table's default owner.
-        MyBase.New(oDataBlock, New clRowIdentifier(strID, xtbl.GS.Table.DefaultOwner(Nothing), xtbl.GS.Table))
+        MyBase.New(oDataBlock, New clRowIdentifier(strID, xtbl.GS.Table.DefaultOwner(), xtbl.GS.Table))
 
     End Sub
     Public Sub New(oDataBlock As clDataBlock, oRI As clRowIdentifier)

@@ -39,7 +39,7 @@ Partial Public Class clDBPatches
 					Continue For
 				End If
 
-				cu.Owner = xtbl.CU.Table.DefaultOwner(Nothing)
+				cu.Owner = xtbl.CU.Table.DefaultOwner()
 				If DataEngine.CheckUniqueID(cu.Identifier) Then
 					cu.Status = clRowData.enRowStatus.enPreparedForAdding
 					cu.ReplicationDate = Date.MinValue
@@ -130,7 +130,7 @@ Partial Public Class clDBPatches
 									' Nur neu anlegen, wenn noch nicht vorhanden!
 									Dim wkData As New clExchangeRate
 									wkData.Key = clCounter.GetInstance.CounterValue(DataEngine, xtbl.DF.ID)
-									wkData.Owner = xtbl.DF.Table.DefaultOwner(Nothing)
+									wkData.Owner = xtbl.DF.Table.DefaultOwner()
 									wkData.DateValid = wk.FieldData(xtbl.WK.ValidFrom, Nothing).ValueDate
 									wkData.Rate = wk.FieldData(xtbl.WK.Rate, Nothing).ValueDecimal
 									wkData.SetField(New clRowData.clFieldData(xtbl.DF.ExchangeRateName, $"Wechselkurs {sWkQuelleB} {wk.FieldData(xtbl.WK.Target, Nothing).ValueString} {wk.FieldData(xtbl.WK.ValidFrom, Nothing).ValueDate.ToShortDateString()}"))

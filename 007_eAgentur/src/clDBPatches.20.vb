@@ -126,7 +126,7 @@ Partial Public Class clDBPatches
 		End If
 	End Sub
 
-	Private Sub Patch_1_25_0222()
+	Private Sub Patch_1_25_0222_02()
 		Using af As clDataEngine.clAlterTablesTransaction = DataEngine.BeginAlterTables()
 			If FieldMap.ContainsKey("21852") Then
 				af.ChangeFieldmapField(af, "21852", "", "", "", "", 10, "", "")
@@ -147,7 +147,7 @@ Partial Public Class clDBPatches
 	End Sub
 
 
-	Private Sub Patch_1_25_0234()
+	Private Sub Patch_1_25_0234_02()
 
 		If mdGlobals.DBLayer.SQLServer Then
 			DataEngine.ExecuteStoredSQL("FormatNumberSQLEx", False)
@@ -258,7 +258,7 @@ Partial Public Class clDBPatches
 		End If
 	End Sub
 
-	Private Sub Patch_1_26_0268()
+	Private Sub Patch_1_26_0268_02()
 		AddDefaultLookupListEntries("MeldungsEmpfaenger")
 		AddDefaultLookupListEntries("AIFMDSubAssetType")
 		AddDefaultLookupListEntries("AIFMDSubAssetTurnover")

@@ -37,7 +37,7 @@ Partial Public Class clDBPatches
 
   private sub Patch_1_29_0413()
     Try
-      If TableMap.ContainsKey(xtbl.SX.Table.ID) Then
+      If TableMap.ContainsKey(xtbl.SX.Table.TableID) Then
         Using DataEngine = mdGlobals.DataEngineFactory("Patch_1.29.0412")
           Using DataBlock As New clDataBlock(DataEngine, New eAgentur.clCache, "Patch_1.29.0412")
             clDefaultEntries.SaveFullElement(DataBlock, xtbl.SX.Table.SQLTableName)
@@ -45,7 +45,7 @@ Partial Public Class clDBPatches
         End Using
       End If
     Catch ex As Exception
-      mdTools.ShowError(ex, mdGlobals._TF("Die Standardeinträge für die Tabelle {0} ({1}) konnten nicht hinzugefügt werden", xtbl.SX.Table.SQLTableName, xtbl.SX.Table.ID), True)
+      mdTools.ShowError(ex, mdGlobals._TF("Die Standardeinträge für die Tabelle {0} ({1}) konnten nicht hinzugefügt werden", xtbl.SX.Table.SQLTableName, xtbl.SX.Table.TableID), True)
     End Try
   End Sub
 

@@ -337,7 +337,7 @@ Partial Public Class clDBPatches
                     Dim oRowID As New clRowIdentifier(strGroup, xtbl.LG.Table)
                     If oDataEngine.CheckIDExists(oRowID) AndAlso Not oDataEngine.CheckIDExists(New clRowIdentifier("Vellezo_" & strGroup, xtbl.LG.Table)) Then
                         clDataEngine.ChangeRecordID(oDataBlock, oDataBlock.QueryRow(oRowID, False), New clRowIdentifier("Vellezo_" & strGroup, xtbl.LG.Table), Nothing)
-                        oDataBlock.ExecLayer.Execute("Update crm_LG_LookupGruppen SET LG_Desc = 'Vellezo ' + LG_Desc, LG_Changed = 1 WHERE LG_Group = 'Vellezo_" & strGroup & "' AND LG_Owner = '" & xtbl.LG.Table.DefaultOwner(Nothing) & "' AND LG_Desc NOT LIKE 'Vellezo %'", True, -1, True)
+                        oDataBlock.ExecLayer.Execute("Update crm_LG_LookupGruppen SET LG_Desc = 'Vellezo ' + LG_Desc, LG_Changed = 1 WHERE LG_Group = 'Vellezo_" & strGroup & "' AND LG_Owner = '" & xtbl.LG.Table.DefaultOwner() & "' AND LG_Desc NOT LIKE 'Vellezo %'", True, -1, True)
                     End If
                 Next
             End Using

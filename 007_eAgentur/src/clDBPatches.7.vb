@@ -114,7 +114,7 @@ Partial Public Class clDBPatches
       rd.SetFieldData("2G903", Date.Now)
       rd.SetFieldData("2G904", mdActiveDirectory.GetUserNameWithDomain)
       rd.Status = clRowData.enRowStatus.enPreparedForAdding
-      Call mdConfigurationManagement.ChangeOwnerInConfigurationRow(rd, xtbl.HA.Table.DefaultOwner(Nothing))
+      Call mdConfigurationManagement.ChangeOwnerInConfigurationRow(rd, xtbl.HA.Table.DefaultOwner())
 
       Using ddc As clDataEngine = DataEngineFactory("clDBPatches:AddDefaultHintEntry")
         Using db As New clDataBlock(ddc, New clCache(), "clDBPatches:AddDefaultHintEntry")
@@ -181,7 +181,7 @@ Partial Public Class clDBPatches
                                                        "(LL_Key = '" & Replace(rd.FieldData("73801").ValueString, "'", "''") & "' OR LL_ID = '" & Replace(rd.FieldData("73000").ValueString, "'", "''") & "') AND " &
                                                        "IsNull(LL_Category, '') = '" & Replace(rd.FieldData("73806").ValueString, "'", "''") & "'")) Then
 
-      rd.Owner = xtbl.LL.Table.DefaultOwner(Nothing)
+      rd.Owner = xtbl.LL.Table.DefaultOwner()
       If Not DataEngine.CheckUniqueID(rd.Identifier) Then rd.Key = clCounter.GetInstance.CounterValue(DataEngine, "73")
 
       rd.SetFieldData("73903", Date.Now)
@@ -189,7 +189,7 @@ Partial Public Class clDBPatches
       rd.SetFieldData("73907", rd.FieldData("73903").ValueDate)
       rd.SetFieldData("73908", rd.FieldData("73904").ValueString)
       rd.Status = clRowData.enRowStatus.enPreparedForAdding
-      Call mdConfigurationManagement.ChangeOwnerInConfigurationRow(rd, xtbl.LL.Table.DefaultOwner(Nothing))
+      Call mdConfigurationManagement.ChangeOwnerInConfigurationRow(rd, xtbl.LL.Table.DefaultOwner())
 
       Using ddc As clDataEngine = DataEngineFactory("clDBPatches:AddDefaultLookupListEntry")
         Using db As New clDataBlock(ddc, New clCache(), "clDBPatches:AddDefaultLookupListEntry")
@@ -205,14 +205,14 @@ Partial Public Class clDBPatches
 
     If Not MakeBool(ExecLayer.ExecuteScalar("SELECT COUNT(*) FROM crm_LG_LookupGruppen WHERE LG_Group = '" & Replace(rd.FieldData("79000").ValueString, "'", "''") & "'")) Then
 
-      rd.Owner = xtbl.LG.Table.DefaultOwner(Nothing)
+      rd.Owner = xtbl.LG.Table.DefaultOwner()
 
       rd.SetFieldData("79903", Date.Now)
       rd.SetFieldData("79904", mdActiveDirectory.GetUserNameWithDomain)
       rd.SetFieldData("79907", rd.FieldData("79903").ValueDate)
       rd.SetFieldData("79908", rd.FieldData("79904").ValueString)
       rd.Status = clRowData.enRowStatus.enPreparedForAdding
-      Call mdConfigurationManagement.ChangeOwnerInConfigurationRow(rd, xtbl.LG.Table.DefaultOwner(Nothing))
+      Call mdConfigurationManagement.ChangeOwnerInConfigurationRow(rd, xtbl.LG.Table.DefaultOwner())
 
       Using ddc As clDataEngine = DataEngineFactory("clDBPatches:AddDefaultLookupGroupEntry")
         Using db As New clDataBlock(ddc, New clCache(), "clDBPatches:AddDefaultLookupGroupEntry")

@@ -24,7 +24,7 @@ Public Class clDataChangeEvent_DataSanityT20
                     ' With new addresses, the contract's customer number is replaced by field
                     ' 106B0 of that customer, because account owners are then stored under
                     ' that value in column B26B0.
-                    strKundenNr = mdTypes.MakeText(DataBlock.GetDom("106B0", enDOMFunction.DOMFirst, New clRowIdentifier(strKundenNr, eAgentur.xtbl.KU.Table.DefaultOwner(Nothing), eAgentur.xtbl.KU.Table), False))
+                    strKundenNr = mdTypes.MakeText(DataBlock.GetDom("106B0", enDOMFunction.DOMFirst, New clRowIdentifier(strKundenNr, eAgentur.xtbl.KU.Table.DefaultOwner(), eAgentur.xtbl.KU.Table), False))
                 Else
                     strOwningRecordID = "B2610" 'Fix Vertrag:VT_KundenNr
                 End If
@@ -100,7 +100,7 @@ Public Class clDataChangeEvent_DataSanityT20
                     If String.IsNullOrEmpty(strBetreuer) Then
                         ' With no advisor on the contract, the default owner of the customer
                         ' table is used.
-                        strBetreuer = eAgentur.xtbl.KU.Table.DefaultOwner(Nothing)
+                        strBetreuer = eAgentur.xtbl.KU.Table.DefaultOwner()
                     End If
                     rdNew.Key = strKundenNr
                     rdNew.SetFieldData(New clRowData.clFieldData("80710", strBetreuer))

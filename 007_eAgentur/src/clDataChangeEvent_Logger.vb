@@ -236,7 +236,7 @@ TheEnd:
             oRow("LO_Created") = Now
             oRow("LO_CreatedBy") = strUser
             ' Entries without an identifier take the default owner of the KU table.
-            oRow("LO_Owner") = If(oIdentifier Is Nothing, xtbl.KU.Table.DefaultOwner(Nothing), oIdentifier.Owner)
+            oRow("LO_Owner") = If(oIdentifier Is Nothing, xtbl.KU.Table.DefaultOwner(), oIdentifier.Owner)
 
             oSimpleTX.LogEntries.Rows.Add(oRow)
         Else
@@ -268,7 +268,7 @@ TheEnd:
         If oIdentifier Is Nothing Then
             lParams.Add(DBLayer.NewParameter("TableID", DBNull.Value))
             lParams.Add(DBLayer.NewParameter("UniqueID", DBNull.Value))
-            lParams.Add(DBLayer.NewParameter("Owner", xtbl.KU.Table.DefaultOwner(Nothing)))
+            lParams.Add(DBLayer.NewParameter("Owner", xtbl.KU.Table.DefaultOwner()))
         Else
             lParams.Add(DBLayer.NewParameter("TableID", oIdentifier.Table.TableID))
             lParams.Add(DBLayer.NewParameter("UniqueID", oIdentifier.Key))

@@ -596,7 +596,7 @@ Public Class clDataChangeEvent_Notification : Inherits clDataChangeEventMgr.clMe
 
     Private Shared Function GetCaseTypeDesc(oDataBlock As clDataBlock, strCaseType As String) As String
         ' If no description is found for the case type, the raw type code is shown instead.
-        Return Coalesce(MakeText(oDataBlock.GetDomFirst("7S800", {New String() {"7S000", strCaseType}, New String() {"7S999", CA.Table.DefaultOwner(Nothing)}})), strCaseType)
+        Return Coalesce(MakeText(oDataBlock.GetDomFirst("7S800", {New String() {"7S000", strCaseType}, New String() {"7S999", CA.Table.DefaultOwner()}})), strCaseType)
     End Function
 
     Public Sub NotificationStackPush(oAction As System.Action)

@@ -230,7 +230,7 @@ Partial Public Class clDataEngine
                         .SetFieldDataFromDb(oField, oDR.Item(lCounter))
                     Else
                         DBLayer.TestLog("Fieldcount: " & Fields.Count & vbTab & ", lcounter: " & lCounter)
-                        .Item(nFieldmapFieldID) = "Not Implemented Out of Range"
+                        .Data(nFieldmapFieldID) = "Not Implemented Out of Range"
                     End If
                     nFieldmapFieldID += 1
 

@@ -148,7 +148,7 @@ AND tbl.table_type = 'BASE TABLE';"
                                     If oRD.ContainsField("7M801") Then
                                         If oRD.FieldData("7M801", Nothing).ValueString = User.LogonUserID Then
                                             If oRD.ContainsField("7M802") Then
-                                                If oRD.FieldData("7M802", Nothing).ValueString = xtbl.US.Table.DefaultOwner(Nothing) Then
+                                                If oRD.FieldData("7M802", Nothing).ValueString = xtbl.US.Table.DefaultOwner() Then
                                                     Return
                                                 End If
                                             End If

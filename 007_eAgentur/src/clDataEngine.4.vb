@@ -371,13 +371,13 @@ Partial Public Class clDataEngine
 
                                 With rowOwner
                                     j = 1
-                                    .Item(0) = tmpEntryOwner
+                                    .Data(0) = tmpEntryOwner
                                     For i = lStart + 1 To Z
 
                                         If String.IsNullOrEmpty(specarray(i)) Then
-                                            .Item(j) = mdDeEncode.Decode(MakeText(dr(i)))
+                                            .Data(j) = mdDeEncode.Decode(MakeText(dr(i)))
                                         Else
-                                            .Item(j) = Format(dr(i), specarray(i), Nothing)
+                                            .Data(j) = Format(dr(i), specarray(i), Nothing)
                                         End If
 
 
@@ -404,12 +404,12 @@ Partial Public Class clDataEngine
                                     With rowChild
                                         ReDim .RawData(lChildLastColumn - lChildOwnerColumn)
                                         j = 1
-                                        .Item(0) = tmpEntryKey3
+                                        .Data(0) = tmpEntryKey3
                                         For i = lChildOwnerColumn + 1 To lChildLastColumn
                                             If String.IsNullOrEmpty(specarray(i)) Then
-                                                .Item(j) = mdDeEncode.Decode(MakeText(dr(i)))
+                                                .Data(j) = mdDeEncode.Decode(MakeText(dr(i)))
                                             Else
-                                                .Item(j) = Format(dr(i), specarray(i), Nothing)
+                                                .Data(j) = Format(dr(i), specarray(i), Nothing)
                                             End If
                                             j = j + 1
                                         Next

@@ -155,7 +155,7 @@ Public Class clDefaultEntries
       For Each oElement In LoadDefaults(mdFieldmap.enOwnerType.enOwnerVertrieb, False)
          If oElement.Description = strName Then
             For Each rdDefault In oElement.Rows
-               Save(Datablock, rdDefault, rdDefault.Table.DefaultOwner(Nothing))
+               Save(Datablock, rdDefault, rdDefault.Table.DefaultOwner())
             Next
          End If
       Next

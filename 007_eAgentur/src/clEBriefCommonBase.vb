@@ -95,7 +95,7 @@ Public MustInherit Class clEBriefCommonBase
             .DocumentDataType = "eBrief",
             .AdditionalInfos = Nothing,
             .DocumentPath = Nothing,
-            .Owner = xtbl.SP.Table.DefaultOwner(Nothing)
+            .Owner = xtbl.SP.Table.DefaultOwner()
         }
         Return spe
     End Function

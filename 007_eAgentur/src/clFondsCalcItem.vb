@@ -270,7 +270,7 @@ Public Class clFondsCalcItem
 			If mdGlobals.Settings.DBProps.UseNewQueryDesigner.Value AndAlso FilterAbfrage.Contains("--GeneratedBySqlDesignerV2") Then
 				oSqlDesigner = New clSqlDesigner(DataBlock)
 				Dim strXml As String = FilterAbfrage.Substring(FilterAbfrage.IndexOf("--GeneratedBySqlDesignerV2") + "--GeneratedBySqlDesignerV2".Length)
-				oSqlDesigner.LoadFromXml(xdoc:=XDocument.Parse(strXml))
+				oSqlDesigner.LoadFromXml(xmlDoc:=XDocument.Parse(strXml))
 				Dim htFoundAliases As Boolean = False
 				Dim btFoundAliases As Boolean = False
 				For Each stbl In oSqlDesigner.GetSelectedTableList

@@ -593,7 +593,7 @@ Public Class clFondsTransactionSet
     End Function
 
     Public Shared Function StoreTransactionSet(oDataBlock As clDataBlock, nTransNr As Integer, nTransType As enTransactionSetType, strOwner As String,
-                                    nTransCount As Integer, nTransAmount As Decimal, Optional nValueCount As Integer = -1, Optional nValueAmount As Decimal = 0, Optional strName As String = Nothing, Optional strDesc As String = Nothing) As clFondsTransactionSet
+                                    Optional nTransCount As Integer = -1, Optional nTransAmount As Decimal = 0, Optional nValueCount As Integer = -1, Optional nValueAmount As Decimal = 0, Optional strName As String = Nothing, Optional strDesc As String = Nothing) As clFondsTransactionSet
         Dim zt As New clFondsTransactionSet(oDataBlock)
 
         Return zt.UpdateTransactionSet(nTransNr, nTransType, strOwner, nTransCount, nTransAmount, nValueCount, nValueAmount, strName, strDesc)

@@ -184,7 +184,7 @@ Partial Public Class clMandator
             Dim rdRef As clRowData = clRowData.GetRowForAddNew(Me.DataBlock, ER.Table, Nothing)
             rdRef.SetFieldData("7L801", strNewMandator, False)
             rdRef.SetFieldData("7L800", "H0", False)
-            rdRef.SetFieldData("7L802", xtbl.MO.Table.DefaultOwner(Nothing), False)
+            rdRef.SetFieldData("7L802", xtbl.MO.Table.DefaultOwner(), False)
             rdRef.SetFieldData("7L67K", rdProtokoll.Key, False)
             rdRef.Save(Me.DataBlock, Nothing, Nothing)
 

@@ -209,7 +209,7 @@ Public Class clMarketingAction
         Next
         ' Only this conversion sets the owner; the two Intersent variants leave the new row's
         ' owner as created.
-        oNewRow.Owner = xtbl.EK.Table.DefaultOwner(Nothing)
+        oNewRow.Owner = xtbl.EK.Table.DefaultOwner()
         Return oNewRow
     End Function
 End Class

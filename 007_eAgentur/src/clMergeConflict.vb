@@ -592,7 +592,7 @@ continueParentLoop:
 
             ' This row describes the log entry itself (LO_ID, creation time, creator), not the
             ' conflicting record.
-            changeSet.Row = New clRowData(New clRowIdentifier(dRecord(3).ToString, xtbl.LO.Table.DefaultOwner(Nothing), xtbl.LO.Table))
+            changeSet.Row = New clRowData(New clRowIdentifier(dRecord(3).ToString, xtbl.LO.Table.DefaultOwner(), xtbl.LO.Table))
             changeSet.Row.SetFieldData("9C000", dRecord(3), False)
             changeSet.Row.SetFieldData("9C903", dRecord(4), False)
             changeSet.Row.SetFieldData("9C904", dRecord(5), False)

@@ -765,7 +765,7 @@ Public Class clMimevelData
             If oParentRow.Table.OwnerType = Table.OwnerType Then
                 oTemplate.Owner = oParentRow.Owner
             Else
-                oTemplate.Owner = Table.GetDefaultOwner(Nothing)
+                oTemplate.Owner = Table.GetDefaultOwner()
             End If
 
             If GenerateKey Then

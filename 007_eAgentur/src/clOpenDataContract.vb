@@ -345,8 +345,8 @@ Public Class clOpenDataContract
 
 		cols.Add(New clRowData.clFieldData("20003", GetOwner(oSettings)))
 
-		cols.Add(New clRowData.clFieldData("20710", xtbl.KU.Table.DefaultOwner(Nothing)))
-		cols.Add(New clRowData.clFieldData("20750", xtbl.BE.Table.DefaultOwner(Nothing)))
+		cols.Add(New clRowData.clFieldData("20710", xtbl.KU.Table.DefaultOwner()))
+		cols.Add(New clRowData.clFieldData("20750", xtbl.BE.Table.DefaultOwner()))
 
 		Return cols
 
@@ -420,7 +420,7 @@ Public Class clOpenDataContract
 			Next
 		End If
 
-		Dim riCustomer As clRowIdentifier = GetIdentifierForOpenDataReference(oSettings, Customer.Key, "10", xtbl.KU.Table.DefaultOwner(Nothing))
+		Dim riCustomer As clRowIdentifier = GetIdentifierForOpenDataReference(oSettings, Customer.Key, "10", xtbl.KU.Table.DefaultOwner())
 
 		' The table "80" row uses the customer key with the product owner. It is created only
 		' when it does not exist yet, so importing again adds no duplicate.
@@ -440,7 +440,7 @@ Public Class clOpenDataContract
 
 	Protected Overrides Sub SetReferences(ByVal oSettings As clOpenDataSettings, ByRef oRow As clRowData, Optional ByVal riTarget As clRowIdentifier = Nothing, Optional strOpendataUser As String = Nothing)
 
-		oRow.SetFieldData("20610", GetIdentifierForOpenDataReference(oSettings, Customer.Key, "10", xtbl.KU.Table.DefaultOwner(Nothing)).Key, False)
+		oRow.SetFieldData("20610", GetIdentifierForOpenDataReference(oSettings, Customer.Key, "10", xtbl.KU.Table.DefaultOwner()).Key, False)
 
 	End Sub
 

@@ -179,9 +179,9 @@ Partial Public Class clOposTransaction
     End Function
 #Enable Warning BC40000 ' Typ oder Element ist veraltet.
     Public Shared Function QueryOpos(oDataBlock As clDataBlock, ByVal mFilterOposWithoutSollTransaction As Boolean, ByVal nFilterTransaction As Integer?, ByVal riFilterCorporationProductHoldingContract As clRowIdentifier _
-        , ByVal riFilterSollTransaction As clRowIdentifier, ByVal riFilterSollTransactionSet As clRowIdentifier _
-        , ByVal nFilterAccontNo As Integer?, ByVal nFilterType As Integer? _
-        , ByVal strCurrency As String, ByVal bOnlyOpen As Boolean, strTargetID As String, strTargetOwner As String) As List(Of clOposTransaction)
+        , ByVal riFilterSollTransaction As clRowIdentifier, Optional ByVal riFilterSollTransactionSet As clRowIdentifier = Nothing _
+        , Optional ByVal nFilterAccontNo As Integer? = Nothing, Optional ByVal nFilterType As Integer? = Nothing _
+        , Optional ByVal strCurrency As String = Nothing, Optional ByVal bOnlyOpen As Boolean = False, Optional strTargetID As String = Nothing, Optional strTargetOwner As String = Nothing) As List(Of clOposTransaction)
 
 
         Dim strSQL As String = "SELECT BD_Search = " & If(Settings.DBProps.XmlEncodeDatabaseFields AndAlso DBLayer.SQLServer, "dbo.UnHtml(" & FieldMap("60930").GetSQL & ")", FieldMap("60930").GetSQL) + ", " _

@@ -112,9 +112,9 @@ Partial Public Class clPrintJob
             Dim ridCoverLetterEmailReportId As clRowIdentifier
 
             If IsNotEmpty(Me.ReportData.ArchivEMailCoverId) Then
-                ridCoverLetterEmailReportId = New clRowIdentifier(Me.ReportData.ArchivEMailCoverId, xtbl.RE.Table.DefaultOwner(Nothing), xtbl.RE.Table)
+                ridCoverLetterEmailReportId = New clRowIdentifier(Me.ReportData.ArchivEMailCoverId, xtbl.RE.Table.DefaultOwner(), xtbl.RE.Table)
             Else
-                ridCoverLetterEmailReportId = New clRowIdentifier(Settings.DBProps.DesiredShippingTypeEMailReport.StringValue, xtbl.RE.Table.DefaultOwner(Nothing), xtbl.RE.Table)
+                ridCoverLetterEmailReportId = New clRowIdentifier(Settings.DBProps.DesiredShippingTypeEMailReport.StringValue, xtbl.RE.Table.DefaultOwner(), xtbl.RE.Table)
             End If
 
             If (ridCoverLetterEmailReportId.Key IsNot Nothing) Then
@@ -257,7 +257,7 @@ Partial Public Class clPrintJob
         If Not String.IsNullOrWhiteSpace(Me.ReportData.ArchivEMailCoverId) Then
             'coverLetter wird als anhang an eigentlichen report angehängt, dient als Deckblatt
             Dim pjCoverLetter As clPrintJob = CreateCoverLetterEMailPrintJob(
-              New clRowIdentifier(Me.ReportData.ArchivEMailCoverId, xtbl.RE.Table.DefaultOwner(Nothing), xtbl.RE.Table)
+              New clRowIdentifier(Me.ReportData.ArchivEMailCoverId, xtbl.RE.Table.DefaultOwner(), xtbl.RE.Table)
                          )
             Dim emCoverLetter As MailMessage = pjCoverLetter.CreateEMailFromReport
 

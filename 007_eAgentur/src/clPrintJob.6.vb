@@ -194,11 +194,11 @@ Partial Public Class clPrintJob
 						strMandant = DataBlock("20999").ValueStringNullable
 						Dim strZV As String = DataBlock("20610").ValueStringNullable
 						DataBlock.GetRow(New clRowIdentifier(strZV, strMandant, xtbl.BN.Table), False, False)
-						DataBlock.GetRow(New clRowIdentifier(strZV, xtbl.KU.Table.DefaultOwner(Nothing), xtbl.KU.Table), False, False)
+						DataBlock.GetRow(New clRowIdentifier(strZV, xtbl.KU.Table.DefaultOwner(), xtbl.KU.Table), False, False)
 					ElseIf oEmpfaengerID.TableID = "80" Then
 						strMandant = DataBlock("80999").ValueStringNullable
 						Dim strKU As String = DataBlock("80000").ValueStringNullable
-						DataBlock.GetRow(New clRowIdentifier(strKU, xtbl.KU.Table.DefaultOwner(Nothing), xtbl.KU.Table), False, False)
+						DataBlock.GetRow(New clRowIdentifier(strKU, xtbl.KU.Table.DefaultOwner(), xtbl.KU.Table), False, False)
 					ElseIf oEmpfaengerID.TableID = "7D" Then
 						Dim oRID_KU As clRowIdentifier = Nothing
 
@@ -214,13 +214,13 @@ Partial Public Class clPrintJob
 								Dim strBE As String = MakeText(oReader.GetValue(3))
 								Dim strAD As String = MakeText(oReader.GetValue(4))
 								If Not String.IsNullOrEmpty(strKU) Then
-									oRID_KU = New clRowIdentifier(strKU, xtbl.KU.Table.DefaultOwner(Nothing), xtbl.KU.Table)
+									oRID_KU = New clRowIdentifier(strKU, xtbl.KU.Table.DefaultOwner(), xtbl.KU.Table)
 								ElseIf Not String.IsNullOrEmpty(strID) Then
-									oRID_KU = New clRowIdentifier(strID, xtbl.ID.Table.DefaultOwner(Nothing), xtbl.ID.Table)
+									oRID_KU = New clRowIdentifier(strID, xtbl.ID.Table.DefaultOwner(), xtbl.ID.Table)
 								ElseIf Not String.IsNullOrEmpty(strBE) Then
-									oRID_KU = New clRowIdentifier(strBE, xtbl.BE.Table.DefaultOwner(Nothing), xtbl.BE.Table)
+									oRID_KU = New clRowIdentifier(strBE, xtbl.BE.Table.DefaultOwner(), xtbl.BE.Table)
 								ElseIf Not String.IsNullOrEmpty(strAD) Then
-									oRID_KU = New clRowIdentifier(strAD, xtbl.AD.Table.DefaultOwner(Nothing), xtbl.AD.Table)
+									oRID_KU = New clRowIdentifier(strAD, xtbl.AD.Table.DefaultOwner(), xtbl.AD.Table)
 								End If
 							End If
 						End Using

@@ -407,7 +407,7 @@ Partial Public Class clProcessAction : Inherits clRowObjectsBase
             End If
             oPar.Output = strDefaultOutput
             oPar.Archive = bDefaultArchive
-            oPar.ReportID = New clRowIdentifier(strPar(0), xtbl.RE.Table.DefaultOwner(Nothing), xtbl.RE.Table)
+            oPar.ReportID = New clRowIdentifier(strPar(0), xtbl.RE.Table.DefaultOwner(), xtbl.RE.Table)
             For iCount As Integer = 1 To strPar.Length - 1
                 Dim strText As String = strPar(iCount).Trim
                 If strText.EqualsCI("noarchive") Then

@@ -57,7 +57,7 @@ Public Class clProcessMassAction
 			' Cancelling stops before the next item; items already finished stay done.
 			If oProgress.UserTerminated Then Exit For
 
-			Dim LockAction As clSessionInfo.clLockAction = mdGlobals.SessionInfo.CreateLockAction(DataBlock.GetDataEngine(), clSessionInfo.enLockAction.enWiedervorlage, xtbl.WV.Table.DefaultOwner(Nothing), wvRI.Key)
+			Dim LockAction As clSessionInfo.clLockAction = mdGlobals.SessionInfo.CreateLockAction(DataBlock.GetDataEngine(), clSessionInfo.enLockAction.enWiedervorlage, xtbl.WV.Table.DefaultOwner(), wvRI.Key)
 			' If the lock fails, the item is reported as locked and no transaction is started.
 			If LockAction.LockAction(8) Then
 				Try

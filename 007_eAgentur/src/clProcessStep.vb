@@ -17,7 +17,7 @@ Public Class clProcessStep
 	End Sub
 
 	Public Sub New(DataBlock As clDataBlock, strID As String)
-		MyBase.New(DataBlock, DataBlock.GetRow(New clRowIdentifier(strID, xtbl.ZU.Table.DefaultOwner(Nothing), xtbl.ZU.Table), True, False))
+		MyBase.New(DataBlock, DataBlock.GetRow(New clRowIdentifier(strID, xtbl.ZU.Table.DefaultOwner(), xtbl.ZU.Table), True, False))
 	End Sub
 
 	Public Sub New(DataBlock As clDataBlock)

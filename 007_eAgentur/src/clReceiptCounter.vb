@@ -21,7 +21,7 @@ Friend Class clReceiptCounter
         DataBlock = oDataBlock
 
         'Die Zeile mit der Zählerinfo des Typs aus dem Stammblock
-        oRow = oDataBlock.GetRow(New clRowIdentifier(mdTypes.MakeText(clDataEngine.GetDom(oDataBlock, "56657", enDOMFunction.DOMFirst, "56000," & CStr(Typ), Nothing, True, Nothing)), xtbl.NR.Table.DefaultOwner(Nothing), xtbl.NR.Table), True, False)
+        oRow = oDataBlock.GetRow(New clRowIdentifier(mdTypes.MakeText(clDataEngine.GetDom(oDataBlock, "56657", enDOMFunction.DOMFirst, "56000," & CStr(Typ), Nothing, True, Nothing)), xtbl.NR.Table.DefaultOwner(), xtbl.NR.Table), True, False)
 
         Pattern = CreatePattern(oDataBlock, dStichtag, oRow.FieldData("57801", Nothing).ValueStringNullable)
 

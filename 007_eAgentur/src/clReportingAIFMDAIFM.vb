@@ -25,7 +25,7 @@ Partial Public Class clReportingAIFMD
       Using oSQL As New clSQLQueryNew(enSqlFlags.None)
         oSQL.Fields.AddRange(MI.Table.Fields)
         oSQL.Where.AddSimplePart("Q56Q3", Key)
-        oSQL.Where.AddSimplePart("Q5999", MI.Table.DefaultOwner(Nothing))
+        oSQL.Where.AddSimplePart("Q5999", MI.Table.DefaultOwner())
         For Each oRdMI As clRowData In oSQL.GetRowDataList(DataBlock)
           Details.Add(New clAIFMD_AIFM_Details(DataBlock, oRdMI))
         Next

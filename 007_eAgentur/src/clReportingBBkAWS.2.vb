@@ -408,7 +408,7 @@ AND MD_IstAbgang = 1"
                 ' A report is created only if none exists yet for this header and plan position,
                 ' so running this again adds no duplicates.
                 If nAnzahl = 0 Then
-                    Dim oNew As New clRowData(New clRowIdentifier(oDataBlock.DataEngine.CounterValue(oDataBlock, xtbl.ML.Table.TableID), xtbl.ML.Table.DefaultOwner(Nothing), xtbl.ML.Table.TableID))
+                    Dim oNew As New clRowData(New clRowIdentifier(oDataBlock.DataEngine.CounterValue(oDataBlock, xtbl.ML.Table.TableID), xtbl.ML.Table.DefaultOwner(), xtbl.ML.Table.TableID))
                     oNew.SetFieldData("Q06Q3", oDataBlock("Q3000"), False)
                     oNew.SetFieldData("Q06P0", oPlanPos.FieldData("P0000"), False)
                     oNew.Status = clRowData.enRowStatus.enPreparedForAdding
@@ -431,7 +431,7 @@ AND MD_IstAbgang = 1"
                Function(oRid As clRowIdentifier) oRid.TableID = xtbl.PL.Table.TableID AndAlso oRid.KeyString = oPlanPos.Key) Then
                 Dim nAnzahl As Integer = MakeInt(oDataBlock.DataEngine.GetValueFromQuery("SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '" & Replace(oDataBlock("Q3000").ValueString, "'", "''") & "'" & vbTab & "AND ML_PlanID = '" & Replace(oPlanPos.FieldData("P0000").ValueString, "'", "''") & "'", False, Nothing, True))
                 If nAnzahl = 0 Then
-                    Dim oNew As New clRowData(New clRowIdentifier(oDataBlock.DataEngine.CounterValue(oDataBlock, xtbl.ML.Table.TableID), xtbl.ML.Table.DefaultOwner(Nothing), xtbl.ML.Table.TableID))
+                    Dim oNew As New clRowData(New clRowIdentifier(oDataBlock.DataEngine.CounterValue(oDataBlock, xtbl.ML.Table.TableID), xtbl.ML.Table.DefaultOwner(), xtbl.ML.Table.TableID))
                     oNew.SetFieldData("Q06Q3", oDataBlock("Q3000"), False)
                     oNew.SetFieldData("Q06P0", oPlanPos.FieldData("P0000"), False)
                     oNew.Status = clRowData.enRowStatus.enPreparedForAdding

@@ -148,7 +148,7 @@ Public Class clReportingCRS
     ''' fails on " AT". "DE,DE" fails because Remove deletes only one occurrence.
     ''' </summary>
     Public Shared Function CheckCRSCountry(DataBlock As clDataBlock, strTaxCountry As String, strPeriode As String) As Boolean
-        Dim oSQL As New clSQLQueryNew(clSQLQuery.enSqlFlags.None)
+        Dim oSQL As New clSQLQueryNew(enSqlFlags.None)
 
         oSQL.Fields.Add("08000")
         oSQL.From.Table = xtbl.LD.Table
@@ -447,7 +447,7 @@ Public Class clReportingCRS
             End If
 
 
-            Using oSQL As New clSQLQueryNew(clSQLQuery.enSqlFlags.None)
+            Using oSQL As New clSQLQueryNew(enSqlFlags.None)
 
                 oSQL.Fields.AddRange(xtbl.MD.Table.Fields)
                 oSQL.From.AddTable(xtbl.MS.Table, mdPublicEnums.JOIN_TYPE.LEFT_JOIN)

@@ -538,7 +538,7 @@ Public Class clReportingDAC6
             If arrMeldungen Is Nothing Then
                 Dim oSql As New clSQLQueryNew(xtbl.ML.Table, enSqlFlags.None)
                 oSql.Where.AddSimplePart("Q06Q3", Me.Key)
-                oSql.Where.AddSimplePart("Q0999", xtbl.ML.Table.DefaultOwner(Nothing))
+                oSql.Where.AddSimplePart("Q0999", xtbl.ML.Table.DefaultOwner())
                 arrM = oSql.GetRowDataList(Datablock)
             Else
                 arrM.AddRange(arrMeldungen)
@@ -703,7 +703,7 @@ Public Class clReportingDAC6
 
             Dim oSql As New clSQLQueryNew(xtbl.MD.Table, enSqlFlags.None)
             oSql.Where.AddSimplePart("Q46Q0", Key)
-            oSql.Where.AddSimplePart("Q4999", xtbl.MD.Table.DefaultOwner(Nothing))
+            oSql.Where.AddSimplePart("Q4999", xtbl.MD.Table.DefaultOwner())
             For Each oRow0 As clRowData In oSql.GetRowDataList(Datablock)
                 Details.Add(New clDAC6_Details(Datablock, oRow0))
             Next
@@ -748,7 +748,7 @@ Public Class clReportingDAC6
             SubDetails = New List(Of clDAC6_SubDetails)
             Dim subSql As New clSQLQueryNew(xtbl.MS.Table, enSqlFlags.None)
             subSql.Where.AddSimplePart("Q66Q4", Key)
-            subSql.Where.AddSimplePart("Q6999", xtbl.MS.Table.DefaultOwner(Nothing))
+            subSql.Where.AddSimplePart("Q6999", xtbl.MS.Table.DefaultOwner())
             For Each oRowSub As clRowData In subSql.GetRowDataList(DataBlock)
                 SubDetails.Add(New clDAC6_SubDetails(DataBlock, oRowSub))
             Next

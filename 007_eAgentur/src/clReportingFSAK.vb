@@ -349,7 +349,7 @@ Public Class clReportingFSAK
                 oSubQuery.From.AddTable(xtbl.MS.Table, JOIN_TYPE.LEFT_JOIN)
                 oSubQuery.Fields.AddRange(xtbl.MS.Table.Fields)
                 oSubQuery.Where.AddSimplePart("Q46Q0", Key)
-                oSubQuery.Where.AddSimplePart("Q4999", xtbl.MD.Table.DefaultOwner(Nothing))
+                oSubQuery.Where.AddSimplePart("Q4999", xtbl.MD.Table.DefaultOwner())
 
                 oSubQuery.Sort.Add(xtbl.MD.Table.KeyField.FieldID, Nothing)
                 oSubQuery.Sort.Add(xtbl.MS.Table.KeyField.FieldID, Nothing)

@@ -15,7 +15,7 @@ Public Class clReportingInfoReg
       Dim date1 As Date = New clCalcTerms(Me.MeldungsKopf.FieldData("Q3800", Nothing).ValueString, 0).LastDate
       Dim datestring As String = date1.ToString
       Dim csvImportWithEncoding1 As New clCSVImport()
-      Dim fileTransmission As New clFileTransmission(Me.DataBlock, clRowData.GetRowForAddNew(Me.DataBlock, xtbl.DU.Table, xtbl.DU.Table.DefaultOwner(Nothing)))
+      Dim fileTransmission As New clFileTransmission(Me.DataBlock, clRowData.GetRowForAddNew(Me.DataBlock, xtbl.DU.Table, xtbl.DU.Table.DefaultOwner()))
       mdGlobals.Settings.DBProps.CSvOutputDelimiter.Value = ","
       mdGlobals.Settings.DBProps.CSvOutputDecimalPoint.Value = "."
       mdGlobals.Settings.DBProps.CSvOutputQuote.Value = ""

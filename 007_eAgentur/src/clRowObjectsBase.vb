@@ -403,7 +403,7 @@ Public MustInherit Class clRowObjectsBase
         FillRowFromProperties()
 
         If String.IsNullOrEmpty(Row.Owner) AndAlso Table.OwnerType <> mdFieldmap.enOwnerType.enOwnerProdukt AndAlso Table.OwnerType <> mdFieldmap.enOwnerType.enOwnerMandator Then
-            Row.Owner = Table.DefaultOwner(Nothing)
+            Row.Owner = Table.DefaultOwner()
         End If
 
         If oSaveSession IsNot Nothing AndAlso oSaveSession.RootObject IsNot Nothing AndAlso oSaveSession.RootObject <> Row.Identifier Then
@@ -438,7 +438,7 @@ Public MustInherit Class clRowObjectsBase
         FillRowFromProperties()
 
         If String.IsNullOrEmpty(Row.Owner) AndAlso Table.OwnerType <> mdFieldmap.enOwnerType.enOwnerProdukt AndAlso Table.OwnerType <> mdFieldmap.enOwnerType.enOwnerMandator Then
-            Row.Owner = Table.DefaultOwner(Nothing)
+            Row.Owner = Table.DefaultOwner()
         End If
 
         oBulkSaver.AddSave(Me, Sub(oRow)

@@ -1781,7 +1781,7 @@ Public Class clSQLQueryNew
 		Private Function GetSQLWithoutAlias() As String
 			If TargetField.FieldID = "73802" Then
 				Return "(SELECT " & TargetField.GetSQL() & " FROM " & TargetField.Table.SQLTableName & " WHERE LL_Group = '" & Field.Lookup & "' AND LL_Key = " &
-					   Field.GetSQL & " AND LL_Owner='" & xtbl.LL.Table.DefaultOwner(Nothing) & "')"
+					   Field.GetSQL & " AND LL_Owner='" & xtbl.LL.Table.DefaultOwner() & "')"
 			Else
 				Return "(SELECT " & TargetField.GetSQL() & " FROM " & TargetField.Table.SQLTableName & " WHERE " & TargetField.Table.KeyField.GetSQL & " = " & Field.GetSQL() & " AND " & TargetField.Table.OwnerField.GetSQL & " = " & Field.Table.OwnerField.GetSQL & ")"
 			End If
@@ -2112,12 +2112,12 @@ Public Class clSQLQueryNew
 				If Not (Me.Table Is xtbl.KU.Table AndAlso oTable Is xtbl.VT.Table AndAlso Joins.ContainsKey("80")) Then
 
 					'Prüfen ob ein Join existiert. vom Datenbestand. 
-					Dim oJoinMap As JoinMapEntry = Me.Table.GetRelevantJoin(oTable, Nothing)
+					Dim oJoinMap As JoinMapEntry = Me.Table.GetRelevantJoin(oTable)
 					' Looks for a join from the root to the table first, then from the table
 					' to the root. A reverse hit is turned around with Reverse so the parent
 					' side stays first. A direct hit is cloned before it is stored.
 					If oJoinMap Is Nothing Then
-						oJoinMap = oTable.GetRelevantJoin(Me.Table, Nothing)
+						oJoinMap = oTable.GetRelevantJoin(Me.Table)
 						If oJoinMap IsNot Nothing Then
 							oJoinMap = oJoinMap.Reverse()
 						End If

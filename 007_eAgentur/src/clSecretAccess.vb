@@ -103,7 +103,7 @@ Public Class clSecretAccess
             q.Where.AddSimplePart("C4807", limitToSource.Identifier.Owner)
         End If
         q.Where.AddSimplePart("C4808", clLink.enLinktype.enLink_enSecureAccess)
-        q.Where.AddSimplePart("C4999", xtbl.LK.Table.GetDefaultOwner(Nothing))
+        q.Where.AddSimplePart("C4999", xtbl.LK.Table.GetDefaultOwner())
 
         Return q.GetRows(Of clSecretAccess)(oDataBlock,
                                        Function(db, rd) New clSecretAccess(oDataBlock, rd))

@@ -65,7 +65,7 @@ Public Class clSecretItem
     Public Sub New(oDataBlock As clDataBlock)
         ' A new secret gets a fresh counter key and the default owner. Nothing is written to the
         ' database until Save.
-        MyBase.New(oDataBlock, New clRowIdentifier(xtbl.YG.Table.GetCounterValue(oDataBlock), xtbl.YG.Table.GetDefaultOwner(Nothing), "Y3"))
+        MyBase.New(oDataBlock, New clRowIdentifier(xtbl.YG.Table.GetCounterValue(oDataBlock), xtbl.YG.Table.GetDefaultOwner(), "Y3"))
     End Sub
 
     Public Sub New(oDataBlock As clDataBlock, oRI As clRowIdentifier)
@@ -98,7 +98,7 @@ Public Class clSecretItem
     End Function
 
     Public Shared Function GetSecretForUser(dataBlock As clDataBlock, userName As String) As clSecretItem
-        Dim user As New clRowIdentifier(userName, xtbl.US.Table.GetDefaultOwner(Nothing), "98")
+        Dim user As New clRowIdentifier(userName, xtbl.US.Table.GetDefaultOwner(), "98")
         Return GetSecretByTarget(dataBlock, user, enType.PrivateKey)
     End Function
 

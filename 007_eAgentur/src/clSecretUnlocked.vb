@@ -84,7 +84,7 @@ Public Class clSecretUnlocked
         Dim usedKeys As New clACL(Secret.Acl)
         For Each writeAccessTarget In usedKeys.GetContainedUsers
             ' prepare User and PrivateKey
-            Dim targetRI As New clRowIdentifier(writeAccessTarget, xtbl.US.Table.GetDefaultOwner(Nothing), "98")
+            Dim targetRI As New clRowIdentifier(writeAccessTarget, xtbl.US.Table.GetDefaultOwner(), "98")
             Dim userAC As New clUser(SessionInfo.DataBlock, targetRI.Key, clUser.enUserType.enUnknown, True)
             If Not userAC.Existing Then
                 ' An unknown name is treated as a group only for rescue or for a member of that
@@ -126,7 +126,7 @@ Public Class clSecretUnlocked
     End Sub
 
     Public Shared Function AddSecretForUser(dataBlock As clDataBlock, userName As String) As clSecretUnlocked
-        Dim user As New clRowIdentifier(userName, xtbl.US.Table.GetDefaultOwner(Nothing), "98")
+        Dim user As New clRowIdentifier(userName, xtbl.US.Table.GetDefaultOwner(), "98")
         ' An existing key is never replaced; callers must handle the Nothing result.
         If clSecretItem.GetSecretByTarget(dataBlock, user, clSecretItem.enType.PrivateKey) IsNot Nothing Then
             Return Nothing
@@ -138,7 +138,7 @@ Public Class clSecretUnlocked
     End Function
 
     Public Shared Function AddSecretForGroup(dataBlock As clDataBlock, groupName As String) As clSecretUnlocked
-        Dim user As New clRowIdentifier(groupName, xtbl.US.Table.GetDefaultOwner(Nothing), "98")
+        Dim user As New clRowIdentifier(groupName, xtbl.US.Table.GetDefaultOwner(), "98")
         If clSecretItem.GetSecretByTarget(dataBlock, user, clSecretItem.enType.PrivateKey) IsNot Nothing Then
             Return Nothing
         End If
@@ -148,7 +148,7 @@ Public Class clSecretUnlocked
         ' own.
         For Each groupMember In mdTools.Append(Of String)(groupUser.GetGroupUsers(True),
                 New String() {clSecretUnlocked.RescueUserName})
-            Dim member As New clRowIdentifier(groupMember, xtbl.US.Table.GetDefaultOwner(Nothing), xtbl.US.Table)
+            Dim member As New clRowIdentifier(groupMember, xtbl.US.Table.GetDefaultOwner(), xtbl.US.Table)
             Dim privKeyOfGroupMember = clSecretItem.GetSecretByTarget(SessionInfo.DataBlock, member, clSecretItem.enType.PrivateKey)
             If privKeyOfGroupMember IsNot Nothing Then
                 privKeysofMembers.Add(privKeyOfGroupMember)

@@ -46,7 +46,7 @@ Public Class clSelectExistingAddressRecord
         Dim strNr As String = MakeText(moDataBlock.ExecLayer.ExecuteScalar(String.Format(DBLayer.SQL_FIND_CONFLICTING_RECORD, oMap.KeyField.GetSQL, oMap.SQLTableName, oMap.FieldMap(strTableID & "6B0").GetSQL), _
                                                                                             {DBLayer.NewParameter("@id", strAddrId)}, -1, True))
         If MakeText(strNr) <> "" Then
-            Return New clRowIdentifier(strNr, oMap.DefaultOwner(Nothing), oMap)
+            Return New clRowIdentifier(strNr, oMap.DefaultOwner(), oMap)
         Else
             Return Nothing
         End If

@@ -351,7 +351,7 @@ Public Class clShareTransactionTaskList
 
         'link  for BV/BVK create for AB new
         oABRV.BankAccountID = oKVRV?.Key
-        oABRV.Vertrieb = xtbl.KV.Table.DefaultOwner(Nothing)
+        oABRV.Vertrieb = xtbl.KV.Table.DefaultOwner()
         oABRV.VertragsNr = oABSRC.VertragsNr
         oABRV.BeteiligungsNr = oABSRC.BeteiligungsNr
         oABRV.TransactionID = tRV?.TransactionID
@@ -381,7 +381,7 @@ Public Class clShareTransactionTaskList
 
         'link  for BV/BVK create for AB new
         oABRN.BankAccountID = oKVRN?.Key
-        oABRN.Vertrieb = xtbl.KV.Table.DefaultOwner(Nothing)
+        oABRN.Vertrieb = xtbl.KV.Table.DefaultOwner()
         oABRN.VertragsNr = oRemaining.TargetContract?.VertragsNr
         oABRN.BeteiligungsNr = oRemaining.TargetContract?.KundenNr
         oABRN.TransactionID = tRN?.TransactionID

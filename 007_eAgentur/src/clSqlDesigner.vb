@@ -405,7 +405,7 @@ Public Class clSqlDesigner
                 '   schauen ob wenigstens ein allgemeischer Join
                 '   besteht
                 '
-                If ((nextTable.moTable.GetRelevantJoin(firstTable.moTable, Nothing) IsNot Nothing OrElse firstTable.moTable.GetRelevantJoin(nextTable.moTable, Nothing) IsNot Nothing) _
+                If ((nextTable.moTable.GetRelevantJoin(firstTable.moTable) IsNot Nothing OrElse firstTable.moTable.GetRelevantJoin(nextTable.moTable) IsNot Nothing) _
                         AndAlso (Not (nextTable Is firstTable))) Then
                     '' Das erste Element kann niemals die Elemtern haben
                     '

@@ -240,7 +240,7 @@ Public Class clTagResultBulk
 								Case "80"
 									' Objects of table 80 are matched to their customer
 									' through the KU default owner.
-									Dim oKURI As New clRowIdentifier(oRI.Key, xtbl.KU.Table.DefaultOwner(Nothing), xtbl.KU.Table)
+									Dim oKURI As New clRowIdentifier(oRI.Key, xtbl.KU.Table.DefaultOwner(), xtbl.KU.Table)
 									Dim oADRI = oDicAddressFromKU(oKURI.FullID)
 
 									Me.Tags(oRI).Tags.AddRange(oDic(oADRI.Key).Where(Function(tag) tag.Target = oADRI OrElse tag.Target = oKURI OrElse tag.Target = oRI))

@@ -379,7 +379,7 @@ Partial Public Class clUebertragung
                     If (Row.SubRows(0).SubRows.Count > 0) Then
                         'This Ereignis belongs to a Customer Event -> We have to change now the VNR
                         Row.SetFieldData("7L801", oUT.ZielMgNr, False)
-                        Row.SetFieldData("7L802", xtbl.KU.Table.DefaultOwner(Nothing), False)
+                        Row.SetFieldData("7L802", xtbl.KU.Table.DefaultOwner(), False)
                         Row.SetFieldData("7L800", "10", False)
                     End If
 

@@ -274,7 +274,7 @@ Public Class clWikiContent
 
     Friend Function CloneToDraft(oDataBlock As clDataBlock) As clWikiContent
         ' The new draft gets its own counter ID, so it never overwrites the published row.
-        Dim oRI As New clRowIdentifier(xtbl.YC.Table.GetCounterValue(DataBlock), xtbl.YC.Table.GetDefaultOwner(Nothing), "Y2")
+        Dim oRI As New clRowIdentifier(xtbl.YC.Table.GetCounterValue(DataBlock), xtbl.YC.Table.GetDefaultOwner(), "Y2")
         Dim rc As New clWikiContent(oDataBlock, oRI) With {
             .PageID = PageID,
             .Content = GetContent(DataBlock),

@@ -418,7 +418,7 @@ Public Class clWikiImporter
         Private Function ToLocatedContent(strSpace As String, page As Page) As clWikiPage
             Dim cp As New clWikiPage(Datablock)
 
-            cp.Owner = xtbl.YP.Table.GetDefaultOwner(Nothing)
+            cp.Owner = xtbl.YP.Table.GetDefaultOwner()
             cp.Key = ToMimevelID(page.Id, "Y1")
             cp.ExtID = page.Id
             cp.SpaceID = strSpace
@@ -426,7 +426,7 @@ Public Class clWikiImporter
 
             If cp.Current Is Nothing Then ' empty page
                 cp.Current = New clWikiContent(Datablock)
-                cp.Current.Owner = xtbl.YC.Table.GetDefaultOwner(Nothing)
+                cp.Current.Owner = xtbl.YC.Table.GetDefaultOwner()
                 cp.Current.Key = xtbl.YC.Table.GetCounterValue(Datablock)
                 cp.Current.PageID = cp.Key
                 cp.Current.VersionNo = 1
@@ -561,7 +561,7 @@ Public Class clWikiImporter
 
         Private Function ToContent(strSpace As String, page As Page) As clWikiContent
             Dim c As New clWikiContent(Datablock)
-            c.Owner = xtbl.YC.Table.GetDefaultOwner(Nothing)
+            c.Owner = xtbl.YC.Table.GetDefaultOwner()
 
             c.Title = page.Title
             c.Key = ToMimevelID(page.Id, "Y2")

@@ -885,6 +885,23 @@ Partial Public Class clWordFileHandler
     Public Property Stationary As mdReport.clStationaryPdfPages
 
     ' Unklar ob zu PDFA-Kompatibel
+    ''' <summary>
+    ''' Prüft, ob die Bibliothek der Textverarbeitung geladen werden kann, bevor ein Steuerelement
+    ''' entsteht; sonst eine MimevelException mit dem Grund.
+    ''' </summary>
+    Public Shared Sub CheckTextControlDependencies()
+        Try
+            LoadTextControlAssembly()
+        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is BadImageFormatException
+            Throw New mimevel.common.Exceptions.MimevelException(_T("Die Textverarbeitung kann nicht geladen werden.", Nothing) & " " & ex.Message, ex)
+        End Try
+    End Sub
+
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Shared Sub LoadTextControlAssembly()
+        Dim oAssembly = GetType(TXTextControl.TextControl).Assembly
+    End Sub
+
     Public Class TxTextControlWrapper
         Implements ITextControl, ITextControlWithUI
 

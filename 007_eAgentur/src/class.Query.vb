@@ -280,11 +280,11 @@ Public Class clQuery
                                'z.B. 4H0-14(HIT)-14V wird durch 4H0-(14 UND 14V)-14V ersetzt!
                                For Each oLevelK In Me.Levels
                                    For Each oTargetLevel In oLevelK
-                                       If oTargetLevel.Table.TableID <> oBaseTable.TableID AndAlso oTargetLevel.Table.GetRelevantJoin(oBaseTable, Nothing) IsNot Nothing Then
-                                           oKey = oTargetLevel.Table.GetRelevantJoin(oBaseTable, Nothing)
+                                       If oTargetLevel.Table.TableID <> oBaseTable.TableID AndAlso oTargetLevel.Table.GetRelevantJoin(oBaseTable) IsNot Nothing Then
+                                           oKey = oTargetLevel.Table.GetRelevantJoin(oBaseTable)
                                            Exit For
-                                       ElseIf oTargetLevel.Table.TableID <> oBaseTable.TableID AndAlso oBaseTable.GetRelevantJoin(oTargetLevel.Table, Nothing) IsNot Nothing Then
-                                           oKey = oBaseTable.GetRelevantJoin(oTargetLevel.Table, Nothing)
+                                       ElseIf oTargetLevel.Table.TableID <> oBaseTable.TableID AndAlso oBaseTable.GetRelevantJoin(oTargetLevel.Table) IsNot Nothing Then
+                                           oKey = oBaseTable.GetRelevantJoin(oTargetLevel.Table)
                                            Exit For
                                        End If
                                    Next

@@ -343,7 +343,7 @@ jump1:
         Dim Bearbeitung As clRowData = oEditedRow.Clone()
         oDataBlock.Rows(Bearbeitung.Table) = Bearbeitung
 
-        strCaption += " (ID " & mdTools.Coalesce({oDataBlock.Item("B0000").ValueStringNullable, _T("Neu")}) & ")"
+        strCaption += " (ID " & mdTools.Coalesce({oDataBlock.FieldData("B0000").ValueStringNullable, _T("Neu")}) & ")"
 
         Dim finished As Boolean = True
 

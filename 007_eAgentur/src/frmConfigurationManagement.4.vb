@@ -222,7 +222,7 @@ Partial Public Class frmConfigurationManagement
 
                             ' Hier das Feld Änderungen erkennen
                             oConfigRow.Status = clRowData.enRowStatus.enPreparedForAdding
-                            clDefaultEntries.Save(Me.DataBlock, oConfigRow, xtbl.LG.Table.DefaultOwner(Nothing))
+                            clDefaultEntries.Save(Me.DataBlock, oConfigRow, xtbl.LG.Table.DefaultOwner())
 
                             ' Add all SubLines
                             Dim iCount = 1
@@ -231,7 +231,7 @@ Partial Public Class frmConfigurationManagement
                                 iCount += 1
                                 If oSubRow IsNot Nothing Then
                                     oSubRow.Status = clRowData.enRowStatus.enPreparedForAdding
-                                    clDefaultEntries.Save(Me.DataBlock, oSubRow, xtbl.LL.Table.DefaultOwner(Nothing))
+                                    clDefaultEntries.Save(Me.DataBlock, oSubRow, xtbl.LL.Table.DefaultOwner())
                                 End If
                             Next
 

@@ -155,7 +155,7 @@ Partial Public Class frmDataExplorerForm
 				oContainer = mctrMainContainer.ContentPanel
 
 				If mctrDataExplorer.Config IsNot Nothing AndAlso mbWiedervorlageEnabled Then
-					For Each tab In mctrDataExplorer.Config.Tabs
+					For Each tab As ucDataExplorer.TabDefinition In mctrDataExplorer.Config.Tabs
 						For Each oLevels In tab.RealLevels
 							For Each oTabLevel In oLevels
 								If oTabLevel IsNot Nothing Then
@@ -429,7 +429,7 @@ Partial Public Class frmDataExplorerForm
 				' inside it.
 				Dim ele = New clAction("mnuZusatzfunktionenTab", "Tab/Zusatzfunktionen", True).AddElement(clAction.enElementType.enRibbonElement, _T("Funktionen", Nothing), "Group", "mnuZusatzfunktionenTab", Nothing, "large", Nothing, moNewRecordButton.RibbonElement, Nothing)
 				blSeparatorVisible = True
-				For Each Menu In DataExplorer.Config.Menus
+				For Each Menu As ucDataExplorer.MenuDefinition In DataExplorer.Config.Menus
 					Dim electr = CreateDynamicMenuAction(Menu)
 					electr.AddElement(clAction.enElementType.enMenuElement, _T(Coalesce(Menu.Name, Menu.Text), Nothing), "MenuItem", electr.Key, Nothing, Nothing, Nothing, moNewRecordButton.MenuElement, Nothing)
 					electr.AddElement(clAction.enElementType.enRibbonElement, _T(Coalesce(Menu.Name, Menu.Text), Nothing), Menu.Type, electr.Key, Menu.Icon, Menu.Size, Nothing, ele, Nothing)

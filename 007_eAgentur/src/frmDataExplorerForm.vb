@@ -96,7 +96,7 @@ Partial Public Class frmDataExplorerForm
         ' with link type 90 and the report table's default owner.
         sFavSubQuery.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(New clRowIdentifier(User.LogonUserID, xtbl.US.Table), "C4800", "C4802", "C4801"))
         sFavSubQuery.Where.AddSimplePart("C4806", "90") ' Reportfav
-        sFavSubQuery.Where.AddSimplePart("C4807", xtbl.RE.Table.DefaultOwner(Nothing))
+        sFavSubQuery.Where.AddSimplePart("C4807", xtbl.RE.Table.DefaultOwner())
 
         Dim oFilter = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
         ' A link with an empty concern key applies to every table. Otherwise it must name this
@@ -571,6 +571,22 @@ Partial Public Class frmDataExplorerForm
         moWiedervorlageList.BeginAsynchronousRequery(False)
         ShowReminder()
     End Sub
+
+    ''' <summary>
+    ''' The mouse wheel scrolls the control under the mouse pointer in this window, not only the one
+    ''' with the focus: the message is handed on to that control.
+    ''' </summary>
+    Public Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
+        If m.Msg <> Win32.WM_MOUSEWHEEL OrElse Not Visible OrElse Form.ActiveForm IsNot Me Then Return False
+        Dim oTarget As Control = Me
+        Dim oChild As Control = oTarget.GetChildAtPoint(oTarget.PointToClient(Cursor.Position), GetChildAtPointSkip.Invisible)
+        While oChild IsNot Nothing
+            oTarget = oChild
+            oChild = oTarget.GetChildAtPoint(oTarget.PointToClient(Cursor.Position), GetChildAtPointSkip.Invisible)
+        End While
+        If oTarget IsNot Me AndAlso oTarget.IsHandleCreated AndAlso m.HWnd <> oTarget.Handle Then m.HWnd = oTarget.Handle
+        Return False
+    End Function
 
     Public Sub mnuFileRecentObjects_DropDownOpening(ByVal sender As clAction)
         sender.LoadWithArray(MRUList(SoftwareName & Me.GetType.Name).GetList(Me.DataBlock))

@@ -208,7 +208,7 @@ Public Class frmFrameMeldungAIFMD : Inherits frmFrameMeldungen
 
 				If riProduct Is Nothing OrElse riProduct.Exists(Function(ri) ri.Key = rowStaticProducts.Key) Then
 					If MakeInt(DataBlock.DataEngine.GetValueFromQuery($"SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '{Replace(DataBlock("Q3000").ValueString, "'", "''")}'	AND ML_PlanID = '{Replace(rowStaticProducts.FieldData("P0000", Nothing).ValueString, "'", "''")}'", False, Nothing, True)) = 0 Then
-						Dim newRow As clRowData = New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, xtbl.ML.Table.TableID), xtbl.ML.Table.DefaultOwner(Nothing), xtbl.ML.Table.TableID))
+						Dim newRow As clRowData = New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, xtbl.ML.Table.TableID), xtbl.ML.Table.DefaultOwner(), xtbl.ML.Table.TableID))
 						newRow.SetFieldData("Q06Q3", DataBlock("Q3000"), False)
 						newRow.SetFieldData("Q06P0", rowStaticProducts.FieldData("P0000", Nothing), False)
 						newRow.Status = clRowData.enRowStatus.enPreparedForAdding
@@ -358,7 +358,7 @@ Public Class frmFrameMeldungAIFMD : Inherits frmFrameMeldungen
 				End If
 
 				If Not existingProducts.Contains(strStaticProduct) Then
-					Dim rowProduct = New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, xtbl.P1.Field("P0000")), xtbl.PL.Table.DefaultOwner(Nothing), xtbl.PL.Table.TableID))
+					Dim rowProduct = New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, xtbl.P1.Field("P0000")), xtbl.PL.Table.DefaultOwner(), xtbl.PL.Table.TableID))
 
 					rowProduct.SetFieldData(xtbl.P1.Field("P0621"), strStaticProduct, False)
 					rowProduct.SetFieldData(xtbl.P1.Field("P06Q2"), v_Q2000, False)

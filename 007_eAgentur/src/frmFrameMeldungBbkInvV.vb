@@ -95,12 +95,12 @@ Public Class frmFrameMeldungBbkInvV
                         ' At most one report per plan and header: the count check makes repeated
                         ' runs add only missing reports. Quotes are doubled for the SQL literal;
                         ' vbTab only separates the two conditions.
-                        If MakeInt(DataBlock.DataEngine.GetValueFromQuery("SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '" & Replace(DataBlock.Item("Q3000").ValueString, "'", "''") & "'" _
+                        If MakeInt(DataBlock.DataEngine.GetValueFromQuery("SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '" & Replace(DataBlock.FieldData("Q3000").ValueString, "'", "''") & "'" _
                                                                   & vbTab & "AND ML_PlanID = '" & Replace(rd.FieldData("P0000", DataBlock).ValueString, "'", "''") & "'")) = 0 Then
                             ' The key comes from the ML counter; the report is linked to header
                             ' Q3000 and plan P0000.
-                            Dim rdML As New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, ML.Table.TableID), ML.Table.DefaultOwner(Nothing), ML.Table.TableID))
-                            rdML.SetFieldData("Q06Q3", Me.DataBlock.Item("Q3000"), False)
+                            Dim rdML As New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, ML.Table.TableID), ML.Table.DefaultOwner(), ML.Table.TableID))
+                            rdML.SetFieldData("Q06Q3", Me.DataBlock.FieldData("Q3000"), False)
                             rdML.SetFieldData("Q06P0", rd.FieldData("P0000", DataBlock), False)
                             rdML.Status = clRowData.enRowStatus.enPreparedForAdding
                             rdML.Save(DataBlock)
@@ -122,10 +122,10 @@ Public Class frmFrameMeldungBbkInvV
                 ' Unlike the 10390 loop, an empty list here lets every 10391 plan through.
                 If riMetaReports Is Nothing OrElse riMetaReports.Count <= 0 OrElse riMetaReports.Exists(Function(riPlan) riPlan.Key = rd.Key) Then
 
-                    If MakeInt(DataBlock.DataEngine.GetValueFromQuery("SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '" & Replace(DataBlock.Item("Q3000").ValueString, "'", "''") & "'" _
+                    If MakeInt(DataBlock.DataEngine.GetValueFromQuery("SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '" & Replace(DataBlock.FieldData("Q3000").ValueString, "'", "''") & "'" _
                                                                       & vbTab & "AND ML_PlanID = '" & Replace(rd.FieldData("P0000", DataBlock).ValueString, "'", "''") & "'")) = 0 Then
-                        Dim rdML As New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, ML.Table.TableID), ML.Table.DefaultOwner(Nothing), ML.Table.TableID))
-                        rdML.SetFieldData("Q06Q3", Me.DataBlock.Item("Q3000"), False)
+                        Dim rdML As New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, ML.Table.TableID), ML.Table.DefaultOwner(), ML.Table.TableID))
+                        rdML.SetFieldData("Q06Q3", Me.DataBlock.FieldData("Q3000"), False)
                         rdML.SetFieldData("Q06P0", rd.FieldData("P0000", DataBlock), False)
                         rdML.Status = clRowData.enRowStatus.enPreparedForAdding
                         rdML.Save(DataBlock)

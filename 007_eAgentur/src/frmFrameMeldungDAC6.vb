@@ -111,13 +111,13 @@ Public Class frmFrameMeldungDAC6
 				If lsRIPossibleReports Is Nothing OrElse lsRIPossibleReports.Exists(Function(riProduct) riProduct.Key = rdPL.Key) Then
 					' A report is created only when the current header has none for this plan, so
 					' running the update again adds no duplicates.
-					If mdTypes.MakeInt(Me.DataBlock.DataEngine.GetValueFromQuery("SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '" & Me.DataBlock.Item("Q3000").ValueString.Replace("'", "''") & "'" &
+					If mdTypes.MakeInt(Me.DataBlock.DataEngine.GetValueFromQuery("SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '" & Me.DataBlock.FieldData("Q3000").ValueString.Replace("'", "''") & "'" &
 																			"    AND ML_PlanID = '" & rdPL.FieldData("P0000").ValueString.Replace("'", "''") & "'")) = 0 Then
 
 						' The new key is taken from the ML table counter before the row is filled
 						' and saved.
 						Dim rdML As New clRowData(New clRowIdentifier(Me.DataBlock.DataEngine.CounterValue(Me.DataBlock, xtbl.ML.Table.TableID), xtbl.ML.Table.DefaultOwner, xtbl.ML.Table.TableID))
-						rdML.SetFieldData("Q06Q3", Me.DataBlock.Item("Q3000"))
+						rdML.SetFieldData("Q06Q3", Me.DataBlock.FieldData("Q3000"))
 						rdML.SetFieldData("Q06P0", rdPL.FieldData("P0000"))
 						rdML.Status = clRowData.enRowStatus.enPreparedForAdding
 						rdML.Save(Me.DataBlock)

@@ -30,14 +30,14 @@ Public Class frmFrameMeldungInfoReg
 			mdTools.ShowHint(_T("Die Werte können nur im Reiter ""Meldungen, Werte"" abgefragt werden."))
 			Exit Sub
 		End If
-		Dim strMO As String = DataBlock.Item("Q332A").ValueString
+		Dim strMO As String = DataBlock.FieldData("Q332A").ValueString
 		' The reference date is the last date of the period in Q3800.
-		Dim dtRP As DateTime = New clCalcTerms(DataBlock.Item("Q3800").ValueString).LastDate
+		Dim dtRP As DateTime = New clCalcTerms(DataBlock.FieldData("Q3800").ValueString).LastDate
 		' DateTime.ToString() uses the current culture, so the text put into the report SQL
 		' follows that format.
 		Dim strRefDate As String = dtRP.ToString
 		Dim sqlIS As New clSQLQueryNew(xtbl.IS.Table, enSqlFlags.None)
-		sqlIS.Where.AddSimplePart("Q96Q3", DataBlock.Item("Q3000").ValueString)
+		sqlIS.Where.AddSimplePart("Q96Q3", DataBlock.FieldData("Q3000").ValueString)
 		Dim lsRowIS As List(Of clRowData) = sqlIS.GetRowDataList(Me.DataBlock)
 		' Existing values for this header are deleted before any template is queried.
 		If lsRowIS.Count > 0 Then
@@ -152,7 +152,7 @@ Public Class frmFrameMeldungInfoReg
 					   vbNullString,
 					   vbNullString, {"Werte importieren", "Abbrechen"}) = 2000 Then Exit Sub
 		Dim sqlIS As New clSQLQueryNew(xtbl.IS.Table, enSqlFlags.None)
-		sqlIS.Where.AddSimplePart("Q96Q3", DataBlock.Item("Q3000").ValueString)
+		sqlIS.Where.AddSimplePart("Q96Q3", DataBlock.FieldData("Q3000").ValueString)
 		Dim lsRowIS As List(Of clRowData) = sqlIS.GetRowDataList(Me.DataBlock)
 		If lsRowIS.Count > 0 Then
 			If Me.ShowInfo(_T("Werte importieren"),

@@ -803,6 +803,11 @@ Partial Public Class frmMain
         Return MyBase.GetSelectedRIDs()
     End Function
 
+    ''' <summary>The record selected in the explorer.</summary>
+    Public Function GetCurrentRecord() As clRowIdentifier Implements IMainForm.GetCurrentRecord
+        Return DataExplorer.SelectedItem
+    End Function
+
 #End Region
 
     Public Sub InitMimevelSupportUserChooser() Implements IMainForm.InitMimevelSupportUserChooser

@@ -80,7 +80,7 @@ Public Class frmNewCustomForm
 
 
     Public Function AddForm() As clRowIdentifier
-        Dim oRow As clRowData = New clRowData(New clRowIdentifier(MakeText(txtName.Text).Trim, xtbl.CF.Table.DefaultOwner(Nothing), xtbl.CF.Table))
+        Dim oRow As clRowData = New clRowData(New clRowIdentifier(MakeText(txtName.Text).Trim, xtbl.CF.Table.DefaultOwner(), xtbl.CF.Table))
         oRow.Status = clRowData.enRowStatus.enPreparedForAdding
 
 
@@ -110,7 +110,7 @@ Public Class frmNewCustomForm
 
             ElseIf tcOptions.SelectedTab Is tpCopy Then
                 Dim sourceRow As clRowData
-                sourceRow = DataBlock.QueryRow(New clRowIdentifier(cboForms.SelectedKey, xtbl.CF.Table.DefaultOwner(Nothing), xtbl.CF.Table), False)
+                sourceRow = DataBlock.QueryRow(New clRowIdentifier(cboForms.SelectedKey, xtbl.CF.Table.DefaultOwner(), xtbl.CF.Table), False)
 
 
                 ' Copied and template code pass through EncodeEx before being stored. The defaults

@@ -39,7 +39,7 @@ Public Class frmNewPlan
     End Sub
 
     Public Function AddPlan() As clRowIdentifier
-        Dim rowNewPlan As New clRowData(New clRowIdentifier(xtbl.PL.Table.GetCounterValue(DataBlock), xtbl.PL.Table.DefaultOwner(Nothing), xtbl.PL.Table))
+        Dim rowNewPlan As New clRowData(New clRowIdentifier(xtbl.PL.Table.GetCounterValue(DataBlock), xtbl.PL.Table.DefaultOwner(), xtbl.PL.Table))
         rowNewPlan.Status = clRowData.enRowStatus.enPreparedForAdding
 
         Try
@@ -51,7 +51,7 @@ Public Class frmNewPlan
 
             ' Wenn eine Kopie angelegt soll, neue Datenzeile erstellen
             If Me.tcOptions.SelectedTab Is Me.tpCopy Then
-                Dim identPlan As New clRowIdentifier(Me.cboPlans.SelectedKey, xtbl.PL.Table.DefaultOwner(Nothing), xtbl.PL.Table)
+                Dim identPlan As New clRowIdentifier(Me.cboPlans.SelectedKey, xtbl.PL.Table.DefaultOwner(), xtbl.PL.Table)
                 ' The copy replaces the prepared row but keeps its reserved key, so the name and
                 ' product set above are lost and must be set again.
                 rowNewPlan = Me.DataBlock.QueryRow(identPlan, False).CloneForAddNew(rowNewPlan.Key)

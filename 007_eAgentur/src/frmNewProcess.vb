@@ -77,7 +77,7 @@ Public Class frmNewProcess
 
             If Me.tcOptions.SelectedTab Is Me.tpEmptyProcess Then
                 'A0 mit dem Namen in der Datenbank erstellen
-                Dim oRowId As clRowIdentifier = New clRowIdentifier(Me.DataBlock.GetDataEngine.CounterValue(Me.DataBlock, Me.DataBlock.FieldMap("A0000")), xtbl.PZ.Table.DefaultOwner(Nothing), xtbl.PZ.Table)
+                Dim oRowId As clRowIdentifier = New clRowIdentifier(Me.DataBlock.GetDataEngine.CounterValue(Me.DataBlock, Me.DataBlock.FieldMap("A0000")), xtbl.PZ.Table.DefaultOwner(), xtbl.PZ.Table)
                 Dim oRow As New clRowData(oRowId)
                 oRow.Status = clRowData.enRowStatus.enPreparedForAdding
                 oRow.SetFieldData(Me.DataBlock.FieldMap("A0800"), Me.txtName.Text.Trim)

@@ -276,7 +276,7 @@ Partial Public Class frmStapelBuchung
                 If filter_edit_Contract.AccountingTarget Is Nothing Then
                     lTemplateFields.Add(New clRowData.clFieldData("6066W", filter_edit_Contract.mctrHolding.Text))
                     If IsNotEmpty(filter_edit_Contract.mctrHolding.Text) Then
-                        lTemplateFields.Add(New clRowData.clFieldData("6076W", xtbl.BZ.Table.DefaultOwner(Nothing)))
+                        lTemplateFields.Add(New clRowData.clFieldData("6076W", xtbl.BZ.Table.DefaultOwner()))
                     End If
                 Else
                     lTemplateFields.Add(New clRowData.clFieldData("6066W", filter_edit_Contract.AccountingTarget.Key))
@@ -305,7 +305,7 @@ Partial Public Class frmStapelBuchung
                 If filter_edit_Contract.AccountingTarget Is Nothing Then
                     lTemplateFields.Add(New clRowData.clFieldData("6066W", filter_edit_Contract.mctrHolding.Text))
                     If IsNotEmpty(filter_edit_Contract.mctrHolding.Text) Then
-                        lTemplateFields.Add(New clRowData.clFieldData("6076W", xtbl.BZ.Table.DefaultOwner(Nothing)))
+                        lTemplateFields.Add(New clRowData.clFieldData("6076W", xtbl.BZ.Table.DefaultOwner()))
                     End If
                 Else
                     lTemplateFields.Add(New clRowData.clFieldData("6066W", filter_edit_Contract.AccountingTarget.Key))

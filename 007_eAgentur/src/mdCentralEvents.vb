@@ -249,7 +249,7 @@ Public Class clDataChangeEvent_StartProcess
               For Each strTable As String In MakeText(rd.TargetTableID).Split(","c, StringSplitOptions.RemoveEmptyEntries)
                 Dim oTarget As mdFieldmap.TableMap.Entry = Nothing
                 If mdGlobals.TableMap.TryGetValue(strTable, oTarget) Then
-                  Dim oJoin As JoinMapEntry = oRowData.Table.GetRelevantJoin(oTarget, Nothing)
+                  Dim oJoin As JoinMapEntry = oRowData.Table.GetRelevantJoin(oTarget)
                   If oJoin IsNot Nothing AndAlso oRowData.ContainsField(oJoin.Field1) AndAlso oRowData.ContainsField(oJoin.Owner1) Then
                     oIdent = New clRowIdentifier(oRowData.FieldData(oJoin.Field1, Nothing).ValueString, oRowData.FieldData(oJoin.Owner1, Nothing).ValueString, oTarget)
                     Exit For

@@ -68,6 +68,13 @@ Partial Public Module mdColumnStyle
 	End Class
 
 
+	''' <summary>
+	''' An entry of a grid list that can be ticked in its check column.
+	''' </summary>
+	Public Interface ICheckableRow
+		Property Checked As Boolean
+	End Interface
+
 	Public Interface ICheckableNotifyRow
 		Inherits ICheckableRow
 		Inherits INotifyPropertyChanged

@@ -539,7 +539,7 @@ WHERE DF_Unit = '{Replace(strCurrency, "'", "''")}' AND DF_Unit2 = '{Replace(str
     Public Shared Function GetNewRowForExchangeRate(ByVal dDate As Date, ByVal strCurrency As String, strFWCurrency As String, strSource As String, Optional nExRate As Double = 0) As clRowData
         Dim oRD As New clRowData(eAgentur.xtbl.DF.Table)
         oRD.Status = clRowData.enRowStatus.enPreparedForAdding
-        oRD.Owner = eAgentur.xtbl.DF.Table.GetDefaultOwner(Nothing)
+        oRD.Owner = eAgentur.xtbl.DF.Table.GetDefaultOwner()
         oRD.SetFieldData("H2803", dDate, False)
         oRD.SetFieldData("H2801", strCurrency, False)
         oRD.SetFieldData("H2805", strFWCurrency, False)

@@ -180,7 +180,7 @@ Partial Public Module mdConfigurationManagement
             For Each oSubTable As mdFieldmap.TableMap.Entry In oSubTables
                 If (oTable.TableID = "6P") AndAlso (oSubTable.TableID = "G2") Then
                     oQuery.From.AddTable(oSubTable, mdPublicEnums.JOIN_TYPE.LEFT_JOIN,
-                                         eAgentur.xtbl.ZI.Table.GetRelevantJoin(oSubTable, Nothing))
+                                         eAgentur.xtbl.ZI.Table.GetRelevantJoin(oSubTable))
                 Else
                     ' Left joins keep main rows that have no sub-table rows.
                     oQuery.From.AddTable(oSubTable, mdPublicEnums.JOIN_TYPE.LEFT_JOIN)

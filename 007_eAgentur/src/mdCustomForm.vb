@@ -29,13 +29,13 @@ Public Module mdCustomForm
         Dim XML As String, RowIdentifier As clRowIdentifier, Row As clRowData
         ' The specific row key is strName_strAdditionalName, or strName alone without an
         ' additional name.
-        RowIdentifier = New clRowIdentifier(strName & IIf(String.IsNullOrEmpty(strAdditionalName), "", "_" & strAdditionalName), .DefaultOwner(Nothing), xtbl.CF.Table)
+        RowIdentifier = New clRowIdentifier(strName & IIf(String.IsNullOrEmpty(strAdditionalName), "", "_" & strAdditionalName), .DefaultOwner(), xtbl.CF.Table)
         Row = DataBlock.QueryRow(RowIdentifier, False)
         If Row.Status = clRowData.enRowStatus.enReady Then
           XML = Row.FieldData(FieldMap("91001"), Nothing).Text
           Ergebnis.RealName = RowIdentifier.Key
         Else
-          Dim DefaultRowIdentifier As New clRowIdentifier(strName, .DefaultOwner(Nothing), xtbl.CF.Table)
+          Dim DefaultRowIdentifier As New clRowIdentifier(strName, .DefaultOwner(), xtbl.CF.Table)
           Dim DefaultRow As clRowData = DataBlock.QueryRow(DefaultRowIdentifier, False)
           ' On fallback RealName is the base key even when that row is missing, since that row
           ' is then added.

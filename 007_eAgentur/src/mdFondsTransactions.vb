@@ -123,9 +123,9 @@ Module mdFondsTransactions
     ''' <returns>The sum</returns>
     Friend Function GetValueSum(ByVal DataBlock As clDataBlock, ByVal strOwner As String,
                 ByVal strValueType As String,
-                ByVal untilDate? As DateTime, ByVal fromDate? As DateTime,
-                ByVal strContract As String, ByVal strHolding As String,
-                ByVal strValueTypeExt As String, ByVal strEvent As String) As Decimal
+                ByVal untilDate? As DateTime, Optional ByVal fromDate? As DateTime = Nothing,
+                Optional ByVal strContract As String = Nothing, Optional ByVal strHolding As String = Nothing,
+                Optional ByVal strValueTypeExt As String = Nothing, Optional ByVal strEvent As String = Nothing) As Decimal
 
         Dim sql_WE_Salume As New XElement("sql")
         ' BETWEEN includes both bounds, and rows with WE_Veraltet set are excluded. The optional

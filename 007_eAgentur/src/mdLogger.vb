@@ -144,7 +144,7 @@ Public Module mdLogger
             ' A Nothing message or verbose text is written as DBNull.
             arrParams.Add(DBLayer.NewParameter("@Message", If(CObj(strMessage), DBNull.Value)))
             arrParams.Add(DBLayer.NewParameter("@VerboseMessage", If(CObj(strVerboseMessage), DBNull.Value)))
-            arrParams.Add(DBLayer.NewParameter("@Owner", Coalesce({SL.Table.DefaultOwner(Nothing), "System"})))
+            arrParams.Add(DBLayer.NewParameter("@Owner", Coalesce({SL.Table.DefaultOwner(), "System"})))
             arrParams.Add(DBLayer.NewParameter("@Created", Date.Now))
             arrParams.Add(DBLayer.NewParameter("@CreatedBy", strUser))
             arrParams.Add(DBLayer.NewParameter("@ReplicationDate", DBNull.Value))

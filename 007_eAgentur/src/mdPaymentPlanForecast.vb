@@ -448,7 +448,7 @@ Public Module mdPaymentPlanForecast
         With oZTSQLSplit
             ' The join is appended to the raw FROM text so the inner VV table carries the alias
             ' the conditions above refer to.
-            .SQLFrom &= vbCrLf & "INNER JOIN " & xtbl.VV.Table.SQLTableName & " AS " & sVZ & " ON " & xtbl.ZI.Table.GetRelevantJoin(xtbl.VV.Table, Nothing).SQL(xtbl.ZI.Table.SQLTableName, sVZ)
+            .SQLFrom &= vbCrLf & "INNER JOIN " & xtbl.VV.Table.SQLTableName & " AS " & sVZ & " ON " & xtbl.ZI.Table.GetRelevantJoin(xtbl.VV.Table).SQL(xtbl.ZI.Table.SQLTableName, sVZ)
         End With
 
         Dim oQ As New clSQLQueryNew(xtbl.VV.Table, enSqlFlags.None)

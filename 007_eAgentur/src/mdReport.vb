@@ -293,7 +293,7 @@ Public Module mdReport
                 If Not nAdressVerwendung.HasValue Then
                     'Fallback, wenn kein Parameter übergeben wurde, dann den aus dem Vertrag ermitteln (keine Standardadresse, nur wegen der Details)
                     If DataBlock.Rows.ContainsKey(xtbl.RE.Table) AndAlso DataBlock.Rows.Item(xtbl.RE.Table).ContainsField("90827") Then
-                        nAdressVerwendung = DataBlock.Item("90827").ValueIntegerNullable
+                        nAdressVerwendung = DataBlock.FieldData("90827").ValueIntegerNullable
                     End If
                 End If
                 ' Without any value, -1 is substituted, so the placeholder never stays in the SQL.
@@ -305,8 +305,8 @@ Public Module mdReport
             ' NULL when field 21999 has no value.
             If strSQL.ContainsCI("@@Const_Produkt@@") Then
                 Dim strProduktValue = "NULL"
-                If DataBlock.Item("21999").ValueString IsNot Nothing Then
-                    strProduktValue = "'" & DataBlock.Item("21999").ValueString.Replace("'", "''") & "'"
+                If DataBlock.FieldData("21999").ValueString IsNot Nothing Then
+                    strProduktValue = "'" & DataBlock.FieldData("21999").ValueString.Replace("'", "''") & "'"
                 End If
                 strSQL = strSQL.Replace("@@Const_Produkt@@", strProduktValue)
             End If

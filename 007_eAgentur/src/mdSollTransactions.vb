@@ -243,7 +243,7 @@ Module mdSollTransactions
 
                 ' GetFonds is cached per fund, so repeated funds do not reload.
                 Dim FondsKontoverbindungID As String = GetFonds(MyBase.DataBlock, Detail.Fonds).AccountingMandator.DebitProc
-                Dim DebitProcessor As String = Decode(MakeText(MyBase.DataBlock.GetDom("62001", enDOMFunction.DOMFirst, New clRowIdentifier(FondsKontoverbindungID, xtbl.AT.Table.DefaultOwner(Nothing), xtbl.AT.Table), False)))
+                Dim DebitProcessor As String = Decode(MakeText(MyBase.DataBlock.GetDom("62001", enDOMFunction.DOMFirst, New clRowIdentifier(FondsKontoverbindungID, xtbl.AT.Table.DefaultOwner(), xtbl.AT.Table), False)))
 
                 If String.IsNullOrEmpty(DebitProcessor) = False Then
 
@@ -350,7 +350,7 @@ Module mdSollTransactions
             If strFonds <> oContract.ProduktName Then
                 strDebitProcAcID = New clAccountingMandator(Datablock, oContract.ProduktName).DebitProc
                 strFonds = oContract.ProduktName
-                strDebitProc = Decode(MakeText(Datablock.GetDom("62001", enDOMFunction.DOMFirst, New clRowIdentifier(strDebitProcAcID, xtbl.AT.Table.DefaultOwner(Nothing), xtbl.AT.Table), False)))
+                strDebitProc = Decode(MakeText(Datablock.GetDom("62001", enDOMFunction.DOMFirst, New clRowIdentifier(strDebitProcAcID, xtbl.AT.Table.DefaultOwner(), xtbl.AT.Table), False)))
             End If
 
             'Monatlich fällige Sollstellungen ziehen.

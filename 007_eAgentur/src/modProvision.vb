@@ -294,7 +294,7 @@ Public Class clProvision
         ' The default owner is stored on the object too, so later queries and Save use the same
         ' owner.
         If String.IsNullOrEmpty(Owner) Then
-            Owner = xtbl.PV.Table.DefaultOwner(Nothing)
+            Owner = xtbl.PV.Table.DefaultOwner()
         End If
 
         row.Key = lID

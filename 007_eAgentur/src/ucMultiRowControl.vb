@@ -1462,7 +1462,7 @@ Partial Public MustInherit Class ucMultiRowControl
                 Else
                     Dim oRowData As clRowData = CType(component, clRowData)
                     Dim nIndex As Integer = oRowData.Fields.FindIndex(Function(fld) fld.FieldID = moField.FieldID)
-                    If oRowData.Item(nIndex) Is Nothing Then
+                    If oRowData.Data(nIndex) Is Nothing Then
                         Return Nothing
                     Else
                         Return oRowData.FieldData(oRowData.Fields(nIndex)).Value

@@ -1420,7 +1420,7 @@ Public Class ucQueryAnalyzer
 					Exit Sub
 				End If
 
-				SetRowDefaultValue(e.Row, "Owner", oTblEntry.DefaultOwner(Nothing), True)
+				SetRowDefaultValue(e.Row, "Owner", oTblEntry.DefaultOwner(), True)
 
 			Catch ex As Exception
 				SilentlyIgnoreException(ex)

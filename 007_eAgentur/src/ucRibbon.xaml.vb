@@ -282,7 +282,7 @@ Public Class ucRibbon
             Dim oForm = GetRunningMainForm()
             Dim oAction = oForm.Actions.Item(oCtl.Name)
 
-            Dim oRowUser = oForm.DataExplorer.DataBlock.GetRow(User.UserID, xtbl.US.Table.DefaultOwner(Nothing), "98", True, False)
+            Dim oRowUser = oForm.DataExplorer.DataBlock.GetRow(User.UserID, xtbl.US.Table.DefaultOwner(), "98", True, False)
             Dim strTab As String = ribbon.Name
             Dim oUserRibbon As XElement = Nothing
             Dim oUserRibbonItem As XElement = Nothing

@@ -206,7 +206,7 @@ Public Class ucSftCombo
                 Call SetSelectedKey(kId, keepInvalidValue, False)
                 Exit Sub
             End If
-            kId = New clRowIdentifier(Text, DummyTable().DefaultOwner(Nothing), DummyTable().TableID)
+            kId = New clRowIdentifier(Text, DummyTable().DefaultOwner(), DummyTable().TableID)
             mySelectedItem = New clRowData(kId)
             mridOldKey = kId
             MyBase.SelectedIndex = -1
@@ -1249,7 +1249,7 @@ Public Class ucSftCombo
                 ' Unknown values are kept as a dummy-table row built from the text. The error is
                 ' cleared and Changed is raised.
                 If AllowUnknownValue Then
-                    kId = New clRowIdentifier(Text, DummyTable().DefaultOwner(Nothing), DummyTable().TableID)
+                    kId = New clRowIdentifier(Text, DummyTable().DefaultOwner(), DummyTable().TableID)
                     mySelectedItem = New clRowData(kId)
                     MyBase.SelectedItem = New clRowData(kId)
                     mridOldKey = kId
@@ -1324,7 +1324,7 @@ Public Class ucSftCombo
             End If
 
             If AllowUnknownValue Then
-                kId = New clRowIdentifier(Text, DummyTable().DefaultOwner(Nothing), DummyTable().TableID)
+                kId = New clRowIdentifier(Text, DummyTable().DefaultOwner(), DummyTable().TableID)
                 mySelectedItem = New clRowData(kId)
                 MyBase.SelectedItem = New clRowData(kId)
                 mridOldKey = kId

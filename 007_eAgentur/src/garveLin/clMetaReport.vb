@@ -656,7 +656,7 @@ Partial Public Class clMetaReport
                 ' may be replaced by a customer read from the first query row. This needs at least
                 ' one row and the mapped column.
                 If strParameter.Contains("10000") AndAlso moJob.Recipient.TableID = "20" AndAlso moData.Rows.Count > 0 AndAlso moData.Columns.Contains(strFieldName) Then
-                    oRecipient = New clRowIdentifier(mdTypes.MakeText(moData.Rows(0)(strFieldName)), xtbl.KU.Table.DefaultOwner(Nothing), xtbl.KU.Table)
+                    oRecipient = New clRowIdentifier(mdTypes.MakeText(moData.Rows(0)(strFieldName)), xtbl.KU.Table.DefaultOwner(), xtbl.KU.Table)
                 End If
             End If
 

@@ -71,7 +71,7 @@ Public Class clSQLOptimizer
                         Dim oCondIn = DirectCast(oCondition, clSQLQueryNew.clConditionIn)
                         oFirstEntry = oCondIn.Field
                         oLastQuery = oCondIn.Values(0)
-                        Dim oMeta = oLastQuery.From.Table.GetRelevantJoin(oFirstEntry.Table, Nothing)
+                        Dim oMeta = oLastQuery.From.Table.GetRelevantJoin(oFirstEntry.Table)
                         oLastQuery.Fields.AddRange(New String() {oMeta.Owner1})
                     Else
                         Return False
@@ -165,7 +165,7 @@ Public Class clSQLOptimizer
                     If oTableSplit.SQLFrom.Contains(oFld.Table.SQLTableName) = False Then
                         Continue For
                     End If
-                    oTableSplit.SQLFrom &= vbNewLine & $"INNER JOIN {xtbl.AD.Table.SQLTableName} AS {strOrigAdrressTyp} ON {oFld.Table.GetRelevantJoin(xtbl.AD.Table, Nothing).SQL(oFld.Table.SQLTableName, strOrigAdrressTyp)}"
+                    oTableSplit.SQLFrom &= vbNewLine & $"INNER JOIN {xtbl.AD.Table.SQLTableName} AS {strOrigAdrressTyp} ON {oFld.Table.GetRelevantJoin(xtbl.AD.Table).SQL(oFld.Table.SQLTableName, strOrigAdrressTyp)}"
                     strSQL = oTableSplit.SQLOutputString
                 End If
                 strSQL = strSQL.Replace(strParams, oFldParent.GetSQLWithAlias(False, strOrigAdrressTyp, enSqlFlags.None))

@@ -18,7 +18,7 @@ Public Class clDataChangeEvent_DataSanityT50
         'Beobachtungen zur Folge kann die obergrenze der Indizierung in Syscontrol bei eClaim zu Laufzeit
         'fehlern führen bei dokumenten mit User/AktenID als Distribution so werden oben zwecks absicherung
         'längen beschränkt  
-        Dim distriUsr As String = MakeText(BE.Table.DefaultOwner(Nothing)).Left(MAX_USERNAME_DISTRIBUTION_LENGTH) + "/" + oRowNew.Key
+        Dim distriUsr As String = MakeText(BE.Table.DefaultOwner()).Left(MAX_USERNAME_DISTRIBUTION_LENGTH) + "/" + oRowNew.Key
         ' The value is written both to the row and to the SQL, so the stored distribution matches
         ' the row in memory. For example, a 200-character owner keeps its first 128 characters,
         ' followed by "/" and the key.
