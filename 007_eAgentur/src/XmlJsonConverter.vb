@@ -1,5 +1,6 @@
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
+Imports Formatting = Newtonsoft.Json.Formatting
 Imports eAgentur.clSettings
 Imports System.Xml
 Imports System.Xml.Serialization

@@ -675,7 +675,7 @@ ExitFunction:
         Dim oQuery As New clSQLQueryNew(xtbl.BJ.Table, enSqlFlags.None)
         Dim strDefaultBatchJobTypeDescripion = GetEnumDescription("clBatchJob.enDefaultBatchJobType", enDefaultBatchJobType.enExportDiffPatch)
         oQuery.Where.AddSimplePart(xtbl.BJ.ScriptModule, strDefaultBatchJobTypeDescripion)
-        For Each row In oQuery.GetRowDataList(oDataBlock)
+        For Each row As clRowData In oQuery.GetRowDataList(oDataBlock)
             Dim strParameters = row.FieldData(xtbl.BJ.Parameters, Nothing).ValueString
             Dim oXMLParameterPropBag As clXMLPropBag = Nothing
             If IsNotEmpty(strParameters) AndAlso strParameters.Trim.StartsWith("<"c) AndAlso strParameters.Trim.EndsWith(">"c) Then

@@ -30,7 +30,7 @@ Public Class clCommandLineArgs
     Const cParam As String = "param"
     Public Sub New(arrArgs As IEnumerable(Of String))
 
-        Trace.Assert(Not String.IsNullOrWhiteSpace(AppDir))
+        Diagnostics.Trace.Assert(Not String.IsNullOrWhiteSpace(AppDir))
         ApplicationDir = AppDir
 
         ' Element 0 is skipped, so the sequence must start with the program path, as

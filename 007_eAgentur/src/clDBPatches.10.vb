@@ -197,7 +197,7 @@ Partial Public Class clDBPatches
     Dim grd = DataEngine.GetDataTableFromQuery("SELECT *
 From crm_LG_LookupGruppen
 Where LG_Group In ('EsmaAssetType', 'EsmaSubAssetType', 'EsmaFundStrategy', 'EsmaGroupAIFM', 'EsmaGroupAIF', 'EsmaAifReportCode', 'EsmaAifType', 'EsmaChangeQuarter', 'EsmaContentChange', 'EsmaContentType', 'EsmaAifContentType', 'EsmaDerivativeType', 'EsmaFillingType', 'EsmaFrequencyChange', 'EsmaInstrumentCode', 'EsmaInvestorGroupType', 'EsmaLetzteMeldung', 'EsmaMacroAssetType', 'EsmaMarktTyp', 'EsmaMasterFeederStatus', 'EsmaPeriodType', 'EsmaPositionSizeType', 'EsmaPositionType', 'EsmaPutCall', 'EsmaRanking1_10', 'EsmaRanking1_3', 'EsmaRanking1_5', 'EsmaRedempPeriod', 'EsmaReportCode', 'EsmaReportFlag', 'EsmaRiskMeasureType', 'EsmaTransactionType', 'EsmaVarCalcType', 'EsmaWaehrungen3Stellen', 'EsmaWechselkursArt', 'EsmaSubAssetTurnover')", True)
-    Dim grda = (From dr In grd.Rows Select New clRowData(dr)).ToArray
+    Dim grda = (From dr As DataRow In grd.Rows Select New clRowData(dr)).ToArray
     ' The rows go through DeleteData_Patch with this label rather than a plain DELETE statement.
     ' Only the old group rows are removed; the renamed list entries stay in crm_LL_LookupListen.
     DataEngine.DeleteData_Patch(grda, "Patch 3.16.1997_01")
@@ -276,7 +276,7 @@ Where LG_Group In ('EsmaAssetType', 'EsmaSubAssetType', 'EsmaFundStrategy', 'Esm
     Dim grd = DataEngine.GetDataTableFromQuery("SELECT *
 From crm_LL_LookupListen
 Where LL_Group = 'WS_WorldCheckOne' AND LL_Key = 'memberId'", True)
-    Dim grda = (From dr In grd.Rows Select New clRowData(dr)).ToArray
+    Dim grda = (From dr As DataRow In grd.Rows Select New clRowData(dr)).ToArray
     DataEngine.DeleteData_Patch(grda, "Patch 3.16.1702_01")
 
 

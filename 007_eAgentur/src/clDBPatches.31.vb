@@ -65,11 +65,11 @@ Partial Public Class clDBPatches
         End Sub
 
         Friend Function HasTableS0OnSqlServer() As Boolean
-            Return TableMap.ContainsKey("S0") AndAlso DBLayer.SQLServer()
+            Return mdGlobals.TableMap.ContainsKey("S0") AndAlso DBLayer.SQLServer()
         End Function
 
         Friend Function HasFieldA0811OnSqlServer() As Boolean
-            Return FieldMap.ContainsKey("A0811") AndAlso DBLayer.SQLServer()
+            Return mdGlobals.FieldMap.ContainsKey("A0811") AndAlso DBLayer.SQLServer()
         End Function
 
         Friend Sub ClearArchivePathElo()
@@ -113,7 +113,7 @@ Partial Public Class clDBPatches
                         ADdata.SetFieldData("B0891", clAddress.enAddressType.enCompany, False)
 
                         For Each field In DistributorAddressFieldMapping
-                            If FieldMap.ContainsKey(field.Value) AndAlso AFdata.ContainsField(field.Value) Then
+                            If mdGlobals.FieldMap.ContainsKey(field.Value) AndAlso AFdata.ContainsField(field.Value) Then
                                 ADdata.SetFieldData(New clRowData.clFieldData(field.Key, AFdata.FieldData(field.Value, Nothing).Value))
                             End If
                         Next
@@ -155,7 +155,7 @@ Partial Public Class clDBPatches
                         End If
 
                         For Each field In ProductAddressFieldMapping
-                            If FieldMap.ContainsKey(field.Value) AndAlso ACdata.ContainsField(field.Value) Then
+                            If mdGlobals.FieldMap.ContainsKey(field.Value) AndAlso ACdata.ContainsField(field.Value) Then
                                 referenceFieldData = ADData.FieldData(field.Key, Nothing)
                                 If referenceFieldData.Empty Then
                                     ADData.SetFieldData(New clRowData.clFieldData(field.Key, ACdata.FieldData(field.Value, Nothing).Value))
@@ -221,7 +221,7 @@ Partial Public Class clDBPatches
                         End If
 
                         For Each field In IssuerAddressFieldMapping
-                            If FieldMap.ContainsKey(field.Value) AndAlso ACdata.ContainsField(field.Value) Then
+                            If mdGlobals.FieldMap.ContainsKey(field.Value) AndAlso ACdata.ContainsField(field.Value) Then
                                 referenceFieldData = ADData.FieldData(field.Key, Nothing)
                                 If referenceFieldData.Empty Then
                                     ADData.SetFieldData(New clRowData.clFieldData(field.Key, ACdata.FieldData(field.Value, Nothing).Value))
@@ -275,7 +275,7 @@ Partial Public Class clDBPatches
                         End If
 
                         For Each field In ProductAddressFieldMapping
-                            If FieldMap.ContainsKey(field.Value) AndAlso field.Value.IsAnyOf({"21879", "21878", "21860", "21895"}) AndAlso ACdata.ContainsField(field.Value) Then
+                            If mdGlobals.FieldMap.ContainsKey(field.Value) AndAlso field.Value.IsAnyOf({"21879", "21878", "21860", "21895"}) AndAlso ACdata.ContainsField(field.Value) Then
                                 referenceFieldData = ADData.FieldData(field.Key, Nothing)
                                 If referenceFieldData.Empty Then
                                     ADData.SetFieldData(New clRowData.clFieldData(field.Key, ACdata.FieldData(field.Value, Nothing).Value))
@@ -301,7 +301,7 @@ Partial Public Class clDBPatches
         End Sub
 
         Friend Function HasField21412() As Boolean
-            Return FieldMap.ContainsKey("21412")
+            Return mdGlobals.FieldMap.ContainsKey("21412")
         End Function
 
         Friend Sub CreateDistributorAccountingRows()
@@ -322,7 +322,7 @@ Partial Public Class clDBPatches
                         End If
 
                         For Each field In DistributorAccountingFieldMapping
-                            If FieldMap.ContainsKey(field.Value) AndAlso MNdata.ContainsField(field.Value) Then
+                            If mdGlobals.FieldMap.ContainsKey(field.Value) AndAlso MNdata.ContainsField(field.Value) Then
                                 If BBdata.FieldData(field.Key, Nothing).Empty Then
                                     BBdata.SetFieldData(New clRowData.clFieldData(field.Key, MNdata.FieldData(field.Value, Nothing).Value))
                                 ElseIf BBdata.FieldData(field.Key, Nothing).ValueString <> MNdata.FieldData(field.Value, Nothing).ValueString Then
@@ -361,7 +361,7 @@ Partial Public Class clDBPatches
                         End If
 
                         For Each field In ProductAccountingFieldMapping
-                            If FieldMap.ContainsKey(field.Value) AndAlso MNdata.ContainsField(field.Value) Then
+                            If mdGlobals.FieldMap.ContainsKey(field.Value) AndAlso MNdata.ContainsField(field.Value) Then
                                 If BBdata.FieldData(field.Key, Nothing).Empty Then
                                     BBdata.SetFieldData(New clRowData.clFieldData(field.Key, MNdata.FieldData(field.Value, Nothing).Value))
                                 ElseIf BBdata.FieldData(field.Key, Nothing).ValueString <> MNdata.FieldData(field.Value, Nothing).ValueString Then

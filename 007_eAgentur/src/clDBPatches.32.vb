@@ -24,7 +24,7 @@ Partial Public Class clDBPatches
                         End If
 
                         For Each pa As KeyValuePair(Of String, String) In mdFieldmap.DistributorAccountingFieldMapping
-                            If FieldMap.ContainsKey(pa.Value) Then
+                            If mdGlobals.FieldMap.ContainsKey(pa.Value) Then
                                 If rowAF.ContainsField(pa.Value) Then
 
                                     If rowMn.FieldData(pa.Key).Empty Then
@@ -66,7 +66,7 @@ Partial Public Class clDBPatches
                                 If DB.CheckIDExists(rowiD) Then
                                     rowAD = dat.QueryRow(rowiD, False)
 
-                                    If FieldMap.ContainsKey("21850") Then
+                                    If mdGlobals.FieldMap.ContainsKey("21850") Then
                                         If rowPR.ContainsField("21850") Then
 
                                             If rowAD.FieldData("B0830").Empty Then
@@ -135,7 +135,7 @@ Partial Public Class clDBPatches
                         sqlF.GroupBy.Add("90001")
                         sqlF.GroupBy.Add("90003")
 
-                        Dim strBerichteMultiple As String = sqlF.GetSQL & " HAVING (COUNT(" & FieldMap("90001").RealFieldName & ") >1)"
+                        Dim strBerichteMultiple As String = sqlF.GetSQL & " HAVING (COUNT(" & mdGlobals.FieldMap("90001").RealFieldName & ") >1)"
                         For Each row As DataRow In dat.GetDataEngine().GetDataTableFromQuery(strBerichteMultiple).Rows
                             Dim reportName As String = MakeText(row.ItemArray(0))
                             reportNamesSolved.Add(reportName)
@@ -182,7 +182,7 @@ Partial Public Class clDBPatches
                         sqlAlle.Where.AddSimpleInPart("90001", sqlYs)
                         sqlAlle.GroupBy.Add("90001")
 
-                        Dim strBerichteMultiple2 As String = sqlAlle.GetSQL & " HAVING (COUNT(" & FieldMap("90001").RealFieldName & ") >1)"
+                        Dim strBerichteMultiple2 As String = sqlAlle.GetSQL & " HAVING (COUNT(" & mdGlobals.FieldMap("90001").RealFieldName & ") >1)"
                         For Each row As DataRow In dat.GetDataEngine().GetDataTableFromQuery(strBerichteMultiple2).Rows
                             Dim reportName As String = MakeText(row.ItemArray(0))
 
@@ -262,7 +262,7 @@ Partial Public Class clDBPatches
                         sqlAD.Where.AddSimplePart("B0904", strAutor)
 
                         For Each pa As KeyValuePair(Of String, String) In mdFieldmap.IssuerAddressFieldMapping
-                            If FieldMap.ContainsKey(pa.Value) Then
+                            If mdGlobals.FieldMap.ContainsKey(pa.Value) Then
                                 If rowVZ.ContainsField(pa.Value) Then
 
                                     If rowVZ.FieldData(pa.Value).Empty Then
@@ -283,7 +283,7 @@ Partial Public Class clDBPatches
                             If rowAD.FieldData("B0891").Empty Then rowAD.SetFieldData("B0891", clAddress.enAddressType.enCompany)
 
                             For Each pa As KeyValuePair(Of String, String) In mdFieldmap.IssuerAddressFieldMapping
-                                If FieldMap.ContainsKey(pa.Value) Then
+                                If mdGlobals.FieldMap.ContainsKey(pa.Value) Then
                                     If rowVZ.ContainsField(pa.Value) Then
 
                                         If rowAD.FieldData(pa.Key).Empty Then
@@ -339,7 +339,7 @@ Partial Public Class clDBPatches
                         If fi.Empty Then rowAD.SetFieldData("B0891", clAddress.enAddressType.enCompany)
 
                         For Each pa As KeyValuePair(Of String, String) In mdFieldmap.MandatorAddressFieldMapping
-                            If FieldMap.ContainsKey(pa.Value) Then
+                            If mdGlobals.FieldMap.ContainsKey(pa.Value) Then
                                 If rowMO.ContainsField(pa.Value) Then
 
                                     fi = rowAD.FieldData(pa.Key)
@@ -381,7 +381,7 @@ Partial Public Class clDBPatches
 #Region "Patch_1.32.0551"
 
         Friend Sub gnt()
-            If TableMap.ContainsKey("C6") AndAlso TableMap.ContainsKey("7Q") Then
+            If mdGlobals.TableMap.ContainsKey("C6") AndAlso mdGlobals.TableMap.ContainsKey("7Q") Then
 
                 Dim SQL As String = "SELECT FI_ID, FI_Designation, FI_DataType, FI_Owner
 FROM crm_FI_Files

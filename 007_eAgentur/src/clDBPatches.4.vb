@@ -504,7 +504,7 @@ Partial Public Class clDBPatches
                       DataEngine.AddNewData_NoLog({rdNew}, True, "Patch 3.10.1392_01")
                       DataEngine.DeleteData_Patch({rd}, "Patch 3.10.1392_02")
                   Next
-              End Sub, Nothing)  '! BK7086   2.31.1392
+              End Sub)  '! BK7086   2.31.1392
 
         clp.AddPatch("3.10.1392_02",
                      Sub()

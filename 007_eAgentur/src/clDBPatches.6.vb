@@ -519,7 +519,7 @@ Partial Public Class clDBPatches
 
           ' With no rows the loop body never runs, so the percentage never divides by zero. lCount
           ' counts finished fields, not rows.
-          StartupProgress.SubMessage = $"({lCounterInner.IncAfter(1) / lCountInner * 100:N0}%{"/" & lCount.ToString("N0")})"
+          StartupProgress.SubMessage = $"({IncAfter(lCounterInner, 1) / lCountInner * 100:N0}%{"/" & lCount.ToString("N0")})"
 
           Dim strID As String = MakeText(DR(0))
           Dim strPWD As String = EncryptPassword(MakeText(DR(1)))

@@ -1937,7 +1937,7 @@ Public Class clDataBlock
               For Each oAccount As clRowData In data
                 ' Accounts whose holder equals the old name, or its SEPA-patched form, are
                 ' updated, compared without case. The others are only counted for the message.
-                If IsAnyOfCI(oAccount.FieldData("B2800").ValueString, strKontoinhaberBefore, strKontoinhaberPatched) Then
+                If oAccount.FieldData("B2800").ValueString.IsAnyOfCI(strKontoinhaberBefore, strKontoinhaberPatched) Then
                   intFoundAccountHolder += 1
                   oAccount.SetFieldData("B2800", strKontoinhaberAfter, False)
                   oAccount.SaveBulk(oBulk)

@@ -68,7 +68,7 @@ Partial Public Class clDataEngine
             lDataType = oFieldEntry.FieldType
             ' For IN on number or text fields, an IS NOT NULL guard is added. The whole condition
             ' is then bracketed so the AND stays bound when the caller joins conditions with OR.
-            If lOperator = enClause_Operator.Clause_IN AndAlso (lDataType = eFieldType.FT_NUMBER OrElse lDataType = eFieldType.FT_TEXT) Then
+            If lOperator = enClause_Operator.Clause_IN AndAlso (lDataType = enFieldType.enInt OrElse lDataType = enFieldType.enFloat OrElse lDataType = enFieldType.enString) Then
                 clOut = oFieldEntry.GetSQL & " IS NOT NULL AND " & oFieldEntry.GetSQL()
                 bHasBrakets = True
             Else
@@ -82,7 +82,7 @@ Partial Public Class clDataEngine
         'Handle Arrays
         Dim oCalcT As clCalcTerms = Nothing
         Dim strTerm As String
-        If IsArray(strFieldValue) AndAlso (lDataType <> eFieldType.FT_JSON) Then
+        If IsArray(strFieldValue) Then
             Dim rgValues() As Object = strFieldValue
             For i = LBound(rgValues) To UBound(rgValues)
                 Select Case lOperator
@@ -107,7 +107,7 @@ Partial Public Class clDataEngine
             clValueSQL = CType(strFieldValue, ISQL).GetSQL()
         Else
             Select Case lDataType
-                Case eFieldType.FT_TEXT, eFieldType.FT_CODE, eFieldType.FT_JSON
+                Case enFieldType.enString, enFieldType.enMemo, enFieldType.enAutoCounterXP
                     'Check for NULL Operator
                     If (lOperator = enClause_Operator.Clause_IS AndAlso String.IsNullOrEmpty(MakeText(strFieldValue))) Then
                         clValueSQL = "NULL"
@@ -120,7 +120,7 @@ Partial Public Class clDataEngine
                     Else
                         clValueSQL = "N'" & TransformSQLOpParamPrefix(lOperator) & Encode(MakeText(strFieldValue)) & TransformSQLOpParamPostfix(lOperator) & "' "
                     End If
-                Case eFieldType.FT_BIGINT, eFieldType.FT_NUMBER, eFieldType.FT_PCODE
+                Case enFieldType.enInt, enFieldType.enFloat, enFieldType.enAutoCounterInt
                     ' Catch null
                     If strFieldValue Is Nothing Then
                         clValueSQL = " NULL "
@@ -129,7 +129,7 @@ Partial Public Class clDataEngine
                         clValueSQL = " NULL "
                         Exit Select
                     End If
-                    If lDataType = eFieldType.FT_NUMBER AndAlso lOperator = enClause_Operator.Clause_BitSet Then
+                    If lDataType = enFieldType.enInt AndAlso lOperator = enClause_Operator.Clause_BitSet Then
                         ' For BitSet the value part repeats the number on both sides of "=", e.g.
                         ' 4 gives " 4 =  4 ".
                         clValueSQL = Str(MakeInt(strFieldValue)) & " = " & Str(MakeInt(strFieldValue)) & " "
@@ -140,7 +140,7 @@ Partial Public Class clDataEngine
                         clValueSQL = Str(MakeDouble(strFieldValue)) & " "
                     End If
 
-                Case eFieldType.FT_BOOL
+                Case enFieldType.enBool
                     If MakeBool(strFieldValue) Then
                         clValueSQL = DBLayer.SQLTrueValue()
                     Else
@@ -152,7 +152,7 @@ Partial Public Class clDataEngine
                             clValueSQL = DBLayer.SQLFalseValue()
                         End If
                     End If
-                Case eFieldType.FT_DATE, eFieldType.FT_DATETIME
+                Case enFieldType.enDate, enFieldType.enTimeStamp
                     ' Catch Null dates
                     If strFieldValue Is Nothing Then
                         clValueSQL = " NULL "
@@ -175,7 +175,7 @@ Partial Public Class clDataEngine
                     Else
                         clValueSQL = DBLayer.SQLDateValue(strFieldValue)
                     End If
-                Case eFieldType.FT_BINARY
+                Case enFieldType.enBLOB
                     If TypeOf (strFieldValue) Is clBLOB Then
                         clValueSQL = "0x" & CType(strFieldValue, clBLOB).HexString & " "
                     ElseIf IsArray(strFieldValue) Then

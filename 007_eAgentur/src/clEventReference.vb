@@ -107,24 +107,31 @@ Public Class clEventReference
 #End Region
 
 #Region "Save"
-    ''' <summary>Das Ereignis (mit seinen neuen Dateien) wird vor der Referenz gespeichert.</summary>
-    Public Overrides Function Save(Optional strUserName As String = Nothing, Optional oSaveSession As clDataBlock.clSaveSession = Nothing) As String
+    ''' <summary>Speichert das Ereignis mit seinen Dateien und danach die Referenz.</summary>
+    Public Function SaveAll(Optional strUserName As String = Nothing, Optional oSaveSession As clDataBlock.clSaveSession = Nothing) As String
         If mEvent IsNot Nothing Then
             mEvent.Save(strUserName, oSaveSession)
             mEvent.SaveFiles(strUserName, oSaveSession)
-            EventID = mEvent.Key
+            EreignisID = mEvent.Key
         End If
-        Return MyBase.Save(strUserName, oSaveSession)
+        Return Save(strUserName, oSaveSession)
     End Function
 
-    Public Overrides Function Save(oDataBlock As clDataBlock) As String
+    Public Function SaveAll(oDataBlock As clDataBlock) As String
         If mEvent IsNot Nothing Then
             mEvent.Save(oDataBlock)
             mEvent.SaveFiles(oDataBlock)
-            EventID = mEvent.Key
+            EreignisID = mEvent.Key
         End If
-        Return MyBase.Save(oDataBlock)
+        Return Save(oDataBlock)
     End Function
+
+    <mdColumnStyle.NoColumn>
+    Public ReadOnly Property CountFiles As Integer
+        Get
+            Return If(mEvent Is Nothing, 0, mEvent.FileCount)
+        End Get
+    End Property
 #End Region
 
 #Region "Factory"

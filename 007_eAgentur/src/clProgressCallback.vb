@@ -72,6 +72,11 @@ Public Class clProgressCallback
         Start()
     End Sub
 
+    ''' <summary> Prüft einen Zustand des Ablaufs, wenn bShowAsserts gesetzt ist. </summary>
+    Private Shared Sub MimevelAssert(bCondition As Boolean, Optional strMessage As String = Nothing)
+        Diagnostics.Debug.Assert(bCondition, strMessage)
+    End Sub
+
     Public Sub Reset(Optional nProgressMax As Integer = 1)
         If bShowAsserts Then MimevelAssert(mState = enProgressState.Initial, Nothing)
 
@@ -590,7 +595,7 @@ Public Class clProgressCallback
     End Function
 
 #Region "IProgress"
-    Public ReadOnly Property CancellationPending As Boolean
+    Public ReadOnly Property CancellationPending As Boolean Implements clInetTransfer.IProgress.CancellationPending
         Get
             Return UserTerminated
         End Get

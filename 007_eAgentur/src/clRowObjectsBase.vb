@@ -12,7 +12,7 @@ Public MustInherit Class clRowObjectsBase
         Get
             If String.IsNullOrEmpty(mstrTableID) Then
                 Dim arrAttrib() = Me.GetType().GetCustomAttributes(GetType(TableID), True)
-                If arrAttrib.Length = 1 Then mstrTableID = DirectCast(arrAttrib(0), TableID).Value
+                If arrAttrib.Length = 1 Then mstrTableID = DirectCast(arrAttrib(0), TableID).ID
                 If String.IsNullOrEmpty(mstrTableID) Then
                     Throw New mimevel.common.Exceptions.MimevelException("TableID must be overriden or Attribute TableID must be set")
                 End If
@@ -25,7 +25,7 @@ Public MustInherit Class clRowObjectsBase
         Dim arrAttrib() = Typ.GetCustomAttributes(GetType(TableID), True)
         Dim strTableID As String
         If arrAttrib.Length = 1 Then
-            strTableID = DirectCast(arrAttrib(0), TableID).Value
+            strTableID = DirectCast(arrAttrib(0), TableID).ID
         Else
             Throw New mimevel.common.Exceptions.MimevelException("TableID must be overriden or Attribute TableID must be set")
         End If
@@ -609,7 +609,7 @@ Public MustInherit Class clRowObjectsBase
                 modi.Add(TableProps)
             Next
             pdc = modi
-            For Each fi In mdGlobals.TableMap(TDA.Value).Fields
+            For Each fi In mdGlobals.TableMap(TDA.ID).Fields
                 If fi.FieldID(2) = "5"c Then
                     Dim oProp As New clRowDataGetterPropertyInfo(fi)
                     pdc.Add(New clPropertyInfoPropertyDescriptor(oProp))

@@ -51,13 +51,13 @@ Public Class clTheme
 				' Each value is coalesced from the user setting, then the global database scheme,
 				' then the application default.
 				Return New clSettings.clColorScheme With {
-					.ColorScheme = Coalesce(User.Item(Scheme), oGlobalSettings.ColorScheme, oAppSettings.ColorScheme),
-					.PerformanceMode = Coalesce(MakeBool(User.Item(PerformanceMode)), oGlobalSettings.PerformanceMode, oAppSettings.PerformanceMode),
-					.SelectionColor = Coalesce(User.Item(SelectionColor), oGlobalSettings.SelectionColor, oAppSettings.SelectionColor),
-					.SelectionTextColor = Coalesce(User.Item(SelectionTextColor), oGlobalSettings.SelectionTextColor, oAppSettings.SelectionTextColor),
-					.PrimaryColor = Coalesce(User.Item(clTheme.PrimaryColor), oGlobalSettings.PrimaryColor, oAppSettings.PrimaryColor),
-					.PrimaryTextColor = Coalesce(User.Item(PrimaryTextColor), oGlobalSettings.PrimaryTextColor, oAppSettings.PrimaryTextColor),
-					.HeaderBackColor = Coalesce(User.Item(clTheme.HeaderBackColor), oGlobalSettings.HeaderBackColor, oAppSettings.HeaderBackColor)
+					.ColorScheme = Coalesce(User(Scheme), oGlobalSettings.ColorScheme, oAppSettings.ColorScheme),
+					.PerformanceMode = Coalesce(MakeBool(User(PerformanceMode)), oGlobalSettings.PerformanceMode, oAppSettings.PerformanceMode),
+					.SelectionColor = Coalesce(User(SelectionColor), oGlobalSettings.SelectionColor, oAppSettings.SelectionColor),
+					.SelectionTextColor = Coalesce(User(SelectionTextColor), oGlobalSettings.SelectionTextColor, oAppSettings.SelectionTextColor),
+					.PrimaryColor = Coalesce(User(clTheme.PrimaryColor), oGlobalSettings.PrimaryColor, oAppSettings.PrimaryColor),
+					.PrimaryTextColor = Coalesce(User(PrimaryTextColor), oGlobalSettings.PrimaryTextColor, oAppSettings.PrimaryTextColor),
+					.HeaderBackColor = Coalesce(User(clTheme.HeaderBackColor), oGlobalSettings.HeaderBackColor, oAppSettings.HeaderBackColor)
 				}
 			Catch ex As Exception
 				' On failure an empty scheme is returned, not the System fallback used above.
@@ -139,6 +139,14 @@ Public Class clTheme
 	Friend Shared Function GetInflatedWithPadding(ctl As Control, rect As Rectangle) As Rectangle
 		Dim padding = Current.GetNcAreaBorderSizes(ctl)
 		Return Rectangle.FromLTRB(rect.Left - padding.Left, rect.Top - padding.Top, rect.Right + padding.Right, rect.Bottom + padding.Bottom)
+	End Function
+
+	''' <summary>
+	''' True for the messages that HandleWndProc takes over (non-client size and paint under a
+	''' non-system theme): the default handling runs first and the theme then works on its result.
+	''' </summary>
+	Friend Shared Function MustCallWndProcFirst(ByRef m As Message) As Boolean
+		Return Not IsSystemTheme AndAlso (m.Msg = WM_NCCALCSIZE OrElse m.Msg = WM_NCPAINT)
 	End Function
 
 	Friend Shared Function HandleWndProc(ctl As Control, ByRef m As Message) As Boolean

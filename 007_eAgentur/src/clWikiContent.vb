@@ -88,16 +88,16 @@ Public Class clWikiPage
     #End Region
 
     #Region "Properties "
-    <clRowObjectsBase.FieldID("Y16Y0")>
+    <FieldID("Y16Y0")>
     Public Property SpaceID As String
 
-    <clRowObjectsBase.FieldID("Y16Y1")>
+    <FieldID("Y16Y1")>
     Public Property ParentID As String
 
-    <clRowObjectsBase.FieldID("Y1801")>
+    <FieldID("Y1801")>
     Public Property VersionNo As Integer
 
-    <clRowObjectsBase.FieldID("Y1800")>
+    <FieldID("Y1800")>
     Public Property Sort As Integer?
 
     Public ReadOnly Property SortKey As String
@@ -108,10 +108,10 @@ Public Class clWikiPage
         End Get
     End Property
 
-    <clRowObjectsBase.FieldID("Y1912")>
+    <FieldID("Y1912")>
     Public Property ExtID As String
 
-    <clRowObjectsBase.FieldID("Y1918")>
+    <FieldID("Y1918")>
     Public Property ACL As String
         Get
             Return RowACL?.FieldValue
@@ -257,10 +257,10 @@ Public Class clWikiContent
     #End Region
 
     #Region "Properties "
-    <clRowObjectsBase.FieldID("Y2807")>
+    <FieldID("Y2807")>
     Public Property EditorState As Byte()
 
-    <clRowObjectsBase.FieldID("Y2802")>
+    <FieldID("Y2802")>
     Public Property Content As String
 
     Public Function ContentAsXHTML() As String
@@ -295,10 +295,10 @@ Public Class clWikiContent
         Return Content
     End Function
 
-    <clRowObjectsBase.FieldID("Y26Y1")>
+    <FieldID("Y26Y1")>
     Public Property PageID As String
 
-    <clRowObjectsBase.FieldID("Y2801")>
+    <FieldID("Y2801")>
     Public Property Slug As String
         Get
             ' Worked example: "Über die Straße - Teil 2" becomes "Ueber+die+Strasse-Teil+2". The
@@ -330,7 +330,7 @@ Public Class clWikiContent
 
     Public Property Tags As New List(Of String)
 
-    <clRowObjectsBase.FieldID("Y2803")>
+    <FieldID("Y2803")>
     Public Property TagString As String
         Get
             ' An empty tag list is stored as Nothing.
@@ -351,25 +351,25 @@ Public Class clWikiContent
         End Set
     End Property
 
-    <clRowObjectsBase.FieldID("Y2800")>
+    <FieldID("Y2800")>
     Public Property Title As String
 
-    <clRowObjectsBase.FieldID("Y2805")>
+    <FieldID("Y2805")>
     Public Property VersionComment As String
 
-    <clRowObjectsBase.FieldID("Y2804")>
+    <FieldID("Y2804")>
     Public Property VersionNo As Integer
 
-    <clRowObjectsBase.FieldID("Y2806")>
+    <FieldID("Y2806")>
     Public Property VersionContributors As String
 
-    <clRowObjectsBase.FieldID("Y2912")>
+    <FieldID("Y2912")>
     Public Property ExtID As String
 
-    <clRowObjectsBase.FieldID("Y2904")>
+    <FieldID("Y2904")>
     Public Property CreatedBy As String
 
-    <clRowObjectsBase.FieldID("Y2903")>
+    <FieldID("Y2903")>
     Public Property Created As Date?
 
     #End Region

@@ -50,7 +50,7 @@ Partial Public Class frmBackupDB
 
         Dim BackupOptions As String()
         ' Importing an update for a test system is offered only outside production.
-        If Settings.DBProps.Environment <> mdDbConst.enSystemEnvironment.production Then
+        If Settings.DBProps.Environment <> enEnvironmentType.PRODUCTION Then
             BackupOptions = {_Option("Backup erstellen", 1000), _Option("Backup importieren", 2000), _Option("Aktualisierung für Testsystem importieren", 3000), _Option("Abbrechen", 9000)}
         Else
             BackupOptions = {_Option("Backup erstellen", 1000), _Option("Backup importieren", 2000), _Option("Abbrechen", 9000)}

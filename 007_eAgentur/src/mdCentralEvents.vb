@@ -44,7 +44,7 @@ Public Class clDataChangeEvent_GenesisWorld
                   strGWPageID = xtbl.EV.Table.FieldMap("70620").RealFieldName
                 Case Else
                   ' Only VD and EV carry a page-ID field. Any other table is reported and skipped.
-                  Trace.Assert(False, "Nicht unterstützte Tabelle: " & oTable.FriendlyName)
+                  Diagnostics.Trace.Assert(False, "Nicht unterstützte Tabelle: " & oTable.FriendlyName)
                   Continue For
               End Select
 

@@ -26,6 +26,11 @@ Public Module mdNetFrameworkExtensions
         Return str.Split(New String() {strSeparator}, eOptions)
     End Function
 
+    <Extension()>
+    Public Function Split(ByVal str As String, ByVal strSeparator As String, ByVal nCount As Integer, Optional ByVal eOptions As StringSplitOptions = StringSplitOptions.None) As String()
+        Return str.Split(New String() {strSeparator}, nCount, eOptions)
+    End Function
+
     ''' <summary> Liest genau nCount Bytes; endet der Stream vorher, wird EndOfStreamException geworfen.
     ''' </summary>
     <Extension()>

@@ -88,6 +88,40 @@ Public Module mdTools
         Return oResult
     End Function
 
+    ''' <summary> Das späteste Datum; leere Werte (Nothing, GetNoDate) zählen nicht, ohne Datum Nothing.
+    ''' </summary>
+    Public Function DateMax(ByVal ParamArray arrDates() As Date?) As Date?
+        Return DateMax(DirectCast(arrDates, IEnumerable(Of Date?)))
+    End Function
+
+    Public Function DateMax(ByVal arrDates As IEnumerable(Of Date)) As Date?
+        Return DateMax(arrDates.Select(Function(d) New Date?(d)))
+    End Function
+
+    Public Function DateMax(ByVal arrDates As IEnumerable(Of Date?)) As Date?
+        Return arrDates.Where(Function(d) d.HasValue AndAlso d.Value <> mdTypes.GetNoDate()).Max()
+    End Function
+
+    ''' <summary> Das früheste Datum; leere Werte (Nothing, GetNoDate) zählen nicht, ohne Datum Nothing.
+    ''' </summary>
+    Public Function DateMin(ByVal ParamArray arrDates() As Date?) As Date?
+        Return DateMin(DirectCast(arrDates, IEnumerable(Of Date?)))
+    End Function
+
+    Public Function DateMin(ByVal arrDates As IEnumerable(Of Date)) As Date?
+        Return DateMin(arrDates.Select(Function(d) New Date?(d)))
+    End Function
+
+    Public Function DateMin(ByVal arrDates As IEnumerable(Of Date?)) As Date?
+        Return arrDates.Where(Function(d) d.HasValue AndAlso d.Value <> mdTypes.GetNoDate()).Min()
+    End Function
+
+    ''' <summary> Vergleich ohne Groß-/Kleinschreibung (wie die Erweiterung String.EqualsCI).
+    ''' </summary>
+    Public Function EqualsCI(ByVal str1 As String, ByVal str2 As String) As Boolean
+        Return garveLin.ExtensionMethods.EqualsCI(str1, str2)
+    End Function
+
     ''' <summary> nValue, auf den Bereich nMin bis nMax begrenzt.
     ''' </summary>
     Public Function MinMax(Of T)(ByVal nValue As T, ByVal nMin As T, ByVal nMax As T) As T
@@ -1109,16 +1143,47 @@ Public Module mdTools
     End Class
 
     ''' <summary>
-    ''' Basis eines Streams, der nur gelesen wird: Schreiben und Längenänderung werfen.
+    ''' Basis eines Streams, der nur vorwärts gelesen wird: Schreiben, Suchen, Länge und Position werfen.
     ''' </summary>
     Public MustInherit Class clReadonlyStream
         Inherits Stream
+
+        Public Overrides ReadOnly Property CanRead As Boolean
+            Get
+                Return True
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property CanSeek As Boolean
+            Get
+                Return False
+            End Get
+        End Property
 
         Public Overrides ReadOnly Property CanWrite As Boolean
             Get
                 Return False
             End Get
         End Property
+
+        Public Overrides ReadOnly Property Length As Long
+            Get
+                Throw New NotSupportedException()
+            End Get
+        End Property
+
+        Public Overrides Property Position As Long
+            Get
+                Throw New NotSupportedException()
+            End Get
+            Set(value As Long)
+                Throw New NotSupportedException()
+            End Set
+        End Property
+
+        Public Overrides Function Seek(offset As Long, origin As SeekOrigin) As Long
+            Throw New NotSupportedException()
+        End Function
 
         Public Overrides Sub Flush()
         End Sub

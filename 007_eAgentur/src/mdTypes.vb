@@ -144,6 +144,12 @@ Public Module mdTypes
         Return CInt(Now.TimeOfDay.TotalMilliseconds)
     End Function
 
+    ''' <summary> Der Wert, den MakeDate für kein Datum liefert (Date.MinValue).
+    ''' </summary>
+    Function GetNoDate() As Date
+        Return Date.MinValue
+    End Function
+
     Function MakeDate(ByVal ding As Object, Optional locale As Object = Nothing) As Date
         Dim Result As Date? = MakedateNullable(ding, locale)
         If Result IsNot Nothing Then

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.IO.Compression
 Imports ICSharpCode.SharpZipLib.Zip
 
 ''' <summary>
@@ -157,7 +156,7 @@ Public Module mdZipUnZip
 
     Private Function GZip(arrData As Byte()) As Byte()
         Using oBuffer As New MemoryStream
-            Using oGZip As New GZipStream(oBuffer, CompressionMode.Compress, True)
+            Using oGZip As New Compression.GZipStream(oBuffer, Compression.CompressionMode.Compress, True)
                 oGZip.Write(arrData, 0, arrData.Length)
             End Using
             Return oBuffer.ToArray()

@@ -1314,7 +1314,7 @@ Public Class ucDataExplorer
 
     Dim bShowProgressToken As Boolean = False
     Dim tokenProgress As frmIndeterminatedProgress.ProgressAutoHideToken = Nothing
-    Dim tokenHourglass As mdHourglass.clHourglassToken = Nothing
+    Dim tokenHourglass As mdHourglass.clHourGlassData = Nothing
     ' The callback disables input and shows the progress indicator. It is started before the save
     ' and stopped after it. bShowProgressToken records whether it ran, so input and indicator are
     ' restored only in that case.

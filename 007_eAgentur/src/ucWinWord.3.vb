@@ -935,6 +935,55 @@ Partial Public Class ucWinWord
         End Try
     End Sub
 
+    Private Sub SeitennummerToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SeitennummerToolStripMenuItem.Click
+        ' Word field PAGE: the number of the page the field stands on
+        textControl.ApplicationFields.Add(New ApplicationField(ApplicationFieldFormat.MSWord, "PAGE", "1", Nothing))
+        RaiseChanged(Me, "90")
+    End Sub
+
+    Private Sub SeitenzahlToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SeitenzahlToolStripMenuItem.Click
+        ' Word field NUMPAGES: the page count of the document
+        textControl.ApplicationFields.Add(New ApplicationField(ApplicationFieldFormat.MSWord, "NUMPAGES", "1", Nothing))
+        RaiseChanged(Me, "90")
+    End Sub
+
+    Private Sub BarcodeToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles BarcodeToolStripMenuItem.Click
+        textControl.Barcodes.Add(New TXTextControl.DataVisualization.BarcodeFrame With {.Size = New Size(1500, 1500)}, TXTextControl.HorizontalAlignment.Left, -1, TextFrameInsertionMode.AsCharacter)
+        RaiseChanged(Me, "90")
+    End Sub
+
+    Private Sub SilbentrennungAktiviertToolStripMenuItem_CheckedChanged(sender As Object, e As EventArgs) Handles SilbentrennungAktiviertToolStripMenuItem.CheckedChanged
+        textControl.IsHyphenationEnabled = SilbentrennungAktiviertToolStripMenuItem.Checked
+    End Sub
+
+    Private Sub btnShowAllFields_Click(sender As Object, e As EventArgs) Handles btnShowAllFields.Click
+        FileHandler.SetShowAllFields(btnShowAllFields.Checked)
+    End Sub
+
+    Private Sub mnuSpellCheck_DropDownOpening(sender As Object, e As EventArgs) Handles mnuSpellCheck.DropDownOpening
+        mnuSpellCheckCheckSpelling.Checked = textControl.IsSpellCheckingEnabled
+        mnuSpellCheck_Options.Enabled = TxSpellChecker1 IsNot Nothing
+    End Sub
+
+    Private Sub mnuSpellCheckCheckSpelling_Click(sender As Object, e As EventArgs) Handles mnuSpellCheckCheckSpelling.Click
+        textControl.IsSpellCheckingEnabled = mnuSpellCheckCheckSpelling.Checked
+        If textControl.IsSpellCheckingEnabled Then textControl.SpellCheckDialog()
+    End Sub
+
+    Private Sub mnuSpellCheck_Options_Click(sender As Object, e As EventArgs) Handles mnuSpellCheck_Options.Click
+        TxSpellChecker1.OptionsDialog()
+    End Sub
+
+    ''' <summary>
+    ''' Tab and the arrow keys stay in the text instead of moving the focus to the next control.
+    ''' </summary>
+    Private Sub textControl_PreviewKeyDown(sender As Object, e As PreviewKeyDownEventArgs) Handles textControl.PreviewKeyDown
+        Select Case e.KeyCode
+            Case Keys.Tab, Keys.Left, Keys.Right, Keys.Up, Keys.Down
+                e.IsInputKey = True
+        End Select
+    End Sub
+
 #End Region
 
 End Class

@@ -77,6 +77,11 @@ namespace TXTextControl
         public bool Remove(FrameBase frame) => Items.Remove(frame);
     }
 
+    public class BarcodeFrameCollection : FrameBaseCollection
+    {
+        public bool Add(DataVisualization.BarcodeFrame frame, HorizontalAlignment alignment, int textPosition, TextFrameInsertionMode mode) => AddFrame(frame);
+    }
+
     public class FrameCollection : FrameBaseCollection
     {
         internal FrameCollection(params FrameBaseCollection[] parts) { foreach (var p in parts) Items.AddRange(p.Items); }

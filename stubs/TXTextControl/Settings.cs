@@ -107,6 +107,7 @@ namespace TXTextControl.Proofing
     public class TXSpellChecker : System.ComponentModel.Component
     {
         public CultureInfo[] DetectableLanguageScopes { get; set; }
+        public DialogResult OptionsDialog() => DialogResult.Cancel;
     }
     public class TXSpell { }
 }

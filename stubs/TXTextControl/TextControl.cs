@@ -23,7 +23,7 @@ namespace TXTextControl
         public TextFrameCollection TextFrames => Doc.Body.TextFrames;
         public TextCharCollection TextChars => Doc.Body.TextChars;
         public FrameCollection Frames => new FrameCollection(Images, TextFrames);
-        public FrameBaseCollection Barcodes { get; } = new FrameBaseCollection();
+        public BarcodeFrameCollection Barcodes { get; } = new BarcodeFrameCollection();
         public SectionCollection Sections => new SectionCollection(Doc);
         public Selection Selection { get => Doc.Body.Selection; set => Doc.Body.Selection = value; }
         public void Select(int start, int length) => Doc.Body.Selection = new Selection(start, length);
@@ -83,7 +83,7 @@ namespace TXTextControl
         public TextFrameCollection TextFrames => Doc.Body.TextFrames;
         public TextCharCollection TextChars => Doc.Body.TextChars;
         public FrameCollection Frames => new FrameCollection(Images, TextFrames);
-        public FrameBaseCollection Barcodes { get; } = new FrameBaseCollection();
+        public BarcodeFrameCollection Barcodes { get; } = new BarcodeFrameCollection();
         public HeaderFooterCollection HeadersAndFooters => Doc.HeadersAndFooters;
         public SectionCollection Sections => new SectionCollection(Doc);
         public TableCollection Tables { get; } = new TableCollection();
@@ -234,6 +234,7 @@ namespace TXTextControl
         public DialogResult TextFrameAttributesDialog() => DialogResult.Cancel;
         public DialogResult TabDialog() => DialogResult.Cancel;
         public DialogResult FormattingStylesDialog() => DialogResult.Cancel;
+        public DialogResult SpellCheckDialog() => DialogResult.Cancel;
 
         public event EventHandler Changed;
         public event EventHandler InputPositionChanged;
