@@ -26,8 +26,8 @@ Partial Class ColorScheme
         Me.cboPredefinedSchemes = New eAgentur.ucSftCombo()
         Me.txtColorCode = New System.Windows.Forms.TextBox()
         Me.txtSelectionColor = New System.Windows.Forms.TextBox()
-        Me.btnClose = New Mimevel.Controls.MimevelControlsButton()
-        Me.btnSave = New Mimevel.Controls.MimevelControlsButton()
+        Me.btnClose = New MimevelControlsButton()
+        Me.btnSave = New MimevelControlsButton()
         Me.grpColorScheme = New eAgentur.ucGroupBox()
         Me.oInfoHeaderBackColor = New eAgentur.ucCustomFormPictureButton()
         Me.btnSelectHeaderBackColor = New eAgentur.ucCustomFormPictureButton()
@@ -514,8 +514,8 @@ Partial Class ColorScheme
     Friend WithEvents cboPredefinedSchemes As ucSftCombo
     Friend WithEvents txtColorCode As TextBox
     Friend WithEvents txtSelectionColor As TextBox
-    Friend WithEvents btnClose As Mimevel.Controls.MimevelControlsButton
-    Friend WithEvents btnSave As Mimevel.Controls.MimevelControlsButton
+    Friend WithEvents btnClose As MimevelControlsButton
+    Friend WithEvents btnSave As MimevelControlsButton
     Friend WithEvents grpColorScheme As ucGroupBox
     Friend WithEvents lblColorCode As Label
     Friend WithEvents lblSelectionColor As Label

@@ -147,7 +147,7 @@ Public Class DataGridViewSearchBoxCell
           mstrLastFetchedFormatedOrigValue = MakeText(value)
         End If
       End If
-      Trace.WriteLine("GetFormattedValue " & MakeText(value) & "=> " & mstrFormatedValue)
+      Diagnostics.Trace.WriteLine("GetFormattedValue " & MakeText(value) & "=> " & mstrFormatedValue)
       ' A missing description is shown as an empty string.
       Return If(String.IsNullOrEmpty(mstrFormatedValue), String.Empty, mstrFormatedValue)
     End If
@@ -179,7 +179,7 @@ Public Class DataGridViewSearchBoxCell
       Else
 
         Dim lReturnValue = MyBase.ParseFormattedValue(formattedValue, cellStyle, formattedValueTypeConverter, valueTypeConverter)
-        Trace.WriteLine("ParseFormattedValue " & MakeText(formattedValue) & " =>" & MakeText(lReturnValue))
+        Diagnostics.Trace.WriteLine("ParseFormattedValue " & MakeText(formattedValue) & " =>" & MakeText(lReturnValue))
         Return lReturnValue
       End If
 
@@ -362,7 +362,7 @@ Public Class DataGridViewSearchBoxCell
       End Get
       Set(ByVal value As Boolean)
         valueIsChanged = value
-        Trace.WriteLine("EditingControlValueChanged " & value)
+        Diagnostics.Trace.WriteLine("EditingControlValueChanged " & value)
       End Set
     End Property
     Public Sub ApplyCellStyleToEditingControl(ByVal dataGridViewCellStyle As DataGridViewCellStyle) Implements IDataGridViewEditingControl.ApplyCellStyleToEditingControl
@@ -377,7 +377,7 @@ Public Class DataGridViewSearchBoxCell
         Return SelectedKey
       End Get
       Set(value As Object)
-        Trace.WriteLine("EditingControlFormattedValue set SelectedKey=" & MakeText(value))
+        Diagnostics.Trace.WriteLine("EditingControlFormattedValue set SelectedKey=" & MakeText(value))
         SelectedKey = MakeText(value)
 
       End Set
@@ -393,7 +393,7 @@ Public Class DataGridViewSearchBoxCell
       Else
 
         Dim lValue = Query(SelectedKey).Value
-        Trace.WriteLine("GetEditingControlFormattedvalue SelectedKey=" & SelectedKey & " => " & lValue)
+        Diagnostics.Trace.WriteLine("GetEditingControlFormattedvalue SelectedKey=" & SelectedKey & " => " & lValue)
         Return lValue
       End If
     End Function
@@ -423,7 +423,7 @@ Public Class DataGridViewSearchBoxCell
     Public Sub PrepareEditingControlForEdit(ByVal selectAll As Boolean) _
       Implements IDataGridViewEditingControl.PrepareEditingControlForEdit
 
-      Trace.WriteLine("PrepareEditingControlForEdit")
+      Diagnostics.Trace.WriteLine("PrepareEditingControlForEdit")
     End Sub
 
 

@@ -231,7 +231,7 @@ Friend Class MHTFileProvider
         End If
 
         If szURL.StartsWithCI(eAgenturProtocoll.cstrResourcesProtocolPrefix) Then
-            Trace.WriteLine("Start " & szURL)
+            Diagnostics.Trace.WriteLine("Start " & szURL)
             If szURL.StartsWithCI(eAgenturProtocoll.cstrResourcesProtocolPrefix & "tinymce.zip/") Then
                 ' 12 is the length of "tinymce.zip/". Example:
                 ' ".../resources/tinymce.zip/js/tinymce/tinymce.js" becomes
@@ -249,7 +249,7 @@ Friend Class MHTFileProvider
                 currentDocStream = Nothing
             End If
         ElseIf szURL.StartsWithCI(eAgenturProtocoll.cstrDocumentProtocolPrefix) Then
-            Trace.WriteLine("Start " & szURL)
+            Diagnostics.Trace.WriteLine("Start " & szURL)
 
             ' Keeping one character of the prefix leaves "/" for the bare prefix, which selects
             ' the editor page.

@@ -14,6 +14,32 @@ Partial Public Class clA2AReport
     Implements IParentReportInfo, IReportMassActionResultContainer, IReportMassActionPrinting
 
     ''' <summary>
+    ''' Das Ergebnisdokument (anfangs das gespeicherte RTF aus Feld 90818)
+    ''' </summary>
+    Public Result As New clBLOB
+    ''' <summary>
+    ''' Vorlagendefinition (Feld 90800), gelesen über A2ATemplateDeclaration
+    ''' </summary>
+    Public A2ATemplateDefinitionXml As String
+    ''' <summary>
+    ''' Der Kombi-Bericht, in dessen Lauf dieser Bericht entsteht
+    ''' </summary>
+    Public ParentMetafileReport As mdReport.IReport
+
+    Private mbNonInteractive As Boolean
+    Private mbThumbExists As Boolean
+    ''' <summary>
+    ''' Nothing while the query has not run yet
+    ''' </summary>
+    Private Shadows mbDataEmpty As Boolean?
+    Private moA2AWrapper As clA2AWrapper
+    Private moEditReportA2AWrapper As clA2AWrapper
+    Private moMassActionResultsList As clMassActionResultsList
+    Private mstrTempTableName As String
+    Private mbDropTempTableOnDispose As Boolean
+    Private Shared sUniqueID As Integer
+
+    ''' <summary>
     ''' Used by GetSingleResult's object initializer.
     ''' </summary>
     Private Sub New()
@@ -210,6 +236,10 @@ Partial Public Class clA2AReport
 #End Region
 
     Partial Public Class clA2ATemplateDeclaration
+        Public Property Name As String
+        Public Property CtrlParams As String
+        Public Property A2ATemplateParams As String
+
         Public Sub New()
 
         End Sub
@@ -704,7 +734,7 @@ Partial Public Class clA2AReport
                             ' build file names below.
                             archivePath = MakeText(resLine(1))
                         Case Else
-                            Trace.WriteLine(erg)
+                            Diagnostics.Trace.WriteLine(erg)
                     End Select
                 Next
 
@@ -743,7 +773,7 @@ Partial Public Class clA2AReport
                             docinfo.moRecipient = TryCast(lstRIds.Find(Function(x) x.CompareTo(ridx) = 0), clPossibleObjectsList.clRecipient)
                         Else
                             mdTracer.Trace("a2a _xp_id Not found In table For retid= " & retid.ToString, "", "")
-                            Trace.Assert(False, "a2a _xp_id Not found In table For retid=" & retid.ToString)
+                            Diagnostics.Trace.Assert(False, "a2a _xp_id Not found In table For retid=" & retid.ToString)
                         End If
                     End If
                     moMassActionResultsList.Add(docinfo)
@@ -842,7 +872,7 @@ Partial Public Class clA2AReport
         Get
             ' A barcode requires all three: the report flag not set, the job asking for one, and a
             ' non-empty DMS key.
-            Return Not IsBitSet(moJob.ReportData.PrintFlags, enPrintFlags2.enPFE_A2A_NoBarcode) AndAlso moJob.PrintBarcode AndAlso Not String.IsNullOrEmpty(moJob.DMSBarCodeKey)
+            Return Not IsBitSet(moJob.ReportData.PrintFlags, enPrintFlags.DontPrintDMSBarcode) AndAlso moJob.PrintBarcode AndAlso Not String.IsNullOrEmpty(moJob.DMSBarCodeKey)
         End Get
     End Property
 

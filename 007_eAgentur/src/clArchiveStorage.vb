@@ -419,7 +419,7 @@ Public Class clArchiveStorageSpec
     Public Function GetFileHash() As String
         ' A provider without IArchiveStorageFileInfoEx gives Nothing here, while
         ' GetFileSizeAndHash falls back to reading the content.
-        Dim oDirectStorage = TryCast(StorageProvider, eAgentur.BIZNET.Domain.Common.IArchiveStorageFileInfoEx)
+        Dim oDirectStorage = TryCast(StorageProvider, IArchiveStorageFileInfoEx)
         If oDirectStorage IsNot Nothing Then
             Dim hashAndSize = oDirectStorage.GetFileHashAndSize(FileName, EventRowId)
             Return hashAndSize.Item1
@@ -428,7 +428,7 @@ Public Class clArchiveStorageSpec
     End Function
 
     Public Function GetFileSizeAndHash() As (strHash As String, lSize As Long?)
-        Dim oDirectStorage = TryCast(StorageProvider, eAgentur.BIZNET.Domain.Common.IArchiveStorageFileInfoEx)
+        Dim oDirectStorage = TryCast(StorageProvider, IArchiveStorageFileInfoEx)
         If oDirectStorage IsNot Nothing Then
             Return oDirectStorage.GetFileHashAndSize(FileName, EventRowId)
         Else

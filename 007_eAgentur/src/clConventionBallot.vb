@@ -849,8 +849,8 @@ WHERE VE_ID IN (SELECT Teilnehmer FROM Struktur)
         Return oResult
     End Function
 
-    Private Function GetVoteLogButton(strName As String, nLeft As Integer, nTop As Integer, rdTop As clRowIdentifier) As Kongressverwaltung.ucCustomFormPictureButton
-        Dim buttoncontrol As Kongressverwaltung.ucCustomFormPictureButton = GetPicButton(strName, "", "logg,16", nLeft, nTop, 21, 21)
+    Private Function GetVoteLogButton(strName As String, nLeft As Integer, nTop As Integer, rdTop As clRowIdentifier) As ucCustomFormPictureButton
+        Dim buttoncontrol As ucCustomFormPictureButton = GetPicButton(strName, "", "logg,16", nLeft, nTop, 21, 21)
         AddHandler buttoncontrol.Click,
             Sub(senderx, e)
                 Dim liste As New List(Of clRowIdentifier)
@@ -877,7 +877,7 @@ WHERE VE_ID IN (SELECT Teilnehmer FROM Struktur)
     End Function
 
     Private Overloads Function GetPicButton(strName As String, strText As String, strPicture As String,
-                                            nLeft As Integer, nTop As Integer, nWidth As Integer, nHeight As Integer, Optional bEnabled As Boolean = True) As Kongressverwaltung.ucCustomFormPictureButton
+                                            nLeft As Integer, nTop As Integer, nWidth As Integer, nHeight As Integer, Optional bEnabled As Boolean = True) As ucCustomFormPictureButton
         Dim oResult As New ucCustomFormPictureButton
         oResult.Location = New Point(nLeft, nTop)
         oResult.Size = New Size(nWidth, nHeight)

@@ -355,10 +355,10 @@ Where LG_Group In ('ZBSKennzeichen', 'ZBSBelegarten')", True, Nothing, -1).Rows.
 		End If
 	End Sub
 	Private Sub PreReleasePatch_1_1_81()
-		If FieldMap.ContainsKey(xtbl.MO.DontSynchronize.FieldID) Then
-			ExecLayer.Execute($"UPDATE Config_FL_Fieldmap Set FL_FieldName = '{xtbl.MO.DontSynchronize.Name}' WHERE FL_FieldID = '{xtbl.MO.DontSynchronize.FieldID}'", True, -1, True)
+		If FieldMap.ContainsKey(xtbl.MO.DontSynchronize) Then
+			ExecLayer.Execute($"UPDATE Config_FL_Fieldmap Set FL_FieldName = 'MO_DontSynchronize' WHERE FL_FieldID = '{xtbl.MO.DontSynchronize}'", True, -1, True)
 		End If
-		FieldMap.Item(xtbl.MO.DontSynchronize.FieldID).RealFieldName = xtbl.MO.DontSynchronize.Name
+		FieldMap.Item(xtbl.MO.DontSynchronize).RealFieldName = "MO_DontSynchronize"
 	End Sub
 	Private Sub PreReleasePatch_1_2_00_01()
 		AddDefaultLookupListEntries("WS_OpenData")
@@ -379,16 +379,16 @@ Where LG_Group In ('ZBSKennzeichen', 'ZBSBelegarten')", True, Nothing, -1).Rows.
 		End If
 	End Sub
 	Private Sub PreReleasePatch_1_2_00_06()
-		If mdGlobals.FieldMap.ContainsKey(xtbl.CM.MgNr.FieldID) Then
+		If mdGlobals.FieldMap.ContainsKey(xtbl.CM.MgNr) Then
 			ExecLayer.Execute($"UPDATE crm_CM_Complaints SET CM_TargetID = CM_MgNr, CM_TargetTable = '10', CM_Changed = 1 WHERE IsNull(CM_MgNr,'') != ''", True, -1, True)
 		End If
 	End Sub
 	Private Sub PreReleasePatch_1_2_00_07()
-		If FieldMap.ContainsKey(xtbl.CM.MgNr.FieldID) Then
+		If FieldMap.ContainsKey(xtbl.CM.MgNr) Then
 			If Not MakeBool(ExecLayer.ExecuteScalar($"SELECT COUNT(*) FROM crm_CM_Complaints WHERE IsNull(CM_MgNr, '') != ''", Nothing, -1, True)) Then
 				Try
 					Using tran = DataEngine.BeginAlterTables()
-						tran.DeleteFieldMapField(xtbl.CM.MgNr.FieldID)
+						tran.DeleteFieldMapField(xtbl.CM.MgNr)
 					End Using
 				Catch ex As Exception
 					mdLogger.LogException($"clDBPatches: DROP COLUMN CM_MgNr", "Obsolete Column CM_MgNr couldn't be deleted", ex)

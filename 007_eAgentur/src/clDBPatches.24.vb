@@ -39,7 +39,7 @@ Partial Public Class clDBPatches
     Try
       If TableMap.ContainsKey(xtbl.SX.Table.TableID) Then
         Using DataEngine = mdGlobals.DataEngineFactory("Patch_1.29.0412")
-          Using DataBlock As New clDataBlock(DataEngine, New eAgentur.clCache, "Patch_1.29.0412")
+          Using DataBlock As New clDataBlock(DataEngine, New garveLin.clCache, "Patch_1.29.0412")
             clDefaultEntries.SaveFullElement(DataBlock, xtbl.SX.Table.SQLTableName)
           End Using
         End Using

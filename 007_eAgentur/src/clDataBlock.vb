@@ -263,7 +263,7 @@ Public Class clDataBlock
   ''' see the new record.
   ''' </summary>
   Public Function GetRow(oIdentifier As clRowIdentifier,
-                         bForceRequery As Boolean,
+                         Optional bForceRequery As Boolean = False,
                          Optional bWithCalculatedFields As Boolean = False) As clRowData
     If oIdentifier Is Nothing Then
       Return Nothing

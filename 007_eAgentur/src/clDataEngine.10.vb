@@ -294,7 +294,7 @@ Partial Public Class clDataEngine
     End Function
 
     Public Function GetBoolFromQuery(oQuery As Object, Optional ByVal bUseCache As Boolean = False, Optional arrParams() As DBA.DbParameter = Nothing) As Boolean
-        Return MakeBool(GetValueFromQuery(oQuery, bUseCache, arrParams))
+        Return mdTypes.MakeBool(GetValueFromQuery(oQuery, bUseCache, arrParams))
     End Function
     ''' <summary>
     ''' Führt eine Abfrage durch und gibt das Ergebnis als DateTime zurück. Dazu wird immer die deutsche Kultur angenommen.
@@ -535,7 +535,7 @@ Partial Public Class clDataEngine
             If oTableNode.Attributes("ID").Value = oField.Table.TableID Then
                 For Each oFieldNode As Xml.XmlNode In oTableNode.ChildNodes
                     If oFieldNode.Attributes IsNot Nothing AndAlso oFieldNode.Attributes("ID") IsNot Nothing AndAlso oFieldNode.Attributes("ID").Value = oField.FieldID Then
-                        If (oTableNode.Attributes("Deprecated") IsNot Nothing AndAlso MakeBool(oTableNode.Attributes("Deprecated").Value)) OrElse (oFieldNode.Attributes("Deprecated") IsNot Nothing AndAlso MakeBool(oFieldNode.Attributes("Deprecated").Value)) Then
+                        If (oTableNode.Attributes("Deprecated") IsNot Nothing AndAlso mdTypes.MakeBool(oTableNode.Attributes("Deprecated").Value)) OrElse (oFieldNode.Attributes("Deprecated") IsNot Nothing AndAlso mdTypes.MakeBool(oFieldNode.Attributes("Deprecated").Value)) Then
                             oAlterTableTransaction.ChangeFieldmapField(oField.FieldID, "", "", "", "", -1, "", "", "", Nothing, True, Nothing, True)
                         Else
                             If oField.Deprecated Then

@@ -260,13 +260,13 @@ SkipFields:
                     Dim oSession As New clDataChangeEventMgr.clSession With {.SQL = oNewRow, .DiffRow = oDiff, .RowNew = oOriginalRow, .RowOld = oRowInDB, .User = strUser, .SaveSession = oSaveSession}
                     If Me.EnableChangeObserver Then
                         ' A listener answering not OK drops only this row's statement.
-                        If mdGlobals.DataChangeEventMgr.Notify(DataBlock, clDataChangeEventMgr.enChangeEventMessageType.ChangeRowFlags Or lAdditionalMessageEventType, oSession).OK = False Then
+                        If mdGlobals.DataChangeEventMgr.Notify(DataBlock, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update Or lAdditionalMessageEventType, oSession).OK = False Then
                             Continue For
                         End If
-                        If mdGlobals.DataChangeEventMgr.IsEventRegistered(oOriginalRow.TableID, clDataChangeEventMgr.enChangeEventMessageType.ChangeRowFlagsCallback Or lAdditionalMessageEventType) Then
+                        If mdGlobals.DataChangeEventMgr.IsEventRegistered(oOriginalRow.TableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update Or lAdditionalMessageEventType) Then
                             ' Deferred until the group's SQL has run, still inside the
                             ' transaction.
-                            lstModifiedDocuFieldsCallback.Add(AddressOf oSession.FireCallback)
+                            lstModifiedDocuFieldsCallback.Add(Function() mdGlobals.DataChangeEventMgr.Notify(DataBlock, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update Or lAdditionalMessageEventType, oSession))
                         End If
                     End If
 
@@ -431,7 +431,7 @@ SkipFields:
 
         Dim oSession As New clDataChangeEventMgr.clSession With {.SQL = oSFWDb, .DiffRow = oNewRow.Diff(oOldRow, False, False), .RowNew = oNewRow, .RowOld = oOldRow, .User = GetUsernameForLogging(), .SaveSession = oSaveSession}
         If Me.EnableChangeObserver AndAlso mdGlobals.DataChangeEventMgr IsNot Nothing Then
-            mdGlobals.DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.DeleteObject Or clDataChangeEventMgr.enChangeEventMessageType.ChangeIDReferenceUpdate, oSession)
+            mdGlobals.DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.ChangeIDReferenceUpdate, oSession)
         End If
 
         Dim oSFWDb2 As New clSQLQuery(oDataBlock)
@@ -446,7 +446,7 @@ SkipFields:
         ' The diff direction is the reverse of the first session: old row against new row.
         Dim oSession2 As New clDataChangeEventMgr.clSession With {.SQL = oSFWDb2, .DiffRow = oOldRow.Diff(oNewRow, False, False), .RowNew = oNewRow, .RowOld = oOldRow, .User = GetUsernameForLogging(), .SaveSession = oSaveSession}
         If Me.EnableChangeObserver AndAlso mdGlobals.DataChangeEventMgr IsNot Nothing Then
-            mdGlobals.DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.DeleteObject Or clDataChangeEventMgr.enChangeEventMessageType.ChangeIDReferenceUpdate, oSession2)
+            mdGlobals.DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.ChangeIDReferenceUpdate, oSession2)
         End If
 
     End Sub

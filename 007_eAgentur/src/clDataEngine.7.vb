@@ -428,7 +428,7 @@ Partial Public Class clDataEngine
 
     Public Function GetSyncProductsList() As clIncludeExcludeLists
         Dim oList As New clIncludeExcludeLists
-        Using Reader As DbDataReader = Me.GetDataReaderFromQuery("Select DISTINCT " & xtbl.PR.PR_NichtSynchronisieren.FieldID & ", PR_Owner FROM " & xtbl.PR.Table.SQLTableName, True)
+        Using Reader As DbDataReader = Me.GetDataReaderFromQuery("Select DISTINCT " & mdGlobals.FieldMap(xtbl.PR.NichtSynchronisieren).RealFieldName & ", PR_Owner FROM " & xtbl.PR.Table.SQLTableName, True)
             While Reader.Read
                 ' Rows are distinct flag/owner pairs, so an owner with products of both flag
                 ' values lands in both lists.
@@ -444,7 +444,7 @@ Partial Public Class clDataEngine
 
     Public Function GetSyncMandatorsList() As clIncludeExcludeLists
         Dim oList As New clIncludeExcludeLists
-        Using Reader As DbDataReader = Me.GetDataReaderFromQuery("SELECT DISTINCT " & xtbl.MO.MO_DontSynchronize.FieldID & ", MO_ID FROM " & xtbl.MO.Table.SQLTableName, True)
+        Using Reader As DbDataReader = Me.GetDataReaderFromQuery("SELECT DISTINCT " & mdGlobals.FieldMap(xtbl.MO.DontSynchronize).RealFieldName & ", MO_ID FROM " & xtbl.MO.Table.SQLTableName, True)
             While Reader.Read
                 ' A true flag puts the MO_ID on the exclude list. Otherwise it goes on the include
                 ' list.

@@ -255,7 +255,7 @@ Public Class clEBriefElreMex
                                             ElseIf pinEventCode = mimevel.apiclient.elreMex.DocumentEventCode.VALIDATION_SUCCESS Then
                                                 lastEventCode = "200 - OK, zum Druck freigegeben" 'waiting for quality check and warn dialog was OK'd
                                             Else
-                                                Trace.WriteLine("lastEventCode=" & doc.LastEvent)
+                                                Diagnostics.Trace.WriteLine("lastEventCode=" & doc.LastEvent)
                                                 lastEventCode = "200 - OK, zum Druck freigegeben" & "(" & doc.LastEvent & ")"
                                             End If
                                         ElseIf pinEventCode = mimevel.apiclient.elreMex.DocumentEventCode.OUTPUT Then

@@ -2,7 +2,7 @@ Imports eAgentur.BKEBase
 Imports eAgentur.xtbl
 Imports mimevel.common.Exceptions
 
-Partial Public Class clEvent : Inherits xdb.clRowObjectsBase
+Partial Public Class clEvent : Inherits clRowObjectsBase
 
     ''' <summary>
     ''' Friend limits this name to the declaring assembly.

@@ -6,7 +6,7 @@ Imports vb = Microsoft.VisualBasic
 
 
 <mdColumnStyle.OptIn>
-Partial Public Class clEvent : Inherits xdb.clRowObjectsBase
+Partial Public Class clEvent : Inherits clRowObjectsBase
 
     Private mstrTableID As String
 
@@ -310,11 +310,11 @@ Partial Public Class clEvent : Inherits xdb.clRowObjectsBase
     ''' </summary>
     <FieldIDs("72610", "70620", "71650", "7A613")>
     Public Overridable Property TargetID() As String
-    Public Property Target() As xdb.clRowIdentifier
+    Public Property Target() As clRowIdentifier
         Get
             Return New clRowIdentifier(Me.TargetID, Me.TargetOwner, Me.TargetTable)
         End Get
-        Set(ByVal Value As xdb.clRowIdentifier)
+        Set(ByVal Value As clRowIdentifier)
             ' Nothing clears the ID and the owner but leaves TargetTable unchanged.
             If Value Is Nothing Then
                 Me.TargetID = vbNullString
@@ -351,11 +351,11 @@ Partial Public Class clEvent : Inherits xdb.clRowObjectsBase
     Public Overridable Property SourceOwner() As String
     <FieldIDs("72806", "70806", "71806", "7A806")>
     Public Overridable Property SourceTable() As String
-    Public Property Source() As xdb.clRowIdentifier
+    Public Property Source() As clRowIdentifier
         Get
             Return New clRowIdentifier(Me.SourceID, Me.SourceOwner, Me.SourceTable)
         End Get
-        Set(ByVal Value As xdb.clRowIdentifier)
+        Set(ByVal Value As clRowIdentifier)
             ' An invalid identifier clears all three source fields together, so none is left
             ' half set.
             If Not mdTools.IsValidIdentifier(Value) Then
@@ -391,7 +391,7 @@ Partial Public Class clEvent : Inherits xdb.clRowObjectsBase
 
 
     Public Function Archive(strFN As String, strEvent As String, strSubject As String, strDescription As String, strTarget As String, strOwner As String,
-                            Optional dDate As Date = #12:00:00 AM#, Optional clAdditional As Collection = Nothing) As xdb.clRowIdentifier
+                            Optional dDate As Date = #12:00:00 AM#, Optional clAdditional As Collection = Nothing) As clRowIdentifier
 
         Me.Filename = strFN
         Me.EventType = strEvent
@@ -417,7 +417,7 @@ Partial Public Class clEvent : Inherits xdb.clRowObjectsBase
     ''' <summary>
     ''' File wurde schon von außerhalb angelegt
     ''' </summary>
-    Public Function Archive(Optional clAdditional As Collection = Nothing) As xdb.clRowIdentifier
+    Public Function Archive(Optional clAdditional As Collection = Nothing) As clRowIdentifier
         Return New clRowIdentifier(Me.Save(clAdditional), Me.Owner, Me.Table)
     End Function
 

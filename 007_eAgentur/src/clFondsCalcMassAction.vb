@@ -495,10 +495,10 @@ Public Class clFondsCalcMassAction
 		' Source contracts of transfers are included so that contracts outside this run still get
 		' their former amounts.
 		aParameter.Add(mdGlobals.DBLayer.CreateIdListSqlDataRecord("@ArrayContractNo", oDetails.BewertungsCacheVT.Keys.Union(oDetails.Uebertragungen.Select(Function(oUT) oUT.QuellVertragsNr))))
-		aParameter.Add(DBLayer.NewParameter("ValueType", MakeText(oDetails.WertArt)))
-		aParameter.Add(DBLayer.NewParameter("ValueTypeHeritage", MakeText(oDetails.WertArtUebertragung)))
-		aParameter.Add(DBLayer.NewParameter("ValueTypeExt", MakeText(oDetails.WertArtZusatz)))
-		aParameter.Add(DBLayer.NewParameter("ValueEvent", MakeText(oDetails.Anlass)))
+		aParameter.Add(DBLayer.NewParameter("ValueType", mdTypes.MakeText(oDetails.WertArt)))
+		aParameter.Add(DBLayer.NewParameter("ValueTypeHeritage", mdTypes.MakeText(oDetails.WertArtUebertragung)))
+		aParameter.Add(DBLayer.NewParameter("ValueTypeExt", mdTypes.MakeText(oDetails.WertArtZusatz)))
+		aParameter.Add(DBLayer.NewParameter("ValueEvent", mdTypes.MakeText(oDetails.Anlass)))
 
 		' -- Bei Ausgangsübertragungen, werden die Buchungen des Senders nicht angeschaut, nur bei Eingangsübertragungen
 		Dim strSQL = <sql>
@@ -545,8 +545,8 @@ Public Class clFondsCalcMassAction
 		' ------------------------------------------------------------------------------------------------
 		Using Reader As Data.Common.DbDataReader = DataBlock.ExecLayer.ExecuteDataReader(strSQL, aParameter, Nothing, True, True, -1, CommandBehavior.SequentialAccess)
 			While Reader.Read
-				Dim sContractNr As String = MakeText(Reader.GetValue(0))
-				Dim sHoldingNr As String = MakeText(Reader.GetValue(1))
+				Dim sContractNr As String = mdTypes.MakeText(Reader.GetValue(0))
+				Dim sHoldingNr As String = mdTypes.MakeText(Reader.GetValue(1))
 				Dim nSum As Decimal = MakeDecimal(Reader.GetValue(2), Nothing)
 
 				dictFormerFondsValueCache(sContractNr) += nSum
@@ -893,7 +893,7 @@ Public Class clFondsCalcMassAction
 				oFondsTransaction.TransactionSet = oDetails.TransaktionsID
 				If oFondsTransaction.TransactionDate Is Nothing Then oFondsTransaction.TransactionDate = oDetails.Buchungsdatum
 				If oFondsTransaction.DocumentDate Is Nothing Then oFondsTransaction.DocumentDate = oDetails.Buchungsdatum
-				If MakeText(oFondsTransaction.TransactionFonds) = "" Then oFondsTransaction.TransactionFonds = oDetails.Owner
+				If mdTypes.MakeText(oFondsTransaction.TransactionFonds) = "" Then oFondsTransaction.TransactionFonds = oDetails.Owner
 				'GetMwStSatz
 				If MakeInt(oFondsTransaction.VAT) = 0 Then oFondsTransaction.VAT = 0
 				If String.IsNullOrEmpty(oFondsTransaction.TransactionCurrency) Then oFondsTransaction.TransactionCurrency = "EUR"
@@ -917,7 +917,7 @@ Public Class clFondsCalcMassAction
 
 				oShareTransaction.TransactionSet = oDetails.TransaktionsID
 				If oShareTransaction.TransactionDate Is Nothing Then oShareTransaction.TransactionDate = oDetails.Buchungsdatum
-				If MakeText(oShareTransaction.Owner) = "" Then oShareTransaction.Owner = oDetails.Owner
+				If mdTypes.MakeText(oShareTransaction.Owner) = "" Then oShareTransaction.Owner = oDetails.Owner
 
 				oShareTransaction.FillRowFromProperties()
 				If oShareTransaction.FieldIsEmpty("8A724", Nothing) Then oShareTransaction.SetField(New clRowData.clFieldData("8A724", Settings.UID))
@@ -932,7 +932,7 @@ Public Class clFondsCalcMassAction
 
 				oFondsValue.Transaction = oDetails.TransaktionsID
 				If oFondsValue.BuchungsDatum Is Nothing Then oFondsValue.BuchungsDatum = oDetails.Buchungsdatum
-				If MakeText(oFondsValue.Owner) = "" Then oFondsValue.Owner = oDetails.Owner
+				If mdTypes.MakeText(oFondsValue.Owner) = "" Then oFondsValue.Owner = oDetails.Owner
 
 				oFondsValue.FillRowFromProperties()
 				If oFondsValue.FieldIsEmpty("G07B0", Nothing) Then oFondsValue.SetField(New clRowData.clFieldData("G07B0", Settings.UID))
@@ -1459,7 +1459,7 @@ Public Class clFondsCalcMassAction
 						oBewertung.UseLimit = False
 
 						If oImportBewertung IsNot Nothing Then
-							Dim sContractNr As String = MakeText(oImportBewertung.VertragsNr)
+							Dim sContractNr As String = mdTypes.MakeText(oImportBewertung.VertragsNr)
 							If IsNotEmpty(sContractNr) Then
 								Dim oContractBewertung As clBewertungsValue = Nothing
 								If HValue_VtrNr.TryGetValue(sContractNr, oContractBewertung) Then
@@ -1658,14 +1658,14 @@ Public Class clFondsCalcMassAction
 							</sql>.Value
 					Dim oHelper = ValueTypeParser(oDetails.BerechnungsWertArt)
 					aParameter.Add(mdGlobals.DBLayer.CreateIdListSqlDataRecord("@ArrayValueType", oHelper.Keys))
-					aParameter.Add(DBLayer.NewParameter("ValueTypeExt", MakeText(oDetails.BerechnungsWertArtZusatz)))
-					aParameter.Add(DBLayer.NewParameter("ValueEvent", MakeText(oDetails.BerechnungsWertAnlass)))
+					aParameter.Add(DBLayer.NewParameter("ValueTypeExt", mdTypes.MakeText(oDetails.BerechnungsWertArtZusatz)))
+					aParameter.Add(DBLayer.NewParameter("ValueEvent", mdTypes.MakeText(oDetails.BerechnungsWertAnlass)))
 
 					' Each value type carries its own factor from ValueTypeParser. A type without
 					' an entry counts with 0.
 					FetchSumValueFromReader = Function(oReader As Data.Common.DbDataReader) As Decimal
 												  Dim newValuesList As Decimal = 0
-												  oHelper.TryGetValue(MakeText(oReader.GetValue(4)), newValuesList)
+												  oHelper.TryGetValue(mdTypes.MakeText(oReader.GetValue(4)), newValuesList)
 												  Return newValuesList
 											  End Function
 					nRow = 5
@@ -1679,8 +1679,8 @@ Public Class clFondsCalcMassAction
 								AND WE_BuchungsDatum BETWEEN @StartDate AND @UntilDate 
 								GROUP BY WE_BetNr, WE_VertragsNr, WE_BuchungsDatum, WE_WertArt								
 							</sql>.Value
-					aParameter.Add(DBLayer.NewParameter("ValueTypeExt", MakeText(oDetails.BerechnungsWertArtZusatz)))
-					aParameter.Add(DBLayer.NewParameter("ValueEvent", MakeText(oDetails.BerechnungsWertAnlass)))
+					aParameter.Add(DBLayer.NewParameter("ValueTypeExt", mdTypes.MakeText(oDetails.BerechnungsWertArtZusatz)))
+					aParameter.Add(DBLayer.NewParameter("ValueEvent", mdTypes.MakeText(oDetails.BerechnungsWertAnlass)))
 
 					FetchSumValueFromReader = Function(oReader As Data.Common.DbDataReader) 1
 					nRow = 5
@@ -1715,8 +1715,8 @@ Public Class clFondsCalcMassAction
 
 			Using oReader = DataBlock.ExecLayer.ExecuteDataReader(sSumSql, aParameter, Nothing, True, True, -1, CommandBehavior.SequentialAccess)
 				While oReader.Read()
-					Dim sHoldingNr As String = MakeText(oReader.GetValue(0))
-					Dim sContractNr As String = MakeText(oReader.GetValue(1))
+					Dim sHoldingNr As String = mdTypes.MakeText(oReader.GetValue(0))
+					Dim sContractNr As String = mdTypes.MakeText(oReader.GetValue(1))
 
 					' A booking on a holding outside the run is an error. A contract outside the
 					' run is skipped instead.
@@ -1742,7 +1742,7 @@ Public Class clFondsCalcMassAction
 							' -- Wenn der Wert bereitss um die FW-Korrektur verändert wurde (Im fall von ValueBetsanddaPrevvalue)
 							nValuesed *= FetchSumValueFromReader(oReader)
 
-							Dim sWarning As String = MakeText(oReader.GetValue(nRow))
+							Dim sWarning As String = mdTypes.MakeText(oReader.GetValue(nRow))
 
 							If oDetails.Typ.Value = enGewinnCalcType.enField Then
 								' Field values have no booking date and count from the valuation

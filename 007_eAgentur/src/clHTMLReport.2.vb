@@ -258,26 +258,6 @@ Partial Public Class clHTMLReport
         FillHTMLPart = htmlOutput
     End Function
 
-    Private ReadOnly Property moItem(name As String) As Object Implements IDataAccessor.Item
-        Get
-            ' Field values are always read from the first row of moData, through the script's
-            ' GetFieldValue.
-            Return moBaseEmailReportScript.GetFieldValue(If(moData IsNot Nothing, moData.Rows(0), Nothing), name)
-        End Get
-    End Property
-
-    Private ReadOnly Property ParentReportParameterCache As ReportParameterCache Implements IParentReportInfo.ParameterCache
-        Get
-            Return ParameterCache
-        End Get
-    End Property
-
-    Private ReadOnly Property ParentReportLevel As Integer Implements IParentReportInfo.ReportLevel
-        Get
-            Return ReportLevel
-        End Get
-    End Property
-
     Public Shared Function CreateEMailFromMHTDocument(mhtmlDoc As clMimeDocument) As AlternateView
         Dim oMHTMLDoc = mhtmlDoc
         Dim strHTMLBody = Regex.Replace(

@@ -387,7 +387,7 @@ WHERE rn <3
 ORDER BY t.IB_Currency, t.rn, t.IB_BuchungsDatum DESC, t.IB_ID DESC
 ]]></sql>.Value
         'an dieser Stelle updaten, ob Anschluss in Ordnung ist
-        strSQL = String.Format(strSQL, MakeInt(oKonto.Key), MakeText(oKonto.Owner).Replace("'", "''"))
+        strSQL = String.Format(strSQL, MakeInt(oKonto.Key), mdTypes.MakeText(oKonto.Owner).Replace("'", "''"))
 
         Dim oAnschluss As New clAnschluss
         Dim oDat As DataTable = Datablock.GetDataEngine.GetDataTableFromQuery(strSQL, True)
@@ -395,7 +395,7 @@ ORDER BY t.IB_Currency, t.rn, t.IB_BuchungsDatum DESC, t.IB_ID DESC
         If oDat.Rows.Count >= 2 Then
             For i = 0 To oDat.Rows.Count - 1 Step 2
                 If MakeDecimal(oDat.Rows(0)(0)) <> 0 OrElse MakeDecimal(oDat.Rows(1)(0)) <> 0 Then
-                    Dim strCurrency As String = MakeText(oDat.Rows(i)(2))
+                    Dim strCurrency As String = mdTypes.MakeText(oDat.Rows(i)(2))
                     Dim dblSaldo As Decimal = MakeDecimal(oDat.Rows(i)(0))
                     Dim dtBuchungsDatum As Date = MakeDate(oDat.Rows(i)(1))
                     oAnschluss.AddAnschlussCurrency(New clAnschlussCurrency With {
@@ -421,11 +421,11 @@ ORDER BY t.IB_Currency, t.rn, t.IB_BuchungsDatum DESC, t.IB_ID DESC
         Dim oNewTransaction As New clAccountTransaction(Datablock)
         Dim arrPurpose(16) As String
 
-        oNewTransaction.Hash = MakeText(oRow("HASH"))
+        oNewTransaction.Hash = mdTypes.MakeText(oRow("HASH"))
         For nColumnIdx As Integer = 1 To oRow.Table.Columns.Count - 1
             Dim oVal As Object = oRow(nColumnIdx)
             If oCols.ContainsKey(oRow.Table.Columns(nColumnIdx).ColumnName) Then
-                Dim strTargetField As String = Right("0" & MakeText(oCols(oRow.Table.Columns(nColumnIdx).ColumnName)), 2)
+                Dim strTargetField As String = Right("0" & mdTypes.MakeText(oCols(oRow.Table.Columns(nColumnIdx).ColumnName)), 2)
 
                 If Not IsBad(oVal) Then
                     Try
@@ -437,9 +437,9 @@ ORDER BY t.IB_Currency, t.rn, t.IB_BuchungsDatum DESC, t.IB_ID DESC
                                     oNewTransaction.Amount = -1 * MakeDecimal(oVal)
                                 End If
                             Case "22"
-                                oNewTransaction.ClientName = MakeText(oVal)
+                                oNewTransaction.ClientName = mdTypes.MakeText(oVal)
                             Case "23"
-                                oNewTransaction.ClientNameExtension = MakeText(oVal)
+                                oNewTransaction.ClientNameExtension = mdTypes.MakeText(oVal)
                             Case "35"
                                 oNewTransaction.Executiondate = MakeDate(oVal)
                             Case "38"
@@ -447,64 +447,64 @@ ORDER BY t.IB_Currency, t.rn, t.IB_BuchungsDatum DESC, t.IB_ID DESC
                             Case "40"
                                 oNewTransaction.EndSaldo = MakeDecimal(oVal)
                             Case "39"
-                                oNewTransaction.Currency = MakeText(oVal)
+                                oNewTransaction.Currency = mdTypes.MakeText(oVal)
                             Case "36"
                                 oNewTransaction.Valutadate = MakeDate(oVal)
                             Case "37"
                                 oNewTransaction.TextCode = MakeInt(oVal)
                             Case "34"
-                                oNewTransaction.TextCode2 = MakeText(oVal) 'neue Felder
+                                oNewTransaction.TextCode2 = mdTypes.MakeText(oVal) 'neue Felder
                             Case "01"
-                                arrPurpose(1) = MakeText(oVal)
+                                arrPurpose(1) = mdTypes.MakeText(oVal)
                             Case "02"
-                                arrPurpose(2) = MakeText(oVal)
+                                arrPurpose(2) = mdTypes.MakeText(oVal)
                             Case "03"
-                                arrPurpose(3) = MakeText(oVal)
+                                arrPurpose(3) = mdTypes.MakeText(oVal)
                             Case "04"
-                                arrPurpose(4) = MakeText(oVal)
+                                arrPurpose(4) = mdTypes.MakeText(oVal)
                             Case "05"
-                                arrPurpose(5) = MakeText(oVal)
+                                arrPurpose(5) = mdTypes.MakeText(oVal)
                             Case "06"
-                                arrPurpose(6) = MakeText(oVal)
+                                arrPurpose(6) = mdTypes.MakeText(oVal)
                             Case "07"
-                                arrPurpose(7) = MakeText(oVal)
+                                arrPurpose(7) = mdTypes.MakeText(oVal)
                             Case "08"
-                                arrPurpose(8) = MakeText(oVal)
+                                arrPurpose(8) = mdTypes.MakeText(oVal)
                             Case "09"
-                                arrPurpose(9) = MakeText(oVal)
+                                arrPurpose(9) = mdTypes.MakeText(oVal)
                             Case "0A"
-                                arrPurpose(10) = MakeText(oVal)
+                                arrPurpose(10) = mdTypes.MakeText(oVal)
                             Case "0B"
-                                arrPurpose(11) = MakeText(oVal)
+                                arrPurpose(11) = mdTypes.MakeText(oVal)
                             Case "0C"
-                                arrPurpose(12) = MakeText(oVal)
+                                arrPurpose(12) = mdTypes.MakeText(oVal)
                             Case "0D"
-                                arrPurpose(13) = MakeText(oVal)
+                                arrPurpose(13) = mdTypes.MakeText(oVal)
                             Case "0E"
-                                arrPurpose(14) = MakeText(oVal)
+                                arrPurpose(14) = mdTypes.MakeText(oVal)
                             Case "0F"
-                                arrPurpose(15) = MakeText(oVal)
+                                arrPurpose(15) = mdTypes.MakeText(oVal)
 
                             Case "0G"
-                                arrPurpose(16) = MakeText(oVal)
+                                arrPurpose(16) = mdTypes.MakeText(oVal)
 
                             Case "10"
-                                oNewTransaction.BankCode = MakeText(oVal)
+                                oNewTransaction.BankCode = mdTypes.MakeText(oVal)
                             Case "11"
-                                oNewTransaction.AccountNumber = MakeText(oVal)
+                                oNewTransaction.AccountNumber = mdTypes.MakeText(oVal)
 
                             Case "41"
-                                oNewTransaction.EndToEndID = MakeText(oVal)
+                                oNewTransaction.EndToEndID = mdTypes.MakeText(oVal)
                             Case "42"
 
                             Case "43"
-                                oNewTransaction.ParentID = MakeText(oVal)
+                                oNewTransaction.ParentID = mdTypes.MakeText(oVal)
                             Case "44"
-                                oNewTransaction.IsBulkTrans = MakeBool(oVal)
+                                oNewTransaction.IsBulkTrans = mdTypes.MakeBool(oVal)
                             Case "51"
-                                oNewTransaction.ProductAccountNumber = MakeText(oVal).Replace(" ", "")
+                                oNewTransaction.ProductAccountNumber = mdTypes.MakeText(oVal).Replace(" ", "")
                             Case "50"
-                                oNewTransaction.ProductBankCode = MakeText(oVal).Replace(" ", "")
+                                oNewTransaction.ProductBankCode = mdTypes.MakeText(oVal).Replace(" ", "")
 
                         End Select
                     Catch ex As Exception

@@ -108,7 +108,7 @@ Public Class clKiStAMManager
             ' "Herr" is sorted first, then by ID, so that entry becomes the main one.
             If mdTools.IsOneOf(oAddress.Typ, clAddress.enAddressType.enCouple, clAddress.enAddressType.enHeritage) Then
                 ' The parent key is put into the SQL as a literal, with single quotes doubled.
-                Dim strSQL = "SELECT AD_ID FROM Agentur_AD_Adressen INNER JOIN Agentur_TA_AdressTypen ON TA_ID = AD_Typ AND TA_Owner = AD_Owner WHERE AD_ParentID ='" & MakeText(oAddress.Identifier.Key).Replace("'", "''") & "' AND TA_Teilhaber != 0" & vbCrLf &
+                Dim strSQL = "SELECT AD_ID FROM Agentur_AD_Adressen INNER JOIN Agentur_TA_AdressTypen ON TA_ID = AD_Typ AND TA_Owner = AD_Owner WHERE AD_ParentID ='" & mdTypes.MakeText(oAddress.Identifier.Key).Replace("'", "''") & "' AND TA_Teilhaber != 0" & vbCrLf &
                              "ORDER BY (CASE WHEN AD_Anrede='Herr' THEN 0 ELSE 1 END), AD_ID"
 
                 Dim lstChildren = New List(Of String)
@@ -120,7 +120,7 @@ Public Class clKiStAMManager
                 For Each children In lstChildren
                     Dim oSubaAddress = New clAddress(DataBlock, children)
                     'Die Adresse kann auch eine Verlinkung enthalten
-                    Dim strRelatedAddressID = MakeText(oSubaAddress.GetField("B0895"))
+                    Dim strRelatedAddressID = mdTypes.MakeText(oSubaAddress.GetField("B0895"))
                     'wir nehmen die Daten des verlinkten Datensatzes und ignorieren den auf dieser Adresse gespeicherten.
                     If Not String.IsNullOrEmpty(strRelatedAddressID) Then
                         ' A linked address replaces the sub-address completely.
@@ -994,7 +994,7 @@ Public Class clKiStAMManager
             Dim ret As clKiStAMManager.clElmaAccountConfiguration
             Try
                 ' Empty settings give a default configuration, not Nothing.
-                If mdTools.IsEmpty(MakeText(strXML).Trim()) Then Return New clElmaAccountConfiguration()
+                If mdTools.IsEmpty(mdTypes.MakeText(strXML).Trim()) Then Return New clElmaAccountConfiguration()
                 ' XmlSerializer reads only lowercase boolean literals, so "True" and "False"
                 ' written in another form are lowered first.
                 ret = CType(serializer.Deserialize(New clXmlStringReader(strXML.Trim().Replace(">True<", ">true<").Replace(">False<", ">false<"))), clElmaAccountConfiguration)

@@ -364,7 +364,7 @@ Public MustInherit Class clMassActionGeneric(Of T, TAdditionalInfos As Class)
                         End If
 
                         DebugBreak()
-                        Trace.WriteLine(strError)
+                        Diagnostics.Trace.WriteLine(strError)
                         ' A rethrow reaches the outer catch, which reports the error and ends this
                         ' runner.
                         If MassAction.ThrowErrors Then
@@ -392,7 +392,7 @@ Public MustInherit Class clMassActionGeneric(Of T, TAdditionalInfos As Class)
                         End If
 
                         DebugBreak()
-                        Trace.WriteLine(strError)
+                        Diagnostics.Trace.WriteLine(strError)
                         MassAction.Progress.FireItemStarted(oID, "Step2 Error" & ex.Message)
                         If MassAction.ThrowErrors Then
                             Throw

@@ -1,5 +1,5 @@
 Public Class clMimeDocument
-    Inherits eAgentur.DMS.clMimeDocument
+    Inherits garveLin.DMS.clMimeDocument
 
     Public Property Index As Integer
     Public Property MessageText As String

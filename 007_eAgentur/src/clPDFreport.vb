@@ -434,7 +434,7 @@ Partial Public Class clPDFReport
     End Sub
 
 
-    Public Overrides Function ExportAsEMail() As System.Net.Mail.AlternateView Implements mdReport.IEmailReport.ExportAsEMail
+    Public Overrides Function ExportAsEMail() As System.Net.Mail.AlternateView
         Return Nothing
     End Function
 
@@ -543,7 +543,6 @@ Partial Public Class clPDFReport
     Private disposedValue As Boolean ' Dient zur Erkennung überflüssiger Aufrufe
 End Class
 
-<Serializable()>
 Partial Public Class clPrintJob
     Inherits clManagedClassWithIdentifier
 

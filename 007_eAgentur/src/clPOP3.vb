@@ -264,9 +264,9 @@ Public Class clPOP3
 
     Private Sub Send(strCommand As String)
         If strCommand.StartsWith(Commands.Password) Then
-            Trace.WriteLine("> " & Commands.Password & "****")
+            Diagnostics.Trace.WriteLine("> " & Commands.Password & "****")
         Else
-            Trace.WriteLine("> " & strCommand)
+            Diagnostics.Trace.WriteLine("> " & strCommand)
         End If
         Dim SendBytes() As Byte =
             System.Text.Encoding.ASCII.GetBytes(strCommand & vbCrLf)
@@ -276,7 +276,7 @@ Public Class clPOP3
     Private Function GetResponse() As String
 
         Dim strResponse As String = ReadNextLine()
-        Trace.WriteLine("< " & strResponse)
+        Diagnostics.Trace.WriteLine("< " & strResponse)
         Return strResponse
 
     End Function
@@ -371,7 +371,7 @@ Public Class clPOP3
         Dim strRawResponse As String = GetMultiLineResponse(0)
         strResponse = strRawResponse.Split(New String() {vbCr, vbCrLf},
                                            StringSplitOptions.RemoveEmptyEntries)
-        Trace.Write(strRawResponse)
+        Diagnostics.Trace.Write(strRawResponse)
         If CheckResponse(strResponse(0)) Then
             For Each strMessageList In strResponse
                 strNextMessage = strMessageList.Split(" "c)

@@ -484,7 +484,7 @@ Public Class clPackageManagementService
          End If
 
          Dim oBulkSave As clRowObjectsBulk = New clRowObjectsBulk
-         For Each Package In lPackages
+         For Each Package As clPackage In lPackages
             If Not oProgressSubTask Is Nothing AndAlso oProgressSubTask.UserTerminated Then
                ' The bulk is never saved on cancel, so no row from this run is written.
                Exit Sub

@@ -264,6 +264,7 @@ Partial Public Class clPrintJob
         Original = 0
         OriginalWithPreletter = 1
         CarbonCopy = 2
+        Verteiler = 3
     End Enum
 
     Public Enum enPrintJobStatus As Integer

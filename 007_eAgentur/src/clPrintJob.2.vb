@@ -11,12 +11,6 @@ Partial Public Class clPrintJob
     Inherits clManagedClassWithIdentifier
 
     ''' <summary>
-    ''' Output is compared with this text to choose the portal-message path instead of a file
-    ''' export.
-    ''' </summary>
-    Public Const InboxMessage As String = "Datei: Portalnachricht"
-
-    ''' <summary>
     ''' Links the job to its recipient, sets the suffix and InternalKey, generates the document
     ''' number, and derives the barcode key. Without a parameter, the job's own ReportData is used.
     ''' </summary>
@@ -40,7 +34,7 @@ Partial Public Class clPrintJob
                     ElseIf oReportData.ArchiveTableId.ContainsAnyOf("10") Then
                         DataBlock.GetRow(RecipientPerson, False, False)
                     ElseIf Not oReportData.ArchiveTableId.ContainsAnyOf("B0", "70", "72", "71", "7A") AndAlso Not Archive.CanArchive Then
-                        Trace.Assert(False, "unsupported ReportData.ArchiveTableId: " & oReportData.ArchiveTableId)
+                        Diagnostics.Trace.Assert(False, "unsupported ReportData.ArchiveTableId: " & oReportData.ArchiveTableId)
                         ArchiveReport = False
                         TraceInfo("SetupArchiveAndDocumentNumber: setting ArchiveReport=false, Recipient-Field not in ArchiveTableId")
                     End If
@@ -55,7 +49,7 @@ Partial Public Class clPrintJob
                     ElseIf oReportData.Parameter.ContainsAnyOf("10000") Then
                         DataBlock.GetRow(RecipientPerson, False, False)
                     Else
-                        Trace.Assert(False, "unsupported report filter parameter")
+                        Diagnostics.Trace.Assert(False, "unsupported report filter parameter")
                         ArchiveReport = False
                         TraceInfo("SetupArchiveAndDocumentNumber: setting ArchiveReport=false, Recipient-Field not in RE_Parameters")
                     End If

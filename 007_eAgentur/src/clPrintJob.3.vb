@@ -32,13 +32,13 @@ Partial Public Class clPrintJob
 
     ' The printer from the document replaces Output only when the flag is set and a printer name
     ' exists. Options are appended after ";", for example "Printer;color;duplex".
-    If IsFlagSet(oReportData.PrintFlags, enPrintFlags.OverridePrinterFromTXTextControlDocument) AndAlso
+    If IsFlagSet(oReportData.PrintFlags, enPrintFlags.UseSpecificPrinter) AndAlso
        Not String.IsNullOrEmpty(oReportData.SpecificPrinter) Then
       Me.Output = oReportData.SpecificPrinter
-      If IsFlagSet(oReportData.PrintFlags, enPrintFlags.ForceColor) Then
+      If IsFlagSet(oReportData.PrintFlags, enPrintFlags.Color) Then
         Me.Output &= ";color"
       End If
-      If IsFlagSet(oReportData.PrintFlags, enPrintFlags.ForceDuplex) Then
+      If IsFlagSet(oReportData.PrintFlags, enPrintFlags.Duplex) Then
         Me.Output &= ";duplex"
       End If
     End If
@@ -658,12 +658,12 @@ Partial Public Class clPrintJob
 
     If Me.ReportData IsNot Nothing Then
       Dim ePrintFlags As enPrintFlags = oReportData.PrintFlags
-      If (ePrintFlags And enPrintFlags.ForceDuplex) > 0 Then
+      If (ePrintFlags And enPrintFlags.Duplex) > 0 Then
         If Not strOutput.ContainsCI(";duplex") Then
           strOutput = strOutput & ";duplex"
         End If
       End If
-      If (ePrintFlags And enPrintFlags.ForceColor) > 0 Then
+      If (ePrintFlags And enPrintFlags.Color) > 0 Then
         If Not strOutput.ContainsCI(";color") Then
           strOutput = strOutput & ";color"
         End If

@@ -15,18 +15,7 @@ Imports eMail=eAgentur.dbBD.E_MAIL
 
 Partial Public Class clPrintJob
     Inherits clManagedClassWithIdentifier
-
 #Region "Output to Extra Constants"
-
-    ''' <summary>
-    ''' Ausgabeziel: Portalnachricht
-    ''' </summary>
-    Public Const InboxMessage As String = "Datei: Portalnachricht"
-
-    ''' <summary>
-    ''' Ausgabeziel: E-Mail Versand
-    ''' </summary>
-    Public Const EmailExport As String = "Datei: E-Mail Versand"
 
 #End Region
 

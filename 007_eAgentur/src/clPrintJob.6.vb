@@ -5,12 +5,6 @@ Imports mimevel.common.Exceptions
 Partial Public Class clPrintJob
 	Inherits clManagedClassWithIdentifier
 
-	Public Const WunschversandExport As String = "Datei: Wunschversand"
-
-	Public Const EBriefVersandDruck As String = "Drucker: Briefversand"
-
-	Public Const Aufbewahren As String = "Drucker: Aufbewahren"
-
 #Region " Nachbereitung Bericht "
 
 	Private Function OnSelectReport() As clSelectReportResult

@@ -7,26 +7,6 @@ Imports mimevel
 Partial Public Class clPrintJob
 	Inherits clManagedClassWithIdentifier
 
-	''' <summary>
-	''' Output is compared against these texts exactly; printer outputs start with PrinterPrefix
-	''' instead.
-	''' </summary>
-	Public Const PDFExport As String = "Datei: PDF Export"
-	Public Const WordExport As String = "Datei: Word Export"
-	Public Const ExcelExport As String = "Datei: Excel Export"
-	Public Const TIFFExport As String = "Datei: TIFF Export"
-    Public Const UploadExport As String = "Datei: eService Upload"
-    Public Const InboxMessage As String = "Datei: Portalnachricht"
-	Public Const EmailExport As String = "Datei: E-Mail Versand"
-    Public Const OutlookExport As String = "Datei: E-Mail Outlook"
-    Public Const WunschversandExport As String = "Datei: Wunschversand"
-    Public Const HTMLExport As String = "Datei: HTML Export"
-	Public Const StandardExport As String = "Datei: Exportformat"
-	''' <summary>
-	''' This starts with PrinterPrefix, so printer checks that must skip it exclude it explicitly.
-	''' </summary>
-	Public Const EBriefVersandDruck As String = "Drucker: Briefversand"
-
 	Public Function LoadAndRunSubReport(Optional oParentReport As mdReport.IParentReportInfo = Nothing, Optional strAbweichenderArchivbetreff As String = Nothing, Optional oOriginalReportData As clReportData = Nothing) As String
 		Try
             If oParentReport?.ParameterCache IsNot Nothing Then ReportData.ParameterCache = oParentReport.ParameterCache
@@ -455,7 +435,7 @@ Partial Public Class clPrintJob
 
 		' Without ReportData an empty Output is returned as it is.
 		If ReportData IsNot Nothing Then
-			If (ReportData.PrintFlags And clReportData.enPrinterOptions.OverrideDefaultPrinter) > 0 AndAlso Not String.IsNullOrEmpty(ReportData.SpecificPrinter) Then
+			If (ReportData.PrintFlags And mdReport.enPrintFlags.UseSpecificPrinter) > 0 AndAlso Not String.IsNullOrEmpty(ReportData.SpecificPrinter) Then
 				Output = ReportData.SpecificPrinter
 			End If
 			Output = FixOutputSpecifier(Output)
@@ -463,10 +443,10 @@ Partial Public Class clPrintJob
 			' already present. "Drucker: X" with the Duplex flag becomes "Drucker: X;duplex".
 			If (Output.StartsWith(PrinterPrefix) AndAlso ReportData.PrintFlags > 0) Then
 				If Not Output.Contains(";simplex") AndAlso Not Output.Contains(";duplex") Then
-					Output &= IIf((ReportData.PrintFlags And clReportData.enPrinterOptions.Duplex) > 0, ";duplex", "")
+					Output &= IIf((ReportData.PrintFlags And mdReport.enPrintFlags.Duplex) > 0, ";duplex", "")
 				End If
 				If Not Output.Contains(";color") AndAlso Not Output.Contains(";bw") Then
-					Output &= IIf((ReportData.PrintFlags And clReportData.enPrinterOptions.Color) > 0, ";color", "")
+					Output &= IIf((ReportData.PrintFlags And mdReport.enPrintFlags.Color) > 0, ";color", "")
 				End If
 				mdTracer.TraceDebug("GetDefaultOutputSpecifier: changed Output specifier to:" & Output)
 			End If

@@ -15,25 +15,10 @@ Imports Microsoft.VisualBasic.ApplicationServices
 Partial Public Class clPrintJob
     Inherits clManagedClassWithIdentifier
 #Region "clDataBlock in der clSessionInfo"
-
 #Region "Service Worker"
 #End Region
-
 #End Region
-
 #Region "Konstanten"
-    Public Const PDFExport As String = "Datei: PDF Export"
-    Public Const WordExport As String = "Datei: Word Export"
-    Public Const ExcelExport As String = "Datei: Excel Export"
-    Public Const TIFFExport As String = "Datei: TIFF Export" 'Stamm TIFF=13100000
-    Public Const UploadExport As String = "Datei: eService Upload"
-    Public Const InboxMessage As String = "Datei: Portalnachricht"
-    Public Const EmailExport As String = "Datei: E-Mail Versand"
-    Public Const OutlookExport As String = "Datei: E-Mail Outlook"
-    Public Const WunschversandExport As String = "Datei: Wunschversand" 'Stamm Wunschversand=46000020 - Print Business 1.2: Implementierung
-    Public Const HTMLExport As String = "Datei: HTML Export"
-    Public Const EBriefVersandDruck As String = "Drucker: Briefversand"
-    Public Const Sammeldrucker As String = "Drucker: Sammeln"
 #End Region
 
 #Region "Properties serialized in printjob-Xml"

@@ -671,7 +671,7 @@ Partial Public Class clPrintJob
 	''' </summary>
 	Private mnStatus As enPrintJobStatus
 
-	Public Event StatusChanged(sender As Object, e As EventArgs)
+	Public Event StatusChanged As StatusChangedEventHandler
 
 	Public Property Status As enPrintJobStatus
 		Get
@@ -707,6 +707,12 @@ Partial Public Class clPrintJob
 	Public ExternalDataSource As Object
 
 	Public Report As mdReport.IReport
+
+	''' <summary>
+	''' Der Kombi-Bericht, in dessen Lauf dieser Druckauftrag entsteht
+	''' </summary>
+	<NonSerialized>
+	Public ParentMetafileReport As mdReport.IReport
 
 	Public ReportStationaryID As String
 

@@ -135,7 +135,7 @@ Public Class clPrintReportMassAction
             ' The category check only matters for two or more records, so a single record can
             ' still be printed with any report. The first refused report aborts the whole call
             ' before anything is queued or numbered.
-            If Not mdTools.CheckBit(oData.Category, enReportCategory.enRC_MassAction) Then
+            If Not mdTools.CheckBit(oData.Category, enReportCategory.enRC_AllowMassPrint) Then
                 If oList IsNot Nothing AndAlso oList.Count >= 2 Then
                     mdTools.ShowError(mdGlobals._TF("Der Bericht '{0}' darf nicht per Massendruck aufgerufen werden! Bitte setzen Sie den entsprechenden Haken in der Berichtsbearbeitung unter ""Kategorien"".", oData.Name))
                     Exit Sub

@@ -7,12 +7,7 @@ Imports mimevel.common.Exceptions
 
 Partial Public Class clPrintJob
     Inherits clManagedClassWithIdentifier
-
 #Region "Constants "
-    Public Const PDFExport As String = "Datei: PDF Export"
-    Public Const WordExport As String = "Datei: Word Export"
-    Public Const ExcelExport As String = "Datei: Excel Export"
-    Public Const TIFFExport As String = "Datei: TIFF Export"
 
 #End Region
 

@@ -253,6 +253,11 @@ Public Class clProgressCallback
         End If
     End Sub
 
+    ''' <summary> Übernimmt den Fortschritt eines BackgroundWorker (ProgressChanged); ein Text als UserState wird die Meldung. </summary>
+    Public Sub ReportProgress(sender As Object, e As ProgressChangedEventArgs)
+        SetProgress(e.ProgressPercentage, TryCast(e.UserState, String))
+    End Sub
+
     Friend Sub SetRemaining(nValue As Integer)
         'in some extreme cases (de-installation) user can increment by too much
         If nValue > mvarProgressMax Then

@@ -237,7 +237,7 @@ If strTableID <> "" Then
 
 	Dim datax As Object(,) = oDataBlock.GetDataEngine.GetListFromQuery(oSQLQuery)
 	' Only the first column of the first row is used.
-	If datax IsNot Nothing Then strDocumentNumber = MakeText(datax(0, 0))
+	If datax IsNot Nothing Then strDocumentNumber = mdTypes.MakeText(datax(0, 0))
 End If
 
 If String.IsNullOrEmpty(strDocumentNumber) Then

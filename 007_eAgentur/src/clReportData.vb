@@ -203,34 +203,34 @@ Public Class clReportData
         Try
             Select Case (Me.ReportType)
                 Case mdReport.enReportType.enRT_ActiveReports, mdReport.enReportType.enRT_ActivePageReports
-                    Return New clActiveReport(DataBlock, Row, oJob, oParentReport, ParameterCache:=ParameterCache)
+                    Return New clActiveReport(DataBlock, Row, oJob, oParentReport, False, ParameterCache)
                 Case mdReport.enReportType.enRT_Word
                     ' When CanUseWW2007 is False, the older Word engine is used for the same
                     ' report.
                     If ucWinWord2007.CanUseWW2007() Then
-                        Return New clWinWord2007Report(DataBlock, Row, oJob, oParentReport, ParameterCache:=ParameterCache)
+                        Return New clWinWord2007Report(DataBlock, Row, oJob, oParentReport, False, Nothing, ParameterCache)
                     Else
-                        Return New clWordReport(DataBlock, Row, oJob, oParentReport, ParameterCache:=ParameterCache)
+                        Return New clWordReport(DataBlock, Row, oJob, oParentReport, False, Nothing, ParameterCache)
                     End If
                 Case mdReport.enReportType.enRT_Query
-                    Return New clDataReport(DataBlock, Row, oJob, oParentReport, ParameterCache:=ParameterCache)
+                    Return New clDataReport(DataBlock, Row, oJob, oParentReport, False, ParameterCache)
                 Case mdReport.enReportType.enRT_PDFMerge
-                    Return New clPDFReport(DataBlock, Row, oJob, oParentReport, ParameterCache:=ParameterCache)
+                    Return New clPDFReport(DataBlock, Row, oJob, oParentReport, False, ParameterCache)
                 Case mdReport.enReportType.enRT_HTMLMerge
-                    Return New clHTMLReport(DataBlock, Row, oJob, oParentReport, ParameterCache:=ParameterCache)
+                    Return New clHTMLReport(DataBlock, Row, oJob, oParentReport, False, ParameterCache)
                 Case mdReport.enReportType.enRT_MetaReport
-                    Return New clMetaReport(DataBlock, Row, oJob, oParentReport, ParameterCache:=ParameterCache)
+                    Return New clMetaReport(DataBlock, Row, oJob, oParentReport, False, ParameterCache)
                 Case mdReport.enReportType.enRT_SimpleRtfOrDocx
-                    Return New clSimpleRtfOrDocXReport(DataBlock, Row, oJob, oParentReport, ParameterCache:=ParameterCache)
+                    Return New clSimpleRtfOrDocXReport(DataBlock, Row, oJob, oParentReport, False, ParameterCache)
                 ' This engine is built without oParentReport.
                 Case mdReport.enReportType.enRT_A2A
-                    Return New clA2AReport(DataBlock, Row, oJob, ParameterCache:=ParameterCache)
+                    Return New clA2AReport(DataBlock, Row, oJob, False, ParameterCache)
                 Case mdReport.enReportType.enRT_SelectReport
                     ' A select report picks another report definition for the job's language. When
                     ' one is found, the job is pointed at it and its own engine is loaded. The
                     ' caller's oParameterCache is passed on, so a Nothing cache lets the chosen
                     ' report keep its own.
-                    Dim oSelectReport As New clSelectReportReport(DataBlock, Row, oJob, oParentReport, ParameterCache:=ParameterCache)
+                    Dim oSelectReport As New clSelectReportReport(DataBlock, Row, oJob, oParentReport, False, ParameterCache)
                     Dim oReportData = oSelectReport.SelectReportData(oJob.Language).ReportData
                     If oReportData IsNot Nothing Then
                         oJob.ReportData = oReportData

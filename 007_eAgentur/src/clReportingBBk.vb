@@ -4,7 +4,7 @@ Imports mimevel.apiclient
 Imports mimevel.apiclient.next.models
 Imports mimevel.einvoice
 Imports mimevel.interfaces
-Imports TaskDialogIcon = eAgentur.Net.Tools.TaskDialog.TaskDialogIcon
+Imports TaskDialogIcon = garveLin.Net.Tools.TaskDialog.TaskDialogIcon
 Imports <xmlns="http://www.bundesbank.de/xmw/2003-01-01">
 
 Public MustInherit Class clReportingBBk

@@ -42,6 +42,11 @@ Public Class clRequestedDocument
     <FieldID(xtbl.RD.TargetID)> <mdColumnStyle.NoColumn> Public Property TargetID As String
     <FieldID(xtbl.RD.TargetTable)> <mdColumnStyle.NoColumn> Public Property TargetTable As String
     <FieldID(xtbl.RD.TargetOwner)> <mdColumnStyle.NoColumn> Public Property TargetOwner As String
+    <FieldID(xtbl.RD.TargetObjectID)> <mdColumnStyle.NoColumn> Public Property TargetObjectID As String
+    <FieldID(xtbl.RD.TargetObjectTable)> <mdColumnStyle.NoColumn> Public Property TargetObjectTable As String
+    <FieldID(xtbl.RD.TargetObjectOwner)> <mdColumnStyle.NoColumn> Public Property TargetObjectOwner As String
+    <FieldID(xtbl.RD.RequirementReport)> Public Property RequirementReport As String
+    <FieldID(xtbl.RD.LegalForm)> Public Property LegalForm As String
     <FieldID(xtbl.RD.DMSType)> Public Property DMSType As String
     <FieldID(xtbl.RD.Comment)> Public Property Comment As String
     <FieldID(xtbl.RD.Mandatory)> Public Property Mandatory As Boolean
@@ -62,5 +67,47 @@ Public Class clRequestedDocument
             TargetTable = value?.TableID
         End Set
     End Property
+
+    ''' <summary>Das Objekt, aus dem die Anforderung stammt (z.B. eine Übertragung).</summary>
+    <mdColumnStyle.NoColumn>
+    Public Property TargetObject As clRowIdentifier
+        Get
+            If String.IsNullOrEmpty(TargetObjectID) OrElse Not TableMap.ContainsKey(TargetObjectTable) Then Return Nothing
+            Return New clRowIdentifier(TargetObjectID, TargetObjectOwner, TargetObjectTable)
+        End Get
+        Set(value As clRowIdentifier)
+            TargetObjectID = value?.Key
+            TargetObjectOwner = value?.Owner
+            TargetObjectTable = value?.TableID
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Ordnet dem angeforderten Dokument die eingegangene Datei zu (Dokumentart, Vorgang, Ziel).
+    ''' Hat es schon eine Datei, wird bei bAskReplace gefragt; Nothing, wenn sie bleiben soll.
+    ''' </summary>
+    Public Function SetFile(oFile As clFile, bAskReplace As Boolean) As clFile
+        If IsNotEmpty(FileSequence) AndAlso bAskReplace AndAlso
+           mdTools.Ask(Nothing, _T("Angefordertes Dokument"), _T("Zu diesem angeforderten Dokument gibt es bereits eine Datei. Soll sie ersetzt werden?"),
+                       {_Option(_T("Ja"), 1), _Option(_T("Nein"), 2)}) <> 1 Then
+            Return Nothing
+        End If
+        oFile.DMSType = DMSType
+        oFile.LegalForm = LegalForm
+        oFile.CaseID = CaseID
+        If Target IsNot Nothing Then oFile.Target = Target
+        FileSequence = oFile.SequenceID
+        Return oFile
+    End Function
+
+    ''' <summary>Legt am Ziel ein Ereignis "Dokumentanforderung" mit Dokumentart und Kommentar an.</summary>
+    Public Function CreateEvent() As clEventReference
+        Dim oER = clEventReference.CreateNewEventReferenceWithEvent(DataBlock, Target)
+        oER.Event.Event = "Dokumentanforderung"
+        oER.Event.Subject = DMSType
+        oER.Event.Comment = Comment
+        oER.SaveAll(DataBlock)
+        Return oER
+    End Function
 
 End Class

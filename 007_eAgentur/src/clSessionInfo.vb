@@ -411,7 +411,7 @@ Public Class clSessionInfo
 
         allGrps.Add(strUser)
 
-        If oCachedUser.UserType = clUser.enUserType.enUserGroup Then
+        If oCachedUser.UserType = clUser.enUserType.enGroup Then
             allGrps.AddRange(GetAllGroupUsersRecursive(oDataBlock, strUser))
         End If
     End Sub

@@ -50,25 +50,25 @@ Public Class clSocketIOClient
         ' Connected is only changed by these handlers. It stays False until the server has
         ' confirmed the connection.
         AddHandler taskWebsocket.OnConnected, Sub(s, e)
-                                                  Trace.WriteLine($"Websocket connected to {strServerUrl}")
+                                                  Diagnostics.Trace.WriteLine($"Websocket connected to {strServerUrl}")
                                                   Connected = True
                                               End Sub
         AddHandler taskWebsocket.OnDisconnected, Sub(s, e)
-                                                     Trace.WriteLine($"Websocket disconnectd {e}")
+                                                     Diagnostics.Trace.WriteLine($"Websocket disconnectd {e}")
                                                      Connected = False
                                                  End Sub
 
         AddHandler taskWebsocket.OnError, Sub(s, e)
-                                              Trace.WriteLine($"Websocket error {e}")
+                                              Diagnostics.Trace.WriteLine($"Websocket error {e}")
                                           End Sub
 
         AddHandler taskWebsocket.OnReconnectError, Sub(s, e)
-                                                       Trace.WriteLine($"Websocket reconnected error {e}")
+                                                       Diagnostics.Trace.WriteLine($"Websocket reconnected error {e}")
                                                        Connected = False
                                                    End Sub
 
         AddHandler taskWebsocket.OnReconnectFailed, Sub(s, e)
-                                                        Trace.WriteLine($"Websocket reconnected failed {e}")
+                                                        Diagnostics.Trace.WriteLine($"Websocket reconnected failed {e}")
                                                         Connected = False
                                                     End Sub
 

@@ -539,7 +539,7 @@ Public Class clSollTransaction
       Dim res = oDataBlock.GetDataEngine.GetListFromQuery(oQry)
       If res IsNot Nothing Then
          For Each item In res
-            GetPurposeCodeCountries.AddRange(MakeText(item).Split(New String() {",", ";", " "}, StringSplitOptions.RemoveEmptyEntries))
+            GetPurposeCodeCountries.AddRange(mdTypes.MakeText(item).Split(New String() {",", ";", " "}, StringSplitOptions.RemoveEmptyEntries))
 
          Next
       End If
@@ -569,13 +569,13 @@ Public Class clSollTransaction
          _askPurposePart.Result = strDefulat
          Dim res = Await oProgress.ShowUserActionAsync(New clUserInteraction() With {.Parts = {_askPurposePart}, .Style = New clUserInteraction.clStyle With {.Icon = "info"}})
          If res = Windows.Forms.DialogResult.OK Then
-            Return MakeText(_askPurposePart.Result)
+            Return mdTypes.MakeText(_askPurposePart.Result)
          Else
             ' cancle 
             Return Nothing
          End If
       Else
-         Return MakeText(frmComboBoxBox.AskEx(oDataBlock, strQuestion,
+         Return mdTypes.MakeText(frmComboBoxBox.AskEx(oDataBlock, strQuestion,
                                           strTitle,
                                           strOptionen,
                                           strDefulat,

@@ -204,7 +204,7 @@ Public Class clSollTransactionSet
         If Not hasBankConnectivity Then
             If oTransactionType.FinanceBankAccount?.Credentials IsNot Nothing Then
                 hasBankConnectivity = True
-                hasVoP = MakeBool(oTransactionType.FinanceBankAccount.Credentials.GetSetting("verificationOfPayee"))
+                hasVoP = mdTypes.MakeBool(oTransactionType.FinanceBankAccount.Credentials.GetSetting("verificationOfPayee"))
             End If
         End If
 
@@ -1030,14 +1030,14 @@ Public Class clSollTransactionSet
                         Dim arrTargetCountry As Object(,) = oDataBlock.GetDataEngine.GetListFromQuery(strSQL, arrOptionalParams:=arrOptionalParams.ToArray())
                         If arrTargetCountry IsNot Nothing Then
                             For i As Integer = arrTargetCountry.GetLowerBound(0) To arrTargetCountry.GetUpperBound(0)
-                                Dim strCountry As String = MakeText(arrTargetCountry(i, 0))
+                                Dim strCountry As String = mdTypes.MakeText(arrTargetCountry(i, 0))
 
                                 If Not dictPurposeCodes.ContainsKey(strCountry) Then
                                     dictPurposeCodes.Add(strCountry, String.Empty)
                                 End If
 
                                 If Not dictCountyBank.ContainsKey(strCountry) Then dictCountyBank.Add(strCountry, New List(Of String))
-                                dictCountyBank.Item(strCountry).Add(MakeText(arrTargetCountry(i, 1)))
+                                dictCountyBank.Item(strCountry).Add(mdTypes.MakeText(arrTargetCountry(i, 1)))
                             Next
                         End If
 

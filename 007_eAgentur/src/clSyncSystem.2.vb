@@ -77,6 +77,23 @@ Partial Public Class clSyncSystem
 
     '  Methods
     '-------------------------------------------------------------------------------------------------------
+    ''' <summary> Ein xmltransfer-Webserver (WebServerAddress) ist eingerichtet. </summary>
+    Public Shared Function HasValidJavaStack() As Boolean
+        Return IsNotEmpty(Settings.DBProps.WebServerAddress.Value)
+    End Function
+
+    ''' <summary> Eine mimevel.Live-Instanz ist eingerichtet: MimevelLiveServerAddress und MimevelLiveSyncApiKey sind gesetzt. </summary>
+    Public Shared Function HasValidMimevelLiveSync() As Boolean
+        Return IsNotEmpty(Settings.DBProps.MimevelLiveServerAddress.Value) AndAlso IsNotEmpty(Settings.DBProps.MimevelLiveSyncApiKey.Value)
+    End Function
+
+    ''' <summary> Synchronisiert wird mit mimevel.Live, sobald es eingerichtet ist, sonst mit dem xmltransfer-Webserver. </summary>
+    Public Shared ReadOnly Property SyncServerIsMimevelLive As Boolean
+        Get
+            Return HasValidMimevelLiveSync()
+        End Get
+    End Property
+
     Private Shared Function GetDefaultMergeConflictStrategy() As enConflictSolvingStrategy
         ' The configured strategy for log tables. Non-log tables have their own setting below.
         Return clMergeConflict.ParseMergeConflictStrategy(Settings.DBProps.ConflictSolvingStrategy.Value)

@@ -12,6 +12,11 @@ Implements clInetTransfer.IProgress
 Partial Public Class clSyncTaskList
     Inherits List(Of SyncTask)
 
+    ''' <summary> Kennungen hinter einer Tabelle der Tabellenliste, z. B. "7q(IncDocs;abc)": Dokumente mitnehmen, Referenzen prüfen. </summary>
+    Private Const IncludeDocumentsTag As String = "IncDocs"
+    Private Const IncludeDocumentsTag2 As String = "IncDoc"
+    Private Const CheckReferencesTag As String = "ChkRef"
+
     ''' <summary>
     ''' Builds the task list in a fixed order of passes: field-map uploads, common downloads,
     ''' downloads, uploads and transfers, then deletes in reverse entry order. A table list passed
@@ -423,7 +428,7 @@ Private Class clFileUploadProgress
         Me.lSize = lSize
     End Sub
 
-    Public ReadOnly Property CancellationPending() As Boolean
+    Public ReadOnly Property CancellationPending() As Boolean Implements clInetTransfer.IProgress.CancellationPending
         Get
             ' Without a progress dialog the upload is never reported as cancelled.
             If (oProgress IsNot Nothing) Then

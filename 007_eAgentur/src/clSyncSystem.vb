@@ -203,7 +203,7 @@ Partial Public Class clSyncSystem
         Return strResult
     End Function
 
-    Public Shadows ReadOnly Property CancellationPending As Boolean
+    Public Shadows ReadOnly Property CancellationPending As Boolean Implements clInetTransfer.IProgress.CancellationPending
         Get
             Return MyBase.CancellationPending
         End Get

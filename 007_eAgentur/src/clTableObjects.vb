@@ -313,7 +313,7 @@ Public Class clStopWatch : Implements IDisposable
         Dim elapsed As TimeSpan = Lap()
         ' The " sec" inside the format is literal text, and msg is prefixed with no separator. For
         ' example, 1234 ms with msg "Load " prints "Load 1.23 sec".
-        Trace.WriteLine($"{msg}{elapsed.TotalMilliseconds / 1000:0.00 sec}")
+        Diagnostics.Trace.WriteLine($"{msg}{elapsed.TotalMilliseconds / 1000:0.00 sec}")
     End Sub
 
 #Region "IDisposable Support"

@@ -7,7 +7,7 @@ Imports eAgentur.Net.Tools
 Public Class clWebLoginTools
 
 	Public Shared Function AddLogin(oParentForm As mdGlobals.clFormWrapper, oVB As clVBA, riTarget As clRowIdentifier) As Boolean
-		Dim riAddress As clRowIdentifier = frmSearch.SearchAddressWithAddNew(oParentForm, oVB.GetDataBlock, _T(""))
+		Dim riAddress As clRowIdentifier = frmSearch.SearchAddressWithAddNew(oParentForm?.Form, oVB.GetDataBlock, _T(""))
 
 		If Not riAddress Is Nothing Then
 			oVB.CreateWebLogin(riAddress, riTarget)

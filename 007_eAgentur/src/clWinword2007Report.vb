@@ -271,7 +271,7 @@ Public Class clWinWord2007Report
             Dim marginBottom As Single = (mdGlobals.Settings.DBProps.DMSBarCodeMarginMMBottom.Value * 100) / 25.4
             Dim barcodeImg As Bitmap = clActiveReport.GetQRCode(moJob.DMSBarCodeKey)
             If resultWordDoc IsNot Nothing Then
-                Dim viewer As garveLin.Net.Tools.XPSViewer.WinformsXpsViewerControl = New garveLin.Net.Tools.XPSViewer.WinformsXpsViewerControl
+                Dim viewer As XPSViewer.WinformsXpsViewerControl = New XPSViewer.WinformsXpsViewerControl
                 Using xpsDoc As garveLin.Net.Tools.TemporaryFile = garveLin.Net.Tools.DocXTools.CreateXPSFromWord(resultWordDoc.Stream, -1)
                     ' Printer names may arrive with a display prefix, which is removed before
                     ' printing.

@@ -4,7 +4,7 @@ Imports mimevel
 Public Class fmrBarcodeInfo
     Inherits eAgentur.frmManagedForm
 
-    Private moResult As eAgentur.DMS.clBarCodeReader.clBarCodeResult = Nothing
+    Private moResult As garveLin.DMS.clBarCodeReader.clBarCodeResult = Nothing
 
     Public Sub New(ByVal oDatablock As clDataBlock)
         MyBase.New(oDatablock, False)
@@ -41,7 +41,7 @@ Public Class fmrBarcodeInfo
         Dim oFoundRow As clRowIdentifier = clDMSTools.clScanQueue.CheckBarcode(DataBlock, txtBarCode.Text)
 
         If oFoundRow IsNot Nothing Then
-            moResult = New eAgentur.DMS.clBarCodeReader.clBarCodeResult
+            moResult = New garveLin.DMS.clBarCodeReader.clBarCodeResult
             moResult.TargetID = oFoundRow
 
             ' A 12-character code gets the first three characters of the row owner appended in
@@ -182,7 +182,7 @@ Public Class fmrBarcodeInfo
     ''' <summary>
     ''' Returns Nothing unless the last validation found a row.
     ''' </summary>
-    Public ReadOnly Property Result() As eAgentur.DMS.clBarCodeReader.clBarCodeResult
+    Public ReadOnly Property Result() As garveLin.DMS.clBarCodeReader.clBarCodeResult
         Get
             Return moResult
         End Get

@@ -37,7 +37,7 @@ Partial Class frmCMSManager
         Me.gwMissingFiles = New ucCustomDataGridView()
         Me.paneLabel1 = New System.Windows.Forms.Panel()
         Me.lMissing = New System.Windows.Forms.Label()
-        Me.fileViewer = New eAgentur.DMS.ucFileViewer()
+        Me.fileViewer = New garveLin.DMS.ucFileViewer()
         Me.mdCMSEntries = New ucMasterDetail()
         Me.SplitContainer1 = New System.Windows.Forms.SplitContainer()
         Me.Splitter2 = New System.Windows.Forms.Splitter()

@@ -25,13 +25,13 @@ Partial Class frmChooseAccountingMandator
         Me.components = New System.ComponentModel.Container()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmChooseAccountingMandator))
         Me.filtertreeAccountingMandator = New eAgentur.ucFilterTree()
-        Me.cmdOK = New MimevelControls.MimevelControlsButton()
-        Me.cmdCancel = New MimevelControls.MimevelControlsButton()
+        Me.cmdOK = New MimevelControlsButton()
+        Me.cmdCancel = New MimevelControlsButton()
         Me.ToolTip = New System.Windows.Forms.ToolTip(Me.components)
         Me.lblAccountingMandatorType = New System.Windows.Forms.Label()
         Me.cboAccountingMandatorType = New eAgentur.ucCustomFormComboBox()
-        Me.chkOldAccountingMandators = New MimevelControls.MimevelControlsCheckBox()
-        Me.chkOnlyWithOpenSolltransactions = New MimevelControls.MimevelControlsCheckBox()
+        Me.chkOldAccountingMandators = New MimevelControlsCheckBox()
+        Me.chkOnlyWithOpenSolltransactions = New MimevelControlsCheckBox()
         Me.SuspendLayout()
         '
         'filtertreeAccountingMandator
@@ -143,11 +143,11 @@ Partial Class frmChooseAccountingMandator
     End Sub
 
     Protected WithEvents filtertreeAccountingMandator As ucFilterTree
-    Friend WithEvents cmdOK As MimevelControls.MimevelControlsButton
-    Friend WithEvents cmdCancel As MimevelControls.MimevelControlsButton
+    Friend WithEvents cmdOK As MimevelControlsButton
+    Friend WithEvents cmdCancel As MimevelControlsButton
     Friend WithEvents ToolTip As System.Windows.Forms.ToolTip
     Friend WithEvents lblAccountingMandatorType As System.Windows.Forms.Label
     Friend WithEvents cboAccountingMandatorType As eAgentur.ucCustomFormComboBox
-    Friend WithEvents chkOldAccountingMandators As MimevelControls.MimevelControlsCheckBox
-    Friend WithEvents chkOnlyWithOpenSolltransactions As MimevelControls.MimevelControlsCheckBox
+    Friend WithEvents chkOldAccountingMandators As MimevelControlsCheckBox
+    Friend WithEvents chkOnlyWithOpenSolltransactions As MimevelControlsCheckBox
 End Class

@@ -24,7 +24,7 @@ Partial Class frmCodeCenter
         Me.components = New System.ComponentModel.Container()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmCodeCenter))
         Me.TSContainer = New System.Windows.Forms.ToolStripContainer()
-        Me.SplitContainer1 = New eAgentur.FontScalingAwareSplitContainer()
+        Me.SplitContainer1 = New garveLin.FontScalingAwareSplitContainer()
         Me.TextSearch = New eAgentur.ucTextBoxWithClearAndTimout()
         Me.CodeBrowser = New ucDataGridView()
         Me.TabMain = New ucTabControl()
@@ -281,7 +281,7 @@ End Sub
     Friend WithEvents TSContainer As System.Windows.Forms.ToolStripContainer
     Friend WithEvents Toolbar As eAgentur.ucToolStrip
     Friend WithEvents StatusBar As System.Windows.Forms.StatusStrip
-    Friend WithEvents SplitContainer1 As eAgentur.FontScalingAwareSplitContainer
+    Friend WithEvents SplitContainer1 As garveLin.FontScalingAwareSplitContainer
     Friend WithEvents CodeBrowser As eAgentur.ucDataGridView
     Friend WithEvents TextSearch As eAgentur.ucTextBoxWithClearAndTimout
     Friend WithEvents TabMain As eAgentur.ucTabControl

@@ -392,7 +392,7 @@ Partial Public Class frmDataExplorerForm
                frm = mdTools.Use(New frmCustomFormDialog(Me.DataBlock.Clone("mnuTransferCases"), "Case_Manager", _T("Kanban Ansicht - Alle"), "", False, False, "kanban"))
                frm.ShowAndFill(Me.DataExplorer.SelectedItem)
             End If
-            Dim iCombo As mdGlobals.ucSftCombo = frm.moCF.GetControl(Of mdGlobals.ucSftCombo)("ComboListArt")
+            Dim iCombo As ucSftCombo = frm.moCF.GetControl(Of ucSftCombo)("ComboListArt")
             iCombo.SelectedKey = "SPVG_UV"
          Catch ex As Exception
             ShowError(ex)

@@ -32,16 +32,16 @@ Partial Class frmFieldMappingDialog
         Me.dgvAvailableFields = New eAgentur.ucCustomDataGridView()
         Me.Label1 = New System.Windows.Forms.Label()
         Me.SplitContainer1RightPanel = New System.Windows.Forms.Panel()
-        Me.btnCancel = New Mimevel.Controls.MimevelControlsButton()
-        Me.btnOK = New Mimevel.Controls.MimevelControlsButton()
+        Me.btnCancel = New MimevelControlsButton()
+        Me.btnOK = New MimevelControlsButton()
         Me.Label2 = New System.Windows.Forms.Label()
         Me.dgvFieldMappings = New eAgentur.ucCustomDataGridView()
         Me.FieldID = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.FieldName = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.FieldMapping = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.FieldRemove = New System.Windows.Forms.DataGridViewImageColumn()
-        Me.btnDelete = New Mimevel.Controls.MimevelControlsButton()
-        Me.btnInsertAfter = New Mimevel.Controls.MimevelControlsButton()
+        Me.btnDelete = New MimevelControlsButton()
+        Me.btnInsertAfter = New MimevelControlsButton()
         CType(Me.SplitContainer1, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SplitContainer1.Panel1.SuspendLayout()
         Me.SplitContainer1.Panel2.SuspendLayout()
@@ -292,10 +292,10 @@ Partial Class frmFieldMappingDialog
     Friend WithEvents FieldName As System.Windows.Forms.DataGridViewTextBoxColumn
     Friend WithEvents FieldMapping As System.Windows.Forms.DataGridViewTextBoxColumn
     Friend WithEvents FieldRemove As System.Windows.Forms.DataGridViewImageColumn
-    Friend WithEvents btnDelete As Mimevel.Controls.MimevelControlsButton
-    Friend WithEvents btnInsertAfter As Mimevel.Controls.MimevelControlsButton
-    Friend WithEvents btnCancel As Mimevel.Controls.MimevelControlsButton
-    Friend WithEvents btnOK As Mimevel.Controls.MimevelControlsButton
+    Friend WithEvents btnDelete As MimevelControlsButton
+    Friend WithEvents btnInsertAfter As MimevelControlsButton
+    Friend WithEvents btnCancel As MimevelControlsButton
+    Friend WithEvents btnOK As MimevelControlsButton
     Friend WithEvents Label3 As System.Windows.Forms.Label
     Friend WithEvents Tables As eAgentur.ucCustomFormComboBox
 End Class

@@ -107,14 +107,14 @@ Public Class frmFrameBerichtsdesigner
             ' AddNewRecord writes the same two values, so a new main group shows up in the tab
             ' where it was created.
             l1.StaticFilter = "73679,BerichtHauptgruppe"
-            l1.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabBerichtHauptgruppe", Text:="Allgemein", CustomFormName:="BerichtsHauptgruppe_Allgemein", StaticFilter:=Nothing))
+            l1.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabBerichtHauptgruppe", "Allgemein", "BerichtsHauptgruppe_Allgemein", Nothing))
 
             Dim l2 As New ucDataExplorer.TabLevel
             l2.Header = "Berichtsgruppe_Kopfzeile"
             l2.Fields = New String() {"97000", "97001"}
             l2.Table = "97"
             l2.Icon = xtbl.RG.Table.Icon
-            l2.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabBerichtGruppe", Text:="Allgemein", CustomFormName:="Berichtsgruppe_Allgemein", StaticFilter:=Nothing))
+            l2.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabBerichtGruppe", "Allgemein", "Berichtsgruppe_Allgemein", Nothing))
             l2.Join = New mdFieldmap.JoinMapEntry("73", "97", "73801", "97801", "73999", "97999", Nothing, True, False, True, True, True, False)
 
             Dim l3 As New ucDataExplorer.TabLevel()
@@ -122,15 +122,15 @@ Public Class frmFrameBerichtsdesigner
             l3.Fields = New String() {"90001", "90000", "90801"}
             l3.Table = "90"
             l3.Icon = xtbl.RE.Table.Icon
-            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabBerichtAllgemein", Text:="Allgemein", CustomFormName:="Bericht_Allgemein", StaticFilter:=Nothing))
-            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorRandomForm(PageName:="TabBerichtEntwurf", Text:="Entwurf", FormName:="frmBerichtEntwurf"))
-            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorRandomForm(PageName:="TabBerichtAbfrage", Text:="Abfrage", FormName:="frmBerichtAbfrage"))
-            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorRandomForm(PageName:="TabBerichtKopfFuss", Text:="Unterberichte", Form:=New frmBerichtKopfFuss(ctrDataExplorer)))
-            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabBerichtGruppe", Text:="Versandoptionen", CustomFormName:="Bericht_Archiv", StaticFilter:=Nothing))
-            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabReportAttachments", Text:="Anhänge", CustomFormName:="Report_Attachments", StaticFilter:=Nothing))
-            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabReportProcessCaseConfig", Text:="Prozesse/Vorgänge", CustomFormName:="Report_Process_Case", StaticFilter:=Nothing))
+            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabBerichtAllgemein", "Allgemein", "Bericht_Allgemein", Nothing))
+            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorRandomForm("TabBerichtEntwurf", "Entwurf", "frmBerichtEntwurf"))
+            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorRandomForm("TabBerichtAbfrage", "Abfrage", "frmBerichtAbfrage"))
+            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorRandomForm("TabBerichtKopfFuss", "Unterberichte", New frmBerichtKopfFuss(ctrDataExplorer)))
+            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabBerichtGruppe", "Versandoptionen", "Bericht_Archiv", Nothing))
+            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabReportAttachments", "Anhänge", "Report_Attachments", Nothing))
+            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabReportProcessCaseConfig", "Prozesse/Vorgänge", "Report_Process_Case", Nothing))
             ' Both tabs use the same system configuration form through these constants.
-            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabReportConfig", Text:=SYSTEM_CONFIG_TAB_HEADER, CustomFormName:=SYSTEM_CONFIG_CUSTOM_FORM, StaticFilter:=Nothing))
+            l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabReportConfig", SYSTEM_CONFIG_TAB_HEADER, SYSTEM_CONFIG_CUSTOM_FORM, Nothing))
 
             ' The report tab and the query tab both show table 90 filtered by type field 90801.
             ' Keep the two filters in step when a report type is added.
@@ -158,14 +158,14 @@ Public Class frmFrameBerichtsdesigner
                 l1.Table = "73"
                 l1.Icon = xtbl.RG.Table.Icon
                 l1.StaticFilter = "73679,AbfragenHauptgruppe"
-                l1.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabBerichtHauptgruppe", Text:="Allgemein", CustomFormName:="BerichtsHauptgruppe_Allgemein", StaticFilter:=Nothing))
+                l1.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabBerichtHauptgruppe", "Allgemein", "BerichtsHauptgruppe_Allgemein", Nothing))
 
                 l2 = New ucDataExplorer.TabLevel
                 l2.Header = "Berichtsgruppe_Kopfzeile"
                 l2.Fields = New String() {"97000", "97001"}
                 l2.Table = "97"
                 l2.Icon = xtbl.RG.Table.Icon
-                l2.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabSavedQueriesGruppe", Text:="Allgemein", CustomFormName:="Abfragegruppe_Allgemein", StaticFilter:=Nothing))
+                l2.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabSavedQueriesGruppe", "Allgemein", "Abfragegruppe_Allgemein", Nothing))
                 l2.Join = New mdFieldmap.JoinMapEntry("73", "97", "73801", "97801", "73999", "97999", Nothing, True, False, True, True, True, False)
 
                 l3 = New ucDataExplorer.TabLevel()
@@ -173,11 +173,11 @@ Public Class frmFrameBerichtsdesigner
                 l3.Fields = New String() {"90001", "90000", "90801"}
                 l3.Table = "90"
                 l3.Icon = xtbl.RE.Table.Icon
-                l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabBerichtAllgemein", Text:="Allgemein", CustomFormName:="Abfrage_Allgemein", StaticFilter:=Nothing))
-                l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorRandomForm(PageName:="TabBerichtKopfFuss", Text:="Entwurf", Form:=New frmSqlDesignerPanel(ctrDataExplorer)))
-                l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorRandomForm(PageName:="TabBerichtAbfrage", Text:="Abfrage", FormName:="frmBerichtAbfrage"))
-                l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabBerichtUnterabfragen", Text:="Unterabfragen", CustomFormName:="Report_SubQueriesEditor", StaticFilter:=Nothing))
-                l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabQueryConfig", Text:=SYSTEM_CONFIG_TAB_HEADER, CustomFormName:=SYSTEM_CONFIG_CUSTOM_FORM, StaticFilter:=Nothing))
+                l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabBerichtAllgemein", "Allgemein", "Abfrage_Allgemein", Nothing))
+                l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorRandomForm("TabBerichtKopfFuss", "Entwurf", New frmSqlDesignerPanel(ctrDataExplorer)))
+                l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorRandomForm("TabBerichtAbfrage", "Abfrage", "frmBerichtAbfrage"))
+                l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabBerichtUnterabfragen", "Unterabfragen", "Report_SubQueriesEditor", Nothing))
+                l3.Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabQueryConfig", SYSTEM_CONFIG_TAB_HEADER, SYSTEM_CONFIG_CUSTOM_FORM, Nothing))
 
                 l3.StaticFilter = "90801,11|90801,13|90801,null"
 
@@ -200,7 +200,7 @@ Public Class frmFrameBerichtsdesigner
             NewTab.RealLevels(0)(0).Fields = New String() {"B1000", "B1800"}
             NewTab.RealLevels(0)(0).Table = "B1"
             NewTab.RealLevels(0)(0).Icon = xtbl.AM.Table.Icon
-            NewTab.RealLevels(0)(0).Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabAdressmusterAllgemein", Text:="Allgemein", CustomFormName:="Adressmuster_Allgemein", StaticFilter:=Nothing))
+            NewTab.RealLevels(0)(0).Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabAdressmusterAllgemein", "Allgemein", "Adressmuster_Allgemein", Nothing))
 
             NewTab.Name = "TabMainAdressMuster"
             config.Tabs.Add(NewTab)
@@ -213,7 +213,7 @@ Public Class frmFrameBerichtsdesigner
             NewTab.RealLevels(0)(0).Fields = New String() {"7F000", "7F800"}
             NewTab.RealLevels(0)(0).Table = "7F"
             NewTab.RealLevels(0)(0).Icon = xtbl.TB.Table.Icon
-            NewTab.RealLevels(0)(0).Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabTextbausteinAllgemein", Text:="Allgemein", CustomFormName:="Textbaustein_Allgemein", StaticFilter:=Nothing))
+            NewTab.RealLevels(0)(0).Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabTextbausteinAllgemein", "Allgemein", "Textbaustein_Allgemein", Nothing))
 
             NewTab.Name = "TabMainTextbausteine"
             config.Tabs.Add(NewTab)
@@ -226,7 +226,7 @@ Public Class frmFrameBerichtsdesigner
             NewTab.RealLevels(0)(0).Fields = New String() {"7E000", "7E903", "7E904"}
             NewTab.RealLevels(0)(0).Table = "7E"
             NewTab.RealLevels(0)(0).Icon = xtbl.SI.Table.Icon
-            NewTab.RealLevels(0)(0).Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm(PageName:="TabSchreibenAllgemein", Text:="Allgemein", CustomFormName:="Schreiben_Allgemein", StaticFilter:=Nothing))
+            NewTab.RealLevels(0)(0).Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorCustomForm("TabSchreibenAllgemein", "Allgemein", "Schreiben_Allgemein", Nothing))
 
             NewTab.Name = "TabMainSchreiben"
             config.Tabs.Add(NewTab)

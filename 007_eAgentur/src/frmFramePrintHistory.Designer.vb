@@ -1,5 +1,5 @@
 Partial Class frmFramePrintHistory
-    Inherits eAgentur.Core.frmManagedForm
+    Inherits eAgentur.frmManagedForm
 
     Protected Overrides Sub Dispose(Disposing As Boolean)
         MyBase.Dispose(Disposing)
@@ -13,28 +13,28 @@ Partial Class frmFramePrintHistory
 
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container()
-        Me.dgvPrintedList = New Core.ucDataGridView()
-        Me.cmdClose = New MimevelControls.Button()
-        Me.ucGroupDruck = New Core.ucCustomFormGroupBox()
+        Me.dgvPrintedList = New ucDataGridView()
+        Me.cmdClose = New MimevelControlsButton()
+        Me.ucGroupDruck = New ucCustomFormGroupBox()
         Me.Label2 = New System.Windows.Forms.Label()
-        Me.cbPreletter = New Core.ucSearchBox()
-        Me.btnPrint = New MimevelControls.Button()
-        Me.chkCollateByRecipient = New Core.ucCustomFormCheckBox()
+        Me.cbPreletter = New ucSearchBox()
+        Me.btnPrint = New MimevelControlsButton()
+        Me.chkCollateByRecipient = New ucCustomFormCheckBox()
         Me.Label1 = New System.Windows.Forms.Label()
-        Me.cbPrinter = New Core.ucPrinterCombo()
-        Me.grpFilter = New Core.ucCustomFormGroupBox()
-        Me.btnRefresh = New Core.ucCustomFormPictureButton()
+        Me.cbPrinter = New ucPrinterCombo()
+        Me.grpFilter = New ucCustomFormGroupBox()
+        Me.btnRefresh = New ucCustomFormPictureButton()
         Me.Label3 = New System.Windows.Forms.Label()
         Me.Label4 = New System.Windows.Forms.Label()
         Me.dateTo = New System.Windows.Forms.DateTimePicker()
         Me.dateFrom = New System.Windows.Forms.DateTimePicker()
-        Me.cbType = New Core.ucCustomFormComboBox()
+        Me.cbType = New ucCustomFormComboBox()
         Me.Label7 = New System.Windows.Forms.Label()
         Me.Label5 = New System.Windows.Forms.Label()
         Me.Label6 = New System.Windows.Forms.Label()
-        Me.btCheckAll = New MimevelControls.Button()
-        Me.btUncheckAll = New MimevelControls.Button()
-        Me.UcCustomFormGroupBox1 = New Core.ucCustomFormGroupBox()
+        Me.btCheckAll = New MimevelControlsButton()
+        Me.btUncheckAll = New MimevelControlsButton()
+        Me.UcCustomFormGroupBox1 = New ucCustomFormGroupBox()
         CType(Me.dgvPrintedList, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.ucGroupDruck.SuspendLayout()
         Me.grpFilter.SuspendLayout()
@@ -329,24 +329,24 @@ Partial Class frmFramePrintHistory
 
     End Sub
 
-    Friend WithEvents dgvPrintedList As Core.ucDataGridView
-    Friend WithEvents cmdClose As MimevelControls.Button
-    Friend WithEvents ucGroupDruck As Core.ucCustomFormGroupBox
+    Friend WithEvents dgvPrintedList As ucDataGridView
+    Friend WithEvents cmdClose As MimevelControlsButton
+    Friend WithEvents ucGroupDruck As ucCustomFormGroupBox
     Friend WithEvents Label2 As System.Windows.Forms.Label
-    Friend WithEvents cbPreletter As Core.ucSearchBox
-    Friend WithEvents btnPrint As MimevelControls.Button
-    Friend WithEvents chkCollateByRecipient As Core.ucCustomFormCheckBox
+    Friend WithEvents cbPreletter As ucSearchBox
+    Friend WithEvents btnPrint As MimevelControlsButton
+    Friend WithEvents chkCollateByRecipient As ucCustomFormCheckBox
     Friend WithEvents Label1 As System.Windows.Forms.Label
-    Friend WithEvents cbPrinter As Core.ucPrinterCombo
-    Friend WithEvents grpFilter As Core.ucCustomFormGroupBox
-    Friend WithEvents btnRefresh As Core.ucCustomFormPictureButton
+    Friend WithEvents cbPrinter As ucPrinterCombo
+    Friend WithEvents grpFilter As ucCustomFormGroupBox
+    Friend WithEvents btnRefresh As ucCustomFormPictureButton
     Friend WithEvents Label5 As System.Windows.Forms.Label
     Friend WithEvents Label6 As System.Windows.Forms.Label
-    Public WithEvents btCheckAll As MimevelControls.Button
-    Public WithEvents btUncheckAll As MimevelControls.Button
-    Friend WithEvents UcCustomFormGroupBox1 As Core.ucCustomFormGroupBox
+    Public WithEvents btCheckAll As MimevelControlsButton
+    Public WithEvents btUncheckAll As MimevelControlsButton
+    Friend WithEvents UcCustomFormGroupBox1 As ucCustomFormGroupBox
     Friend WithEvents Label7 As Windows.Forms.Label
-    Friend WithEvents cbType As Core.ucCustomFormComboBox
+    Friend WithEvents cbType As ucCustomFormComboBox
     Friend WithEvents Label3 As Windows.Forms.Label
     Friend WithEvents Label4 As Windows.Forms.Label
     Friend WithEvents dateTo As Windows.Forms.DateTimePicker

@@ -22,8 +22,8 @@ Partial Class frmImageComparer
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.LeftFile = New eAgentur.DMS.ucFileViewer()
-        Me.RigthFile = New eAgentur.DMS.ucFileViewer()
+        Me.LeftFile = New garveLin.DMS.ucFileViewer()
+        Me.RigthFile = New garveLin.DMS.ucFileViewer()
         Me.lblLeft = New Label()
         Me.lblRigth = New Label()
         Me.TableLayoutPanel1 = New TableLayoutPanel()

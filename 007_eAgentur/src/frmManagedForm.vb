@@ -519,8 +519,13 @@ Public Class frmManagedForm
         End Using
     End Function
 
-    Public Function ShowInfo(strTitle As String, strMainMessage As String, Optional strSubMessage As String = Nothing, Optional strDetails As String = Nothing, Optional arrOptions() As String = Nothing) As Integer
-        Return mdTools.ShowInfo(Me, strTitle, strMainMessage, strSubMessage, strDetails, arrOptions)
+    Public Function ShowInfo(strTitle As String, strMainMessage As String, Optional strSubMessage As String = Nothing, Optional strDetails As String = Nothing, Optional arrOptions() As String = Nothing,
+                             Optional buttons() As String = Nothing, Optional Options() As String = Nothing) As Integer
+        Return mdTools.ShowInfo(Me, strTitle, strMainMessage, strSubMessage, strDetails, If(arrOptions, If(buttons, Options)))
+    End Function
+
+    Public Function ShowInfo(strTitle As String, strMainMessage As String, strSubMessage As String, strDetails As String, ParamArray arrOptionList() As String) As Integer
+        Return mdTools.ShowInfo(Me, strTitle, strMainMessage, strSubMessage, strDetails, arrOptionList)
     End Function
 
     Public Function Ask(strTitle As String, strMainMessage As String, ParamArray arrOptions() As mdGlobals._TextWithValue) As Integer

@@ -27,8 +27,8 @@ Partial Class frmNewAgreement
         Me.txtMandator = New eAgentur.ucCustomFormComboBox()
         Me.Label1 = New System.Windows.Forms.Label()
         Me.gridDefaults = New eAgentur.ucDataGridView()
-        Me.cmdOK = New Mimevel.Controls.MimevelControlsButton()
-        Me.cmdCancel = New Mimevel.Controls.MimevelControlsButton()
+        Me.cmdOK = New MimevelControlsButton()
+        Me.cmdCancel = New MimevelControlsButton()
         Me.Panel1 = New System.Windows.Forms.Panel()
         Me.Label2 = New System.Windows.Forms.Label()
         Me.PictureBox1 = New eAgentur.ucMimevelPictureBox()
@@ -169,8 +169,8 @@ Partial Class frmNewAgreement
     End Sub
     Friend WithEvents txtMandator As eAgentur.ucCustomFormComboBox
     Friend WithEvents Label1 As System.Windows.Forms.Label
-    Friend WithEvents cmdOK As Mimevel.Controls.MimevelControlsButton
-    Friend WithEvents cmdCancel As Mimevel.Controls.MimevelControlsButton
+    Friend WithEvents cmdOK As MimevelControlsButton
+    Friend WithEvents cmdCancel As MimevelControlsButton
     Friend WithEvents Panel1 As System.Windows.Forms.Panel
     Friend WithEvents PictureBox1 As ucMimevelPictureBox
     Friend WithEvents Label3 As Label

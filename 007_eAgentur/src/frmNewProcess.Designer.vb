@@ -35,9 +35,9 @@ Partial Class frmNewProcess
         Me.tpDownload = New System.Windows.Forms.TabPage()
         Me.ucGridSearchTextbox = New eAgentur.ucTextBoxWithClearAndTimout()
         Me.gridProcesss = New eAgentur.ucDataGridView()
-        Me.cmdDownloadList = New mimevel.ctl.MimevelControlsButton()
-        Me.cmdOK = New mimevel.ctl.MimevelControlsButton()
-        Me.cmdCancel = New mimevel.ctl.MimevelControlsButton()
+        Me.cmdDownloadList = New MimevelControlsButton()
+        Me.cmdOK = New MimevelControlsButton()
+        Me.cmdCancel = New MimevelControlsButton()
         Me.Label3 = New System.Windows.Forms.Label()
         Me.Panel1 = New System.Windows.Forms.Panel()
         Me.PictureBox1 = New eAgentur.ucMimevelPictureBox()
@@ -289,8 +289,8 @@ Partial Class frmNewProcess
     Friend WithEvents tpCopy As System.Windows.Forms.TabPage
     Friend WithEvents tpEmptyProcess As System.Windows.Forms.TabPage
     Friend WithEvents tcOptions As eAgentur.ucStylableTabControl
-    Friend WithEvents cmdOK As mimevel.ctl.MimevelControlsButton
-    Friend WithEvents cmdCancel As mimevel.ctl.MimevelControlsButton
+    Friend WithEvents cmdOK As MimevelControlsButton
+    Friend WithEvents cmdCancel As MimevelControlsButton
     Friend WithEvents Label3 As System.Windows.Forms.Label
     Friend WithEvents Panel1 As System.Windows.Forms.Panel
     Friend WithEvents PictureBox1 As eAgentur.ucMimevelPictureBox
@@ -298,7 +298,7 @@ Partial Class frmNewProcess
     Friend WithEvents cboProcesss As eAgentur.ucCustomFormComboBox
     Friend WithEvents Label6 As System.Windows.Forms.Label
     Friend WithEvents tpDownload As System.Windows.Forms.TabPage
-    Friend WithEvents cmdDownloadList As mimevel.ctl.MimevelControlsButton
+    Friend WithEvents cmdDownloadList As MimevelControlsButton
     Friend WithEvents gridProcesss As eAgentur.ucDataGridView
     Friend WithEvents Label2 As System.Windows.Forms.Label
     Friend WithEvents ucGridSearchTextbox As eAgentur.ucTextBoxWithClearAndTimout

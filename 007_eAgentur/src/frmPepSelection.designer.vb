@@ -26,10 +26,10 @@ Partial Class frmPepSelection
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmPepSelection))
         Me.ToolTip = New System.Windows.Forms.ToolTip(Me.components)
         Me.GridLabels = New eAgentur.ucDataGridView()
-        Me.btnPep = New mimevel.Controls.MimevelControlsButton()
+        Me.btnPep = New MimevelControlsButton()
         Me.picIcon = New eAgentur.ucMimevelPictureBox()
         Me.Label1 = New System.Windows.Forms.Label()
-        Me.btnNoPep = New mimevel.Controls.MimevelControlsButton()
+        Me.btnNoPep = New MimevelControlsButton()
         Me.picWorldCheckOne = New eAgentur.ucMimevelPictureBox()
         CType(Me.GridLabels, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.picIcon, System.ComponentModel.ISupportInitialize).BeginInit()
@@ -123,10 +123,10 @@ Partial Class frmPepSelection
 
     End Sub
     Public WithEvents picIcon As ucMimevelPictureBox
-    Friend WithEvents btnPep As mimevel.Controls.MimevelControlsButton
+    Friend WithEvents btnPep As MimevelControlsButton
     Friend WithEvents GridLabels As ucDataGridView
     Friend WithEvents ToolTip As System.Windows.Forms.ToolTip
     Friend WithEvents Label1 As System.Windows.Forms.Label
-    Friend WithEvents btnNoPep As mimevel.Controls.MimevelControlsButton
+    Friend WithEvents btnNoPep As MimevelControlsButton
     Friend WithEvents picWorldCheckOne As ucMimevelPictureBox
 End Class

@@ -30,7 +30,7 @@ Partial Class frmProvPrintOut
         Me.tpPrintProv = New System.Windows.Forms.TabPage()
         Me.TableLayoutPanel2 = New System.Windows.Forms.TableLayoutPanel()
         Me.groupTestDruck = New eAgentur.ucGroupBox()
-        Me.cmdRunTestDruck = New Mimevel.Controls.MimevelControlsButton()
+        Me.cmdRunTestDruck = New MimevelControlsButton()
         Me.comboPrinterTestDruck = New eAgentur.ucPrinterCombo()
         Me.txtNumPagesTestDruck = New eAgentur.ucCustomFormTextBox()
         Me.UcCustomFormLabel1 = New eAgentur.ucCustomFormLabel()
@@ -39,7 +39,7 @@ Partial Class frmProvPrintOut
         Me.chkPrintPagesTestDruck = New eAgentur.ucCustomFormCheckBox()
         Me.groupBelegDruck = New eAgentur.ucGroupBox()
         Me.dateUploadDeferred = New eAgentur.ucCustomFormDateField()
-        Me.cmdRunBelegDruck = New Mimevel.Controls.MimevelControlsButton()
+        Me.cmdRunBelegDruck = New MimevelControlsButton()
         Me.comboPrinterBelegDruck = New eAgentur.ucPrinterCombo()
         Me.txtNumPagesBelegDruck = New eAgentur.ucCustomFormTextBox()
         Me.UcCustomFormLabel2 = New eAgentur.ucCustomFormLabel()
@@ -478,7 +478,7 @@ Partial Class frmProvPrintOut
     Friend WithEvents groupTestDruck As eAgentur.ucGroupBox
     Friend WithEvents groupBelegDruck As eAgentur.ucGroupBox
     Friend WithEvents comboPrinterTestDruck As eAgentur.ucPrinterCombo
-    Friend WithEvents cmdRunBelegDruck As Mimevel.Controls.MimevelControlsButton
+    Friend WithEvents cmdRunBelegDruck As MimevelControlsButton
     Friend WithEvents comboPrinterBelegDruck As eAgentur.ucPrinterCombo
     Friend WithEvents txtNumPagesBelegDruck As eAgentur.ucCustomFormTextBox
     Friend WithEvents UcCustomFormLabel2 As eAgentur.ucCustomFormLabel
@@ -486,7 +486,7 @@ Partial Class frmProvPrintOut
     Friend WithEvents chkPrintPagesBelegDruck As eAgentur.ucCustomFormCheckBox
     Friend WithEvents chkOpenFilesTestDruck As eAgentur.ucCustomFormCheckBox
     Friend WithEvents chkOpenFilesBelegDruck As eAgentur.ucCustomFormCheckBox
-    Friend WithEvents cmdRunTestDruck As Mimevel.Controls.MimevelControlsButton
+    Friend WithEvents cmdRunTestDruck As MimevelControlsButton
     Friend WithEvents chkUploadDeferred As eAgentur.ucCustomFormCheckBox
     Friend WithEvents dateUploadDeferred As eAgentur.ucCustomFormDateField
     Friend WithEvents chkOpenMasterFileTestDruck As eAgentur.ucCustomFormCheckBox

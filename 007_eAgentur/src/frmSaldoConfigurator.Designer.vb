@@ -22,35 +22,35 @@ Partial Class frmSaldoConfigurator
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container()
-        Me.cmbVertragsnr = New mdFormControls.ucSearchBox()
+        Me.cmbVertragsnr = New ucSearchBox()
         Me.lblVnr = New System.Windows.Forms.Label()
-        Me.dgSaldoTest = New mdDatagrid.ucDataGridView()
-        Me.txtValue = New mdFormControls.ucCustomFormTextBox()
+        Me.dgSaldoTest = New ucDataGridView()
+        Me.txtValue = New ucCustomFormTextBox()
         Me.lblSaldo = New System.Windows.Forms.Label()
-        Me.grpGroups = New mdFormControls.ucGroupBox()
-        Me.cmdAddGroup = New mdFormControls.ucCustomFormPictureButton()
-        Me.dgGroups = New mdDatagrid.ucDataGridView()
-        Me.grpSaldoNegiert = New mdFormControls.ucGroupBox()
-        Me.chkSaldoNegieren = New mdFormControls.ucCustomFormCheckBox()
-        Me.grpTypes = New mdFormControls.ucGroupBox()
-        Me.cmdAddType = New mdFormControls.ucCustomFormPictureButton()
-        Me.dgTypes = New mdDatagrid.ucDataGridView()
-        Me.grpSaldo = New mdFormControls.ucGroupBox()
-        Me.cmdNewSaldo = New mdFormControls.ucCustomFormPictureButton()
-        Me.dgSaldos = New mdUserControls.ucCustomDataGridView()
-        Me.grpSaldoShowAt = New mdFormControls.ucGroupBox()
-        Me.chkShowAtVermittler = New mdFormControls.ucCustomFormCheckBox()
-        Me.chkShowAtPerson = New mdFormControls.ucCustomFormCheckBox()
-        Me.chkShowAtKunde = New mdFormControls.ucCustomFormCheckBox()
-        Me.chkShowAtFirma = New mdFormControls.ucCustomFormCheckBox()
-        Me.chkShowAtGesellschaft = New mdFormControls.ucCustomFormCheckBox()
-        Me.chkShowAtProdukt = New mdFormControls.ucCustomFormCheckBox()
-        Me.chkShowAtBeteiligung = New mdFormControls.ucCustomFormCheckBox()
-        Me.chkShowAtVertrag = New mdFormControls.ucCustomFormCheckBox()
-        Me.dSaldo = New mdFormControls.ucCustomFormDateField()
+        Me.grpGroups = New ucGroupBox()
+        Me.cmdAddGroup = New ucCustomFormPictureButton()
+        Me.dgGroups = New ucDataGridView()
+        Me.grpSaldoNegiert = New ucGroupBox()
+        Me.chkSaldoNegieren = New ucCustomFormCheckBox()
+        Me.grpTypes = New ucGroupBox()
+        Me.cmdAddType = New ucCustomFormPictureButton()
+        Me.dgTypes = New ucDataGridView()
+        Me.grpSaldo = New ucGroupBox()
+        Me.cmdNewSaldo = New ucCustomFormPictureButton()
+        Me.dgSaldos = New ucCustomDataGridView()
+        Me.grpSaldoShowAt = New ucGroupBox()
+        Me.chkShowAtVermittler = New ucCustomFormCheckBox()
+        Me.chkShowAtPerson = New ucCustomFormCheckBox()
+        Me.chkShowAtKunde = New ucCustomFormCheckBox()
+        Me.chkShowAtFirma = New ucCustomFormCheckBox()
+        Me.chkShowAtGesellschaft = New ucCustomFormCheckBox()
+        Me.chkShowAtProdukt = New ucCustomFormCheckBox()
+        Me.chkShowAtBeteiligung = New ucCustomFormCheckBox()
+        Me.chkShowAtVertrag = New ucCustomFormCheckBox()
+        Me.dSaldo = New ucCustomFormDateField()
         Me.lblStichtag = New System.Windows.Forms.Label()
         Me.ToolTip = New System.Windows.Forms.ToolTip(Me.components)
-        Me.grpSaldoTest = New mdFormControls.ucGroupBox()
+        Me.grpSaldoTest = New ucGroupBox()
         CType(Me.dgSaldoTest, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.grpGroups.SuspendLayout()
         CType(Me.dgGroups, System.ComponentModel.ISupportInitialize).BeginInit()
@@ -530,33 +530,33 @@ Partial Class frmSaldoConfigurator
         Me.ResumeLayout(False)
 
     End Sub
-    Friend WithEvents cmbVertragsnr As mdFormControls.ucSearchBox
+    Friend WithEvents cmbVertragsnr As ucSearchBox
     Friend WithEvents lblVnr As Label
-    Friend WithEvents dgSaldoTest As mdDatagrid.ucDataGridView
-    Friend WithEvents txtValue As mdFormControls.ucCustomFormTextBox
+    Friend WithEvents dgSaldoTest As ucDataGridView
+    Friend WithEvents txtValue As ucCustomFormTextBox
     Friend WithEvents lblSaldo As Label
     Friend WithEvents ToolTip As System.Windows.Forms.ToolTip
-    Friend WithEvents dSaldo As mdFormControls.ucCustomFormDateField
+    Friend WithEvents dSaldo As ucCustomFormDateField
     Friend WithEvents lblStichtag As Label
-    Friend WithEvents chkShowAtVertrag As mdFormControls.ucCustomFormCheckBox
-    Friend WithEvents chkShowAtBeteiligung As mdFormControls.ucCustomFormCheckBox
-    Friend WithEvents chkShowAtProdukt As mdFormControls.ucCustomFormCheckBox
-    Friend WithEvents chkShowAtKunde As mdFormControls.ucCustomFormCheckBox
-    Friend WithEvents grpSaldoShowAt As mdFormControls.ucGroupBox
-    Friend WithEvents chkSaldoNegieren As mdFormControls.ucCustomFormCheckBox
-    Friend WithEvents grpSaldoNegiert As mdFormControls.ucGroupBox
-    Friend WithEvents dgSaldos As mdUserControls.ucCustomDataGridView
-    Friend WithEvents dgGroups As mdDatagrid.ucDataGridView
-    Friend WithEvents grpGroups As mdFormControls.ucGroupBox
-    Friend WithEvents dgTypes As mdDatagrid.ucDataGridView
-    Friend WithEvents grpTypes As mdFormControls.ucGroupBox
-    Friend WithEvents grpSaldo As mdFormControls.ucGroupBox
-    Friend WithEvents grpSaldoTest As mdFormControls.ucGroupBox
-    Friend WithEvents cmdAddGroup As mdFormControls.ucCustomFormPictureButton
-    Friend WithEvents cmdNewSaldo As mdFormControls.ucCustomFormPictureButton
-    Friend WithEvents chkShowAtVermittler As mdFormControls.ucCustomFormCheckBox
-    Friend WithEvents chkShowAtPerson As mdFormControls.ucCustomFormCheckBox
-    Friend WithEvents chkShowAtFirma As mdFormControls.ucCustomFormCheckBox
-    Friend WithEvents chkShowAtGesellschaft As mdFormControls.ucCustomFormCheckBox
-    Friend WithEvents cmdAddType As mdFormControls.ucCustomFormPictureButton
+    Friend WithEvents chkShowAtVertrag As ucCustomFormCheckBox
+    Friend WithEvents chkShowAtBeteiligung As ucCustomFormCheckBox
+    Friend WithEvents chkShowAtProdukt As ucCustomFormCheckBox
+    Friend WithEvents chkShowAtKunde As ucCustomFormCheckBox
+    Friend WithEvents grpSaldoShowAt As ucGroupBox
+    Friend WithEvents chkSaldoNegieren As ucCustomFormCheckBox
+    Friend WithEvents grpSaldoNegiert As ucGroupBox
+    Friend WithEvents dgSaldos As ucCustomDataGridView
+    Friend WithEvents dgGroups As ucDataGridView
+    Friend WithEvents grpGroups As ucGroupBox
+    Friend WithEvents dgTypes As ucDataGridView
+    Friend WithEvents grpTypes As ucGroupBox
+    Friend WithEvents grpSaldo As ucGroupBox
+    Friend WithEvents grpSaldoTest As ucGroupBox
+    Friend WithEvents cmdAddGroup As ucCustomFormPictureButton
+    Friend WithEvents cmdNewSaldo As ucCustomFormPictureButton
+    Friend WithEvents chkShowAtVermittler As ucCustomFormCheckBox
+    Friend WithEvents chkShowAtPerson As ucCustomFormCheckBox
+    Friend WithEvents chkShowAtFirma As ucCustomFormCheckBox
+    Friend WithEvents chkShowAtGesellschaft As ucCustomFormCheckBox
+    Friend WithEvents cmdAddType As ucCustomFormPictureButton
 End Class

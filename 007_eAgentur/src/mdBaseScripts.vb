@@ -1701,6 +1701,10 @@ Partial Public Module mdBaseScripts
 
     End Function
 
+    Public Function ShowInfo(strTitle As String, strMainMessage As String, strSubMessage As String, strDetails As String, strOption As String, ParamArray arrMoreOptions As String()) As Integer
+      Return ShowInfo(strTitle, strMainMessage, strSubMessage, strDetails, arrOptions:={strOption}.Concat(arrMoreOptions).ToArray)
+    End Function
+
     Public Sub ShowHint(strHint As String, Optional strHintDetail As String = "")
       mdTools.ShowHint(Form.ParentForm, strHint, strHintDetail)
     End Sub
@@ -2118,13 +2122,13 @@ Partial Public Module mdBaseScripts
     ''' </summary>
     ''' <param name="oJjob">Job's properties</param>
     ''' <param name="BarcodeResults">DMS1BarcodeResults, DMS2BarcodeFRONT, DMS2BarcodeBACK - corresponds with enums DMS1Barcode..</param>
-    Public Overridable Sub ScanmanagerBarcodeScanned(oJjob As clDMSTools.clScanQueue.clScanJob, BarcodeResults() As eAgentur.DMS.clBarCodeReader.clBarCodeResult)
+    Public Overridable Sub ScanmanagerBarcodeScanned(oJjob As clDMSTools.clScanQueue.clScanJob, BarcodeResults() As garveLin.DMS.clBarCodeReader.clBarCodeResult)
     End Sub
     ''' <summary>
     ''' same as [ScanmanagerBarcodeScanned] but executed once for each barcode result
     ''' </summary>
     ''' <param name="oJjob">Job's properties</param>
-    Public Overridable Sub ScanmanagerBarcodeFound(oJjob As clDMSTools.clScanQueue.clScanJob, BarcodeResults As eAgentur.DMS.clBarCodeReader.clBarCodeResult)
+    Public Overridable Sub ScanmanagerBarcodeFound(oJjob As clDMSTools.clScanQueue.clScanJob, BarcodeResults As garveLin.DMS.clBarCodeReader.clBarCodeResult)
     End Sub
 
     Public Overridable Sub RecordSelected(oIdentifier As clRowIdentifier)

@@ -21,7 +21,7 @@ Partial Module mdConfigurationManagement
         'first load all config_element
         Dim elements = New List(Of clConfigElement)
         Dim sql = New clSQLQueryNew(xtbl.CE.Table)
-        sql.Where.AddSimplePart(xtbl.CE.FLD_CE_BRANCH, oGit.Branch)
+        sql.Where.AddSimplePart(xtbl.CE.Branch, oGit.Branch)
 
         elements.AddRange(sql.GetRows(Of clConfigElement)(oDataBlock, Function(db As clDataBlock, rd As clRowData) New clConfigElement(db, rd)))
 
@@ -45,8 +45,8 @@ Partial Module mdConfigurationManagement
 
 
         Dim sql2 = New clSQLQueryNew(xtbl.CE.Table)
-        sql2.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.CE.FLD_CE_ID, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, ""))
-        sql2.Where.AddSimplePart(xtbl.CE.FLD_CE_BRANCH, oGit.Branch)
+        sql2.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.CE.ID, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, ""))
+        sql2.Where.AddSimplePart(xtbl.CE.Branch, oGit.Branch)
 
         Dim lFound As New List(Of String)
         Dim lDuplicate As New List(Of String)
@@ -307,10 +307,10 @@ Partial Module mdConfigurationManagement
     ''' </summary>
     Friend Sub AddDescToGlobalCMSFileNames(oDataBlock As clDataBlock, Optional oProgress As clProgressCallback = Nothing)
         Dim sql = New clSQLQueryNew(xtbl.CE.Table)
-        sql.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.CE.FLD_CE_ELEMENT))
-        sql.Where.AddSimplePart(xtbl.CE.FLD_CE_ELEMENT, $"ixberen/{xtbl.CS.Table.Entity}/%.xml", enClause_Operator.Clause_Like)
-        sql.Where.AddSimplePart(xtbl.CE.FLD_CE_ELEMENT, $"ixberen/{xtbl.CS.Table.Entity}/{Settings.UID}.xml", enClause_Operator.Clause_NotEqual)
-        sql.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.CE.FLD_CE_BRANCH))
+        sql.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.CE.Element))
+        sql.Where.AddSimplePart(xtbl.CE.Element, $"ixberen/{xtbl.CS.Table.Entity}/%.xml", enClause_Operator.Clause_Like)
+        sql.Where.AddSimplePart(xtbl.CE.Element, $"ixberen/{xtbl.CS.Table.Entity}/{Settings.UID}.xml", enClause_Operator.Clause_NotEqual)
+        sql.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.CE.Branch))
 
         Dim ld As LicenseDataClient = GetLicenseData()
         Dim dict As New Dictionary(Of String, Dictionary(Of String, String))
@@ -322,12 +322,12 @@ Partial Module mdConfigurationManagement
         Dim iCount As Integer = 1
         If IsNotEmpty(GetLicenseData().ConfigurationApiUrl) Then
             For Each rowcms In lrowcms
-                Dim strName As String = rowcms.FieldData(xtbl.CE.FLD_CE_ELEMENT).ValueString
+                Dim strName As String = rowcms.FieldData(xtbl.CE.Element).ValueString
                 If Not oProgress Is Nothing Then
                     oProgress.Increment(1, _TF("Umbenennung {0} ({1}/{2})", strName, iCount, lrowcms.Count))
                 End If
 
-                Dim strBranch As String = rowcms.FieldData(xtbl.CE.FLD_CE_BRANCH).ValueString
+                Dim strBranch As String = rowcms.FieldData(xtbl.CE.Branch).ValueString
                 ' fix for latest release 3.33 - move of plugins
                 If strBranch.Equals("master") AndAlso Settings.DBProps.Environment = enEnvironmentType.DEV Then
                     Continue For
@@ -356,7 +356,7 @@ Partial Module mdConfigurationManagement
 
                 If Not mdTools.IsEmpty(strNewName) Then
 
-                    rowcms.SetFieldData(xtbl.CE.FLD_CE_ELEMENT, strNewName, False)
+                    rowcms.SetFieldData(xtbl.CE.Element, strNewName, False)
                     rowcms.SaveBulk(objbulk)
 
                     If Not strName.Equals(strNewName) Then
@@ -415,9 +415,9 @@ Partial Module mdConfigurationManagement
     ''' </summary>
     Friend Sub RemoveTransferRulesFromFondsValueTypes(oDataBlock As clDataBlock, Optional oProgress As clProgressCallback = Nothing)
         Dim sql = New clSQLQueryNew(xtbl.CE.Table)
-        sql.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.CE.FLD_CE_ELEMENT))
-        sql.Where.AddSimplePart(xtbl.CE.FLD_CE_ELEMENT, $"ixberen/product/%/valuetype.xml", enClause_Operator.Clause_Like)
-        sql.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.CE.FLD_CE_BRANCH))
+        sql.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.CE.Element))
+        sql.Where.AddSimplePart(xtbl.CE.Element, $"ixberen/product/%/valuetype.xml", enClause_Operator.Clause_Like)
+        sql.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.CE.Branch))
 
         Dim ld As LicenseDataClient = GetLicenseData()
         Dim dict As New Dictionary(Of String, Dictionary(Of String, Byte()))
@@ -428,12 +428,12 @@ Partial Module mdConfigurationManagement
         Dim iCount As Integer = 1
         If IsNotEmpty(GetLicenseData().ConfigurationApiUrl) Then
             For Each rowval In lrowval
-                Dim strName As String = rowval.FieldData(xtbl.CE.FLD_CE_ELEMENT).ValueString
+                Dim strName As String = rowval.FieldData(xtbl.CE.Element).ValueString
                 If Not oProgress Is Nothing Then
                     oProgress.Increment(1, _TF("Übertragungsregeln von den Wertarten {0} entfernen ({1}/{2})", strName, iCount, lrowval.Count))
                 End If
 
-                Dim strBranch As String = rowval.FieldData(xtbl.CE.FLD_CE_BRANCH).ValueString
+                Dim strBranch As String = rowval.FieldData(xtbl.CE.Branch).ValueString
                 ' fix for latest release 3.33 - move of fds in 3.34
                 If strBranch.Equals("master") AndAlso Settings.DBProps.Environment = enEnvironmentType.DEV Then
                     Continue For
@@ -464,7 +464,7 @@ Partial Module mdConfigurationManagement
                 ' removed.
                 dict(strBranch).Add(strName, rowFileByte)
 
-                rowval.SetFieldData(xtbl.CE.FLD_CE_HASH, clGitlabApi.CalcBlobHash(rowFileByte), False)
+                rowval.SetFieldData(xtbl.CE.Hash, clGitlabApi.CalcBlobHash(rowFileByte), False)
 
                 rowval.SaveBulk(objbulk)
 
@@ -521,10 +521,10 @@ Partial Module mdConfigurationManagement
     ''' </summary>
     Friend Sub ChangeProcessstepTranslationkey(oDataBlock As clDataBlock, Optional oProgress As clProgressCallback = Nothing)
         Dim sql = New clSQLQueryNew(xtbl.CE.Table)
-        sql.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.CE.FLD_CE_ELEMENT))
+        sql.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.CE.Element))
         ' [_] matches a literal underscore. A bare _ is a one-character wildcard in LIKE.
-        sql.Where.AddSimplePart(xtbl.CE.FLD_CE_ELEMENT, $"ixberen/language/%/processstate[_]%.xml", enClause_Operator.Clause_Like)
-        sql.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.CE.FLD_CE_BRANCH))
+        sql.Where.AddSimplePart(xtbl.CE.Element, $"ixberen/language/%/processstate[_]%.xml", enClause_Operator.Clause_Like)
+        sql.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.CE.Branch))
 
         Dim ld As LicenseDataClient = GetLicenseData()
         Dim dict As New Dictionary(Of String, Dictionary(Of String, String))
@@ -536,12 +536,12 @@ Partial Module mdConfigurationManagement
         Dim iCount As Integer = 1
         If IsNotEmpty(GetLicenseData().ConfigurationApiUrl) Then
             For Each rowcms In lrowcms
-                Dim strName As String = rowcms.FieldData(xtbl.CE.FLD_CE_ELEMENT).ValueString
+                Dim strName As String = rowcms.FieldData(xtbl.CE.Element).ValueString
                 If Not oProgress Is Nothing Then
                     oProgress.Increment(1, _TF("Umbenennung der Übersetzung {0} ({1}/{2})", strName, iCount, lrowcms.Count))
                 End If
 
-                Dim strBranch As String = rowcms.FieldData(xtbl.CE.FLD_CE_BRANCH).ValueString
+                Dim strBranch As String = rowcms.FieldData(xtbl.CE.Branch).ValueString
                 ' fix for latest release 3.33 - move of plugins
                 If strBranch.Equals("master") AndAlso Settings.DBProps.Environment = enEnvironmentType.DEV Then
                     Continue For
@@ -563,8 +563,8 @@ Partial Module mdConfigurationManagement
 
                 rowfile = System.Text.Encoding.UTF8.GetBytes(newRowFile.ToConfigXML.Replace(vbNewLine, vbLf))
 
-                Dim strNewName As String = rowcms.FieldData(xtbl.CE.FLD_CE_ELEMENT).ValueString.Replace("/processstate_", "/processstep_")
-                rowcms.SetFieldData(xtbl.CE.FLD_CE_ELEMENT, strNewName, False)
+                Dim strNewName As String = rowcms.FieldData(xtbl.CE.Element).ValueString.Replace("/processstate_", "/processstep_")
+                rowcms.SetFieldData(xtbl.CE.Element, strNewName, False)
                 rowcms.SaveBulk(objbulk)
 
                 ' The LIKE pattern guarantees /processstate_ in the name, so every row is

@@ -779,7 +779,7 @@ Public Module mdEMail
 
     ElseIf strFilePath.ToLower.EndsWith(".eml") Then
 
-      Dim omEml As New eAgentur.DMS.clMimeDocument
+      Dim omEml As New garveLin.DMS.clMimeDocument
       omEml.LoadMHT(ms)
       Dim intSize = omEml.PartCount - 1
       For i = 0 To intSize

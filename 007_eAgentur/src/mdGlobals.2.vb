@@ -247,7 +247,7 @@ Partial Public Module mdGlobals
             Dim eComplianceFlags As clDataChangeEventMgr.enChangeEventMessageType = clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete
             ' AddNew is included only when the hours value is 0. With any grace period after
             ' creation, new rows are not checked on AddNew.
-            If oComplianceCheck.BackofficeComplianceFieldConfiguration.IgnoreFirstChangesAfterCreationInHours() = 0 Then
+            If oComplianceCheck.BackofficeComplianceFieldConfiguration.IgnoreFirstChangesAfterCreationInHours = 0 Then
                 eComplianceFlags = eComplianceFlags Or clDataChangeEventMgr.enChangeEventMessageType.AddNew
             End If
 
@@ -257,7 +257,7 @@ Partial Public Module mdGlobals
 
             If Software = mdFieldmap.enSoftware.enMimevelLive Then
                 eComplianceFlags = clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete
-                If oComplianceCheck.FrontdeskComplianceFieldConfiguration.IgnoreFirstChangesAfterCreationInHours() = 0 Then
+                If oComplianceCheck.FrontdeskComplianceFieldConfiguration.IgnoreFirstChangesAfterCreationInHours = 0 Then
                     eComplianceFlags = eComplianceFlags Or clDataChangeEventMgr.enChangeEventMessageType.AddNew
                 End If
                 For Each strTable In oComplianceCheck.FrontdeskComplianceFieldConfiguration.MonitoredTables()
@@ -358,7 +358,7 @@ Partial Public Module mdGlobals
         Dim oConfigGroupCheck = New clDataChangeEvent_ConfigGroup
         ' Only product-owned tables with a config group column get the check.
         For Each oTable In TableMap()
-            If oTable.Value.ContainsConfigGroupColumn() AndAlso oTable.Value.OwnerType() = mdFieldmap.enOwnerType.enOwnerProdukt Then
+            If oTable.Value.ContainsConfigGroupColumn() AndAlso oTable.Value.OwnerType = mdFieldmap.enOwnerType.enOwnerProdukt Then
                 DataChangeEventMgr.RegisterMessage2(oTable.Key, clDataChangeEventMgr.enChangeEventMessageType.CheckIntegrity, oConfigGroupCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ConfigFields)
             End If
         Next
@@ -1126,7 +1126,7 @@ Partial Public Module mdGlobals
     ''' </summary>
     Public Function JoinNonEmpty(ByVal strSeparator As String, ByVal ParamArray Parts As String()) As String
         Dim oResult As New System.Text.StringBuilder()
-        For Each str In Parts
+        For Each str As String In Parts
             If Not String.IsNullOrEmpty(str) Then
                 If (oResult.Length > 0) Then
                     oResult.Append(strSeparator)

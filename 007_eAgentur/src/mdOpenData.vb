@@ -55,7 +55,7 @@ Public Module mdOpenData
         OpenDataUser
     End Enum
 
-    Public Function CheckRowForRequiredFields(rdTest As clRowData, ByRef oMetaInfo As clOpenDataMetaInfo, arrCheckingFields As String()) As Boolean
+    Public Function CheckRowForRequiredFields(rdTest As clRowData, ByRef oMetaInfo As clOpenDataMetaInfo, Optional arrCheckingFields As String() = Nothing) As Boolean
         Dim arrRequiredFieldIds As String() = Nothing
         Select Case rdTest.TableID
             Case "10"
@@ -854,6 +854,15 @@ Public Module mdOpenData
         Private Class clDummyRelation
             Implements IInterfaceRelation
 
+            Public Property targetID As String Implements IInterfaceRelation.targetID
+            Public Property targetTable As String Implements IInterfaceRelation.targetTable
+            Public Property targetOwner As String Implements IInterfaceRelation.targetOwner
+            Public Property [Interface] As String Implements IInterfaceRelation.Interface
+            Public Property InterfacePartner As String Implements IInterfaceRelation.InterfacePartner
+            Public Property ExtID As String Implements IInterfaceRelation.ExtID
+            Public Property SubmittedId As String Implements IInterfaceRelation.SubmittedId
+            Public Property submitted As Date? Implements IInterfaceRelation.submitted
+            Public Property imported As Date? Implements IInterfaceRelation.imported
         End Class
 
         Function GetLog() As String

@@ -1257,6 +1257,7 @@ Public Module mdReport
         Function ExportAsEMail() As System.Net.Mail.AlternateView
         Function GetImage() As Bitmap
         Sub DisposeObjects()
+        ReadOnly Property DocumentExportMetaInformation() As clDocumentExportMetaInformation
 
     End Interface
 

@@ -553,7 +553,7 @@ Partial Public Module mdReport
         ''' <summary>
         '''   Liefert Informationen über die gerenderte Datei
         ''' </summary>
-        Public ReadOnly Property DocumentExportMetaInformation() As clDocumentExportMetaInformation
+        Public ReadOnly Property DocumentExportMetaInformation() As clDocumentExportMetaInformation Implements IReport.DocumentExportMetaInformation
             Get
                 ' A snapshot of FileSize and PageCount as the derived report has set them.
                 Return New clDocumentExportMetaInformation(FileSize, PageCount)

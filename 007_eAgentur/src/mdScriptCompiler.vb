@@ -98,14 +98,14 @@ Public Module mdScriptCompiler
                 Dim oSourceInNamespaces As mdScriptEngine.enLanguage = mdScriptEngine.enLanguage.Unknown, nPreReferences As New List(Of Assembly), oSourceInNamespaces1 As New List(Of clCodeItems.clCode)
                 For Each oCode In Source
                     If oSourceInNamespaces <> mdScriptEngine.enLanguage.Unknown Then
-                        If oSourceInNamespaces <> If(oCode.CodeType = "C#", mdScriptEngine.enLanguage.Cs, mdScriptEngine.enLanguage.VBNet) Then
+                        If oSourceInNamespaces <> If(oCode.CodeType = "C#", mdScriptEngine.enLanguage.CSharp, mdScriptEngine.enLanguage.VBNet) Then
                             'Ungleich! Und nun? Dann geht es nicht zu sammen
                             Call oSourceInNamespaces1.Add(oCode)
                             Call oSourceInNamespaces1.AddRange(oCode.Imports)
                             Continue For
                         End If
                     End If
-                    oSourceInNamespaces = If(oCode.CodeType = "C#", mdScriptEngine.enLanguage.Cs, mdScriptEngine.enLanguage.VBNet)
+                    oSourceInNamespaces = If(oCode.CodeType = "C#", mdScriptEngine.enLanguage.CSharp, mdScriptEngine.enLanguage.VBNet)
                 Next
                 If oSourceInNamespaces1.Count > 0 Then
                     ' The other-language group is compiled first so its dll location can be added
@@ -257,7 +257,7 @@ Public Module mdScriptCompiler
         Dim oProviderOptions As New Dictionary(Of String, String)
 
         Select Case nLanguage
-            Case mdScriptEngine.enLanguage.Cs
+            Case mdScriptEngine.enLanguage.CSharp
                 ' Each provider is created once per process and reused; the options dictionary
                 ' only matters at that first creation.
                 Static oCodeProvider_CSharp As New mimevel.NetCore.Compatibility.Microsoft.CSharp.CSharpCodeProvider(oProviderOptions)
@@ -269,7 +269,7 @@ Public Module mdScriptCompiler
     End Function
     Private Function GetFileExtension(nLanguage As mdScriptEngine.enLanguage) As String
         Select Case nLanguage
-            Case mdScriptEngine.enLanguage.Cs
+            Case mdScriptEngine.enLanguage.CSharp
                 Return ".cs"
             Case mdScriptEngine.enLanguage.VBNet
                 Return ".vb"
@@ -300,7 +300,7 @@ Public Module mdScriptCompiler
             CP.TempFiles = New TempFileCollection(System.Environment.GetEnvironmentVariable("TEMP"), True)
             CP.IncludeDebugInformation = True
         End If
-        If oLanguage = mdScriptEngine.enLanguage.Cs Then
+        If oLanguage = mdScriptEngine.enLanguage.CSharp Then
             ' These namespaces are imported by default, so scripts can use them without their own
             ' imports.
             CP.CompilerOptions &= " /imports:eAgentur /imports:eAgentur.ExtensionMethods /imports:eAgentur.xtbl /imports:mimevel.common.Exceptions"
@@ -397,7 +397,7 @@ Public Module mdScriptCompiler
                             Dim filename = assemblyRef.Name.ToLower()
                             Try
                                 If Not assemblyCodebaseCache.ContainsKey(assemblyRef.FullName) Then
-                                    Trace.TraceInformation($"try assembly.load('{assemblyRef.FullName}')")
+                                    Diagnostics.Trace.TraceInformation($"try assembly.load('{assemblyRef.FullName}')")
                                     Dim loadedAssembly As Assembly = SafeCall(Function() Assembly.Load(assemblyRef.FullName))
                                     If loadedAssembly IsNot Nothing Then
                                         ' Assemblies without a rooted location are remembered by
@@ -415,7 +415,7 @@ Public Module mdScriptCompiler
                                 ' If loading throws here, no cache entry is made, so it is tried
                                 ' again next time.
                                 MessageBox.Show($"failed to load assembly '{assemblyRef.FullName}' error {ex}")
-                                Trace.TraceWarning("Not referencing Assembly {0} because it was not found on disk!", assemblyName)
+                                Diagnostics.Trace.TraceWarning("Not referencing Assembly {0} because it was not found on disk!", assemblyName)
                             End Try
                         End If
                     End If
@@ -429,7 +429,7 @@ Public Module mdScriptCompiler
                                 Select x).Any Then
                             par.ReferencedAssemblies.Add(assemblyCodebaseCache(assemblyRef.FullName))
                         Else
-                            Trace.WriteLine("Not adding assembly " & assemblyRef.FullName & " because it already exists")
+                            Diagnostics.Trace.WriteLine("Not adding assembly " & assemblyRef.FullName & " because it already exists")
                         End If
                     End If
                 End If

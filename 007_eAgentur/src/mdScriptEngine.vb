@@ -529,7 +529,7 @@ Public Module mdScriptEngine
                 Return GetType(clScript).Assembly
             End If
             If System.Reflection.Assembly.GetExecutingAssembly.GetName.Name.StartsWith("eAgenturNET") AndAlso cur.Name.Equals("eAgentur.DMS") Then
-                Return GetType(eAgentur.DMS.clBarCodeReader).Assembly
+                Return GetType(garveLin.DMS.clBarCodeReader).Assembly
             End If
 
             Return Nothing

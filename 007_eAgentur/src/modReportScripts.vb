@@ -98,18 +98,6 @@ Partial Public Class clPDFReport
 
     End Sub
 
-    Private ReadOnly Property IParentReportInfo_ParameterCache As ReportParameterCache Implements IParentReportInfo.ParameterCache
-        Get
-            Return ParameterCache
-        End Get
-    End Property
-
-    Private ReadOnly Property IParentReportInfo_ReportLevel As Integer Implements IParentReportInfo.ReportLevel
-        Get
-            Return ReportLevel
-        End Get
-    End Property
-
     Private Sub CreateThumb()
         Dim r As clRowData
 

@@ -7,7 +7,7 @@ Public Class ucCustomFormControl
     Public Property Data() As Object Implements ICustomFormControl.Data
         Get
             If Serialize Then
-                Dim colFields As List(Of clRowData.clFieldData) = clDataBlock.GatherControlDataForUpdate(ControlsInternal, Nothing, False, Nothing)
+                Dim colFields As List(Of clRowData.clFieldData) = clDataBlock.GatherControlDataForUpdate(ControlsInternal)
                 If colFields.Count = 0 Then Return Nothing
                 Dim oTable As mdFieldmap.TableMap.Entry = colFields(0).Field.Table
                 Dim oRow As New clRowData(oTable) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
@@ -25,7 +25,7 @@ Public Class ucCustomFormControl
                     Dim oFieldEntry As mdFieldmap.FieldMap.Entry = mdGlobals.FieldMap.Item(strFieldIDGet)
                     If strFieldIDGet.EndsWith("000") AndAlso moExtension.GetFieldIDSet() = oFieldEntry.TableID & "XXX" Then 'only case where we return data as a list of fields
 
-                        Dim colFields As List(Of clRowData.clFieldData) = clDataBlock.GatherControlDataForUpdate(ControlsInternal, Nothing, False, Nothing)
+                        Dim colFields As List(Of clRowData.clFieldData) = clDataBlock.GatherControlDataForUpdate(ControlsInternal)
                         If colFields.Count = 0 Then Return Nothing
                         Return colFields
                     Else

@@ -332,7 +332,7 @@ Public Class clCustomFormControlExtension ' not derived from ICustomFormControl\
 				If TagHandler.ItemValues("set").Length > 1 Then
 					' Ort: Meldewesen, Vorkassentsgelte
 					If TypeOf Me.Control.Parent Is GroupBox OrElse TypeOf Me.Control.Parent Is TabPage Then
-						Dim colFieldData As List(Of clRowData.clFieldData) = clDataBlock.GatherControlDataForUpdate(Me.Control.Parent.Controls, Nothing, False, Nothing)
+						Dim colFieldData As List(Of clRowData.clFieldData) = clDataBlock.GatherControlDataForUpdate(Me.Control.Parent.Controls)
 
 						For Each fdField As clRowData.clFieldData In colFieldData
 							If fdField.FieldID = strFieldIDSet Then

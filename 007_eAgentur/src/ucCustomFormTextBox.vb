@@ -412,7 +412,7 @@ Public Class ucCustomFormTextBox
 
       Else
         If obj.ShowDialogWithPos(Nothing) = Windows.Forms.DialogResult.OK Then
-          For Each oField As clRowData.clFieldData In clDataBlock.GatherControlDataForUpdate(obj.Controls, Nothing, False, Nothing)
+          For Each oField As clRowData.clFieldData In clDataBlock.GatherControlDataForUpdate(obj.Controls)
             If oField.FieldID = "10015" Then
               Me.Text = oField.ValueString
               SetFocus()

@@ -566,7 +566,7 @@ Public Class ucListView
                     If oBaseNode.Parent IsNot oMainNode Then
                         Dim oTarget As ucFlyGrid.clTreeNode = oBaseNode.Parent
                         If oTarget Is Nothing Then
-                            Trace.Assert(False, "oSubNode.Parent is nothing")
+                            Diagnostics.Trace.Assert(False, "oSubNode.Parent is nothing")
                         Else
                             Dim index As Integer = oTarget.Items.IndexOf(oBaseNode)
                             '' remove from wrong position

@@ -501,7 +501,7 @@ Partial Public Class ucSearchDialog
 
     Public Sub Fill(ByVal nMode As clDataBlock.enFillMode, ByVal oID As clRowIdentifier)
         Me.CustomForm.Fill(nMode, oID, Nothing)
-        For Each oField As clRowData.clFieldData In clDataBlock.GatherControlDataForUpdate(Me.CustomForm.Controls, Nothing, False, Nothing)
+        For Each oField As clRowData.clFieldData In clDataBlock.GatherControlDataForUpdate(Me.CustomForm.Controls)
             mChanges(oField.Field) = oField.ValueString
         Next
         ' Copying the filled values into mChanges makes them the search criteria. The quick-search

@@ -1,13 +1,13 @@
 Partial Class ucStapelBuchungFilterAccount
     Inherits ucStapelBuchungFilter
 
-    Friend WithEvents mtxtAccountRange As MimevelControls.ucCustomFormTextBox
-    Friend WithEvents mtxtContraAccountRange As MimevelControls.ucCustomFormTextBox
-    Friend WithEvents mtxtVatRange As MimevelControls.ucCustomFormTextBox
-    Friend WithEvents mctrSwapAccounts As MimevelControls.MimevelControlsButton
+    Friend WithEvents mtxtAccountRange As ucCustomFormTextBox
+    Friend WithEvents mtxtContraAccountRange As ucCustomFormTextBox
+    Friend WithEvents mtxtVatRange As ucCustomFormTextBox
+    Friend WithEvents mctrSwapAccounts As MimevelControlsButton
 
     Private Sub InitializeComponent()
-        Me.mctrSwapAccounts = New MimevelControls.MimevelControlsButton()
+        Me.mctrSwapAccounts = New MimevelControlsButton()
         Me.mtxtAccountRange = CreateTextBox(New System.Drawing.Point(72, 19), New System.Drawing.Size(81, 20), "mtxtAccountRange", 12)
         Me.mtxtContraAccountRange = CreateTextBox(New System.Drawing.Point(72, 45), New System.Drawing.Size(81, 20), "mtxtContraAccountRange", 13)
         Me.mtxtVatRange = CreateTextBox(New System.Drawing.Point(72, 71), New System.Drawing.Size(81, 20), "mtxtVatRange", 14)

@@ -1,9 +1,9 @@
 Partial Class ucStapelBuchungFilterCreated
     Inherits ucStapelBuchungFilter
 
-    Friend WithEvents mctrCreatedFrom As MimevelControls.ucCustomFormDateField
-    Friend WithEvents mctrCreatedUntil As MimevelControls.ucCustomFormDateField
-    Friend WithEvents mctrCreator As MimevelControls.ucCustomFormTextBox
+    Friend WithEvents mctrCreatedFrom As ucCustomFormDateField
+    Friend WithEvents mctrCreatedUntil As ucCustomFormDateField
+    Friend WithEvents mctrCreator As ucCustomFormTextBox
 
     Private Sub InitializeComponent()
         Me.mctrCreator = CreateTextBox(New System.Drawing.Point(72, 19), New System.Drawing.Size(81, 21), "mctrCreator", 11)

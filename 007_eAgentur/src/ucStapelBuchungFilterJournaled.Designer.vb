@@ -1,10 +1,10 @@
 Partial Class ucStapelBuchungFilterJournaled
     Inherits ucStapelBuchungFilter
 
-    Friend WithEvents mctrNotJournaled As MimevelControls.ucCustomFormRadioButton
-    Friend WithEvents mctrJournaled As MimevelControls.ucCustomFormRadioButton
-    Friend WithEvents mctrJournalDate As MimevelControls.ucCustomFormDateField
-    Friend WithEvents mctrJournalUser As MimevelControls.ucCustomFormTextBox
+    Friend WithEvents mctrNotJournaled As ucCustomFormRadioButton
+    Friend WithEvents mctrJournaled As ucCustomFormRadioButton
+    Friend WithEvents mctrJournalDate As ucCustomFormDateField
+    Friend WithEvents mctrJournalUser As ucCustomFormTextBox
 
     Private Sub InitializeComponent()
         Me.mctrJournalUser = CreateTextBox(New System.Drawing.Point(72, 72), New System.Drawing.Size(81, 20), "mctrJournalUser", 12)

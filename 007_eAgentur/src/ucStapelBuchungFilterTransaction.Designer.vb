@@ -1,12 +1,12 @@
 Partial Class ucStapelBuchungFilterTransaction
     Inherits ucStapelBuchungFilter
 
-    Friend WithEvents mctrTransaction As MimevelControls.ucCustomFormTextBox
-    Friend WithEvents mctrChooseTransaction As MimevelControls.MimevelControlsButton
+    Friend WithEvents mctrTransaction As ucCustomFormTextBox
+    Friend WithEvents mctrChooseTransaction As MimevelControlsButton
 
     Private Sub InitializeComponent()
         Me.mctrTransaction = CreateTextBox(New System.Drawing.Point(72, 19), New System.Drawing.Size(81, 20), "mctrTransaction", 0)
-        Me.mctrChooseTransaction = New MimevelControls.MimevelControlsButton()
+        Me.mctrChooseTransaction = New MimevelControlsButton()
         Me.SuspendLayout()
         '
         'mctrChooseTransaction

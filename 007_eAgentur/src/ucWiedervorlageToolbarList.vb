@@ -23,7 +23,7 @@ Public Class ucWiedervorlageToolbarList
   ''' Resize and list events restart this timer, so a burst of them causes one rebuild 250 ms after
   ''' the last. The cached page size is cleared because the panel height may have changed.
   ''' </summary>
-  Private ReadOnly moUpdateDebouncer As New garveLin.Net.Tools.clDebouncer(250, Sub()
+  Private ReadOnly moUpdateDebouncer As New clDebouncer(250, Sub()
 
                                                                                   mnItemsperPage = 0
                                                                                   UpdateList(True)

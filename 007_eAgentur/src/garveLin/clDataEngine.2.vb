@@ -8,7 +8,7 @@ Imports mimevel.http
 Imports mimevel.common.Exceptions
 Imports garveLin
 Imports mimevel.common.CSharp
-Imports garveLin.xtbl
+Imports eAgentur.xtbl
 Imports garveLin.Net.Tools
 Imports mimevel
 
@@ -38,7 +38,7 @@ Partial Public Class clDataEngine
 
     Private Sub DeleteData_int(ByVal oDataBlock As clDataBlock, ByVal arrDeleteIDs As clRowIdentifier(), ByVal bDLChangedFlag As Boolean, strUser As String, bCheckRefInt As Boolean, bCheckReadOnly As Boolean, lAdditionalMessageEventType As clDataChangeEventMgr.enChangeEventMessageType, oSaveSession As clDataBlock.clSaveSession)
 
-        DeleteData_Core(oDataBlock, Function(a) oDataBlock.ReadDataFromDB(a), arrDeleteIDs, bDLChangedFlag, GetUsernameForLogging(strUser), bCheckRefInt, bCheckReadOnly, lAdditionalMessageEventType, Nothing, oSaveSession)
+        DeleteData_Core(oDataBlock, Function(a) oDataBlock.QueryRows(a), arrDeleteIDs, bDLChangedFlag, GetUsernameForLogging(strUser), bCheckRefInt, bCheckReadOnly, lAdditionalMessageEventType, Nothing, oSaveSession)
 
     End Sub
 
@@ -48,7 +48,7 @@ Partial Public Class clDataEngine
     ''' Dann spart man sich nämlich das setzen des DL beim Upload, wenn es eh noch nie gesetzt wurde.
     ''' </summary>
     Friend Sub DeleteData_NoChanged(oDataBlock As clDataBlock, arrDeleteIDs As clRowIdentifier(), bCheckRefInt As Boolean, bCheckReadOnly As Boolean, lAdditionalMessageEventType As clDataChangeEventMgr.enChangeEventMessageType, oProgress As clProgressCallback, oSaveSession As clDataBlock.clSaveSession)
-        DeleteData_Core(oDataBlock, Function(a) oDataBlock.ReadDataFromDB(a), arrDeleteIDs, False, strUser:=GetUsernameForLogging(Nothing), bCheckRefInt, bCheckReadOnly, lAdditionalMessageEventType, oProgress, oSaveSession)
+        DeleteData_Core(oDataBlock, Function(a) oDataBlock.QueryRows(a), arrDeleteIDs, False, strUser:=GetUsernameForLogging(Nothing), bCheckRefInt, bCheckReadOnly, lAdditionalMessageEventType, oProgress, oSaveSession)
     End Sub
 
     Private Sub DeleteData_Core(oDataBlock As clDataBlock, oQueryRowFunction As Func(Of clRowIdentifier(), clRowData()), arrDeleteIDs As clRowIdentifier(), bDLChangedFlag As Boolean, strUser As String, bCheckRefInt As Boolean, bCheckReadOnly As Boolean, lAdditionalMessageEventType As clDataChangeEventMgr.enChangeEventMessageType, oProgress As clProgressCallback, oSaveSession As clDataBlock.clSaveSession)
@@ -231,9 +231,9 @@ Partial Public Class clDataEngine
                         }
 
 #Region "DataChangeEventMgr OnDelete (after actual delete... meh)"
-                    If EnableChangeObserver AndAlso oDataBlock IsNot Nothing AndAlso DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.DataDeleting Or lAdditionalMessageEventType, oSession).OK AndAlso DataChangeEventMgr.IsEventRegistered(oDeleteRecord.TableID, clDataChangeEventMgr.enChangeEventMessageType.DataDeleted Or lAdditionalMessageEventType) Then
+                    If EnableChangeObserver AndAlso oDataBlock IsNot Nothing AndAlso DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or lAdditionalMessageEventType, oSession).OK AndAlso DataChangeEventMgr.IsEventRegistered(oDeleteRecord.TableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or lAdditionalMessageEventType) Then
                         oSaveSessions.Add(Function()
-                                              DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.DataDeleted Or lAdditionalMessageEventType, oSession)
+                                              DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or lAdditionalMessageEventType, oSession)
                                               Return Nothing
                                           End Function)
                     End If
@@ -288,27 +288,24 @@ Partial Public Class clDataEngine
             Dim oStm = New clSQLQuery(oDataBlock.GetDataEngine)
             oStm.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_UPDATE
             oStm.AddSimpleWhereClause(oTableMap.KeyField,
-                                      SearchKey:=sDoneKey,
-                                      OwnerKey:="",
-                                      GroupFunc:=clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP,
-                                      Operator:=enClause_Operator.Clause_Equals,
-                                      LogicOperator:=WHERE_CLAUSE_LOGIC.LOGIC_AND,
-                                      GroupEnd:=False)
+                                      Value:=sDoneKey,
+                                      TableName:="",
+                                      GroupFunction:=clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP,
+                                      op:=enClause_Operator.Clause_Equals,
+                                      logic:=WHERE_CLAUSE_LOGIC.LOGIC_AND)
             oStm.AddSimpleWhereClause(oTableMap.OwnerField,
-                                      SearchKey:=oRowData.Owner,
-                                      OwnerKey:="",
-                                      GroupFunc:=clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP,
-                                      Operator:=enClause_Operator.Clause_Equals,
-                                      LogicOperator:=WHERE_CLAUSE_LOGIC.LOGIC_AND,
-                                      GroupEnd:=False)
+                                      Value:=oRowData.Owner,
+                                      TableName:="",
+                                      GroupFunction:=clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP,
+                                      op:=enClause_Operator.Clause_Equals,
+                                      logic:=WHERE_CLAUSE_LOGIC.LOGIC_AND)
 
             oStm.AddSimpleWhereClause("94001",
-                                      SearchKey:=oRowData.Table.TableID,
-                                      OwnerKey:="",
-                                      GroupFunc:=clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP,
-                                      Operator:=enClause_Operator.Clause_Equals,
-                                      LogicOperator:=WHERE_CLAUSE_LOGIC.LOGIC_AND,
-                                      GroupEnd:=False)
+                                      Value:=oRowData.Table.TableID,
+                                      TableName:="",
+                                      GroupFunction:=clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP,
+                                      op:=enClause_Operator.Clause_Equals,
+                                      logic:=WHERE_CLAUSE_LOGIC.LOGIC_AND)
 
             oStm.AddFieldAndValue(New clRowData.clFieldData(oTableMap.ChangedField, oRowData.Changed()))
             oStm.AddFieldAndValue(New clRowData.clFieldData(oTableMap.ReplicationDateField, oRowData.ReplicationDate()))

@@ -4,7 +4,7 @@ Option Explicit On
 Imports eAgentur
 Imports System.Collections.Generic
 Imports garveLin.KB
-Imports garveLin.xtbl
+Imports eAgentur.xtbl
 Imports garveLin.Utils.garveLin.Net.Tools
 Imports System.Linq
 Imports System.Xml.Linq
@@ -393,13 +393,13 @@ Namespace Global.eAgentur
                 eSql.Fields.Add(Field)
             Next
 
-            eSql.Where.AddSimplePart(New Global.garveLin.clRowData.clFieldData("73679", strGroup))
+            eSql.Where.AddSimplePart(New Global.eAgentur.clRowData.clFieldData("73679", strGroup))
             ' With hidden entries, 73804 is returned as a column; otherwise only rows with 73804 =
             ' 0 are kept.
             If bIncludeHidden Then
                 eSql.Fields.Add("73804")
             Else
-                eSql.Where.AddSimplePart(New Global.garveLin.clRowData.clFieldData("73804", 0))
+                eSql.Where.AddSimplePart(New Global.eAgentur.clRowData.clFieldData("73804", 0))
             End If
 
             eSql.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry("73803", True, True, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))

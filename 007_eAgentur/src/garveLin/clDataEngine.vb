@@ -358,15 +358,15 @@ Partial Public Class clDataEngine
           }
 
           If EnableChangeObserver AndAlso DataBlock IsNot Nothing Then
-            If mdGlobals.DataChangeEventMgr.Notify(DataBlock, clDataChangeEventMgr.enChangeEventMessageType.ActionRunning Or lAdditionalMessageEventType, oChangeEventActions).OK = False Then
+            If mdGlobals.DataChangeEventMgr.Notify(DataBlock, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or lAdditionalMessageEventType, oChangeEventActions).OK = False Then
               'Die Validierung oder eine andere Art von Prüfung ist nicht in Ordnung. Der Vorgang muss abgebrochen werden
               'Andernfalls würden differente Datenstände gespeichert
               Continue For
             End If
             ' Follow-up notifications are deferred until the chunk's batch has run, and they are
             ' queued only if a handler is registered for the table.
-            If mdGlobals.DataChangeEventMgr.IsEventRegistered(oRowdata.TableID, clDataChangeEventMgr.enChangeEventMessageType.ActionFollowUp Or lAdditionalMessageEventType) Then
-              changedEventActions.Add(Function() mdGlobals.DataChangeEventMgr.Notify(DataBlock, clDataChangeEventMgr.enChangeEventMessageType.ActionFollowUp Or lAdditionalMessageEventType, oChangeEventActions))
+            If mdGlobals.DataChangeEventMgr.IsEventRegistered(oRowdata.TableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or lAdditionalMessageEventType) Then
+              changedEventActions.Add(Function() mdGlobals.DataChangeEventMgr.Notify(DataBlock, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or lAdditionalMessageEventType, oChangeEventActions))
             End If
           End If
 

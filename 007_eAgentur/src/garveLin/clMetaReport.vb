@@ -6,7 +6,7 @@ Imports System.Net.Mail
 Imports System.Text
 Imports garveLin.Net
 Imports garveLin.Net.Tools
-Imports garveLin.xtbl
+Imports eAgentur.xtbl
 Imports mimevel.common.csharp
 Imports mimevel.common.Exceptions
 

@@ -1,6 +1,6 @@
 Imports eAgentur
-Imports garveLin.mdBaseScripts
-Imports garveLin.mdScriptEngine
+Imports eAgentur.mdBaseScripts
+Imports eAgentur.mdScriptEngine
 
 Namespace Global.garveLin
 

@@ -2,7 +2,7 @@ Imports eAgentur
 Namespace Global.garveLin
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class frmBerichtDesignerOutputProWord
-    Inherits garveLin.frmManagedForm
+    Inherits eAgentur.frmManagedForm
 
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _
@@ -34,17 +34,17 @@ Partial Class frmBerichtDesignerOutputProWord
         Me.lvwFields_ColumnHeader = CType(New System.Windows.Forms.ColumnHeader(), System.Windows.Forms.ColumnHeader)
         Me.ColumnHeader = CType(New System.Windows.Forms.ColumnHeader(), System.Windows.Forms.ColumnHeader)
         Me.scMain = New System.Windows.Forms.SplitContainer()
-        Me.frmFields = New garveLin.ucCustomFormGroupBox()
-        Me.btnAddCheck = New garveLin.ucCustomFormPictureButton()
-        Me.btnAddTable = New garveLin.ucCustomFormPictureButton()
-        Me.btnAddLoop = New garveLin.ucCustomFormPictureButton()
-        Me.btnAddCode = New garveLin.ucCustomFormPictureButton()
-        Me.lblSubTable = New garveLin.ucCustomFormLabel()
-        Me.lblSearch = New garveLin.ucCustomFormLabel()
-        Me.cboSubTable = New garveLin.ucCustomFormComboBox()
-        Me.lblFormat = New garveLin.ucCustomFormLabel()
-        Me.cboFormat = New garveLin.ucCustomFormComboBox()
-        Me.txtSearch = New garveLin.ucTextBoxWithClearAndTimout()
+        Me.frmFields = New eAgentur.ucCustomFormGroupBox()
+        Me.btnAddCheck = New eAgentur.ucCustomFormPictureButton()
+        Me.btnAddTable = New eAgentur.ucCustomFormPictureButton()
+        Me.btnAddLoop = New eAgentur.ucCustomFormPictureButton()
+        Me.btnAddCode = New eAgentur.ucCustomFormPictureButton()
+        Me.lblSubTable = New eAgentur.ucCustomFormLabel()
+        Me.lblSearch = New eAgentur.ucCustomFormLabel()
+        Me.cboSubTable = New eAgentur.ucCustomFormComboBox()
+        Me.lblFormat = New eAgentur.ucCustomFormLabel()
+        Me.cboFormat = New eAgentur.ucCustomFormComboBox()
+        Me.txtSearch = New eAgentur.ucTextBoxWithClearAndTimout()
         CType(Me.scMain, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.scMain.Panel1.SuspendLayout()
         Me.scMain.SuspendLayout()

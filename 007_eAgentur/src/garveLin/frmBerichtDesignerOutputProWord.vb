@@ -4,20 +4,20 @@ Imports System.ComponentModel
 Imports System.Windows.Forms
 Imports System.Windows.Forms.ColumnHeader
 Imports garveLin.clSearchInControls
-Imports garveLin.clExecLayer
-Imports garveLin.mdLogger
-Imports garveLin.clDataBlock
-Imports garveLin.mdForm
+Imports eAgentur.clExecLayer
+Imports eAgentur.mdLogger
+Imports eAgentur.clDataBlock
+Imports eAgentur.mdForm
 Imports garveLin.clButtonsHelper
-Imports garveLin.clDataBlock.clSaveSession
+Imports eAgentur.clDataBlock.clSaveSession
 Imports System.Linq
-Imports garveLin.mdTools
-Imports garveLin.mdGlobals
+Imports eAgentur.mdTools
+Imports eAgentur.mdGlobals
 Imports garveLin.clRowData
-Imports garveLin.mdFormPosition
-Imports garveLin.mdReport
-Imports garveLin.clWordReport
-Imports garveLin.clOutputProService
+Imports eAgentur.mdFormPosition
+Imports eAgentur.mdReport
+Imports eAgentur.clWordReport
+Imports eAgentur.clOutputProService
 
 Namespace Global.garveLin
 Public Class frmBerichtDesignerOutputProWord

@@ -1,6 +1,6 @@
 Imports eAgentur
 Imports System.Text.RegularExpressions
-Imports garveLin.xtbl
+Imports eAgentur.xtbl
 
 Namespace Global.eAgentur
 Partial Public Module mdConfigurationManagement
@@ -58,16 +58,16 @@ Partial Public Module mdConfigurationManagement
 
         '(Nicht betrachtet wird an dieser Stelle die Deckblattdatei. Die Existenz der Datei wird überprückt, wenn EntwürfeLesen oder Freigabeerteilung eingelesen wird (siehe Prüfung oben).
 
-        Dim oQuery2 As New clSQLQueryNew(garveLin.xtbl.CS.Table)
+        Dim oQuery2 As New clSQLQueryNew(eAgentur.xtbl.CS.Table)
 
         'Prüfen, ob Dateisequenzen in mehr als einem CMS Datensatz hinterlegt sind
-        oQuery2.Fields.Add(garveLin.xtbl.CS.Sequence)
-        oQuery2.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(garveLin.xtbl.CS.Sequence))
-        oQuery2.Fields.Add(New clSQLQueryNew.clGroupFunctionField(garveLin.xtbl.CS.Sequence, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, ""))
-        oQuery2.GroupBy.Add(garveLin.xtbl.CS.Sequence)
+        oQuery2.Fields.Add(eAgentur.xtbl.CS.Sequence)
+        oQuery2.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(eAgentur.xtbl.CS.Sequence))
+        oQuery2.Fields.Add(New clSQLQueryNew.clGroupFunctionField(eAgentur.xtbl.CS.Sequence, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, ""))
+        oQuery2.GroupBy.Add(eAgentur.xtbl.CS.Sequence)
 
         Dim oFileSequences As New List(Of String)
-        Using oReader = oDataBlock.GetDataEngine.GetDataReaderFromQuery(oQuery2.GetSQL & " HAVING COUNT(" & FieldMap(garveLin.xtbl.CS.Sequence).RealFieldName & ") > 1")
+        Using oReader = oDataBlock.GetDataEngine.GetDataReaderFromQuery(oQuery2.GetSQL & " HAVING COUNT(" & FieldMap(eAgentur.xtbl.CS.Sequence).RealFieldName & ") > 1")
             Do While oReader.Read
                 oFileSequences.Add(oReader.GetString(0))
             Loop
@@ -77,17 +77,17 @@ Partial Public Module mdConfigurationManagement
         For Each sSeq In oFileSequences
             If oProgress IsNot Nothing AndAlso oProgress.UserTerminated Then Exit For
 
-            Dim oQuery3 As New clSQLQueryNew(garveLin.xtbl.CS.Table)
+            Dim oQuery3 As New clSQLQueryNew(eAgentur.xtbl.CS.Table)
 
-            oQuery3.Fields.AddRange({garveLin.xtbl.CS.Key, garveLin.xtbl.CS.Sequence,
-                                     garveLin.xtbl.CS.ResponsibleUserNr, garveLin.xtbl.CS.EntryUserNr,
-                                     garveLin.xtbl.CS.Responsible, garveLin.xtbl.CS.EntryUser,
-                                     garveLin.xtbl.CS.EntryDate,
-                                     garveLin.xtbl.CS.LastChangeDate, "9S999"})
-            oQuery3.Where.AddSimplePart(garveLin.xtbl.CS.Sequence, sSeq)
+            oQuery3.Fields.AddRange({eAgentur.xtbl.CS.Key, eAgentur.xtbl.CS.Sequence,
+                                     eAgentur.xtbl.CS.ResponsibleUserNr, eAgentur.xtbl.CS.EntryUserNr,
+                                     eAgentur.xtbl.CS.Responsible, eAgentur.xtbl.CS.EntryUser,
+                                     eAgentur.xtbl.CS.EntryDate,
+                                     eAgentur.xtbl.CS.LastChangeDate, "9S999"})
+            oQuery3.Where.AddSimplePart(eAgentur.xtbl.CS.Sequence, sSeq)
 
             For Each oData In oQuery3.GetRowDataList(oDataBlock)
-                oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.FileSequenceInMultipleCMSData, _TF("Die Dateisequenz {0} ist in mehr als einem CMS Datensatz hinterlegt (Beispiel: {1})", oData.FieldData(garveLin.xtbl.CS.Sequence).ValueString, oData.WebFullID), oData.Identifier))
+                oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.FileSequenceInMultipleCMSData, _TF("Die Dateisequenz {0} ist in mehr als einem CMS Datensatz hinterlegt (Beispiel: {1})", oData.FieldData(eAgentur.xtbl.CS.Sequence).ValueString, oData.WebFullID), oData.Identifier))
                 bRet = False
             Next
         Next
@@ -95,7 +95,7 @@ Partial Public Module mdConfigurationManagement
 
 
         'Prüfen, ob ein XML File in einem CMS hinterlegt ist
-        Dim oQuery4 As New clSQLQueryNew(garveLin.xtbl.CS.Table)
+        Dim oQuery4 As New clSQLQueryNew(eAgentur.xtbl.CS.Table)
 
         oQuery4.From.AddTable(xtbl.FI.Table, mdPublicEnums.JOIN_TYPE.INNER_JOIN)
         oQuery4.Fields.AddRange({xtbl.CS.Key, xtbl.CS.Identifier, xtbl.CS.IdentifierSub, xtbl.CS.IdentifierField, "9S804",
