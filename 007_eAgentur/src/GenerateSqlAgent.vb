@@ -39,8 +39,8 @@ Public Class GenerateSqlAgent
                      Function(args As Dictionary(Of String, Object)) As String
                        Dim fromTableId As String = args("fromTableId")
                        Dim toTableId As String = args("toTableId")
-                       Dim tableMapEntryFrom As mdFieldmap.TableMap.Entry = mdGlobals.TableMap.GetTableMapEntry(If(fromTableId.Length > 2, mdGlobals.TableMap.TableIDbyFullName(fromTableId), fromTableId))
-                       Dim tableMapEntryTo As mdFieldmap.TableMap.Entry = mdGlobals.TableMap.GetTableMapEntry(If(toTableId.Length > 2, mdGlobals.TableMap.TableIDbyFullName(toTableId), toTableId))
+                       Dim tableMapEntryFrom As mdFieldmap.TableMap.Entry = mdGlobals.TableMap.Item(If(fromTableId.Length > 2, mdGlobals.TableMap.TableIDbyFullName(fromTableId), fromTableId))
+                       Dim tableMapEntryTo As mdFieldmap.TableMap.Entry = mdGlobals.TableMap.Item(If(toTableId.Length > 2, mdGlobals.TableMap.TableIDbyFullName(toTableId), toTableId))
                        Dim maxDepth As Integer = If(args.ContainsKey("maxDepth"), args("maxDepth"), 3)
                        Dim chains = tableMapEntryFrom.EstimateJoinChains(tableMapEntryTo, maxDepth)
                        If chains Is Nothing OrElse Not chains.Any() Then
@@ -53,7 +53,7 @@ Public Class GenerateSqlAgent
                          sb.AppendLine($"> Join-Chain {iChain} from {tableMapEntryFrom.TableID} to {tableMapEntryTo.TableID}")
                          For Each joinEntry In chain
                            sb.AppendLine($"Join: {joinEntry.Table1} -> {joinEntry.Table2}: " &
-                                         $"INNER JOIN {mdGlobals.TableMap.GetTableMapEntry(joinEntry.Table2).SQLTableName} ON {joinEntry.SQL()}")
+                                         $"INNER JOIN {mdGlobals.TableMap.Item(joinEntry.Table2).SQLTableName} ON {joinEntry.SQL()}")
                          Next
                          sb.AppendLine()
                          iChain += 1

@@ -29,7 +29,7 @@ Public Interface IArchiveStorageProvider
     Function AccessAsWindowsFile(ByVal strFilePath As String, ridEvent As clRowIdentifier) As clTemporaryFile
     Function Exists(ByVal strFilePath As String, ridEvent As clRowIdentifier) As Boolean
 
-    Function FormatFinalStorageFileName(ridEvent As clRowIdentifier, strSuffix As String, strExtension As String) As String
+    Function FormatFinalStorageFileName(ridEvent As clRowIdentifier, Optional strSuffix As String = "", Optional strExtension As String = "") As String
 
     Function ParseStorageFileName(strFilePath As String) As clArchiveStorageSpec
 

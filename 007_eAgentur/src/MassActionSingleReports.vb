@@ -330,9 +330,9 @@ Public Class clPrintReportMassActionRunner
             Next
 
             If lstPrintJobs.Count > 0 Then
-                ' This relies on the status enum order, so any job at or past enReportCreated
+                ' This relies on the status enum order, so any job at or past enFinished
                 ' counts as created. If none is, no finish event is raised for this item.
-                If lstPrintJobs.Where(Function(x) x.Status >= clPrintJob.enPrintJobStatus.enReportCreated).Any() Then
+                If lstPrintJobs.Where(Function(x) x.Status >= clPrintJob.enPrintJobStatus.enFinished).Any() Then
                     MassAction.FireItemFinished(oItem, _T("Bericht erstellt"), Nothing, lstPrintJobs)
                     ' WorkItem prints the jobs itself only when Sequenced is False; otherwise
                     ' WorkItemSequenced is not called from here.
@@ -404,7 +404,7 @@ Public Class clPrintReportMassActionRunner
 
             Dim jobPrinted As Integer = 0
             For Each printJob As clPrintJob In lstPrintJobs
-                If printJob.Status >= clPrintJob.enPrintJobStatus.enReportCreated Then
+                If printJob.Status >= clPrintJob.enPrintJobStatus.enFinished Then
 
                     ' Waits MassActionPrintDelay seconds before each job; for example, 3 with
                     ' four created jobs adds 12 seconds to the item.

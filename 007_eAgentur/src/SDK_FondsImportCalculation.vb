@@ -120,7 +120,7 @@ Public Class SDK_FondsImportCalculation
             GetNextBuchung = oSplitBuchungen(mlCount - 1)
         Else
 
-            GetNextBuchung = oSplitBuchungen.add
+            GetNextBuchung = New clSplitTransaction() : oSplitBuchungen.Add(GetNextBuchung)
         End If
 
     End Function

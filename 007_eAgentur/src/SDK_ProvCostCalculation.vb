@@ -64,7 +64,7 @@ Public Class SDK_ProvCostCalculation
 
 		' Sums whose rounded absolute value is below 0.01 are ignored. The booking carries the
 		' negated sum, so 120.50 books -120.50 and offsets the balance.
-		If vb.RoundKfm(Math.Abs(rSumme)) >= 0.01 Then
+		If vb.RoundKfm(Math.Abs(rSumme), 2) >= 0.01 Then
 			oBuchung = Me.FindOrCreateTransaction(strZahlfirma, cnVorschussKonto, True)
 			oBuchung.TransactionType = cnVorschussKonto
 			oBuchung.TransactionText = "Übertrag aus Vorschuss"
@@ -83,7 +83,7 @@ Public Class SDK_ProvCostCalculation
 		strSQL = Me.GetBaseQuery(strZahlfirma) & "AND BB_BuchungsSchluessel IN (" & cnUebertragKonto & ", " & cnVortragKonto & ") AND BB_BuchungsDatum <= '" & CDate(Me.oStichtag.Value) & "' "
 		rSumme = vb.GetValueFromQuery(Of Double)(strSQL)
 
-		If vb.RoundKfm(Math.Abs(rSumme)) >= 0.01 Then
+		If vb.RoundKfm(Math.Abs(rSumme), 2) >= 0.01 Then
 			oBuchung = Me.FindOrCreateTransaction(strZahlfirma, cnUebertragKonto, True)
 			oBuchung.TransactionType = cnUebertragKonto
 			oBuchung.TransactionText = "Übertrag aus Rückstand"
@@ -105,7 +105,7 @@ Public Class SDK_ProvCostCalculation
 		' Any payout below 10 for the cutoff date is carried into the next statement,
 		' including zero and negative sums. For example, 7.40 books -7.40, netting the day to
 		' zero.
-		If vb.RoundKfm(rSumme) < cnVortragWennWenigerAls Then
+		If vb.RoundKfm(rSumme, 2) < cnVortragWennWenigerAls Then
 			oBuchung = Me.FindOrCreateTransaction(strZahlfirma, cnVortragKonto, True)
 			oBuchung.TransactionType = cnVortragKonto
 			oBuchung.TransactionText = "Übertrag in nächste Abrechnung"

@@ -93,7 +93,7 @@ Public Class clAccountingMandator
         Dim oQField61817 As New clSQLQueryNew(BT.Table)
         oQField61817.Fields.Add("61817")
         oQField61817.Where.AddSimplePart("61999", Key)
-        oQField61817.Where.AddSimplePart("61817", Nothing, enClause_Operator.IsNotNull)
+        oQField61817.Where.AddSimplePart("61817", Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
         ' Restricts the result to rows whose 61000 value appears as a non-null 61817 among
         ' this mandator's rows.
         oQ.AddSimpleInPart("61000", oQField61817)

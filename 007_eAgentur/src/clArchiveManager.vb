@@ -435,7 +435,7 @@ Public Class clArchiveManager
                     Dim newEventReference As New clEventReference(mDataBlock, mDataBlock.GetNewRowWithAutocounter(xtbl.ER.Table))
                     newEventReference.Target = value
                     newEventReference.EreignisID = mEventReference.Event.Key
-                    newEventReference.Save(Nothing, Nothing)
+                    newEventReference.Save()
                 End If
             End If
         End Set

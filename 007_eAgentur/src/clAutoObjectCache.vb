@@ -1,3 +1,7 @@
+''' <summary> Baut den Wert zu einem fehlenden Schlüssel.
+''' </summary>
+Friend Delegate Function fnNewT(Of T)(ByVal strKey As String) As T
+
 ''' <summary>
 ''' Missing keys are built by calling fnNew with the key on first request. Without maxTTL an entry
 ''' is kept for the life of the cache.

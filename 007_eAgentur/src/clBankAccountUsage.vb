@@ -116,7 +116,7 @@ Partial Public Class clBankAccountUsage
 			oQuery.Where.AddSimplePart("10000", oOposTrans.BeteiligungsNr)
 		ElseIf IsNotEmpty(oOposTrans.TargetID) Then
 			If Not oDataBlock.GetDataEngine.CheckIDExists(New clRowIdentifier(oOposTrans.TargetID, oOposTrans.TargetOwner, "6W")) Then
-				oError.Invalid(oOposTrans, _T("", Nothing), Nothing)
+				oError.Invalid(oOposTrans, _T("", Nothing))
 				Return False
 			End If
 
@@ -135,7 +135,7 @@ Partial Public Class clBankAccountUsage
 			nNoErrors = False
 
 			If oAccTargetId Is Nothing OrElse oAccTargetId.IsEmpty() Then
-				oError.Invalid(oOposTrans, _TF("Der Zieldatensatz vom Buchhaltungsziel '{0}' ist ungültig. Bitte überprüfen Sie das Buchhaltungsziel.", oOposTrans.TargetID), Nothing)
+				oError.Invalid(oOposTrans, _TF("Der Zieldatensatz vom Buchhaltungsziel '{0}' ist ungültig. Bitte überprüfen Sie das Buchhaltungsziel.", oOposTrans.TargetID))
 
 				Return False
 			End If
@@ -210,11 +210,11 @@ Partial Public Class clBankAccountUsage
 
 		ElseIf (IsNotEmpty(oOposTrans.VertragsNr) AndAlso IsNotEmpty(oOposTrans.TargetID) AndAlso IsNotEmpty(oOposTrans.TargetOwner)) Then
 			' Dies ist ungültig
-			oError.Invalid(oOposTrans, _T("", Nothing), Nothing)
+			oError.Invalid(oOposTrans, _T("", Nothing))
 			nNoErrors = False
 		Else
 			' Dies muss verhindert werden
-			oError.Invalid(oOposTrans, _T("", Nothing), Nothing)
+			oError.Invalid(oOposTrans, _T("", Nothing))
 			nNoErrors = False
 		End If
 
@@ -488,7 +488,7 @@ CheckApproval:
 					Dim oUsage As New clBankAccountUsage(oDataBlock)
 					oUsage.KontoVerbindung = oBankAccount.Key
 					oUsage.Sperrgrund = oBankAccount.Sperrgrund
-					oUsage.Zweck = SetBit(0, nUsageBitNo)
+					oUsage.Zweck = CInt(SetBit(0, nUsageBitNo))
 					If IsNotEmpty(sCurr) Then oUsage.Currency = sCurr
 					oUsage.FillRowFromProperties()
 					If mdGlobals.Settings.DBProps.SecondSetOfEyesBankAccounts.Value Then
@@ -499,7 +499,7 @@ CheckApproval:
 				End If
 
 			ElseIf oError IsNot Nothing Then
-				oError.Invalid(oOposTrans, _TF("Für ein Buchhaltungsziel der Tabelle {0} kann automatisch keine Kontoverbindung gesetzt werden.", _T(oOposTrans.Target.Table.FriendlyName, Nothing)), Nothing)
+				oError.Invalid(oOposTrans, _TF("Für ein Buchhaltungsziel der Tabelle {0} kann automatisch keine Kontoverbindung gesetzt werden.", _T(oOposTrans.Target.Table.FriendlyName, Nothing)))
 			End If
 		Else
 			Static sSqlTarget As String = oDataBlock.GetDataEngine.ReplaceFieldAndTableIDs("SELECT [fid616B2]" & vbCrLf &

@@ -755,14 +755,14 @@ ExitFunction:
             End With
             If bXStackPortalExists Then
                 Dim oFilter As New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_AND)
-                oFilter.AddSimplePart("7J901", Nothing, enClause_Operator.Clause_IS_NOT)
+                oFilter.AddSimplePart("7J901", Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
                 oFilter.AddSimplePart("7J901", dSince, enClause_Operator.Clause_GreaterThan)
                 oFilter.AddSimplePart("7J904", "%sync%", enClause_Operator.Clause_LIKE)
                 oQuery.Where.Parts.Add(oFilter)
             End If
 
             Dim oFilterProcessDate As New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_AND)
-            oFilterProcessDate.AddSimplePart("7J812", Nothing, enClause_Operator.Clause_IS_NOT)
+            oFilterProcessDate.AddSimplePart("7J812", Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
             oFilterProcessDate.AddSimplePart("7J812", dSince, enClause_Operator.Clause_GreaterThan)
             oQuery.Where.Parts.Add(oFilterProcessDate)
 

@@ -58,7 +58,7 @@ Public Class clCalcTerms
     Private mDate As Date
     Private mvarTerm As String
     Public Shared Function GetTerms() As Object(,)
-        Dim oVals = [Enum].GetValues(Of enCalcTermTypes)()
+        Dim oVals = [Enum].GetValues(GetType(enCalcTermTypes)).Cast(Of enCalcTermTypes)()
         Dim oData(oVals.GetUpperBound(0), 2) As Object
         Dim n As Integer = 0
         For Each oVal As enCalcTermTypes In oVals
@@ -388,7 +388,7 @@ Public Class clCalcTerms
 
     Public Shared Function GetDomFilter(ByVal oMinTerm As enCalcTermTypes, Optional ByVal oMaxTerm As enCalcTermTypes = enCalcTermTypes.enYearly) As String
         Dim oList As New List(Of String)
-        For Each oTerm As enCalcTermTypes In [Enum].GetValues(Of enCalcTermTypes)()
+        For Each oTerm As enCalcTermTypes In [Enum].GetValues(GetType(enCalcTermTypes)).Cast(Of enCalcTermTypes)()
             If oTerm = enCalcTermTypes.enHalfMonthly Then
                 If oMinTerm < enCalcTermTypes.enMonthly AndAlso oMaxTerm >= enCalcTermTypes.enMonthly Then
                     oList.Add(mdTools.GetCategory(oTerm))

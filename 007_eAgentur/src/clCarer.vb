@@ -785,7 +785,7 @@ Public Class clCarer
 			oFilterStruct.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.KO.Field.BeNr, strCarerStructure.ToArray))
 			' Quotas of structure carers are considered only when that carer's Versteckt field
 			' passes this condition. The carer's own quotas are not subject to it.
-			oFilterStruct.AddSimplePart(xtbl.BE.Field.Versteckt, Nothing, enClause_Operator.DoesNotEqual)
+			oFilterStruct.AddSimplePart(xtbl.BE.Field.Versteckt, Nothing, enClause_Operator.Clause_NotEqual)
 			oFilterField.Parts.Add(oFilterStruct)
 		End If
 		oSQLQuery.Where.Parts.Add(oFilterField)

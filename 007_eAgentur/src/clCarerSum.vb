@@ -305,7 +305,7 @@ Public Class clCarerSum
             End Using
         Else
             Dim iRow = Datablock.GetRow(oTrans.ID, True, False)
-            If iRow.Status = enRowStatus.Loaded Then clDataEngine.DeleteDataRecursive(Datablock, iRow, True, Nothing)
+            If iRow.Status = clRowData.enRowStatus.enReady Then clDataEngine.DeleteDataRecursive(Datablock, iRow, True, Nothing)
         End If
         Return True
     End Function

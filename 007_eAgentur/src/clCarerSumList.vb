@@ -523,7 +523,7 @@ Public Class clCarerSumList
 
                     ' The three strings become the remittance lines; the receipt line is empty
                     ' when the sum has no receipt number.
-                    Dim oTrans As New clPaymentTransaction(oAccount, Today(), decUeberweisung, osum.AuszahlungsWaehrung, {strEditor, strVermittler, strBeleg})
+                    Dim oTrans As New clPaymentTransaction(oAccount, Today(), decUeberweisung, osum.AuszahlungsWaehrung, {strEditor, strVermittler, strBeleg}, Nothing)
                     oTrans.KostenverrechnungsschlüsselDTAZV = CType(Settings.DBProps.DTAZVCostCalculationType.Value, enKostenverrechnungsschlüsselDTAZV)
 
                     oRet.Transactions.Add(oTrans)

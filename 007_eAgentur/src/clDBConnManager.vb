@@ -16,6 +16,16 @@ Public Class clDBConnManager
         Monitor.Enter(moLock)
     End Sub
 
+    ''' <summary>
+    ''' Gibt die Verbindung an oThread weiter: sie wird hier freigegeben, der Thread nimmt sie mit
+    ''' BeginUseConnection; ein späteres Dispose ändert nichts mehr.
+    ''' </summary>
+    Public Sub TransferToThread(ByVal oThread As Thread)
+        Dim oLock As Object = moLock
+        moLock = Nothing
+        If oLock IsNot Nothing Then Monitor.Exit(oLock)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If moLock IsNot Nothing Then Monitor.Exit(moLock)
         moLock = Nothing

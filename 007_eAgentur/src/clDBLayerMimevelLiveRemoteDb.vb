@@ -147,7 +147,7 @@ Public Class clDBLayerMimevelLiveRemoteDb
             Dim strContinue As String = _TF("Start mit Schema '{0}' fortsetzen.  ACHTUNG: Nur für erfahrene Benutzer (hat Auswirkungen auf die Datenbank-Struktur)!", strSchema)
 
             If ShowInfo(Nothing, _T("Falsches Datenbankschema", Nothing), strTitle, strMessage, strNotes,
-                                    {strAbort, strContinue}, TaskDialogIcon.Stop, False, -1, -1) = 1000 Then
+                                    {strAbort, strContinue}, TaskDialogIcon.Error, False, -1, -1) = 1000 Then
                 ExitApplication()
             End If
         End If

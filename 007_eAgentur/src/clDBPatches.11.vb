@@ -23,15 +23,15 @@ Partial Public Class clDBPatches
         Dim sql As New clSQLQueryNew(xtbl.FI.Table)
 
 
-        sql.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.FI.FI_TargetID))
-        sql.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.FI.FI_EventID))
-        sql.Where.AddSimplePart(xtbl.FI.FI_Owner, Settings.DBProps.UID.Value)
+        sql.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.FI.TargetID))
+        sql.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.FI.EventID))
+        sql.Where.AddSimplePart(xtbl.FI.Owner, Settings.DBProps.UID.Value)
 
         For Each fileRow In DataEngine.GetRowDataList(sql.GetSQL)
 
-            If Not fileRow.FieldData(xtbl.FI.FI_Reference, Nothing).Empty AndAlso FirstFI.ContainsKey(fileRow.FieldData(xtbl.FI.FI_Reference).ValueString) Then
+            If Not fileRow.FieldData(xtbl.FI.Sequence, Nothing).Empty AndAlso FirstFI.ContainsKey(fileRow.FieldData(xtbl.FI.Sequence).ValueString) Then
                 Dim firstFIUpdateSql = String.Format("UPDATE crm_FI_Files SET FI_EventID = '{0}', FI_Changed = 1  WHERE FI_ID = '{1}' AND FI_Owner ='{2}'",
-                                    FirstFI(fileRow.FieldData(xtbl.FI.FI_Reference).ValueString),
+                                    FirstFI(fileRow.FieldData(xtbl.FI.Sequence).ValueString),
                                     fileRow.Key,
                                     fileRow.Owner)
 
@@ -39,7 +39,7 @@ Partial Public Class clDBPatches
                 Continue For
             End If
 
-            Dim targetCaseID = fileRow.FieldData(xtbl.FI.FI_TargetID).ValueString
+            Dim targetCaseID = fileRow.FieldData(xtbl.FI.TargetID).ValueString
 
             Dim eventId = New clRowIdentifier(clCounter.GetInstance.CounterValue(DataEngine, "7K"), Settings.DBProps.UID.Value, "7K")
             Dim eventRow = New clRowData(eventId)
@@ -51,10 +51,10 @@ Partial Public Class clDBPatches
 
 
 
-            dmsEventRow.SetFieldData(xtbl.FM.FM_EreignisseID, eventId.Key)
-            dmsEventRow.SetFieldData(xtbl.FM.FM_TargetID, targetCaseID)
-            dmsEventRow.SetFieldData(xtbl.FM.FM_TargetTable, "7R")
-            dmsEventRow.SetFieldData(xtbl.FM.FM_TargetOwner, fileRow.Owner)
+            dmsEventRow.SetFieldData(xtbl.ER.EventID, eventId.Key)
+            dmsEventRow.SetFieldData(xtbl.ER.TargetID, targetCaseID)
+            dmsEventRow.SetFieldData(xtbl.ER.TargetTable, "7R")
+            dmsEventRow.SetFieldData(xtbl.ER.TargetOwner, fileRow.Owner)
 
             eventRow.SetFieldData("7K802", targetCaseID)
             eventRow.SetFieldData("7K801", "7R")
@@ -62,9 +62,9 @@ Partial Public Class clDBPatches
 
 
             eventRow.SetFieldData("7K804", DataEngine.GetValueFromQuery(String.Format("SELECT CA_Subject FROM crm_CA_Cases WHERE CA_ID = '{0}' AND CA_Owner = '{1}'", targetCaseID, fileRow.Owner)))
-            eventRow.SetFieldData("7K808", fileRow.FieldData(xtbl.FI.FI_Flagged).ValueBoolean)
+            eventRow.SetFieldData("7K808", fileRow.FieldData(xtbl.FI.Public).ValueBoolean)
             eventRow.SetFieldData("7K800", "DMS")
-            eventRow.SetFieldData("7K806", fileRow.FieldData(xtbl.FI.FI_Date).ValueDate)
+            eventRow.SetFieldData("7K806", fileRow.FieldData(xtbl.FI.Created).ValueDate)
 
 
             Dim fstFIUpdateSql = String.Format("UPDATE crm_FI_Files SET FI_EventID = '{0}', FI_Changed = 1  WHERE FI_ID = '{1}' AND FI_Owner ='{2}'",
@@ -79,7 +79,7 @@ Partial Public Class clDBPatches
                 dmsEventRow},
                 True, "Patch 3.18.1755_01")
 
-            If Not fileRow.FieldData(xtbl.FI.FI_Reference, Nothing).Empty Then FirstFI.Add(fileRow.FieldData(xtbl.FI.FI_Reference).ValueString, eventId.Key)
+            If Not fileRow.FieldData(xtbl.FI.Sequence, Nothing).Empty Then FirstFI.Add(fileRow.FieldData(xtbl.FI.Sequence).ValueString, eventId.Key)
 
         Next
 
@@ -242,11 +242,11 @@ Partial Public Class clDBPatches
         Dim EAPRows As New List(Of clRowData)
 
         Dim sql As New clSQLQueryNew(xtbl.LL.Table)
-        sql.Where.AddSimplePart(xtbl.LL.LL_Group, "WS_SMPT")
+        sql.Where.AddSimplePart(xtbl.LL.Group, "WS_SMPT")
         EAPSqls.Add(sql)
 
         sql = New clSQLQueryNew(xtbl.LG.Table)
-        sql.Where.AddSimplePart(xtbl.LG.LG_Group, "WS_SMPT")
+        sql.Where.AddSimplePart(xtbl.LG.Group, "WS_SMPT")
 
         EAPSqls.Add(sql)
 
@@ -256,7 +256,7 @@ Partial Public Class clDBPatches
             Next
         Next
 
-        DataEngine.DeleteData_Patch(EAPRows.ToArray)
+        DataEngine.DeleteData_Patch(EAPRows.ToArray, "Patch 3.19.1829_01")
     End Sub
 
     Private Sub Patch_3_19_1829_02()

@@ -9,17 +9,17 @@ Partial Public Class clDBPatches
 
 	Private Sub PreReleasePatch_1_1_73__10_Renamed()
 		Dim sNewTableName = "Agentur_CU_Currency"
-		If TableMap.ContainsKey(xtbl.CU.ID) AndAlso TableMap.Item(xtbl.CU.ID).SQLTableName <> sNewTableName Then
+		If TableMap.ContainsKey(xtbl.CU.TableID) AndAlso TableMap.Item(xtbl.CU.TableID).SQLTableName <> sNewTableName Then
 			Try
-				mdGlobals.DBLayer.RenameDbTable(TableMap.Item(xtbl.CU.ID).SQLTableName, sNewTableName)
+				mdGlobals.DBLayer.RenameDbTable(TableMap.Item(xtbl.CU.TableID).SQLTableName, sNewTableName)
 
-				Dim sSql = $"UPDATE Config_FL_Fieldmap SET FL_TableName = '{sNewTableName}' WHERE FL_TableID = '{xtbl.CU.ID}'"
+				Dim sSql = $"UPDATE Config_FL_Fieldmap SET FL_TableName = '{sNewTableName}' WHERE FL_TableID = '{xtbl.CU.TableID}'"
 				ExecLayer.Execute(sSql, True, -1, True)
 
 				sSql = "UPDATE Config_FL_Fieldmap SET FL_FriendlyName = 'Owner' WHERE FL_FieldID = '64999'"
 				ExecLayer.Execute(sSql, True, -1, True)
 
-				TableMap.Item(xtbl.CU.ID).SQLTableName = sNewTableName
+				TableMap.Item(xtbl.CU.TableID).SQLTableName = sNewTableName
 			Catch ex As Exception
 				mdLogger.LogException($"clDBPatches.WKUmstellung", ex)
 			End Try
@@ -61,14 +61,14 @@ Partial Public Class clDBPatches
 		Const sWkSourceField = "ExchangeRateSource"
 		Dim sPatchName = "Patch_1.01.0066"
 		Dim q As New clSQLQueryNew(xtbl.WK.Table, enSqlFlags.None)
-		q.Fields.Add(xtbl.WK.Owner.Field)
+		q.Fields.Add(xtbl.WK.Owner)
 		q.Distinct = True
 
 		'########################################################################################
 		Dim nInsertSort = 49
 		Dim qll As New clSQLQueryNew(xtbl.LL.Table, enSqlFlags.None)
-		qll.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.LL.InsertSort.Field, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMMax, ""))
-		qll.Where.AddSimplePart(xtbl.LL.Group.Field, sWkSourceField)
+		qll.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.LL.Sort, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMMax, ""))
+		qll.Where.AddSimplePart(xtbl.LL.Group, sWkSourceField)
 		nInsertSort = Math.Max(nInsertSort, DataEngine.GetIntFromQuery(qll, False, Nothing)) + 1
 		'########################################################################################
 
@@ -80,22 +80,22 @@ Partial Public Class clDBPatches
 			If owners IsNot Nothing Then
 				For Each owner In owners
 					Dim prQuery As New clSQLQueryNew(xtbl.PR.Table, enSqlFlags.None)
-					prQuery.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(New clRowIdentifier(owner, owner, xtbl.PR.ID)))
+					prQuery.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(New clRowIdentifier(owner, owner, xtbl.PR.TableID)))
 					Dim pr = DataEngine.GetRowDataFromQuery(prQuery, Nothing)
 					Dim sWkSource = $"ProductWK|{pr.Owner}"
 
 					' Wechselkursquelle in Lookup anlegen
 					Dim qProductWK As New clSQLQueryNew(xtbl.LL.Table, enSqlFlags.None)
-					qProductWK.Where.AddSimplePart(xtbl.LL.Group.Field, sWkSourceField)
-					qProductWK.Where.AddSimplePart(xtbl.LL.Value.Field, sWkSource)
+					qProductWK.Where.AddSimplePart(xtbl.LL.Group, sWkSourceField)
+					qProductWK.Where.AddSimplePart(xtbl.LL.Key, sWkSource)
 					Dim productWK = DataEngine.GetRowDataFromQuery(qProductWK, Nothing)
 					If productWK = Nothing Then
-						productWK = New clRowData(New clRowIdentifier(clCounter.GetInstance.CounterValue(DataEngine, xtbl.LL.ID), mdGlobals.Settings.DBProps.UID.Value, xtbl.LL.ID))
+						productWK = New clRowData(New clRowIdentifier(clCounter.GetInstance.CounterValue(DataEngine, xtbl.LL.TableID), mdGlobals.Settings.DBProps.UID.Value, xtbl.LL.TableID))
 						productWK.Status = clRowData.enRowStatus.enPreparedForAdding
-						productWK.SetFieldData(xtbl.LL.Group.Field, sWkSourceField, False)
-						productWK.SetFieldData(xtbl.LL.Value.Field, sWkSource, False)
-						productWK.SetFieldData(xtbl.LL.Description.Field, $"Alte Wechselkurse {Coalesce(pr.FieldData(xtbl.PR.ProductName, Nothing).ValueString, pr.Owner)}", False)
-						productWK.SetFieldData(xtbl.LL.InsertSort.Field, nInsertSort, False)
+						productWK.SetFieldData(xtbl.LL.Group, sWkSourceField, False)
+						productWK.SetFieldData(xtbl.LL.Key, sWkSource, False)
+						productWK.SetFieldData(xtbl.LL.Caption, $"Alte Wechselkurse {Coalesce(pr.FieldData(xtbl.PR.NameLang, Nothing).ValueString, pr.Owner)}", False)
+						productWK.SetFieldData(xtbl.LL.Sort, nInsertSort, False)
 
 						'########################################################################################
 						DataEngine.AddNewData_NoLog(New clRowData() {productWK}, True, sPatchName, Nothing)
@@ -106,41 +106,41 @@ Partial Public Class clDBPatches
 
 					' Wechselkurse bestimmen und in Liste der neuen Wechselkurse anfügen
 					If mdGlobals.FieldMap.ContainsKey("21664") Then
-						Dim sWkQuelleB As String = pr.FieldData(xtbl.PR.ExchangeRateB, Nothing).ValueString
+						Dim sWkQuelleB As String = pr.FieldData(xtbl.PR.Currency, Nothing).ValueString
 						Dim wkQuery As New clSQLQueryNew(xtbl.WK.Table, enSqlFlags.None)
-						wkQuery.Where.AddSimplePart(xtbl.WK.Owner.Field, pr.Owner)
-						wkQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.WK.Target.Field, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
-						wkQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.WK.ValidFrom.Field, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
+						wkQuery.Where.AddSimplePart(xtbl.WK.Owner, pr.Owner)
+						wkQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.WK.Currency, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
+						wkQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.WK.Date, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
 						Dim sWkImportB As String = ""
 						Dim wkDatas = DataEngine.GetRowDataList(wkQuery.GetSQL(), Nothing, True, True)
 						If wkDatas Is Nothing Then
 							' Dann gab es noch keine Wechselkurse -> ok!
 						Else
 							For Each wk In wkDatas
-								sWkImportB = $"{sWkQuelleB}_{wk.FieldData(xtbl.WK.Target, Nothing).ValueString}"
+								sWkImportB = $"{sWkQuelleB}_{wk.FieldData(xtbl.WK.Currency, Nothing).ValueString}"
 
 								' Prüfen ob Wechselkurs bereits importiert wurde
 								' Wenn ja, gab es ab jetzt nur mehr den Fall: Fehler beim Import von Wechselkursen => Fehler in Liste sammeln
 								Dim dfQuery As New clSQLQueryNew(xtbl.DF.Table, enSqlFlags.None)
 								dfQuery.Where.AddSimplePart(xtbl.DF.Source, sWkSource)
-								dfQuery.Where.AddSimplePart(xtbl.DF.DownloadDate, wk.FieldData(xtbl.WK.ValidFrom, Nothing).ValueDate)
-								dfQuery.Where.AddSimplePart(xtbl.DF.ExchangeRateSorce, sWkQuelleB)
-								dfQuery.Where.AddSimplePart(xtbl.DF.ExchangeRateTarget, wk.FieldData(xtbl.WK.Target, Nothing).ValueString)
+								dfQuery.Where.AddSimplePart(xtbl.DF.Date, wk.FieldData(xtbl.WK.Date, Nothing).ValueDate)
+								dfQuery.Where.AddSimplePart(xtbl.DF.Unit, sWkQuelleB)
+								dfQuery.Where.AddSimplePart(xtbl.DF.Unit2, wk.FieldData(xtbl.WK.Currency, Nothing).ValueString)
 								If DataEngine.GetRowDataFromQuery(dfQuery, Nothing) = Nothing Then
 									' Nur neu anlegen, wenn noch nicht vorhanden!
 									Dim wkData As New clExchangeRate
-									wkData.Key = clCounter.GetInstance.CounterValue(DataEngine, xtbl.DF.ID)
+									wkData.Key = clCounter.GetInstance.CounterValue(DataEngine, xtbl.DF.TableID)
 									wkData.Owner = xtbl.DF.Table.DefaultOwner()
-									wkData.DateValid = wk.FieldData(xtbl.WK.ValidFrom, Nothing).ValueDate
-									wkData.Rate = wk.FieldData(xtbl.WK.Rate, Nothing).ValueDecimal
-									wkData.SetField(New clRowData.clFieldData(xtbl.DF.ExchangeRateName, $"Wechselkurs {sWkQuelleB} {wk.FieldData(xtbl.WK.Target, Nothing).ValueString} {wk.FieldData(xtbl.WK.ValidFrom, Nothing).ValueDate.ToShortDateString()}"))
-									wkData.SetField(New clRowData.clFieldData(xtbl.DF.ExchangeRateSorce, sWkQuelleB))
-									wkData.SetField(New clRowData.clFieldData(xtbl.DF.ExchangeRateTarget, wk.FieldData(xtbl.WK.Target, Nothing).ValueString))
-									wkData.SetField(New clRowData.clFieldData(xtbl.DF.ExchangeRateSource, sWkSource))
+									wkData.DateValid = wk.FieldData(xtbl.WK.Date, Nothing).ValueDate
+									wkData.Rate = wk.FieldData(xtbl.WK.ExchangeRate, Nothing).ValueDecimal
+									wkData.SetField(New clRowData.clFieldData(xtbl.DF.Designation, $"Wechselkurs {sWkQuelleB} {wk.FieldData(xtbl.WK.Currency, Nothing).ValueString} {wk.FieldData(xtbl.WK.Date, Nothing).ValueDate.ToShortDateString()}"))
+									wkData.SetField(New clRowData.clFieldData(xtbl.DF.Unit, sWkQuelleB))
+									wkData.SetField(New clRowData.clFieldData(xtbl.DF.Unit2, wk.FieldData(xtbl.WK.Currency, Nothing).ValueString))
+									wkData.SetField(New clRowData.clFieldData(xtbl.DF.Source, sWkSource))
 									wkData.FillRowFromProperties()
 									newExchangeRates.Add(wkData.Row)
 								Else
-									lstSkipped.Add($"{sWkSource}_{sWkImportB}_{wk.FieldData(xtbl.WK.ValidFrom, Nothing).ValueDate.ToString()}")
+									lstSkipped.Add($"{sWkSource}_{sWkImportB}_{wk.FieldData(xtbl.WK.Date, Nothing).ValueDate.ToString()}")
 								End If
 								If newExchangeRates.Count > 1000 Then
 									DataEngine.AddNewData_NoLog(newExchangeRates.ToArray(), True, sPatchName, Nothing)
@@ -204,8 +204,8 @@ Partial Public Class clDBPatches
 
 				For Each slError In slErrors
 					TODO += vbCrLf & "------------------------------------------------------------------" & vbCrLf
-					TODO += slError.FieldData(xtbl.SL.Source, Nothing).ValueString & vbCrLf
-					TODO += slError.FieldData(xtbl.SL.ErrMessage, Nothing).ValueString & vbCrLf & "------------------------------------------------------------------" & vbCrLf
+					TODO += slError.FieldData(xtbl.SL.Subsystem, Nothing).ValueString & vbCrLf
+					TODO += slError.FieldData(xtbl.SL.Message, Nothing).ValueString & vbCrLf & "------------------------------------------------------------------" & vbCrLf
 					TODO += vbCrLf & vbCrLf
 				Next
 			End If
@@ -261,20 +261,20 @@ Where LG_Group In ('ZBSKennzeichen', 'ZBSBelegarten')", True, Nothing, -1).Rows.
 		AddDefaultLookupListEntries("MeldungsEmpfaenger")
 	End Sub
 	Private Sub PreReleasePatch_1_1_72()
-		Dim q = $"SELECT TOP 1 CHARACTER_MAXIMUM_LENGTH FROM information_schema.COLUMNS WHERE table_schema='dbo' AND COLUMN_NAME = '{FieldMap(xtbl.DL.InsertSort).RealFieldName}'"
+		Dim q = $"SELECT TOP 1 CHARACTER_MAXIMUM_LENGTH FROM information_schema.COLUMNS WHERE table_schema='dbo' AND COLUMN_NAME = '{FieldMap(xtbl.DL.ID).RealFieldName}'"
 		Dim ret = DataEngine.GetIntFromQuery(q, False, Nothing)
 		Dim nNewLength = 256
 		If ret < nNewLength Then
 			'Hier gibt es einen Constraint auf diesem Feld, den wir vorher löschen müssen.
 			Try
 				DataEngine.DeletePrimaryKey(xtbl.DL.Table.SQLTableName)
-				Dim sSQL = $"ALTER TABLE {xtbl.DL.Table.SQLTableName} ALTER COLUMN {FieldMap(xtbl.DL.InsertSort).RealFieldName} NVARCHAR({CStr(nNewLength)}) NOT NULL"
+				Dim sSQL = $"ALTER TABLE {xtbl.DL.Table.SQLTableName} ALTER COLUMN {FieldMap(xtbl.DL.ID).RealFieldName} NVARCHAR({CStr(nNewLength)}) NOT NULL"
 				ExecLayer.Execute(sSQL, True, -1, True)
 			Catch ex As Exception
 				mdTools.ShowError(ex, _T("", Nothing), True)
 			End Try
 			Try
-				DataEngine.AddPrimaryKey(xtbl.DL.Table.SQLTableName, New String() {FieldMap(xtbl.DL.InsertSort).RealFieldName, FieldMap(xtbl.DL.RowId).RealFieldName})
+				DataEngine.AddPrimaryKey(xtbl.DL.Table.SQLTableName, New String() {FieldMap(xtbl.DL.ID).RealFieldName, FieldMap(xtbl.DL.Owner).RealFieldName})
 			Catch ex As Exception
 				mdTools.ShowError(ex, _T("", Nothing), True)
 			End Try

@@ -363,7 +363,7 @@ Partial Public Class clDBPatches
 					Dim sql = New clSQLQueryNew(xtbl.AD.Table, enSqlFlags.None)
 					sql.Fields.Add("B0606")
 					sql.Where.AddSimplePart(mdGlobals.FieldMap.Item("B0606"), "de", mdPublicEnums.enClause_Operator.Clause_NotEqual)
-					sql.Where.AddSimplePart(mdGlobals.FieldMap.Item("B0606"), "", mdPublicEnums.enClause_Operator.Clause_ScalarNotEqual)
+					sql.Where.AddSimplePart(mdGlobals.FieldMap.Item("B0606"), "", enClause_Operator.Clause_NotEqual)
 					sql.GroupBy.Add("B0606")
 					For Each SprachRow In DEngine.GetListNew(sql).Rows
 						Dim Sprache = SprachRow.FieldData("B0606", Nothing).ValueString.ToLower

@@ -15,7 +15,7 @@ Partial Public Class clDBPatches
 					'Die genutzten Sprachen aus eAgentur zusammensuchen
 					Dim SQL As New clSQLQueryNew(xtbl.US.Table)
 					SQL.Fields.Add("98606")
-					SQL.Where.AddSimplePart(mdGlobals.FieldMap("98606"), {"de", "en"}, enClause_Operator.Clause_NotIn)
+					SQL.Where.AddSimplePart(mdGlobals.FieldMap("98606"), {"de", "en"}, (enClause_Operator.Clause_IN Or enClause_Operator.Modifier_NOT))
 					SQL.Where.AddSimplePart(mdGlobals.FieldMap("98606"), "", enClause_Operator.Clause_NotEqual)
 					SQL.GroupBy.Add("98606")
 					For Each CultureNeeded As clRowData In PatchEngine.GetListNew(SQL).Rows

@@ -220,7 +220,7 @@ Partial Public Class clDBPatches
     End Sub
 
     Private Sub PatchAnytime_1_36_0859()
-        If TableMap.ContainsKey(LL.TableKey) Then
+        If TableMap.ContainsKey(LL.TableID) Then
             ' Only rows with the old spelling in 73801 match. Both 73801 and 73802 receive the new
             ' text, so a rerun finds nothing.
             ExecLayer.Execute("UPDATE " & LL.Table.SQLTableName & " SET " & FieldMap("73801").RealFieldName & "= '" & _

@@ -105,8 +105,8 @@ Partial Public Class clDBPatches
                 anList.ForEach(Sub(MakeDep)
                                   If Not existingList.Contains(MakeDep) Then
                                      roLL.AddNew(xtbl.LL.Table)
-                                     roLL.FieldValue(xtbl.LL.LL_Group) = sGroup
-                                     roLL.FieldValue(xtbl.LL.LL_Key) = MakeDep
+                                     roLL.FieldValue(xtbl.LL.Group) = sGroup
+                                     roLL.FieldValue(xtbl.LL.Key) = MakeDep
                                   End If
                                End Sub)
                 roLL.Save(abl)

@@ -189,7 +189,7 @@ Partial Public Class clDBProperties
             'Values are not inserted in DB on startup
             'An update is only made on SaveSettings() to protect DB from overwrite by nonpermitted users
             mValue = mDefaultValue
-            Settings.SaveDBSetting(Name, ValueConverterSet(mDefaultValue), XmlEncodeDatabaseFields, True, clSettings.enSettingType.enGlobalSetting)
+            Settings.SaveDBSetting(Name, ValueConverterSet(mDefaultValue), mdGlobals.XmlEncodeDatabaseFields, True, clSettings.enSettingType.enGlobalSetting)
         End Sub
         Public Function GetName() As String Implements IDBPropertyInit.GetName
             Return Name
@@ -369,7 +369,7 @@ Partial Public Class clDBProperties
 
         Public Shared Function GetDefaultTempPath() As String
             If RunningInContainer Then
-                Return TempPath
+                Return mdGlobals.TempPath
             Else
                 Return "%DataPath%Temp\"
             End If
@@ -380,7 +380,7 @@ Partial Public Class clDBProperties
                 ' Inside a container the stored value is ignored on read and TempPath is always
                 ' returned, while the setter still saves to the database.
                 If RunningInContainer Then
-                    Return TempPath
+                    Return mdGlobals.TempPath
                 End If
 
                 Return MyBase.Value
@@ -418,12 +418,12 @@ Partial Public Class clDBProperties
         Public Function SetValue(val As String) As Boolean
             ' An unchanged value returns True without a prompt. A current value equal to the
             ' default is replaced without asking. Otherwise the new value is saved only when the
-            ' dialog returns TaskDialogResult.Button, and False is returned for any other answer.
+            ' first button (Speichern) is chosen, and False is returned for any other answer.
             If val = Value Then
                 Return True
             ElseIf Value = GetDefaultValue() OrElse
                     ShowInfo(Nothing, _T("Änderung einer Sicherheitseinstellung"), _TF("Sie möchten die Einstellung ""{0}"" ändern." + vbCrLf + "Soll die neue Einstellung ""{1}"" gespeichert werden?", Name, val),,,
-                             {_T("Speichern"), _T("Abbrechen")}, TaskDialogIcon.Information) = TaskDialogResult.Button Then
+                             {_T("Speichern"), _T("Abbrechen")}, TaskDialogIcon.Information) = mdTools.enButtons.Button1 Then
                 MyBase.Value = val
                 Return True
             End If

@@ -261,6 +261,50 @@ Partial Public Class clDBProperties
     <Description("Maximale Anzahl von parallelen Threads bei der Mietentwicklung-Forecast Berechnung.")>
     Public Property RentForecastCalcMaxThreads As New clDBPropertyInt("RentForecastCalcMaxThreads", 8)
 
+    <Category("Assetmanagement")>
+    <Description("Datenschlüssel der Zeitreihe für den Mietentwicklung-Forecast: Mietanpassung Indexmiete.")>
+    Public Property TSDataKeyIndexedRent As New clDBPropertyInt("TSDataKeyIndexedRent", 600002000)
+
+    <Category("Assetmanagement")>
+    <Description("Datenschlüssel der Zeitreihe für den Mietentwicklung-Forecast: Mietanpassung Staffelmiete.")>
+    Public Property TSDataKeyGraduatedRent As New clDBPropertyInt("TSDataKeyGraduatedRent", 600002100)
+
+    <Category("Assetmanagement")>
+    <Description("Datenschlüssel der Zeitreihe für den Mietentwicklung-Forecast: Mietanpassung Mietspiegel.")>
+    Public Property TSDataKeyRentalIndex As New clDBPropertyInt("TSDataKeyRentalIndex", 600002200)
+
+    <Category("Assetmanagement")>
+    <Description("Datenschlüssel der Zeitreihe für den Mietentwicklung-Forecast: Mietanpassung Vergleichsmiete.")>
+    Public Property TSDataKeyComparativeRent As New clDBPropertyInt("TSDataKeyComparativeRent", 600002300)
+
+    <Category("Assetmanagement")>
+    <Description("Datenschlüssel der Zeitreihe für den Mietentwicklung-Forecast: alter Wert in €/m².")>
+    Public Property TSDataKeySumOldSqm As New clDBPropertyInt("TSDataKeySumOldSqm", 600002700)
+
+    <Category("Assetmanagement")>
+    <Description("Datenschlüssel der Zeitreihe für den Mietentwicklung-Forecast: neuer Wert in €/m².")>
+    Public Property TSDataKeySumNewSqm As New clDBPropertyInt("TSDataKeySumNewSqm", 600002701)
+
+    <Category("Assetmanagement")>
+    <Description("Datenschlüssel der Zeitreihe für den Mietentwicklung-Forecast: Gesamtmiete alt.")>
+    Public Property TSDataKeySumOld As New clDBPropertyInt("TSDataKeySumOld", 600002702)
+
+    <Category("Assetmanagement")>
+    <Description("Datenschlüssel der Zeitreihe für den Mietentwicklung-Forecast: Gesamtmiete neu.")>
+    Public Property TSDataKeySumNew As New clDBPropertyInt("TSDataKeySumNew", 600002703)
+
+    <Category("Assetmanagement")>
+    <Description("Datenschlüssel der Zeitreihe für den Mietentwicklung-Forecast: Gesamtmiete Anpassung.")>
+    Public Property TSDataKeyDifferenceSqm As New clDBPropertyInt("TSDataKeyDifferenceSqm", 600002704)
+
+    <Category("Assetmanagement")>
+    <Description("Datenschlüssel der Zeitreihe für den Mietentwicklung-Forecast: Ist-Miete gesamt; obere Grenze der gelesenen Schlüssel.")>
+    Public Property TSDataKeyNewRent As New clDBPropertyInt("TSDataKeyNewRent", 600002705)
+
+    <Category("Assetmanagement")>
+    <Description("Datenschlüssel der Zeitreihe für den Mietentwicklung-Forecast: genutzte Kappungsgrenze in %.")>
+    Public Property TSDataKeyRentCap As New clDBPropertyInt("TSDataKeyRentCap", 600002706)
+
 #End Region
 
     <Category("Buchungssystem")>

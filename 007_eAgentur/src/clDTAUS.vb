@@ -843,7 +843,7 @@ Public Class clDTAUS
         ''' </summary>
         Public Function GetPurposeConcatenated() As String
             Dim strText As String = ""
-            For Each strLine As String In GetPurpose()
+            For Each strLine As String In GetPurpose
                 strText = strText & strLine
             Next
             Return strText

@@ -795,7 +795,7 @@ Public Class clDataBlock
     Next
   End Sub
 
-  Public Overridable Function GetDefaultKey(strTableID As String, strOwner As String) As String
+  Public Overridable Function GetDefaultKey(strTableID As String, Optional strOwner As String = Nothing) As String
     Return GetDefaultKey(strTableID, strOwner, enAPIType.enBackoffice, False)
   End Function
 
@@ -2384,6 +2384,11 @@ Public Class clDataBlock
 
   Public Function GetDom(strFieldID As String, lFunction As enDOMFunction, ParamArray vParams()() As String) As Object
     Return clDataEngine.GetDom_int(Me, strFieldID, lFunction, Nothing, clDataEngine.WhereCollectionFactory(vParams), Nothing, True)
+  End Function
+
+  ''' <summary> Jede Zeile von arrWhere ist {Feld, Wert[, Operator]} wie die Arrays der ParamArray-Überladung.</summary>
+  Public Function GetDom(strFieldID As String, lFunction As enDOMFunction, arrWhere(,) As String) As Object
+    Return GetDom(strFieldID, lFunction, Enumerable.Range(0, arrWhere.GetLength(0)).Select(Function(i) Enumerable.Range(0, arrWhere.GetLength(1)).Select(Function(j) arrWhere(i, j)).ToArray).ToArray)
   End Function
 
   Public Function GetDomFirst(strFieldID As String, ParamArray vParams()() As String) As Object

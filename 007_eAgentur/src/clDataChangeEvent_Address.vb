@@ -48,7 +48,7 @@ Public Class clDataChangeEvent_Address
 			oCurrentTransactionInfo = oSelfCurrentTransactionInfo
 			DataBlock.CurrentTransactionInfo = oSelfCurrentTransactionInfo
 		End If
-		Dim oIdentifier As clRowIdentifier = {oDiffRow, oRowNew, oRowOld}.Coalesce.Identifier
+		Dim oIdentifier As clRowIdentifier = mdTools.Coalesce(oDiffRow, oRowNew, oRowOld).Identifier
 		If oCurrentTransactionInfo IsNot Nothing AndAlso oIdentifier IsNot Nothing Then
 			' Runs at most once per message type and row in a transaction, so saves made
 			' inside this handler that raise the same event for the same row return at once.

@@ -203,7 +203,7 @@ Public Class clDataChangeEvent_Compliance
 
         Private Shared Function GetMonitoredFields(strFieldIds As String, strSettingsName As String) As List(Of mdFieldmap.FieldMap.Entry)
             ' Both commas and spaces separate entries. An empty setting yields an empty list.
-            Dim oSplitFields = strFieldIds.Split(New Char() {","c, " "c}, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)
+            Dim oSplitFields = strFieldIds.Split(New Char() {","c, " "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) s.Trim).Where(Function(s) s <> "").ToArray
             If oSplitFields Is Nothing OrElse oSplitFields.Length = 0 Then
                 Return New List(Of mdFieldmap.FieldMap.Entry)
             End If

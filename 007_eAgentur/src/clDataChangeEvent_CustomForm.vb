@@ -3,7 +3,7 @@ Imports eAgentur.Meldewesen.clDataChangeEventMgr
 Imports System.Text.RegularExpressions
 
 Public Class clDataChangeEvent_CustomForm
-    Inherits clMessage
+    Inherits clDataChangeEventMgr.clMessage
 
     Dim regex As Regex = New Regex("[Vv]ersion.*=.*[""'](20[0-9]{6})(.[0-9]{3,8})?")
 

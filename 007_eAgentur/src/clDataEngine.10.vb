@@ -52,7 +52,7 @@ Partial Public Class clDataEngine
 
     End Function
 
-    Public Shared Function GetRowDataList(oDataBlock As clDataBlock, strSQL As String, Optional arrParameters() As DbParameter = Nothing) As Generic.List(Of clRowData)
+    Public Shared Function GetRowDataList(oDataBlock As clDataBlock, strSQL As String, ParamArray arrParameters() As DbParameter) As Generic.List(Of clRowData)
         ' This runs on the data engine of the given block.
         Return oDataBlock.GetDataEngine.GetRowDataList(strSQL, arrParameters)
     End Function

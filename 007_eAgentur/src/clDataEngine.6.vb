@@ -113,7 +113,7 @@ Partial Public Class clDataEngine
 
     Private Function CheckUnsynchronizedDeletedRecordExists(oDataBlock As clDataBlock, rid As clRowIdentifier) As Boolean
         Dim onDeleted = New clSQLQueryNew({New clRowData.clFieldData("94000", rid.TableID & "_" & rid.Key), New clRowData.clFieldData("94900", 1)})
-        onDeleted.Where.AddSimplePart("94901", DBNull.Value, enClause_Operator.Clause_IsNot)
+        onDeleted.Where.AddSimplePart("94901", DBNull.Value, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
         Return IsNotEmpty(MakeText(oDataBlock.GetDataEngine.GetValueFromQuery(onDeleted)))
     End Function
 

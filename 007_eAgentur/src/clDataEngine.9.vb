@@ -65,7 +65,7 @@ Partial Public Class clDataEngine
 
         ' An expression fully wrapped in parentheses, optionally negated, goes back to the regex
         ' splitter.
-        If Match(strWhere, "^\!?\(.*\)$").Success Then Return ParseWhereClause(DataBlock, strWhere, colReturnWhere, arrObjects)
+        If Regex.Match(strWhere, "^\!?\(.*\)$").Success Then Return ParseWhereClause(DataBlock, strWhere, colReturnWhere, arrObjects)
 
         Dim oActTerm As clCalcTerms = CurrentCalcTerm()
         Dim strReturn As String = ""      'wird auf den Return returniert
@@ -393,7 +393,7 @@ Partial Public Class clDataEngine
     End Function
 
 
-    Public Function GetDataTableFromQuery(oQuery As Object, Optional bDisconnectRecordset As Boolean = True, Optional Parameters() As DbParameter = Nothing, Optional nCommandTimeOut As Integer = -1) As DataTable
+    Public Function GetDataTableFromQuery(oQuery As Object, Optional bDisconnectRecordset As Boolean = True, Optional Params() As DbParameter = Nothing, Optional nCommandTimeOut As Integer = -1) As DataTable
         Dim strQuery As String
         If TypeOf oQuery Is clSQLQuery Then
             strQuery = CType(oQuery, clSQLQuery).SQL
@@ -402,7 +402,7 @@ Partial Public Class clDataEngine
         Else
             strQuery = oQuery
         End If
-        Return ExecLayer.ExecuteDataTable(strQuery, Parameters, Nothing, True, nCommandTimeOut)
+        Return ExecLayer.ExecuteDataTable(strQuery, Params, Nothing, True, nCommandTimeOut)
     End Function
 
 

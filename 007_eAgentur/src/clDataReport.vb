@@ -52,6 +52,10 @@ Public Class clDataReport
     Private mbThumbExists As Boolean = False
     Private _AvailableExportFormats As mdReport.enExportFormat() = GetSupportedExportFormats()
     Private moOptions As clDataReportOptions
+    ''' <summary>
+    ''' Kopfzeile der Tabellenausgabe: Berichtsname, Benutzer, Datum und Uhrzeit
+    ''' </summary>
+    Private Header() As String
 
     Private Sub SetSQL(ByVal strSQL As String, ByVal strWhere As String, ByVal strDocumentNumber As String, bNonInteractive As Boolean)
         mstrSQL = mdReport.BuildReportQuery(DataBlock, strSQL, strWhere, ParameterCache, strDocumentNumber, ReportLevel, bNonInteractive, -1, Nothing, False, moJob.AddressUsage)

@@ -100,6 +100,18 @@ Public MustInherit Class clEBriefBase
     End Sub
 #End Region
 
+    ''' <summary>
+    ''' Wert zu strKey aus EBriefProviderAdditionalSettings ("Schlüssel=Wert;Schlüssel=Wert"), sonst
+    ''' strDefault. So lässt sich z.B. die Adresse des Dienstleisters (ServiceUrl) umstellen.
+    ''' </summary>
+    Protected Shared Function GetAdditionalSetting(strKey As String, strDefault As String) As String
+        For Each strEntry In MakeText(Settings.DBProps.EBriefProviderAdditionalSettings.Value).Split(";"c)
+            Dim nPos = strEntry.IndexOf("="c)
+            If nPos > 0 AndAlso strEntry.Substring(0, nPos).Trim().Equals(strKey, StringComparison.OrdinalIgnoreCase) Then Return strEntry.Substring(nPos + 1).Trim()
+        Next
+        Return strDefault
+    End Function
+
     Public Shared ReadOnly Property Spooler As clEBriefSpooler
         Get
             If (smSpooler Is Nothing) Then smSpooler = New clEBriefSpooler
@@ -290,7 +302,7 @@ Public MustInherit Class clEBriefBase
                     Dim oData As clRowData = oWrapper.DataBlock.GetRow(RowIdent, False, False)
 
                     Select Case oData.Status
-                        Case enRowStatus.OK
+                        Case clRowData.enRowStatus.enReady
                             Dim oReceipt As clReceipt = New clReceipt(oWrapper.DataBlock, oData)
                             If oReceipt Is Nothing Then
                                 ShowError(_TF("Error in EnsureSpooledFileExists: unsupported table {0} for object id {1}", TableName, spooledFile.QuellobjektID))
@@ -886,7 +898,7 @@ Public MustInherit Class clEBriefBase
                 Case "DE", "AT", "CH", "IT"
 
 
-                    Dim zipCityMatch = smRegexZipAndCityEurope.Matches(lines(lines.Count - 1)).LastOrDefault
+                    Dim zipCityMatch = smRegexZipAndCityEurope.Matches(lines(lines.Count - 1)).Cast(Of Text.RegularExpressions.Match).LastOrDefault
                     If zipCityMatch IsNot Nothing Then
                         strZip = zipCityMatch.Groups(1).Value
                         strCity = zipCityMatch.Groups(2).Value

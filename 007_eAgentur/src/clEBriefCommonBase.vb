@@ -365,7 +365,7 @@ Public MustInherit Class clEBriefCommonBase
                                 ' Only batches that already own at least one document entry of
                                 ' this provider are included.
                                 osql.AddSimpleWhereClause("C5804", New String() {"1", "5999"}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Between, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-                                osql.AddSimpleWhereClause("C5804", New String() {"100 - Lokale Warteschlange", "103 - Lokale Warteschlange Sofortdruck"}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_NotIN, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+                                osql.AddSimpleWhereClause("C5804", New String() {"100 - Lokale Warteschlange", "103 - Lokale Warteschlange Sofortdruck"}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, (enClause_Operator.Clause_IN Or enClause_Operator.Modifier_NOT), WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
                                 osql.AddComplexWhereClause("(SELECT COUNT(SPDocs.SP_BatchID) FROM Config_SP_Spool AS SPDocs " &
                                                            "WHERE SP_Providertyp='" & GetSpoolEntryTypeName() & "' AND " &
                                                            "SPDocs.SP_Batchid=Config_SP_Spool.SP_BatchID)", "0", "", enClause_Operator.Clause_GreaterThan, WHERE_CLAUSE_LOGIC.LOGIC_AND)

@@ -801,7 +801,7 @@ Public Class clEBriefElreMex
         Private ReadOnly Property ElreMexEBriefApi As eBriefApi
             Get
                 If _pinEBriefService Is Nothing Then
-                    _pinEBriefService = New eBriefApi(mdEService.GetProxy(New Uri(If(gmbStaging, "https://api.staging.ebrief.de", "https://api.staging.ebrief.de"))), gmbStaging)
+                    _pinEBriefService = New eBriefApi(mdEService.GetProxy(New Uri(GetAdditionalSetting("ServiceUrl", If(gmbStaging, "https://api.staging.ebrief.de", "https://api.staging.ebrief.de")))), gmbStaging)
 
                     _pinEBriefService.Login(Username, Password)
                 End If

@@ -59,7 +59,7 @@ Public Class clEBriefSpooler
 		Return GetSpoolerEntriesEx(Of clSpool)(oDataBlock, fields, If(providerTyp <> GetType(clEBriefSpooler).Name, New String() {providerTyp, GetType(clEBriefSpooler).Name}, New String() {providerTyp}), where, groupByProcessID)
 	End Function
 
-	Public Sub RunProcessSpooledDocuments(progressReportTarget As clEBriefBase.IProgressReport)
+	Public Overloads Sub RunProcessSpooledDocuments(progressReportTarget As clEBriefBase.IProgressReport)
 		Dim job As New Func(Of List(Of clSpool), Boolean)(
 		Function(spooledFiles As List(Of clSpool)) As Boolean
 			Try

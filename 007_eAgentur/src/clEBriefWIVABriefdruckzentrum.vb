@@ -13,7 +13,16 @@ Public Class clEBriefWIVABriefdruckzentrum
     Public batchJobID As String
     Private progressReport As IProgressReport
 
-    Const BaseUrl As String = "https://www.briefdruckzentrum.de/rest/bdz/"
+    Const DefaultBaseUrl As String = "https://www.briefdruckzentrum.de/rest/bdz/"
+
+    ''' <summary>
+    ''' REST-Adresse des Dienstes; ServiceUrl in den Zusatzeinstellungen ersetzt die Vorgabe.
+    ''' </summary>
+    Private Shared ReadOnly Property BaseUrl As String
+        Get
+            Return GetAdditionalSetting("ServiceUrl", DefaultBaseUrl)
+        End Get
+    End Property
     ''' <summary>
     ''' Index 0 is always Nothing so that region numbers 1 to 3 can be used directly as indices.
     ''' Code that walks the whole array must skip the Nothing entry.
@@ -155,20 +164,20 @@ Public Class clEBriefWIVABriefdruckzentrum
         Dim strUsername As String = Settings.DBProps.EBriefProviderAccount
         Dim strPassword As String = Settings.DBProps.EBriefProviderPassword
 
-        Dim webReq As Net.HttpWebRequest
-        webReq = CType(Net.WebRequest.Create(uri), Net.HttpWebRequest)
+        Dim webReq As System.Net.HttpWebRequest
+        webReq = CType(System.Net.WebRequest.Create(uri), System.Net.HttpWebRequest)
         webReq.PreAuthenticate = True
         webReq.UseDefaultCredentials = False
-        webReq.Credentials = New Net.NetworkCredential(strUsername, strPassword)
+        webReq.Credentials = New System.Net.NetworkCredential(strUsername, strPassword)
         webReq.UserAgent = SoftwareName
         ' The timeout is in milliseconds: 1,000,000 ms is about 16.7 minutes for large batches.
         webReq.Timeout = 1000000
         webReq.Method = method
         ' The request uses HTTP/1.0 with no keep-alive, so each request opens its own connection.
-        webReq.ProtocolVersion = Net.HttpVersion.Version10
+        webReq.ProtocolVersion = System.Net.HttpVersion.Version10
         webReq.KeepAlive = False
         ' This is a process-wide setting. It applies to every later request, not only this one.
-        Net.ServicePointManager.Expect100Continue = False
+        System.Net.ServicePointManager.Expect100Continue = False
 
         If progress IsNot Nothing Then progress.ReportProgress(0, 100, Nothing)
 
@@ -203,7 +212,7 @@ Public Class clEBriefWIVABriefdruckzentrum
         End If
 
         Try
-            Dim oResponse As Net.HttpWebResponse = CType(webReq.GetResponse(), Net.HttpWebResponse)
+            Dim oResponse As System.Net.HttpWebResponse = CType(webReq.GetResponse(), System.Net.HttpWebResponse)
             Dim oResponseStream As IO.Stream = oResponse.GetResponseStream()
 
             Dim oXml As New Xml.XmlDocument

@@ -115,7 +115,7 @@ Public Class clEMailSpooler
                 dblk, fields,
                 Sub(osql As clSQLQuery)
                     ' Locally deleted entries are excluded from every list type.
-                    osql.AddSimpleWhereClause("C5804", {"601 - Lokal gelöscht"}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_NOT_IN, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+                    osql.AddSimpleWhereClause("C5804", {"601 - Lokal gelöscht"}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, (enClause_Operator.Clause_IN Or enClause_Operator.Modifier_NOT), WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 
                     If type = BatchStatusType.AcceptancePending Then
                         osql.AddSimpleWhereClause("C5804", {clEMailSpooler.c_strConstJobStatusEMail_100_NeedSecondSetOfEyesApproval}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_IN, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)

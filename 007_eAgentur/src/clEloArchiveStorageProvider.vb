@@ -182,7 +182,7 @@ Public Class clEloArchiveStorageProvider
             Return $"elodms://{ELOGUIDPLACEHOLDER}/{ELOOBJIDPLACEHOLDER}"
         End Get
     End Property
-    Public Function FormatFinalStorageFileName(ridEvent As clRowIdentifier, strSuffix As String, strExtension As String) As String Implements IArchiveStorageProvider.FormatFinalStorageFileName
+    Public Function FormatFinalStorageFileName(ridEvent As clRowIdentifier, Optional strSuffix As String = "", Optional strExtension As String = "") As String Implements IArchiveStorageProvider.FormatFinalStorageFileName
         Return $"{DefaultArchivePath}/{ridEvent.WebFullID}.{strExtension.TrimStart(".")}"
     End Function
 

@@ -58,7 +58,7 @@ Public Class clExchangeRatesList
 
 	Public Shared Function GetRates(dDate As Date, strCurrency As String) As Decimal
 		Static instance As Dictionary(Of Date, Dictionary(Of String, Decimal)) = Nothing
-		Static dTimeRatesRetrieved = Date.Today ' zum Update bei einem Tagewechsel
+		Static dTimeRatesRetrieved As Date = Date.Today ' zum Update bei einem Tagewechsel
 		Dim bShortList As Boolean
 
 		If strCurrency = "EUR" Then Return 1

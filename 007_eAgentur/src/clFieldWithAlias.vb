@@ -85,16 +85,16 @@ Public Class clFieldWithAlias
             If oFieldmap Is Nothing Then
                 Return Nothing
             ElseIf astrPart.Length > 1 Then
-                Return mdFieldmap.GetBitFieldWithAlias(oFieldmap, mdTypes.MakeInt(astrPart(1)), strAlias)
+                Return New clBitFieldWithAlias(oFieldmap, mdTypes.MakeInt(astrPart(1)), strAlias)
             Else
-                Return mdFieldmap.GetFieldWithAlias(oFieldmap, strAlias)
+                Return New clFieldWithAlias(oFieldmap, strAlias)
             End If
         Else
             Dim oFieldmap As mdFieldmap.FieldMap.Entry = mdGlobals.FieldMap.TryGet(strField)
             If oFieldmap Is Nothing Then
                 Return Nothing
             Else
-                Return mdFieldmap.GetFieldWithAlias(oFieldmap, strAlias)
+                Return New clFieldWithAlias(oFieldmap, strAlias)
             End If
         End If
     End Function

@@ -1651,7 +1651,7 @@ Partial Public Class clFileTransmission
                 oFile.File = MakeArchivePath(clArchiveStorage.FormatFinalStorageFileName(oFile.Identifier, "", ".txt"))
                 oFile.FileType = "txt"
                 clArchiveStorage.WriteAllBytes(oFile.File, Encoding.UTF8.GetBytes(strFeedback))
-                oFile.Save(Nothing, Nothing)
+                oFile.Save()
 
                 History = oFile.SequenceID
             Else

@@ -438,7 +438,7 @@ Public Class clFinTSSession
       oBCSQL.Where.AddSimplePart("B2812", mstrSettingName) 'BKPR Check 20251216, only reading data
       oBCSQL.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("B2808"))
       If Settings.DBProps.SecondSetOfEyesBankAccounts.Value Then
-        oBCSQL.Where.AddSimplePart("B2910", Nothing, enClause_Operator.IsNotNULL)
+        oBCSQL.Where.AddSimplePart("B2910", Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
       End If
       For Each oRowData As clRowData In oBCSQL.GetRowDataList(oDataBlock)
         mlstBankAccounts.Add(New clBankAccountLight(oDataBlock, oRowData))

@@ -335,6 +335,17 @@ Public Class clFonds
         End Get
     End Property
 
+    Private moFondsTransactionTypeSet As clFondsTransactionTypeSet = Nothing
+    ''' <summary>
+    ''' The fund's account types (table 61), loaded on first access.
+    ''' </summary>
+    Public ReadOnly Property FondsTransactionTypeSet As clFondsTransactionTypeSet
+        Get
+            If moFondsTransactionTypeSet Is Nothing Then moFondsTransactionTypeSet = New clFondsTransactionTypeSet(DataBlock, Owner)
+            Return moFondsTransactionTypeSet
+        End Get
+    End Property
+
     ''' <summary>
     ''' Zero administrators give Nothing, one gives that address, and two or more throw.
     ''' </summary>

@@ -81,7 +81,7 @@ Public Class clFondsCalcModuleTaxDeKest
                 Dim oSteuerlicheBeteiligung As clSteuerlicheBeteiligung = kvp.Value
                 ' Each share is cut down to whole cents. Example: 1000.01 at 50% gives
                 ' floor(50000.5) / 100 = 500.00.
-                oSteuerlicheBeteiligung.BeteiligungSumme = Math.Floor(nBezugsgroesse * oSteuerlicheBeteiligung.BeteiligungProzentAnteile) / 100
+                oSteuerlicheBeteiligung.BeteiligungSumme = Math.Floor(CDec(nBezugsgroesse * oSteuerlicheBeteiligung.BeteiligungProzentAnteile)) / 100
                 nBezugsgroesseRest = nBezugsgroesseRest - oSteuerlicheBeteiligung.BeteiligungSumme
             Next
 
@@ -101,7 +101,7 @@ Public Class clFondsCalcModuleTaxDeKest
                 Dim oTaxKey As clRowIdentifier = kvp.Key
                 Dim oSteuerlicheBeteiligung As clSteuerlicheBeteiligung = kvp.Value
 
-                vb.Trace()
+                vb.Trace("")
                 vb.Trace("   Person:               " & oTaxKey.Key)
                 vb.Trace("   Anteil Person:        " & oSteuerlicheBeteiligung.BeteiligungProzentAnteile)
                 vb.Trace("   Bezugsgroesse Person: " & oSteuerlicheBeteiligung.BeteiligungSumme)
@@ -110,7 +110,7 @@ Public Class clFondsCalcModuleTaxDeKest
                 ' With a non-assessment certificate the tax base is 0 and no allowance is booked.
                 If Not clSteuermerkmale.FindEntry(DataBlock, "NV", oTaxKey, oParams.Buchungsdatum.Value) Is Nothing Then
 
-                    vb.Trace()
+                    vb.Trace("")
                     vb.Trace(vbTab & ">>Nichtveranlagungsbescheinigung vorhanden")
                     nKENet = 0
 
@@ -177,7 +177,7 @@ Public Class clFondsCalcModuleTaxDeKest
                     'Freibetrag zuweisen
                     If oSteuerlicheBeteiligung.Freibetrag > 0 Then
                         AddValue("FSA", vb.RoundKfmDec(oSteuerlicheBeteiligung.Freibetrag, 2), "FSA " & oParams.Run.Period, oSteuerlicheBeteiligung.BeteiligungSumme.Value, oParams.WertArtZusatz, oParams.Anlass, , oTaxKey)
-                        vb.Trace()
+                        vb.Trace("")
                         vb.Trace("   Freibetrag:           " & (oSteuerlicheBeteiligung.Freibetrag))
                     End If
 
@@ -203,13 +203,13 @@ Public Class clFondsCalcModuleTaxDeKest
 
                 nAbzuege += nKESteuer + nSoliSteuer + nKiStSteuer
 
-                vb.Trace()
+                vb.Trace("")
                 vb.Trace("   Kirchensteuermerkmal: " & nKiStSatz)
-                vb.Trace()
+                vb.Trace("")
                 vb.Trace("   nKEStSatz:            " & (nKEStFactor * 100))
                 vb.Trace("   nSoliSatz:            " & (nSoliFactor * 100))
                 vb.Trace("   nKiStSatz:            " & (nKiStFactor * 100))
-                vb.Trace()
+                vb.Trace("")
                 vb.Trace("   nKEStBetrag:          " & (nKESteuer))
                 vb.Trace("   nSoliBetrag:          " & (nSoliSteuer))
                 vb.Trace("   nKiStBetrag:          " & (nKiStSteuer))

@@ -97,7 +97,7 @@ Public Class clFondsTransactionDeleteInteraction
     If IsNotEmpty(oTrans.ImportbuchungsID) Then
       Dim oImportOwner As String
       If Settings.DBProps.ImportAssignForMultipleProductsAtOnce.Value Then
-        oImportOwner = MakeText(GetDom(DataBlock, "68999", enDOMFunction.DOMFirst, "68000," & oTrans.ImportbuchungsID))
+        oImportOwner = MakeText(clDataEngine.GetDom(DataBlock, "68999", enDOMFunction.DOMFirst, "68000," & oTrans.ImportbuchungsID))
       Else
         oImportOwner = oTrans.Owner
       End If
@@ -294,7 +294,7 @@ Public Class clFondsTransactionDeleteInteraction
 
       Dim ImporOwner As String
       If Settings.DBProps.ImportAssignForMultipleProductsAtOnce.Value Then
-        ImporOwner = MakeText(GetDom(DataBlock, "68999", enDOMFunction.DOMFirst, "68000," & oTrans.ImportbuchungsID))
+        ImporOwner = MakeText(clDataEngine.GetDom(DataBlock, "68999", enDOMFunction.DOMFirst, "68000," & oTrans.ImportbuchungsID))
       Else
         ImporOwner = oTrans.Owner
       End If

@@ -188,7 +188,7 @@ Public Class clFondsTransactionPlan
 	''' </summary>
 	Public Sub JournalTransaction(ByVal oDatablock As clDataBlock)
 		' The index comes from the Owner's transaction set, and the journal date is today.
-		JournalTransaction(Today, clFondsTransactionSet.GetNextTransactionIndex(oDatablock, Owner))
+		JournalTransaction(Today, clFondsTransactionSet.GetNextTransactionIndex(oDatablock, {Owner}))
 	End Sub
 
 	''' <summary>

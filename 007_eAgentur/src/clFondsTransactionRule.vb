@@ -85,7 +85,7 @@ Public Class clFondsTransactionRule
 
         ' Only rows whose transfer type equals the rule's and whose 6T804 is null are affected.
         oQuery.Where.AddSimplePart("6T66U", TransferType)
-        oQuery.Where.AddSimplePart("6T804", Nothing, enClause_Operator.IS_NULL)
+        oQuery.Where.AddSimplePart("6T804", Nothing, enClause_Operator.Clause_IS)
 
         Select Case oTbl.TableID 'Struktur der Regel: Zuerst abbilungen von Beleg- und Valutawerten, dann für Velagskondition dann für Sachenkonditionen und dann für Provisionen
             Case "G0"

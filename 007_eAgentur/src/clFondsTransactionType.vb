@@ -101,6 +101,21 @@ Public Class clFondsTransactionType
     <FieldID("61816")> Public Property OPOS As Boolean
     <FieldID("61817")> Public Property OPOSContraAccount As Integer?
 
+    ''' <summary>
+    ''' The account number is the key of the type; without an OPOS contra account the contra
+    ''' account is the account itself.
+    ''' </summary>
+    Public ReadOnly Property Account As Integer
+        Get
+            Return ID
+        End Get
+    End Property
+    Public ReadOnly Property Contraaccount As Integer
+        Get
+            Return OPOSContraAccount.GetValueOrDefault(ID)
+        End Get
+    End Property
+
     <FieldID("616B0")> Public Property AddressID As String
     <FieldID("616B2")> Public Property Kontoverbindung As String
     <FieldID("61724")> Public Property Vertrieb As String

@@ -498,7 +498,7 @@ Public Class clFondsTransaction_new
     ''' </summary>
     Friend Shared Function FixTransactionText(strPrefix As String, _
                                                  strTransactionText As String, _
-                                                 strSuffix As String) As String
+                                                 Optional strSuffix As String = "") As String
         ' Null parts count as empty strings, so the length check and the join never see
         ' Nothing.
         If strPrefix Is Nothing Then strPrefix = String.Empty

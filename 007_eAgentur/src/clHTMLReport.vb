@@ -147,7 +147,7 @@ Partial Public Class clHTMLReport
         Dim oHTMLReport As clHTMLReport
         Dim oReport As clRowData.clFieldData = oRow.FieldData("90801", Nothing)
 
-        If oReport.ValueInteger = enReportSubTypes.enRST_Select Then
+        If oReport.ValueInteger = enReportType.enRT_SelectReport Then
             Dim oGenerator As New clSelectReportReport(oReportBlock, moFillBasis, moJob, Me, True, Me.ParameterCache)
             Dim oSelectReportData = oGenerator.SelectReportData(moJob.Locale).ReportData
             ' Select-type reports resolve the report to use for the job's locale before
@@ -205,7 +205,7 @@ Partial Public Class clHTMLReport
 
         Dim oHTMLReport As clHTMLReport
 
-        If oRow.FieldData("90801", Nothing).ValueInteger = enReportSubTypes.enRST_Select Then
+        If oRow.FieldData("90801", Nothing).ValueInteger = enReportType.enRT_SelectReport Then
             Dim oGenerator As New clSelectReportReport(oReportBlock, moFillBasis, moJob, Me, True, Me.ParameterCache)
             Dim oSelectReportData = oGenerator.SelectReportData(moJob.Locale).ReportData
             oHTMLReport = oSelectReportData.LoadReport(moJob, Me, ParameterCache)
@@ -495,7 +495,7 @@ Partial Public Class clHTMLReport
     Protected moFillBasis As clRowData
 
 
-    Protected MHTML As clBLOB = New clBLOB
+    Protected Friend MHTML As clBLOB = New clBLOB
 
 
     Protected _AvailableExportFormats As enExportFormat() = GetSupportedExportFormats()

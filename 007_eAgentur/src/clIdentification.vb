@@ -79,7 +79,7 @@ Public Class clIdentification
             ' empty. A value assigned before the first read is kept and no row read happens.
             ' Assigning an empty value before the first read still lets the getter fall back
             ' to the row.
-            If mdTools.IsEmpty(Me.mstrSearchName) AndAlso Not Me.mbSearchNameFilled AndAlso Me.Row.Status = enRowStatus.Ok Then
+            If mdTools.IsEmpty(Me.mstrSearchName) AndAlso Not Me.mbSearchNameFilled AndAlso Me.Row.Status = clRowData.enRowStatus.enReady Then
                 Me.mstrSearchName = Me.Row.FieldData("B3930", Me.DataBlock).ValueString
                 Me.mbSearchNameFilled = True
             End If

@@ -206,9 +206,9 @@ Public Class clInterfaceRelation
         oQ.Where.AddSimplePart(xtbl.IR.Field.Interface, strInterface)
         oQ.Where.AddSimplePart(xtbl.IR.Field.InterfacePartner, strInterfacePartner)
 
-        oQ.Where.AddSimplePart(xtbl.IR.Field.ExtID, Nothing, enClause_Operator.Clause_IsNotNull)
+        oQ.Where.AddSimplePart(xtbl.IR.Field.ExtID, Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
         oQ.Where.AddSimplePart(xtbl.IR.Field.ExtID, "", enClause_Operator.Clause_NotEqual)
-        oQ.Where.AddSimplePart(xtbl.IR.Field.Imported, Nothing, enClause_Operator.Clause_IsNotNull)
+        oQ.Where.AddSimplePart(xtbl.IR.Field.Imported, Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
         Dim oRow As clRowData = oQ.GetFirstRowData(oDataBlock)
         If oRow IsNot Nothing Then
             Return New clInterfaceRelation(oDataBlock, oRow)

@@ -55,10 +55,10 @@ Public Class clInvoiceSettings
 
 	Public Overrides Function ToString() As String
 
-		Dim strList As String = "clInvoiceSettings Params:" & clConst.CRLF
+		Dim strList As String = "clInvoiceSettings Params:" & vbCrLf
 
 		' Only the GKV flag is listed in the output.
-		strList += "GKV: " & blnGKV & clConst.CRLF
+		strList += "GKV: " & blnGKV & vbCrLf
 
 		Return strList
 

@@ -524,7 +524,7 @@ Public Class clMeldungBBK
 
                             intAnzahlErfolgreich -= 1
                             curNewFiles.Add(oFile.Key)
-                            oFile.Save(Nothing, Nothing)
+                            oFile.Save()
                         End If
 
                     End If

@@ -323,11 +323,11 @@ Public Class clMimevelData
             Return $"{MIMEVEL_DATA_FIELD_PLACEHOLDER_PREFIX}[{strRowId}][{strTargetField}]"
         End Function
 
-        Public Shared Function IsFieldPlaceholderValue(<NotNullWhen(True)> oValue As Object) As Boolean
+        Public Shared Function IsFieldPlaceholderValue(oValue As Object) As Boolean
             Return oValue IsNot Nothing AndAlso oValue.GetType() Is GetType(String) AndAlso CType(oValue, String).StartsWith(MIMEVEL_DATA_FIELD_PLACEHOLDER_PREFIX)
         End Function
 
-        Public Shared Function TryParseFieldPlaceholderValue(strValue As String, <MaybeNullWhen(False)> ByRef oParsedValue As clFieldPlaceholder) As Boolean
+        Public Shared Function TryParseFieldPlaceholderValue(strValue As String, ByRef oParsedValue As clFieldPlaceholder) As Boolean
             Try
                 Dim intPrefixLength = MIMEVEL_DATA_FIELD_PLACEHOLDER_PREFIX.Length()
 
@@ -1433,7 +1433,7 @@ Public Class clMimevelData
 
                     Dim oOrFilter As New clSQLQueryNew.clFilter(mdPublicEnums.WHERE_CLAUSE_LOGIC.LOGIC_OR)
 
-                    oOrFilter.AddSimplePart("78800", {"21", "80", "20"}, mdPublicEnums.enClause_Operator.Clause_None Or mdPublicEnums.enClause_Operator.Clause_IS Or mdPublicEnums.enClause_Operator.Clause_OneOf)
+                    oOrFilter.AddSimplePart("78800", {"21", "80", "20"}, enClause_Operator.Clause_Equals Or mdPublicEnums.enClause_Operator.Clause_IS Or enClause_Operator.Clause_IN)
                     oOrFilter.Parts.Add(New clSQLQueryNew.clConditionWhereClause(oDataBlock, strRights))
 
                     oSqlSplitter.AppendSQLWhere(oOrFilter.GetSQL())
@@ -1524,7 +1524,7 @@ Public Class clMimevelData
                 End If
             ElseIf oFilterElement.Type = clFilter.clFilterElement.enType.Condition Then
                 Dim strField As String = oFilterElement.Field
-                Dim enOp As mdPublicEnums.enClause_Operator = If(oFilterElement.Op, If(oFilterElement.Value.GetType().IsArray, mdPublicEnums.enClause_Operator.Clause_OneOf, mdPublicEnums.enClause_Operator.Clause_None))
+                Dim enOp As mdPublicEnums.enClause_Operator = If(oFilterElement.Op, If(oFilterElement.Value.GetType().IsArray, enClause_Operator.Clause_IN, enClause_Operator.Clause_Equals))
                 Dim oValue As Object = oFilterElement.Value
 
                 Dim oFieldOriginal As FieldMap.Entry = Nothing

@@ -175,7 +175,7 @@ Public Class clOpenDataCompliance
         ' The bit for each check comes from the enum's implicit value, which follows declaration
         ' order. Inserting or reordering members in these enums changes which stored bit means
         ' which check, so add new members only at the end.
-        For Each vltok As enCustomercompliancetype In [Enum].GetValues(Of enCustomercompliancetype)()
+        For Each vltok As enCustomercompliancetype In [Enum].GetValues(GetType(enCustomercompliancetype)).Cast(Of enCustomercompliancetype)()
             ' Only checks whose bit is set are listed, always with Proved = True. A row with no
             ' flags in a group leaves that group's property Nothing rather than holding an empty
             ' wrapper.
@@ -184,13 +184,13 @@ Public Class clOpenDataCompliance
             End If
         Next
 
-        For Each vltok As enContractcompliancetype In [Enum].GetValues(Of enContractcompliancetype)()
+        For Each vltok As enContractcompliancetype In [Enum].GetValues(GetType(enContractcompliancetype)).Cast(Of enContractcompliancetype)()
             If IsBitSet(oRow.FieldData("14805").ValueInteger, MakeInt(vltok)) Then
                 colCCC.Add(New clControllDetail(MakeInt(vltok), True))
             End If
         Next
 
-        For Each vltok As enInvestementsurveycompliancetype In [Enum].GetValues(Of enInvestementsurveycompliancetype)()
+        For Each vltok As enInvestementsurveycompliancetype In [Enum].GetValues(GetType(enInvestementsurveycompliancetype)).Cast(Of enInvestementsurveycompliancetype)()
             If IsBitSet(oRow.FieldData("14806").ValueInteger, MakeInt(vltok)) Then
                 colCISC.Add(New clControllDetail(MakeInt(vltok), True))
             End If

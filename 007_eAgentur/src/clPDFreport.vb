@@ -352,7 +352,7 @@ Partial Public Class clPDFReport
     End Property
 
     Public Shared Function GetSupportedExportFormats() As mdReport.enExportFormat()
-        Return {mdReport.enExportFormat.enPDFFile}
+        Return {mdReport.enExportFormat.PDF}
     End Function
     Private ReadOnly _AvailableExportFormats As mdReport.enExportFormat() = GetSupportedExportFormats()
 
@@ -513,7 +513,7 @@ Partial Public Class clPDFReport
         Return oMetaRet
     End Function
 
-    Public Function FillPlaceholders(text As String) As String
+    Public Function FillPlaceholders(text As String) As String Implements IEmailReport.FillPlaceholders
         ' Placeholders are filled from the first data row only, with German language settings.
         ' Without data the result is "".
         If moData Is Nothing Then Return ""
@@ -597,6 +597,17 @@ Partial Public Module mdBaseScripts
             Friend Sub New(oPdf As garveLin.Net.Tools.Pdf)
                 MyBase.New(oPdf, clMetaReport.PdfPostprocessEventArgs.enReason.Other)
             End Sub
+
+            ''' <summary>
+            ''' Die Feldwerte, mit denen das Formular gefüllt wird; ein Skript kann sie in
+            ''' Report_Start ändern.
+            ''' </summary>
+            Public Property FieldValues As Dictionary(Of String, String)
+            Public Property FieldsToFlatten As List(Of String)
+            ''' <summary>
+            ''' Zusätzliche Ergebnisse des Ausfüllens (PdfFormFiller.Fill)
+            ''' </summary>
+            Public Property AdditionalResults As Dictionary(Of String, Object)
         End Class
 
 

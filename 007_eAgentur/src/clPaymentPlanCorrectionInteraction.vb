@@ -190,7 +190,7 @@ Imports Microsoft.VisualBasic.CompilerServices
           oPlanitem.Where.AddSimplePart("6R999", moContract.Owner)
 
           oPlanitem.Where.Parts.Add(New clSQLQueryNew.clConditionBetween("6R801", DatePaymentDate, DatePaymentEndDate))
-          oPlanitem.Where.AddSimplePart("6R801", Nothing, mdPublicEnums.enClause_Operator.Clause_IS_NOT_NULL)
+          oPlanitem.Where.AddSimplePart("6R801", Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
           oPlanitem.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("6R660"))
           oPlanitem.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(dr.Identifier, "6R66Q", "6R999"))
 
@@ -209,7 +209,7 @@ Imports Microsoft.VisualBasic.CompilerServices
             oPaymentAfterSuspension.Where.AddSimplePart("6R620", moContract.Key)
             oPaymentAfterSuspension.Where.AddSimplePart("6R999", moContract.Owner)
             oPaymentAfterSuspension.Where.AddSimplePart("6R801", DatePaymentEndDate, mdPublicEnums.enClause_Operator.Clause_GreaterThan)
-            oPaymentAfterSuspension.Where.AddSimplePart("6R801", Nothing, mdPublicEnums.enClause_Operator.Clause_IS_NOT_NULL)
+            oPaymentAfterSuspension.Where.AddSimplePart("6R801", Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
             oPaymentAfterSuspension.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("6R660"))
             oPaymentAfterSuspension.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(dr.Identifier, "6R66Q", "6R999"))
 

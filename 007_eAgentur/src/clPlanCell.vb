@@ -1,4 +1,10 @@
 Public Class clPlanCell
+	''' <summary>Anlass einer Zelle: Index des Anlasses in clPlanIntervalls.Reasons.</summary>
+	Public Enum enAnlass
+		enSoll = 0
+		enIst = 1
+	End Enum
+
 	Public Event ValueChanged(sender As clPlanCell, point As clPlanPoint)
 
 	Public PlanPart As clPlanPartUI

@@ -81,9 +81,9 @@ Partial Public Class clPrintJob
       End If
 
       Select Case nDesiredShippingType
-        Case clAddressEnums.wuenschversand.Drucker
+        Case enStandardDesiredShippingType.Post
           strOutput = GetWunschversandDruckerSpecFromOutput(strOutput, mdGlobals.Settings.DBProps.DesiredShippingTypePostalLetterPrinter)
-        Case clAddressEnums.wuenschversand.EMail
+        Case enStandardDesiredShippingType.EMail
           ' HTML and MAIL formats are already sent as the e-mail itself. Resetting
           ' nDesiredShippingType to -1 stops SendReportResultWithCoverLetterEMail from sending a
           ' second, cover-letter mail afterwards.
@@ -100,15 +100,15 @@ Partial Public Class clPrintJob
             End If
             strOutput = ExportPrefix
           End If
-        Case clAddressEnums.wuenschversand.EServicePostkorb
+        Case enStandardDesiredShippingType.Portal
           If mdGlobals.Settings.DBProps.EServiceUploadPrinter.Value Then
             strOutput = UploadExport
           Else
             strOutput = InboxMessage
           End If
-        Case clAddressEnums.wuenschversand.AmtIntern
+        Case enStandardDesiredShippingType.Hauspost
           strOutput = GetWunschversandDruckerSpecFromOutput(strOutput, mdGlobals.Settings.DBProps.DesiredShippingTypeInternalLettersPrinter)
-        Case clAddressEnums.wuenschversand.Aufbewahren
+        Case enStandardDesiredShippingType.NurArchivieren
           strOutput = Aufbewahren
           Me.AllowDistributionLockOverride = True
         Case Else
@@ -398,7 +398,7 @@ Partial Public Class clPrintJob
 
       ' Still EMail here only for formats other than HTML and MAIL. The exported file is then
       ' mailed with a cover letter, and the mail is archived only when the setting allows it.
-      If nDesiredShippingType = clAddressEnums.wuenschversand.EMail Then
+      If nDesiredShippingType = enStandardDesiredShippingType.EMail Then
         Dim bArchiveAlso As Boolean = Me.ArchiveReport _
                           AndAlso Settings.DBProps.ArchiveDesiredShippingTypeEmailsToo.Value
 

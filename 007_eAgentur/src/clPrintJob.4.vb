@@ -345,7 +345,7 @@ Partial Public Class clPrintJob
 
                     If addrTO IsNot Nothing Then
                         If Settings.DBProps.UseNewAddresses.Value Then
-                            If addrTO.Row.FillStyle = enFillStyle.ShortFill Then
+                            If addrTO.Row.FillStyle = clRowData.enRowFillStyle.enPartial Then
                                 'wir brauchen das E-Mail Feld, dafür machen wir mal eine volle Abfrage
                                 addrTO = New clAddress(Me.DataBlock, addrTO.Identifier)
                             End If

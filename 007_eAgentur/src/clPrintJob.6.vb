@@ -385,7 +385,7 @@ Partial Public Class clPrintJob
 					Return New clReportRunResult() With {.ErrorMessage = _TF("Der Bericht '{0}' liefert keine Daten und wird daher nicht gedruckt!", ReportData.Name)}
 				End If
 
-				If IsFlagSet(ReportData.ArchiveFlags, enReportArchiveflags.DiasableReportArchiving) Then ' Reports Archive DiasableReportArchiving
+				If IsFlagSet(ReportData.ArchiveFlags, clReportData.enReportArchiveFlags.NeverArchive) Then ' Reports Archive DiasableReportArchiving
 					ArchiveReport = False
 				End If
 

@@ -148,7 +148,7 @@ Partial Public Class clPrintJob
             If Receipt IsNot Nothing AndAlso Not String.IsNullOrEmpty(Receipt.Key) Then
                 Receipt.Uploaded = CType(Uploaded, Date?)
                 Receipt.UploadID = UploadID
-                Receipt.Save(Nothing)
+                Receipt.Save()
             End If
         End If
     End Sub

@@ -269,7 +269,7 @@ Public Class clPrintReportMassAction
                 ' One upload covers all targets. It only happens when the output is identical for
                 ' all recipients, the first job is at least archived, and the target list is
                 ' known.
-                If Infos.IdenticalForAllRecipient AndAlso Infos.FirstPrintJob IsNot Nothing AndAlso Infos.FirstPrintJob.Status >= clPrintJob.enPrintStatus.Archived AndAlso oTargetsRowIdentifierList IsNot Nothing Then
+                If Infos.IdenticalForAllRecipient AndAlso Infos.FirstPrintJob IsNot Nothing AndAlso Infos.FirstPrintJob.Status >= clPrintJob.enPrintJobStatus.enArchived AndAlso oTargetsRowIdentifierList IsNot Nothing Then
                     Infos.FirstPrintJob.DoUploadExport(New List(Of clRowIdentifier)(oTargetsRowIdentifierList).ToArray())
                 End If
 

@@ -417,12 +417,17 @@ Public Class clProgressCallback
         RaiseEvent ItemFinished(oID, strMessage, oError, oData)
     End Sub
 
+    ''' <summary> Das aktive Fenster der Anwendung als Elternfenster des Fortschrittsdialogs; ohne aktives Fenster Nothing.</summary>
+    Public Shared Function GetActiveFormAsCallbackParent() As clFormWrapper
+        Return Form.ActiveForm
+    End Function
+
     Friend ReadOnly Property Parent As clFormWrapper
         Get
             Return moParent
         End Get
     End Property
-    Public Sub ShowDialog(parent As clFormWrapper)
+    Public Sub ShowDialog(Optional parent As clFormWrapper = Nothing)
         moParent = parent
         moParentForm = parent
         ' Called from a worker thread, the window must be built on the parent's UI thread, so the

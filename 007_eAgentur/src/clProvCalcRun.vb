@@ -8,7 +8,7 @@ Public Class clProvCalcRun
 
 
         Public Property Checked As Boolean Implements mdColumnStyle.ICheckableRow.Checked
-        Public Property Icon As Image Implements mdColumnStyle.ICheckableRow.Icon
+        Public Property Icon As Image
         Public Property Locked As Boolean
         Public Property CarerID As String
         Public Property CarerName As String
@@ -54,7 +54,7 @@ Public Class clProvCalcRun
         Implements mdColumnStyle.ICheckableRow
 
         Public Property Checked As Boolean Implements mdColumnStyle.ICheckableRow.Checked
-        Public Property Icon As Image Implements mdColumnStyle.ICheckableRow.Icon
+        Public Property Icon As Image
         Public Property BetreuerNr As String
         Public Property BetreuerName As String
         Public Property BetreuerGesperrt As Boolean
@@ -108,6 +108,22 @@ Public Class clProvCalcRun
             ProvBuCalcRate = MakeText(vData(21))
         End Sub
 
+    End Class
+
+    ''' <summary>
+    ''' Outcome of MoveProv: whether the booking went through, the message for the user and the
+    ''' exception that stopped it, if any.
+    ''' </summary>
+    Public Class Result
+        Public ReadOnly Success As Boolean
+        Public ReadOnly Message As String
+        Public ReadOnly [Exception] As Exception
+
+        Public Sub New(bSuccess As Boolean, strMessage As String, oException As Exception)
+            Success = bSuccess
+            Message = strMessage
+            [Exception] = oException
+        End Sub
     End Class
 
     Public RunningSum As Decimal = 0
@@ -421,7 +437,7 @@ Public Class clProvCalcRun
 
             ' Removes every temporary booking, including rows whose OK flag was not set, not only
             ' the ones just copied.
-            DataBlock.GetDataEngine.DeleteTable(xtbl.PU.Table)
+            DataBlock.GetDataEngine.DeleteTable(xtbl.PU.TableID)
 
             Dim pCount As Integer = 0
 
@@ -553,7 +569,7 @@ Public Class clProvCalcRun
     ''' Setting the flag to 0 marks no provision calculation as running.
     ''' </summary>
     Public Sub ResetProvCalculation(ByVal DataBlock As clDataBlock)
-        DataBlock.GetDataEngine.DeleteTable(xtbl.PU.Table)
+        DataBlock.GetDataEngine.DeleteTable(xtbl.PU.TableID)
         DataBlock.GetDataEngine.EmptyCache(xtbl.PU.Table)
         DataBlock.GetDataEngine.EmptyCache(xtbl.PB.Table)
 

@@ -1787,7 +1787,7 @@ Public Class clRentForecastCalcMassAction
 		Friend Shared Sub GetRentCalcData(oDataBlock As clDataBlock, oDetails As clRentForecastItem, arrID As IEnumerable(Of clRowIdentifier))
 			Dim parms As New List(Of DbParameter)
 
-			parms.Add(CreateIdListSqlDataRecord("@Assetowner", arrID.Select(Function(oId) oId.Owner)))
+			parms.Add(mdGlobals.DBLayer.CreateIdListSqlDataRecord("@Assetowner", arrID.Select(Function(oId) oId.Owner)))
 
 			Dim sqlCalcRentCompare As XElement = <sql><%= $"
 							SELECT
@@ -1833,7 +1833,7 @@ Public Class clRentForecastCalcMassAction
 		''' order.
 		''' </summary>
 		Friend Shared Sub GetLeaseData(oDataBlock As clDataBlock, oDetails As clRentForecastItem, arrID As IEnumerable(Of clRowIdentifier))
-			Dim parms As New List(Of DbParameter) From {CreateIdListSqlDataRecord("@Assetowner", arrID.Select(Function(oId) oId.Owner)), oDetails.StartDate.SqlParameter("@StartDate"), oDetails.EndDate.SqlParameter("@EndDate")}
+			Dim parms As New List(Of DbParameter) From {mdGlobals.DBLayer.CreateIdListSqlDataRecord("@Assetowner", arrID.Select(Function(oId) oId.Owner)), oDetails.StartDate.SqlParameter("@StartDate"), oDetails.EndDate.SqlParameter("@EndDate")}
 
 			' Abfrage der Mieten orientiert an clImmoAsset.LoadLeases
 			Dim sql As XElement = <sql><%= $"

@@ -922,7 +922,7 @@ Partial Public Class clReporting
 			Dim oDataEngine = oDataBlock.GetDataEngine
 			' Period dates are passed as yyyyMMdd. Example: a period ending 31 Dec 2023 gives
 			' PeriodeEnde "20231231".
-			results = oDataEngine.GetDataTableFromQuery(strSQL, True, mdGlobals.DBLayer.NewParameter("ID", rdPlan.Key), mdGlobals.DBLayer.NewParameter("Owner", rdPlan.FieldData("P0621").ValueString), mdGlobals.DBLayer.NewParameter("ML_ID", rdML.Key), mdGlobals.DBLayer.NewParameter("ML_Owner", rdML.Owner), mdGlobals.DBLayer.NewParameter("Periode", oCalcterm.Term), mdGlobals.DBLayer.NewParameter("PeriodeStart", oCalcterm.FirstDate.ToString("yyyyMMdd")), mdGlobals.DBLayer.NewParameter("PeriodeEnde", oCalcterm.LastDate.ToString("yyyyMMdd")))
+			results = oDataEngine.GetDataTableFromQuery(strSQL, True, {mdGlobals.DBLayer.NewParameter("ID", rdPlan.Key), mdGlobals.DBLayer.NewParameter("Owner", rdPlan.FieldData("P0621").ValueString), mdGlobals.DBLayer.NewParameter("ML_ID", rdML.Key), mdGlobals.DBLayer.NewParameter("ML_Owner", rdML.Owner), mdGlobals.DBLayer.NewParameter("Periode", oCalcterm.Term), mdGlobals.DBLayer.NewParameter("PeriodeStart", oCalcterm.FirstDate.ToString("yyyyMMdd")), mdGlobals.DBLayer.NewParameter("PeriodeEnde", oCalcterm.LastDate.ToString("yyyyMMdd"))})
 		End If
 
 		#Region "Import"

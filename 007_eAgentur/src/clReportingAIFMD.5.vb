@@ -366,7 +366,7 @@ Partial Public Class clReportingAIFMD
       End If
       ' The report is linked to the MK row it was built for.
       oReportFile.Target = New clRowIdentifier(rdMK.Key, MK.Table)
-      oReportFile.Save(Nothing, Nothing)
+      oReportFile.Save()
       If FileExist(oReportFile.File) Then
         If bOpenReport Then
           ShowInfo(_T("Bericht erfolgreich erstellt", Nothing), Nothing)

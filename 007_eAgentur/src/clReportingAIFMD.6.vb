@@ -590,7 +590,7 @@ Partial Public Class clReportingAIFMD
                     If AIF.F020_AIFReportCode <> 1 Then
                         Return False
                     End If
-                ElseIf strReportingCode.Between(2, 5) Then
+                ElseIf Between(strReportingCode, 2, 5) Then
                     If AIF.F020_AIFReportCode > 34 OrElse AIF.F020_AIFReportCode = 1 Then
                         Return False
                     End If

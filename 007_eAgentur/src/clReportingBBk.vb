@@ -189,7 +189,7 @@ Public MustInherit Class clReportingBBk
         Dim oAPI = New clNExtAPI(DataBlock, oSetting)
         Dim oSQLDU As New clSQLQueryNew(xtbl.DU.Table, enSqlFlags.None)
         oSQLDU.Where.AddSimplePart("C66Q3", strMKId)
-        oSQLDU.Where.AddSimplePart("C6805", "", enClause_Operator.IsNot)
+        oSQLDU.Where.AddSimplePart("C6805", "", (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
         For Each oDU In oSQLDU.GetRowDataList(DataBlock)
             Dim oFT As New clFileTransmission(DataBlock, oDU)
             ' Without a correlation ID, the upload is matched by file name plus type among the
@@ -228,7 +228,7 @@ Public MustInherit Class clReportingBBk
 
                     clArchiveStorage.WriteAllBytes(oNewFile.File, System.Text.Encoding.UTF8.GetBytes(MakeText(strResullt)))
 
-                    oNewFile.Save(Nothing, Nothing)
+                    oNewFile.Save()
                     oFT.History = oNewFile.SequenceID
                     oFT.Save(DataBlock)
                 Else

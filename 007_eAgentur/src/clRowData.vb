@@ -172,7 +172,7 @@ Public Class clRowData
         ''' longer than arrFields returns False at once, even if the surplus entries duplicate
         ''' allowed fields.
         ''' </summary>
-        Public Function ContainsOnly(arrFields As mdFieldmap.FieldMap.Entry()) As Boolean
+        Public Function ContainsOnly(ParamArray arrFields As mdFieldmap.FieldMap.Entry()) As Boolean
             If Me.Count > arrFields.Length Then
                 Return False
             Else

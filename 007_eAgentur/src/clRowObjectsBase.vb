@@ -195,7 +195,7 @@ Public MustInherit Class clRowObjectsBase
         ' filled object, account for partially filled rows, i.e. rows which
         ' only contain some of the fields of the "full" row.
         Me.Row = oRow.Clone
-        If (oRow.FillStyle = clRowData.enFillStyle.enPartialRow) Then
+        If (oRow.FillStyle = clRowData.enRowFillStyle.enPartial) Then
             ' row is not full, so we have to fill the property values individually
             For Each oFieldData In oRow.ToFieldDataArray
                 FillObject(oFieldData)
@@ -508,7 +508,7 @@ Public MustInherit Class clRowObjectsBase
         Dim oResult As clDataEngine.clDataChangeResult
 
         oResult = clDataEngine.ChangeRecordIDEx(DataBlock, oRow, oIDNew, Nothing)
-        If oResult.ChangeResult = clDataEngine.clDataChangeResult.enChangeResult.enSuccess Then
+        If oResult.ChangeResult = clDataEngine.enDataChangeResult.enDataChangeOK Then
             Row = DataBlock.GetRow(oIDNew, True, FillCalculatedFields).Clone
             FillObject()
         Else

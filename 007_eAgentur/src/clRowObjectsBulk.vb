@@ -132,7 +132,7 @@ Public Class clRowObjectsBulk
                                 d = New clRowData(i.Item1.Identifier)
                                 d.Status = enRowStatus.enPreparedForAdding
                             End If
-                            i.Item2(d)
+                            i.Item2.Invoke(d)
                         End If
                     Next
                 Next

@@ -210,7 +210,7 @@ Friend Class clS3ArchiveStorageProvider
         Return s3Client.Exists(ridEvent.Owner, ridEvent.Key, ridEvent.TableID)
     End Function
 
-    Public Function FormatFinalStorageFileName(ridEvent As clRowIdentifier, strSuffix As String, strExtension As String) As String Implements IArchiveStorageProvider.FormatFinalStorageFileName
+    Public Function FormatFinalStorageFileName(ridEvent As clRowIdentifier, Optional strSuffix As String = "", Optional strExtension As String = "") As String Implements IArchiveStorageProvider.FormatFinalStorageFileName
         ' Example: Owner "O1", TableID "7G", Key "ABCDEF12", ".pdf" gives
         ' "<ArchivePathS3>/O1/t7G/AB/CD/EF/ABCDEF12.pdf". A key shorter than six characters throws
         ' ArgumentOutOfRangeException.

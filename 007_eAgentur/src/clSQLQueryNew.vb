@@ -1184,7 +1184,7 @@ Public Class clSQLQueryNew
 			Dim strSQL As String = "("
 
 			Select Case Operation
-				Case enClause_Operator.Clause_IS, enClause_Operator.Clause_IsNot, enClause_Operator.Clause_EqualOrNull
+				Case enClause_Operator.Clause_IS, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT), enClause_Operator.Clause_EqualOrNull
 					' For IS, IS NOT and EqualOrNull, an expression that resolves to a field
 					' by its real name also accepts NULL or the type's empty value, joined by
 					' OR.
@@ -1346,7 +1346,7 @@ Public Class clSQLQueryNew
 		Public Function GetSQL() As String Implements ISQL.GetSQL
 			' Both the column and the value pass through an OnlyNumbers function before they
 			' are compared.
-			Dim strNumbers As String = OnlyNumbers(Value.ValueString)
+			Dim strNumbers As String = clStrUtil.StripChar(If(Value.ValueString, ""), "0123456789", False)
 			Return "dbo.OnlyNumbers( " & Value.Field.GetSQL & " ) = " _
 				   & New clRowData.clFieldData(Value.FieldID, strNumbers).GetSQL("", "")
 		End Function

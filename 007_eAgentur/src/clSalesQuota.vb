@@ -68,7 +68,7 @@ Public Class clSalesQuota
         If ValidUntil.HasValue Then
             oSqlSum.Where.AddSimplePart("20021", ValidUntil, enClause_Operator.Clause_EqualorLess)
         End If
-        oSqlSum.Where.AddSimplePart("20021", Nothing, enClause_Operator.Clause_IsNot)
+        oSqlSum.Where.AddSimplePart("20021", Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
         oSqlSum.Where.AddSimplePart("20800", Nothing, enClause_Operator.Clause_IS)
 
         oSqlSum.Where.AddSimpleInPart("20000", oSQb)

@@ -146,7 +146,7 @@ Public Class clSecuPay
 
             ' The product is taken from the first entry's owner, and the checks below apply it to
             ' every entry of the item.
-            Dim prRow As clRowData = DataBlock.GetRow(oSollListItem.Sollbuchungen(0).Owner, oSollListItem.Sollbuchungen(0).Owner, "21")
+            Dim prRow As clRowData = DataBlock.GetRow(oSollListItem.Sollbuchungen(0).Owner, oSollListItem.Sollbuchungen(0).Owner, "21", False)
 
             If IsNotEmpty(PR_SecupayCustomerFID) Then
                 If prRow.FieldData(PR_SecupayCustomerFID).Empty Then
@@ -171,7 +171,7 @@ Public Class clSecuPay
                 If (ShowInfo(GetRunningMainForm(), _T("Transaktion mit Status ""gezahlt"""), _TF("Die Transaktion  wurde schon auf Status ""gezahlt"" gestellt.", oSollListItem.Transaktion),
                 Buttons:={
                 _T("Datei nochmals erstellen"),
-                _T("Datei nicht erstellen")}) = clDialogResult.CommandButton2) Then
+                _T("Datei nicht erstellen")}) = enButtons.Button2) Then
 
                     ' Choosing not to recreate the file stops the whole check. Items after this
                     ' one are left unchecked.
@@ -238,7 +238,7 @@ Public Class clSecuPay
                     End If
 
                     'Old Way
-                    Dim bankRow As clRowData = DataBlock.GetRow(mdGlobals.Settings.UID, oSollTRX.KontoVerbindung, "B2")
+                    Dim bankRow As clRowData = DataBlock.GetRow(mdGlobals.Settings.UID, oSollTRX.KontoVerbindung, "B2", False)
 
                     Dim strSecupayContainer As String = String.Empty
                     If IsNotEmpty(KV_SecupayContainerFID) Then
@@ -308,7 +308,7 @@ Public Class clSecuPay
                     Dim F20_ID As Integer = Integer.Parse(oLock.Tag)
 
                     Dim nAmount As Decimal = 0
-                    Dim customerSecupayRow As clRowData = DataBlock.GetRow(oSollListItem.Sollbuchungen(0).Owner, oSollListItem.Sollbuchungen(0).Owner, "21")
+                    Dim customerSecupayRow As clRowData = DataBlock.GetRow(oSollListItem.Sollbuchungen(0).Owner, oSollListItem.Sollbuchungen(0).Owner, "21", False)
                     Dim oBasket As New JArray
 
                     Dim oSollSet As New clSollTransactionSet(DataBlock, DataBlock.QueryRow(New clRowIdentifier(F20_ID.ToString, customerSecupayRow.Owner, ZV.Table), False))
@@ -346,7 +346,7 @@ Public Class clSecuPay
                                 oBankAccount = DataBlock.QueryRow(New clRowIdentifier(oSollTRX.KontoVerbindung, xtbl.KV.Table.DefaultOwner, KV.Table), False)
                             ElseIf Not mdGlobals.Settings.DBProps.UseNewBankAccountUsage.Value Then
                                 'Old Way
-                                oBankAccount = DataBlock.GetRow(mdGlobals.Settings.UID, oSollTRX.KontoVerbindung, "B2")
+                                oBankAccount = DataBlock.GetRow(mdGlobals.Settings.UID, oSollTRX.KontoVerbindung, "B2", False)
                             End If
 
                             ' A missing bank-account row stops the whole run, and the Catch
@@ -523,7 +523,7 @@ Public Class clSecuPay
             ' non-empty relation ExtID of the product that starts with none of the customer
             ' prefixes is taken as the contract ID. Both lookups read the same relation rows, and
             ' the prefix alone tells them apart.
-            oFilter.AddSimplePart("C7912", strPrefix & "[_]%", enClause_Operator.Clause_NotLike)
+            oFilter.AddSimplePart("C7912", strPrefix & "[_]%", (enClause_Operator.Clause_Like Or enClause_Operator.Modifier_NOT))
         Next
 
         qIR.Where.Parts.Add(oFilter)
@@ -547,13 +547,13 @@ Public Class clSecuPay
 
     Public Overrides Function CancelPayOut(strID As String) As Boolean
         ' Payout relations are looked up in table "6J" and card payments in table "65".
-        moApiClient.CancelPayment(clInterfaceRelation.GetRelationForExtId(DataBlock, strID, moApiClient, "6J"), PaymentMethod.Ueberweisung, strID, Nothing)
+        moApiClient.CancelPayment(clInterfaceRelation.GetRelationForExtId(DataBlock, strID, moApiClient, "6J"), PaymentMethod.Secupaypayout, strID, Nothing)
 
         Return True
     End Function
 
     Public Function CancelPayIn(strID As String) As String
-        Dim response = moApiClient.CancelPayment(clInterfaceRelation.GetRelationForExtId(DataBlock, strID, moApiClient, "65"), PaymentMethod.Kreditkartentransaktion, strID, Nothing)
+        Dim response = moApiClient.CancelPayment(clInterfaceRelation.GetRelationForExtId(DataBlock, strID, moApiClient, "65"), PaymentMethod.Secupaydebits, strID, Nothing)
 
         Return JsonConvert.SerializeObject(response, Formatting.Indented)
     End Function
@@ -629,7 +629,7 @@ Public Class clSecuPay
         ' stored file, ID stays Nothing.
         Dim oSecupayPayment As New clSecupayPamentInfo(oSollTransactionSet)
 
-        Dim response = JsonConvert.SerializeObject(moApiClient.GetPayment(PaymentMethod.Ueberweisung, oSecupayPayment.ID), Formatting.Indented)
+        Dim response = JsonConvert.SerializeObject(moApiClient.GetPayment(PaymentMethod.Secupaypayout, oSecupayPayment.ID), Formatting.Indented)
 
         Dim oInfo As New clSecupayPamentInfo(response)
 
@@ -673,13 +673,13 @@ Public Class clSecuPay
     End Function
 
     Public Function GetPayOutInformation(strTransactionId As String) As String
-        Dim response = moApiClient.GetPayment(PaymentMethod.Ueberweisung, strTransactionId)
+        Dim response = moApiClient.GetPayment(PaymentMethod.Secupaypayout, strTransactionId)
 
         Return JsonConvert.SerializeObject(response, Formatting.Indented)
     End Function
     Public Function GetSecupayDebitTransaction(strTransactionId As String) As String
 
-        Dim response = moApiClient.GetPayment(PaymentMethod.Kreditkartentransaktion, strTransactionId)
+        Dim response = moApiClient.GetPayment(PaymentMethod.Secupaydebits, strTransactionId)
         Return JsonConvert.SerializeObject(response, Formatting.Indented)
     End Function
 
@@ -689,7 +689,7 @@ Public Class clSecuPay
         ' IDs with the "PCI_" prefix are fetched directly as card payments. Any other value is
         ' searched as a transaction hash.
         If (strTransactionId.StartsWith("PCI_")) Then
-            response = moApiClient.GetPayment(PaymentMethod.Kreditkartentransaktion, strTransactionId)
+            response = moApiClient.GetPayment(PaymentMethod.Secupaydebits, strTransactionId)
         Else
             response = moApiClient.GetPayments(-1, -1, Nothing, "transaction_hash:" & strTransactionId, Nothing)
         End If
@@ -1045,7 +1045,7 @@ Public Class clSecuPay
         ' The contract ID is resolved in this order: the argument, the product field, then the
         ' relation without a customer prefix.
         If String.IsNullOrEmpty(strProduktContractId) Then
-            Dim produktRow As clRowData = DataBlock.GetRow(strProdukt, strProdukt, "21")
+            Dim produktRow As clRowData = DataBlock.GetRow(strProdukt, strProdukt, "21", False)
             If IsNotEmpty(PR_SecupayContractFID) Then
                 strProduktContractId = produktRow.FieldData(PR_SecupayContractFID).ValueString
             End If
@@ -1091,7 +1091,7 @@ Public Class clSecuPay
         Dim oInterfaceRelation As clInterfaceRelation = clInterfaceRelation.SetRelation(DataBlock, New clRowIdentifier(strTransactionId, strProdukt, "65"), moApiClient)
 
         Dim strPaymentID As String = ""
-        Dim response As models.ResponseObject = moApiClient.CreatePayment(oInterfaceRelation, PaymentMethod.Kreditkartentransaktion, oPaymentRequest)
+        Dim response As models.ResponseObject = moApiClient.CreatePayment(oInterfaceRelation, PaymentMethod.Secupaydebits, oPaymentRequest)
         strPaymentID = response.id
 
         ' The returned ID is stored on the relation before the empty check, so an empty ID is

@@ -8,7 +8,7 @@ Public Class clSelectReportReport
 
     Private moJob As clPrintJob
     Private moFillBasis As clRowData
-    Protected Shared tracer As New clTracer("clSelectReportReport")
+    Private Shared tracer As New clTracer("clSelectReportReport")
     Public Property Result As clBLOB
 
     Public Sub New(oDataBlock As clDataBlock, oFillBasis As clRowData, oJob As clPrintJob, oParentReport As mdReport.IParentReportInfo, bNonInteractive As Boolean, oParameterCache As mdReport.ReportParameterCache)

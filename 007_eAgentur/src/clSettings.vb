@@ -435,6 +435,14 @@ Public Class clSettings
 	End Function
 
 	Public Property DBProps As clDBProperties
+
+	''' <summary> Die Einstellungen des Mietentwicklung-Forecasts (Datenschlüssel der Zeitreihen); sie stehen in DBProps.</summary>
+	Public ReadOnly Property ForecastAndPlanningDBProps As clDBProperties
+		Get
+			Return DBProps
+		End Get
+	End Property
+
 	Private moDataEngine As clDataEngine
 
 
@@ -639,7 +647,7 @@ Public Class clSettings
 		End Select
 
 		params.Add(DBLayer.NewParameter("key", strKey))
-		params.Add(DBLayer.NewParameter("value", IIf(strValue Is Nothing, DBNull.Value, strValue)))
+		params.Add(DBLayer.NewParameter("value", IIf(Of Object)(strValue Is Nothing, DBNull.Value, strValue)))
 		params.Add(DBLayer.NewParameter("changed", True))
 
 		moDataEngine.ExecLayer.ExecuteWithParameters(strSQL, params, True, 0)
@@ -681,7 +689,7 @@ Public Class clSettings
 								" SET " & enPM_tPM_FID_Value & " = @value, " & enPM_tPM_FID_Category & " = @category, " & enPM_tPM_FID_Owner & " = @owner, " & enPM_tPM_FID_Changed & " = @changed WHERE " & enPM_tPM_FID_Key & " = @key"
 		Dim params As New List(Of DbParameter)
 		params.Add(DBLayer.NewParameter("key", strKey))
-		params.Add(DBLayer.NewParameter("value", IIf(strValue Is Nothing, DBNull.Value, strValue)))
+		params.Add(DBLayer.NewParameter("value", IIf(Of Object)(strValue Is Nothing, DBNull.Value, strValue)))
 		params.Add(DBLayer.NewParameter("category", strCategory))
 		params.Add(DBLayer.NewParameter("owner", cstrParametersOwner))
 		params.Add(DBLayer.NewParameter("changed", True))

@@ -301,7 +301,7 @@ Public Class clShareTransactionTaskList
                 End If
             End If
 
-            For Each oCT In dictContract(oContract.VertragsNr)
+            For Each oCT As KeyValuePair(Of clShareTransaction, Decimal) In dictContract(oContract.VertragsNr)
                 Dim oABSRC As clShareTransaction = oCT.Key
                 If oCT.Value > 0 Then
                     listAddedTransactions.AddRange(TransferAB(tRV, tRN, oKVRV, oKVRN, oTarget, oCT.Value, mdTools.Coalesce(Of clShareTransactionTask)(tRV, tRN).Date.Date, oABSRC))
@@ -319,7 +319,7 @@ Public Class clShareTransactionTaskList
             End If
 
             'to detect changes in contract, if changed safe to db
-            If oContract.Row.Status = clDataRow.enRowStatus.SAVED Then oContract.Save()
+            If oContract.Row.Status = clRowData.enRowStatus.enReady Then oContract.Save()
 
         Next
         Return listAddedTransactions

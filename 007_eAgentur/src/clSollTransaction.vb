@@ -601,4 +601,11 @@ Public Class clSollTransaction
       Prepared = 9
    End Enum
 
+   ''' <summary>
+   ''' Field 65666: a collector (Sammler) is the master row that clSollTransactionMaster creates.
+   ''' </summary>
+   Public Enum enSollTransactionType
+      Sammler = 101
+   End Enum
+
 End Class

@@ -1027,7 +1027,7 @@ Public Class clSollTransactionSet
                         strSQL.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry("B2806", True))
                         strSQL.Distinct = True
 
-                        Dim arrTargetCountry As Object(,) = oDataBlock.GetDataEngine.GetListFromQuery(strSQL, arrOptionalParams:=arrOptionalParams.ToArray())
+                        Dim arrTargetCountry As Object(,) = oDataBlock.GetDataEngine.GetListFromQuery(strSQL, arrParams:=arrOptionalParams.ToArray())
                         If arrTargetCountry IsNot Nothing Then
                             For i As Integer = arrTargetCountry.GetLowerBound(0) To arrTargetCountry.GetUpperBound(0)
                                 Dim strCountry As String = mdTypes.MakeText(arrTargetCountry(i, 0))

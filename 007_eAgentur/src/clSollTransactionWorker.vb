@@ -31,7 +31,7 @@ Public Class clSollTransactionWorker
     Private Shared Sub ShowErrorsInt(Of T)(ByVal oDataBlock As clDataBlock, oParent As mdGlobals.clFormWrapper, ByVal oDueDate As Date, lstPaymentErrors As List(Of clPaymentError), ByVal oErrors As clMassError(Of T), Optional bSkipUserQuestion As Boolean? = False)
         ' The full list opens only when the question is skipped or the user picks the first button
         ' ("Gesamtliste anzeigen"). Closing the question dialog shows nothing further.
-        If bSkipUserQuestion OrElse mdTools.ShowInfo(oParent, mdGlobals._T("Erstellung des Zahlungsverkehrs", Nothing), mdGlobals._T("Bei der Erstellung des Zahlungsverkehrs sind Fehler aufgetreten.", Nothing), Nothing, Nothing, {mdGlobals._T("Gesamtliste anzeigen", Nothing), mdGlobals._T("Dialog schließen", Nothing)}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Warning, False, -1, -1) = dlgMsgButton.enMsgBut1 Then
+        If bSkipUserQuestion OrElse mdTools.ShowInfo(oParent, mdGlobals._T("Erstellung des Zahlungsverkehrs", Nothing), mdGlobals._T("Bei der Erstellung des Zahlungsverkehrs sind Fehler aufgetreten.", Nothing), Nothing, Nothing, {mdGlobals._T("Gesamtliste anzeigen", Nothing), mdGlobals._T("Dialog schließen", Nothing)}, garveLin.Net.Tools.TaskDialog.TaskDialogIcon.Warning, False, -1, -1) = enButtons.Button1 Then
             ' The grid needs at least one payment error or message. Otherwise the error object's
             ' own dialog is shown instead.
             If (lstPaymentErrors.Count > 0 OrElse oErrors.ErrorMessages.Count > 0) Then

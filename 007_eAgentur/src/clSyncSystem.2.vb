@@ -194,7 +194,7 @@ Partial Public Class clSyncSystem
                         ' storage.
                         If filenameChanged Then
                             oArchive.Filename = targetfile
-                            oArchive.Archive(Nothing)
+                            oArchive.Archive()
                         End If
                     End If
                 End If

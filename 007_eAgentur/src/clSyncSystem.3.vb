@@ -142,7 +142,7 @@ Partial Public Class clSyncSystem
         Public Owner As String
         Public [Type] As enOwnerType
         Public IsAdditionalDownloadOwner As Boolean
-        Public Sub New(strOwner As String, nType As enOwnerType, bDownOnly As Boolean)
+        Public Sub New(strOwner As String, nType As enOwnerType, Optional bDownOnly As Boolean = False)
             Owner = strOwner
             [Type] = nType
             IsAdditionalDownloadOwner = bDownOnly
@@ -190,7 +190,7 @@ Partial Public Class clSyncSystem
         Friend Username As String
         Friend Password As String = mdGlobals.Settings.DBProps.PWD.StringValue
 
-        Friend AlternativeImportDataFunction As ImportRowFunction
+        Friend AlternativeImportDataFunction As Func(Of clRowData, clRowData)
 
         Public Event TaskFinished As EventHandler(Of SyncTaskFinishedEventArgs)
 

@@ -341,7 +341,7 @@ Partial Public Class clSyncSystem
                                             ' Floats are parsed with invariant culture. A value
                                             ' that does not parse is stored as Nothing rather than
                                             ' failing the row.
-                                            If Double.TryParse(strValue, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, dblValue) Then
+                                            If Double.TryParse(strValue, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture, dblValue) Then
                                                 oValue = dblValue
                                             End If
                                             oRow.SetFieldData(mdGlobals.FieldMap.Item(strFieldID), oValue)

@@ -232,7 +232,7 @@ Public Class clTagResult
             sbWhereLines.AppendLine()
 
             Select Case xRI.TableID
-                Case xtbl.AD.Token
+                Case xtbl.AD.Table.Token
                     '$(HolderID)	B0	B0	B0
                     'Hier kann natürlich RI.Key nur BN sein ...
 
@@ -243,10 +243,10 @@ Public Class clTagResult
                     Else
                         oWhere.Parts.Add(
                             New clSQLQueryNew.clConditionComplex(
-                                $"/* RI{nCount} {xtbl.AD.Table.Token} */ ({FieldMap("2F6B0").RealFieldName} = @ID{nCount}          AND HA_TableID = '{xtbl.AD.Token}')"))
+                                $"/* RI{nCount} {xtbl.AD.Table.Token} */ ({FieldMap("2F6B0").RealFieldName} = @ID{nCount}          AND HA_TableID = '{xtbl.AD.Table.Token}')"))
                     End If
 
-                Case xtbl.BE.Token
+                Case xtbl.BE.Table.Token
                     ' If no BE row matches, @AddressID is NULL. The address comparison then never
                     ' matches, and only ID-based tags are returned.
                     sbWhereLines.AppendFormat("DECLARE @AddressID{0} {1} = (SELECT BE_AddressID FROM Agentur_BE_Betreuer WHERE BE_BeNr = @ID{0} AND BE_Owner = @OWNER{0})", nCount, DBLayer.GetSQLFieldType(FieldMap("506B0").FieldType, False, -1))
@@ -261,10 +261,10 @@ Public Class clTagResult
                     Else
                         oWhere.Parts.Add(
                             New clSQLQueryNew.clConditionComplex(
-                                $"/* RI{nCount} {xtbl.BE.Table.Token} */ (({FieldMap("2F650").RealFieldName} = @ID{nCount}          AND HA_TableID = '{xtbl.BE.Token}') OR (HI_AddressID = @AddressID{nCount}   AND HA_TableID = 'B0'))"))
+                                $"/* RI{nCount} {xtbl.BE.Table.Token} */ (({FieldMap("2F650").RealFieldName} = @ID{nCount}          AND HA_TableID = '{xtbl.BE.Table.Token}') OR (HI_AddressID = @AddressID{nCount}   AND HA_TableID = 'B0'))"))
                     End If
 
-                Case xtbl.KU.Token
+                Case xtbl.KU.Table.Token
                     sbWhereLines.AppendFormat("DECLARE @AddressID{0} {1} = (SELECT KU_AddressID FROM Agentur_KU_Kunden WHERE KU_MgNr = @ID{0} AND KU_Owner = @OWNER{0})", nCount, DBLayer.GetSQLFieldType(FieldMap("106B0").FieldType, False, -1))
                     sbWhereLines.AppendLine()
 
@@ -275,10 +275,10 @@ Public Class clTagResult
                     Else
                         oWhere.Parts.Add(
                             New clSQLQueryNew.clConditionComplex(
-                                $"/* RI{nCount} {xtbl.KU.Table.Token} */ (({FieldMap("2F610").RealFieldName} = @ID{nCount}          AND HA_TableID = '{xtbl.KU.Token}') OR (HI_AddressID = @AddressID{nCount}   AND HA_TableID = 'B0'))"))
+                                $"/* RI{nCount} {xtbl.KU.Table.Token} */ (({FieldMap("2F610").RealFieldName} = @ID{nCount}          AND HA_TableID = '{xtbl.KU.Table.Token}') OR (HI_AddressID = @AddressID{nCount}   AND HA_TableID = 'B0'))"))
                     End If
 
-                Case xtbl.PR.Token
+                Case xtbl.PR.Table.Token
                     If bIncludeTagsFromSubRecords Then
                         oWhere.Parts.Add(
                             New clSQLQueryNew.clConditionComplex(
@@ -286,7 +286,7 @@ Public Class clTagResult
                     Else
                         oWhere.Parts.Add(
                             New clSQLQueryNew.clConditionComplex(
-                                $"/* RI{nCount} {xtbl.PR.Table.Token} */ ({FieldMap("2F621").RealFieldName} = @ID{nCount}          AND HA_TableID = '{xtbl.PR.Token}')"))
+                                $"/* RI{nCount} {xtbl.PR.Table.Token} */ ({FieldMap("2F621").RealFieldName} = @ID{nCount}          AND HA_TableID = '{xtbl.PR.Table.Token}')"))
                     End If
 
                 Case xtbl.LD.Token

@@ -472,7 +472,7 @@ Public Class clTokenSaleSpooler
         ' here.
         osql.Where.AddSimplePart("C5804", {c_strStatus100_Precheck, c_strStatus110_Approval,
             c_strStatus500_Failed, c_strStatus900_Completed, c_strStatus990_Aborted},
-                             mdPublicEnums.enClause_Operator.Clause_Not_In_List)
+                             (enClause_Operator.Clause_IN Or enClause_Operator.Modifier_NOT))
         osql.Where.AddSimplePart("C5000", entry.ID, mdPublicEnums.enClause_Operator.Clause_NotEqual)
 
         If osql.GetRows(dataBlock).Count > 0 Then Return True
@@ -480,7 +480,7 @@ Public Class clTokenSaleSpooler
         osql = New clSQLQueryNew(xtbl.SP.Table, enSqlFlags.None)
         osql.Where.AddSimplePart("C5810", entry.ZusatzID)
         osql.Where.AddSimplePart("C5804", {c_strStatus500_Failed, c_strStatus900_Completed, c_strStatus990_Aborted},
-                                 mdPublicEnums.enClause_Operator.Clause_Not_In_List)
+                                 (enClause_Operator.Clause_IN Or enClause_Operator.Modifier_NOT))
         ' Second query: only lower IDs, but any unfinished stage counts, including precheck
         ' and approval.
         osql.Where.AddSimplePart("C5000", entry.ID, mdPublicEnums.enClause_Operator.Clause_LessThan)

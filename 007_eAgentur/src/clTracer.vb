@@ -3,7 +3,8 @@ Imports eAgentur.mdTracer
 ''' <summary>
 ''' Log Statements die nur in Debug Mode aktiviert sind
 ''' </summary>
-Friend Class clTracer
+Public Class clTracer
+    Implements IDisposable
 
     Public ReadOnly LogLevel As enLogLevel
     Private mstrName As String
@@ -31,6 +32,22 @@ Friend Class clTracer
                 End Select
             End If
         Next
+    End Sub
+
+    Private moTimedTrace As IDisposable
+
+    ''' <summary>
+    ''' Für Using-Blöcke: protokolliert den Abschnitt strName mit seinen Argumenten und dessen Dauer
+    ''' (mdTracer.TraceTimed) bis Dispose.
+    ''' </summary>
+    Friend Sub New(strName As String, strArg1 As String, strArg2 As String)
+        Me.New(strName)
+        moTimedTrace = TraceTimed(strName, strArg1, strArg2)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        moTimedTrace?.Dispose()
+        moTimedTrace = Nothing
     End Sub
 
     Public Sub Info(strMessage As String)

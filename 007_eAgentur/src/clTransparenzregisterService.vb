@@ -41,9 +41,9 @@ Public Class clTransparenzregisterService
         If Software = enSoftware.enIxbeRen Then
             oAddressQuery.From.AddTable(xtbl.KU.Table, JOIN_TYPE.INNER_JOIN)
         End If
-        oAddressQuery.Where.Parts.Add(New clConditionBetween(FieldMap.Item("B0891"),
+        oAddressQuery.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(FieldMap.Item("B0891"),
                                                              clAddress.enAddressType.enLegalEntitity, clAddress.enAddressType.enDomesticGovernmentBody))
-        oAddressQuery.Where.Parts.Add(New clConditionNotIn(FieldMap.Item("B0891"), {clAddress.enAddressType.enBeneficialOwner, clAddress.enAddressType.enLegalRepresentative}))
+        oAddressQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotIn(FieldMap.Item("B0891"), {clAddress.enAddressType.enBeneficialOwner, clAddress.enAddressType.enLegalRepresentative}))
 
         Return oAddressQuery
     End Function
@@ -56,10 +56,10 @@ Public Class clTransparenzregisterService
         oEventQuery.From.AddTable(xtbl.IR.Table, JOIN_TYPE.LEFT_JOIN)
         oEventQuery.From.AddTable(xtbl.PJ.Table, JOIN_TYPE.LEFT_JOIN, New mdFieldmap.JoinMapEntry("7M800", "7K", "7M801", "7K000", "7M802", "7K999"))
 
-        oEventQuery.Where.Parts.Add(New clConditionBetween(FieldMap.Item("B0891"), clAddress.enAddressType.enLegalEntitity, clAddress.enAddressType.enDomesticGovernmentBody))
-        oEventQuery.Where.Parts.Add(New clConditionNotIn(FieldMap.Item("B0891"), {clAddress.enAddressType.enBeneficialOwner, clAddress.enAddressType.enLegalRepresentative}))
+        oEventQuery.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(FieldMap.Item("B0891"), clAddress.enAddressType.enLegalEntitity, clAddress.enAddressType.enDomesticGovernmentBody))
+        oEventQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotIn(FieldMap.Item("B0891"), {clAddress.enAddressType.enBeneficialOwner, clAddress.enAddressType.enLegalRepresentative}))
         oEventQuery.Where.AddSimplePart("7K800", EVENT_NAME)
-        oEventQuery.Where.Parts.Add(New clConditionEmptyOrNull("7K67K"))
+        oEventQuery.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("7K67K"))
         Return oEventQuery
     End Function
 
@@ -77,9 +77,9 @@ Public Class clTransparenzregisterService
 
     Public Shared Function GetOrderedEventRows(oDataBlock As clDataBlock) As List(Of clRowData)
         Dim oEventQuery = GetEventBaseQuery()
-        oEventQuery.Where.Parts.Add(New clConditionNotEmpty("7M803"))
-        oEventQuery.Where.Parts.Add(New clConditionNotEmpty("C7912"))
-        oEventQuery.Where.Parts.Add(New clConditionEmptyOrNull("7K807"))
+        oEventQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("7M803"))
+        oEventQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("C7912"))
+        oEventQuery.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("7K807"))
         Return oEventQuery.GetRowDataList(oDataBlock)
     End Function
 
@@ -105,14 +105,14 @@ Public Class clTransparenzregisterService
 
     Public Shared Function GetFileRowsForEvents(oDataBlock As clDataBlock, colEventKeys As List(Of String)) As List(Of clRowData)
         Dim oFileQuery = GetQueryForFiles("pdf")
-        oFileQuery.Where.Add(New clConditionIn("7K67K", colEventKeys.ToArray))
+        oFileQuery.Where.Add(New clSQLQueryNew.clConditionIn("7K67K", colEventKeys.ToArray))
         Return oFileQuery.GetRowDataList(oDataBlock)
     End Function
 
     Public Shared Function GetUndownloadedFileRowsForEvents(oDataBlock As clDataBlock, strEventKey As String) As List(Of clRowData)
         Dim oFileQuery = GetQueryForFiles("pdf")
         oFileQuery.Sort.Add("7Q805", False)
-        oFileQuery.Where.Parts.Add(New clConditionEmptyOrNull("7Q801"))
+        oFileQuery.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("7Q801"))
 
         If IsNotEmpty(strEventKey) Then
             oFileQuery.Where.AddSimplePart("7K67K", strEventKey)
@@ -121,8 +121,8 @@ Public Class clTransparenzregisterService
         Dim oEventSubQuery = New clSQLQueryNew(xtbl.EE.Table)
         oEventSubQuery.Fields.Add("7K000")
         oEventSubQuery.Where.AddSimplePart("7K800", EVENT_NAME)
-        oEventSubQuery.Where.Parts.Add(New clConditionEmptyOrNull("7K67K"))
-        oEventSubQuery.Where.Parts.Add(New clConditionNotEmpty("7K807"))
+        oEventSubQuery.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("7K67K"))
+        oEventSubQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("7K807"))
         oFileQuery.Where.AddSimpleInPart("7K67K", oEventSubQuery)
 
         Return oFileQuery.GetRowDataList(oDataBlock)
@@ -134,7 +134,7 @@ Public Class clTransparenzregisterService
         If bLimitRowsNumber Then oFileQuery.MaxRecords = 100
 
         oFileQuery.Sort.Add("7Q805", False)
-        oFileQuery.Where.Parts.Add(New clConditionNotEmpty("7Q801"))
+        oFileQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("7Q801"))
         If dEndDate.HasValue Then
             oFileQuery.Where.AddSimplePart("7K806", dEndDate, enClause_Operator.Clause_EqualorLessorNull)
         End If
@@ -144,7 +144,7 @@ Public Class clTransparenzregisterService
 
         If bOnlyPendingFiles Then
             Dim oEventSubQuery = GetMoreRecentDocumentSubQuery()
-            oEventSubQuery.Where.Parts.Add(New clConditionEmptyOrNull("7K807"))
+            oEventSubQuery.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("7K807"))
 
             oFileQuery.Where.AddSimpleInPart("7K67K", oEventSubQuery)
         End If
@@ -158,12 +158,12 @@ Public Class clTransparenzregisterService
         oEventSubQuery.From.AddTable(xtbl.EE.Table, JOIN_TYPE.INNER_JOIN)
 
         If colAddress IsNot Nothing Then
-            oEventSubQuery.Where.Parts.Add(New clConditionIn("7L801", colAddress.ToArray))
+            oEventSubQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn("7L801", colAddress.ToArray))
         End If
         oEventSubQuery.Where.AddSimplePart("7L800", "B0")
         oEventSubQuery.Where.AddSimplePart("7L802", xtbl.AD.Table.DefaultOwner)
         oEventSubQuery.Where.AddSimplePart("7K800", EVENT_NAME)
-        oEventSubQuery.Where.Parts.Add(New clConditionEmptyOrNull("7K67K"))
+        oEventSubQuery.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("7K67K"))
 
         Return oEventSubQuery
     End Function
@@ -182,7 +182,7 @@ Public Class clTransparenzregisterService
 
     Public Shared Function GetMoreRecentDateOfDocument(oDataBlock As clDataBlock, colAddress As List(Of String)) As Dictionary(Of String, Date)
         Dim oEventSubQuery = GetMoreRecentDocumentSubQuery(colAddress)
-        oEventSubQuery.Where.Parts.Add(New clConditionNotEmpty("7K807"))
+        oEventSubQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("7K807"))
 
         Dim oFileQuery = GetMoreRecentDocumentBaseQuery()
         oFileQuery.Where.AddSimpleInPart("7K67K", oEventSubQuery)
@@ -224,8 +224,8 @@ Public Class clTransparenzregisterService
 
     Public Shared Function GetFileRowsForDocumentDownload(oDataBlock As clDataBlock, strEvents As String()) As List(Of clRowData)
         Dim oFileQuery = GetQueryForFiles("pdf")
-        oFileQuery.Where.Parts.Add(New clConditionIn("7K67K", strEvents))
-        oFileQuery.Where.Parts.Add(New clConditionEmptyOrNull("7Q801"))
+        oFileQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn("7K67K", strEvents))
+        oFileQuery.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("7Q801"))
 
         Return oFileQuery.GetRowDataList(oDataBlock)
     End Function
@@ -569,11 +569,11 @@ Public Class clTransparenzregisterService
 
         Dim matches = Text.RegularExpressions.Regex.Matches(oParseRegisterNumberArgs.Input, "\d+")
 
-        If matches.Any Then
+        If matches.Count > 0 Then
             If matches.Count > 1 Then
                 oParseRegisterNumberArgs.ErrorMessage = _T("")
             Else
-                oParseRegisterNumberArgs.OutPut = matches.First.Value
+                oParseRegisterNumberArgs.OutPut = matches(0).Value
             End If
         Else
             oParseRegisterNumberArgs.ErrorMessage = _T("")

@@ -251,11 +251,11 @@ Partial Public Class clUebertragung
 					.Where.AddSimplePart("B26B0", oTarget.AddressID)
 					.Where.AddSimplePart("B2999", Settings.UID)
 					.Where.AddSimplePart("B2807", 0)
-					.Where.Parts.Add(New clConditionEmptyOrNull("B2808"))
+					.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("B2808"))
 					' With the second-set-of-eyes setting, only bank accounts meeting the extra
 					' approval conditions are counted.
 					If Settings.DBProps.SecondSetOfEyesBankAccounts.Value Then
-						.Where.Parts.Add(New clConditionNotEmpty("B2911"))
+						.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("B2911"))
 						.Where.AddSimplePart("B2910", Nothing, CType(1031, mdPublicEnums.enClause_Operator))
 					End If
 					' True as soon as one target's address has exactly one matching account. Zero
@@ -282,9 +282,9 @@ Partial Public Class clUebertragung
 		With New clSQLQueryNew(xtbl.UT)
 			.Where.AddSimplePart("6T620", oSourceContract.VertragsNr)
 			.Where.AddSimplePart("6T999", oSourceContract.Owner)
-			.Where.Parts.Add(New clConditionNotEmpty("6T320"))
+			.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("6T320"))
 			' Only rows that name both a contract and the value in 6T610 are checked.
-			.Where.Parts.Add(New clConditionNotEmpty("6T610"))
+			.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("6T610"))
 
 			For Each oRow In .GetRowDataList(oDataBlock)
 				With New List(Of DbParameter)
@@ -408,16 +408,16 @@ Partial Public Class clUebertragung
 		' (RV), otherwise booking into the target (RN).
 		If (blnVerkauf) Then
 			oIOp.TransferFlag = KENNZ_VE
-			oIOp.Description = If(Not String.IsNullOrEmpty(oRule.TransactionText), oRule.TransactionText, FixTransactionText("VE ", strText))
+			oIOp.Description = If(Not String.IsNullOrEmpty(oRule.TransactionText), oRule.TransactionText, clFondsTransaction_new.FixTransactionText("VE ", strText))
 		ElseIf (bContraAccount2) Then
 			oIOp.TransferFlag = KENNZ_KH
-			oIOp.Description = If(Not String.IsNullOrEmpty(oRule.TransactionText), oRule.TransactionText, FixTransactionText("KH ", strText))
+			oIOp.Description = If(Not String.IsNullOrEmpty(oRule.TransactionText), oRule.TransactionText, clFondsTransaction_new.FixTransactionText("KH ", strText))
 		ElseIf oTargetContract Is Nothing Then
 			oIOp.TransferFlag = KENNZ_RV
 			oIOp.Description = "Übertragung an " & oUT.ZielVertragsNr
 		Else
 			oIOp.TransferFlag = KENNZ_RN
-			oIOp.Description = FixTransactionText("", If(Not String.IsNullOrEmpty(oRule.TransactionText), oRule.TransactionText, "Ü " & strText), " von " & oUT.QuellVertragsNr)
+			oIOp.Description = clFondsTransaction_new.FixTransactionText("", If(Not String.IsNullOrEmpty(oRule.TransactionText), oRule.TransactionText, "Ü " & strText), " von " & oUT.QuellVertragsNr)
 			oIOp.VertragsNr = oTargetContract.VertragsNr
 			oIOp.BeteiligungsNr = oTargetContract.KundenNr
 
@@ -484,7 +484,7 @@ Partial Public Class clUebertragung
 				Dim oCheckIfOPOSAccount As New clSQLQueryNew(xtbl.BT)
 				oCheckIfOPOSAccount.Fields.Add(New clConstantField("61000").GroupFunction(GROUPFUNC.GROUPFUNC_DOMCount))
 				oCheckIfOPOSAccount.Where.AddSimplePart("61999", oBD.Owner)
-				oCheckIfOPOSAccount.Where.Parts.Add(New clConditionIn("61000", {oIOp.Account, oIOp.ContraAccount}))
+				oCheckIfOPOSAccount.Where.Parts.Add(New clSQLQueryNew.clConditionIn("61000", {oIOp.Account, oIOp.ContraAccount}))
 				Dim oSubClause = New clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
 				oSubClause.AddSimplePart("61816", True)
 				oSubClause.AddSimplePart("61817",, enClause_Operator.Clause_NotEqual)
@@ -494,7 +494,7 @@ Partial Public Class clUebertragung
 				Dim oCheckIfHasOPOSContraAccount As New clSQLQueryNew(xtbl.BT)
 				oCheckIfHasOPOSContraAccount.Fields.Add(New clConstantField("61000").GroupFunction(GROUPFUNC.GROUPFUNC_DOMCount))
 				oCheckIfHasOPOSContraAccount.Where.AddSimplePart("61999", oBD.Owner)
-				oCheckIfHasOPOSContraAccount.Where.Parts.Add(New clConditionIn("61817", {oIOp.Account, oIOp.ContraAccount}))
+				oCheckIfHasOPOSContraAccount.Where.Parts.Add(New clSQLQueryNew.clConditionIn("61817", {oIOp.Account, oIOp.ContraAccount}))
 
 				' Without preloaded types, the database decides instead. OposID is cleared only
 				' when neither query finds an OPOS-relevant account among Account and

@@ -226,7 +226,7 @@ Partial Public Class clUebertragung
             ' filled and B2910 is set.
             If mdGlobals.Settings.DBProps.SecondSetOfEyesBankAccounts.Value Then
                 oSQLQueryNew.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("B2911")) 'Gegenprüfung B2911
-                oSQLQueryNew.Where.AddSimplePart("B2910", vbNullString, mdPublicEnums.enClause_Operator.CLAUSE_OP_IsNot)  'Gegenprüfung Check durch B2910
+                oSQLQueryNew.Where.AddSimplePart("B2910", vbNullString, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))  'Gegenprüfung Check durch B2910
             End If
 
             Dim colRD As List(Of clRowData) = oSQLQueryNew.GetRowDataList(oDataBlock)

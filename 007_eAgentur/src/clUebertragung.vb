@@ -183,7 +183,7 @@ Partial Public Class clUebertragung
         ' Handelsregister oder Vertriebsaussendienst "keinen Folgevertrag anlegen"
         Dim oFilter As New clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
         oFilter.AddSimplePart("20830", True)
-        oFilter.AddSimplePart("82000", Nothing, enClause_Operator.enIsNot_)
+        oFilter.AddSimplePart("82000", Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
         strQuery.Where.Parts.Add(oFilter)
         If oDataBlock.DataEngine.GetBoolFromQuery(strQuery) Then
             Return _TF("HR-Eintragung beim Vertrag {0}/{1} vorhanden; ", riVT.Key, riVT.Owner) & vbCrLf

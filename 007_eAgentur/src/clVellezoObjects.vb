@@ -192,7 +192,7 @@ Public Class clVellezoInvestmentSurvey
        oRow.ContainsField("15804") AndAlso
        oRow.ContainsField("15805") Then
 
-      For Each enValue As enOpenDataInvestmentType In [Enum].GetValues(Of enOpenDataInvestmentType)()
+      For Each enValue As enOpenDataInvestmentType In [Enum].GetValues(GetType(enOpenDataInvestmentType)).Cast(Of enOpenDataInvestmentType)()
         ' Only these investment types are sent. Each enum value is passed to IsBitSet as the bit
         ' to test in the flag field 15801.
         If MakeInt(enValue).IsAnyOf(New Integer() {0, 3, 4, 5, 8, 10, 17}) Then

@@ -73,7 +73,7 @@ Friend Class clWindowsFileSystemArchiveStorageProvider
     Return True
   End Function
 
-  Public Function FormatFinalStorageFileName(ridEvent As clRowIdentifier, strSuffix As String, strExtension As String) As String Implements IArchiveStorageProvider.FormatFinalStorageFileName
+  Public Function FormatFinalStorageFileName(ridEvent As clRowIdentifier, Optional strSuffix As String = "", Optional strExtension As String = "") As String Implements IArchiveStorageProvider.FormatFinalStorageFileName
     ' Files go into one folder per month, e.g. "202405". The trailing separator lets the name be
     ' appended directly.
     Dim strFolder As String = System.IO.Path.Combine(Settings.DBProps.ArchivePath.Value, Today.ToString("yyyyMM")) & System.IO.Path.DirectorySeparatorChar

@@ -122,11 +122,11 @@ Public Class frmAddressRoles
         Dim oParentFilter As clFilter
 
         Dim oFilterBeteiligungsebenen As New clFilter(WHERE_CLAUSE_LOGIC.LOGIC_AND)
-        oFilterBeteiligungsebenen.AddSimplePart("B0720", "", enClause_Operator.enNotEqual)
+        oFilterBeteiligungsebenen.AddSimplePart("B0720", "", enClause_Operator.Clause_NotEqual)
 
         Dim oFilterVertragsebenen As New clFilter(WHERE_CLAUSE_LOGIC.LOGIC_AND)
-        oFilterVertragsebenen.AddSimplePart("B0720", "", enClause_Operator.enNotEqual)
-        oFilterVertragsebenen.AddSimplePart("B0620", "", enClause_Operator.enNotEqual)
+        oFilterVertragsebenen.AddSimplePart("B0720", "", enClause_Operator.Clause_NotEqual)
+        oFilterVertragsebenen.AddSimplePart("B0620", "", enClause_Operator.Clause_NotEqual)
 
         oParentFilter = New clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
         ' The filter holds ParentCondition itself, so setting its Identifier in Fill retargets the

@@ -117,10 +117,10 @@ Public Class frmAdresseRollen
             Initialized = True
 
             Dim BetFilter As clSQLQueryNew.clFilter = New clSQLQueryNew.clFilter(mdPublicEnums.WHERE_CLAUSE_LOGIC.LOGIC_AND) ' Adressen die noch nicht in anderer Bet sind
-            BetFilter.AddSimplePart("B0720", "", mdPublicEnums.enClause_Operator.OP_NOT_EMPTY)
+            BetFilter.AddSimplePart("B0720", "", enClause_Operator.Clause_NotEqual)
             Dim VertragFilter As clSQLQueryNew.clFilter = New clSQLQueryNew.clFilter(mdPublicEnums.WHERE_CLAUSE_LOGIC.LOGIC_AND) ' Adressen die noch nicht im anderen Vertrag sind
-            VertragFilter.AddSimplePart("B0720", "", mdPublicEnums.enClause_Operator.OP_NOT_EMPTY)
-            VertragFilter.AddSimplePart("B0620", "", mdPublicEnums.enClause_Operator.OP_NOT_EMPTY)
+            VertragFilter.AddSimplePart("B0720", "", enClause_Operator.Clause_NotEqual)
+            VertragFilter.AddSimplePart("B0620", "", enClause_Operator.Clause_NotEqual)
 
             Dim otherBetFilter As clSQLQueryNew.clFilter = New clSQLQueryNew.clFilter(mdPublicEnums.WHERE_CLAUSE_LOGIC.LOGIC_OR) ' Adressen die noch nicht in anderer Bet sind
             otherBetFilter.Parts.Add(BetFilter)

@@ -441,7 +441,7 @@ Partial Public Class frmCampaign
     End Function
 
     Private Sub cmdEditQuery_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdEditQuery.Click
-        Using ShowProgress(cmdEditQuery)
+        Using frmIndeterminatedProgress.ShowProgress(cmdEditQuery)
             Dim nResult As DialogResult
             Dim strSQL As String
 
@@ -591,7 +591,7 @@ Partial Public Class frmCampaign
             Return Nothing
         End If
 
-        Using ShowProgress(Me)
+        Using frmIndeterminatedProgress.ShowProgress(Me)
             Try
                 Using SetHourglass(Nothing)
                     Return DataBlock.GetDataEngine.GetDataTableFromQuery(strSQL, True, Nothing, Settings.DBProps.ReportQueryTimeOut.Value)

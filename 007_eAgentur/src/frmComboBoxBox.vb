@@ -50,7 +50,7 @@ Public Class frmComboBoxBox
     ''' bMustSelect lässt OK erst mit einer Auswahl zu; strDetailLabel zeigt den gewählten Eintrag
     ''' darunter an, oOnSelect wird bei jedem Wechsel der Auswahl gerufen.
     ''' </summary>
-    Public Overridable Function Ask(strTitle As String, strLabel As String, oList As Object, strDefault As String, ByRef strResult As String,
+    Public Overridable Function Ask(strTitle As String, strLabel As String, oList As Object, strDefault As String, Optional ByRef strResult As String = Nothing,
                                     Optional eData As enComboBoxData = enComboBoxData.enIsTag, Optional oParent As Form = Nothing,
                                     Optional eStyle As enStyle = enStyle.enCombo, Optional bMustSelect As Boolean = False,
                                     Optional strDetailLabel As String = "", Optional oOnSelect As Action = Nothing) As Boolean
@@ -160,7 +160,7 @@ Public Class frmComboBoxBox
     End Function
 
     ''' <summary>Auswahl aus einem festen Array (eine oder zwei Dimensionen, die erste Spalte ist der Schlüssel).</summary>
-    Public Shared Function AskFixedList(strTitle As String, strLabel As String, oList As Object, strDefault As String, ByRef strResult As String,
+    Public Shared Function AskFixedList(strTitle As String, strLabel As String, oList As Object, strDefault As String, Optional ByRef strResult As String = Nothing,
                                         Optional oParent As Form = Nothing, Optional eStyle As enStyle = enStyle.enCombo,
                                         Optional bMustSelect As Boolean = False) As Boolean
         Using oFrm As New frmComboBoxBox(Nothing)

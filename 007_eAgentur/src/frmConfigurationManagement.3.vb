@@ -136,8 +136,8 @@ Partial Public Class frmConfigurationManagement
                 ProgressBar.Invoke(Sub() ProgressBar.cmdRun.Enabled = True)
                 FillData(selectedType)
                 If bAllTabs Then
-                    For Each configType In System.Enum.GetValues(Of enConfigType)()
-                        If selectedType <> configType AndAlso configType <> enConfigType.Undefined Then
+                    For Each configType In System.Enum.GetValues(GetType(enConfigType)).Cast(Of enConfigType)()
+                        If selectedType <> configType AndAlso configType <> enConfigType.enNone Then
                             StartInThread(Sub() FillData(configType))
                         End If
                     Next

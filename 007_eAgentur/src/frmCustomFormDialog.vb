@@ -12,11 +12,14 @@ Partial Public Class frmCustomFormDialog
 
     Public ShowOKCancel As Boolean = False
     Public ShowSaveButton As Boolean = False
+    ''' <summary> Aus dem Konstruktor: ShowAndFill zeigt den Dialog immer modal.</summary>
+    Private mbModal As Boolean = False
 
-    Public Sub New(oDataBlock As clDataBlock, strCustomFormName As String, strTitle As String, Optional strInitTag As String = "", Optional bShowOKCancel As Boolean = False, Optional bShowLogButton As Boolean = False, Optional strIconName As String = Nothing, Optional bReadOnly As Boolean = False, Optional bShowSaveButton As Boolean = False)
+    Public Sub New(oDataBlock As clDataBlock, strCFTemplateID As String, strTitle As String, Optional strInitTag As String = "", Optional bShowOKCancel As Boolean = False, Optional bShowLogButton As Boolean = False, Optional IconName As String = Nothing, Optional bReadOnly As Boolean = False, Optional bShowSaveButton As Boolean = False, Optional bModal As Boolean = False)
         MyBase.New(oDataBlock, True)
 
         moDataBlock = oDataBlock
+        Dim strCustomFormName As String = strCFTemplateID
 
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = AutoScaleMode.Font
@@ -41,7 +44,7 @@ Partial Public Class frmCustomFormDialog
 
         SetTitle(strTitle)
 
-        SetIcon(strIconName)
+        SetIcon(IconName)
         Me.Name = Me.Name & "_" & strCustomFormName
 
         Me.Initialized = True
@@ -49,6 +52,7 @@ Partial Public Class frmCustomFormDialog
         InitializeControls(strXML, strCustomFormName, strInitTag, bShowOKCancel, bShowLogButton, bShowSaveButton)
         ' This must come after InitializeControls, because that is where moCF is created.
         moCF.ReadOnly = bReadOnly
+        mbModal = bModal
     End Sub
 
     Public Overridable Function ShowAndFill(Optional oRI As clRowIdentifier = Nothing, Optional bModal As Boolean = False, Optional oControlData As Dictionary(Of String, Object) = Nothing, Optional ParentWindow As Form = Nothing) As DialogResult
@@ -67,7 +71,7 @@ Partial Public Class frmCustomFormDialog
             End If
         End Using
         ' When the dialog is not modal, OK is returned at once, whatever the user does later.
-        If bModal Then
+        If bModal OrElse mbModal Then
             Return Me.ShowDialogWithPos(ParentWindow)
         Else
             Me.ShowWithPos(ParentWindow)

@@ -207,7 +207,7 @@ Partial Public Class frmDataExplorerForm
             ' and 1 add a record, 2 starts quick entry, and 3 ("Abbruch") matches neither
             ' check, so nothing happens.
             Dim nButton = ShowInfo(_T("Neuer Datensatz"), _T("Bitte wählen Sie den gewünschten Datensatztyp aus."), Nothing, Nothing, arrButtonNames) \ 1000 - 1
-            If nButton.Between(0, lstButtons.Count - 1) Then AddNewRecord(lstButtons(nButton))
+            If Between(nButton, 0, lstButtons.Count - 1) Then AddNewRecord(lstButtons(nButton))
             If bShowQuickRec AndAlso nButton = lstButtons.Count Then
                 Select Case strButtonQucikRec
                     Case "mnuNewQuickRecord" : mnuNewQuickRecord(Me)

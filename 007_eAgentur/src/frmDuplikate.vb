@@ -192,7 +192,7 @@ Public Class frmDuplikate
         Try
             ' Wurde der alte Datensatz überschrieben (also aufgelöst) oder nicht
             Select Case mr.Winner
-                Case clMergeConflict.enConflictWinner.enLocalItem, clMergeConflict.enConflictWinner.enMerge
+                Case clMergeConflict.enConflictWinner.enLocal, clMergeConflict.enConflictWinner.enMerge
                     If Settings.DBProps.UseNewAddresses.Value Then
                         strNewKey = KillAddressOwnerRecord(RecordMerge.Conflict.ServerData,
                                                            RecordMerge.Conflict.LocalData)
@@ -202,7 +202,7 @@ Public Class frmDuplikate
                         End If
                     End If
 
-                Case clMergeConflict.enConflictWinner.enServerItem
+                Case clMergeConflict.enConflictWinner.enServer
                     If Settings.DBProps.UseNewAddresses.Value Then
                         strNewKey = KillAddressOwnerRecord(RecordMerge.Conflict.LocalData,
                                                            RecordMerge.Conflict.ServerData)

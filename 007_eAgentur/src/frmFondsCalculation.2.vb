@@ -312,7 +312,7 @@ Partial Public Class frmFondsCalculation
                 If oProfil.FieldData("6F806", Nothing).Empty Then
                     res = frmCalcTermInput.ShowInputWithAbortResult(Navigator.CurrentTerm, True)
                 Else
-                    res = frmCalcTermInput.ShowInputWithAbortResult(oProfil.FieldData("6F806", Nothing).ValueInteger, False)
+                    res = frmCalcTermInput.ShowInputWithAbortResult(CType(oProfil.FieldData("6F806", Nothing).ValueInteger, clCalcTerms.enCalcTermTypes), False)
                 End If
 
                 If res Is Nothing Then

@@ -94,7 +94,7 @@ Partial Public Class frmFondsCalculation
 					Dim Payment As New clPaymentTransaction(oBankAcct, Today, sum, TransactionCurrency,
 																		 New String() {MakeText(Row.CostText),
 																										"für Fonds: " & oFonds.ProductName,
-																										usageText})
+																										usageText}, Nothing)
 
 					Payment.KostenverrechnungsschlüsselDTAZV = CType(Settings.DBProps.DTAZVCostCalculationType.Value, enKostenverrechnungsschlüsselDTAZV)
 					oPayFle.Transactions.Add(Payment)
@@ -178,7 +178,7 @@ Partial Public Class frmFondsCalculation
 		End If
 		If oRun.ZahlungsZweck Is Nothing AndAlso
 			 oRun.Modus <> enGewinnMode.enFondsGebuehren Then
-			oRun.ZahlungsZweck = clOpos.AskUsageTypeAsync(DataBlock, owner:=oRun.Owner, pForm:=Me).Result
+			oRun.ZahlungsZweck = clOpos.AskUsageType(DataBlock, oRun.Owner, Me)
 			oRun.Save()
 			If oRun.ZahlungsZweck Is Nothing AndAlso
 				 oRun.Modus <> enGewinnMode.enFondsGebuehren Then
@@ -196,13 +196,13 @@ Partial Public Class frmFondsCalculation
 								 DataBlock.QueryRow(
 										 New clRowIdentifier(
 														oRun.Kontoverbindung,
-														owner:=xtbl.KV.Table.DefaultOwner,
-														table:=xtbl.KV.Table), False),
+														strOwner:=xtbl.KV.Table.DefaultOwner,
+														oTable:=xtbl.KV.Table), False),
 								 oRun.Kontoverbindung, "B2")
 				SollTrans = clSollTransactionSet.CreateSollTrans_Core(DataBlock, Me, oError,
-										mDueDate.Value, oOposTrans, oBSTransations, Gegenkonto:=-1, Waehrung:=oRun.ZahlungsWaehrung,
-										DTAUSValuta:=oBankAcct, DTAUSText:=Settings.DBProps.DTATemplateCreditFondsCosts.Value,
-										fTestMode:=False)
+										mDueDate.Value, oOposTrans, oBSTransations, nDefaultUsageBit:=-1, nDefaultCurrencySelector:=oRun.ZahlungsWaehrung,
+										oBankAccount:=oBankAcct, strTextPattern:=Settings.DBProps.DTATemplateCreditFondsCosts.Value,
+										bTestMode:=False)
 			Else
 				Me.ShowInfo(_T("Die Kontoverbindung für die Gebührenliste wurde nicht in der Freimodul-Schaltfläche hinterlegt. Es wird keine Umsatzdatei erstellt."), _T("Bitte korrigieren Sie die Berechnung in der Freimodul-Schaltfläche mit einer Kontoverbindung, um weiterzufahren."))
 			End If
@@ -331,7 +331,7 @@ Partial Public Class frmFondsCalculation
 			Exit Sub
 		End If
 		Dim aErrors As New List(Of Exception)
-		Dim OnPrintItemFinished = Sub(sender As Object, strID As String, ex As Exception)
+		Dim OnPrintItemFinished As clProgressCallback.ItemFinishedEventHandler = Sub(oID As Object, strMessage As String, ex As Exception, oData As Object)
 			If ex IsNot Nothing Then
 				aErrors.Add(ex)
 			End If

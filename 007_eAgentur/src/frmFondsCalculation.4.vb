@@ -310,7 +310,7 @@ Partial Public Class frmFondsCalculation
 						If ShowInfo(_T(""),
 												_TF("Sie haben einen Vertrag ausgewählt. Da diese Berechnung für die Beteiligungsebene konfiguriert, ist wird Wertzuweisung mit der dazugehörigen Beteiligung {0} fortgesetzt.", loBetIdent.Key),
 													,,
-													_T(""), _T("")) = 2000 Then
+													{_T(""), _T("")}) = 2000 Then
 
 							Exit Sub
 						End If

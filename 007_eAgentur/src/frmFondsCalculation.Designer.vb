@@ -1,6 +1,8 @@
 Partial Class frmFondsCalculation
     Inherits frmDataPaneForm
 
+    Private components As System.ComponentModel.IContainer
+
     'NOTE: Der folgende Prozeduraufruf ist für den Windows Form-Designer erforderlich.
     'Das Bearbeiten ist mit dem Windows Form-Designer möglich.  
     'Das Bearbeiten mit dem Code-Editor ist NICHT möglich.

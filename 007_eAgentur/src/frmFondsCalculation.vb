@@ -230,7 +230,7 @@ Partial Public Class frmFondsCalculation
                             gridCalcItems.Refresh()
 
                             Dim subProgress As clProgressCallback = Progress.SubProgress(100)
-                            Dim invoker As New clFondsCalcMassAction(DataBlock, subProgress, oItem.Recipients, oItem, bTestMode)
+                            Dim invoker As New clFondsCalcMassAction(DataBlock, subProgress, oItem.Recipients, oItem, bTestMode, Nothing)
                             invoker.Start()
                             subProgress.Done(True)
 
@@ -412,7 +412,7 @@ Partial Public Class frmFondsCalculation
                     ' transactions.
                     Dim affectedTransactionCount = oItem.Ergebnis.FindAll(Function(x) x.TransactionValue <> 0).Count
                     oItem.TransaktionsSet.UpdateTransactionSet(oItem.TransaktionsID,
-                                                                oItem.Modus, oItem.Owner, affectedTransactionCount, amount)
+                                                                oItem.Modus, oItem.Owner, affectedTransactionCount, amount, -1, 0)
                     ' grosse variante: alles speichern
                     oItem.TransaktionsSet.Save()
                     oItem.Save()

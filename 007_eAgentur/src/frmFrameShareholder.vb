@@ -78,7 +78,7 @@ Public Class frmFrameShareholder
                 Dim frm As frmCustomForm = DataExplorer.ActiveTab.ActiveDataPane.ActiveTab.ChildForm
                 Dim mpform As ucCustomFormTabDefControl
                 If frm.CustomForm.Controls.OfType(Of ucCustomFormTabDefControl).Count > 0 Then
-                    mpform = frm.CustomForm.Controls.OfType(Of ucCustomFormTabDefControl)(0)
+                    mpform = frm.CustomForm.Controls.OfType(Of ucCustomFormTabDefControl).First()
                     If TypeOf mpform.moDataPaneForm?.ActiveTab?.ChildForm Is frmMandatorStruktur Then
                         DirectCast(mpform.moDataPaneForm.ActiveTab.ChildForm, frmMandatorStruktur).CalculateStructure()
                         Return

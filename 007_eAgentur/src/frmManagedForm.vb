@@ -520,8 +520,8 @@ Public Class frmManagedForm
     End Function
 
     Public Function ShowInfo(strTitle As String, strMainMessage As String, Optional strSubMessage As String = Nothing, Optional strDetails As String = Nothing, Optional arrOptions() As String = Nothing,
-                             Optional buttons() As String = Nothing, Optional Options() As String = Nothing) As Integer
-        Return mdTools.ShowInfo(Me, strTitle, strMainMessage, strSubMessage, strDetails, If(arrOptions, If(buttons, Options)))
+                             Optional buttons() As String = Nothing, Optional Options() As String = Nothing, Optional other_buttons() As String = Nothing) As Integer
+        Return mdTools.ShowInfo(Me, strTitle, strMainMessage, strSubMessage, strDetails, If(arrOptions, If(buttons, If(Options, other_buttons))))
     End Function
 
     Public Function ShowInfo(strTitle As String, strMainMessage As String, strSubMessage As String, strDetails As String, ParamArray arrOptionList() As String) As Integer

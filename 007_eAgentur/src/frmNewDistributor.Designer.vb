@@ -59,7 +59,7 @@ Partial Class frmNewDistributor
         Me.txtKey.Name = "txtKey"
         Me.txtKey.Size = New System.Drawing.Size(521, 23)
         Me.txtKey.TabIndex = 0
-        Me.txtKey.ValidatorType = MimevelControls.clControlValidatorType.enCustomScript
+        Me.txtKey.ValidatorType = clControlValidatorType.enCustomScript
         '
         'Label1
         '
@@ -149,7 +149,7 @@ Partial Class frmNewDistributor
         Me.txtFirm.Name = "txtFirm"
         Me.txtFirm.Size = New System.Drawing.Size(521, 23)
         Me.txtFirm.TabIndex = 1
-        Me.txtFirm.ValidatorType = MimevelControls.clControlValidatorType.enNotEmpty
+        Me.txtFirm.ValidatorType = clControlValidatorType.enNotEmpty
         '
         'Label2
         '
@@ -197,7 +197,7 @@ Partial Class frmNewDistributor
         '
         'sbDistributors
         '
-        Me.sbDistributors.Alignment = ucSearchBox.clAlignment.left
+        Me.sbDistributors.Alignment = HorizontalAlignment.Left
         Me.sbDistributors.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.sbDistributors.AutoCompleteSource = System.Windows.Forms.AutoCompleteSource.CustomSource
@@ -220,7 +220,7 @@ Partial Class frmNewDistributor
         Me.sbDistributors.UnselectEnabled = False
         Me.sbDistributors.ValidatorErrorMessage = Nothing
         Me.sbDistributors.ValidatorRegEx = Nothing
-        Me.sbDistributors.ValidatorType = MimevelControls.clControlValidatorType.enNone
+        Me.sbDistributors.ValidatorType = clControlValidatorType.enNone
         '
         'tpNew
         '

@@ -194,7 +194,7 @@ Partial Class frmNewIssuer
         ' 
         ' sbDistributors
         ' 
-        sbDistributors.Alignment = ControlAlignmentType.Left
+        sbDistributors.Alignment = HorizontalAlignment.Left
         sbDistributors.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         sbDistributors.AutoCompleteSource = AutoCompleteSource.CustomSource
         sbDistributors.CategoryControlName = Nothing

@@ -42,7 +42,7 @@ Partial Class frmNewMandator
         '
         'txtOwner
         '
-        Me.txtOwner.Alignment = eAgentur.clCustomFormControlBase.TextBoxTextAlignment.Linksbündig
+        Me.txtOwner.Alignment = HorizontalAlignment.Left
         Me.txtOwner.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.txtOwner.ControlName = Nothing

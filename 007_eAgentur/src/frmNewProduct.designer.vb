@@ -170,7 +170,7 @@ Partial Class frmNewProduct
         Me.gridDefaults.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
             Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.gridDefaults.CheckedRows = eAgentur.ucDataGridView.enCheckedRows.VisibleRows
+        Me.gridDefaults.CheckedRows = 0
         Me.gridDefaults.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize
         Me.gridDefaults.Location = New System.Drawing.Point(6, 6)
         Me.gridDefaults.Name = "gridDefaults"

@@ -40,7 +40,7 @@ Partial Class frmNewProductTariff
         '
         'txtKey
         '
-        Me.txtKey.Alignment = eAgentur.ucCustomFormTextBox.enStringAlignment.Left
+        Me.txtKey.Alignment = HorizontalAlignment.Left
         Me.txtKey.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.txtKey.ControlName = Nothing
@@ -124,7 +124,7 @@ Partial Class frmNewProductTariff
         '
         'sbProduct
         '
-        Me.sbProduct.Alignment = eAgentur.ucSearchBox.enStringAlignment.Left
+        Me.sbProduct.Alignment = HorizontalAlignment.Left
         Me.sbProduct.CategoryControlName = Nothing
         Me.sbProduct.CategoryFilterFieldID = Nothing
         Me.sbProduct.ControlName = Nothing
@@ -155,7 +155,7 @@ Partial Class frmNewProductTariff
         '
         'txtName
         '
-        Me.txtName.Alignment = eAgentur.ucCustomFormTextBox.enStringAlignment.Left
+        Me.txtName.Alignment = HorizontalAlignment.Left
         Me.txtName.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.txtName.ControlName = Nothing

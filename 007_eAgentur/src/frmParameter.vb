@@ -181,7 +181,7 @@ Public Class frmParameter
 	End Sub
 
 	Friend Sub AskQr(strLabel As String, strQrCode As String)
-		Dim oQr = eAgentur.DMS.clBarCodeEngine.CreateQRCode(strQrCode, 400, 400)
+		Dim oQr = garveLin.DMS.clBarCodeEngine.CreateQRCode(strQrCode, 400, 400)
 		AddPictureBoxControl(mnId, oQr, strLabel)
 		mnId += 1
 	End Sub

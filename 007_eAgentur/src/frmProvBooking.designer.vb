@@ -107,7 +107,7 @@ Partial Class frmProvBooking
         'tbSteps
         '
         Me.tbSteps.AcceptsReturn = True
-        Me.tbSteps.Alignment = Global.eAgentur.ucCustomBaseControl.enTextAlign.Center
+        Me.tbSteps.Alignment = HorizontalAlignment.Center
         Me.tbSteps.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.tbSteps.BackColor = System.Drawing.SystemColors.Window
@@ -213,7 +213,7 @@ Partial Class frmProvBooking
         '
         'sbAgent
         '
-        Me.sbAgent.Alignment = Global.eAgentur.ucMimevelComboBox.enTextAlign.Left
+        Me.sbAgent.Alignment = HorizontalAlignment.Left
         Me.sbAgent.CategoryControlName = Nothing
         Me.sbAgent.CategoryFilterFieldID = Nothing
         Me.sbAgent.ControlName = Nothing
@@ -236,7 +236,7 @@ Partial Class frmProvBooking
         '
         'sbContract
         '
-        Me.sbContract.Alignment = Global.eAgentur.ucMimevelComboBox.enTextAlign.Left
+        Me.sbContract.Alignment = HorizontalAlignment.Left
         Me.sbContract.CategoryControlName = Nothing
         Me.sbContract.CategoryFilterFieldID = Nothing
         Me.sbContract.ControlName = Nothing
@@ -259,7 +259,7 @@ Partial Class frmProvBooking
         '
         'sbProduct
         '
-        Me.sbProduct.Alignment = Global.eAgentur.ucMimevelComboBox.enTextAlign.Left
+        Me.sbProduct.Alignment = HorizontalAlignment.Left
         Me.sbProduct.CategoryControlName = Nothing
         Me.sbProduct.CategoryFilterFieldID = Nothing
         Me.sbProduct.ControlName = Nothing
@@ -325,7 +325,7 @@ Partial Class frmProvBooking
         'txtTransactionNumber
         '
         Me.txtTransactionNumber.AcceptsReturn = True
-        Me.txtTransactionNumber.Alignment = Global.eAgentur.ucCustomBaseControl.enTextAlign.Left
+        Me.txtTransactionNumber.Alignment = HorizontalAlignment.Left
         Me.txtTransactionNumber.BackColor = System.Drawing.SystemColors.Window
         Me.txtTransactionNumber.Cursor = System.Windows.Forms.Cursors.IBeam
         Me.txtTransactionNumber.ForeColor = System.Drawing.SystemColors.WindowText
@@ -485,7 +485,7 @@ Partial Class frmProvBooking
         'txtPartialStop
         '
         Me.txtPartialStop.AcceptsReturn = True
-        Me.txtPartialStop.Alignment = Global.eAgentur.ucCustomBaseControl.enTextAlign.Left
+        Me.txtPartialStop.Alignment = HorizontalAlignment.Left
         Me.txtPartialStop.Anchor = CType((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.txtPartialStop.BackColor = System.Drawing.SystemColors.Window
         Me.txtPartialStop.Cursor = System.Windows.Forms.Cursors.IBeam
@@ -502,7 +502,7 @@ Partial Class frmProvBooking
         'txtPartialStart
         '
         Me.txtPartialStart.AcceptsReturn = True
-        Me.txtPartialStart.Alignment = Global.eAgentur.ucCustomBaseControl.enTextAlign.Left
+        Me.txtPartialStart.Alignment = HorizontalAlignment.Left
         Me.txtPartialStart.Anchor = CType((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.txtPartialStart.BackColor = System.Drawing.SystemColors.Window
         Me.txtPartialStart.Cursor = System.Windows.Forms.Cursors.IBeam

@@ -108,7 +108,7 @@ Partial Class frmProvPayOut
         ' tbSteps
         ' 
         tbSteps.AcceptsReturn = True
-        tbSteps.Alignment = DHTAlign.LeftAlign
+        tbSteps.Alignment = HorizontalAlignment.Left
         tbSteps.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
         tbSteps.BackColor = SystemColors.Window
         tbSteps.BorderStyle = BorderStyle.None

@@ -166,7 +166,7 @@ Public Class frmProvPayOut
 
                     sqlBetreuer.Fields.Add(COL.BD.BD_Multi_Vertrieb_Waehrung)
                     sqlBetreuer.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(COL.BD.BD_Multi_Vertrieb_Waehrung))
-                    sqlBetreuer.Where.AddSimplePart(COL.BD.BD_Multi_Vertrieb_Waehrung, Nothing, enClause_Operator.enIsNotNull)
+                    sqlBetreuer.Where.AddSimplePart(COL.BD.BD_Multi_Vertrieb_Waehrung, Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
 
                     sqlBetreuer.Distinct = True
 

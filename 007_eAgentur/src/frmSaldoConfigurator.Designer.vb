@@ -1,6 +1,6 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class frmSaldoConfigurator
-    Inherits mdFormManagement.frmDataPaneForm
+    Inherits frmDataPaneForm
 
     'Das Formular überschreibt den Löschvorgang, um die Komponentenliste zu bereinigen.
     <System.Diagnostics.DebuggerNonUserCode()> _
@@ -65,7 +65,7 @@ Partial Class frmSaldoConfigurator
         '
         'cmbVertragsnr
         '
-        Me.cmbVertragsnr.Alignment = Global.mdLegacyPublicEnums.enAlignment.enNone
+        Me.cmbVertragsnr.Alignment = HorizontalAlignment.Left
         Me.cmbVertragsnr.CategoryControlName = Nothing
         Me.cmbVertragsnr.CategoryFilterFieldID = Nothing
         Me.cmbVertragsnr.ControlName = Nothing
@@ -84,7 +84,7 @@ Partial Class frmSaldoConfigurator
         Me.cmbVertragsnr.UnselectEnabled = False
         Me.cmbVertragsnr.ValidatorErrorMessage = Nothing
         Me.cmbVertragsnr.ValidatorRegEx = Nothing
-        Me.cmbVertragsnr.ValidatorType = Global.mdLegacyPublicEnums.enControlValidatorType.enNone
+        Me.cmbVertragsnr.ValidatorType = clControlValidatorType.enNone
         '
         'lblVnr
         '
@@ -111,7 +111,7 @@ Partial Class frmSaldoConfigurator
         '
         'txtValue
         '
-        Me.txtValue.Alignment = Global.mdLegacyPublicEnums.enAlignment.enRight
+        Me.txtValue.Alignment = HorizontalAlignment.Right
         Me.txtValue.BackColor = System.Drawing.SystemColors.Control
         Me.txtValue.Location = New System.Drawing.Point(882, 25)
         Me.txtValue.Margin = New System.Windows.Forms.Padding(5, 3, 5, 3)

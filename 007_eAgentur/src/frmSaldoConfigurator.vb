@@ -214,25 +214,25 @@ Public Class frmSaldoConfigurator
 
     Private Sub dgTypes_AddIndividualColumns(sender As ucDataGridView, bBefore As Boolean) Handles dgTypes.AddIndividualColumns
         If bBefore = False Then
-            dgTypes.AddColumn("", "RemoveTransactionType",,
+            dgTypes.AddColumn("", "RemoveTransactionType", Nothing, New Action(Of DataGridViewRow)(
                                Sub(oRow As DataGridViewRow)
                                    Dim oType As clFondsTransactionType = oRow.DataBoundItem
                                    oSaldoConfigurator.RemoveTypeFromSaldo(oType.ID)
                                    Recalc()
                                    RaiseChanged(Me, moFillBasis.TableID)
-                               End Sub,
+                               End Sub),
                                 "delete,16", "", 9999)
         End If
     End Sub
     Private Sub dgGroups_AddIndividualColumns(sender As ucDataGridView, bBefore As Boolean) Handles dgGroups.AddIndividualColumns
         If bBefore = False Then
-            dgGroups.AddColumn("", "RemoveTransactionTypeGroup",,
+            dgGroups.AddColumn("", "RemoveTransactionTypeGroup", Nothing, New Action(Of DataGridViewRow)(
                                Sub(oRow As DataGridViewRow)
                                    Dim oType As clFondsTransactionTypeGroup = oRow.DataBoundItem
                                    oSaldoConfigurator.RemoveGroupFromSaldo(oType.ID)
                                    Recalc()
                                    RaiseChanged(Me, moFillBasis.TableID)
-                               End Sub,
+                               End Sub),
                                 "delete,16", "", 9999)
         End If
     End Sub

@@ -121,7 +121,7 @@ Partial Public Class frmStapelBuchung
 	<Obsolete("use constructor without strOwnerOrCompany instead")>
 	Public Sub New(oDataBlock As clDataBlock, strOwnerOrCompany As String, arrFonds() As String, oID As clRowIdentifier)
 		' strOwnerOrCompany is discarded; only the data block, funds and oID are passed on.
-		Me.New(oDataBlock, arrFonds, oID)
+		Me.New(oDataBlock, Array.ConvertAll(arrFonds, Function(s) New clRowIdentifier(s, s, xtbl.PR.Table)), oID)
 	End Sub
 
 	Public Sub New(oDataBlock As clDataBlock, arrAccountingMandators() As clRowIdentifier, oID As clRowIdentifier)

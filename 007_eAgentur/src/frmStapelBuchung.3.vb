@@ -23,7 +23,7 @@ Partial Public Class frmStapelBuchung
         ' The deletion interaction returns its own objects. This maps each one to the instance
         ' held in mTransactions by Identifier and returns Nothing when the list has no such
         ' booking.
-        Dim pFindTrans As New ByFunc(Of clFondsTransaction_new, clFondsTransaction_new)(
+        Dim pFindTrans As New Func(Of clFondsTransaction_new, clFondsTransaction_new)(
             Function(t As clFondsTransaction_new) As clFondsTransaction_new
                 For Each trans As clFondsTransaction_new In Me.mTransactions
                     If trans.Identifier.Compare(t.Identifier) Then
@@ -481,6 +481,9 @@ Partial Public Class frmStapelBuchung
 
         Me.ShowCurrent()
     End Sub
+
+    ' Placeholder shown in the description field while the list holds no booking.
+    Private ReadOnly mcNoTransaction As String = _T("(keine Buchung)", Nothing)
 
     Private Sub ShowEmpty(ByVal bEmpty As Boolean)
         Try

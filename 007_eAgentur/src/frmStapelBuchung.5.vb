@@ -93,7 +93,7 @@ Partial Public Class frmStapelBuchung
                                         New Object() {strFromCurrency, strToCurrency,
                                                       Me.ctlForeignTrade.DateValue.Value.ToShortDateString,
                                                       mdGlobals._T(mdGlobals.LookupList.GetDescription("ExchangeRateSource", ctlForeignSource.SelectedKey), Nothing)}),
-                                        Nothing, Nothing, {mdGlobals._T("Ja", Nothing), mdGlobals._T("Nein", Nothing)}) = MessageBoxResults.FirstButton Then
+                                        Nothing, Nothing, {mdGlobals._T("Ja", Nothing), mdGlobals._T("Nein", Nothing)}) = enButtons.Button1 Then
                     oRate = clExchangeRate.AddRate(Me.DataBlock, Me, Me.ctlForeignTrade.DateValue, ctlForeignSource.SelectedKey, strFromCurrency, strToCurrency)
                 End If
 

@@ -395,7 +395,7 @@ Partial Public Class frmStapelBuchung
                         oProg.Increment(1, Nothing)
 
 
-                        Dim homeCurrency As String = Fonds.Find(Function(o) o.Owner = m.FondsID AndAlso o.Company = m.FondsID2).AccountingMandator.Currency
+                        Dim homeCurrency As String = Fonds.Find(Function(o) o.Owner = m.FondsID).AccountingMandator.Currency
                         Dim transactionCurrency As String = m.ForeignCurrency
                         Dim isForeignValue As Boolean = If(m.Value.HasValue AndAlso m.Value.Value <> 0, m.IsForeignValue, True)
 

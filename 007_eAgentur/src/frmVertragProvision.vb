@@ -111,7 +111,7 @@ Public Class frmVertragProvision
                 If MsgBox(_T("Es gibt schon Provisionen, wollen Sie wirklich einfügen ?"), MsgBoxStyle.YesNo) = vbNo Then Exit Sub
             End If
             If mctrDataExplorer.Dirty Then
-                If ShowInfo(_T(""), _T(""), Nothing, Nothing, {_T(""), _T("")}) = eAgentur.xtblBase.clXBase.enInfoResult.enIR_Yes Then
+                If ShowInfo(_T(""), _T(""), Nothing, Nothing, {_T(""), _T("")}) = enButtons.Button1 Then
                     DataPane.DataExplorer.Save(True, Nothing)
                 Else
                     Exit Sub
@@ -180,7 +180,7 @@ Public Class frmVertragProvision
             For Each ProvID In dcExistingIDs.Values
                 Try
                     Me.DataBlock.SetUniqueID(ProvID)
-                    Prov = New Provision.clProvision(DataBlock, DataBlock.GetRow(ProvID, True, False))
+                    Prov = New clProvision(DataBlock, DataBlock.GetRow(ProvID, True, False))
 
                     If Prov.AllowDelete() Then
                         ucMasterDetail.DeleteRow(ProvID)

@@ -784,7 +784,7 @@ Public Module mdAutoUpdate
         End Using
     End Sub
 
-    Public Sub AutoUpdateOtherFile(strOtherFileName As String, bOnlyExisting As Boolean, bAutoStart As Boolean)
+    Public Sub AutoUpdateOtherFile(strOtherFileName As String, Optional bOnlyExisting As Boolean = False, Optional bAutoStart As Boolean = True)
         Dim oFileList As List(Of tFile) = mdFileDependencies.FileDependencies(bOnlyExisting).Where(Function(x) x.FileName.EqualsCI(strOtherFileName)).Select(Function(x) x).ToList()
         ' No matching entry means nothing to do.
         If oFileList.Count = 0 Then

@@ -26,13 +26,13 @@ Partial Public Module mdConfigurationManagement
         ' With the left join, a report whose group does not resolve comes back with the joined
         ' field empty. The second condition keeps out reports that have no group set at all.
         ci.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("97000"))
-        ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.RE.F.REPORT_GROUP_ID))
+        ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.RE.Group))
 
         For Each myRowData As clRowData In ci.GetRowDataList(oDataBlock)
             If oProgress IsNot Nothing AndAlso oProgress.UserTerminated Then Return lreturn
 
             oCheckData.AddErrorDataRecord(
-                    New clConfigError(enConfigError.MissingReportGroup, _TF("Die Berichtsgruppe {0} vom Bericht {1} existiert nicht ({2})", myRowData.FieldData(xtbl.RE.F.REPORT_GROUP_ID).ValueString, myRowData.Key, myRowData.WebFullID), myRowData.Identifier, New clRowIdentifier(myRowData.FieldData(xtbl.RE.F.REPORT_GROUP_ID).ValueString, xtbl.RG.Table))
+                    New clConfigError(enConfigError.MissingReportGroup, _TF("Die Berichtsgruppe {0} vom Bericht {1} existiert nicht ({2})", myRowData.FieldData(xtbl.RE.Group).ValueString, myRowData.Key, myRowData.WebFullID), myRowData.Identifier, New clRowIdentifier(myRowData.FieldData(xtbl.RE.Group).ValueString, xtbl.RG.Table))
             )
             lreturn = False
         Next
@@ -46,8 +46,8 @@ Partial Public Module mdConfigurationManagement
         ' the "AbfragenHauptgruppe" list. The next block checks the other categories, except
         ' static web content, against "BerichtHauptgruppe".
         Dim w As New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
-        w.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.RE.F.CATEGORY))
-        w.AddSimplePart(xtbl.RE.F.CATEGORY, enReportType.enRT_SavedQueryDesigner)
+        w.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.RE.Category))
+        w.AddSimplePart(xtbl.RE.Category, enReportType.enRT_SavedQueryDesigner)
         ci.Where.Parts.Add(w)
         ' Only groups that name a main group are checked. An empty "73801" from the left-joined
         ' list means that main group has no entry.
@@ -57,7 +57,7 @@ Partial Public Module mdConfigurationManagement
             If oProgress IsNot Nothing AndAlso oProgress.UserTerminated Then Return lreturn
 
             oCheckData.AddErrorDataRecord(
-                    New clConfigError(enConfigError.QueryMainGroupMissing, _TF("Die Hauptgruppe {0} existiert nicht für die Berichtsgruppe {1} in der Liste für ""AbfragenHauptgruppe""  ({2})", myRowData.FieldData("97801").ValueString, myRowData.Key, myRowData.WebFullID), myRowData.Identifier)
+                    New clConfigError(enConfigError.MissingMainQueryGroup, _TF("Die Hauptgruppe {0} existiert nicht für die Berichtsgruppe {1} in der Liste für ""AbfragenHauptgruppe""  ({2})", myRowData.FieldData("97801").ValueString, myRowData.Key, myRowData.WebFullID), myRowData.Identifier)
             )
             lreturn = False
         Next
@@ -70,8 +70,8 @@ Partial Public Module mdConfigurationManagement
         ' AND of two NOT parts: saved query designer reports are excluded here because the block
         ' above covers them. Static web content is left out of both blocks.
         w = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_AND)
-        w.AddSimplePart(xtbl.RE.F.CATEGORY, enReportType.enRT_SavedQueryDesigner, enClause_Operator.Modifier_NOT)
-        w.AddSimplePart(xtbl.RE.F.CATEGORY, enReportType.enRT_StaticWebCustomerContent, enClause_Operator.Modifier_NOT)
+        w.AddSimplePart(xtbl.RE.Category, enReportType.enRT_SavedQueryDesigner, enClause_Operator.Modifier_NOT)
+        w.AddSimplePart(xtbl.RE.Category, enReportType.enRT_StaticWebCustomerContent, enClause_Operator.Modifier_NOT)
         ci.Where.Parts.Add(w)
         ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("97801"))
         ci.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("73801"))
@@ -79,7 +79,7 @@ Partial Public Module mdConfigurationManagement
             If oProgress IsNot Nothing AndAlso oProgress.UserTerminated Then Return lreturn
 
             oCheckData.AddErrorDataRecord(
-                    New clConfigError(enConfigError.ReportMainGroupMissing, _TF("Die Hauptgruppe {0} existiert nicht für die Berichtsgruppe {1} in der Liste für ""BerichtHauptgruppe""  ({2})", myRowData.FieldData("97801").ValueString, myRowData.Key, myRowData.WebFullID), myRowData.Identifier)
+                    New clConfigError(enConfigError.MissingMainReportGroup, _TF("Die Hauptgruppe {0} existiert nicht für die Berichtsgruppe {1} in der Liste für ""BerichtHauptgruppe""  ({2})", myRowData.FieldData("97801").ValueString, myRowData.Key, myRowData.WebFullID), myRowData.Identifier)
             )
             lreturn = False
         Next
@@ -110,7 +110,7 @@ Partial Public Module mdConfigurationManagement
                 oCheckData.AddErrorDataRecord(
                     New clConfigError(enConfigError.NetScriptCompileError, _TF("Das .NET Script {0} compiliert nicht ({1})", myCode.ClassName, myCode.Identifier.WebFullID), myCode.Identifier)
                 )
-                InvokeInMainThread(Sub() myCodeCenter.SelectCode(myCode), False)
+                InvokeInMainThread(Sub() myCodeCenter.ShowCode(myCode), False)
             Next
         End If
 
@@ -138,7 +138,7 @@ Partial Public Module mdConfigurationManagement
                     oCheckData.AddErrorDataRecord(
                         New clConfigError(enConfigError.JavaScriptCompileError, _TF("Das Java Script {0} compiliert nicht ({1})", myCode.ClassName, myCode.Identifier.WebFullID), myCode.Identifier)
                     )
-                    InvokeInMainThread(Sub() myCodeCenter.SelectCode(myCode), False)
+                    InvokeInMainThread(Sub() myCodeCenter.ShowCode(myCode), False)
                 Next
             End If
         End If
@@ -163,7 +163,7 @@ Partial Public Module mdConfigurationManagement
         ' so a long block runs to its end.
         For Each myRow As clRowData In ci.GetRowDataList(oDataBlock)
             oCheckData.AddErrorDataRecord(
-                New clConfigError(enConfigError.MissingProcessForState, _TF("Der Prozess {0} existiert für den Zustand {1}({2}) nicht ({3})", myRow.FieldData(xtbl.ZU.F.PROCESS_ID).ValueString, myRow.FieldData(xtbl.ZU.F.STATE_ID).ValueString, myRow.Key, myRow.WebFullID), myRow.Identifier, New clRowIdentifier(myRow.FieldData(xtbl.ZU.F.PROCESS_ID).ValueString, xtbl.PZ.Table))
+                New clConfigError(enConfigError.MissingProcessForState, _TF("Der Prozess {0} existiert für den Zustand {1}({2}) nicht ({3})", myRow.FieldData(xtbl.ZU.PZID).ValueString, myRow.FieldData(xtbl.ZU.Name).ValueString, myRow.Key, myRow.WebFullID), myRow.Identifier, New clRowIdentifier(myRow.FieldData(xtbl.ZU.PZID).ValueString, xtbl.PZ.Table))
             )
             lreturn = False
         Next
@@ -176,7 +176,7 @@ Partial Public Module mdConfigurationManagement
         ' The join links the transition's source state to the state table. An empty "A1000" in the
         ' result means no state matched.
         ci.From.AddTable(xtbl.ZU.Table, JOIN_TYPE.LEFT_JOIN, New mdFieldmap.JoinMapEntry("A2", "A1",
-                                                                                      xtbl.PA.F.SOURCE_STATE_ID,
+                                                                                      xtbl.PA.ZUID,
                                                                                       "A1000",
                                                                                       "A2999",
                                                                                       "A1999",
@@ -186,11 +186,11 @@ Partial Public Module mdConfigurationManagement
         For Each myRow As clRowData In ci.GetRowDataList(oDataBlock)
             oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.MissingProcessSourceState,
                                                             _TF("Der Ausgangszustand {0} für den Prozessübergang {1}({2}) existiert nicht ({3})",
-                                                                myRow.FieldData(xtbl.PA.F.SOURCE_STATE_ID).ValueString,
-                                                                myRow.FieldData(xtbl.PA.F.CONNECTION_NAME).ValueString,
+                                                                myRow.FieldData(xtbl.PA.ZUID).ValueString,
+                                                                myRow.FieldData(xtbl.PA.Name).ValueString,
                                                                 myRow.Key, myRow.WebFullID),
                                                             myRow.Identifier,
-                                                            New clRowIdentifier(myRow.FieldData(xtbl.PA.F.SOURCE_STATE_ID).ValueString, xtbl.ZU.Table)))
+                                                            New clRowIdentifier(myRow.FieldData(xtbl.PA.ZUID).ValueString, xtbl.ZU.Table)))
             lreturn = False
         Next
 
@@ -199,7 +199,7 @@ Partial Public Module mdConfigurationManagement
         ci.Fields.AddRange(xtbl.PA.Table.Fields)
 
         ci.From.AddTable(xtbl.ZU.Table, JOIN_TYPE.LEFT_JOIN, New mdFieldmap.JoinMapEntry("A2", "A1",
-                                                                                      xtbl.PA.F.TARGET_STATE_ID,
+                                                                                      xtbl.PA.TargetZUID,
                                                                                       "A1000",
                                                                                       "A2999",
                                                                                       "A1999",
@@ -208,15 +208,15 @@ Partial Public Module mdConfigurationManagement
         ci.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("A1000"))
         ' A transition with no target state is allowed. The source state check above has no such
         ' condition, so an empty source state is reported as missing.
-        ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.PA.F.TARGET_STATE_ID))
+        ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.PA.TargetZUID))
         For Each myRow As clRowData In ci.GetRowDataList(oDataBlock)
             oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.MissingProcessTargetState,
                                                             _TF("Der Ausgangszustand {0} für den Prozessübergang {1}({2}) existiert nicht ({3})",
-                                                                myRow.FieldData(xtbl.PA.F.TARGET_STATE_ID).ValueString,
-                                                                myRow.FieldData(xtbl.PA.F.CONNECTION_NAME).ValueString,
+                                                                myRow.FieldData(xtbl.PA.TargetZUID).ValueString,
+                                                                myRow.FieldData(xtbl.PA.Name).ValueString,
                                                                 myRow.Key, myRow.WebFullID),
                                                             myRow.Identifier,
-                                                            New clRowIdentifier(myRow.FieldData(xtbl.PA.F.TARGET_STATE_ID).ValueString, xtbl.ZU.Table)))
+                                                            New clRowIdentifier(myRow.FieldData(xtbl.PA.TargetZUID).ValueString, xtbl.ZU.Table)))
             lreturn = False
         Next
 
@@ -225,21 +225,21 @@ Partial Public Module mdConfigurationManagement
         ci = New clSQLQueryNew(xtbl.ZU.Table, enSqlFlags.None)
         ci.Fields.AddRange(xtbl.ZU.Table.Fields)
         ci.From.AddTable(xtbl.CF.Table, JOIN_TYPE.LEFT_JOIN, New mdFieldmap.JoinMapEntry("A1", "91",
-                                                                                      xtbl.ZU.F.FORM,
-                                                                                      xtbl.CF.F.WEB_ID,
+                                                                                      xtbl.ZU.SpecialForm,
+                                                                                      xtbl.CF.ID,
                                                                                       "A1999",
                                                                                       "91999",
                                                                                       Nothing, True, False, True, False, False, False))
-        ci.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.CF.F.WEB_ID))
-        ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.ZU.F.FORM))
+        ci.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.CF.ID))
+        ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.ZU.SpecialForm))
 
         For Each myRow As clRowData In ci.GetRowDataList(oDataBlock)
             ' A form that is missing from the form table is still accepted when a default form
             ' exists for it. Only a form with neither is an error.
-            Dim formDefault As String = mdCustomForm.GetDefaultForm(myRow.FieldData(xtbl.ZU.F.FORM).ValueString)
+            Dim formDefault As String = mdCustomForm.GetDefaultForm(myRow.FieldData(xtbl.ZU.SpecialForm).ValueString)
             If IsEmpty(formDefault) Then
                 oCheckData.AddErrorDataRecord(
-                   New clConfigError(enConfigError.MissingFormForProcessState, _TF("Die Oberfläche {0} für den Zustand {1}({2}) existiert nicht ({3})", myRow.FieldData(xtbl.ZU.F.FORM).ValueString, myRow.FieldData(xtbl.ZU.F.STATE_ID).ValueString, myRow.Key, myRow.WebFullID), myRow.Identifier, New clRowIdentifier(myRow.FieldData(xtbl.ZU.F.FORM).ValueString, xtbl.CF.Table))
+                   New clConfigError(enConfigError.MissingFormForProcessState, _TF("Die Oberfläche {0} für den Zustand {1}({2}) existiert nicht ({3})", myRow.FieldData(xtbl.ZU.SpecialForm).ValueString, myRow.FieldData(xtbl.ZU.Name).ValueString, myRow.Key, myRow.WebFullID), myRow.Identifier, New clRowIdentifier(myRow.FieldData(xtbl.ZU.SpecialForm).ValueString, xtbl.CF.Table))
                 )
                 lreturn = False
             End If
@@ -248,11 +248,11 @@ Partial Public Module mdConfigurationManagement
         ' Prozessübergänge ohne Script
         If oProgress IsNot Nothing AndAlso oProgress.UserTerminated Then Return lreturn
         ci = New clSQLQueryNew(xtbl.PA.Table, enSqlFlags.None)
-        ci.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.PA.F.OPERATOR, New String() {"immediate", "script"}))
-        ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.PA.F.SCRIPT))
+        ci.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.PA.Type, New String() {"immediate", "script"}))
+        ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.PA.Parameter))
 
         For Each myRow As clRowData In ci.GetRowDataList(oDataBlock)
-            Dim scriptLong As String = myRow.FieldData(xtbl.PA.F.SCRIPT).ValueString
+            Dim scriptLong As String = myRow.FieldData(xtbl.PA.Parameter).ValueString
             ' The script field may hold a row reference as a two-letter table prefix, a slash and
             ' an ID. For "XY/123", TableMap("XY") selects the table and "123" is the ID. A field
             ' of two characters or fewer always goes to the web script branch.
@@ -264,7 +264,7 @@ Partial Public Module mdConfigurationManagement
                     oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.MissingScriptForProcessState,
                                                                    _TF("Das Script {0} für den Prozessübergang {1}({2}) existiert nicht ({3})",
                                                                        scriptLong,
-                                                                       myRow.FieldData(xtbl.PA.F.CONNECTION_NAME).ValueString,
+                                                                       myRow.FieldData(xtbl.PA.Name).ValueString,
                                                                        myRow.Key, myRow.WebFullID), myRow.Identifier, scriptID))
                     lreturn = False
                 End If
@@ -276,13 +276,13 @@ Partial Public Module mdConfigurationManagement
                 ' Web script names are matched by their ending. With "Foo", "abc_Foo" counts and
                 ' "abcFoo" does not. The brackets keep the underscore literal instead of a
                 ' single-character wildcard.
-                q.Where.AddSimplePart(xtbl.WS.F.SCRIPT_NAME, "%[_]" & scriptLong, enClause_Operator.Clause_Like)
+                q.Where.AddSimplePart(xtbl.WS.Name, "%[_]" & scriptLong, enClause_Operator.Clause_Like)
                 ' A count of zero means no web script name ends in "_" plus this name.
                 If (oDataBlock.DataEngine.GetIntFromQuery(q, False, Nothing) = 0) Then
                     oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.MissingWebScriptForProcessState,
                                _TF("Die Web-Script {0} für den Prozessübergang {1}({2}) existiert nicht ({3})",
                                    scriptLong,
-                                   myRow.FieldData(xtbl.PA.F.CONNECTION_NAME).ValueString,
+                                   myRow.FieldData(xtbl.PA.Name).ValueString,
                                    myRow.Key, myRow.WebFullID), myRow.Identifier))
                     lreturn = False
                 End If
@@ -292,8 +292,8 @@ Partial Public Module mdConfigurationManagement
         ' Prozessübergänge ohne richtigen Report
         If oProgress IsNot Nothing AndAlso oProgress.UserTerminated Then Return lreturn
         ci = New clSQLQueryNew(xtbl.PA.Table, enSqlFlags.None)
-        ci.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.PA.F.OPERATOR, New String() {"report"}))
-        ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.PA.F.SCRIPT))
+        ci.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.PA.Type, New String() {"report"}))
+        ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.PA.Parameter))
 
         ' One report transition can name several reports. Each print parameter is checked on its
         ' own, so one row can add several errors.
@@ -313,17 +313,17 @@ Partial Public Module mdConfigurationManagement
         'Prozesse nicht vorhanden
         If oProgress IsNot Nothing AndAlso oProgress.UserTerminated Then Return lreturn
         ci = New clSQLQueryNew(xtbl.PA.Table, enSqlFlags.None)
-        ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.PA.F.TARGET_PROCESS_ID))
+        ci.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.PA.StartProcessID))
 
         For Each myRow As clRowData In ci.GetRowDataList(oDataBlock)
             ' The target process may be stored as an ID or as a name. It is reported only when the
             ' ID lookup fails and the name lookup in "A0000" also returns nothing.
-            If Not oDataBlock.GetDataEngine.CheckIDExists(New clRowIdentifier(myRow.FieldData(xtbl.PA.F.TARGET_PROCESS_ID).Value, xtbl.PZ.Table.DefaultOwner, "A0")) Then
-                If IsEmpty(MakeText(oDataBlock.GetDomFirst("A0000", New String()() {New String() {xtbl.PZ.F.NAME, myRow.FieldData(xtbl.PA.F.TARGET_PROCESS_ID).ValueString}}))) Then
+            If Not oDataBlock.GetDataEngine.CheckIDExists(New clRowIdentifier(myRow.FieldData(xtbl.PA.StartProcessID).Value, xtbl.PZ.Table.DefaultOwner, "A0")) Then
+                If IsEmpty(MakeText(oDataBlock.GetDomFirst("A0000", New String()() {New String() {xtbl.PZ.Name, myRow.FieldData(xtbl.PA.StartProcessID).ValueString}}))) Then
                     oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.MissingProcessForStartExternalProcess,
                               _TF("Der Prozess {0} zum Start über einen Prozessübergang {1}({2}) existiert nicht ({3})",
-                                  myRow.FieldData(xtbl.PA.F.TARGET_PROCESS_ID).ValueString,
-                                  myRow.FieldData(xtbl.PA.F.CONNECTION_NAME).ValueString,
+                                  myRow.FieldData(xtbl.PA.StartProcessID).ValueString,
+                                  myRow.FieldData(xtbl.PA.Name).ValueString,
                                   myRow.Key, myRow.WebFullID), myRow.Identifier))
                     lreturn = False
                 End If

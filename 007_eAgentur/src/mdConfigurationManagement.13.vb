@@ -293,7 +293,7 @@ Partial Public Module mdConfigurationManagement
         oSQL.Fields.AddRange({"90000", "90656", "90999"})
         ' Left join to the document type table on 90656 = 56000 and 90999 = 56999.
         oSQL.From.AddTable(DT.Table, mdPublicEnums.JOIN_TYPE.LEFT_JOIN, New mdFieldmap.JoinMapEntry("90", "56", "90656", "56000", "90999", "56999", Nothing, True, False, True, True, False, False))
-        oSQL.Where.AddSimplePart("90656", Nothing, mdPublicEnums.enClause_Operator.Clause_IsNotNull)
+        oSQL.Where.AddSimplePart("90656", Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
         ' A report that names a document type (90656 not null) but has no joined row (56000
         ' null) refers to a document type that does not exist.
         oSQL.Where.AddSimplePart("56000", Nothing, mdPublicEnums.enClause_Operator.Clause_IS)

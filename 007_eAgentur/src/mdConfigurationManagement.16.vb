@@ -60,7 +60,7 @@ Partial Public Module mdConfigurationManagement
 
                 For Each rowServer In change.RowsServer
                     For Each rowServerSub In rowServer.GetSubRowsHierarchical
-                        If rowsServer.Find(AddressOf rowServerSub.Identifier.TheyAre) Is Nothing Then
+                        If rowsServer.Find(AddressOf rowServerSub.Identifier.Compare) Is Nothing Then
                             rowsServer.Add(rowServerSub)
                         End If
                     Next
@@ -76,7 +76,7 @@ Partial Public Module mdConfigurationManagement
                 If bInvalidKey Then
                     Exit For
                 End If
-                If rowsLocal.Find(AddressOf rowServer.Identifier.TheyAre) Is Nothing Then
+                If rowsLocal.Find(AddressOf rowServer.Identifier.Compare) Is Nothing Then
                     rowServer.Status = clRowData.enRowStatus.enPreparedForAdding
                     If mdGlobals.Settings.DBProps.ConfigurationCheckNewKeys.Value Then
                         If Not clCounter.ValidateKey(rowServer.Key, rowServer.TableID) Then
@@ -231,7 +231,7 @@ Partial Public Module mdConfigurationManagement
                             Next
                         Else
                             For Each rowServer In colTableRowsNew
-                                If colCheckRows.Find(AddressOf rowServer.Identifier.TheyAre) IsNot Nothing Then
+                                If colCheckRows.Find(AddressOf rowServer.Identifier.Compare) IsNot Nothing Then
                                     rowServer.Status = clRowData.enRowStatus.enReady
                                 Else
                                     rowServer.Status = clRowData.enRowStatus.enPreparedForAdding
@@ -307,7 +307,7 @@ Partial Public Module mdConfigurationManagement
 
         ' Remove für Rows der Local-Row welche nicht wieder im ApplyXML vorkommen
         For Each rdLocalSub In rowsLocal
-            If rowsServer.Find(AddressOf rdLocalSub.Identifier.TheyAre) IsNot Nothing Then
+            If rowsServer.Find(AddressOf rdLocalSub.Identifier.Compare) IsNot Nothing Then
                 Continue For
             End If
             If rdLocalSub.TableID = "00" Then ' Imfall einer lokalen Tabelle muss noch die Tabelle gelöscht werden!

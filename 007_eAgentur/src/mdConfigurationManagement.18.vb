@@ -76,7 +76,7 @@ Partial Public Module mdConfigurationManagement
                             RemoveRow(clrLocal.Identifier)
                         End If
                         If Not ctrCurrentList Is Nothing AndAlso Not colCurrentList Is Nothing Then
-                            ctrCurrentList.Invoke(New Action(Sub() colCurrentList.ResetItem(oChange))) 'Run in UI thread
+                            ctrCurrentList.Invoke(New Action(Sub() colCurrentList.ResetItem(colCurrentList.IndexOf(oChange)))) 'Run in UI thread
                         End If
                     End If
                 End If
@@ -187,7 +187,7 @@ Partial Public Module mdConfigurationManagement
             colOldEntries.AddRange(oSQLGetOldEntries.GetRows(Of clConfigElement)(oDataBlock, Function(db, rd) New clConfigElement(db, rd)))
             If mdTools.IsNotEmpty(GetLastGitHead(oGit.Branch)) Then
                 Dim oUpdateBulk As New clRowObjectsBulk
-                For Each de In dictFiles
+                For Each de As KeyValuePair(Of String, Byte()) In dictFiles
                     Dim oConfigElement As clConfigElement = Nothing
                     If colOldEntries.Count > 0 Then
                         oConfigElement = colOldEntries.Find(Function(oC) oC.Element.Equals(de.Key)) 'Search for identical entry

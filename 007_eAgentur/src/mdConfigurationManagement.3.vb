@@ -279,7 +279,7 @@ Partial Public Module mdConfigurationManagement
 
         ' This also applies to an explicit branch, compared case-insensitively. Any branch other
         ' than master is accepted from every environment, DEV included.
-        If strBranchToCommit.EqualsCI("master") AndAlso Not Settings.DBProps.Environment = enEnvironmentType.PROD Then
+        If strBranchToCommit.EqualsCI("master") AndAlso Not Settings.DBProps.Environment = enEnvironmentType.PRODUCTION Then
             Throw New clLocalizedException("Commits in den master Branch sind nur aus dem Produktivsystem erlaubt")
         End If
         Dim objLicenseData As LicenseDataClient = GetLicenseData()

@@ -84,7 +84,7 @@ Partial Public Module mdConfigurationManagement
                                                     Dim oBuildSql As New clSQLQueryNew(TableMap("ZZ"), enSqlFlags.None)
 
                                                     oBuildSql.Where.AddSimplePart("ZZ010", 4)
-                                                    oBuildSql.Where.AddSimplePart("ZZ013", TableMap("ZZ").ConfigIgnoreValueField, mdPublicEnums.enClause_Operator.Clause_Not_EqualOrNull)
+                                                    oBuildSql.Where.AddSimplePart("ZZ013", TableMap("ZZ").ConfigIgnoreValueField, (enClause_Operator.Clause_EqualOrNull Or enClause_Operator.Modifier_NOT))
                                                     oBuildSql.Where.AddSimplePart(TableMap("ZZ").ConfigIgnoreField, False)
 
                                                     ' Field IDs are built as the ZZ011 value, "_", and
@@ -266,8 +266,8 @@ Partial Public Module mdConfigurationManagement
 
       Dim colDBTableNames As New List(Of String)
 
-      colConfigIgnoreFields.ForEach(Sub(oField) colDBTableNames.Add(oField.RealParentTableName))
-      colConfigDetectedIgnoreFields.ForEach(Sub(oField) colDBTableNames.Add(oField.RealParentTableName))
+      colConfigIgnoreFields.ForEach(Sub(oField) colDBTableNames.Add(oField.Table.SQLTableName))
+      colConfigDetectedIgnoreFields.ForEach(Sub(oField) colDBTableNames.Add(oField.Table.SQLTableName))
 
       ' Adds the "00" rows with owner "System" for every parent table of an ignored field.
       If colDBTableNames.Count > 0 Then

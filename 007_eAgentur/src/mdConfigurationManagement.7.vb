@@ -263,7 +263,7 @@ Partial Public Module mdConfigurationManagement
         ' The first empty config path starts a full update and ends the scan. The result is always
         ' True.
         For Each ct As enConfigType In [Enum].GetValues(GetType(enConfigType))
-            If ct = enConfigType.enNothing Then Continue For
+            If ct = enConfigType.enNone Then Continue For
             'Check all Config Rows for ConfigPath
             For Each oRow As clRowData In GetRows(oDataBlock, ct, oProgress)
                 Dim oConfgPath = oRow.FieldData(oRow.Table.ConfigPathField)
@@ -292,7 +292,7 @@ Partial Public Module mdConfigurationManagement
         If oProgress IsNot Nothing Then oProgress.ProgressMax += [Enum].GetValues(GetType(enConfigType)).Length + 1
 
         For Each ct As enConfigType In [Enum].GetValues(GetType(enConfigType))
-            If ct = enConfigType.enNothing Then Continue For
+            If ct = enConfigType.enNone Then Continue For
             If ct = enConfigType.enAifConfig AndAlso Software = enSoftware.enIxbeRen Then
                 ' AIF config is skipped when Q2 is mapped but lacks the hash or path column. If Q2
                 ' is not mapped at all, it is still updated.

@@ -167,7 +167,7 @@ Partial Public Module mdConfigurationManagement
         If oProgress IsNot Nothing Then oProgress.Increment(1, _T("", Nothing))
 
         Dim oSQL As New clSQLQueryNew(xtbl.US.Table, enSqlFlags.None)
-        oSQL.Where.AddSimplePart("98800", New String() {"UserSpecial", "group"}, enClause_Operator.IN_Condition)
+        oSQL.Where.AddSimplePart("98800", New String() {"UserSpecial", "group"}, enClause_Operator.Clause_IN)
         Dim oOuter As New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
         oOuter.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("98914"))
         oOuter.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("98917"))

@@ -222,7 +222,7 @@ WHERE (CS_TargetID In (Select GS_Kuerzel FROM Agentur_GS_Gesellschaften With (NO
          If FieldMap(strFieldID).FieldType.IsAnyOf(enFieldType.enAutoCounterXP, enFieldType.enString, enFieldType.enMemo) Then
             sqlCountData.Where.Parts.Add(New clSQLQueryNew.clConditionNOT(New clSQLQueryNew.clConditionEmptyOrNull(strFieldID).GetSQL))
          Else
-            sqlCountData.Where.AddSimplePart(strFieldID, Nothing, enClause_Operator.Clause_IsNot)
+            sqlCountData.Where.AddSimplePart(strFieldID, Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
          End If
 
          Dim iCount As Integer = oDataBlock.GetDataEngine().GetIntFromQuery(sqlCountData)

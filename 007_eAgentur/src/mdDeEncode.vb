@@ -14,6 +14,7 @@ Public Module mdDeEncode
                                             {">", "&gt;"}, _
                                             {"<", "&lt;"}}
 
+    <Runtime.CompilerServices.Extension>
     Public Function Decode(ByVal strIn As String) As String
         ' Stored text is only decoded when XmlEncodeDatabaseFields is on.
         If String.IsNullOrEmpty(strIn) OrElse Not XmlEncodeDatabaseFields Then

@@ -17,7 +17,7 @@ Imports eAgentur.Net.Tools.Mailkit
 Imports System.Net
 Imports System.Net.Security
 Imports System.Security.Cryptography.X509Certificates
-Imports clArchive = eAgentur.DMS.clArchive
+Imports clArchive = eAgentur.clArchive
 
 Public Module mdEMail
 
@@ -84,7 +84,7 @@ Public Module mdEMail
           Dim strpath As String = att.Key
           Dim strfilename As String = att.Value
           If clArchiveStorage.Exists(strpath) Then
-            Dim oCtype As New System.Net.Mime.ContentType(eAgentur.DMS.clMimeDocument.GetMimeTypeFromFileExtension(System.IO.Path.GetExtension(strpath)))
+            Dim oCtype As New System.Net.Mime.ContentType(garveLin.DMS.clMimeDocument.GetMimeTypeFromFileExtension(System.IO.Path.GetExtension(strpath)))
             oCtype.Name = strfilename
             Dim oAttachment As New Attachment(clArchiveStorage.OpenArchiveFileStreamForReading(strpath, True), oCtype)
             oAttachment.Name = strfilename
@@ -1119,7 +1119,7 @@ Public Module mdEMail
 
 
             If bSaveImmediately Then
-              oEvent.Save(Nothing, Nothing)
+              oEvent.Save()
               attachedFile.Save(oDataBlock)
             End If
           End If

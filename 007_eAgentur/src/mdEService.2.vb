@@ -395,7 +395,7 @@ Partial Public Module mdEService
 
       ' Components of every result in the document are visited, and a later one of the same type
       ' overwrites an earlier one. Only the first type element of a component decides its field.
-      For Each oAddressTag As Xml.XmlNode In doc.GetElementsByTagName("address_component")
+      For Each oAddressTag As System.Xml.XmlNode In doc.GetElementsByTagName("address_component")
         If oAddressTag.SelectNodes("type").Count = 0 Then Continue For
         Dim strType As String = oAddressTag.SelectNodes("type")(0).InnerXml
         Dim strValueLong As String = oAddressTag.SelectNodes("long_name")(0).InnerXml
@@ -427,7 +427,7 @@ Partial Public Module mdEService
       ' returned.
       Try
         If doc.GetElementsByTagName("location").Count > 0 Then
-          Dim LocationTag As Xml.XmlNode = doc.GetElementsByTagName("location")(0)
+          Dim LocationTag As System.Xml.XmlNode = doc.GetElementsByTagName("location")(0)
           oAnswer.SetCoordinates(LocationTag.SelectNodes("lat")(0).InnerXml, LocationTag.SelectNodes("lng")(0).InnerXml)
         End If
       Catch ex As Exception
@@ -771,7 +771,7 @@ Partial Public Module mdEService
       Dim manager As New XmlNamespaceManager(prdrow.NameTable)
       manager.AddNamespace("rs", "urn:schemas-microsoft-com:rowset")
       manager.AddNamespace("z", "#RowsetSchema")
-      Dim topnode As Xml.XmlNode = prdrow.SelectSingleNode("/xml/rs:data/z:row", manager)
+      Dim topnode As System.Xml.XmlNode = prdrow.SelectSingleNode("/xml/rs:data/z:row", manager)
       If Not topnode Is Nothing Then
         dReplicationTime = MakeDate(topnode.Attributes("_21901").Value)
       Else

@@ -351,7 +351,7 @@ Partial Public Module mdEService
                         Dim aTicket As clTicket
                         ' An unchanged local row is reused; otherwise a new ticket takes its
                         ' number from the server item.
-                        If oTicketData.Status = enRowStatus.enReady Then
+                        If oTicketData.Status = clRowData.enRowStatus.enReady Then
                             aTicket = New clTicket(oDataBlock, oTicketData)
                         Else
                             aTicket = New clTicket(oDataBlock)

@@ -175,7 +175,7 @@ Partial Public Module mdEService
                 IO.File.WriteAllText(strFileName, strXMLResult)
             End If
 
-        Catch ex As Net.WebException
+        Catch ex As System.Net.WebException
             If (ex.Response IsNot Nothing) Then
                 Dim strResponse = clInetTransfer.ReadResponse(ex.Response)
                 SubmitTableCoreToMimevelLive = ex.Message & vbCrLf & strResponse
@@ -196,7 +196,7 @@ Partial Public Module mdEService
     ''' <summary>Lädt eine Tabelle vom Sync-Server (MimevelLive oder XML-Transfer)</summary>
     Public Function DownloadTable(ByVal DataBlock As clDataBlock, ByVal strTableID As String, ByVal strOwner As String,
                                   ByVal dChangesSinceDate As Date, ByVal oBg As clInetTransfer.IProgress, ByRef lReturnRowsAffected As Integer,
-                                  Optional ByVal bCommonData As Boolean = False) As Xml.XmlDocument
+                                  Optional ByVal bCommonData As Boolean = False) As System.Xml.XmlDocument
 
         ' Username schon definiert?
         Dim strUser As String = If(IsNotEmpty(Settings.DBProps.SyncUsername.Value), Settings.DBProps.SyncUsername.Value, strOwner)
@@ -223,7 +223,7 @@ Partial Public Module mdEService
     ''' <returns>null/nothing on error, the xmlDocument generated on success</returns>
     Public Function DownloadTableXmltransfer(ByVal strServerUrl As String, ByVal strUser As String, ByVal strPwd As String, ByVal DataBlock As clDataBlock, ByVal strTableID As String, ByVal strOwner As String,
                                              ByVal dChangesSinceDate As Date, ByVal oBg As clInetTransfer.IProgress, ByRef lReturnRowsAffected As Integer,
-                                             Optional ByVal bCommonData As Boolean = False) As Xml.XmlDocument
+                                             Optional ByVal bCommonData As Boolean = False) As System.Xml.XmlDocument
 
         ' Request zusammenbauen
         Dim strURL As String = MakeResultUri(strServerUrl, XMLTransferApplication) & _
@@ -280,12 +280,12 @@ Partial Public Module mdEService
             End If
 
             ' Stream konvertieren und abspeichern
-            Dim oDocument As New Xml.XmlDocument
+            Dim oDocument As New System.Xml.XmlDocument
             oDocument.Load(vStream.oStream)
             vStream.Close()
 
             Dim lRows As Integer = oDocument.GetElementsByTagName("z:row").Count
-            Dim lRowsReported As Integer = MakeInt(DirectCast((DirectCast((oDocument.SelectSingleNode("xml")), System.Xml.XmlElement).SelectSingleNode("result"), System.Xml.XmlElement).Attributes.GetNamedItem("rows"), Xml.XmlAttribute).Value)
+            Dim lRowsReported As Integer = MakeInt(DirectCast(DirectCast(DirectCast((oDocument.SelectSingleNode("xml")), System.Xml.XmlElement).SelectSingleNode("result"), System.Xml.XmlElement).Attributes.GetNamedItem("rows"), System.Xml.XmlAttribute).Value)
             If (lRows >= 0 AndAlso lRows = lRowsReported) Then
                 lReturnRowsAffected = lRows
             Else
@@ -313,7 +313,7 @@ Partial Public Module mdEService
 
     Public Function DownloadTableMimevelLive(ByVal strServerUrl As String, ByVal strApiKey As String, ByVal DataBlock As clDataBlock, ByVal strTableID As String, ByVal strOwner As String,
                                              ByVal dChangesSinceDate As Date, ByVal oBg As clInetTransfer.IProgress, ByRef lReturnRowsAffected As Integer,
-                                             Optional ByVal bCommonData As Boolean = False) As Xml.XmlDocument
+                                             Optional ByVal bCommonData As Boolean = False) As System.Xml.XmlDocument
 
         ' Request zusammenbauen
         Dim strHTMLError As String = ""
@@ -344,18 +344,18 @@ Partial Public Module mdEService
 
             Dim strXMLResult As String = oResponseJson.Value(Of String)("xml")
 
-            Dim oDocument As New Xml.XmlDocument()
+            Dim oDocument As New System.Xml.XmlDocument()
             oDocument.LoadXml(strXMLResult)
 
             Dim lRows As Integer = oDocument.GetElementsByTagName("z:row").Count
-            Dim lRowsReported As Integer = MakeInt(DirectCast((DirectCast((oDocument.SelectSingleNode("xml")), Xml.XmlElement).SelectSingleNode("result"), Xml.XmlElement).Attributes.GetNamedItem("rows"), Xml.XmlAttribute).Value)
+            Dim lRowsReported As Integer = MakeInt(DirectCast(DirectCast(DirectCast((oDocument.SelectSingleNode("xml")), System.Xml.XmlElement).SelectSingleNode("result"), System.Xml.XmlElement).Attributes.GetNamedItem("rows"), System.Xml.XmlAttribute).Value)
             If (lRows >= 0 AndAlso lRows = lRowsReported) Then
                 lReturnRowsAffected = lRows
             Else
                 Throw New clSyncSystem.clSyncException("Die empfangenen Daten sind fehlerhaft (" & lRowsReported & " Datensätze gemeldet, " & lRows & " Datensätze erhalten).")
             End If
             DownloadTableMimevelLive = oDocument
-        Catch ex As Net.WebException
+        Catch ex As System.Net.WebException
             If (ex.Response IsNot Nothing) Then
                 Dim strResponse = clInetTransfer.ReadResponse(ex.Response)
                 strHTMLError = strResponse
@@ -398,11 +398,11 @@ Partial Public Module mdEService
         Dim errorEvent As New Threading.ManualResetEvent(False)
         Dim [error] As JObject = Nothing
         AddHandler goMimevelLiveSocketListener.MessageReceived,
-            Sub(s, m)
-                If m.eventName = "taskComplete" Then
+            Sub(eventName As String, payloads As JArray)
+                If eventName = "taskComplete" Then
                     resultEvent.Set()
-                ElseIf m.eventName = "taskError" Then
-                    [error] = m.payloads(0)
+                ElseIf eventName = "taskError" Then
+                    [error] = payloads(0)
                     errorEvent.Set()
                 End If
             End Sub
@@ -558,11 +558,11 @@ Partial Public Module mdEService
         ' Wenn alles geklappt hat:
         If Not vStream Is Nothing Then
             ' Stream konvertieren und abspeichern
-            Dim oDocument As New Xml.XmlDocument
+            Dim oDocument As New System.Xml.XmlDocument
             oDocument.Load(vStream.oStream)
             vStream.Close()
             Dim lRows As Integer = oDocument.GetElementsByTagName("z:row").Count
-            Dim lRowsReported As Integer = MakeInt(DirectCast((DirectCast((oDocument.SelectSingleNode("xml")), System.Xml.XmlElement).SelectSingleNode("result"), System.Xml.XmlElement).Attributes.GetNamedItem("rows"), Xml.XmlAttribute).Value)
+            Dim lRowsReported As Integer = MakeInt(DirectCast(DirectCast(DirectCast((oDocument.SelectSingleNode("xml")), System.Xml.XmlElement).SelectSingleNode("result"), System.Xml.XmlElement).Attributes.GetNamedItem("rows"), System.Xml.XmlAttribute).Value)
 
             ' Schauen, was passiert ist
             DownloadTableIDs = oDocument
@@ -584,7 +584,7 @@ Partial Public Module mdEService
         Else
             ImportTable_XMLStream.oStream = fileStream
         End If
-        ImportTable_XMLStream.oXmlReader = New Xml.XmlTextReader(ImportTable_XMLStream.oStream)
+        ImportTable_XMLStream.oXmlReader = New System.Xml.XmlTextReader(ImportTable_XMLStream.oStream)
     End Function
 
     Private Function NextSyncCorrelationId() As String

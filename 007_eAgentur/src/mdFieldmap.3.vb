@@ -396,9 +396,9 @@ Partial Public Module mdFieldmap
             Dim oEntry As Entry
             Dim strCalc As String
             If Me.Parameters.EqualsCI("proxy,b0890") Then
-              ' The substitution applies only when UseNewAddresses is set and explicitly False,
+              ' The substitution applies only when UseNewAddresses is False,
               ' and only for tables 10, 50 and 13.
-              If mdGlobals.Settings.DBProps.UseNewAddresses.HasValue AndAlso mdGlobals.Settings.DBProps.UseNewAddresses.Value = False Then
+              If mdGlobals.Settings.DBProps.UseNewAddresses.Value = False Then
                 Select Case Table.TableID
                   Case "10"
                     Parameters = "proxy,10870,10800,10801"

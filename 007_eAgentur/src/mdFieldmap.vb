@@ -163,9 +163,9 @@ Partial Public Module mdFieldmap
 
             'Noch default Optionen hinzufügen
             For Each oTE In oTM.Values
-                If oTE.TableID.Between("D0", "D9") Then
+                If Between(oTE.TableID, "D0", "D9") Then
                     oTE.OwnerType = enOwnerType.enOwnerVertrieb
-                ElseIf oTE.TableID.Between("E0", "E9") Then
+                ElseIf Between(oTE.TableID, "E0", "E9") Then
                     oTE.OwnerType = enOwnerType.enOwnerProdukt
                     'Die Versicherungsverträge (Unterfirma) mit Vertriebsauswertungsfirma (=Haupfirma) verbinden. Dies ist wichtig um auf die Annexe zugreifen zu können
                     oTE.JoinMap.Add(New JoinMapEntry(oTE.TableID, "21", oTE.OwnerField.FieldID, "21000", oTE.OwnerField.FieldID, "21999", Nothing, True, True, False, True, False, False))
@@ -295,7 +295,7 @@ Partial Public Module mdFieldmap
 
     <Obsolete("GetDescription(lType) benutzen")>
     Public Function GetFriendlyFieldType(lType As enFieldType) As String
-        Return lType.GetDescription
+        Return TryCast(GetType(enFieldType).GetField(lType.ToString())?.GetCustomAttributes(GetType(ComponentModel.DescriptionAttribute), False).FirstOrDefault(), ComponentModel.DescriptionAttribute)?.Description
     End Function
 
 #Region "Check System Callbacks"

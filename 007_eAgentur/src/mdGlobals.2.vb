@@ -1290,6 +1290,11 @@ Partial Public Module mdGlobals
         Return String.Format(_T(strKey), arrParameters)
     End Function
 
+    ''' <summary> Wie _TF, ohne Übersetzung: setzt arrParameters in {0}, {1} ... von strFormat ein.</summary>
+    Public Function _F(ByVal strFormat As String, ByVal ParamArray arrParameters() As Object) As String
+        Return String.Format(strFormat, arrParameters)
+    End Function
+
     ''' <summary>
     ''' Loads a localization value with a given key and the current language code or use Default Text
     ''' </summary>

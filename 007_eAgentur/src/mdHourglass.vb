@@ -57,6 +57,15 @@ Public Module mdHourglass
         ShowWaitCursor(Nothing, False)
     End Sub
 
+    ''' <summary>
+    ''' Nimmt die Sanduhr der Anwendung für die Dauer eines Using-Blocks weg (z.B. während ein Dialog
+    ''' offen ist); beim Dispose erscheint sie wieder, wenn noch eine gesetzt ist.
+    ''' </summary>
+    Public Function TemporaryRemoveHourglass() As IDisposable
+        ShowWaitCursor(Nothing, False)
+        Return New mdGlobals.clDisposable(Sub() ShowWaitCursor(Nothing, mnCount > 0))
+    End Function
+
     Private Sub Release(ByVal oControl As Control, ByVal nGeneration As Integer)
         Dim bControlDone As Boolean
         Dim bAllDone As Boolean

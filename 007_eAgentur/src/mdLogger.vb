@@ -42,6 +42,10 @@ Public Module mdLogger
         LogToSyslog(LogLevel.Warning, strSubSystem, strMessage, strVerboseMessage)
     End Sub
 
+    Public Sub LogException(ex As Exception)
+        LogException(ex.Source, Nothing, ex)
+    End Sub
+
     Public Sub LogException(strSubSystem As String, ex As Exception)
         LogException(strSubSystem, Nothing, ex)
     End Sub

@@ -576,9 +576,9 @@ Public Module mdProvision
         End If
 
         If Settings.DBProps.UseNewProvBookingSystem.Value Then
-            oSQLC.AddFields("64000", "64800")
+            oSQLC.AddFields({"64000", "64800"})
         Else
-            oSQLC.AddFields("54000", "54800")
+            oSQLC.AddFields({"54000", "54800"})
         End If
         objCurrencyConv = oDataBlock.GetDataEngine().GetListFromQuery(oSQLC, False, False, Nothing, True, -1)
         oCurrencyCodes.AllowItemAssignments = True
@@ -786,9 +786,9 @@ Public Module mdProvision
         End If
 
         If Settings.DBProps.UseNewProvBookingSystem.Value Then
-            oSQLC.AddFields("64000", "64800")
+            oSQLC.AddFields({"64000", "64800"})
         Else
-            oSQLC.AddFields("54000", "54800")
+            oSQLC.AddFields({"54000", "54800"})
         End If
         objCurrencyConv = oDataBlock.GetDataEngine().GetListFromQuery(oSQLC, False, False, Nothing, True, -1)
         oCurrencyCodes.AllowItemAssignments = True
@@ -1625,7 +1625,7 @@ Public Module mdProvision
                 End If
 
                 'Hier: Daten (Sollprov) überlappen sich mit Suchzeitraum (=Vertragslaufzeit)
-                dEntryValidFrom = Max(CDate(oProvEntries(Idx_PS_ValidFrom)), dValidFrom)
+                dEntryValidFrom = mdTools.Max(CDate(oProvEntries(Idx_PS_ValidFrom)), dValidFrom)
                 dEntryValidUntil = SpecialMin(CDate(oProvEntries(Idx_PS_ValidUntil)), dValidUntil)
                 If dEntryValidFrom <= dEntryValidUntil Then
                     If Not strLastProvType.Equals(strEntryProvType) Then

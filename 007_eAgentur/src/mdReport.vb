@@ -573,7 +573,7 @@ Public Module mdReport
 
     End Function
 
-    Function ParseUserParameters(oDataBlock As clDataBlock, oVBA As clVBA, strSQL As String, bNonInteractive As Boolean, oParameterCache As ReportParameterCache) As String
+    Function ParseUserParameters(oDataBlock As clDataBlock, oVBA As clVBA, strSQL As String, Optional bNonInteractive As Boolean = False, Optional oParameterCache As ReportParameterCache = Nothing) As String
         ' Without a script context, a new clVBA is created for this call only.
         If oVBA Is Nothing Then oVBA = New clVBA(oDataBlock, "clReportEventHandler:InitEventHandling", oParameterCache)
         strSQL = clExpressionHelper.ProcessSQLAndShowDialog(oDataBlock, oVBA, _T("Abfrage-Parameter"), strSQL, bNonInteractive)
@@ -639,7 +639,7 @@ Public Module mdReport
             ob(i, 1) = v
             ' Every returned format must carry a DescriptionAttribute, because element 0 of the
             ' attribute list is read directly.
-            ob(i, 2) = DirectCast(v.GetType().GetField([Enum].GetName(v)).GetCustomAttributes(GetType(DescriptionAttribute), False)(0), DescriptionAttribute).Description
+            ob(i, 2) = DirectCast(v.GetType().GetField([Enum].GetName(v.GetType(), v)).GetCustomAttributes(GetType(DescriptionAttribute), False)(0), DescriptionAttribute).Description
             i += 1
         Next
         Return ob
@@ -1258,6 +1258,7 @@ Public Module mdReport
         Function GetImage() As Bitmap
         Sub DisposeObjects()
         ReadOnly Property DocumentExportMetaInformation() As clDocumentExportMetaInformation
+        ReadOnly Property AvailableExportFormats() As enExportFormat()
 
     End Interface
 

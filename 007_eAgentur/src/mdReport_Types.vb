@@ -538,7 +538,7 @@ Partial Public Module mdReport
         ''' <summary>
         '''   Die von diesem Bericht anbietbaren Formate
         ''' </summary>
-        Public MustOverride ReadOnly Property AvailableExportFormats() As enExportFormat()
+        Public MustOverride ReadOnly Property AvailableExportFormats() As enExportFormat() Implements IReport.AvailableExportFormats
 
         ''' <summary>
         '''   Typ des Berichts

@@ -29,7 +29,7 @@ Module mdSollTransactions
             ' Only contracts that started on or before the key date are selected.
             qry.Where.AddSimplePart(New clRowData.clFieldData("20009", dStichtag), enClause_Operator.Clause_EqualorLess) 'Laufzeitbeginn kleiner Stichtag
             qry.Where.AddSimplePart(New clRowData.clFieldData("20004", 0), enClause_Operator.Clause_GreaterThan) 'Faelligkeit groesser Null
-            qry.Where.AddSimplePart(New clRowData.clFieldData("20661", Nothing), enClause_Operator.Clause_IsNotNull) 'Es duerfen nur Vertraege gezogen werden, die freigegeben wurden.
+            qry.Where.AddSimplePart(New clRowData.clFieldData("20661", Nothing), (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT)) 'Es duerfen nur Vertraege gezogen werden, die freigegeben wurden.
             ' This selects only contracts whose payment day equals the key date's day. The payment
             ' day is 20837, or the day of 20009 when 20837 is null or 0.
             qry.Where.Parts.Add(New clSQLQueryNew.clConditionComplex("" & vbCrLf & _
@@ -255,7 +255,7 @@ Module mdSollTransactions
 
             Next
 
-            For Each lock In MyBase.AdditionalInfos.Locks
+            For Each lock As clSessionInfo.clLockAction In MyBase.AdditionalInfos.Locks
                 If lock IsNot Nothing Then
                     lock.ReleaseAction()
                 End If
@@ -407,7 +407,7 @@ Module mdSollTransactions
 
                 nNoOfRate = nNoOfRate + (MakeInt(Datablock.GetDom("65002", enDOMFunction.DOMCount, TempFilter, 0)) + 1)
 
-                Dim oSollTransaction As clSollTransaction = SollTransactionCollection.Add
+                Dim oSollTransaction As New clSollTransaction(Datablock) : SollTransactionCollection.Add(oSollTransaction)
 
                 With oSollTransaction
 

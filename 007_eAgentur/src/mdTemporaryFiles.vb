@@ -12,15 +12,15 @@ Public Module mdTemporaryFiles
     ''' </summary>
     ''' <param name="strExtension">Endung mit oder ohne Punkt; "Folder" legt einen Ordner an</param>
     ''' <param name="bDeleteOnExit">Datei bzw. Ordner wird beim Programmende gelöscht</param>
-    ''' <param name="strName">Anfang des Dateinamens; ohne Namen wird ein eindeutiger Name gebildet</param>
+    ''' <param name="strPrefix">Anfang des Dateinamens; ohne Namen wird ein eindeutiger Name gebildet</param>
     ''' <param name="strMarker">Kennzeichen für sensible Daten, steht vor dem Namen</param>
-    Public Function GetTemporaryFileName(strExtension As String, Optional bDeleteOnExit As Boolean = True, Optional strName As String = "", Optional strMarker As String = "") As clFileName
+    Public Function GetTemporaryFileName(strExtension As String, Optional bDeleteOnExit As Boolean = True, Optional strPrefix As String = "", Optional strMarker As String = "") As clFileName
         Dim strDir As String = TempPath
         If String.IsNullOrEmpty(strDir) Then strDir = Path.GetTempPath()
         Directory.CreateDirectory(strDir)
 
-        Dim strBase As String = "~mimevel_" & If(String.IsNullOrEmpty(strMarker), "", strMarker & "_") & MakeText(strName)
-        If String.IsNullOrEmpty(strName) Then strBase &= Guid.NewGuid.ToString("N")
+        Dim strBase As String = "~mimevel_" & If(String.IsNullOrEmpty(strMarker), "", strMarker & "_") & MakeText(strPrefix)
+        If String.IsNullOrEmpty(strPrefix) Then strBase &= Guid.NewGuid.ToString("N")
 
         Dim oFN As New clFileName(Path.Combine(strDir, strBase & "." & MakeText(strExtension).TrimStart("."c)))
         Dim strFileName As String = oFN.FileName

@@ -10,7 +10,7 @@ Imports garveLin.Net.Tools.TaskDialog
 ''' Hilfsfunktionen, die das ganze Programm nutzt: Prüfungen auf leere Werte, Bits und Flags,
 ''' Meldungen an den Benutzer, Pfade und Dateien, Skalierung nach Bildschirmauflösung.
 ''' </summary>
-Public Module mdTools
+Partial Public Module mdTools
 
 #Region "Werte prüfen"
 
@@ -151,6 +151,10 @@ Public Module mdTools
     ''' </summary>
     Public Function IsValidMember(ByVal col As Collection, ByVal strKey As String) As Boolean
         Return col IsNot Nothing AndAlso col.Contains(strKey)
+    End Function
+
+    Public Function IsValidMember(ByVal col As clSCollection, ByVal strKey As String) As Boolean
+        Return col IsNot Nothing AndAlso col.Exists(strKey)
     End Function
 
 #End Region

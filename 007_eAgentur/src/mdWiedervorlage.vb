@@ -45,7 +45,7 @@ Public Module mdWiedervorlage
         ' Leaves out any rule whose special conditions contain an enum name followed by a
         ' comma. Only rules without such a condition are started here.
         For Each eExcluded As clWiederVorlageRegel.enSpecialConditions In System.Enum.GetValues(GetType(clWiederVorlageRegel.enSpecialConditions))
-            filter.AddSimplePart(xtbl.WR.fldSpecialConditions.Entry, eExcluded.ToString() & ",", enClause_Operator.NotLike)
+            filter.AddSimplePart(xtbl.WR.fldSpecialConditions.Entry, eExcluded.ToString() & ",", (enClause_Operator.Clause_Like Or enClause_Operator.Modifier_NOT))
         Next
         If IsNotEmpty(strProcessID) Then filter.AddSimplePart(xtbl.WR.fldProzessID.Entry, strProcessID)
         Dim cRows = DataBlock.GetDataEngine.GetListNew(xtbl.WR.Table, filter).Rows

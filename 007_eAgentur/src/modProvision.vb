@@ -150,6 +150,13 @@ Public Class clProvision
     ''' The first call loads all payment sums grouped by transaction and type. Later calls read only
     ''' the cache until SetProv clears it.
     ''' </summary>
+    ''' <summary>
+    ''' Cache key of a transaction and type pair: "T1" and "1" give "T1+1".
+    ''' </summary>
+    Private Shared Function Arr2Key(ParamArray arrParts() As String) As String
+        Return String.Join("+", arrParts)
+    End Function
+
     Public Function PayedValue(Optional ByVal vType As Integer = -1, Optional ByVal vAccordingTransaction As Object = Nothing) As Double
 
         Dim sKey As String

@@ -72,7 +72,7 @@ Partial Public Class clPDFReport
 
         Try
             Select Case lType
-                Case enExportFormat.enEF_PDF
+                Case enExportFormat.PDF
                     ' Stamping needs the flag not set, PrintBarcode on and a non-empty barcode
                     ' key.
                     If (moJob.ReportData.PrintFlags And enPrintFlags.DontPrintDMSBarcode) = 0 AndAlso moJob.PrintBarcode AndAlso Not String.IsNullOrEmpty(moJob.DMSBarCodeKey) Then

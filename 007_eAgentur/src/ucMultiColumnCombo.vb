@@ -118,4 +118,9 @@ Public Class ucMultiColumnCombo
     Protected Overrides Sub OnSelectionChangeCommitted(e As EventArgs)
         If Not LockEvents Then MyBase.OnSelectionChangeCommitted(e)
     End Sub
+
+    ''' <summary>Raises Change for a derived combo whose value changed without a new SelectedIndex.</summary>
+    Protected Sub RaiseChangedEvent(ByVal sender As Object)
+        If Not LockEvents Then RaiseEvent Change(sender)
+    End Sub
 End Class

@@ -51,13 +51,18 @@ Partial Public Class ucReportDesigner
 		End Get
 	End Property
 
+	''' <summary>
+	''' The report being edited; Report copies the designer's layout back into it.
+	''' </summary>
+	Private ActiveReport As clActiveReport
+
 	Public Property Report As clActiveReport
 		Get
 			' The getter copies the designer's current report back into ActiveReport; other report
 			' types are returned unchanged.
 			Select Case ActiveReport.ReportType
 
-				Case mdReport.enReportType.enRT_ColumnReports
+				Case mdReport.enReportType.enRT_ActiveReports
 					ActiveReport.SectionReport = DirectCast(arDesigner.Report, GrapeCity.ActiveReports.SectionReport)
 
 				Case mdReport.enReportType.enRT_ActivePageReports
@@ -75,7 +80,7 @@ Partial Public Class ucReportDesigner
 				ActiveReport = value
 				Select Case value.ReportType
 
-					Case mdReport.enReportType.enRT_ColumnReports
+					Case mdReport.enReportType.enRT_ActiveReports
 						' The layout is written to XML and reloaded, so the designer edits its own
 						' copy rather than the caller's report object.
 						Dim memStream As New IO.MemoryStream

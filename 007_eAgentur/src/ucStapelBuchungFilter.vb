@@ -66,7 +66,7 @@ Public MustInherit Class ucStapelBuchungFilter
             {.Location = oLocation,
              .Size = oSize,
              .Name = strName}
-        oTXT.TabStop = True
+        DirectCast(oTXT, Control).TabStop = True
         oTXT.TabIndex = nTabIndex
         Return oTXT
     End Function
@@ -76,7 +76,7 @@ Public MustInherit Class ucStapelBuchungFilter
             {.Location = oLocation,
              .Size = oSize,
              .Name = strName}
-        oDTF.TabStop = True
+        DirectCast(oDTF, Control).TabStop = True
         oDTF.TabIndex = nTabIndex
         Return oDTF
     End Function

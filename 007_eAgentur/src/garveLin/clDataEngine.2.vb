@@ -161,10 +161,10 @@ Partial Public Class clDataEngine
                         oSQL = New clSQLQuery(Me)
                         oSQL.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_DELETE
                         oSQL.AddTable("94")
-                        oSQL.AddSimpleWhereClause(KeyField:=DL.Table.KeyField,
-                                                  SearchKey:=strDLKey)
-                        oSQL.AddSimpleWhereClause(KeyField:=DL.Table.OwnerField,
-                                                  SearchKey:=oDeleteRecord.Owner)
+                        oSQL.AddSimpleWhereClause(oField:=DL.Table.KeyField,
+                                                  Value:=strDLKey)
+                        oSQL.AddSimpleWhereClause(oField:=DL.Table.OwnerField,
+                                                  Value:=oDeleteRecord.Owner)
 
                         sbDeleteStatements.Append(oSQL.SQL)
                         sbDeleteStatements.Append(";"c)
@@ -231,7 +231,7 @@ Partial Public Class clDataEngine
                         }
 
 #Region "DataChangeEventMgr OnDelete (after actual delete... meh)"
-                    If EnableChangeObserver AndAlso oDataBlock IsNot Nothing AndAlso DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or lAdditionalMessageEventType, oSession).OK AndAlso DataChangeEventMgr.IsEventRegistered(oDeleteRecord.TableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or lAdditionalMessageEventType) Then
+                    If EnableChangeObserver AndAlso oDataBlock IsNot Nothing AndAlso DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.Delete Or lAdditionalMessageEventType, oSession).OK AndAlso DataChangeEventMgr.IsEventRegistered(oDeleteRecord.TableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or lAdditionalMessageEventType) Then
                         oSaveSessions.Add(Function()
                                               DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or lAdditionalMessageEventType, oSession)
                                               Return Nothing

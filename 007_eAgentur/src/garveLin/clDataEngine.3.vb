@@ -60,7 +60,7 @@ Namespace Global.eAgentur
             strTableName = oEntry.Table.SQLTableName
 
             'Eintrag zum Feldkatalog und zur Datenbanktabelle hinzufügen (Evt. ändern)
-            _AddOrChangeField(oAlterTableTransaction, oEntry)
+            _AddOrChangeField(oAlterTableTransaction, oEntry, True)
 
             'Ausführung des Statements:
             Dim strSQL As String = "UPDATE Config_FL_Fieldmap " &
@@ -77,7 +77,7 @@ Namespace Global.eAgentur
             ' As transfer server, every change is stamped with the current time and FL_Changed is
             ' left as stored; elsewhere FL_Changed is written and the given or stored date is
             ' kept.
-            If Settings.DBProps.ActAsXmltransferServer Then
+            If Settings.DBProps.ActAsXmltransferServer.Value Then
                 dtReplicationDate = DateTime.Now
             Else
                 strSQL &= ", FL_Changed = " & If(bChanged, 1, 0)
@@ -126,7 +126,7 @@ Namespace Global.eAgentur
                 Dim changesOldStr = oldChanges.ToXML(True)
                 ' A logging failure is only recorded; the UPDATE already run stays in place.
                 Try
-                    clDataChangeEvent_Logger.LogEvent(ExecLayer, ri, clDataChangeEventMgr.enChangeEventMessageType.Update, strUsername, changesNewStr, changesOldStr, dtReplicationDate.GetValueOrDefault(Date.Now))
+                    clDataChangeEvent_Logger.LogEvent(ExecLayer, ri, clDataChangeEventMgr.enChangeEventMessageType.Update, strUsername, changesNewStr, changesOldStr, dtReplicationDate.GetValueOrDefault(Date.Now), Nothing)
                 Catch ex As Exception
                     LogException("clDataEngine.ChangeFieldmapField.LogChanges", ex)
                 End Try
@@ -198,7 +198,7 @@ Namespace Global.eAgentur
                     xmlRow.AddFirst(New XElement("Changes", strSQL))
 
                     'Protokoll:
-                    clDataChangeEvent_Logger.LogEvent(oAlterTableTransaction.Datablock, ri, clDataChangeEventMgr.enChangeEventMessageType.Delete, GetUsernameForLogging(), xmlRow.ToString())
+                    clDataChangeEvent_Logger.LogEvent(oAlterTableTransaction.Datablock, ri, clDataChangeEventMgr.enChangeEventMessageType.Delete, GetUsernameForLogging(), xmlRow.ToString(), Nothing, Date.Now, Nothing)
                 End If
 
             Catch ex As Exception

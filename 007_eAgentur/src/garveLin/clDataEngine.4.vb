@@ -151,7 +151,7 @@ Partial Public Class clDataEngine
         End Using
     End Sub
 
-    Private Sub _AddPrimaryKey(ByVal oAlterTableTransaction As clAlterTablesTransaction, ByVal strTable As String, ByVal vFields() As String)
+    Private Sub _AddPrimaryKey(ByVal oAlterTableTransaction As clAlterTablesTransaction, ByVal strTable As String, ByVal ParamArray vFields() As String)
         Dim strCluster As String = ""
         strCluster = "CLUSTERED"
         ' The key is always clustered and named PK_<table>. For example, table ADR with {"ADRNR",
@@ -234,7 +234,7 @@ Partial Public Class clDataEngine
             Dim strSQL As String = "SELECT DISTINCT TABLE_NAME + '.' + COLUMN_NAME, DATA_TYPE, CHARACTER_MAXIMUM_LENGTH, IS_NULLABLE FROM information_schema.COLUMNS WHERE table_schema='dbo'"
             ' Static keeps this dictionary across calls on the same instance. Keys are upper-cased
             ' "TABLE.COLUMN", limited to schema dbo, and the lookup is case-insensitive.
-            Static dlt As Dictionary(Of String, DataRow) = GetDataTableFromQuery(strSQL, True, Nothing, -1).Rows.Cast(Of Object).ToDictionary(Function(dr) MakeText(CType(dr, DataRow)(0)).ToUpper, Function(dr) CType(dr, DataRow))
+            Static dlt As Dictionary(Of String, DataRow) = GetDataTableFromQuery(strSQL, True, Nothing, -1).Rows.Cast(Of Object).ToDictionary(Function(dr) mdTypes.MakeText(CType(dr, DataRow)(0)).ToUpper, Function(dr) CType(dr, DataRow))
 
             'als key nehmen wir table.Field:
             If dlt.ContainsKey((strTable & "." & strField).ToUpper) Then
@@ -246,7 +246,7 @@ Partial Public Class clDataEngine
                 ' The cache is reloaded at most once per call, so columns created after the first
                 ' load are still found. A column that is still missing gives enFieldNotFound.
                 dlt = GetDataTableFromQuery(strSQL, True, Nothing, -1).Rows _
-                    .Cast(Of Object).ToDictionary(Function(dr) MakeText(CType(dr, DataRow)(0)).ToUpper, Function(dr) CType(dr, DataRow))
+                    .Cast(Of Object).ToDictionary(Function(dr) mdTypes.MakeText(CType(dr, DataRow)(0)).ToUpper, Function(dr) CType(dr, DataRow))
                 If dlt.ContainsKey((strTable & "." & strField).ToUpper) Then
                     oRS = dlt.Item((strTable & "." & strField).ToUpper)
                 End If

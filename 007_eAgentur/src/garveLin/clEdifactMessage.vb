@@ -179,7 +179,7 @@ Public Class clEdifactMessage
 
 
   Public Sub New()
-    Randomize(Timer)
+    Randomize(DateAndTime.Timer)
     ' Gives 100000 to 109999, so always six digits.
     RandomNumber1 = Format(Int(Rnd() * 10000) + 100000, "000000")
     ' Gives 1000 to 1099, four digits; ReferenceNumber can replace it.

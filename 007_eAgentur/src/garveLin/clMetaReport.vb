@@ -334,7 +334,7 @@ Partial Public Class clMetaReport
                     End If
 
 
-                    Dim subDocPdfHolder = New Tools.Pdf(strSubReportResultFile, Function(strInputFileName) clArchiveStorage.OpenArchiveFileStreamForReading(strInputFileName, True))
+                    Dim subDocPdfHolder = New Net.Tools.Pdf(strSubReportResultFile, Function(strInputFileName) clArchiveStorage.OpenArchiveFileStreamForReading(strInputFileName, True))
                     Dim nIndexBlankPage As Integer? = Nothing
                     ' A blank page is added only when both the meta report and the sub-report set
                     ' BlankPageAfterEachRecord and the page count is odd. Example: 3 pages become
@@ -359,7 +359,7 @@ Partial Public Class clMetaReport
                         If Not oSubReportPrintJob.RecipientSource Is Nothing AndAlso
                            oSubReportPrintJob.RecipientSource.Table.TableID = xtbl.KP.Table.TableID AndAlso
                            (oSubReportPrintJob.ReportData.Category And enReportCategory.MarketingCoupon) > 0 Then
-                            Dim strQueryResult As String = MakeText(GetDom(DataBlock, "9E69G", enDOMFunction.DOMFirst, "9E000," & oSubReportPrintJob.RecipientSource.Key))
+                            Dim strQueryResult As String = MakeText(clDataEngine.GetDom(DataBlock, "9E69G", enDOMFunction.DOMFirst, "9E000," & oSubReportPrintJob.RecipientSource.Key))
                             If strQueryResult IsNot Nothing AndAlso strQueryResult.IsNotEmpty() Then
 
                                 ' The first sub-report already gets its barcode through its own
@@ -382,7 +382,7 @@ Partial Public Class clMetaReport
                        oSubReportPrintJob.RecipientSource.Table.TableID = xtbl.KP.Table.TableID AndAlso
                        (oSubReportPrintJob.ReportData.Category And enReportCategory.CampaignFollowUps_FromDB) > 0 AndAlso
                        Not bPrintBarcodeOnFirstSubReport Then
-                            Dim CampaignProperties As String = MakeText(GetDom(DataBlock, "9E823", enDOMFunction.DOMFirst, "9E000," & oSubReportPrintJob.RecipientSource.Key))
+                            Dim CampaignProperties As String = MakeText(clDataEngine.GetDom(DataBlock, "9E823", enDOMFunction.DOMFirst, "9E000," & oSubReportPrintJob.RecipientSource.Key))
                             Dim oMiscSetting As New clCampaign.clMiscSettings(mdDeEncode.Decode(CampaignProperties))
 
                             clMetaReport.LoadAndPrintBarcodeRecipient(DataBlock, oSubReportPrintJob, subDocPdfHolder, oMiscSetting.CaseTypeID, nType:=5)
@@ -475,11 +475,11 @@ Partial Public Class clMetaReport
             If arrPrintPdf.Length = 1 Then
                 marrResultPrintPdf = ReadAllBytes(arrPrintPdf(0))
             Else
-                marrResultPrintPdf = Tools.Pdf.CombinePDFsWithProtectPassword(arrPrintPdf, Function(strInputFileName) clArchiveStorage.OpenArchiveFileStreamForReading(strInputFileName, True), If((From oResult In mResults Where oResult.PdfResultEncrypted).Any = True, Settings.DBProps.PdfProtectionPassword.Value, Nothing))
+                marrResultPrintPdf = Net.Tools.Pdf.CombinePDFsWithProtectPassword(arrPrintPdf, Function(strInputFileName) clArchiveStorage.OpenArchiveFileStreamForReading(strInputFileName, True), If((From oResult In mResults Where oResult.PdfResultEncrypted).Any = True, Settings.DBProps.PdfProtectionPassword.Value, Nothing))
             End If
 
             tracer.Debug("calling Report_Postprocess")
-            Dim pdfHolder As New Tools.Pdf(marrResultPrintPdf)
+            Dim pdfHolder As New Net.Tools.Pdf(marrResultPrintPdf)
             Try
                 oScript.Report_Postprocess(Me, New PdfPostprocessEventArgs(pdfHolder, PdfPostprocessEventArgs.enReason.Printing))
                 tracer.Debug("calling pdfHolder.GetResultPdfBytes() for print pdf")
@@ -512,8 +512,8 @@ Partial Public Class clMetaReport
             ' With no archive parts, marrResultArchivePdf keeps its previous value, which is
             ' Nothing on a first run.
             If arrArchivePdf.Length > 0 Then
-                marrResultArchivePdf = Tools.Pdf.CombinePDFs(arrArchivePdf, Function(strInputFileName) clArchiveStorage.OpenArchiveFileStreamForReading(strInputFileName, True))
-                Dim Pdf2 As New Tools.Pdf(marrResultArchivePdf)
+                marrResultArchivePdf = Net.Tools.Pdf.CombinePDFs(arrArchivePdf, Function(strInputFileName) clArchiveStorage.OpenArchiveFileStreamForReading(strInputFileName, True))
+                Dim Pdf2 As New Net.Tools.Pdf(marrResultArchivePdf)
                 Try
                     oScript.Report_Postprocess(Me, New PdfPostprocessEventArgs(Pdf2, PdfPostprocessEventArgs.enReason.Archiving))
                     tracer.Debug("calling pdfHolder.GetResultPdfBytes() for archive pdf")
@@ -541,7 +541,7 @@ Partial Public Class clMetaReport
     ''' RecipientSource must both be set; errors are shown to the user, not thrown.
     ''' </summary>
     Private Shared Sub LoadAndPrintBarcodeRecipient(oDataBlock As clDataBlock, oPrintJob As clPrintJob,
-                                 subDocPdfHolder As Tools.Pdf, strTargetZusatzID As String, nType As Integer)
+                                 subDocPdfHolder As Net.Tools.Pdf, strTargetZusatzID As String, nType As Integer)
         Try
             Dim oLink As New clLink(oDataBlock, oDataBlock.GetNewRowWithAutocounter(xtbl.LK.Table, Nothing))
             oLink.Typ = nType
@@ -564,14 +564,14 @@ Partial Public Class clMetaReport
     ''' The x position is counted from a fixed width of 210 mm. With a right margin of 10 and a size
     ''' of 20, the image starts at 180 mm, whatever the actual page size.
     ''' </summary>
-    Public Shared Sub PrintBarcodeOnPage(oPage As Tools.WritablePdfPage, strBarcode As String)
+    Public Shared Sub PrintBarcodeOnPage(oPage As Net.Tools.WritablePdfPage, strBarcode As String)
         Try
             Dim imgUrl As Bitmap = clActiveReport.GetQRCode(strBarcode)
             oPage.DrawImage(imgUrl,
-                          Tools.Pdf.MMtoPdf(210 - Settings.DBProps.DMSBarCodeMarginMMRight.Value - Settings.DBProps.DMSBarCodeSizeMM.Value),
-                          Tools.Pdf.MMtoPdf(Settings.DBProps.DMSBarCodeMarginMMBottom.Value),
-                          Tools.Pdf.MMtoPdf(Settings.DBProps.DMSBarCodeSizeMM.Value),
-                          Tools.Pdf.MMtoPdf(Settings.DBProps.DMSBarCodeSizeMM.Value))
+                          Net.Tools.Pdf.MMtoPdf(210 - Settings.DBProps.DMSBarCodeMarginMMRight.Value - Settings.DBProps.DMSBarCodeSizeMM.Value),
+                          Net.Tools.Pdf.MMtoPdf(Settings.DBProps.DMSBarCodeMarginMMBottom.Value),
+                          Net.Tools.Pdf.MMtoPdf(Settings.DBProps.DMSBarCodeSizeMM.Value),
+                          Net.Tools.Pdf.MMtoPdf(Settings.DBProps.DMSBarCodeSizeMM.Value))
 
         Catch ex As Exception
             ShowError(ex, ex.Message, True)
@@ -584,7 +584,7 @@ Partial Public Class clMetaReport
     Public Shared Function CreateBlankPdfPage(strResultPartFileName As String) As Byte()
 
         Dim rectPdf As Drawing.SizeF
-        Using pdfOriginal = New Tools.Pdf(strResultPartFileName, Function(strInputFileName) clArchiveStorage.OpenArchiveFileStreamForReading(strInputFileName, True))
+        Using pdfOriginal = New Net.Tools.Pdf(strResultPartFileName, Function(strInputFileName) clArchiveStorage.OpenArchiveFileStreamForReading(strInputFileName, True))
             rectPdf = pdfOriginal.Page(pdfOriginal.PageCount).Size
         End Using
 
@@ -593,7 +593,7 @@ Partial Public Class clMetaReport
 
     Public Shared Function CreateBlankPdfPage(oOriginalPdfBytes As Byte()) As Byte()
         Dim rectPdf As Drawing.SizeF
-        Using pdfOriginal = New Tools.Pdf(oOriginalPdfBytes)
+        Using pdfOriginal = New Net.Tools.Pdf(oOriginalPdfBytes)
             rectPdf = pdfOriginal.Page(pdfOriginal.PageCount).Size
         End Using
 
@@ -1104,18 +1104,30 @@ Partial Public Class clMetaReport
     Partial Public Class PdfPostprocessEventArgs
         Inherits EventArgs
 
-        Friend Sub New(oPdf As Tools.Pdf, eReason As PdfPostprocessEventArgs.enReason)
+        ''' <summary>
+        ''' Wofür das PDF nachbearbeitet wird
+        ''' </summary>
+        Public Enum enReason
+            Other
+            Printing
+            Archiving
+            SubReport
+        End Enum
+
+        Public Property Reason As enReason
+
+        Friend Sub New(oPdf As Net.Tools.Pdf, eReason As PdfPostprocessEventArgs.enReason)
             Pdf = oPdf
             Reason = eReason
         End Sub
 
-        Private _Pdf As Tools.IPdfDocument
+        Private _Pdf As Net.Tools.IPdfDocument
 
-        Public Property Pdf As Tools.IPdfDocument
+        Public Property Pdf As Net.Tools.IPdfDocument
             Get
                 Return _Pdf
             End Get
-            Friend Set(value As Tools.IPdfDocument)
+            Friend Set(value As Net.Tools.IPdfDocument)
                 _Pdf = value
             End Set
         End Property

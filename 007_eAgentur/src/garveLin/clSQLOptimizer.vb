@@ -39,7 +39,7 @@ Public Class clSQLOptimizer
                 For Each oCondition In oFilter.Parts
                     ' Only OR filters are rewritten, because the conditions are merged with UNION,
                     ' which matches OR.
-                    If oFilter.Logic = enLogic.AND_ Then Return False
+                    If oFilter.Logic = WHERE_CLAUSE_LOGIC.LOGIC_AND Then Return False
                     If TypeOf oCondition Is clSQLQueryNew.clCondition Then
                         Dim oCond = DirectCast(oCondition, clSQLQueryNew.clCondition)
                         ' A condition on a subquery is added to the query of the preceding field

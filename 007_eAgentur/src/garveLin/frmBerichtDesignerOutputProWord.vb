@@ -26,6 +26,7 @@ Public Class frmBerichtDesignerOutputProWord
     Private mOldWordInfo As FormInfo
     Private mcolFields As New List(Of ListViewItem)
     Private moOutputProService As clOutputProService
+    Private moWordReport As clWordReport
 
     Public Sub New()
 
@@ -181,7 +182,7 @@ Public Class frmBerichtDesignerOutputProWord
             ' This fails with a cast error unless the form is hosted two levels inside a
             ' frmFrameBerichtsdesigner.
             moWordReport = New clWordReport(DataBlock, DataBlock.GetRow(oIdentifier),
-                                        New clPrintJob(DataBlock, oIdentifier),, True, ctlWord.FileHandler,, True, moOutputProService.OutputProReport)
+                                        New clPrintJob(DataBlock, oIdentifier), Nothing, True, ctlWord.FileHandler, Nothing, True, moOutputProService.OutputProReport)
             cboSubTable.LoadWithArray(moOutputProService.GetSubTablesForComboBox())
 
             FillFromatComboBox()

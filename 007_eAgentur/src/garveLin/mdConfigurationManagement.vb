@@ -16,9 +16,9 @@ Partial Public Module mdConfigurationManagement
         oQuery.Fields.AddRange({"9S000", "9S67Q", "9S907", "9S908",
                                 "9S903", "9S904", "9S999",
                                 "7Q000", "7Q801", "7Q813", "7Q901", "7Q907", "7Q908", "7Q903", "7Q904", "7Q999"})
-        oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.CS.Sequence))
-        oQuery.Where.AddSimplePart(xtbl.FI.GlobalData, False)
-        oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.FI.DocumentSequence))
+        oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.CS.FileSequence))
+        oQuery.Where.AddSimplePart(xtbl.FI.Obsolete, False)
+        oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.FI.Sequence))
 
         Dim oFIList = oQuery.GetHierarchicalRowDataList(oDataBlock)
         If oProgress IsNot Nothing Then
@@ -31,23 +31,23 @@ Partial Public Module mdConfigurationManagement
 
             Dim oFI As clRowData = oEntry.SubRows.First
 
-            If oFI.FieldData(xtbl.FI.Path).Empty Then
+            If oFI.FieldData(xtbl.FI.File).Empty Then
                 oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.MissingFilePathForCMSFile, _TF("Im Dateidatensatz {0} fehlt der Dateipfad zum CMS Dokument ({1})", oFI.Key, oFI.WebFullID), oFI.Identifier))
                 bRet = False
 
-            ElseIf clArchiveStorage.Exists(oFI.FieldData(xtbl.FI.Path).ValueString) Then
+            ElseIf clArchiveStorage.Exists(oFI.FieldData(xtbl.FI.File).ValueString) Then
                 'Prüfen, ob die Datei am Webserver verfügbar ist (Erst bei Zugriff wird die Datei vom ARchiveServer heruntergeladen)
-                If Not oFI.FieldData(xtbl.FI.IncludeInMailDocument).Empty AndAlso LicenseCheckPositive(enLicenseTask.StartMimevelOnline) Then
+                If Not oFI.FieldData(xtbl.FI.Public).Empty AndAlso LicenseCheckPositive(enLicenseTask.StartMimevelOnline) Then
                     If oProgress IsNot Nothing Then
-                        oProgress.Message = _TF("Prüfe Verfügbarkeit des Dokuments {0} am Webserver", oFI.FieldData(xtbl.FI.Path).ValueString)
+                        oProgress.Message = _TF("Prüfe Verfügbarkeit des Dokuments {0} am Webserver", oFI.FieldData(xtbl.FI.File).ValueString)
                     End If
                     If Not mdEService.DownloadWebDocument(oDataBlock, oFI.Identifier, Nothing, Nothing) Then
-                        oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.DownloadErrorCMSFile, _TF("Die CMS Datei {0}({1}) kann nicht nicht vom WebServer heruntergeladen werden ({2})", oFI.FieldData(xtbl.FI.Path).ValueString, oFI.Key, oFI.WebFullID), oFI.Identifier))
+                        oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.DownloadErrorCMSFile, _TF("Die CMS Datei {0}({1}) kann nicht nicht vom WebServer heruntergeladen werden ({2})", oFI.FieldData(xtbl.FI.File).ValueString, oFI.Key, oFI.WebFullID), oFI.Identifier))
                         bRet = False
                     End If
                 End If
             Else
-                oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.NonExistingCMSFile, _TF("Die CMS Datei {0}(1) existiert nicht ({2})", oFI.FieldData(xtbl.FI.Path).ValueString, oFI.Key, oFI.WebFullID), oFI.Identifier))
+                oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.NonExistingCMSFile, _TF("Die CMS Datei {0}(1) existiert nicht ({2})", oFI.FieldData(xtbl.FI.File).ValueString, oFI.Key, oFI.WebFullID), oFI.Identifier))
                 bRet = False
             End If
 
@@ -61,13 +61,13 @@ Partial Public Module mdConfigurationManagement
         Dim oQuery2 As New clSQLQueryNew(eAgentur.xtbl.CS.Table)
 
         'Prüfen, ob Dateisequenzen in mehr als einem CMS Datensatz hinterlegt sind
-        oQuery2.Fields.Add(eAgentur.xtbl.CS.Sequence)
-        oQuery2.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(eAgentur.xtbl.CS.Sequence))
-        oQuery2.Fields.Add(New clSQLQueryNew.clGroupFunctionField(eAgentur.xtbl.CS.Sequence, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, ""))
-        oQuery2.GroupBy.Add(eAgentur.xtbl.CS.Sequence)
+        oQuery2.Fields.Add(eAgentur.xtbl.CS.FileSequence)
+        oQuery2.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(eAgentur.xtbl.CS.FileSequence))
+        oQuery2.Fields.Add(New clSQLQueryNew.clGroupFunctionField(eAgentur.xtbl.CS.FileSequence, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, ""))
+        oQuery2.GroupBy.Add(eAgentur.xtbl.CS.FileSequence)
 
         Dim oFileSequences As New List(Of String)
-        Using oReader = oDataBlock.GetDataEngine.GetDataReaderFromQuery(oQuery2.GetSQL & " HAVING COUNT(" & FieldMap(eAgentur.xtbl.CS.Sequence).RealFieldName & ") > 1")
+        Using oReader = oDataBlock.GetDataEngine.GetDataReaderFromQuery(oQuery2.GetSQL & " HAVING COUNT(" & FieldMap(eAgentur.xtbl.CS.FileSequence).RealFieldName & ") > 1")
             Do While oReader.Read
                 oFileSequences.Add(oReader.GetString(0))
             Loop
@@ -79,15 +79,14 @@ Partial Public Module mdConfigurationManagement
 
             Dim oQuery3 As New clSQLQueryNew(eAgentur.xtbl.CS.Table)
 
-            oQuery3.Fields.AddRange({eAgentur.xtbl.CS.Key, eAgentur.xtbl.CS.Sequence,
-                                     eAgentur.xtbl.CS.ResponsibleUserNr, eAgentur.xtbl.CS.EntryUserNr,
-                                     eAgentur.xtbl.CS.Responsible, eAgentur.xtbl.CS.EntryUser,
-                                     eAgentur.xtbl.CS.EntryDate,
-                                     eAgentur.xtbl.CS.LastChangeDate, "9S999"})
-            oQuery3.Where.AddSimplePart(eAgentur.xtbl.CS.Sequence, sSeq)
+            oQuery3.Fields.AddRange({eAgentur.xtbl.CS.ID, eAgentur.xtbl.CS.FileSequence,
+                                     eAgentur.xtbl.CS.ModifiedBy, eAgentur.xtbl.CS.CreatedBy,
+                                     eAgentur.xtbl.CS.Created,
+                                     eAgentur.xtbl.CS.Modified, "9S999"})
+            oQuery3.Where.AddSimplePart(eAgentur.xtbl.CS.FileSequence, sSeq)
 
             For Each oData In oQuery3.GetRowDataList(oDataBlock)
-                oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.FileSequenceInMultipleCMSData, _TF("Die Dateisequenz {0} ist in mehr als einem CMS Datensatz hinterlegt (Beispiel: {1})", oData.FieldData(eAgentur.xtbl.CS.Sequence).ValueString, oData.WebFullID), oData.Identifier))
+                oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.FileSequenceInMultipleCMSData, _TF("Die Dateisequenz {0} ist in mehr als einem CMS Datensatz hinterlegt (Beispiel: {1})", oData.FieldData(eAgentur.xtbl.CS.FileSequence).ValueString, oData.WebFullID), oData.Identifier))
                 bRet = False
             Next
         Next
@@ -98,21 +97,21 @@ Partial Public Module mdConfigurationManagement
         Dim oQuery4 As New clSQLQueryNew(eAgentur.xtbl.CS.Table)
 
         oQuery4.From.AddTable(xtbl.FI.Table, mdPublicEnums.JOIN_TYPE.INNER_JOIN)
-        oQuery4.Fields.AddRange({xtbl.CS.Key, xtbl.CS.Identifier, xtbl.CS.IdentifierSub, xtbl.CS.IdentifierField, "9S804",
-                                 xtbl.CS.Sequence, "9S999",
-                                 xtbl.FI.Key, xtbl.FI.Path, "7Q999"})
-        oQuery4.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.CS.Sequence))
-        oQuery4.Where.AddSimplePart(xtbl.FI.GlobalData, False)
-        oQuery4.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.FI.DocumentSequence))
-        oQuery4.Where.AddSimplePart(xtbl.FI.Path, ".xml", mdPublicEnums.enClause_Operator.Clause_EndsWith)
+        oQuery4.Fields.AddRange({xtbl.CS.ID, xtbl.CS.Key, xtbl.CS.TargetID, xtbl.CS.TargetTable, "9S804",
+                                 xtbl.CS.FileSequence, "9S999",
+                                 xtbl.FI.ID, xtbl.FI.File, "7Q999"})
+        oQuery4.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.CS.FileSequence))
+        oQuery4.Where.AddSimplePart(xtbl.FI.Obsolete, False)
+        oQuery4.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.FI.Sequence))
+        oQuery4.Where.AddSimplePart(xtbl.FI.File, ".xml", mdPublicEnums.enClause_Operator.Clause_EndsWith)
 
         For Each Row In oQuery4.GetHierarchicalRowDataList(oDataBlock)
             If oProgress IsNot Nothing AndAlso oProgress.UserTerminated Then Exit For
 
-            If Row.FieldData(xtbl.CS.IdentifierSub).Empty Then
-                oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.XMLFileASCMSFile, _TF("Im globalen CMS Datensatz {0} mit dem Key {1} ist eine XML Datei hinterlegt ({2})(Dateisequenz: {3}). XML-Dateien sind nicht erlaubt. ({4})", Row.Key, Row.FieldData(xtbl.CS.Identifier).ValueString, FixPath(Row.SubRows(0).FieldData(xtbl.FI.Path).ValueString), Row.FieldData(xtbl.CS.Sequence).ValueString, Row.WebFullID), Row.Identifier))
+            If Row.FieldData(xtbl.CS.TargetID).Empty Then
+                oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.XMLFileASCMSFile, _TF("Im globalen CMS Datensatz {0} mit dem Key {1} ist eine XML Datei hinterlegt ({2})(Dateisequenz: {3}). XML-Dateien sind nicht erlaubt. ({4})", Row.Key, Row.FieldData(xtbl.CS.Key).ValueString, FixPath(Row.SubRows(0).FieldData(xtbl.FI.File).ValueString), Row.FieldData(xtbl.CS.FileSequence).ValueString, Row.WebFullID), Row.Identifier))
             Else
-                oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.XMLFileASCMSFile, _TF("Im CMS Datensatz {0} mit dem Key {1} für {5} ({6}) ist eine XML Datei hinterlegt ({2}) (Dateisequenz: {3}). XML-Dateien sind nicht erlaubt. ({4})", Row.Key, Row.FieldData(xtbl.CS.Identifier).ValueString, FixPath(Row.SubRows(0).FieldData(xtbl.FI.Path).ValueString), Row.FieldData(xtbl.CS.Sequence).ValueString, Row.WebFullID, Row.FieldData(xtbl.CS.IdentifierSub).ValueString, If(Not Row.FieldData(xtbl.CS.IdentifierField).Empty AndAlso TableMap.ContainsKey(Row.FieldData(xtbl.CS.IdentifierField).ValueString), TableMap.Item(Row.FieldData(xtbl.CS.IdentifierField).ValueString).FriendlyName, "unbekannte Tabelle")), Row.Identifier))
+                oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.XMLFileASCMSFile, _TF("Im CMS Datensatz {0} mit dem Key {1} für {5} ({6}) ist eine XML Datei hinterlegt ({2}) (Dateisequenz: {3}). XML-Dateien sind nicht erlaubt. ({4})", Row.Key, Row.FieldData(xtbl.CS.Key).ValueString, FixPath(Row.SubRows(0).FieldData(xtbl.FI.File).ValueString), Row.FieldData(xtbl.CS.FileSequence).ValueString, Row.WebFullID, Row.FieldData(xtbl.CS.TargetID).ValueString, If(Not Row.FieldData(xtbl.CS.TargetTable).Empty AndAlso TableMap.ContainsKey(Row.FieldData(xtbl.CS.TargetTable).ValueString), TableMap.Item(Row.FieldData(xtbl.CS.TargetTable).ValueString).FriendlyName, "unbekannte Tabelle")), Row.Identifier))
             End If
             bRet = False
         Next
@@ -292,13 +291,13 @@ Partial Public Module mdConfigurationManagement
         Dim oQuery As New clSQLQueryNew(xtbl.RE.Table)
 
         'Prüft, ob RE_Name in mehr als 1 Datensatz verwendet wird
-        oQuery.Fields.Add(xtbl.RE.Name)
-        oQuery.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.RE.Name, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, ""))
-        oQuery.GroupBy.Add(xtbl.RE.Name)
+        oQuery.Fields.Add(xtbl.RE.ReportName)
+        oQuery.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.RE.ReportName, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, ""))
+        oQuery.GroupBy.Add(xtbl.RE.ReportName)
 
         Dim oTagNames As New List(Of String)
 
-        Using oReader = oDataBlock.GetDataEngine.GetDataReaderFromQuery(oQuery.GetSQL & " HAVING COUNT(" & FieldMap(xtbl.RE.Name).RealFieldName & ") > 1")
+        Using oReader = oDataBlock.GetDataEngine.GetDataReaderFromQuery(oQuery.GetSQL & " HAVING COUNT(" & FieldMap(xtbl.RE.ReportName).RealFieldName & ") > 1")
             Do While oReader.Read
                 oTagNames.Add(oReader.GetString(0))
             Loop
@@ -309,14 +308,13 @@ Partial Public Module mdConfigurationManagement
 
             Dim oQuery2 As New clSQLQueryNew(xtbl.RE.Table)
 
-            oQuery2.Fields.AddRange({xtbl.RE.Key, xtbl.RE.Name,
-                                     xtbl.RE.ResponsibleUserNr, xtbl.RE.EntryUserNr,
-                                     xtbl.RE.Responsible, xtbl.RE.EntryUser,
-                                     xtbl.RE.EntryDate, xtbl.RE.LastChangeDate, "90999"})
-            oQuery2.Where.AddSimplePart(xtbl.RE.Name, sTagName)
+            oQuery2.Fields.AddRange({xtbl.RE.ID, xtbl.RE.ReportName,
+                                     xtbl.RE.ModifiedBy, xtbl.RE.CreatedBy,
+                                     xtbl.RE.Created, xtbl.RE.Modified, "90999"})
+            oQuery2.Where.AddSimplePart(xtbl.RE.ReportName, sTagName)
             For Each oData In oQuery2.GetRowDataList(oDataBlock)
                 If oProgress IsNot Nothing AndAlso oProgress.UserTerminated Then Return bRet
-                oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.ReportNameMultipleUse, _TF("Der Berichtsname {0} wird öfter als einmal verwendet (Beispiel: {1})", oData.FieldData(xtbl.RE.Name).ValueString, oData.WebFullID), oData.Identifier))
+                oCheckData.AddErrorDataRecord(New clConfigError(enConfigError.ReportNameMultipleUse, _TF("Der Berichtsname {0} wird öfter als einmal verwendet (Beispiel: {1})", oData.FieldData(xtbl.RE.ReportName).ValueString, oData.WebFullID), oData.Identifier))
                 bRet = False
             Next
         Next

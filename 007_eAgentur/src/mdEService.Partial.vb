@@ -1,0 +1,90 @@
+Option Compare Text
+
+Imports System.Text
+Imports mimevel.common.Exceptions
+
+Partial Public Module mdEService
+
+    ''' <summary> Hängt den Pfad einer Anwendung an die Serveradresse an, mit genau einem Schrägstrich dazwischen. </summary>
+    Friend Function MakeResultUri(ByVal strServerUrl As String, ByVal strApplication As String) As String
+        Return MakeText(strServerUrl).TrimEnd("/"c) & "/" & MakeText(strApplication).TrimStart("/"c)
+    End Function
+
+    ''' <summary> URL-Parameter: der Server schickt nur Änderungen ab diesem Datum zurück. </summary>
+    Friend Function FormatInfoChangesSince(ByVal dChangesSinceDate As Date) As String
+        Return "&CHANGES_SINCE=" & UrlEncode(FormatDBDateTimeForSync(dChangesSinceDate))
+    End Function
+
+    ''' <summary> Pfad eines Aufrufs der EService-API der Middleware (relativ zu "/eAgenturMW/"). </summary>
+    Friend Function EServiceUri(ByVal strAction As String) As String
+        Return "service/eservice/" & MakeText(strAction).TrimStart("/"c)
+    End Function
+
+    ''' <summary> Prüft, ob sich der Sync-Benutzer für den Besitzer (Produkt) am XML-Transfer-Server anmelden kann. </summary>
+    Public Function CheckProductLogin(ByVal strOwner As String) As Boolean
+        Dim strUser As String = If(IsNotEmpty(Settings.DBProps.SyncUsername.Value), Settings.DBProps.SyncUsername.Value, strOwner)
+        Try
+            Dim strAnswer As String = CreateWebClient().DownloadString(GetXmltransferUrl("/login.do") &
+                                                                     "?username=" & UrlEncode(strUser) & "&password=" & UrlEncode(Settings.DBProps.PWD.Value) &
+                                                                     "&TABLE_OWNER=" & UrlEncode(strOwner))
+            Return Not strAnswer.Contains("Ihre Anmeldung ist leider fehlgeschlagen")
+        Catch ex As System.Net.WebException
+            LogException("mdEService.CheckProductLogin", ex)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>Lädt eine Seite einer Tabelle vom Sync-Server als Stream (mit XmlReader) für den Import.</summary>
+    ''' <param name="strContinuationID">Fortsetzungskennung der vorigen Seite (leer für die erste Seite)</param>
+    ''' <param name="bOnlyDeleted">nur die gelöschten Datensätze laden</param>
+    Public Function DownloadTable_XMLStream(ByVal strServerUrl As String, ByVal strUser As String, ByVal strPWD As String,
+                                            ByVal DataBlock As clDataBlock, ByVal strTableID As String, ByVal strOwner As String,
+                                            ByVal dChangesSinceDate As Date, ByVal nMaxDownloadRecords As Integer, ByVal strContinuationID As String,
+                                            ByVal oBg As clSyncSystem,
+                                            ByVal bCommonData As Boolean, ByVal bOnlyDeleted As Boolean) As clInetTransfer.clRequestStream
+        Dim oResult As clInetTransfer.clRequestStream
+        If clSyncSystem.SyncServerIsMimevelLive Then
+            Dim lRows As Integer = 0
+            Dim oDocument As System.Xml.XmlDocument = DownloadTableMimevelLive(strServerUrl, Settings.DBProps.MimevelLiveSyncApiKey.Value, DataBlock, strTableID, strOwner,
+                                                                             dChangesSinceDate, oBg, lRows, bCommonData)
+            oResult = New clInetTransfer.clRequestStream With {.oStream = New IO.MemoryStream(Encoding.UTF8.GetBytes(oDocument.OuterXml))}
+        Else
+            Dim strURL As String = MakeResultUri(strServerUrl, XMLTransferApplication) &
+                                   "/download.do?username=" & UrlEncode(strUser) & "&password=" & UrlEncode(strPWD) & "&NO_LOGOUT=1" &
+                                   "&TABLE_ID=" & UrlEncode(strTableID) &
+                                   "&TABLE_OWNER=" & UrlEncode(strOwner) &
+                                   "&CORRELATION_ID=" & NextSyncCorrelationId()
+            If Not XmlEncodeDatabaseFields Then
+                strURL &= "&doubleXmlEncoding=0"
+            End If
+
+            Dim Mime As New clMimeData
+            Mime.AddPart("client", Chr(DataBlock.GetDataEngine().DBInfo.SystemChar) & " - " & User.UserID)
+            Mime.AddPart("table", strTableID)
+            Mime.AddPart("compression", "gzip")
+            Mime.AddPart("date", FormatDBDateTimeForSync(dChangesSinceDate))
+            Mime.AddPart("mode", If(bOnlyDeleted, "deleted", If(bCommonData, "public", "normal")))
+            Mime.AddPart("maxRecords", CStr(nMaxDownloadRecords))
+            If IsNotEmpty(strContinuationID) Then Mime.AddPart("continuationID", strContinuationID)
+            If strUser <> strOwner Then
+                Mime.AddPart("deviantOwner", strOwner)
+            End If
+
+            Dim htReq As New clInetTransfer(oBg)
+            oResult = htReq.GetStream(Mime, strURL, True)
+            If oResult Is Nothing OrElse oResult.oStream Is Nothing Then
+                Throw New MimevelException("Es ist ein Fehler bei der Kommunikation aufgetreten. Tabelle: " & strTableID & vbCrLf & vbCrLf & Coalesce(htReq.HTMLError, "Die Serverantwort war leer (oStream=Nothing)"))
+            End If
+            If IsDebugFlagTrue("XMLTRANSFER", False) Then
+                Dim strFileName = clSyncSystem.MakeXmlTransferTempLogFileName(strTableID, strOwner, "download")
+                Using file = New IO.FileStream(strFileName, IO.FileMode.Create, IO.FileAccess.ReadWrite)
+                    CopyStream(oResult.oStream, file)
+                End Using
+                oResult.oStream = New IO.FileStream(strFileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+            End If
+        End If
+        oResult.oXmlReader = New System.Xml.XmlTextReader(oResult.oStream) With {.XmlResolver = Nothing}
+        Return oResult
+    End Function
+
+End Module
