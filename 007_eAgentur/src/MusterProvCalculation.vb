@@ -73,7 +73,7 @@ Public Class MusterProvCalculation
         nEinzahlung = oVertrag.GetSaldo(clContract.enSaldoArt.enEinzahlungOhneAgio, dStichtag, Nothing, "PRC") * -1
 
         ' Status is read from its first character; only 3 and 5 lead to payouts.
-        nStatus = ToInt(Left(oVertrag.Status, 1))
+        nStatus = vb.ToInt(Left(oVertrag.Status, 1))
         Trace("Vertrag", oVertrag.VertragsNr)
         Trace("Status", nStatus.ToString)
         Trace("Einzahlung", nEinzahlung.ToString("N2"))
@@ -127,8 +127,8 @@ Public Class MusterProvCalculation
         Dim oPdt As clFonds = oVertrag.GetFonds()
 
         '' Abstandsprovision
-        Dim nAbstandsProv As Double = ToDouble(oPdt.GetField("21803", Nothing), Nothing)
-        Dim nAbstandBis As Integer = ToInt(oPdt.GetField("21804", Nothing))
+        Dim nAbstandsProv As Double = vb.ToDouble(oPdt.GetField("21803", Nothing), Nothing)
+        Dim nAbstandBis As Integer = vb.ToInt(oPdt.GetField("21804", Nothing))
         Dim nAnteilEinzahlung As Double = 0.0
 
         ' Status 5 pays like 3 only if cancellation lies on or after the signing date shifted by
@@ -140,7 +140,7 @@ Public Class MusterProvCalculation
                     Trace("Abbruch: kein Stornodatum", "")
                     Return 0.0
                 End If
-                If ShiftDateM(oVertrag.DateSigned, nAbstandBis) <= ShiftDate(oVertrag.DateStorno, 0) Then
+                If vb.ShiftDateM(oVertrag.DateSigned, nAbstandBis) <= ShiftDate(oVertrag.DateStorno, 0) Then
                     nStatus = 3
                 End If
             End If
@@ -151,7 +151,7 @@ Public Class MusterProvCalculation
             nAnteilEinzahlung = Min(nEinzahlung / oVertrag.Verssumme, 1.0)
             '' Abstandsprovision
             If nAbstandBis > 0 And nAbstandsProv > 0 _
-                            AndAlso ShiftDateM(oVertrag.DateSigned, nAbstandBis) > dStichtag Then
+                            AndAlso vb.ShiftDateM(oVertrag.DateSigned, nAbstandBis) > dStichtag Then
                 ' nAbstandsProv is a fraction: 0.5 × (1 − 0.1) = 0.45.
                 nAnteilEinzahlung *= 1.0 - nAbstandsProv
             End If

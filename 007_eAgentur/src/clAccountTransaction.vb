@@ -841,7 +841,7 @@ Public Class clAccountTransaction
 	Public Sub TryAssign3(ByRef PossibleContracts As List(Of clRowIdentifier), strAllowedFonds As String())
 		Dim oQuery As New clSQLQueryNew(enSqlFlags.None)
 		oQuery.From.Table = DataBlock.TableMap.Item(xtbl.XF.Table)
-		oQuery.From.AddTable(DataBlock.TableMap.Item(xtbl.VT.Table), JOIN_TYPE.INNER_JOIN)
+		oQuery.From.AddTable(xtbl.VT.Table, JOIN_TYPE.INNER_JOIN)
 		oQuery.Fields.Add(DataBlock.FieldMap.Item(xsel.XF.Knr))
         oQuery.Fields.Add(DataBlock.FieldMap.Item(xsel.VT.Fonds))
 		oQuery.Fields.Add(DataBlock.FieldMap.Item(xsel.XF.Text))

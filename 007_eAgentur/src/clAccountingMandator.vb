@@ -155,7 +155,7 @@ Public Class clAccountingMandator
 
     Public Function GetFirstTransactionDate() As Date
         ' Date.MinValue is the value used when no transaction rows exist.
-        Return MakeDate(DataBlock.GetDom("60800",, clDataEngine.WhereCollectionFactory({"60999", Key}), Date.MinValue))
+        Return MakeDate(DataBlock.GetDom("60800", enDOMFunction.DOMMin, clDataEngine.WhereCollectionFactory({"60999", Key}), Date.MinValue))
     End Function
 
     Public Function GetLastTransactionDate() As Date

@@ -58,7 +58,7 @@ Public Class clCalcTerms
     Private mDate As Date
     Private mvarTerm As String
     Public Shared Function GetTerms() As Object(,)
-        Dim oVals = [Enum].GetValues(GetType(enCalcTermTypes)).Cast(Of enCalcTermTypes)()
+        Dim oVals = [Enum].GetValues(GetType(enCalcTermTypes)).Cast(Of enCalcTermTypes)().ToArray
         Dim oData(oVals.GetUpperBound(0), 2) As Object
         Dim n As Integer = 0
         For Each oVal As enCalcTermTypes In oVals

@@ -431,7 +431,7 @@ Public Class clCarer
 			Exit Sub
 		End If
 
-		mdArchive.clArchiveManager.Archive(Me.DataBlock, strDocName, strEvent, strSubject, strDescription, Me.Identifier, , clAdditional)
+		clArchiveManager.Archive(Me.DataBlock, strDocName, strEvent, strSubject, strDescription, Me.Identifier, , clAdditional)
 	End Sub
 
 	Public Function GetSollProvision(ByVal oContract As clContract, ByVal strProvType As String, Optional ByVal dDate As Date = Nothing) As clProvision
@@ -881,9 +881,9 @@ Public Class clCarer
 		Dim externFolderId As String = $"{Identifier.Owner}/{Identifier.Key}"
 		Dim properties As New Dictionary(Of String, String)
 
-		properties.Add(NameOf(clOutlookContact.FirstName), Address.Vorname)
-		properties.Add(NameOf(clOutlookContact.LastName), Address.Nachname)
-		properties.Add(NameOf(clOutlookContact.Email1Address), Address.EMail1)
+		properties.Add("FirstName", Address.Vorname)
+		properties.Add("LastName", Address.Nachname)
+		properties.Add("Email1Address", Address.EMail1)
 
 		Try
 			clOutlook.CreateOrUpdateOutlookContact(externFolderId, properties)
@@ -928,8 +928,8 @@ Public Class clCarer
 		Select Case riTarget.TableID
 			Case xtbl.KD.Table.ID
 				strBeNr = mdTypes.MakeText(oDataBlock.GetDomFirst(xtbl.KD.Field.BeNr, New String()() {
-					{xtbl.KD.Field.PrimKey, riTarget.Key},
-					{xtbl.KD.Field.Owner, riTarget.Owner}
+					New String() {xtbl.KD.Field.PrimKey, riTarget.Key},
+					New String() {xtbl.KD.Field.Owner, riTarget.Owner}
 					}))
 				' A customer without its own carer falls back to the carer of its newest
 				' contract.
@@ -949,8 +949,8 @@ Public Class clCarer
 				End If
 			Case xtbl.VT.Table.TableID
 				strBeNr = mdTypes.MakeText(oDataBlock.GetDomFirst(xtbl.VT.Field.BeNr, New String()() {
-					{xtbl.VT.Field.PrimKey, riTarget.Key},
-					{xtbl.VT.Field.Owner, riTarget.Owner}
+					New String() {xtbl.VT.Field.PrimKey, riTarget.Key},
+					New String() {xtbl.VT.Field.Owner, riTarget.Owner}
 					}))
 				If mdTools.IsNotEmpty(strBeNr) Then
 					Return New clRowIdentifier(strBeNr, xtbl.BE.Table)

@@ -460,7 +460,7 @@ Public Class clCarerSumList
         End If
 
         oRet.BankAccount = Company.BankAccount.CreateBankAccount
-        oRet.PaymentType = g_enDTAZ
+        oRet.PaymentType = enZahlungsverkehrsart.SEPA_UEBERWEISUNG
         oRet.Zahlungsart = True
         ' With no execution date given, the file executes today.
         oRet.ExecutionDate = If(dExecutionDate.HasValue, dExecutionDate.Value, Date.Today)
@@ -469,7 +469,7 @@ Public Class clCarerSumList
         oRet.WithAddress = Settings.DBProps.SEPAWithAddress.Value
         oRet.WithStructuredAddress = IsDebugFlagTrue("ENABLE_124796_USE_STRUCTURED_ADDRESS_IN_SEPA_ONLY")
         oRet.SepaFormat = Settings.DBProps.SEPAPaymentFormatVersion
-        oRet.FileNameIdentifier = $"Provision_{Company.ShortName}_{nBatchId}_{CalcTerm.Term}".BeautifyName()
+        oRet.FileNameIdentifier = BeautifyName($"Provision_{Company.ShortName}_{nBatchId}_{CalcTerm.Term}")
 
         Dim strEditor As String = $"{IIf(String.IsNullOrEmpty(Company.TextDTA), "Provision", Company.TextDTA)} {CurrentCalcTerm.Term}"
 
@@ -591,7 +591,7 @@ Public Class clCarerSumList
                                     End If
                                 End If
                             End If
-                        Catch ex As XError.clFondsTransactionAccountsAreNoOposTypesException
+                        Catch ex As clFondsTransactionAccountsAreNoOposTypesException
                             LogException("clCarerSum:StartPayout", ex)
                             failedOposTransIDs.Add(_TF("Buchung {0}, Konto: {1}, Gegenkonto: {2}", oTrans.ID.Key, oTrans.Type, oTrans.ContraType))
                         End Try

@@ -8,10 +8,10 @@ Public Class clDataChangeEvent_CustomForm
     Dim regex As Regex = New Regex("[Vv]ersion.*=.*[""'](20[0-9]{6})(.[0-9]{3,8})?")
 
 #Region "Run Event"
-    Public Overrides Function Run(DataBlock As clDataBlock, lType As enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
+    Public Overrides Function Run(DataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
         Try
-            If (lType And enChangeEventMessageType.ecmtAfterUpdate) > 0 Then
-                If (lType And enChangeEventMessageType.ecmtFieldFALSEtoTRUE_E) > 0 OrElse (lType And enChangeEventMessageType.ecmtFieldValueChanged_E) > 0 Then
+            If (lType And clDataChangeEventMgr.enChangeEventMessageType.ecmtAfterUpdate) > 0 Then
+                If (lType And clDataChangeEventMgr.enChangeEventMessageType.ecmtFieldFALSEtoTRUE_E) > 0 OrElse (lType And clDataChangeEventMgr.enChangeEventMessageType.ecmtFieldValueChanged_E) > 0 Then
                     Patch(oSQL, oDiffRow, oRowNew, "91001")
                     Patch(oSQL, oDiffRow, oRowNew, "91803")
                 End If

@@ -25,7 +25,7 @@ Public Class clDataChangeEvent_DataSanity_BetNr_Field
             Dim strDenglOwner = oRowNew.FieldData(strBetNrFieldId.Left(2) & "999", Nothing).ValueString
             ' Nothing is added without a "620" value; with one, a missing owner throws.
             If Not String.IsNullOrEmpty(strDenglHDNR) Then
-                If String.IsNullOrEmpty(strDenglOwner) Then Throw New MimevelException("Der Datensatz " & oRowNew.FullID & " hat keinen Owner")
+                If String.IsNullOrEmpty(strDenglOwner) Then Throw New mimevel.common.Exceptions.MimevelException("Der Datensatz " & oRowNew.FullID & " hat keinen Owner")
                 ' The first "20610" value of the referenced VT row becomes the number.
                 Dim Betnr = MakeText(dataBlock.GetDom("20610", enDOMFunction.DOMFirst, New clRowIdentifier(strDenglHDNR, strDenglOwner, xtbl.VT.Table), False))
                 If Not String.IsNullOrEmpty(strBetNrFieldId) Then oSQL.AddFieldAndValue(strBetNrFieldId, Betnr, clSQLQuery.enExpressionType.NormalField)

@@ -186,7 +186,7 @@ Public Class clDataChangeEvent_Notification : Inherits clDataChangeEventMgr.clMe
         ' A message is built only when 7U67Q is among the changed fields. An empty 7U67Q in
         ' DiffRow counts as a file added, and any other value as a file changed. Other changes
         ' leave the type at -1, so nothing is saved unless an event handler sets one.
-        If IsFlagSet(oArgs.Type, clNotificationEventArgs.enNotificationEventArgsType.Modify) AndAlso oArgs.Session.DiffRow.Fields.Contains(FieldMap("7U67Q")) Then
+        If IsFlagSet(oArgs.Type, clDataChangeEventMgr.enChangeEventMessageType.Update) AndAlso oArgs.Session.DiffRow.Fields.Contains(FieldMap("7U67Q")) Then
             If oArgs.Session.DiffRow.FieldData("7U67Q", Nothing).Empty Then
                 oArgs.NotificationType = enNotificationType.enRequestedDocumentFileAdded
                 If oRequestedDocument.Target IsNot Nothing Then
@@ -231,7 +231,7 @@ Public Class clDataChangeEvent_Notification : Inherits clDataChangeEventMgr.clMe
     End Sub
 
     Private Shared Sub NotifyCase(oDataBlock As clDataBlock, oArgs As clNotificationEventArgs)
-        If IsFlagSet(oArgs.Type, clNotificationEventArgs.enNotificationEventArgsType.Modify) Then
+        If IsFlagSet(oArgs.Type, clDataChangeEventMgr.enChangeEventMessageType.Update) Then
             Dim oCase As New clCase(oDataBlock, oArgs.NotificationRow)
 
             ' If both fields changed, the status message wins and the assignee branch is
@@ -263,7 +263,7 @@ Public Class clDataChangeEvent_Notification : Inherits clDataChangeEventMgr.clMe
 
             Dim oRIPortalTarget As New clRowIdentifier(oInboxItem.RecipientID, TableMap(oInboxItem.RecipientTable))
 
-            If IsFlagSet(oArgs.Type, clNotificationEventArgs.enNotificationEventArgsType.Added) AndAlso IsValidIdentifier(oRIPortalTarget) Then
+            If IsFlagSet(oArgs.Type, clDataChangeEventMgr.enChangeEventMessageType.AddNew) AndAlso IsValidIdentifier(oRIPortalTarget) Then
                 oArgs.NotificationType = enNotificationType.enNewInboxItem
                 ' The target row is fetched before its caption is requested.
                 oDataBlock.GetRow(oRIPortalTarget, False, False)
@@ -291,7 +291,7 @@ Public Class clDataChangeEvent_Notification : Inherits clDataChangeEventMgr.clMe
                 If oArgs.NotificationRow.FieldData("7Q801", Nothing).Empty Then Exit For
 
                 If IsNotEmpty(oFile.CaseID) Then
-                    If IsFlagSet(oArgs.Type, clNotificationEventArgs.enNotificationEventArgsType.Added) OrElse (IsFlagSet(oArgs.Type, clNotificationEventArgs.enNotificationEventArgsType.Modify) AndAlso oArgs.Session.DiffRow.Fields.Contains(FieldMap("7Q801"))) Then
+                    If IsFlagSet(oArgs.Type, clDataChangeEventMgr.enChangeEventMessageType.AddNew) OrElse (IsFlagSet(oArgs.Type, clDataChangeEventMgr.enChangeEventMessageType.Update) AndAlso oArgs.Session.DiffRow.Fields.Contains(FieldMap("7Q801"))) Then
                         Dim oCase As New clCase(oDataBlock, oFile.CaseID)
                         ' The case is checked for existence so that a stale case ID does not
                         ' notify its users.
@@ -305,7 +305,7 @@ Public Class clDataChangeEvent_Notification : Inherits clDataChangeEventMgr.clMe
                 End If
 
                 If IsEmpty(oFile.CaseID) Then
-                    If IsFlagSet(oArgs.Type, clNotificationEventArgs.enNotificationEventArgsType.Added) OrElse (IsFlagSet(oArgs.Type, clNotificationEventArgs.enNotificationEventArgsType.Modify) AndAlso oArgs.Session.DiffRow.Fields.Contains(FieldMap("7Q801"))) Then
+                    If IsFlagSet(oArgs.Type, clDataChangeEventMgr.enChangeEventMessageType.AddNew) OrElse (IsFlagSet(oArgs.Type, clDataChangeEventMgr.enChangeEventMessageType.Update) AndAlso oArgs.Session.DiffRow.Fields.Contains(FieldMap("7Q801"))) Then
                         Dim oQuery = New clSQLQueryNew(RD.Table, enSqlFlags.None)
                         ' Requested documents are matched to the file by 7U67Q equal to the
                         ' file's SequenceID.
@@ -339,7 +339,7 @@ Public Class clDataChangeEvent_Notification : Inherits clDataChangeEventMgr.clMe
     Private Shared Sub NotifyTicket(oDataBlock As clDataBlock, oArgs As clNotificationEventArgs)
         Dim oTicket As New clTicket(oDataBlock, oArgs.NotificationRow)
 
-        If IsFlagSet(oArgs.Type, clNotificationEventArgs.enNotificationEventArgsType.Modify) Then
+        If IsFlagSet(oArgs.Type, clDataChangeEventMgr.enChangeEventMessageType.Update) Then
             oArgs.Targets.Add(oTicket.Identifier)
             If oArgs.Session.DiffRow.ContainsField("9T804") Then
                 oArgs.NotificationMessage = _TF("Der Status des Tickets #{0} {1} wurde geändert", oTicket.Key, oTicket.Subject)
@@ -372,7 +372,7 @@ Public Class clDataChangeEvent_Notification : Inherits clDataChangeEventMgr.clMe
     End Sub
 
     Private Shared Sub NotifyWikiPage(oDataBlock As clDataBlock, oArgs As clNotificationEventArgs)
-        If IsFlagSet(oArgs.Type, clNotificationEventArgs.enNotificationEventArgsType.Modify) Then
+        If IsFlagSet(oArgs.Type, clDataChangeEventMgr.enChangeEventMessageType.Update) Then
             Dim oQueryParagraph = New clSQLQueryNew(YP.Table, enSqlFlags.None)
             oQueryParagraph.Fields.Add("Y1501")
             oQueryParagraph.Fields.Add("Y16Y0")
@@ -415,7 +415,7 @@ Public Class clDataChangeEvent_Notification : Inherits clDataChangeEventMgr.clMe
     Private Shared Sub NotifyChangedDataRecord(oDatablock As clDataBlock, oArgs As clNotificationEventArgs)
         Try
             ' Deleted records never produce a data-change notification.
-            If (oArgs.Type And clNotificationEventArgs.enNotificationEventArgsType.Deleted) > 0 Then Exit Sub
+            If (oArgs.Type And clDataChangeEventMgr.enChangeEventMessageType.Delete) > 0 Then Exit Sub
 
             ' Only tables listed in NotificationSystemObserverTables take part. The list may
             ' be split by commas, spaces or semicolons.
@@ -469,7 +469,7 @@ Public Class clDataChangeEvent_Notification : Inherits clDataChangeEventMgr.clMe
             Try
                 Dim oEventReference As New clEventReference(oDataBlock, oArgs.NotificationRow)
                 ' Only newly added events whose target is a case (table 7R) produce a message.
-                If oEventReference.TargetTable = "7R" AndAlso IsNotEmpty(oEventReference.TargetID) AndAlso IsFlagSet(oArgs.Type, clNotificationEventArgs.enNotificationEventArgsType.Added) Then
+                If oEventReference.TargetTable = "7R" AndAlso IsNotEmpty(oEventReference.TargetID) AndAlso IsFlagSet(oArgs.Type, clDataChangeEventMgr.enChangeEventMessageType.AddNew) Then
                     Dim oCase As New clCase(oDataBlock, oEventReference.TargetID)
 
                     oArgs.NotificationMessage = _TF("Zum Vorgang ({2}) {0} ""{3}"" wurde ein Ereignis von {1} hinzugefügt.", oCase.Key, UserInformation.GetFullUserName(GetCurrentModifier(oArgs)), GetCaseTypeDesc(oDataBlock, oCase.Type), oCase.Subject)

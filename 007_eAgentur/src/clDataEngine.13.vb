@@ -657,7 +657,7 @@ Partial Public Class clDataEngine
         End Sub
 
 
-        Public Sub AddOrChangeField(oField As FieldMap.Entry, bUsesFieldIDs As Boolean, Optional oXmlFieldMap As XmlDocument = Nothing, Optional oCheckFieldExistsCache As clCheckFieldExistsCache = Nothing)
+        Public Sub AddOrChangeField(oField As FieldMap.Entry, Optional bUsesFieldIDs As Boolean = False, Optional oXmlFieldMap As XmlDocument = Nothing, Optional oCheckFieldExistsCache As clCheckFieldExistsCache = Nothing)
             moDataEngine._AddOrChangeField(Me, oField, bUsesFieldIDs, oXmlFieldMap, oCheckFieldExistsCache)
         End Sub
 

@@ -356,7 +356,7 @@ SkipFields:
     Public Shared Sub DeleteDataRecursive(oDataBlock As clDataBlock, oDeleteID As clRowIdentifier, Optional bCheckReadOnly As Boolean = True, Optional ByVal oSaveSession As clDataBlock.clSaveSession = Nothing)
         Dim arrDeletedRows As New List(Of clRowData)
 
-        Dim iCode As clDataBlock.enDeleteRecordRetCodes = oDataBlock.DataEngine.DeleteRecord(oDataBlock, oDataBlock.QueryRow(oDeleteID, False), arrDeletedRows, oSaveSession, Nothing)
+        Dim iCode As enDataChangeResult = oDataBlock.DataEngine.DeleteRecord(oDataBlock, oDataBlock.QueryRow(oDeleteID, False), arrDeletedRows, oSaveSession, Nothing)
 
         ' Any non-zero return code throws. The message lists arrDeletedRows as the referencing
         ' records.

@@ -606,7 +606,7 @@ Partial Public Class clFileTransmission
         ' FEIN submission needs a real file system. With other archive storage it only traces and
         ' returns False, leaving the record unsubmitted.
         If Not clArchiveStorage.DefaultStorage.IsRealFilesystem Then
-            mimevel.mdTracer.Trace("FEIN S3 not implemented yet")
+            mdTracer.Trace("FEIN S3 not implemented yet")
             Return False
         End If
 
@@ -624,9 +624,9 @@ Partial Public Class clFileTransmission
 
         ' The validation response is only traced and does not decide whether the upload runs.
         Dim oResult = oElster.ValidateFile(FixPath(FilePath), strMeldungstyp)
-        mimevel.mdTracer.Trace(MakeText(oResult.ValidateResponse))
+        mdTracer.Trace(MakeText(oResult.ValidateResponse))
         Dim oResult2 = oElster.UploadFile(FixPath(FilePath), strMeldungstyp, strPDFPath)
-        mimevel.mdTracer.Trace(MakeText(oResult2.UploadResponse))
+        mdTracer.Trace(MakeText(oResult2.UploadResponse))
 
         ' The record is marked submitted after the upload call whatever its response. History
         ' points to the PDF only when that file exists.
@@ -637,7 +637,7 @@ Partial Public Class clFileTransmission
             History = strPDFPath
             ShellExecute("OPEN", strPDFPath)
         Else
-            mimevel.mdTracer.Trace($"PDF File: {strPDFPath} does not exist")
+            mdTracer.Trace($"PDF File: {strPDFPath} does not exist")
         End If
 
         Save()

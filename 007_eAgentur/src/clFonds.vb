@@ -362,7 +362,7 @@ Public Class clFonds
     End Function
 
     Public Function GetAdministrators() As List(Of clAddress)
-        Return clAddress.GetMainAddressesForRole(DataBlock, AddressID, clAddress.enRoleID.enAdministrator)
+        Return clAddress.GetMainAddressesForRole(DataBlock, AddressID, clAddress.enAddressType.enAdministrator)
     End Function
 
     ''' <summary>
@@ -370,7 +370,7 @@ Public Class clFonds
     ''' get a null. More than one registrar throws.
     ''' </summary>
     Public Function GetRegistrar() As clAddress
-        Dim register = clAddress.GetMainAddressesForRole(DataBlock, AddressID, clAddress.enRoleID.enRegistrar)
+        Dim register = clAddress.GetMainAddressesForRole(DataBlock, AddressID, clAddress.enAddressType.enRegistrar)
         If register.Count = 0 Then
             GetRegistrar = New clAddress(DataBlock)
         ElseIf register.Count = 1 Then
@@ -541,7 +541,7 @@ Public Class clFonds
     End Function
 
     Public Function GetCmsEntries(strKey As String) As clFile
-        Return clCms.GetFileForKey(DataBlock, Row, strKey)
+        Return clCms.GetFileForKey(DataBlock, Row, strKey, Nothing, Nothing)
     End Function
 
     ''' <summary>

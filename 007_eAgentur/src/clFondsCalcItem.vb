@@ -123,7 +123,7 @@ Public Class clFondsCalcItem
 					Return New clFondsCalcModuleSharePurchase(Me.BerechnungsModulParameter)
 			End Select
 		ElseIf mdTools.IsNotEmpty(Prozedur) Then
-			Return mdGlobals.ScriptManager.GetScriptInstance(DataBlock, New clRowIdentifier(Prozedur, xtbl.AT.Table))
+			Return mdGlobals.ScriptManager.GetScriptInstance(DataBlock, New clRowIdentifier(Prozedur, xtbl.AT.Table), Nothing)
 		End If
 
 		Return Nothing
@@ -621,7 +621,7 @@ Public Class clFondsCalcItem
 			oSql.Fields.Add("60680")
 		End If
 		oSql.Fields.Add(New clSQLQueryNew.clGroupFunctionField("60004", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMSum, ""))
-		oSql.From.AddTable(xtbl.BD.Table, JOIN_TYPE.INNER_JOIN, New JoinMapEntry("60", "G2", "60661", "G2661", "60999", "G2999"))
+		oSql.From.AddTable(xtbl.BD.Table, JOIN_TYPE.INNER_JOIN, New JoinMapEntry("60", "G2", "60661", "G2661", "60999", "G2999", Nothing, False, False, False, False, False, False))
 		oSql.From.AddTable(xtbl.TR.Table, JOIN_TYPE.INNER_JOIN)
 
 		oSql.Where.AddSimplePart("6A66F", Me.Run.CalcProfile)

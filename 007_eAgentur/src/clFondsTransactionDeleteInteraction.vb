@@ -213,7 +213,7 @@ Public Class clFondsTransactionDeleteInteraction
     If oTrans.Transaction.HasValue Then
       oSql.Where.AddSimplePart("60006", oTrans.Transaction.Value, enClause_Operator.Clause_NotEqual)
     End If
-    Return oSql.GetRows(Of clFondsTransaction_new)(DataBlock, Function(db As clDataBlock, rd As clDataEngine.clRowData) (New clFondsTransaction_new(db, rd)))
+    Return oSql.GetRows(Of clFondsTransaction_new)(DataBlock, Function(db As clDataBlock, rd As clRowData) (New clFondsTransaction_new(db, rd)))
 
   End Function
 
@@ -263,7 +263,7 @@ Public Class clFondsTransactionDeleteInteraction
     oSql.Where.AddSimplePart("6R660", oTrans.Key)
     oSql.Where.AddSimplePart("6R999", oTrans.Owner)
 
-    Return oSql.GetRows(Of clPaymentPlanValue)(oDataBlock, Function(db As clDataBlock, rd As clDataEngine.clRowData) (New clPaymentPlanValue(db, rd)))
+    Return oSql.GetRows(Of clPaymentPlanValue)(oDataBlock, Function(db As clDataBlock, rd As clRowData) (New clPaymentPlanValue(db, rd)))
 
   End Function
 

@@ -434,7 +434,7 @@ Public Class clFondsTransactionSet
                            ZETransaction.Rows,
                            bdOpTransactionBD,
                            rdAutoSBLines,
-                           GEList})
+                           GEList}).ToList()
     End Function
 
 #Region "Transactions from transaction sets"

@@ -472,4 +472,24 @@ Public Class clGitlabApi
         Next
         Return strHash
     End Function
+
+    ''' <summary>
+    ''' Überträgt die lokalen Stände der Konfigurationselemente ins Repository: geänderte Elemente als
+    ''' ein Commit mit ihrem lokalen XML (LF-Zeilenenden wie im Repository), lokal gelöschte als Lösch-Commit.
+    ''' </summary>
+    Public Function PushLocalChangesToRemote(strMessage As String, lstElements As List(Of clConfigurationElement)) As Task
+        Return Task.Run(Sub()
+                            Dim dictFiles As New Dictionary(Of String, Byte())
+                            Dim lstDeleteFiles As New List(Of String)
+                            For Each oElement As clConfigurationElement In lstElements
+                                If oElement.DeletedLocal Then
+                                    If mdTools.IsNotEmpty(oElement.FileNameServer) Then lstDeleteFiles.Add(oElement.FileNameServer)
+                                Else
+                                    dictFiles(oElement.FileName) = System.Text.Encoding.UTF8.GetBytes(oElement.GetLocalXML().Replace(vbCrLf, vbLf))
+                                End If
+                            Next
+                            If dictFiles.Count > 0 Then PushRepository(strMessage, dictFiles, New Dictionary(Of String, String))
+                            If lstDeleteFiles.Count > 0 Then PushRepositoryDelete(strMessage, lstDeleteFiles)
+                        End Sub)
+    End Function
 End Class

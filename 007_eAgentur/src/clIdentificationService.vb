@@ -524,7 +524,7 @@ Public Class clIdentificationService
                                     oEvent.PrimaryFile.File = mdTools.MakeArchivePath(clArchiveStorage.WriteAllBytes(oEvent.GetFileName(oFn.FileName, oFn.Extension), Convert.FromBase64String(oRecord.documentData)))
                                     oEvent.PrimaryFile.DMSType = "Legitimation"
                                     oEvent.WebPublic = False
-                                    oEvent.Archive(Nothing)
+                                    oEvent.Archive()
 
                                     If mdGlobals.Settings.DBProps.UseCentralEvents.Value Then
                                         oIdentification.EventReference = oEvent.Identifier.Key
@@ -657,7 +657,7 @@ Public Class clIdentificationService
                         oEvent.PrimaryFile.File = mdTools.MakeArchivePath(clArchiveStorage.WriteAllBytes(oEvent.GetFileName(oFn.FileName, oFn.Extension), oEntry.Value))
                         oEvent.PrimaryFile.DMSType = "Legitimation"
                         oEvent.WebPublic = False
-                        oEvent.Archive(Nothing)
+                        oEvent.Archive()
 
                         If mdGlobals.Settings.DBProps.UseCentralEvents.Value Then
                             oIdentification.EventReference = oEvent.Identifier.Key

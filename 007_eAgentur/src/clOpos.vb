@@ -312,6 +312,14 @@ Public Class clOpos
         <ComponentModel.Description("Kundenwunsch/Fonds (fixiert)")> enCustomerAndFondsAndCalcExchangeRate = 21
         <ComponentModel.Description("Kundenwunsch/Haus (fixiert)")> enCustomerAndHomeAndCalcExchangeRate
     End Enum
+
+    ''' <summary>
+    ''' Account group (field 6166B) of the bank accounts; clDBPatches.4 gives the accounts of group
+    ''' 140 the type Finanzkonto.
+    ''' </summary>
+    Public Enum enAccountType
+        enBank = 140
+    End Enum
     <FieldID("6M66M")> Public Property ParentID As String
     <FieldID("6M801")> Public Property Locked As Boolean
     <FieldID("6M805")> Public Property LockReason As String

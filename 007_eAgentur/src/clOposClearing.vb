@@ -339,7 +339,7 @@ Public Class clOposClearing
             oMasterOpos.Save()
             oMasterOposTrans.OposID = oMasterOpos.Key
             oKillOposTrans.SummeOffen = 0
-            If oKillOpos.Row.Status = DatenbankStatus.IsLoaded Then
+            If oKillOpos.Row.Status = clRowData.enRowStatus.enReady Then
                 Dim oFondsTrans = oKillOpos.GetAllOposTransactions()
                 For Each oTrans In oFondsTrans
                     oTrans.OposID = oMasterOpos.Key

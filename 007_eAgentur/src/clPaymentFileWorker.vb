@@ -19,7 +19,7 @@ Public Class clPaymentFileWorker
                     If Not String.IsNullOrEmpty(desc) Then
                         Return desc
                     Else
-                        toSave.AddSave(soll)
+                        toSave.AddSave({soll})
                         trans.Purpose = {soll.TransactionDescription}
                     End If
                 End If

@@ -188,7 +188,7 @@ Public Class clPaymentPlanValue
 			' Access is checked against the contract before anything is written. On failure
 			' nothing is booked.
 			Dim oResBulk As New clTagResultBulk(DataBlock, {oContract.Identifier}, clTagAction.enTagAction.enBookPaymentplanValue)
-			Dim oRes As clTagResult = oResBulk.CheckAccess(New clTagAction.clTagActionEventArgs() With {
+			Dim oRes As clTagAction.clTagActionCheckAccessResult = oResBulk.CheckAccess(New clTagAction.clTagActionEventArgs() With {
 				.Target = oContract.Identifier,
 				.Action = clTagAction.enTagActionBitNo.enBookPaymentplanValue
 			})

@@ -180,7 +180,7 @@ Public Class clPlan
         ' ID, Owner and KeyStart.
         Dim oList As List(Of clRowData) = clDataEngine.GetRowDataList(DataBlock, strTableStruct, New DbParameter() {DBLayer.NewParameter("ID", rdPlan.Key), DBLayer.NewParameter("Owner", strOwner), DBLayer.NewParameter("KeyStart", DataBlock.DataEngine.CounterValue(DataBlock, If(rdPlan.TableID = "P0", "P1", "I2")))})
         Dim oBulk As New clRowObjectsBulk
-        For Each row In oList
+        For Each row As clRowData In oList
             row.Status = clRowData.enRowStatus.enPreparedForAdding
             If row.TableID = "P1" Then
                 If IsEmpty(row.FieldData("P1802").ValueString) Then

@@ -274,6 +274,8 @@ Partial Public Class clPrintJob
         enArchived = 3
         enPrinted = 4
         enCompleted = 5
+        ''' <summary>Wartet auf die Erzeugung des Dokuments; counts, like enFinished, as a completed run (frmPrintPreview).</summary>
+        enWaitForGeneration = 6
     End Enum
 
     Public Enum enStandardDesiredShippingType As Integer

@@ -294,7 +294,7 @@ Partial Public Class clPrintJob
 
             ' Duplex applies when Output contains ";duplex" in any case or the
             ' EmptySideAfterCCCover print flag is set.
-            If (Not String.IsNullOrEmpty(Output) AndAlso Output.ContainsCI(";duplex")) OrElse mdTools.IsFlagSet(CInt(ReportData.PrintFlags), clReportData.enPrintFlags.EmptySideAfterCCCover) Then
+            If (Not String.IsNullOrEmpty(Output) AndAlso Output.ContainsCI(";duplex")) OrElse mdTools.IsFlagSet(CInt(ReportData.PrintFlags), enPrintFlags.EmptySideAfterCCCover) Then
                 ' neuen leere Seite duplex
                 Using oPdf As New Pdf(oOpenMemStream.ToArray)
                     currentPageCount += oPdf.PageCount

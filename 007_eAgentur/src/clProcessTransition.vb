@@ -96,7 +96,7 @@ Public Class clProcessTransition
             SessionInfo.User.AddUserActionSuffix(strUserActionSuffix)
             If Not Archive Is Nothing Then
                 If String.IsNullOrEmpty(Archive.Description) Then Archive.Description = CurrentStep.State.Description
-                Archive.Archive(Nothing)
+                Archive.Archive()
             End If
             ' The current state is marked done and saved before its sequence leaves the tracking
             ' info.

@@ -413,7 +413,7 @@ Public Class clProgressCallback
     Public Sub FireItemStarted(oID As Object, strMessage As String)
         RaiseEvent ItemStarted(oID, strMessage)
     End Sub
-    Public Sub FireItemFinished(oID As Object, strMessage As String, oError As Exception, oData As Object)
+    Public Sub FireItemFinished(oID As Object, strMessage As String, Optional oError As Exception = Nothing, Optional oData As Object = Nothing)
         RaiseEvent ItemFinished(oID, strMessage, oError, oData)
     End Sub
 

@@ -57,7 +57,7 @@ Public Class clRentForecastCalcMassAction
 	''' unit without checking for missing keys.
 	''' </summary>
 	Public Overrides Sub PrepareStep(oList As IEnumerable(Of clRowIdentifier))
-		Typewriter.WriteDebug("Prepare Step")
+		Trace("Prepare Step")
 
 		Dim oBulk As New clRowObjectsBulk
 
@@ -78,7 +78,7 @@ Public Class clRentForecastCalcMassAction
 
 		clRentForecastCalcMassActionRunner.GetLeaseData(Me.DataBlock, Me.AdditionalInfos, oList)
 
-		Typewriter.WriteDebug("Prepare Step - end")
+		Trace("Prepare Step - end")
 
 	End Sub
 
@@ -1833,7 +1833,7 @@ Public Class clRentForecastCalcMassAction
 		''' order.
 		''' </summary>
 		Friend Shared Sub GetLeaseData(oDataBlock As clDataBlock, oDetails As clRentForecastItem, arrID As IEnumerable(Of clRowIdentifier))
-			Dim parms As New List(Of DbParameter) From {mdGlobals.DBLayer.CreateIdListSqlDataRecord("@Assetowner", arrID.Select(Function(oId) oId.Owner)), oDetails.StartDate.SqlParameter("@StartDate"), oDetails.EndDate.SqlParameter("@EndDate")}
+			Dim parms As New List(Of DbParameter) From {mdGlobals.DBLayer.CreateIdListSqlDataRecord("@Assetowner", arrID.Select(Function(oId) oId.Owner)), mdGlobals.DBLayer.NewParameter("@StartDate", oDetails.StartDate), mdGlobals.DBLayer.NewParameter("@EndDate", oDetails.EndDate)}
 
 			' Abfrage der Mieten orientiert an clImmoAsset.LoadLeases
 			Dim sql As XElement = <sql><%= $"

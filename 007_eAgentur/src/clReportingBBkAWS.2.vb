@@ -59,7 +59,7 @@ AND MD_IstAbgang = 0"
         Dim oTable As DataTable = DataBlock.GetDataEngine.GetDataTableFromQuery(strSQL, True, Nothing, -1)
         Dim oList As List(Of clBBkAWS_Details) = New List(Of clBBkAWS_Details)
         For Each oRow As DataRow In oTable.Rows
-            Dim oRD As clRowData = clRowData.GetInstance(oRow)
+            Dim oRD As clRowData = New clRowData(oRow)
             DataBlock.QueryRow(oRD, False)
             oList.Add(New clBBkAWS_Details(DataBlock, oRD))
         Next
@@ -81,7 +81,7 @@ AND MD_IstAbgang = 1"
         Dim oTable As DataTable = DataBlock.GetDataEngine.GetDataTableFromQuery(strSQL, True, Nothing, -1)
         Dim oList As List(Of clBBkAWS_Details) = New List(Of clBBkAWS_Details)
         For Each oRow As DataRow In oTable.Rows
-            Dim oRD As clRowData = clRowData.GetInstance(oRow)
+            Dim oRD As clRowData = New clRowData(oRow)
             DataBlock.QueryRow(oRD, False)
             oList.Add(New clBBkAWS_Details(DataBlock, oRD))
         Next
@@ -402,7 +402,7 @@ AND MD_IstAbgang = 1"
         For Each oPlanPos In oRows
             oProgress.Increment(1, _T("Meldungen K3 werden angelegt", Nothing) & " | " & oPlanPos.FieldData("P0621").ValueString)
             If lstPossibleProducts Is Nothing OrElse lstPossibleProducts.Exists(
-                    Function(oRid As clRowIdentifier) oRid.TableID = xtbl.PL.Table.TableID AndAlso oRid.KeyString = oPlanPos.Key) Then
+                    Function(oRid As clRowIdentifier) oRid.TableID = xtbl.PL.Table.TableID AndAlso oRid.Key = oPlanPos.Key) Then
                 ' vbTab only separates the two conditions in the SQL text.
                 Dim nAnzahl As Integer = MakeInt(oDataBlock.DataEngine.GetValueFromQuery("SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '" & Replace(oDataBlock("Q3000").ValueString, "'", "''") & "'" & vbTab & "AND ML_PlanID = '" & Replace(oPlanPos.FieldData("P0000").ValueString, "'", "''") & "'", False, Nothing, True))
                 ' A report is created only if none exists yet for this header and plan position,
@@ -428,7 +428,7 @@ AND MD_IstAbgang = 1"
         For Each oPlanPos In oRows
             oProgress.Increment(1, _T("Meldungen K4 werden angelegt", Nothing) & " | " & oPlanPos.FieldData("P0621").ValueString)
             If lstPossibleProducts Is Nothing OrElse lstPossibleProducts.Exists(
-               Function(oRid As clRowIdentifier) oRid.TableID = xtbl.PL.Table.TableID AndAlso oRid.KeyString = oPlanPos.Key) Then
+               Function(oRid As clRowIdentifier) oRid.TableID = xtbl.PL.Table.TableID AndAlso oRid.Key = oPlanPos.Key) Then
                 Dim nAnzahl As Integer = MakeInt(oDataBlock.DataEngine.GetValueFromQuery("SELECT COUNT(*) FROM AIFM_ML_Meldungen WHERE ML_MeldungsKopfID = '" & Replace(oDataBlock("Q3000").ValueString, "'", "''") & "'" & vbTab & "AND ML_PlanID = '" & Replace(oPlanPos.FieldData("P0000").ValueString, "'", "''") & "'", False, Nothing, True))
                 If nAnzahl = 0 Then
                     Dim oNew As New clRowData(New clRowIdentifier(oDataBlock.DataEngine.CounterValue(oDataBlock, xtbl.ML.Table.TableID), xtbl.ML.Table.DefaultOwner(), xtbl.ML.Table.TableID))

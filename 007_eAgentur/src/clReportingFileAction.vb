@@ -406,7 +406,7 @@ Public Class clReportingFileAction
 		Try
 			' Subject combines recipient code (Q3815), Q3800, Q3000 and the action word passed by
 			' the caller.
-			mdEMail.SendMail(mdEMail.CreateMail(strRecipient, Nothing, _TF("dalmeRia - {0} Die Meldung {1} - {2} wurde {3}.", oDataBlock("Q3815").ValueString, oDataBlock("Q3800").ValueString, oDataBlock("Q3000").ValueString, strAction), "", Nothing, Nothing), Nothing, Nothing)
+			mdEMail.SendMail(mdEMail.CreateMail(strRecipient, Nothing, _TF("dalmeRia - {0} Die Meldung {1} - {2} wurde {3}.", oDataBlock("Q3815").ValueString, oDataBlock("Q3800").ValueString, oDataBlock("Q3000").ValueString, strAction), ""), Nothing, Nothing)
 			Return True
 		Catch ex As Exception
 			oProgress.AddError(_TF("Beim Senden der Freigabebestätigung ist ein Fehler aufgetreten: {0}", ex.Message))

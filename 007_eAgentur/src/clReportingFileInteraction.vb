@@ -121,7 +121,7 @@ Public Class clReportingFileInteraction
 
 	Public Shared Function SendMail(oDataBlock As clDataBlock, strRecipient As String, strAction As String, oProgress As clProgressCallback) As Boolean
 		Try
-			Dim emailMessage = CreateMail(strRecipient, Nothing, _TF("dalmeRia - {0} Die Meldung {1} - {2} wurde {3}.", oDataBlock("Q3815").ValueString, oDataBlock("Q3800").ValueString, oDataBlock("Q3000").ValueString, strAction), "", Nothing, Nothing)
+			Dim emailMessage = CreateMail(strRecipient, Nothing, _TF("dalmeRia - {0} Die Meldung {1} - {2} wurde {3}.", oDataBlock("Q3815").ValueString, oDataBlock("Q3800").ValueString, oDataBlock("Q3000").ValueString, strAction), "")
 			mdEMail.SendMail(emailMessage, Nothing, Nothing, Nothing)
 			Return True
 		Catch ex As Exception

@@ -348,10 +348,10 @@ Public Class clRiskAssessment
 
         Else
             ' copy between risks
-            For Each rdRisk In lstRisks
+            For Each rdRisk As clRowData In lstRisks
 
                 ' copy it to every target risk
-                For Each rdTarget In lstTargets
+                For Each rdTarget As clRowData In lstTargets
 
                     ' get the most recent risk assignment
                     Dim qRU As New clSQLQueryNew(xtbl.RU.Table)

@@ -287,7 +287,7 @@ Public Class clRowData
             Me.Value = Value
         End Sub
 
-        Public Sub New(strField As String, Value As Object)
+        Public Sub New(strField As String, Optional Value As Object = Nothing)
             Field = mdGlobals.FieldMap.Item(strField)
             Me.Value = Value
         End Sub

@@ -2087,7 +2087,7 @@ Public Class clSQLQueryNew
 		''' <remarks>Diese Metjod eignte sich nur für einfache Verwendungszwecke. Bei komplexeren Abfragen empfiehlt es sich, andere Methode zu verwenden. 
 		''' Damit dieses Modul funktionieren kann, muss es einen Einstiegspunkt geben. 
 		''' </remarks>
-		Public Function AddTable(ByVal oTable As TableMap.Entry, ByVal oJoin As JOIN_TYPE) As Boolean
+		Public Function AddTable(ByVal oTable As TableMap.Entry, Optional ByVal oJoin As JOIN_TYPE = JOIN_TYPE.INNER_JOIN) As Boolean
 			'Der Erste aufruf sollte den hauptTable setzen. 
 			'Der Erste aufruf von addTable setzt dieMaintable wenn das erforderliche != Parameter ist. 
 			'Grund:

@@ -254,7 +254,7 @@ Partial Public Class clUebertragung
                     query0.Where.AddSimplePart("70999", oUT.Owner)
                     query0.Where.AddSimplePart("70610", oUT.ZielMgNr)
 
-                    For Each Row In query0.GetRows(oDataBlock)
+                    For Each Row As clRowData In query0.GetRows(oDataBlock)
                         LogProgress(_TF("Übertragungs-Eigenschaften {0} zur Beteiligung umhängen", Row.Key), oLog, oProgress)
                         Row.SetFieldData("70807", OtherUT0.Key, False)
                         Row.SaveBulk(Bulk)
@@ -284,7 +284,7 @@ Partial Public Class clUebertragung
                 query1.Where.Parts.Add(Filter1)
                 query1.Where.Parts.Add(Filter2)
 
-                For Each Row In query1.GetRows(oDataBlock)
+                For Each Row As clRowData In query1.GetRows(oDataBlock)
                     'Ist das ein Kunde-Ereignis, so wird es in die Kunden-Akte übertragen
                     Dim pCustomerEvent = Row.FieldData("70007", Nothing)
                     ' A customer event is converted and saved under ZielMgNr in the same bulk
@@ -313,7 +313,7 @@ Partial Public Class clUebertragung
                     query0.Where.AddSimplePart("7M802", oUT.Owner)
                     query0.Where.AddSimplePart("7M800", "80")
 
-                    For Each Row In query0.GetRows(oDataBlock)
+                    For Each Row As clRowData In query0.GetRows(oDataBlock)
                         LogProgress(_TF("Übertragungs-Eigenschaften {0} zur Beteiligung umhängen", Row.Key), oLog, oProgress)
                         Row.SetFieldData("7M808", OtherUT0.Key, False)
                         Row.SaveBulk(Bulk)
@@ -333,7 +333,7 @@ Partial Public Class clUebertragung
                     query1.Where.AddSimplePart("7L802", oUT.Owner)
                     query1.Where.AddSimplePart("7L800", "80")
 
-                    For Each Row In query1.GetRows(oDataBlock)
+                    For Each Row As clRowData In query1.GetRows(oDataBlock)
                         LogProgress(_TF("Übertragungs-Ereignis {0} zur Beteiligung umhängen", Row.Key), oLog, oProgress)
                         Row.SetFieldData("7K802", OtherUT0.Key, False)
                         Row.SaveBulk(Bulk)
@@ -351,7 +351,7 @@ Partial Public Class clUebertragung
                 query2.Where.AddSimplePart("7M802", oUT.Owner)
                 query2.Where.AddSimplePart("7M800", "20")
 
-                For Each Row In query2.GetRows(oDataBlock)
+                For Each Row As clRowData In query2.GetRows(oDataBlock)
                     LogProgress(_TF("Übertragungs-Eigenschaft {0} löschen", Row.Key), oLog, oProgress)
                     Row.DeleteBulk(Bulk)
                 Next
@@ -373,7 +373,7 @@ Partial Public Class clUebertragung
                 Filter0.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(New clRowIdentifier(oUT.ZielMgNr, oUT.Owner, "80"), "7L801", "7L802", "7L800"))
                 query3.Where.Parts.Add(Filter0)
 
-                For Each Row In query3.GetHierarchicalRowDataList(oDataBlock)
+                For Each Row As clRowData In query3.GetHierarchicalRowDataList(oDataBlock)
                     ' Only rows whose first sub row has sub rows of its own get ZielMgNr, the
                     ' default KU owner and "10" set before the delete.
                     If (Row.SubRows(0).SubRows.Count > 0) Then
@@ -395,7 +395,7 @@ Partial Public Class clUebertragung
             Dim queryDocuments = New clSQLQueryNew(xtbl.RD.Table, enSqlFlags.None)
             queryDocuments.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(oUT.Identifier, "7U808", "7U810", "7U809"))
 
-            For Each Row In queryDocuments.GetRows(oDataBlock)
+            For Each Row As clRowData In queryDocuments.GetRows(oDataBlock)
                 Dim mgnr = Row.FieldData("7U806", Nothing)
 
                 ' Only documents whose 7U806 is "80" move, and only when another participant

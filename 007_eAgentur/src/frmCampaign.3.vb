@@ -323,7 +323,9 @@ Partial Public Class frmCampaign
     chkOpenMasterFile.CheckStateChanged,
     searchTransReport.Change,
     txtOnlinePublishDate.Changed,
-    cboLetterReason.SelectedIndexChanged
+    cboLetterReason.SelectedIndexChanged,
+    cfCheckMLData.EA_Changed,
+    cfEventData.EA_Changed
 
         ' The change is reported only outside Fill; the enabling below still runs during Fill.
         If Not mbBlockUpdates Then

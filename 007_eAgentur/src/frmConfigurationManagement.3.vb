@@ -325,7 +325,7 @@ Partial Public Class frmConfigurationManagement
             Dim page As Integer = 1
             Do
                 commits = oGit.GetCommits(comboBranch.SelectedKey, page)
-                For Each commit In commits
+                For Each commit As mimevel.apiclient.gitlab.commit.post.Response In commits
                     If Between(commit.committed_date, dateFrom, dateTo) Then
                         commitElements.Add(New clGitLabCommitElement(commit))
                     End If

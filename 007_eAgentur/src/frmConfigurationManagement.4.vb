@@ -35,7 +35,7 @@ Partial Public Class frmConfigurationManagement
                                             Continue For
                                         Else
                                             Dim aListElements = DirectCast(DirectCast(oTab.Controls.OfType(Of ucDataGridView).First.DataSource, clBindingListView(Of clConfigurationElement)).BaseList, List(Of clConfigurationElement))
-                                            oTheElement = aListElements.Find(AddressOf oFile.FindFile)
+                                            oTheElement = aListElements.Find(Function(oElement) oElement.FileName = oFile.FileName)
                                         End If
                                     End If
 

@@ -152,7 +152,7 @@ Partial Public Class frmConfigurationManagement
         Try
             ' The result callback is marshalled with Invoke so that ConfigurationResultCallback
             ' always runs on the form's thread.
-            oResult = Await mdConfigurationManagement.ApplyChangesAsync(DataBlock, Invoke(Function() CheckedElements()), oGit, ProgressBar.Progress, Sub(change) Invoke(Sub() ConfigurationResultCallback(change)), Nothing)
+            oResult = Await mdConfigurationManagement.ApplyChangesAsync(DataBlock, Invoke(Function() CheckedElements()), oGit, ProgressBar.Progress, Sub(change) Invoke(Sub() UpdateConfigElementGridRow(CurrentGrid(), change)), Nothing)
 
             ' Reached only when the apply did not throw, so the box shows the head recorded by
             ' that apply.
@@ -185,7 +185,7 @@ Partial Public Class frmConfigurationManagement
                     If result = 1000 OrElse result = 2000 Then
                         Try
                             Invoke(Sub()
-                                       CreateProductOnWebServer(oNewProductIdentifier.Owner)
+                                       CreateProductOnWebServer(DataBlock, oNewProductIdentifier.Owner)
                                    End Sub)
                         Catch ex As Exception
                             ShowError(ex, _TF("Anlage des Produkts {0} am Webserver ist fehlgeschlagen.", oNewProductIdentifier.Owner), True)
@@ -233,7 +233,7 @@ Partial Public Class frmConfigurationManagement
 
                         Next
 
-                        Dim oHiddenResult = Await mdConfigurationManagement.ApplyChangesAsync(DataBlock, findCMS, oGit, ProgressBar.Progress, Sub(change) Invoke(Sub() ConfigurationResultCallback(change)), unfoundFiles)
+                        Dim oHiddenResult = Await mdConfigurationManagement.ApplyChangesAsync(DataBlock, findCMS, oGit, ProgressBar.Progress, Sub(change) Invoke(Sub() UpdateConfigElementGridRow(CurrentGrid(), change)), unfoundFiles)
                         ' Every sequence handed to the second apply is removed here, including
                         ' ones with no matching CMS element, and whatever that call returns is not
                         ' checked.

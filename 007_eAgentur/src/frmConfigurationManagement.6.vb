@@ -45,7 +45,7 @@ Partial Public Class frmConfigurationManagement
         If lstElements.Count <= 0 Then Return
         If ShowInfo(_T("Folgende Standardoberflächen sollen aus dem Repository entfernt werden?"), _T(""), String.Join(MakeText(vbCrLf), lstFormNames.ToArray), Nothing, {_T("Ja") & "|1000", _T("Nein") & "|2000"}) <> 1000 Then Return
 
-        Await mdConfigurationManagement.CommitChangesAsync(Me.DataBlock, Me.oGit, lstElements, "Standardoberflächen aus dem Repository entfernt", Me.ProgressBar.Progress, True, Me.Invoke(Function() CType(Me.CurrentGrid, ucDataGridView)), Me.Invoke(Function() Me.ItemList), False)
+        Await mdConfigurationManagement.CommitChangesAsync(Me.DataBlock, Me.oGit, lstElements, "Standardoberflächen aus dem Repository entfernt", Me.ProgressBar.Progress, True, Me.Invoke(Function() CType(Me.CurrentGrid, ucDataGridView)), Me.Invoke(Function() Me.CurrentList()), False)
 
         Return
 

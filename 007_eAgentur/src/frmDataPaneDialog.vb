@@ -26,6 +26,24 @@ Public Class frmDataPaneDialog
         Me.Height += 60
     End Sub
 
+    ''' <summary>
+    ''' Shows the one page oPage, e.g. a master-detail list; bShowOKCancel adds OK and Cancel.
+    ''' </summary>
+    Public Sub New(ByVal oDataBlock As clDataBlock, ByVal strWindowTitle As String, ByVal oPage As ucDataExplorer.clPageList.clPageDescriptor, ByVal bShowOKCancel As Boolean)
+        MyBase.New(oDataBlock, True)
+
+        Me.Initialized = True
+        moDE = New ucDataExplorer(oDataBlock, Nothing)
+        moPageDescriptor = New ucDataExplorer.TabLevel With {.Name = oPage.Name, .Header = oPage.Caption}
+        moPageDescriptor.Pages.Add(oPage)
+
+        SetTitle(_T(strWindowTitle, Nothing))
+        Me.ClientSize = New System.Drawing.Size(Me.Width, Math.Max(Me.Height, 50))
+        Me.InitializeComponent(bShowOKCancel)
+        Me.ClientSize = moDataPaneForm.MinimumSize
+        Me.Height += If(bShowOKCancel, 60, 0)
+    End Sub
+
     Public Function ShowAndFill(Optional oRI As clRowIdentifier = Nothing, Optional bModal As Boolean = False, Optional oControlData As Dictionary(Of String, Object) = Nothing, Optional ParentWindow As Form = Nothing) As DialogResult
 
         moFillBase = oRI

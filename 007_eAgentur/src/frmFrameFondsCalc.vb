@@ -73,7 +73,7 @@ Public Class frmFrameFondsCalc
                                 ImportData.Add(DataBlock.TableMap(sTableID), New clImport.clImportRights(True, False))
                             Next
 
-                            If clImport.ImportData(DataBlock, ImportData, dtCalcBL, clImport.AutoAssignColumns(DataBlock, dtCalcBL), prg, Nothing, True, Nothing) Then
+                            If clImport.ImportData(DataBlock, ImportData, dtCalcBL, clImport.AutoAssignColumns(DataBlock, dtCalcBL), prg, Nothing, True, CType(Nothing, clImport.clImportConfiguration)) Then
                                 MsgBox(_T("Umbenennung erfolgreich durchgeführt. Die Dokumentenverwalterdaten für Berechnungen nach Aufwand sind nun aktualisiert.", Nothing))
                                 'Wenn diese Sachen erfolgreich passiert ist, prüfen wir das ab jetzt nicht mehr.
                                 Settings.DBProps.UseNewCalculation.Value = True
@@ -167,7 +167,7 @@ Public Class frmFrameFondsCalc
             If frmCalc IsNot Nothing AndAlso frmCalc.Form() IsNot Nothing Then
                 If oIdentifier.TableID = "6F" Then
                     Dim data As clRowData = DataBlock.GetRow(oIdentifier, False, False)
-                    If data.Status = PUBLIC_ROWSTATUS.ROWSTATUS_CLEAN Then
+                    If data.Status = clRowData.enRowStatus.enReady Then
                         CType(frmCalc.Form, frmFondsCalculation).ConfigureNavigator(data)
                     End If
                 End If

@@ -48,7 +48,7 @@ Public Class frmFrameMeldungBbkAWS
         Dim nAuswahl As Integer = ShowInfo(_T("Werte abrufen"),
                         _T("Sollen die Werte abgefragt werden?" & vbNewLine &
                            "Bestehende Werte werden überschrieben."),
-                        , , _T("Ja") & "|1000",
+                        Nothing, Nothing, _T("Ja") & "|1000",
                           _T("Ja (Auswahl)") & "|2000",
                           _T("Nein") & "|3000")
         If nAuswahl = 3000 Then Return
@@ -96,7 +96,7 @@ Public Class frmFrameMeldungBbkAWS
                 If ShowInfo(_T("Aktion abgebrochen"),
                             _T("Sollen die aktualisierten Werte trotz Benutzerabbruch gespeichert werden ?"),
                             _TF("Betroffene Datensätze: {0}", bulk.UpdateList.Count + bulk.AddNewList.Count),
-                            , _T("Ja") & "|1000",
+                            Nothing, _T("Ja") & "|1000",
                               _T("Nein") & "|2000") = 1000 Then
                     bulk.Save(dbMeld,, , True)
                 End If

@@ -125,7 +125,7 @@ Partial Public Class frmStapelBuchung
 
     Private Sub cmdManageTemplates_Click(sender As Object, e As EventArgs) Handles cmdManageTemplates.Click
         Dim oTargetPackage As New ucDataExplorer.clPageList.clPageDescriptorMasterDetail("TabProduktBuchungsVorlagen", "Buchungsvorlagen pflegen", "Produkt_BuchungsVorlagen", "6L", "6L800,6L661,6L361,6L801", "6L802,6L800", Nothing, Nothing, False, Nothing, Nothing, -1)
-        Dim oTemplateForm As frmDataPaneFormDialog = New frmDataPaneFormDialog(Me.DataBlock, mdGlobals._T("Buchungsvorlagen pflegen", Nothing), oTargetPackage, True)
+        Dim oTemplateForm As New frmDataPaneDialog(Me.DataBlock, mdGlobals._T("Buchungsvorlagen pflegen", Nothing), oTargetPackage, True)
         ' Requires Fonds to hold at least one entry. The template combo is refilled only after
         ' the dialog is confirmed and saved.
         If oTemplateForm.ShowAndFill(Me.Fonds(0).Identifier, True, Nothing, Me) = DialogResult.OK Then

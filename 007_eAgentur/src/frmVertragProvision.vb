@@ -85,7 +85,7 @@ Public Class frmVertragProvision
                 End If
             End If
 
-            If RightsManager.GetRight("mnuFileSave", "30") = eRight.enNone Then
+            If RightsManager.GetRight("mnuFileSave", "30") = clRightsManagement.enRightsState.enDeny Then
                 ucMasterDetail.ReadOnlyMode = True
             End If
         End If

@@ -23,7 +23,7 @@ Partial Class frmWizard
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.pnlHeader = New System.Windows.Forms.Panel()
-        Me.PictureBox = New mimevel.common.winforms.ucMimevelPictureBox()
+        Me.PictureBox = New ucMimevelPictureBox()
         Me.BreadCrumbPanel = New System.Windows.Forms.FlowLayoutPanel()
         Me.TabManager = New eAgentur.ucTabManager()
         Me.pnlMain0 = New eAgentur.ucTabManagerPanel()
@@ -115,7 +115,7 @@ Partial Class frmWizard
 
     Friend WithEvents TabManager As ucTabManager
     Friend WithEvents pnlMain0 As ucTabManagerPanel
-    Private WithEvents PictureBox As mimevel.common.winforms.ucMimevelPictureBox
+    Private WithEvents PictureBox As ucMimevelPictureBox
     Private WithEvents lblDescription As Label
     Private WithEvents pnlHeader As Panel
     Private WithEvents BreadCrumbPanel As FlowLayoutPanel

@@ -250,7 +250,7 @@ Partial Public Module mdConfigurationManagement
                 If batchjobParamData.ContainsField("9D808") AndAlso Not batchjobParamData.FieldData("9D808").Empty Then
                     Dim batchjobParam As New clXMLPropBag(batchjobParamData.FieldData("9D808").ValueString)
 
-                    Dim strSectionname = GetEnumDescription(GetType(clBatchJob.enDefaultBatchJobType), clBatchJob.enDefaultBatchJobType.CommonTables)
+                    Dim strSectionname = GetEnumDescription(GetType(clBatchJob.enDefaultBatchJobType), clBatchJob.enDefaultBatchJobType.enUpdatePublicTables)
 
                     batchjobParam.SetXMLValue(strSectionname, "Tabellen", batchjobParam.GetXMLValue(strSectionname, "CommonTables"))
                     batchjobParam.deleteXMLValue(strSectionname, "CommonTables")

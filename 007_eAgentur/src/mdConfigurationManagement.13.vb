@@ -160,7 +160,7 @@ Partial Public Module mdConfigurationManagement
                         Dim sID As String
                         Try
                             If sDataString.StartsWith("[CMS_CONTEXT:") Then
-                                Dim oTable As clTable = TableMap(sDataString.Substring("[CMS_CONTEXT:".Length, 2))
+                                Dim oTable As TableMap.Entry = TableMap(sDataString.Substring("[CMS_CONTEXT:".Length, 2))
                                 sID = sDataString.Substring("[CMS_CONTEXT:".Length + 3)
                             End If
                         Catch ex As Exception

@@ -76,7 +76,7 @@ Partial Public Module mdConfigurationManagement
                 If mdTools.IsNotEmpty(sSQLPart) Then
                     ' Jetzt SQL-Part ausführen 
                     Try
-                        Dim sSQL As String = mdReport.BuildReportQueryForSQLTest(oNewData, sSQLPart, oRow.FieldData("90004").ValueString)
+                        Dim sSQL As String = mdReport.BuildReportQueryForSQLTest(oNewData, sSQLPart, oRow.FieldData("90004").ValueString, New mdReport.ReportParameterCache)
 
                         If oRow.FieldData("90801").ValueInteger = 11 Then
                             Dim oQueryold = New clSQLSplit(sSQL)
@@ -493,7 +493,7 @@ Partial Public Module mdConfigurationManagement
         oSQLQuery.Fields.AddRange({"73679", "73801"})
 
         oSQLQuery.GroupBy.Add("73801")
-        oSQLQuery.GroupBy.Add(New clSQLQueryNew.clConstantField("IsNull(LL_Category, '')"))
+        oSQLQuery.GroupBy.Add(New clSQLQueryNew.clConstantField("IsNull(LL_Category, '')", ""))
         oSQLQuery.GroupBy.Add("73679")
 
         Return oSQLQuery
@@ -524,7 +524,7 @@ Partial Public Module mdConfigurationManagement
 
         Dim colLocales = LookupList.GetList("Locale")
         If colLocales IsNot Nothing Then
-            colLocales.ForEach(Sub(oLocale As clLookupList.clLookupEntry) Call AddLookupKey(oLocale.Key, oLocale.Key))
+            colLocales.ForEach(Sub(oLocale As clLookupList.clLookupEntry) colOut(oLocale.Key) = oLocale.Key)
         End If
 
         Return colOut

@@ -4,10 +4,10 @@ Partial Module mdConfigurationManagement
 
         Dim oSQL As New clSQLQueryNew(xtbl.CF.Table)
         ' Only these two template types supply select options.
-        oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.CF._Type.Number, stcCollection.Create(enConfigurationType.ERIC_TemplateXForm, enConfigurationType.BFS_TemplateXForm)))
+        oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.CF.Type, stcCollection.Create(enConfigurationType.ERIC_TemplateXForm, enConfigurationType.BFS_TemplateXForm)))
 
         For Each oRowData As clRowData In oSQL.GetRowDataList(oDataBlock)
-            For Each oKeyValuePair As KeyValuePair(Of String, List(Of String)) In mdCustomForm.GetSelectOptionsFromXML(oRowData.FieldData(xtbl.CF.XmlContent).ValueString)
+            For Each oKeyValuePair As KeyValuePair(Of String, List(Of String)) In mdCustomForm.GetSelectOptionsFromXML(oRowData.FieldData(xtbl.CF.XML).ValueString)
                 If Not oResult.ContainsKey(oKeyValuePair.Key) Then
                     ' The list for the first template with this key is stored itself and is
                     ' extended in place by later templates.

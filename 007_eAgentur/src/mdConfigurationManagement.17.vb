@@ -13,7 +13,6 @@ Partial Public Module mdConfigurationManagement
         oResult = Await Task.Run(Function()
 
                                      Dim oApplyResult As New clConfigurationManagementApplyResult
-                                     oApplyResult.NewProductsForWebServer = New List(Of clRowIdentifier)
 
                                      For Each oPackage In colConfigurationElements
                                          ' ApplyPackage records its outcomes in oApplyResult (new
@@ -30,6 +29,22 @@ Partial Public Module mdConfigurationManagement
 
         Return oResult
     End Function
+
+    ''' <summary>
+    ''' Spielt ein Konfigurationselement aus dem Repository ein: lädt seinen Stand (HashGit) aus dem
+    ''' Repository, übernimmt ihn in die Datenbank und hält die Ergebnisse in oApplyResult fest.
+    ''' Ein Element ohne Stand im Repository wird mit leerem XML übergeben (lokal löschen).
+    ''' </summary>
+    Private Sub ApplyPackage(oDataBlock As clDataBlock, oPackage As clConfigurationElement, oGit As clGitlabApi, oApplyResult As clConfigurationManagementApplyResult, colApplyFileSequences As List(Of String))
+        Dim strConfigXML As String = ""
+        If mdTools.IsNotEmpty(oPackage.HashGit) AndAlso Not oPackage.IsFile Then
+            strConfigXML = System.Text.Encoding.UTF8.GetString(oGit.GetFile(oPackage.HashGit)).Replace(ControlChars.Lf, ControlChars.CrLf)
+        End If
+        Dim oBulkSave As New clRowObjectsBulk()
+        SaveConfigXMLToDataBaseAsync(oDataBlock, oGit, strConfigXML, oBulkSave, oPackage, New mimevel.common.clTristateBoolean, oApplyResult,
+                                     New List(Of String), New Dictionary(Of String, List(Of String)), If(colApplyFileSequences, New List(Of String)), Nothing).Wait()
+        oBulkSave.SaveApplyConfig(oDataBlock)
+    End Sub
 
     Public Async Function ApplyChangesAndEvaluateResultAsync(oDataBlock As clDataBlock, listElements As List(Of clConfigurationElement), listCMSElements As List(Of clConfigurationElement), oGit As clGitlabApi, oProgress As clProgressCallback, bAddOnWebserver As Boolean, Optional UpdateChangeUiElement As Action(Of clConfigurationElement) = Nothing, Optional oForm As clFormWrapper = Nothing) As Task(Of clConfigurationManagementApplyResult)
 

@@ -129,10 +129,10 @@ Partial Public Module mdConfigurationManagement
             If oRow.ContainsField("90813") Then
                 If Not oRow.FieldData("90813", Nothing).Empty Then
                     Dim arrIdentifier As New List(Of String)
-                    For Each strIdentifier As String In oRow.FieldData("90813", Nothing).ValueString.Split(New Char() {";"c, ","c, DC._CR, DC._LF},
+                    For Each strIdentifier As String In oRow.FieldData("90813", Nothing).ValueString.Split(New Char() {";"c, ","c, ControlChars.Cr, ControlChars.Lf},
                                                                                                            StringSplitOptions.RemoveEmptyEntries)
                         Dim stIdentifier As clRowIdentifier = Nothing
-                        If strIdentifier.Contains(DC._TAB) Then
+                        If strIdentifier.Contains(ControlChars.Tab) Then
                             stIdentifier = clRowIdentifier.DeSerialize(strIdentifier)
                             If stIdentifier.Table.OwnerType = enOwnerType.enOwnerVertrieb Then
                                 ' Unlike the row owner, user-owned references receive strNewOwner
@@ -318,7 +318,7 @@ Partial Public Module mdConfigurationManagement
 
                 ' "XX" elements are never committed. With dSince, only elements changed strictly
                 ' after it remain; without it, all local elements are committed.
-                lstElements = lstElements.Where(Function(oEntry) oEntry.TableID <> "XX" AndAlso (Not dSince.HasValue OrElse oEntry.ChangedLocalTimestamp > dSince.Value)).ToList()
+                lstElements = lstElements.Where(Function(oEntry) oEntry.TableID <> "XX" AndAlso (Not dSince.HasValue OrElse oEntry.Modified > dSince.Value)).ToList()
 
                 If Not lstElements Is Nothing AndAlso lstElements.Count > 0 Then
 
@@ -395,7 +395,7 @@ Partial Public Module mdConfigurationManagement
                 oElement.DataLocal = clMandatorConfiguration.ToXML(oMandatorConfig)
                 ' The hash is taken over LF-only text so it can be compared with blob hashes of
                 ' repository files. ApplyMandatorConfiguration turns LF back into CRLF on import.
-                oElement.HashLocal = clGitlabApi.CalcBlobHash(System.Text.Encoding.UTF8.GetBytes(oElement.GetLocalXML(oDataBlock).Replace(DC._CRLF, DC._LF)))
+                oElement.HashLocal = clGitlabApi.CalcBlobHash(System.Text.Encoding.UTF8.GetBytes(oElement.GetLocalXML(oDataBlock).Replace(ControlChars.CrLF, ControlChars.Lf)))
             End If
         End If
     End Sub
@@ -536,7 +536,7 @@ Partial Public Module mdConfigurationManagement
 
         If IsNotEmpty(oChange.FileNameServer) Then
             ' Reverses the LF normalization applied before hashing on export.
-            Dim strXML As String = System.Text.Encoding.UTF8.GetString(oGit.GetFile(oChange.HashGit)).Replace(DC._LF, DC._CRLF)
+            Dim strXML As String = System.Text.Encoding.UTF8.GetString(oGit.GetFile(oChange.HashGit)).Replace(ControlChars.Lf, ControlChars.CrLF)
             If IsNotEmpty(strXML) Then
 
                 Dim oMandatorConfig As clMandatorConfiguration = clMandatorConfiguration.FromXML(strXML)

@@ -16,27 +16,11 @@ Partial Public Module mdConfigurationManagement
 
     Friend Function IsCustomOrChangedDefaultLookupListEntry(oLLRow As clRowData) As Boolean
         ' A default entry matches when it has the same table and the same group value. The group
-        ' field key comes from the table's ItemID with "LL" removed.
+        ' field is LL.Group.
         Dim oDefaultRow As clRowData = GetDefaultLookupListEntries().Find(
                                                                          Function(TestRow)
-                                                                             Return _
-                                                                                oLLRow.Table.ItemID.Value =
-                                                                                TestRow.Table.ItemID.Value AndAlso
-                                                                                TestRow.FieldData((
-                                                                                    New clSoftKey(
-                                                                                            Replace(
-                                                                                                oLLRow.Table.ItemID.
-                                                                                                    Value, "LL", ""), 1,
-                                                                                            4)).ValueString(),
-                                                                                              enFormating.Group).
-                                                                                    Value =
-                                                                                oLLRow.FieldData((
-                                                                                    New clSoftKey(
-                                                                                            Replace(
-                                                                                                oLLRow.Table.ItemID.Value,
-                                                                                                "LL", ""), 1, 4)).
-                                                                                           ValueString(), enFormating.Group).
-                                                                                    Value
+                                                                             Return oLLRow.Table.TableID = TestRow.Table.TableID AndAlso
+                                                                                    TestRow.FieldData(xtbl.LL.Group).Value = oLLRow.FieldData(xtbl.LL.Group).Value
                                                                          End Function)
 
         ' No default with this table and group means the entry was added, not changed.
@@ -58,10 +42,7 @@ Partial Public Module mdConfigurationManagement
     ''' none.
     ''' </summary>
     Private Function DefaultLookuplistCount(strLookupGroup As String) As Integer
-        Return GetDefaultLookupListEntries().FindAll(Function(oRow) oRow.FieldData((
-                New clSoftKey(Replace(oRow.Table.ItemID.Value, "LL", ""), 1, 4)).ValueString(),
-                                                                                    enFormating.Group).Value =
-                                                      strLookupGroup).Count
+        Return GetDefaultLookupListEntries().FindAll(Function(oRow) oRow.FieldData(xtbl.LL.Group).Value = strLookupGroup).Count
     End Function
 
     ''' <summary>

@@ -12,7 +12,7 @@ Partial Public Module mdConfigurationManagement
     ''' <param name="oRow"></param>
     ''' <param name="strSearchname"></param>
     ''' <returns></returns>
-    Friend Function GetFileName(oRow As clRowData, ByRef strSearchname As String) As String
+    Friend Function GetFileName(oRow As clRowData, Optional ByRef strSearchname As String = Nothing) As String
         Dim strPath As String = ""
 
         ' Cases that never assign strSearchname keep the caller's value, so callers pass it in
@@ -163,7 +163,7 @@ Partial Public Module mdConfigurationManagement
         If oId Is Nothing OrElse oId.IsEmpty Then Return False
         Dim oRow As clRowData = oDataBlock.QueryRow(oId)
 
-        If oRow.Status = clDataBlock.QueryRowReturn.Row Then
+        If oRow.Status = clRowData.enRowStatus.enReady Then
             Dim oQuery As New clSQLQueryNew(xtbl.CE.Table)
             Dim strSearchname As String = String.Empty
 
@@ -215,7 +215,7 @@ Partial Public Module mdConfigurationManagement
     ''' <summary>
     ''' The folder is chosen from the first row only, so all rows in oFile are expected to share it.
     ''' </summary>
-    Friend Function GetFileName(oFile As List(Of clRowData), strOwner As String, ByRef riTarget As clRowIdentifier, ByRef strSearchname As String) As String
+    Friend Function GetFileName(oFile As List(Of clRowData), strOwner As String, Optional ByRef riTarget As clRowIdentifier = Nothing, Optional ByRef strSearchname As String = Nothing) As String
 
         'If the first row in this file belongs to a product table, the file should be stored at ixberen\product\<ProductCode>. 
         'System files should be stored at ixberen\system and accounting files in ixberen\accounting\<ClientCode>.	

@@ -147,7 +147,7 @@ Partial Public Module mdConfigurationManagement
         If oConfigType = enConfigType.enCMSConfig Then
 
             Dim oSQL As clSQLQueryNew = New clSQLQueryNew(xtbl.FI.Table, enSqlFlags.None)
-            oSQL.Fields.AddRange(xtbl.FI.Table.Fields())
+            oSQL.Fields.AddRange(xtbl.FI.Table.Fields)
             oSQL.From.AddTable(xtbl.CS.Table, JOIN_TYPE.LEFT_JOIN)
             oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("9S000"))
             oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("7Q914"))

@@ -127,7 +127,7 @@ WHERE (CS_TargetID In (Select GS_Kuerzel FROM Agentur_GS_Gesellschaften With (NO
    ''' Returns True only when a field map entry or column was deleted. bIsDeprecated is only ever
    ''' set to True here, so the caller must reset it.
    ''' </summary>
-   Friend Function DeleteFieldMapRow(oDataBlock As clDataBlock, rdLocal As clRowData, oProgress As clProgressCallback, ByRef bIsDeprecated As Boolean) As Boolean
+   Friend Function DeleteFieldMapRow(oDataBlock As clDataBlock, rdLocal As clRowData, oProgress As clProgressCallback, Optional ByRef bIsDeprecated As Boolean = False) As Boolean
       Dim bFieldDeleted As Boolean = False
       Dim strFieldID As String = rdLocal.Key
       Dim strColumn As String = rdLocal.FieldData("00805").ValueString

@@ -33,7 +33,7 @@ Public Module mdEMail
   ''' <param name="oAlternativeView">Gewünschte Darstellung der E-Mail (Normaler Text oder HTML-Format)</param>
   ''' <param name="arrAttachments">Dictionary von Dateien die angehangen werden sollen. Key is path, value is filename</param>
   Public Function CreateMail(ByVal strTo As String, ByVal strCC As String, ByVal strSubject As String,
-                                     ByVal strBody As String, Optional ByVal oAlternativeView As System.Net.Mail.AlternateView = Nothing,
+                                     Optional ByVal strBody As String = "", Optional ByVal oAlternativeView As System.Net.Mail.AlternateView = Nothing,
                                      Optional ByVal arrAttachments As Dictionary(Of String, String) = Nothing
                                      ) As MailMessage
     Return CreateMail(String.Empty, strTo, strCC, strSubject, strBody, oAlternativeView, arrAttachments)

@@ -51,7 +51,7 @@ Public Module mdNetFrameworkExtensions
     End Function
 
     <Extension()>
-    Public Function GetValueOrDefault(Of TKey, TValue)(ByVal dict As Dictionary(Of TKey, TValue), ByVal oKey As TKey, Optional ByVal oDefault As TValue = Nothing) As TValue
+    Public Function GetValueOrDefault(Of TKey, TValue)(ByVal dict As IReadOnlyDictionary(Of TKey, TValue), ByVal oKey As TKey, Optional ByVal oDefault As TValue = Nothing) As TValue
         Dim oValue As TValue = Nothing
         Return If(dict.TryGetValue(oKey, oValue), oValue, oDefault)
     End Function

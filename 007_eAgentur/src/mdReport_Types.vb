@@ -711,6 +711,9 @@ Partial Public Module mdReport
 
         '''<summary>Externe Premium Daten-Abfragen</summary>
         <Description("OutputPro Daten-Abfrage")> enRT_OutputProQuery = 13
+
+        '''<summary>Eigenes Word (kein docx-Export); no caller creates this type, its original value is unknown.</summary>
+        enRT_UserWord = 14
     End Enum
 
     ''' <summary>
@@ -865,6 +868,10 @@ Partial Public Module mdReport
         DontPrintDMSBarcode = 16
         EBriefImmediateUploadAndCommit = 32
         AlwaysUseSpecificPrinter = 64
+        ''' <summary>Leerseite nach jedem Datensatz (Duplex): the next free bits; no caller shows their original values.</summary>
+        BlankPageAfterEachRecord = 128
+        ''' <summary>Leere Rückseite nach dem Kopie-Anschreiben.</summary>
+        EmptySideAfterCCCover = 256
     End Enum
 
     ''' <summary>

@@ -115,4 +115,27 @@ Partial Public Module mdTools
         End If
     End Sub
 
+    ''' <summary>
+    ''' Zeigt die Unterschiede von strLeft und strRight und darunter das Zusammenführungsergebnis zum
+    ''' Bearbeiten (anfangs strPreviousResult, ohne dieses strLeft). Liefert das Ergebnis bei OK,
+    ''' bei Abbruch "".
+    ''' </summary>
+    Public Function ShowDifferOrMerger(ByVal strLeft As String, ByVal strRight As String, ByVal strLeftTitle As String,
+                                       ByVal strRightTitle As String, ByVal strPreviousResult As String) As String
+        Using frm As New frmSideBySideDiffer(strLeftTitle, strRightTitle)
+            Dim txtResult As New TextBox With {.Multiline = True, .ScrollBars = ScrollBars.Both, .WordWrap = False, .Dock = DockStyle.Bottom,
+                                               .Height = GetAutoScaledY(200), .Text = Coalesce(strPreviousResult, MakeText(strLeft))}
+            Dim pnlButtons As New FlowLayoutPanel With {.FlowDirection = FlowDirection.RightToLeft, .Dock = DockStyle.Bottom, .AutoSize = True}
+            Dim btnCancel As New Button With {.Text = _T("Abbrechen"), .DialogResult = DialogResult.Cancel, .AutoSize = True}
+            Dim btnOK As New Button With {.Text = _T("Übernehmen"), .DialogResult = DialogResult.OK, .AutoSize = True}
+            pnlButtons.Controls.AddRange({btnCancel, btnOK})
+            frm.Differ.Dock = DockStyle.Fill
+            frm.Controls.AddRange({txtResult, pnlButtons})
+            frm.CancelButton = btnCancel
+            frm.Differ.Diff(MakeText(strLeft), MakeText(strRight))
+            If frm.ShowDialog() <> DialogResult.OK Then Return ""
+            Return txtResult.Text
+        End Using
+    End Function
+
 End Module

@@ -255,12 +255,12 @@ Public Class ucGroupBox
                 If oControl Is Nothing Then
                     If TypeOf Me Is ucCustomFormGroupBox Then
                         Dim ocgrp As ucCustomFormGroupBox = CType(Me, ucCustomFormGroupBox)
-                        If ocgrp.RightsStateCreate = eRights.None OrElse ocgrp.RightsStateEdit = eRights.None Then
+                        If ocgrp.RightsStateCreate = clRightsManagement.enRightsState.enDeny OrElse ocgrp.RightsStateEdit = clRightsManagement.enRightsState.enDeny Then
                             oControl = Me
-                            If ocgrp.RightsStateCreate = eRights.None Then
+                            If ocgrp.RightsStateCreate = clRightsManagement.enRightsState.enDeny Then
                                 sTooltipText = sTooltipText & _T("", Nothing)
                             End If
-                            If ocgrp.RightsStateEdit = eRights.None Then
+                            If ocgrp.RightsStateEdit = clRightsManagement.enRightsState.enDeny Then
                                 sTooltipText = sTooltipText & _T("", Nothing)
                             End If
                         End If

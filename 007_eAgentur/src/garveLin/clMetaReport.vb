@@ -358,7 +358,7 @@ Partial Public Class clMetaReport
                     Try
                         If Not oSubReportPrintJob.RecipientSource Is Nothing AndAlso
                            oSubReportPrintJob.RecipientSource.Table.TableID = xtbl.KP.Table.TableID AndAlso
-                           (oSubReportPrintJob.ReportData.Category And enReportCategory.MarketingCoupon) > 0 Then
+                           (oSubReportPrintJob.ReportData.Category And enReportCategory.enRC_MarketingCoupon) > 0 Then
                             Dim strQueryResult As String = MakeText(clDataEngine.GetDom(DataBlock, "9E69G", enDOMFunction.DOMFirst, "9E000," & oSubReportPrintJob.RecipientSource.Key))
                             If strQueryResult IsNot Nothing AndAlso strQueryResult.IsNotEmpty() Then
 
@@ -380,7 +380,7 @@ Partial Public Class clMetaReport
                     Try
                         If Not oSubReportPrintJob.RecipientSource Is Nothing AndAlso
                        oSubReportPrintJob.RecipientSource.Table.TableID = xtbl.KP.Table.TableID AndAlso
-                       (oSubReportPrintJob.ReportData.Category And enReportCategory.CampaignFollowUps_FromDB) > 0 AndAlso
+                       (oSubReportPrintJob.ReportData.Category And enReportCategory.enRC_CaseProcessing) > 0 AndAlso
                        Not bPrintBarcodeOnFirstSubReport Then
                             Dim CampaignProperties As String = MakeText(clDataEngine.GetDom(DataBlock, "9E823", enDOMFunction.DOMFirst, "9E000," & oSubReportPrintJob.RecipientSource.Key))
                             Dim oMiscSetting As New clCampaign.clMiscSettings(mdDeEncode.Decode(CampaignProperties))
@@ -393,7 +393,7 @@ Partial Public Class clMetaReport
 
                     ' Veranstaltungsrückläufer
                     Try
-                        If (oSubReportPrintJob.ReportData.Category And enReportCategory.Event_Response) > 0 Then
+                        If (oSubReportPrintJob.ReportData.Category And enReportCategory.enRC_ConventionReturn) > 0 Then
                             'Check ob bereits ein Barcode oder die Rückläuferarchivierung schon stattgefunden hat
                             If Not bPrintBarcodeOnFirstSubReport AndAlso moJob.ArchiveReport Then
 
@@ -413,7 +413,7 @@ Partial Public Class clMetaReport
                                 oArchive.PrimaryFile.DMSType = "Rückläufer"
                                 oArchive.MassActionRunID = oSubReportPrintJob.MassActionRunID
                                 oArchive.Source = DataBlock.GetRow(xtbl.VE.Table, False).Identifier
-                                oArchive.Archive(Nothing)
+                                oArchive.Archive()
 
                                 For page As Integer = 1 To subDocPdfHolder.PageCount
                                     If Not nIndexBlankPage.HasValue OrElse Not nIndexBlankPage.Value = page Then
