@@ -91,7 +91,7 @@ Partial Friend Class ScriptRendererImpl
             Return False
         End If
 
-        Dim flags = Core.StringAnalysisFlags.GlyphIndices
+        Dim flags = Core.StringAnalysisFlags.Glyphs
 
         Dim ssa = garveLin.Net.Tools.Uniscribe.USP.ScriptStringAnalyse(
                 data.hdc,
@@ -224,6 +224,17 @@ Partial Friend Class ScriptRendererImpl
         Friend backgroundColor As Color
         Friend savedDc As Drawing.Drawing2D.GraphicsState
         Public Property Text As String
+
+        ''' <summary>
+        ''' Ends the Init state: frees the analysis, puts the old font back (deleting the one Init
+        ''' made), releases the HDC and restores the graphics.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            ssa.Free()
+            GDI.DeleteObject(GDI.SelectObject(hdc, oldFont))
+            gfx.ReleaseHdc(hdc)
+            gfx.Restore(savedDc)
+        End Sub
     End Class
 
 End Class

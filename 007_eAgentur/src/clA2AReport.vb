@@ -540,7 +540,7 @@ Partial Public Class clA2AReport
         If EffectivePrintBarcode Then
             Using thePdf As New MemoryStream
                 ExportPdf(thePdf)
-                ucPdfViewer.PrintPdf(thePdf, Nothing, strPrinter, Nothing, lFirstPages)
+                clPdfPrinter.PrintPdf(thePdf, Nothing, strPrinter, Nothing, lFirstPages)
             End Using
         Else
             Using wrapper = clWordWrapper.CreateInstance()

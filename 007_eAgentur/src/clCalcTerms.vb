@@ -64,7 +64,7 @@ Public Class clCalcTerms
         For Each oVal As enCalcTermTypes In oVals
             oData(n, 1) = oVal
             oData(n, 2) = mdTools.GetDescription(oVal)
-            n.Inc()
+            Inc(n)
         Next
         Return oData
     End Function

@@ -120,8 +120,13 @@ Public Class clCampaign
 
     ''' <summary>Speichert die Tabelle als statische Empfängerliste (CSV mit ";" und ",").</summary>
     Public Sub SetRecipientDataTable(ByVal oTable As DataTable)
-        RecipientData = RecipientCsv().GetCsvFromRecordset(oTable)
+        RecipientData = GetRecipientDataFromDataTable(oTable)
     End Sub
+
+    ''' <summary>Die Tabelle als Text einer statischen Empfängerliste (Feld 9E825).</summary>
+    Public Shared Function GetRecipientDataFromDataTable(ByVal oTable As DataTable) As String
+        Return RecipientCsv().GetCsvFromRecordset(oTable)
+    End Function
 
     Private Shared Function RecipientCsv() As clCSVImport
         Return New clCSVImport With {.Delimiter = ";", .DecimalPoint = ",", .Quote = """"}

@@ -91,7 +91,7 @@ Public Class clConfigCompareInteraction
                 If oStdRow.Status = clRowData.enRowStatus.enEmpty Then
                     If bIsShiftDown Then
                         Dim oInfoPart As New clUserInteraction.clPart("delete_field") With {.Title = _T("Löschen eines benutzerdefinierten Feldes?"), .Message = _T("Das Feld existiert im Standard nicht und ist nicht von der IxbeRen-Firma.{0}Soll dieses Feld gelöscht werden?"), .PartType = clUserInteraction.clPart.enInteractionPartType.YesNoQuestion}
-                        If Await Progress.ShowUserActionAsync(New clUserInteraction() With {.Parts = {oInfoPart}, .Style = New clUserInteraction.clStyle() With {.Icon = "info"}}) = Windows.Forms.DialogResult.Yes Then
+                        If Await Progress.ShowUserActionAsync(New clUserInteraction() With {.Parts = {oInfoPart}, .Style = New clUserInteraction.clStyle() With {.Icon = "info"}}) = System.Windows.Forms.DialogResult.Yes Then
                             Using oTransaction = DataBlock.DataEngine.BeginAlterTable(oLocalRow.FieldData("00804").ValueString)
                                 oTransaction.DeleteFieldMapField(oLocalRow.Key)
                                 mlistElements?.Remove(oConfigurationElement)
@@ -119,7 +119,7 @@ Public Class clConfigCompareInteraction
                         Progress.Increment(100)
                         Progress.Done(True)
                         Return True
-                    ElseIf iResult = Windows.Forms.DialogResult.Cancel Then
+                    ElseIf iResult = System.Windows.Forms.DialogResult.Cancel Then
                         Me.SuccessTitle = _T("Feldmap Eintrag ist bereits im Standard")
                         Progress.Increment(100)
                         Progress.Terminate()
@@ -239,7 +239,7 @@ Public Class clConfigCompareInteraction
         mergeCompare.PartType = clUserInteraction.clPart.enInteractionPartType.TextCompareMerge
         mergeCompare.Options = listOptions
 
-        If Await Progress.ShowUserActionAsync(New clUserInteraction() With {.Parts = {mergeCompare}}) = Windows.Forms.DialogResult.Cancel Then
+        If Await Progress.ShowUserActionAsync(New clUserInteraction() With {.Parts = {mergeCompare}}) = System.Windows.Forms.DialogResult.Cancel Then
             Return ""
         End If
         Return mergeCompare.Result

@@ -54,7 +54,7 @@ Partial Public Class clDBPatches
                     If IsPropFieldData.ValueBoolean Then
                         strQ = New clSQLQuery(DataEngine)
                         strQ.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_SELECTGROUP
-                        strQ.AddField(EventTypeConfig.Table.KeyField.FieldID, GroupFunc:=clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount)
+                        strQ.AddField(EventTypeConfig.Table.KeyField.FieldID, GroupFunction:=clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount)
                         strQ.AddSimpleWhereClause(EventTypeConfig.Table.KeyField.FieldID, row.Key)
                         strQ.AddSimpleWhereClause(EventTypeConfig.Table.OwnerField, EventTypeConfig.Table.DefaultOwner)
                         If DataEngine.GetBoolFromQuery(strQ) = False Then
@@ -85,7 +85,7 @@ Partial Public Class clDBPatches
                         For Each ProdNo In ProductNumbers
                             strQ = New clSQLQuery(DataEngine)
                             strQ.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_SELECTGROUP
-                            strQ.AddField(EventTypeConfig.Table.KeyField.FieldID, GroupFunc:=clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount)
+                            strQ.AddField(EventTypeConfig.Table.KeyField.FieldID, GroupFunction:=clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount)
                             strQ.AddSimpleWhereClause(EventTypeConfig.Table.KeyField.FieldID, row.Key)
                             strQ.AddSimpleWhereClause(EventTypeConfig.Table.OwnerField, ProdNo)
                             If DataEngine.GetBoolFromQuery(strQ) = False Then

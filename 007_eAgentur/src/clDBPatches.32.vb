@@ -118,7 +118,7 @@ Partial Public Class clDBPatches
                         sqlYs.Fields.Add("90001")
                         sqlYs.From.AddTable(xtbl.XX.Table, JOIN_TYPE.INNER_JOIN,
                                             New mdFieldmap.JoinMapEntry("90", "9W", "90000", "9W803", "90999", "9W804",
-                                                                        "9W805"))
+                                                                        "9W805", True, False, True, False, False, False))
                         sqlYs.Where.AddSimplePart("9W805", "90")
                         sqlYs.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("90916"))
 

@@ -1295,11 +1295,11 @@ End Sub)  '!2019.- XPC-9366
                 Dim listRowdData As List(Of clRowData) = New List(Of clRowData)
 
                 Dim sql As New clSQLQueryNew(xtbl.LL.Table)
-                sql.Where.AddSimplePart(xtbl.LL.LG_Group, "WS_SMPT")
+                sql.Where.AddSimplePart(xtbl.LL.Group, "WS_SMPT")
                 listSQL.Add(sql)
 
                 Dim sql2 As New clSQLQueryNew(xtbl.LG.Table)
-                sql2.Where.AddSimplePart(xtbl.LG.LG_Group, "WS_SMPT")
+                sql2.Where.AddSimplePart(xtbl.LG.Group, "WS_SMPT")
                 listSQL.Add(sql2)
 
                 For Each sqlquery As clSQLQueryNew In listSQL

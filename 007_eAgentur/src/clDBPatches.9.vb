@@ -96,7 +96,7 @@ Partial Public Class clDBPatches
     ' Sets the name of field 21886 to PR_AIFMDFondsStrategie before its defaults are refreshed
     ' below.
     If FieldMap.ContainsKey("21886") Then
-      ExecLayer.Execute("UPDATE " & xtbl.Fm.Table & " set " & xtbl.Fm.Name & " = 'PR_AIFMDFondsStrategie' WHERE " & xtbl.Fm.ID & " = '21886'")
+      ExecLayer.Execute("UPDATE Config_FL_Fieldmap set FL_FieldName = 'PR_AIFMDFondsStrategie' WHERE FL_FieldID = '21886'")
     End If
     FieldMap.Item("21886").UpdateWithDefaults(ExecLayer)
   End Sub

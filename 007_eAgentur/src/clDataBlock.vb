@@ -831,8 +831,8 @@ Public Class clDataBlock
   ''' <param name="nMode">Mode for filling, see <see cref="enFillMode">enFillMode</see> for more information</param>
   ''' <param name="oIdentifier">Row Identifier for filling</param>
   ''' <remarks></remarks>
-  Public Sub FillControls(ByVal colControls As Control.ControlCollection, ByVal nMode As enFillMode,
-                          oIdentifier As clRowIdentifier)
+  Public Sub FillControls(ByVal colControls As Control.ControlCollection, Optional ByVal nMode As enFillMode = enFillMode.enFillAll,
+                          Optional oIdentifier As clRowIdentifier = Nothing)
     ' search and fill first all category filters
     Dim alFilters As List(Of Control) = FillControls_Int(colControls, nMode, oIdentifier)
     For Each oControl As Control In alFilters

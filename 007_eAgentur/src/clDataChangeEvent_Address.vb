@@ -52,7 +52,7 @@ Public Class clDataChangeEvent_Address
 		If oCurrentTransactionInfo IsNot Nothing AndAlso oIdentifier IsNot Nothing Then
 			' Runs at most once per message type and row in a transaction, so saves made
 			' inside this handler that raise the same event for the same row return at once.
-			' PreUpdate and PostUpdate for one row are tracked separately.
+			' Insert and update for one row are tracked separately.
 			If oCurrentTransactionInfo.ContainsChangedRow(CInt(lType), oIdentifier) Then
 				Return Nothing
 			Else
@@ -62,7 +62,7 @@ Public Class clDataChangeEvent_Address
 
 		Select Case lType
 
-			Case enChangeEventMessageType.PreUpdate
+			Case enChangeEventMessageType.AddNew
 				SetSuchname(DataBlock, lType, oDiffRow, oRowNew, oRowOld, oSQL)
 				SetLanguage(DataBlock, lType, oDiffRow, oRowNew, oRowOld, oSQL)
 
@@ -74,7 +74,7 @@ Public Class clDataChangeEvent_Address
 					End If
 				End If
 
-			Case enChangeEventMessageType.PostUpdate
+			Case enChangeEventMessageType.Update
 				SetSuchname(DataBlock, lType, oDiffRow, oRowNew, oRowOld, oSQL)
 				SetLanguage(DataBlock, lType, oDiffRow, oRowNew, oRowOld, oSQL)
 
@@ -134,23 +134,23 @@ Public Class clDataChangeEvent_Address
 					DataBlock.DataEngine.EnableChangeObserver = bEnableChangeObserver
 				End Try
 
-			Case enChangeEventMessageType.AfterUpdate
+			Case enChangeEventMessageType.After Or enChangeEventMessageType.Update
 				UpdateEttikett(DataBlock, oRowNew.Key, oSession.SaveSession)
 				CheckGeoLocation(DataBlock, oRowNew)
-				' PostUpdate is passed on after inserts too, so the target tables always see
+				' Update is passed on after inserts too, so the target tables always see
 				' an update.
-				UpdateProductOrDistributor(oRowNew, enChangeEventMessageType.PostUpdate, oSession.SaveSession)
+				UpdateProductOrDistributor(oRowNew, enChangeEventMessageType.Update, oSession.SaveSession)
 
-			Case enChangeEventMessageType.AfterInsert
+			Case enChangeEventMessageType.After Or enChangeEventMessageType.AddNew
 				UpdateEttikett(DataBlock, oRowNew.Key, oSession.SaveSession)
 				' After an insert the diff row drives the geo check and propagation. After an
 				' update the new row does.
 				CheckGeoLocation(DataBlock, oDiffRow)
-				UpdateProductOrDistributor(oDiffRow, enChangeEventMessageType.PostUpdate, oSession.SaveSession)
+				UpdateProductOrDistributor(oDiffRow, enChangeEventMessageType.Update, oSession.SaveSession)
 
-			Case enChangeEventMessageType.PreDelete
+			Case enChangeEventMessageType.Delete
 
-			Case enChangeEventMessageType.AddNew, enChangeEventMessageType.AfterDelete
+			Case enChangeEventMessageType.AddNew, enChangeEventMessageType.After Or enChangeEventMessageType.Delete
 
 		End Select
 

@@ -183,7 +183,7 @@ Public Class clEvent_New
             Files.Where(Function(oFile As clFile) As Boolean
                             If oFile.Obsolete Then Return False
                             If IsNotEmpty(oFile.File) Then
-                                If Not oFile.ValidateFileLink(False, Nothing) Then
+                                If Not oFile.ValidateFileLink(False) Then
                                     Return True
                                 End If
                             End If
@@ -193,7 +193,7 @@ Public Class clEvent_New
         End If
         Files.Where(Function(oFile As clFile) As Boolean
                         If oFile.Obsolete Then Return False
-                        Return oFile.ValidateFileLink(False, Nothing)
+                        Return oFile.ValidateFileLink(False)
                     End Function).ToList.ForEach(Sub(oFile As clFile)
                                                      oFile.OpenFile()
                                                  End Sub)
@@ -205,7 +205,7 @@ Public Class clEvent_New
             Files.Where(Function(oFile As clFile) As Boolean
                             If oFile.Obsolete Then Return False
                             If IsNotEmpty(oFile.File) Then
-                                If Not oFile.ValidateFileLink(False, Nothing) Then
+                                If Not oFile.ValidateFileLink(False) Then
                                     Return True
                                 End If
                             End If
@@ -215,7 +215,7 @@ Public Class clEvent_New
         End If
         Dim oFirstFile As clFile = Files.Where(Function(oFile As clFile) As Boolean
                                                    If oFile.Obsolete Then Return False
-                                                   Return oFile.ValidateFileLink(False, Nothing)
+                                                   Return oFile.ValidateFileLink(False)
                                                End Function).ToList.FirstOrDefault
         If oFirstFile IsNot Nothing Then oFirstFile.OpenFile()
     End Sub

@@ -339,7 +339,7 @@ Public Class clFonds
     ''' <summary>
     ''' The fund's account types (table 61), loaded on first access.
     ''' </summary>
-    Public ReadOnly Property FondsTransactionTypeSet As clFondsTransactionTypeSet
+    <mdColumnStyle.NoColumn()> Public ReadOnly Property FondsTransactionTypeSet As clFondsTransactionTypeSet
         Get
             If moFondsTransactionTypeSet Is Nothing Then moFondsTransactionTypeSet = New clFondsTransactionTypeSet(DataBlock, Owner)
             Return moFondsTransactionTypeSet

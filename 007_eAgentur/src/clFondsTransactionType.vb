@@ -105,12 +105,12 @@ Public Class clFondsTransactionType
     ''' The account number is the key of the type; without an OPOS contra account the contra
     ''' account is the account itself.
     ''' </summary>
-    Public ReadOnly Property Account As Integer
+    <mdColumnStyle.NoColumn()> Public ReadOnly Property Account As Integer
         Get
             Return ID
         End Get
     End Property
-    Public ReadOnly Property Contraaccount As Integer
+    <mdColumnStyle.NoColumn()> Public ReadOnly Property Contraaccount As Integer
         Get
             Return OPOSContraAccount.GetValueOrDefault(ID)
         End Get

@@ -14,8 +14,8 @@ Public NotInheritable Class clNotificationBroker
         Add(strEvent, oListener)
     End Sub
 
-    ''' <summary>Die Aktion wird bei jeder Meldung des Ereignisses ohne Argumente ausgeführt.</summary>
-    Public Shared Sub Register(strEvent As String, oAction As Action)
+    ''' <summary>Die Aktion bekommt bei jeder Meldung des Ereignisses Ereignis, Unterereignis und Argumente.</summary>
+    Public Shared Sub Register(strEvent As String, oAction As Action(Of String, String, Object()))
         Add(strEvent, oAction)
     End Sub
 
@@ -44,7 +44,7 @@ Public NotInheritable Class clNotificationBroker
                 If TypeOf oListener Is INotificationListener Then
                     DirectCast(oListener, INotificationListener).Notify(strEvent, strSubEvent, arrArgument)
                 Else
-                    DirectCast(oListener, Action).Invoke()
+                    DirectCast(oListener, Action(Of String, String, Object())).Invoke(strEvent, strSubEvent, arrArgument)
                 End If
             Catch ex As Exception
                 LogException("clNotificationBroker.Notify " & strEvent, ex)

@@ -31,7 +31,7 @@ Public Class clProcessDesignerUIListProvider
         Return ProvideListForEx(table, Nothing)
     End Function
 
-    Public Function ProvideListForEx(table As String, targetId As String) As List(Of KeyValuePair(Of String, String))
+    Public Function ProvideListForEx(table As String, targetId As String) As List(Of KeyValuePair(Of String, String)) Implements IUIListProvider.ProvideListForEx
         Dim result As New List(Of KeyValuePair(Of String, String))
         Try
             Select Case table
@@ -278,7 +278,7 @@ Public Class clProcessDesignerUIListProvider
         End Select
     End Sub
 
-    Public Sub EditTranslation(strTableID As String, strID As String)
+    Public Sub EditTranslation(strTableID As String, strID As String) Implements IUIListProvider.EditTranslation
         If IsEmpty(mdLocalizer.GetTranslationContext(strTableID)) Then
             ShowInfo(_T("clProcessDesignerUIListProvider.EditTranslation", Nothing), _T("clProcessDesignerUIListProvider.EditTranslation", Nothing))
             Exit Sub

@@ -361,7 +361,7 @@ Public Class frmPrintPreview
 
     Private Sub InitPdfViewerControl()
         ctlPdfViewer = New ucPdfViewer()
-        ctlPdfViewer.ShowDisplayForumlarFieldsButton = False
+        ctlPdfViewer.ShowDisplayFormularFieldsButton = False
         ctlPdfViewer.ShowDisplaySignatureFieldsButton = False
         ctlPdfViewer.AllowDrop = True
         ' The debug flag must be an integer. Integer.Parse throws otherwise.

@@ -87,4 +87,43 @@ Partial Public Module mdEService
         Return oResult
     End Function
 
+    ''' <summary>
+    ''' Überträgt den Code der Datenbank (Scripte mit Projektdatei und die Zusatzdateien) als Zip mit dem
+    ''' Änderungsgrund an die Codeverwaltung des Sync-Servers, abgelegt unter strTarget.
+    ''' </summary>
+    ''' <returns>die Antwort des Servers, bei einem Fehler eine Meldung, die mit "Es ist ein Fehler " beginnt</returns>
+    Public Function SubmitCodeBase(ByVal DataBlock As clDataBlock, ByVal strMessage As String, ByVal strTarget As String,
+                                   ByVal oCodeItems As clCodeItems, ByVal colAdditionalFiles As Dictionary(Of String, String)) As String
+        Dim dictFiles As New Dictionary(Of String, Byte())
+        For Each oCode As clCodeItems.clCode In oCodeItems
+            dictFiles(oCode.Name) = Encoding.UTF8.GetBytes(MakeText(oCode.GetCode(DataBlock, False)))
+        Next
+        If colAdditionalFiles IsNot Nothing Then
+            For Each kvp As KeyValuePair(Of String, String) In colAdditionalFiles
+                dictFiles(kvp.Key) = Encoding.UTF8.GetBytes(MakeText(kvp.Value))
+            Next
+        End If
+        Dim arrZip As Byte()
+        Using oBuffer As New IO.MemoryStream
+            Using oZip = StreamZip(oBuffer, dictFiles)
+                oZip.Finish()
+            End Using
+            arrZip = oBuffer.ToArray()
+        End Using
+
+        Dim oMime As New clMimeData
+        oMime.AddPart("target", strTarget)
+        oMime.AddPart("message", strMessage)
+        oMime.AddPart("user", User.UserID)
+        oMime.AddFile("code.zip", "application/zip", arrZip)
+        Dim strUser As String = If(IsNotEmpty(Settings.DBProps.SyncUsername.Value), Settings.DBProps.SyncUsername.Value, Settings.DBProps.UID.Value)
+        Try
+            Return clInetTransfer.PostForm(oMime, GetXmltransferUrl("/codemanager.do") & "?username=" & UrlEncode(strUser) & "&password=" & UrlEncode(Settings.DBProps.PWD.Value) &
+                                           "&TARGET=" & UrlEncode(strTarget))
+        Catch ex As Exception
+            LogException("mdEService.SubmitCodeBase", ex)
+            Return "Es ist ein Fehler bei der Übertragung aufgetreten: " & ex.Message
+        End Try
+    End Function
+
 End Module

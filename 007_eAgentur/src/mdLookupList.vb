@@ -469,7 +469,7 @@ Public Class clLookupList
         If Not RightsManager.CheckRight(oPane, "Konfiguration Nachschlagslisten") Then Return False
 
 
-        Dim oDataPaneDlg = New frmDataPaneFormDialog(oDB, "Nachschlagsliste bearbeiten", oPane, True) With {.Icon = SoftwareIcon}
+        Dim oDataPaneDlg = New frmDataPaneDialog(oDB, "Nachschlagsliste bearbeiten", oPane, True) With {.Icon = SoftwareIcon}
         ' Uses the stored spelling of an existing list definition, otherwise the name as passed,
         ' which opens a new list.
         strGroup = Coalesce({MakeText(oDB.GetDom("79000", enDOMFunction.DOMFirst, "79000," & strGroup)), strGroup})

@@ -736,7 +736,7 @@ Partial Public Class ucSearchDialog
                             Dim strAddressID As String = MakeText(oDB.GetFieldData(Table.TableID & "6B0"))
 
                             If String.IsNullOrEmpty(strAddressID) Then
-                                Dim oNewAddress As clRowData = ucAddress.AddAddress(oDB, mimevel.clAddress.enAddressArt.enPerson, Me.ParentForm)
+                                Dim oNewAddress As clRowData = ucAddress.AddAddress(oDB, clAddress.enAddressArt.enPerson, Me.ParentForm)
 
                                 strAddressID = oNewAddress.Key
                             End If

@@ -114,11 +114,24 @@ Partial Public Class ucWinWord
     Friend TxSpellChecker1 As TXTextControl.Proofing.TXSpellChecker
 
     ''' <summary>
-    ''' The event is Private, so only code inside this class can attach handlers to it or raise it.
-    ''' RaiseEvent on it does nothing when no handler is attached, so raising it before any
-    ''' AddHandler is harmless.
+    ''' Raised when a left click puts the input position on a field. RaiseEvent on it does nothing
+    ''' when no handler is attached.
     ''' </summary>
-    Private Event FieldClicked As FieldClickedEventHandler
+    Public Event FieldClicked As FieldClickedEventHandler
+
+    Private Sub textControl_MouseUp(sender As Object, e As MouseEventArgs) Handles textControl.MouseUp
+        Dim oField As TXTextControl.TextField = textControl.ApplicationFields.GetItem()
+        If e.Button = MouseButtons.Left AndAlso oField IsNot Nothing Then RaiseEvent FieldClicked(oField)
+    End Sub
+
+    ''' <summary>
+    ''' Called by a host before it saves the document itself: the fields show their text again, as
+    ''' before a save from the menu.
+    ''' </summary>
+    Public Sub BeforeSave()
+        btnShowAllFields.Checked = False
+        FileHandler.PrepareExport(False)
+    End Sub
 
     Private moSilbentrennungUpdateLock As mdTools.clAutoLock
 

@@ -1,0 +1,14 @@
+''' <summary>
+''' Das in die Oberfläche eingebettete Word (2007 oder neuer) als Berichtseditor.
+''' </summary>
+Public Class ucWinWord2007
+    Inherits WordHostingAppFrame
+
+    ''' <summary>
+    ''' Word 2007 dient als Berichtseditor, wenn die Einstellung UseWord2007AsReportEditor gesetzt
+    ''' und Word auf diesem Rechner registriert ist.
+    ''' </summary>
+    Public Shared Function CanUseWW2007() As Boolean
+        Return Settings.DBProps.UseWord2007AsReportEditor.Value AndAlso Type.GetTypeFromProgID("Word.Document") IsNot Nothing
+    End Function
+End Class
