@@ -30,4 +30,10 @@ Public Interface INewsletter
 
     Function GetObjectFromJson(Of T)(strJson As String) As T
 
+    ReadOnly Property NewsletterIDFieldID As String
+    ReadOnly Property ListMapping As Dictionary(Of String, Integer)
+    ReadOnly Property MonitoredFields As mdFieldmap.FieldMap.Entry()
+    ReadOnly Property ProviderType As String
+    ReadOnly Property DeleteAndAnoymiseAction As clNewsletterBase.enNewsletterDeleteAndAnonymiseAction
+
 End Interface

@@ -529,7 +529,7 @@ Imports Veldevik.Syntax
     End Function
     Shared Function GetLinkAddressRow(oDataBlock As clDataBlock, strLinkID As String,
                                       strParentID As String) As clRowData
-        Dim oSQL As clSQLQuery
+        Dim oSQL As clSQLQueryNew
         oSQL = New clSQLQueryNew(xtbl.AD.Table)
         oSQL.Where.AddSimplePart("B0895", strLinkID)
         oSQL.Where.AddSimplePart("B06B0", strParentID)

@@ -88,13 +88,13 @@ Public Class clCms
 
         Dim oQuery As New clSQLQueryNew(xTbl.CS.Table)
         oQuery.From.AddTable(xTbl.CK.Table, mdPublicEnums.JOIN_TYPE.INNER_JOIN)
-        oQuery.From.AddTable(xTbl.FI.Table, mdPublicEnums.JOIN_TYPE.INNER_JOIN, New mdFieldmap.JoinMapEntry("9S", xTbl.FI.Fields.X, xTbl.CS.Fields.X67Q, xTbl.FI.Fields.X813, xTbl.CS.Fields.X999, xTbl.FI.Fields.X999))
+        oQuery.From.AddTable(xTbl.FI.Table, mdPublicEnums.JOIN_TYPE.INNER_JOIN, New mdFieldmap.JoinMapEntry("9S", xTbl.FI.TableID, xTbl.CS.FileSequence, xTbl.FI.Sequence, xTbl.CS.Owner, xTbl.FI.Owner))
         oQuery.Fields.AddRange(xTbl.FI.Table.Fields)
-        oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xTbl.CS.Fields.X606, True))
+        oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xTbl.CS.Language, True))
 
         'Zuerst den Case mit Sprache und Context durchsuchen
         AddDefaultWhere(oQuery, strCmsKey, riContext)
-        oQuery.Where.AddSimplePart(xTbl.CS.Fields.X606, strLanguage)
+        oQuery.Where.AddSimplePart(xTbl.CS.Language, strLanguage)
         oQuery.MaxRecords = 1
         arrQueries.Add(oQuery.GetSQL())
 
@@ -102,7 +102,7 @@ Public Class clCms
         AddDefaultWhere(oQuery, strCmsKey, riContext)
         ' AddDefaultWhere clears all conditions, so reusing oQuery carries over only the tables,
         ' fields, sort and MaxRecords, never the previous language filter.
-        oQuery.Where.AddSimplePart(xTbl.CS.Fields.X606, strDefaultLanguage)
+        oQuery.Where.AddSimplePart(xTbl.CS.Language, strDefaultLanguage)
         arrQueries.Add(oQuery.GetSQL())
 
         'Ebenfalls den Case ohne die Sprache durchsuchen. Die erste verfügbare Datei nehmen.
@@ -126,24 +126,24 @@ Public Class clCms
         oSQL.Where.Parts.Clear()
 
         'CMS Key muss gleich sein
-        oSQL.Where.AddSimplePart(xTbl.CS.Fields.X800, strCmsKey)
+        oSQL.Where.AddSimplePart(xTbl.CS.Key, strCmsKey)
         ' Nicht zu löschende Datei
-        oSQL.Where.AddSimplePart(xTbl.FI.Fields.X809, False)
+        oSQL.Where.AddSimplePart(xTbl.FI.Obsolete, False)
         'Öffentliche Datei
         oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween("9R801", 2, 4))
 
         'Kontext
         If riContext IsNot Nothing Then
             oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riContext,
-                                                                            xTbl.CS.Fields.X803,
-                                                                            xTbl.CS.Fields.X804,
-                                                                            xTbl.CS.Fields.X805))
+                                                                            xTbl.CS.TargetID,
+                                                                            xTbl.CS.TargetOwner,
+                                                                            xTbl.CS.TargetTable))
         Else
             ' Without a context, only entries whose target ID, table and owner are all empty
             ' match.
-            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xTbl.CS.Fields.X803))
-            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xTbl.CS.Fields.X805))
-            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xTbl.CS.Fields.X804))
+            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xTbl.CS.TargetID))
+            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xTbl.CS.TargetTable))
+            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xTbl.CS.TargetOwner))
         End If
     End Sub
 
@@ -241,23 +241,23 @@ Public Class clCms
 
         Dim oCMSSelect As New clSQLQueryNew(xTbl.CS.Table)
         oCMSSelect.From.AddTable(xTbl.CK.Table, mdPublicEnums.JOIN_TYPE.INNER_JOIN)
-        oCMSSelect.Fields.Add(xTbl.CS.Fields.X67Q)
-        oCMSSelect.Where.AddSimplePart(xTbl.CS.Fields.X800, strCMSKey)
+        oCMSSelect.Fields.Add(xTbl.CS.FileSequence)
+        oCMSSelect.Where.AddSimplePart(xTbl.CS.Key, strCMSKey)
 
         ' "global" selects entries without a target table instead of matching a table ID.
         If "global".Equals(strContextTableID) Then
-            oCMSSelect.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xTbl.CS.Fields.X805))
+            oCMSSelect.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xTbl.CS.TargetTable))
         Else
-            oCMSSelect.Where.AddSimplePart(xTbl.CS.Fields.X805, strContextTableID)
+            oCMSSelect.Where.AddSimplePart(xTbl.CS.TargetTable, strContextTableID)
         End If
 
         ' Only value 4 counts here, while GetFileForKey accepts 9R801 values from 2 to 4.
         oCMSSelect.Where.AddSimplePart("9R801", 4)
-        oCMSSelect.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xTbl.CS.Fields.X67Q))
+        oCMSSelect.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xTbl.CS.FileSequence))
 
         Dim oFileQ As New clSQLQueryNew(xTbl.FI.Table)
-        oFileQ.Where.AddSimplePart(xTbl.FI.Fields.X809, False)
-        oFileQ.Where.AddSimpleInPart(xTbl.FI.Fields.X813, oCMSSelect)
+        oFileQ.Where.AddSimplePart(xTbl.FI.Obsolete, False)
+        oFileQ.Where.AddSimpleInPart(xTbl.FI.Sequence, oCMSSelect)
 
         Dim colFiles = oFileQ.GetRows(Of clFile)(oDataBlock, Function(db As clDataBlock, rd As clRowData) New clFile(db, rd))
         ' With no files the result carries only this error, and the target lists stay empty.
@@ -329,35 +329,35 @@ Public Class clCms
 
         'Fehlerhafte Ziele bestimmen
         Dim oCSSel As New clSQLQueryNew(xTbl.CS.Table)
-        oCSSel.Fields.Add(xTbl.CS.Fields.X000)
-        oCSSel.Fields.Add(xTbl.CS.Fields.X67Q)
-        oCSSel.Fields.Add(xTbl.CS.Fields.X803)
-        oCSSel.Fields.Add(xTbl.CS.Fields.X805)
-        oCSSel.Fields.Add(xTbl.CS.Fields.X804)
-        oCSSel.Fields.Add(xTbl.CS.Fields.X606)
-        oCSSel.Fields.Add(xTbl.CS.Fields.X999)
+        oCSSel.Fields.Add(xTbl.CS.ID)
+        oCSSel.Fields.Add(xTbl.CS.FileSequence)
+        oCSSel.Fields.Add(xTbl.CS.TargetID)
+        oCSSel.Fields.Add(xTbl.CS.TargetTable)
+        oCSSel.Fields.Add(xTbl.CS.TargetOwner)
+        oCSSel.Fields.Add(xTbl.CS.Language)
+        oCSSel.Fields.Add(xTbl.CS.Owner)
         ' Reads every entry pointing at a faulty file, without the CMS key or context filter used
         ' above, so the targets show all places the file is used.
-        oCSSel.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xTbl.CS.Fields.X67Q, oReturn.InCorrectPDFTemplates.Keys.ToArray()))
+        oCSSel.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xTbl.CS.FileSequence, oReturn.InCorrectPDFTemplates.Keys.ToArray()))
 
         For Each oCSRow In oCSSel.GetRowDataList(oDataBlock)
-            If Not oReturn.InCorrectPDFTemplateTargets.ContainsKey(oCSRow.FieldData(xTbl.CS.Fields.X67Q).ValueString) Then
-                oReturn.InCorrectPDFTemplateTargets.Add(oCSRow.FieldData(xTbl.CS.Fields.X67Q).ValueString, New Dictionary(Of clRowIdentifier, List(Of String)))
+            If Not oReturn.InCorrectPDFTemplateTargets.ContainsKey(oCSRow.FieldData(xTbl.CS.FileSequence).ValueString) Then
+                oReturn.InCorrectPDFTemplateTargets.Add(oCSRow.FieldData(xTbl.CS.FileSequence).ValueString, New Dictionary(Of clRowIdentifier, List(Of String)))
             End If
             ' Entries without a target table are grouped under an empty identifier, and the list
             ' collects their languages.
-            If oCSRow.FieldData(xTbl.CS.Fields.X805).Empty Then
+            If oCSRow.FieldData(xTbl.CS.TargetTable).Empty Then
                 ' A new clRowIdentifier is built for every lookup, so entries only group under one
                 ' key if clRowIdentifier compares by value.
-                If Not oReturn.InCorrectPDFTemplateTargets(oCSRow.FieldData(xTbl.CS.Fields.X67Q).ValueString).ContainsKey(New clRowIdentifier()) Then
-                    oReturn.InCorrectPDFTemplateTargets(oCSRow.FieldData(xTbl.CS.Fields.X67Q).ValueString).Add(New clRowIdentifier(), New List(Of String))
+                If Not oReturn.InCorrectPDFTemplateTargets(oCSRow.FieldData(xTbl.CS.FileSequence).ValueString).ContainsKey(New clRowIdentifier()) Then
+                    oReturn.InCorrectPDFTemplateTargets(oCSRow.FieldData(xTbl.CS.FileSequence).ValueString).Add(New clRowIdentifier(), New List(Of String))
                 End If
-                oReturn.InCorrectPDFTemplateTargets(oCSRow.FieldData(xTbl.CS.Fields.X67Q).ValueString)(New clRowIdentifier()).Add(oCSRow.FieldData(xTbl.CS.Fields.X606).ValueString)
+                oReturn.InCorrectPDFTemplateTargets(oCSRow.FieldData(xTbl.CS.FileSequence).ValueString)(New clRowIdentifier()).Add(oCSRow.FieldData(xTbl.CS.Language).ValueString)
             Else
-                If Not oReturn.InCorrectPDFTemplateTargets(oCSRow.FieldData(xTbl.CS.Fields.X67Q).ValueString).ContainsKey(New clRowIdentifier(oCSRow.FieldData(xTbl.CS.Fields.X803).ValueString, oCSRow.FieldData(xTbl.CS.Fields.X804).ValueString, oCSRow.FieldData(xTbl.CS.Fields.X805).ValueString)) Then
-                    oReturn.InCorrectPDFTemplateTargets(oCSRow.FieldData(xTbl.CS.Fields.X67Q).ValueString).Add(New clRowIdentifier(oCSRow.FieldData(xTbl.CS.Fields.X803).ValueString, oCSRow.FieldData(xTbl.CS.Fields.X804).ValueString, oCSRow.FieldData(xTbl.CS.Fields.X805).ValueString), New List(Of String))
+                If Not oReturn.InCorrectPDFTemplateTargets(oCSRow.FieldData(xTbl.CS.FileSequence).ValueString).ContainsKey(New clRowIdentifier(oCSRow.FieldData(xTbl.CS.TargetID).ValueString, oCSRow.FieldData(xTbl.CS.TargetOwner).ValueString, oCSRow.FieldData(xTbl.CS.TargetTable).ValueString)) Then
+                    oReturn.InCorrectPDFTemplateTargets(oCSRow.FieldData(xTbl.CS.FileSequence).ValueString).Add(New clRowIdentifier(oCSRow.FieldData(xTbl.CS.TargetID).ValueString, oCSRow.FieldData(xTbl.CS.TargetOwner).ValueString, oCSRow.FieldData(xTbl.CS.TargetTable).ValueString), New List(Of String))
                 End If
-                oReturn.InCorrectPDFTemplateTargets(oCSRow.FieldData(xTbl.CS.Fields.X67Q).ValueString)(New clRowIdentifier(oCSRow.FieldData(xTbl.CS.Fields.X803).ValueString, oCSRow.FieldData(xTbl.CS.Fields.X804).ValueString, oCSRow.FieldData(xTbl.CS.Fields.X805).ValueString)).Add(oCSRow.FieldData(xTbl.CS.Fields.X606).ValueString)
+                oReturn.InCorrectPDFTemplateTargets(oCSRow.FieldData(xTbl.CS.FileSequence).ValueString)(New clRowIdentifier(oCSRow.FieldData(xTbl.CS.TargetID).ValueString, oCSRow.FieldData(xTbl.CS.TargetOwner).ValueString, oCSRow.FieldData(xTbl.CS.TargetTable).ValueString)).Add(oCSRow.FieldData(xTbl.CS.Language).ValueString)
             End If
         Next
 

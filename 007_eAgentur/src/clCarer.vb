@@ -63,10 +63,10 @@ Public Class clCarer
 		MyBase.SetDefaults()
 
 		' New carers get the table's default owner unless it is set later.
-		Me.SetField(xtbl.BE.Field.Owner, xtbl.BE.Table.DefaultOwner)
+		Me.SetField(xtbl.BE.Owner, xtbl.BE.Table.DefaultOwner)
 	End Sub
 
-	<FieldID(xtbl.BE.Field.BetreuerNr)> _
+	<FieldID(xtbl.BE.BetreuerNr)> _
 	Public Property BetreuerNr() As String
 		Get
 			Return Me._BetreuerNr
@@ -76,7 +76,7 @@ Public Class clCarer
 		End Set
 	End Property
 
-	<FieldID(xtbl.BE.Field.Status)> _
+	<FieldID(xtbl.BE.Status)> _
 	Public Property Status() As Object
 		Get
 			Return Me._Status
@@ -86,7 +86,7 @@ Public Class clCarer
 		End Set
 	End Property
 
-	<FieldID(xtbl.BE.Field.Datum3)> _
+	<FieldID(xtbl.BE.Datum3)> _
 	Public Property Eintrittsdatum() As Object
 		Get
 			Return Me._Eintrittsdatum
@@ -96,7 +96,7 @@ Public Class clCarer
 		End Set
 	End Property
 
-	<FieldID(xtbl.BE.Field.KarrierestufeOhneHistorie)> _
+	<FieldID(xtbl.BE.KarrierestufeOhneHistorie)> _
 	Public Property KarrierestufeOhneHistorie() As Integer
 		Get
 			Return Me._KarrierestufeOhneHistorie
@@ -106,7 +106,7 @@ Public Class clCarer
 		End Set
 	End Property
 
-	<FieldID(xtbl.BE.Field.VAT)> _
+	<FieldID(xtbl.BE.VAT)> _
 	Public Property VAT() As Boolean
 		Get
 			Return Me._VAT
@@ -116,7 +116,7 @@ Public Class clCarer
 		End Set
 	End Property
 
-	<FieldID(xtbl.BE.Field.Versteckt)> _
+	<FieldID(xtbl.BE.Versteckt)> _
 	Public Property Versteckt() As Boolean
 		Get
 			Return Me._Versteckt
@@ -126,7 +126,7 @@ Public Class clCarer
 		End Set
 	End Property
 
-	<FieldID(xtbl.BE.Field.StrukturBetreuer)> _
+	<FieldID(xtbl.BE.StrukturBetreuer)> _
 	Public Property StrukturBetreuer() As String
 		Get
 			Return Me._StrukturBetreuer
@@ -136,7 +136,7 @@ Public Class clCarer
 		End Set
 	End Property
 
-	<FieldID(xtbl.BE.Field.__AddressID)> _
+	<FieldID(xtbl.BE.AddressID)> _
 	Public Property AddressID() As String
 		Get
 			Return Me._AddressID
@@ -147,7 +147,7 @@ Public Class clCarer
 	End Property
 
 	<Obsolete("NICHT MEHR BENUTZEN!! .Name2 ist jetzt .Address.FirmaZusatz")>
-	<FieldID(xtbl.BE.Field.Name2)>
+	<FieldID(xtbl.BE.Name2)>
 	Public Property Name2() As String
 		Get
 			Return Me._Name2
@@ -302,7 +302,7 @@ Public Class clCarer
 			Else
 				Dim oGetListData = Me.GetCareerHistoryForPeriod(dStichtag, dStichtag)
 				If oGetListData.Rows.Count Then
-					Dim iVal = oGetListData.Rows(0).FieldData(xtbl.KH.Field.Karriere).ValueInteger
+					Dim iVal = oGetListData.Rows(0).FieldData(xtbl.KH.Karriere).ValueInteger
 				Else
 					Dim iVal = Me.KarrierestufeOhneHistorie
 				End If
@@ -358,43 +358,43 @@ Public Class clCarer
 
 			oSQLQuery.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_SELECTGROUP
 			oSQLQuery.AddTable(xtbl.KB.Table.ID, "")
-			oSQLQuery.AddField(xtbl.KB.Field.Summe, "", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMSum, clSQLQuery.enExpressionType.NormalField, "")
+			oSQLQuery.AddField(xtbl.KB.Summe, "", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMSum, clSQLQuery.enExpressionType.NormalField, "")
 			' Grouping by the VAT rate yields one summed row per rate, so the loop below can
 			' convert each rate group separately before adding it to the balance.
-			oSQLQuery.AddField(xtbl.KB.Field.UStSatz, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+			oSQLQuery.AddField(xtbl.KB.UStSatz, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
 
 			' An array of booking types is OR'ed together. A single value of -1, the default,
 			' means no booking-type filter.
 			If IsArray(lType) Then
 				For Each vBuchungsart In lType
-					oSQLQuery.AddSimpleWhereClause(xtbl.KB.Field.BuchungsArt, vBuchungsart, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_SUB_OR, False)
+					oSQLQuery.AddSimpleWhereClause(xtbl.KB.BuchungsArt, vBuchungsart, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_SUB_OR, False)
 				Next
 			Else
 				If mdTypes.MakeInt(lType) <> -1 Then
-					oSQLQuery.AddSimpleWhereClause(xtbl.KB.Field.BuchungsArt, lType, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_SUB_OR, False)
+					oSQLQuery.AddSimpleWhereClause(xtbl.KB.BuchungsArt, lType, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_SUB_OR, False)
 				End If
 			End If
 
 			' Both date bounds are inclusive, and a Nothing bound is left open.
 			If Not dFromDate Is Nothing Then
-				oSQLQuery.AddSimpleWhereClause(xtbl.KB.Field.Buchungsdatum, dFromDate, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreater, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.KB.Buchungsdatum, dFromDate, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreater, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
 			If Not dToDate Is Nothing Then
-				oSQLQuery.AddSimpleWhereClause(xtbl.KB.Field.Buchungsdatum, dToDate, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorLess, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.KB.Buchungsdatum, dToDate, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorLess, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
 			If mdTools.IsNotEmpty(strZahlfirma) Then
-				oSQLQuery.AddSimpleWhereClause(xtbl.KB.Field.Zahlungsfirma, strZahlfirma, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.KB.Zahlungsfirma, strZahlfirma, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
 			If strCurrency <> "" Then
-				oSQLQuery.AddSimpleWhereClause(xtbl.KB.Field.Waehrung, strCurrency, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.KB.Waehrung, strCurrency, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
 			' Always restricted to this carer and owner, whatever the other filters are.
-			oSQLQuery.AddSimpleWhereClause(xtbl.KB.Field.BeNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.KB.Field.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.KB.BeNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.KB.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 
 			objVBs = Me.DataBlock.GetDataEngine.GetListFromQuery(oSQLQuery)
 
@@ -480,18 +480,18 @@ Public Class clCarer
 				oRowData.SetAutoCounterKey(xtbl.EB.Table, Me.DataBlock)
 				oRowData.Owner = Me.Owner
 
-				oRowData.SetFieldData(xtbl.EB.Field.BetreuerNr, Me.Key, False)
-				oRowData.SetFieldData(xtbl.EB.Field.Aktiv, True, False)
-				oRowData.SetFieldData(xtbl.EB.Field.Bezeichnung, strProperty, False)
+				oRowData.SetFieldData(xtbl.EB.BetreuerNr, Me.Key, False)
+				oRowData.SetFieldData(xtbl.EB.Aktiv, True, False)
+				oRowData.SetFieldData(xtbl.EB.Bezeichnung, strProperty, False)
 
 				' A Nothing date leaves the field empty, which the queries in HasProperty and
 				' GetPropertyValue treat as open.
 				If dVon <> Nothing Then
-					oRowData.SetFieldData(xtbl.EB.Field.Datum, dVon, False)
+					oRowData.SetFieldData(xtbl.EB.Datum, dVon, False)
 				End If
 
 				If dBis <> Nothing Then
-					oRowData.SetFieldData(xtbl.EB.Field.Datum_bis, dBis, False)
+					oRowData.SetFieldData(xtbl.EB.Datum_bis, dBis, False)
 				End If
 
 				oRowData.Save(Me.DataBlock)
@@ -506,16 +506,16 @@ Public Class clCarer
 			Dim oSQLQuery As clSQLQuery
 			oSQLQuery = New clSQLQuery(Me.DataBlock)
 
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.BetreuerNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.Aktiv, True, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.Bezeichnung, strProperty, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.BetreuerNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Aktiv, True, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Bezeichnung, strProperty, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			If dStichtag <> Nothing Then
-				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.Datum, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorLessorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.Datum_bis, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreaterorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Datum, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorLessorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Datum_bis, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreaterorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
-			oSQLQuery.AddField(xtbl.EB.Field.PrimKey, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+			oSQLQuery.AddField(xtbl.EB.PrimKey, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
 
 			Dim oListData = Me.DataBlock.DataEngine.GetListFromQuery(oSQLQuery, True)
 
@@ -532,16 +532,16 @@ Public Class clCarer
 			Dim oSQLQuery As clSQLQuery
 			oSQLQuery = New clSQLQuery(Me.DataBlock)
 
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.BetreuerNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.Aktiv, True, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.Bezeichnung, strProperty, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.BetreuerNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Aktiv, True, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Bezeichnung, strProperty, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			If dStichtag <> Nothing Then
-				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.Datum, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorLessorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.Datum_bis, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreaterorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Datum, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorLessorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Datum_bis, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreaterorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
-			oSQLQuery.AddField(xtbl.EB.Field.Bemerkung, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+			oSQLQuery.AddField(xtbl.EB.Bemerkung, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
 
 			Dim strBemerkung As String = DataBlock.ExecLayer.ExecuteScalar(oSQLQuery.SQL)
 			' An empty or missing remark in the old table falls back to the central property
@@ -567,10 +567,10 @@ Public Class clCarer
 
 			Dim strOldProperties, strNewProperties, strProperties As String
 			strOldProperties = ""
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.BetreuerNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Field.Aktiv, True, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddField(xtbl.EB.Field.Bezeichnung, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.BetreuerNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Aktiv, True, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddField(xtbl.EB.Bezeichnung, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
 
 			objVBs = Me.DataBlock.DataEngine.GetListFromQuery(oSQLQuery, True)
 
@@ -643,23 +643,23 @@ Public Class clCarer
 		' Purpose:	Returns the documents of the carer
 
 		Dim oCustomerDocuments As New clSQLQuery(Me.DataBlock)
-		oCustomerDocuments.AddField(xtbl.DK.Field.Name, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
-		oCustomerDocuments.AddField(xtbl.DK.Field.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
-		oCustomerDocuments.AddField(xtbl.DK.Field.DKUrl, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
-		oCustomerDocuments.AddField(xtbl.DK.Field.Pfad, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
-		oCustomerDocuments.AddField(xtbl.DK.Field.DateiSpeicherSNR, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
-		oCustomerDocuments.AddField(xtbl.DK.Field.DateiSpeicherShare, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
-		oCustomerDocuments.AddField(xtbl.DK.Field.DateiSpeicherFolder, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
-		oCustomerDocuments.AddField(xtbl.DK.Field.DokumentenDatum, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
-		oCustomerDocuments.AddField(xtbl.DK.Field.DokumentenID, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
-		oCustomerDocuments.AddField(xtbl.DK.Field.wmDocGUID, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+		oCustomerDocuments.AddField(xtbl.DK.Name, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+		oCustomerDocuments.AddField(xtbl.DK.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+		oCustomerDocuments.AddField(xtbl.DK.DKUrl, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+		oCustomerDocuments.AddField(xtbl.DK.Pfad, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+		oCustomerDocuments.AddField(xtbl.DK.DateiSpeicherSNR, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+		oCustomerDocuments.AddField(xtbl.DK.DateiSpeicherShare, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+		oCustomerDocuments.AddField(xtbl.DK.DateiSpeicherFolder, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+		oCustomerDocuments.AddField(xtbl.DK.DokumentenDatum, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+		oCustomerDocuments.AddField(xtbl.DK.DokumentenID, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+		oCustomerDocuments.AddField(xtbl.DK.wmDocGUID, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
 
-		oCustomerDocuments.AddSimpleWhereClause(xtbl.DK.Field.BetreuerNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-		oCustomerDocuments.AddSimpleWhereClause(xtbl.DK.Field.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+		oCustomerDocuments.AddSimpleWhereClause(xtbl.DK.BetreuerNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+		oCustomerDocuments.AddSimpleWhereClause(xtbl.DK.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 		' A date filters documents whose document date equals it exactly. A bad or missing
 		' date returns all documents of this carer.
 		If Not mdTypes.IsBad(dDAte) Then
-			oCustomerDocuments.AddSimpleWhereClause(xtbl.DK.Field.DokumentenDatum, dDAte, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oCustomerDocuments.AddSimpleWhereClause(xtbl.DK.DokumentenDatum, dDAte, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 		End If
 
 		GetDocuments = Me.DataBlock.GetDataEngine.GetListFromQuery(oCustomerDocuments)
@@ -674,13 +674,13 @@ Public Class clCarer
 		Dim oSQLQuery = New clSQLQueryNew(enSqlFlags.None)
 		oSQLQuery.From.Table = xtbl.KH.Table
 		oSQLQuery.Fields.AddRange(xtbl.KH.Table.Fields)
-		oSQLQuery.Where.AddSimplePart(New clRowData.clFieldData(xtbl.KH.Field.BeNr, Me.BetreuerNr))
-		oSQLQuery.Where.AddSimplePart(New clRowData.clFieldData(xtbl.KH.Field.Owner, Me.Owner))
+		oSQLQuery.Where.AddSimplePart(New clRowData.clFieldData(xtbl.KH.BeNr, Me.BetreuerNr))
+		oSQLQuery.Where.AddSimplePart(New clRowData.clFieldData(xtbl.KH.Owner, Me.Owner))
 		If GueltigBis <> Nothing Then
-			oSQLQuery.Where.AddSimplePart(New clRowData.clFieldData(xtbl.KH.Field.ValidFrom, GueltigBis), mdPublicEnums.enClause_Operator.Clause_EqualorLessorNull)
+			oSQLQuery.Where.AddSimplePart(New clRowData.clFieldData(xtbl.KH.ValidFrom, GueltigBis), mdPublicEnums.enClause_Operator.Clause_EqualorLessorNull)
 		End If
 		If GueltigAb <> Nothing Then
-			oSQLQuery.Where.AddSimplePart(New clRowData.clFieldData(xtbl.KH.Field.ValidUntil, GueltigAb), mdPublicEnums.enClause_Operator.Clause_EqualorGreaterorNull)
+			oSQLQuery.Where.AddSimplePart(New clRowData.clFieldData(xtbl.KH.ValidUntil, GueltigAb), mdPublicEnums.enClause_Operator.Clause_EqualorGreaterorNull)
 		End If
 
 		Return Me.DataBlock.GetDataEngine.GetListNew(oSQLQuery)
@@ -701,8 +701,8 @@ Public Class clCarer
 		Dim oRow As clRowData = Nothing
 
 		For Each oRowData In oGetListData.Rows
-			Dim ValidFrom = oRowData.FieldData(xtbl.KH.Field.ValidFrom).ValueDate
-			Dim ValidUntil = oRowData.FieldData(xtbl.KH.Field.ValidUntil).ValueDate
+			Dim ValidFrom = oRowData.FieldData(xtbl.KH.ValidFrom).ValueDate
+			Dim ValidUntil = oRowData.FieldData(xtbl.KH.ValidUntil).ValueDate
 			If GueltigAb = ValidFrom AndAlso GueltigBis = ValidUntil Then
 				If oRow Is Nothing Then
 					oRow = oRowData
@@ -767,32 +767,32 @@ Public Class clCarer
 		oSQLQuery.Fields.AddRange(xtbl.KO.Table.Fields)
 		oSQLQuery.From.AddTable(xtbl.BE.Table, JOIN_TYPE.INNER_JOIN)
 		If dDateSold IsNot Nothing Then
-			oSQLQuery.Where.AddSimplePart(xtbl.KO.Field.DatumBis, dDateSold, enClause_Operator.Clause_EqualorLessorNull)
-			oSQLQuery.Where.AddSimplePart(xtbl.KO.Field.DatumVon, dDateSold, enClause_Operator.Clause_EqualorGreaterorNull)
+			oSQLQuery.Where.AddSimplePart(xtbl.KO.DatumBis, dDateSold, enClause_Operator.Clause_EqualorLessorNull)
+			oSQLQuery.Where.AddSimplePart(xtbl.KO.DatumVon, dDateSold, enClause_Operator.Clause_EqualorGreaterorNull)
 		End If
-		oSQLQuery.Where.AddSimplePart(xtbl.KO.Field.ProduktName, strProduct)
+		oSQLQuery.Where.AddSimplePart(xtbl.KO.ProduktName, strProduct)
 		' A quota matches when its tariff equals strTarif or when its tariff is empty or NULL,
 		' so quotas without a tariff apply to every tariff.
 		Dim oFilter = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
-		oFilter.AddSimplePart(xtbl.KO.Field.Tarif, strTarif)
-		oFilter.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.KO.Field.Tarif))
+		oFilter.AddSimplePart(xtbl.KO.Tarif, strTarif)
+		oFilter.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.KO.Tarif))
 		oSQLQuery.Where.Parts.Add(oFilter)
 		Dim oFilterField = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
-		oFilterField.AddSimplePart(xtbl.KO.Field.BeNr, Me.Key)
+		oFilterField.AddSimplePart(xtbl.KO.BeNr, Me.Key)
 		Dim strCarerStructure = Me.GetStructureCarerCondition()
 		If strCarerStructure.Count > 0 Then
 			Dim oFilterStruct As clSQLQueryNew.clFilter = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_AND)
-			oFilterStruct.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.KO.Field.BeNr, strCarerStructure.ToArray))
+			oFilterStruct.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.KO.BeNr, strCarerStructure.ToArray))
 			' Quotas of structure carers are considered only when that carer's Versteckt field
 			' passes this condition. The carer's own quotas are not subject to it.
-			oFilterStruct.AddSimplePart(xtbl.BE.Field.Versteckt, Nothing, enClause_Operator.Clause_NotEqual)
+			oFilterStruct.AddSimplePart(xtbl.BE.Versteckt, Nothing, enClause_Operator.Clause_NotEqual)
 			oFilterField.Parts.Add(oFilterStruct)
 		End If
 		oSQLQuery.Where.Parts.Add(oFilterField)
-		oSQLQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.KO.Field.DatumBis, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enNullsLast))
+		oSQLQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.KO.DatumBis, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enNullsLast))
 		' The carer's own quotas sort before those of structure carers. Among the structure
 		' carers' quotas, they are ordered by career level.
-		oSQLQuery.Sort.Add(New clSQLQueryNew.clSortList.clComplexSortListEntry($"CASE WHEN {FieldMap(xtbl.KO.Field.BeNr).GetSQL} = '{Replace(Key, "'", "''")}' THEN 1 ELSE 2 END, {FieldMap(xtbl.BE.Field.Karrierestufe).GetSQL} "))
+		oSQLQuery.Sort.Add(New clSQLQueryNew.clSortList.clComplexSortListEntry($"CASE WHEN {FieldMap(xtbl.KO.BeNr).GetSQL} = '{Replace(Key, "'", "''")}' THEN 1 ELSE 2 END, {FieldMap(xtbl.BE.Karrierestufe).GetSQL} "))
 
 		' With a required sum, the first quota in sort order wins if it still has at least
 		' that amount left, or if it does not enforce its limit. When none qualifies, the
@@ -819,21 +819,21 @@ Public Class clCarer
 		Dim oSQLQuery = New clSQLQueryNew(enSqlFlags.None)
 		oSQLQuery.From.Table = xtbl.KO.Table
 		oSQLQuery.Fields.AddRange(xtbl.KO.Table.Fields)
-		oSQLQuery.Where.AddSimplePart(xtbl.KO.Field.ProduktName, strProduct)
+		oSQLQuery.Where.AddSimplePart(xtbl.KO.ProduktName, strProduct)
 		Dim oFilter = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
-		oFilter.AddSimplePart(xtbl.KO.Field.Tarif, strTarif)
-		oFilter.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.KO.Field.Tarif))
+		oFilter.AddSimplePart(xtbl.KO.Tarif, strTarif)
+		oFilter.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.KO.Tarif))
 		oSQLQuery.Where.Parts.Add(oFilter)
 		Dim oFilterField = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
-		oFilterField.AddSimplePart(xtbl.KO.Field.BeNr, Me.Key)
+		oFilterField.AddSimplePart(xtbl.KO.BeNr, Me.Key)
 		Dim strCarerStructure = Me.GetStructureCarerCondition()
 		If strCarerStructure.Count > 0 Then
-			oFilterField.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.KO.Field.BeNr, strCarerStructure.ToArray))
+			oFilterField.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.KO.BeNr, strCarerStructure.ToArray))
 		End If
 		oSQLQuery.Where.Parts.Add(oFilterField)
-		oSQLQuery.Sort.Add(xtbl.KO.Field.DatumVon)
-		oSQLQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.KO.Field.DatumBis, True, True, clSQLQueryNew.clSortList.enSortNullBehaviour.enNullsLast))
-		oSQLQuery.Sort.Add(xtbl.KO.Field.Nennbetrag_Sum)
+		oSQLQuery.Sort.Add(xtbl.KO.DatumVon)
+		oSQLQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.KO.DatumBis, True, True, clSQLQueryNew.clSortList.enSortNullBehaviour.enNullsLast))
+		oSQLQuery.Sort.Add(xtbl.KO.Nennbetrag_Sum)
 		Return oSQLQuery.GetRowDataList(DataBlock).ConvertAll(Function(r) New clSalesQuota(DataBlock, r))
 	End Function
 
@@ -903,7 +903,7 @@ Public Class clCarer
 		Dim oQuery = clCareAgreement.GetCareAgreementQuery(riCarer, riCustomer, dStichtag)
 
 		' The count of matching agreement keys is read as a Boolean, so any match gives True.
-		oQuery.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.SC.Field.Key, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, "SCEntryExists"))
+		oQuery.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.SC.Key, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, "SCEntryExists"))
 
 
 		Return oDataBlock.DataEngine.GetBoolFromQuery(oQuery)
@@ -927,30 +927,30 @@ Public Class clCarer
 
 		Select Case riTarget.TableID
 			Case xtbl.KD.Table.ID
-				strBeNr = mdTypes.MakeText(oDataBlock.GetDomFirst(xtbl.KD.Field.BeNr, New String()() {
-					New String() {xtbl.KD.Field.PrimKey, riTarget.Key},
-					New String() {xtbl.KD.Field.Owner, riTarget.Owner}
+				strBeNr = mdTypes.MakeText(oDataBlock.GetDomFirst(xtbl.KD.BeNr, New String()() {
+					New String() {xtbl.KD.PrimKey, riTarget.Key},
+					New String() {xtbl.KD.Owner, riTarget.Owner}
 					}))
 				' A customer without its own carer falls back to the carer of its newest
 				' contract.
 				If mdTools.IsEmpty(strBeNr) Then
 					Dim oQuery2 As New clSQLQueryNew(xtbl.VT.Table, enSqlFlags.None)
-					oQuery2.Fields.Add(xtbl.VT.Field.BeNr)	'Name des Beraters aus dem Vertrag noch ermitteln
-					oQuery2.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.VT.Field.Kunde_BeNr, xtbl.VT.Field.Kunde_Owner))
+					oQuery2.Fields.Add(xtbl.VT.BeNr)	'Name des Beraters aus dem Vertrag noch ermitteln
+					oQuery2.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.VT.Kunde_BeNr, xtbl.VT.Kunde_Owner))
 					'Order by (So können Verträge bei verschiedenen Beratern mit selber KdNr existieren (5-stellige KDnr als Vorschlag))
 					'	a. DatumVon DESC	(neuester Kunde wird bevorzugt (falls mehrere aktive (ohne DatumBis))
 					'	b. VT_ID DESC	(neuester Vertrag wird bevorzugt)
-					oQuery2.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.Field.DatumVon, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
-					oQuery2.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.Field.ID, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
+					oQuery2.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.DatumVon, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
+					oQuery2.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.ID, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
 					oQuery2.MaxRecords = 1
 
 					strBeNr = oDataBlock.DataEngine.GetStrFromQuery(oQuery2)
 
 				End If
 			Case xtbl.VT.Table.TableID
-				strBeNr = mdTypes.MakeText(oDataBlock.GetDomFirst(xtbl.VT.Field.BeNr, New String()() {
-					New String() {xtbl.VT.Field.PrimKey, riTarget.Key},
-					New String() {xtbl.VT.Field.Owner, riTarget.Owner}
+				strBeNr = mdTypes.MakeText(oDataBlock.GetDomFirst(xtbl.VT.BeNr, New String()() {
+					New String() {xtbl.VT.PrimKey, riTarget.Key},
+					New String() {xtbl.VT.Owner, riTarget.Owner}
 					}))
 				If mdTools.IsNotEmpty(strBeNr) Then
 					Return New clRowIdentifier(strBeNr, xtbl.BE.Table)
@@ -961,15 +961,15 @@ Public Class clCarer
 			Case xtbl.BN.Table.TableID
 				Dim oQuery As New clSQLQueryNew(xtbl.VT.Table, enSqlFlags.None)
 				oQuery.From.AddTable(xtbl.BN.Table, JOIN_TYPE.INNER_JOIN)
-				oQuery.Fields.Add(xtbl.VT.Field.BeNr)      'Name des Veranstalters aus dem Vertrag noch ermitteln
-				oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.BN.Field.VTNr, xtbl.BN.Field.Owner))
+				oQuery.Fields.Add(xtbl.VT.BeNr)      'Name des Veranstalters aus dem Vertrag noch ermitteln
+				oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.BN.VTNr, xtbl.BN.Owner))
 				' Only BN rows whose context equals the current Settings.UID are considered.
-				oQuery.Where.AddSimplePart(xtbl.BN.Field.Kontext, Settings.UID)
+				oQuery.Where.AddSimplePart(xtbl.BN.Kontext, Settings.UID)
 				'Order by (So können Verträge bei verschiedenen Veranstaltern mit selber KdNr existieren (8-stellige KdNr als Vorschlag))
 				'	a. DatumVon DESC	(neuester Kunde wird bevorzugt (falls mehrere aktive (ohne DatumBis))
 				'	b. VT_ID DESC	(neuester Vertrag wird bevorzugt)
-				oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.Field.DatumVon, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
-				oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.Field.ID, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
+				oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.DatumVon, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
+				oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.ID, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
 				oQuery.MaxRecords = 1
 
 				strBeNr = oDataBlock.DataEngine.GetStrFromQuery(oQuery)

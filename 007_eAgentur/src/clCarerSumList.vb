@@ -44,24 +44,24 @@ Public Class clCarerSumList
                 oSQL.From.AddTable(xtbl.BZ.Table, mdPublicEnums.JOIN_TYPE.INNER_JOIN)
                 oSQL.From.AddTable(xtbl.BE.Table, mdPublicEnums.JOIN_TYPE.INNER_JOIN)
                 oSQL.From.AddTable(xtbl.PB.Table, mdPublicEnums.JOIN_TYPE.LEFT_JOIN)
-                oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtbl.BZ.T60005, oCalcTerm.FirstDate, oCalcTerm.LastDate))
+                oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtbl.BD.BuchungsDatum, oCalcTerm.FirstDate, oCalcTerm.LastDate))
                 If nTransaction.HasValue Then
-                    oSQL.Where.AddSimplePart(xtbl.BZ.T60006, nTransaction.Value)
+                    oSQL.Where.AddSimplePart(xtbl.BD.Transaction, nTransaction.Value)
                 End If
-                oSQL.Where.AddSimplePart(xtbl.BZ.T60999, oCompany.Key)
+                oSQL.Where.AddSimplePart(xtbl.BD.Owner, oCompany.Key)
 
                 ' In this branch an empty or missing list means no restriction by
                 ' intermediary.
                 If arrLimitToCarerIDs IsNot Nothing AndAlso arrLimitToCarerIDs.Count > 0 Then
                     Dim oVermittlerSQL As New clSQLQueryNew(xtbl.BZ.Table)
-                    oVermittlerSQL.Fields.Add(xtbl.BZ.T6W000)
+                    oVermittlerSQL.Fields.Add(xtbl.BZ.ID)
                     ' Bookings are matched to intermediaries through link rows: T6066W must be
                     ' one of the T6W000 keys whose link points at the listed keys under table
                     ' "50" and the BE default owner.
-                    oVermittlerSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.BZ.T6W801, arrLimitToCarerIDs.ToArray()))
-                    oVermittlerSQL.Where.AddSimplePart(xtbl.BZ.T6W800, "50")
-                    oVermittlerSQL.Where.AddSimplePart(xtbl.BZ.T6W802, xtbl.BE.Table.DefaultOwner)
-                    oSQL.Where.AddSimpleInPart(xtbl.BZ.T6066W, oVermittlerSQL)
+                    oVermittlerSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.BZ.TargetID, arrLimitToCarerIDs.ToArray()))
+                    oVermittlerSQL.Where.AddSimplePart(xtbl.BZ.TargetTable, "50")
+                    oVermittlerSQL.Where.AddSimplePart(xtbl.BZ.TargetOwner, xtbl.BE.Table.DefaultOwner)
+                    oSQL.Where.AddSimpleInPart(xtbl.BD.TargetID, oVermittlerSQL)
                 End If
 
                 Dim useFW As Boolean = False
@@ -71,11 +71,11 @@ Public Class clCarerSumList
                 ' foreign value, currency and saldo function.
                 If IsNotEmpty(strCurrency) Then
                     If oCompany.AccountingMandator.Currency = strCurrency Then
-                        oSQL.Where.AddSimplePart(xtbl.BZ.T60664, strCurrency)
-                        oSQL.Where.AddSimplePart(xtbl.BZ.T60815, False)
+                        oSQL.Where.AddSimplePart(xtbl.BD.Currency, strCurrency)
+                        oSQL.Where.AddSimplePart(xtbl.BD.FWBuchung, False)
                     Else
-                        oSQL.Where.AddSimplePart(xtbl.BZ.T60364, strCurrency)
-                        oSQL.Where.AddSimplePart(xtbl.BZ.T60815, True)
+                        oSQL.Where.AddSimplePart(xtbl.BD.FWCurrency, strCurrency)
+                        oSQL.Where.AddSimplePart(xtbl.BD.FWBuchung, True)
                         useFW = True
                     End If
                 End If
@@ -95,23 +95,23 @@ Public Class clCarerSumList
                 ' balance carried into the period, so bookings inside the period do not count
                 ' toward it.
                 If useFW Then
-                    oSQL.Fields.Add(New clSQLQueryNew.clAdvancedSubqueryField($"SELECT dbo.SaldoFWWithTarget('{strCurrencySql}', {xtbl.BZ.Table.SQLTableName}.{mdGlobals.FieldMap.Item(xtbl.BZ.T6W000).RealFieldName}, {xtbl.BZ.Table.SQLTableName}.{mdGlobals.FieldMap.Item(xtbl.BZ.T6W999).RealFieldName}, '{strCompanyKeySql}', {MakeInt(clCarerSum.enSaldoType.Vorschuss)}, {DBLayer.SQLDateParameterObject(ShiftDate(oCalcTerm.FirstDate, -1))}, NULL)", "Vorschuss"))
+                    oSQL.Fields.Add(New clSQLQueryNew.clAdvancedSubqueryField($"SELECT dbo.SaldoFWWithTarget('{strCurrencySql}', {xtbl.BZ.Table.SQLTableName}.{mdGlobals.FieldMap.Item(xtbl.BZ.ID).RealFieldName}, {xtbl.BZ.Table.SQLTableName}.{mdGlobals.FieldMap.Item(xtbl.BZ.Owner).RealFieldName}, '{strCompanyKeySql}', {MakeInt(clCarerSum.enSaldoType.Vorschuss)}, {DBLayer.SQLDateParameterObject(ShiftDate(oCalcTerm.FirstDate, -1))}, NULL)", "Vorschuss"))
                 Else
-                    oSQL.Fields.Add(New clSQLQueryNew.clAdvancedSubqueryField($"SELECT dbo.SaldoWithTarget({xtbl.BZ.Table.SQLTableName}.{mdGlobals.FieldMap.Item(xtbl.BZ.T6W000).RealFieldName}, {xtbl.BZ.Table.SQLTableName}.{mdGlobals.FieldMap.Item(xtbl.BZ.T6W999).RealFieldName}, '{strCompanyKeySql}', {MakeInt(clCarerSum.enSaldoType.Vorschuss)}, {DBLayer.SQLDateParameterObject(ShiftDate(oCalcTerm.FirstDate, -1))}, NULL)", "Vorschuss"))
+                    oSQL.Fields.Add(New clSQLQueryNew.clAdvancedSubqueryField($"SELECT dbo.SaldoWithTarget({xtbl.BZ.Table.SQLTableName}.{mdGlobals.FieldMap.Item(xtbl.BZ.ID).RealFieldName}, {xtbl.BZ.Table.SQLTableName}.{mdGlobals.FieldMap.Item(xtbl.BZ.Owner).RealFieldName}, '{strCompanyKeySql}', {MakeInt(clCarerSum.enSaldoType.Vorschuss)}, {DBLayer.SQLDateParameterObject(ShiftDate(oCalcTerm.FirstDate, -1))}, NULL)", "Vorschuss"))
                 End If
 
                 ' The reader loop reads these columns by position, in exactly this order after
                 ' the name fields and the advance balance. Adding, removing or reordering a
                 ' field here shifts every later read.
-                oSQL.Fields.AddRange({xtbl.BZ.T60000, xtbl.BZ.T60999, xtbl.BZ.T60661, xtbl.BZ.T60008, xtbl.BZ.T60003, If(useFW, xtbl.BZ.T60811, xtbl.BZ.T60004), If(useFW, xtbl.BZ.T60364, xtbl.BZ.T60664), xtbl.BZ.T60807})
+                oSQL.Fields.AddRange({xtbl.BD.ID, xtbl.BD.Owner, xtbl.BD.BuchungsSchluessel, xtbl.BD.Gegenkonto, xtbl.BD.BuchungsText, If(useFW, xtbl.BD.FWBuchungsSumme, xtbl.BD.BuchungsSumme), If(useFW, xtbl.BD.FWCurrency, xtbl.BD.Currency), xtbl.BD.VAT})
                 oSQL.Fields.Add(New clSQLQueryNew.clConstantField("0", "AutoGenerated"))
-                oSQL.Fields.AddRange({xtbl.BZ.T60808, xtbl.BZ.T60006, xtbl.BZ.T60005})
+                oSQL.Fields.AddRange({xtbl.BD.BelegNr, xtbl.BD.Transaction, xtbl.BD.BuchungsDatum})
                 ' Sorting by intermediary key first keeps each intermediary's rows contiguous.
                 ' The loop starts a new sum whenever the key changes, so an unsorted result
                 ' would split one intermediary into several entries.
-                oSQL.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.BE.T50000, Nothing, False))
-                oSQL.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(If(useFW, xtbl.BZ.T60364, xtbl.BZ.T60664), Nothing, False))
-                oSQL.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.BZ.T60661, Nothing, False))
+                oSQL.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.BE.BeNr, Nothing, False))
+                oSQL.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(If(useFW, xtbl.BD.FWCurrency, xtbl.BD.Currency), Nothing, False))
+                oSQL.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.BD.BuchungsSchluessel, Nothing, False))
 
                 ' No PB column is selected. DISTINCT collapses the identical rows the left
                 ' join would produce when several PB rows match one booking.
@@ -197,8 +197,8 @@ Public Class clCarerSumList
                                 ' is logged and leaves ReceiptID empty instead of aborting the
                                 ' list.
                                 Dim oQueryForFill As clSQLQueryNew = clEventReference.GetQueryForFill(New clRowIdentifier(osum.BeNr, xtbl.BE.Table), Nothing, clEventReference.enFilesSelect.All)
-                                oQueryForFill.Where.AddSimplePart(xtbl.ER.T7K800, "Beleg")
-                                oQueryForFill.Where.AddSimplePart(xtbl.ER.T7Q815, osum.BelegNr)
+                                oQueryForFill.Where.AddSimplePart(xtbl.EE.Event, "Beleg")
+                                oQueryForFill.Where.AddSimplePart(xtbl.FI.DocumentNr, osum.BelegNr)
 
                                 Try
                                     Dim row = oQueryForFill.GetHierarchicalRowDataList(DataBlock).FirstOrDefault()
@@ -236,10 +236,10 @@ Public Class clCarerSumList
                 End Using
             Else
                 oSumListSQL.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_SELECT
-                oSumListSQL.AddSimpleWhereClause(xtbl.ZU.T51802, {oCalcTerm.FirstDate, oCalcTerm.LastDate}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_Between)
-                oSumListSQL.AddSimpleWhereClause(xtbl.ZU.T51623, oCompany.ShortName)
+                oSumListSQL.AddSimpleWhereClause(xtbl.BB.BuchungsDatum, {oCalcTerm.FirstDate, oCalcTerm.LastDate}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_Between)
+                oSumListSQL.AddSimpleWhereClause(xtbl.BB.Zahlfirma, oCompany.ShortName)
                 If IsNotEmpty(strCurrency) Then
-                    oSumListSQL.AddSimpleWhereClause(xtbl.ZU.T51654, strCurrency)
+                    oSumListSQL.AddSimpleWhereClause(xtbl.BB.Currency, strCurrency)
                 End If
 
                 ' Unlike the new branch, a non-null empty list here restricts to a placeholder
@@ -249,7 +249,7 @@ Public Class clCarerSumList
                     If arrLimitToCarerIDs.Count = 0 Then
                         arrLimitToCarerIDs.Add("##__DUMMY__##")
                     End If
-                    oSumListSQL.AddSimpleWhereClause(xtbl.ZU.T51650, arrLimitToCarerIDs.ToArray(), "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_IN)
+                    oSumListSQL.AddSimpleWhereClause(xtbl.BB.BeNr, arrLimitToCarerIDs.ToArray(), "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_IN)
                 End If
 
                 Dim arrCurrency = GetPayOutCurrencies(DataBlock)
@@ -264,19 +264,19 @@ Public Class clCarerSumList
                 ' gives the balance carried into the period.
                 oSumSQL = New clSQLQuery(DataBlock)
                 oSumSQL.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_SELECTGROUP
-                oSumSQL.AddField(xtbl.ZU.T51801, "", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMSum, clSQLQuery.enExpressionType.NormalField)
-                oSumSQL.AddSimpleWhereClause(xtbl.ZU.T51650, xtbl.BE.T50000, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_Equals, mdPublicEnums.WHERE_CLAUSE_LOGIC.LOGIC_AND, True)
-                oSumSQL.AddSimpleWhereClause(xtbl.ZU.T51652, {oCompany.CompKontoVorschuss, oCompany.CompKontoVorschussAusgleich}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_IN)
-                oSumSQL.AddSimpleWhereClause(xtbl.ZU.T51623, oCompany.ShortName)
-                oSumSQL.AddSimpleWhereClause(xtbl.ZU.T51802, oCalcTerm.FirstDate, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_LessThan)
+                oSumSQL.AddField(xtbl.BB.BuchungsSumme, "", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMSum, clSQLQuery.enExpressionType.NormalField)
+                oSumSQL.AddSimpleWhereClause(xtbl.BB.BeNr, xtbl.BE.BeNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_Equals, mdPublicEnums.WHERE_CLAUSE_LOGIC.LOGIC_AND, True)
+                oSumSQL.AddSimpleWhereClause(xtbl.BB.BuchungsSchluessel, {oCompany.CompKontoVorschuss, oCompany.CompKontoVorschussAusgleich}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_IN)
+                oSumSQL.AddSimpleWhereClause(xtbl.BB.Zahlfirma, oCompany.ShortName)
+                oSumSQL.AddSimpleWhereClause(xtbl.BB.BuchungsDatum, oCalcTerm.FirstDate, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_LessThan)
                 oSumListSQL.AddField($"({oSumSQL.SQL})", "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.PreparedData)
-                oSumListSQL.AddFields({xtbl.BB.T51000, xtbl.BB.T51652, xtbl.BB.T51800, xtbl.BB.T51801, xtbl.BB.T51654, xtbl.BB.T51807, xtbl.BB.T51806, xtbl.BB.T51655, xtbl.BB.T51803, xtbl.BB.T51802})
+                oSumListSQL.AddFields({xtbl.BB.ID, xtbl.BB.BuchungsSchluessel, xtbl.BB.BuchungsText, xtbl.BB.BuchungsSumme, xtbl.BB.Currency, xtbl.BB.VAT, xtbl.BB.AutoGenerated, xtbl.BB.DocumentNr, xtbl.BB.Transaction, xtbl.BB.BuchungsDatum})
                 ' The intermediary key is sorted first so that each intermediary's rows arrive
                 ' together; see the grouping note in the new branch.
-                oSumListSQL.AddOrderClause(xtbl.BE.T50000)
-                oSumListSQL.AddOrderClause(xtbl.BB.T51654)
-                oSumListSQL.AddOrderClause(xtbl.BB.T51652)
-                oSumListSQL.SetupJoin("50", xtbl.BE.T50000, "51", xtbl.ZU.T51650, mdPublicEnums.enClause_Operator.Clause_Equals, mdPublicEnums.JOIN_TYPE.INNER_JOIN)
+                oSumListSQL.AddOrderClause(xtbl.BE.BeNr)
+                oSumListSQL.AddOrderClause(xtbl.BB.Currency)
+                oSumListSQL.AddOrderClause(xtbl.BB.BuchungsSchluessel)
+                oSumListSQL.SetupJoin("50", xtbl.BE.BeNr, "51", xtbl.BB.BeNr, mdPublicEnums.enClause_Operator.Clause_Equals, mdPublicEnums.JOIN_TYPE.INNER_JOIN)
 
                 Using HourGlass As mdHourglass.clHourGlassData = mdHourglass.SetHourglass()
                     Dim users As New List(Of String)
@@ -339,8 +339,8 @@ Public Class clCarerSumList
                         If Not String.IsNullOrEmpty(osum.BelegNr) Then
                             If Settings.DBProps.UseCentralEvents.Value = True Then
                                 Dim oQueryForFill As clSQLQueryNew = clEventReference.GetQueryForFill(New clRowIdentifier(osum.BeNr, xtbl.BE.Table), Nothing, clEventReference.enFilesSelect.All)
-                                oQueryForFill.Where.AddSimplePart(xtbl.ER.T7K800, "Beleg")
-                                oQueryForFill.Where.AddSimplePart(xtbl.ER.T7Q815, osum.BelegNr)
+                                oQueryForFill.Where.AddSimplePart(xtbl.EE.Event, "Beleg")
+                                oQueryForFill.Where.AddSimplePart(xtbl.FI.DocumentNr, osum.BelegNr)
 
                                 Try
                                     Dim row = oQueryForFill.GetHierarchicalRowDataList(DataBlock).FirstOrDefault()
@@ -390,8 +390,8 @@ Public Class clCarerSumList
         Dim arrCurrency As New Dictionary(Of String, String)
         If Settings.DBProps.UseNewProvBookingSystem.Value Then
             Dim oSQL As New clSQLQueryNew(xtbl.CU.Table)
-            oSQL.Fields.AddRange({xtbl.CU.T64000, xtbl.CU.T64800})
-            oSQL.Where.AddSimplePart(xtbl.CU.T64999, xtbl.CU.Table.DefaultOwner)
+            oSQL.Fields.AddRange({xtbl.CU.CurrencyName, xtbl.CU.CurrencySymbol})
+            oSQL.Where.AddSimplePart(xtbl.CU.Owner, xtbl.CU.Table.DefaultOwner)
             Dim list = Datablock.GetDataEngine().GetListFromQuery(oSQL)
 
             If Not IsNothing(list) Then
@@ -413,11 +413,11 @@ Public Class clCarerSumList
             qGetPayOutCurrency.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_SELECT
 
             ' Only currencies flagged by T54801 are included in this branch.
-            qGetPayOutCurrency.AddSimpleWhereClause(xtbl.CB.T54801, True)
-            qGetPayOutCurrency.AddSimpleWhereClause(xtbl.CB.T54999, xtbl.CB.Table.DefaultOwner)
+            qGetPayOutCurrency.AddSimpleWhereClause(xtbl.CB.Abrechnung, True)
+            qGetPayOutCurrency.AddSimpleWhereClause(xtbl.CB.Owner, xtbl.CB.Table.DefaultOwner)
 
-            qGetPayOutCurrency.AddField(xtbl.CB.T54000, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField)
-            qGetPayOutCurrency.AddField(xtbl.CB.T54800, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField)
+            qGetPayOutCurrency.AddField(xtbl.CB.CurrencyName, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField)
+            qGetPayOutCurrency.AddField(xtbl.CB.CurrencySymbol, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField)
 
             Dim list = Datablock.GetDataEngine().GetListFromQuery(qGetPayOutCurrency)
 
@@ -710,21 +710,21 @@ Public Class clCarerSumList
 
                         Using oSQL As New clSQLQueryNew()
                             oSQL.From.Table = xtbl.BD.Table
-                            oSQL.Where.AddSimplePart(xtbl.BD.T60999, Company.Key)
+                            oSQL.Where.AddSimplePart(xtbl.BD.Owner, Company.Key)
                             oCarerSQL = New clSQLQueryNew()
-                            oCarerSQL.Fields.Add(xtbl.PB.T34360)
+                            oCarerSQL.Fields.Add(xtbl.PB.ProvTransactionID)
                             oCarerSQL.From.Table = xtbl.PB.Table
-                            oCarerSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtbl.PB.T34003, CalcTerm.FirstDate, CalcTerm.LastDate))
-                            oCarerSQL.Where.AddSimplePart(xtbl.PB.T34623, Company.ShortName)
-                            oCarerSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.PB.T34650, chunk.Rows))
-                            oCarerSQL.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.PB.T34360))
+                            oCarerSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtbl.PB.PayDate, CalcTerm.FirstDate, CalcTerm.LastDate))
+                            oCarerSQL.Where.AddSimplePart(xtbl.PB.ZahlFirma, Company.ShortName)
+                            oCarerSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.PB.BeNr, chunk.Rows))
+                            oCarerSQL.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.PB.ProvTransactionID))
                             ' The first delete removes the bookings that PB rows of these
                             ' intermediaries point at through T34360.
-                            oSQL.Where.AddSimpleInPart(xtbl.BD.T60000, oCarerSQL)
+                            oSQL.Where.AddSimpleInPart(xtbl.BD.ID, oCarerSQL)
 
                             Dim carerSqlIDs As clSQLQueryNew = oCarerSQL.CloneDeep
                             carerSqlIDs.Fields.Clear()
-                            carerSqlIDs.Fields.Add(xtbl.PB.T34000)
+                            carerSqlIDs.Fields.Add(xtbl.PB.ID)
 
                             For Each strID In DataBlock.GetDataEngine.GetListFromQuery(carerSqlIDs)
                                 arrOPs.Add(MakeText(strID))
@@ -739,23 +739,23 @@ Public Class clCarerSumList
                         Using oSQL As New clSQLQueryNew(xtbl.BD.Table)
                             oSQL.From.AddTable(xtbl.BZ.Table, mdPublicEnums.JOIN_TYPE.INNER_JOIN)
                             oSQL.Fields.AddRange(xtbl.BD.Table.Fields)
-                            oSQL.Where.AddSimplePart(xtbl.BD.T60999, Company.Key)
-                            oSQL.Where.AddSimplePart(xtbl.BD.T60008, Company.CompKontoProvPayOut)
-                            oSQL.Where.AddSimplePart(xtbl.BD.T60661, Company.CompKontoVortrag)
-                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtbl.BD.T60005, CalcTerm.FirstDate, CalcTerm.LastDate))
-                            oSQL.Where.AddSimplePart(xtbl.BZ.T6W800, "50")
-                            oSQL.Where.AddSimplePart(xtbl.BZ.T6W802, xtbl.BE.Table.DefaultOwner)
-                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.BZ.T6W801, chunk.Rows))
+                            oSQL.Where.AddSimplePart(xtbl.BD.Owner, Company.Key)
+                            oSQL.Where.AddSimplePart(xtbl.BD.Gegenkonto, Company.CompKontoProvPayOut)
+                            oSQL.Where.AddSimplePart(xtbl.BD.BuchungsSchluessel, Company.CompKontoVortrag)
+                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtbl.BD.BuchungsDatum, CalcTerm.FirstDate, CalcTerm.LastDate))
+                            oSQL.Where.AddSimplePart(xtbl.BZ.TargetTable, "50")
+                            oSQL.Where.AddSimplePart(xtbl.BZ.TargetOwner, xtbl.BE.Table.DefaultOwner)
+                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.BZ.TargetID, chunk.Rows))
 
                             clDataEngine.DeleteData(DataBlock, oProgress.SubProgress(MakeInt(chunk.Rows.Count * 80)), oSQL.GetSQL())
                         End Using
 
                         Using oSQL As New clSQLQueryNew()
                             oSQL.From.Table = xtbl.PB.Table
-                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtbl.PB.T34003, CalcTerm.FirstDate, CalcTerm.LastDate))
-                            oSQL.Where.AddSimplePart(xtbl.PB.T34623, Company.ShortName)
-                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.PB.T34650, chunk.Rows))
-                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.PB.T34000, arrOPs.ToArray()))
+                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtbl.PB.PayDate, CalcTerm.FirstDate, CalcTerm.LastDate))
+                            oSQL.Where.AddSimplePart(xtbl.PB.ZahlFirma, Company.ShortName)
+                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.PB.BeNr, chunk.Rows))
+                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.PB.ID, arrOPs.ToArray()))
 
                             If bDeletePBs Then
                                 clDataEngine.DeleteData(DataBlock, oProgress.SubProgress(MakeInt(chunk.Rows.Count * 80)), oSQL.GetSQL())
@@ -765,7 +765,7 @@ Public Class clCarerSumList
                                     ' The PB row is kept but unlinked from its deleted
                                     ' booking. The bulk saves them together instead of row by
                                     ' row.
-                                    point.SetFieldData(xtbl.PB.T34360, Nothing, False)
+                                    point.SetFieldData(xtbl.PB.ProvTransactionID, Nothing, False)
                                     point.SaveBulk(bulk)
                                 Next
                                 bulk.Save(DataBlock)
@@ -774,19 +774,19 @@ Public Class clCarerSumList
                     Else
                         Using oSQL As New clSQLQueryNew()
                             oSQL.From.Table = xtbl.PB.Table
-                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtbl.PB.T34003, CalcTerm.FirstDate, CalcTerm.LastDate))
-                            oSQL.Where.AddSimplePart(xtbl.PB.T34623, Company.ShortName)
-                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.PB.T34650, chunk.Rows))
+                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtbl.PB.PayDate, CalcTerm.FirstDate, CalcTerm.LastDate))
+                            oSQL.Where.AddSimplePart(xtbl.PB.ZahlFirma, Company.ShortName)
+                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.PB.BeNr, chunk.Rows))
 
                             clDataEngine.DeleteData(DataBlock, oProgress.SubProgress(MakeInt(chunk.Rows.Count * 80)), oSQL.GetSQL())
                         End Using
 
                         Using oSQL As New clSQLQueryNew()
                             oSQL.From.Table = xtbl.BB.Table
-                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtbl.BB.T51802, CalcTerm.FirstDate, CalcTerm.LastDate))
-                            oSQL.Where.AddSimplePart(xtbl.BB.T51623, Company.ShortName)
-                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.BB.T51650, chunk.Rows))
-                            oSQL.Where.AddSimplePart(xtbl.BB.T51806, True)
+                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtbl.BB.BuchungsDatum, CalcTerm.FirstDate, CalcTerm.LastDate))
+                            oSQL.Where.AddSimplePart(xtbl.BB.Zahlfirma, Company.ShortName)
+                            oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.BB.BeNr, chunk.Rows))
+                            oSQL.Where.AddSimplePart(xtbl.BB.AutoGenerated, True)
 
                             clDataEngine.DeleteData(DataBlock, oProgress.SubProgress(MakeInt(chunk.Rows.Count * 20)), oSQL.GetSQL())
                         End Using

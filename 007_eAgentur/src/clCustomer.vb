@@ -196,7 +196,7 @@ Public Class clCustomer
             If oValue IsNot Nothing Then Throw New clArchiveManager.clUsedOldEventModelException("Beim alten Ereignismodell darf direkt kein Wert für eine Eigenschaft übergeben werden.")
 
             Dim oRow As New clRowData(xtbl.EK.Table)
-            oRow.Status = mimevel.clRowData.enRowStatus.enPreparedForAdding
+            oRow.Status = clRowData.enRowStatus.enPreparedForAdding
             ' The row is marked for adding and given its counter key before any field is written.
             Call oRow.SetAutoCounterKey(xtbl.EK.Table, Me.DataBlock)
 

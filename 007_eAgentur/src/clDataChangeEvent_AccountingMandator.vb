@@ -45,10 +45,10 @@ Public Class clDataChangeEvent_AccountingMandator
 
 		Select Case lType
 			' Both cases queue their work tagged as OnUpdatingProduct.
-			Case clDataChangeEventMgr.enChangeEventMessageType.OnUpdatedProduct
-				UpdateProductOrDistributor(oDiffRow, clDataChangeEventMgr.enChangeEventMessageType.OnUpdatingProduct)
-			Case clDataChangeEventMgr.enChangeEventMessageType.OnAddedMandator
-				UpdateProductOrDistributor(oRowNew, clDataChangeEventMgr.enChangeEventMessageType.OnUpdatingProduct)
+			Case clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update
+				UpdateProductOrDistributor(oDiffRow, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update)
+			Case clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew
+				UpdateProductOrDistributor(oRowNew, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update)
 		End Select
 
 		' Clear only the info created by this call, and only if nothing has replaced it.

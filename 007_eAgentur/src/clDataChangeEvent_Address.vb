@@ -62,7 +62,7 @@ Public Class clDataChangeEvent_Address
 
 		Select Case lType
 
-			Case enChangeEventMessageType.AddNew
+			Case enChangeEventMessageType.Before Or enChangeEventMessageType.AddNew
 				SetSuchname(DataBlock, lType, oDiffRow, oRowNew, oRowOld, oSQL)
 				SetLanguage(DataBlock, lType, oDiffRow, oRowNew, oRowOld, oSQL)
 
@@ -74,7 +74,7 @@ Public Class clDataChangeEvent_Address
 					End If
 				End If
 
-			Case enChangeEventMessageType.Update
+			Case enChangeEventMessageType.Before Or enChangeEventMessageType.Update
 				SetSuchname(DataBlock, lType, oDiffRow, oRowNew, oRowOld, oSQL)
 				SetLanguage(DataBlock, lType, oDiffRow, oRowNew, oRowOld, oSQL)
 
@@ -139,16 +139,16 @@ Public Class clDataChangeEvent_Address
 				CheckGeoLocation(DataBlock, oRowNew)
 				' Update is passed on after inserts too, so the target tables always see
 				' an update.
-				UpdateProductOrDistributor(oRowNew, enChangeEventMessageType.Update, oSession.SaveSession)
+				UpdateProductOrDistributor(oRowNew, enChangeEventMessageType.Before Or enChangeEventMessageType.Update, oSession.SaveSession)
 
 			Case enChangeEventMessageType.After Or enChangeEventMessageType.AddNew
 				UpdateEttikett(DataBlock, oRowNew.Key, oSession.SaveSession)
 				' After an insert the diff row drives the geo check and propagation. After an
 				' update the new row does.
 				CheckGeoLocation(DataBlock, oDiffRow)
-				UpdateProductOrDistributor(oDiffRow, enChangeEventMessageType.Update, oSession.SaveSession)
+				UpdateProductOrDistributor(oDiffRow, enChangeEventMessageType.Before Or enChangeEventMessageType.Update, oSession.SaveSession)
 
-			Case enChangeEventMessageType.Delete
+			Case enChangeEventMessageType.Before Or enChangeEventMessageType.Delete
 
 			Case enChangeEventMessageType.AddNew, enChangeEventMessageType.After Or enChangeEventMessageType.Delete
 

@@ -41,10 +41,10 @@ Public Class clDataChangeEvent_ArchiveMetaData
                 moEventReference = New clEventReference(oDataBlock, oReader(0))
 
                 oBulkLoadQuery = New clSQLQueryNew(xtbl.ER.Table)
-                oBulkLoadQuery.Where.AddSimplePart(xtbl.ER.EV, moEventReference.Event.Key)
+                oBulkLoadQuery.Where.AddSimplePart(xtbl.ER.EventID, moEventReference.Event.Key)
                 oBulkLoadQuery.Where.AddSimplePart(xtbl.ER.Owner, xtbl.ER.Table.DefaultOwner())
                 ' Leaves out the reference already held, so it is not listed twice.
-                oBulkLoadQuery.Where.AddSimplePart(xtbl.ER.Identifier, moEventReference.Key, enClause_Operator.Clause_NotEqual)
+                oBulkLoadQuery.Where.AddSimplePart(xtbl.ER.ID, moEventReference.Key, enClause_Operator.Clause_NotEqual)
                 For Each oRow As clRowData In oBulkLoadQuery.GetRowDataList(oDataBlock)
                     mColOtherEventReferences.Add(New clEventReference(oDataBlock, oRow))
                 Next

@@ -17,7 +17,7 @@ Public Class clDataChangeEvent_CalcParameter : Inherits clDataChangeEventMgr.clM
 
     Public Overrides Function Run(DataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
         ' Only acts on changes before they are written; inserts and deletes pass unchecked.
-        If (lType And clDataChangeEventMgr.enChangeEventMessageType.lEC_Changed) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.lECB_BeforeChanges) > 0 Then
+        If (lType And clDataChangeEventMgr.enChangeEventMessageType.Update) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.Before) > 0 Then
 
             ' Check if calculation is already in progress
             If (oRowOld.ContainsField("6I66A") AndAlso Not oRowOld.FieldData("6I66A", Nothing).Empty) OrElse oDiffRow.ContainsField("6I66A") Then

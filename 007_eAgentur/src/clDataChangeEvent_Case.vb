@@ -8,9 +8,9 @@ Public Class clDataChangeEvent_Case
                                 oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
 
     Try
-      If (lType And clDataChangeEventMgr.enChangeEventMessageType.Execute) > 0 Then
+      If (lType And clDataChangeEventMgr.enChangeEventMessageType.After) > 0 Then
         If (lType And clDataChangeEventMgr.enChangeEventMessageType.Update) > 0 OrElse
-         (lType And clDataChangeEventMgr.enChangeEventMessageType.Insert) > 0 Then
+         (lType And clDataChangeEventMgr.enChangeEventMessageType.AddNew) > 0 Then
           Dim strArchiveState As String = ""
           ' Falls back to the old row when the new data does not carry the archive state.
           If Not oRowNew.TryFieldDataString("7R807", strArchiveState) Then
@@ -34,8 +34,8 @@ Public Class clDataChangeEvent_Case
         End If
       End If
 
-      If (lType And clDataChangeEventMgr.enChangeEventMessageType.Validate) > 0 Then
-        If (lType And clDataChangeEventMgr.enChangeEventMessageType.Insert) > 0 Then
+      If (lType And clDataChangeEventMgr.enChangeEventMessageType.Before) > 0 Then
+        If (lType And clDataChangeEventMgr.enChangeEventMessageType.AddNew) > 0 Then
           ' A set 7R811 on the old row is written back into the statement if the new data does not
           ' keep it set.
           If Not GetFieldData(oDiffRow, oRowNew, oRowOld, "7R811").ValueBoolean AndAlso oRowOld IsNot Nothing Then

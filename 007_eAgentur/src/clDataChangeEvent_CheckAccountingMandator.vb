@@ -6,7 +6,7 @@ Public Class clDataChangeEvent_CheckAccountingMandator
 	Public Overrides Function Run(ByVal DataBlock As clDataBlock, ByVal lType As clDataChangeEventMgr.enChangeEventMessageType, ByVal oSQL As clSQLQuery, ByVal oDiffRow As clRowData, ByVal oRowNew As clRowData, ByVal oRowOld As clRowData, ByVal strUser As String) As Object
 		' When bit 512 of lType is set, nothing is done.
 		If (lType And 512) = 0 Then
-			If mdTools.IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.OnAddedMandator) Then
+			If mdTools.IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew) Then
 				Dim riMandator = New clRowIdentifier(oRowNew.Key, xtbl.MN.Table)
 				' The MN record uses the same key as the mandator, keeping the two in step.
 				If DataBlock.GetDataEngine.CheckUniqueID(riMandator) Then
@@ -16,7 +16,7 @@ Public Class clDataChangeEvent_CheckAccountingMandator
 					rowMandator.Status = clRowData.enRowStatus.enPreparedForAdding
 					rowMandator.Save(DataBlock, Nothing, Nothing)
 				End If
-			ElseIf mdTools.IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.OnDeletingMandator) Then
+			ElseIf mdTools.IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Delete) Then
 				' The MN record is removed while the mandator is being deleted, and only if it
 				' exists.
 				If DataBlock.GetDataEngine.CheckIDExists(New clRowIdentifier(oRowOld.Key, xtbl.MN.Table)) Then

@@ -13,7 +13,7 @@ Public Class clDataChangeEvent_Compliance
     Public Overrides Function Run(DataBlock As clDataBlock, lType As enChangeEventMessageType, oSession As clSession) As Object
 
         'Hidden fields could not be controlled in this event
-        If IsFlagSet(lType, enChangeEventMessageType.dcDeleting) OrElse IsFlagSet(lType, enChangeEventMessageType.dcHideFieldValue) Then
+        If IsFlagSet(lType, enChangeEventMessageType.Delete) OrElse IsFlagSet(lType, enChangeEventMessageType.Anonymise) Then
             Return Nothing
         End If
 

@@ -11,13 +11,13 @@ Public Class clDataChangeEvent_ConfigHash
     Public Overrides Function Run(oDataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
 
         ' Final messages are ignored.
-        If lType And clDataChangeEventMgr.enChangeEventMessageType.Final Then Return Nothing
+        If lType And clDataChangeEventMgr.enChangeEventMessageType.After Then Return Nothing
 
         Dim oRow As clRowData
         ' A create hashes a copy of the new row, and a delete uses the old row as it stands. An
         ' update overlays the changed fields on a copy of the old row, so oRow holds the complete
         ' row as it is after the change.
-        If lType And clDataChangeEventMgr.enChangeEventMessageType.Create Then
+        If lType And clDataChangeEventMgr.enChangeEventMessageType.AddNew Then
             oRow = oRowNew.Clone
         ElseIf lType And clDataChangeEventMgr.enChangeEventMessageType.Delete Then
             oRow = oRowOld
@@ -31,7 +31,7 @@ Public Class clDataChangeEvent_ConfigHash
 
         ' CreateFiles runs only fill rows that have no hash or path yet; all other rows return
         ' here.
-        If mdTools.IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.CreateFiles) Then
+        If mdTools.IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.ApplyConfig) Then
 
             If Not oRow.Table.ContainsConfigPathColumn OrElse Not oRow.Table.ContainsConfigHashColumn Then Return Nothing
 
@@ -76,7 +76,7 @@ Public Class clDataChangeEvent_ConfigHash
                 If oRow.Table.ContainsConfigIgnoreColumn AndAlso oRow.ContainsField(oRow.Table.ConfigIgnoreField.FieldID) AndAlso oRow.FieldData(oRow.Table.ConfigIgnoreField.FieldID).ValueBoolean Then
                     oSQL.AddFieldAndValue(oRow.Table.ConfigHashField, Nothing)
                     oSQL.AddFieldAndValue(oRow.Table.ConfigPathField, Nothing)
-                ElseIf oRow.TableID <> "9S" AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.InsertOrUpdate) > 0 Then
+                ElseIf oRow.TableID <> "9S" AndAlso (lType And (clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update)) > 0 Then
                     ' The hash is taken from the row returned by ChangeOwnerInConfigurationRow
                     ' with "configuration", the same step every other hashing path here applies
                     ' before GetGitHash.
@@ -88,7 +88,7 @@ Public Class clDataChangeEvent_ConfigHash
 
         ' Insert and update messages end here, with any hash already on oSQL. Other message types
         ' go on to regenerate the affected element.
-        If lType And clDataChangeEventMgr.enChangeEventMessageType.InsertOrUpdate Then
+        If lType And (clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update) Then
             Return Nothing
         End If
 
@@ -101,7 +101,7 @@ Public Class clDataChangeEvent_ConfigHash
         ' An empty 9S805 means the CMS row is hashed as its own element. Otherwise 9S803 to 9S805
         ' name the row set it belongs to, and that whole set is hashed as one file.
         If oConfigRow.FieldData("9S805").Empty Then
-            If lType And clDataChangeEventMgr.enChangeEventMessageType.Delete OrElse lType And clDataChangeEventMgr.enChangeEventMessageType.Create Then
+            If lType And clDataChangeEventMgr.enChangeEventMessageType.Delete OrElse lType And clDataChangeEventMgr.enChangeEventMessageType.AddNew Then
                 If oConfigRow.ContainsField("9S67Q") Then
                     If Not oConfigRow.FieldData("9S67Q").Empty Then
                         Dim oFileQuery As New clSQLQueryNew(FI.Table, enSqlFlags.None)
@@ -126,7 +126,7 @@ Public Class clDataChangeEvent_ConfigHash
                 SetConfigElement(oDataBlock, oRow, GetFileName(oRow), GetGitHash(oRow))
             End If
         Else
-            If lType And clDataChangeEventMgr.enChangeEventMessageType.Delete OrElse lType And clDataChangeEventMgr.enChangeEventMessageType.Create Then
+            If lType And clDataChangeEventMgr.enChangeEventMessageType.Delete OrElse lType And clDataChangeEventMgr.enChangeEventMessageType.AddNew Then
                 If oConfigRow.ContainsField("9S67Q") AndAlso Not oConfigRow.FieldData("9S67Q").Empty Then
                     Dim oFileQuery As New clSQLQueryNew(FI.Table, enSqlFlags.None)
                     oFileQuery.Where.AddSimplePart("7Q813", oConfigRow.FieldData("9S67Q").Value)
@@ -348,7 +348,7 @@ Public Class clDataChangeEvent_ConfigHash
     Private Shared Sub CreateRowSetElementConfig(oDataBlock As clDataBlock, oConfigRow As clRowData, lType As clDataChangeEventMgr.enChangeEventMessageType)
         ' Nothing happens during CreateFiles runs, or when CreateSubRowSetElementConfig found no
         ' row.
-        If oConfigRow IsNot Nothing AndAlso Not mdTools.IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.CreateFiles) Then
+        If oConfigRow IsNot Nothing AndAlso Not mdTools.IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.ApplyConfig) Then
 
             Dim oConfigQuery As clSQLQueryNew = GetRowSetBaseQuery(oConfigRow.Table, RowSetConfigTables(oConfigRow.Table))
             Dim oConfigElements As New List(Of clRowData)

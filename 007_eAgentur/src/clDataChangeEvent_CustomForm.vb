@@ -10,8 +10,8 @@ Public Class clDataChangeEvent_CustomForm
 #Region "Run Event"
     Public Overrides Function Run(DataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
         Try
-            If (lType And clDataChangeEventMgr.enChangeEventMessageType.ecmtAfterUpdate) > 0 Then
-                If (lType And clDataChangeEventMgr.enChangeEventMessageType.ecmtFieldFALSEtoTRUE_E) > 0 OrElse (lType And clDataChangeEventMgr.enChangeEventMessageType.ecmtFieldValueChanged_E) > 0 Then
+            If (lType And clDataChangeEventMgr.enChangeEventMessageType.Before) > 0 Then
+                If (lType And clDataChangeEventMgr.enChangeEventMessageType.AddNew) > 0 OrElse (lType And clDataChangeEventMgr.enChangeEventMessageType.Update) > 0 Then
                     Patch(oSQL, oDiffRow, oRowNew, "91001")
                     Patch(oSQL, oDiffRow, oRowNew, "91803")
                 End If

@@ -121,7 +121,7 @@ Public Class clDataChangeEvent_DataSanityT20
                 Dim rdBeteiligung As clRowData = oDataBlock.GetRow(New clRowIdentifier(strKundenNr, rdVT.Owner, eAgentur.xtbl.BN.Table), True, False)
                 ' The participation is deleted only if it was actually loaded, so a missing
                 ' record is skipped.
-                If rdBeteiligung.Status = clRowData.enDBStatus.Loaded Then
+                If rdBeteiligung.Status = clRowData.enRowStatus.enReady Then
                     oDataBlock.GetDataEngine().DeleteRecord(oDataBlock, rdBeteiligung, Nothing, Nothing, Nothing)
                 End If
             End If

@@ -7,22 +7,22 @@ Public Class clDataChangeEvent_DataSanity_AddressFields_T21_T23_T2A_TH0 : Inheri
     Public Overrides Function Run(DataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
 
         ' Replacing a convention client and direct imports bypass both checks.
-        If (lType And clDataChangeEventMgr.enChangeEventMessageType.lEC_ReplaceConvClient) > 0 Then 'no Check 
+        If (lType And clDataChangeEventMgr.enChangeEventMessageType.ChangeIDReferenceUpdate) > 0 Then 'no Check 
             Return Nothing
         End If
 
-        If (lType And clDataChangeEventMgr.enChangeEventMessageType.lEC_ImportDirect) > 0 Then 'no Check 
+        If (lType And clDataChangeEventMgr.enChangeEventMessageType.Synchronizing) > 0 Then 'no Check 
             Return Nothing
         End If
 
 
         ' For any other change type oRow stays Nothing, and both checks below are skipped.
         Dim oRow As clRowData = Nothing
-        If (lType And clDataChangeEventMgr.enChangeEventMessageType.lEC_InsertedRow) > 0 Then
+        If (lType And clDataChangeEventMgr.enChangeEventMessageType.AddNew) > 0 Then
             ' On insert every field of the new row is checked; on change only the changed fields
             ' are.
             oRow = oRowNew
-        ElseIf (lType And clDataChangeEventMgr.enChangeEventMessageType.lEC_Changed) > 0 Then
+        ElseIf (lType And clDataChangeEventMgr.enChangeEventMessageType.Update) > 0 Then
             oRow = oDiffRow
         End If
 

@@ -5,7 +5,7 @@ Public Class clDataChangeEvent_DataSanity_BetNr_Field
         ' Static, so the flag is read on the first call only and kept for the rest of the process.
         Static Disable_Set_Missing_BetNr As Boolean = IsDebugFlagTrue("DISABLE_SET_MISSING_BETNR", False)
         If Disable_Set_Missing_BetNr Then Return Nothing
-        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Insert) Then
+        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.AddNew) Then
             Select Case oRowNew.Table.TableID
                 Case "60" : SetBetNr(DataBlock, oSQL, oRowNew, "60680")
                 Case "65" : SetBetNr(DataBlock, oSQL, oRowNew, "65680")

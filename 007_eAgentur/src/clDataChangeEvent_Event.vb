@@ -2,7 +2,7 @@ Public Class clDataChangeEvent_Event
     Inherits clDataChangeEventMgr.clMessage
 
     Public Overrides Function Run(DataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
-        If (lType And clDataChangeEventMgr.enChangeEventMessageType.enDOM_UpdateOccured) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.enDOM_Before) > 0 Then
+        If (lType And clDataChangeEventMgr.enChangeEventMessageType.Update) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.Before) > 0 Then
             Try
 
                 Dim strOldID As String = Nothing

@@ -20,7 +20,7 @@ Public Class clDataChangeEvent_File
     strNewStorageProvider = oTempFieldData.ValueString
 
     'Designation und Data type werden immer beim Speichern berechnet -------
-    If (lType And clDataChangeEventMgr.enChangeEventMessageType.Add) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.WriteMask) > 0 Then
+    If (lType And (clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update)) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.Before) > 0 Then
 
       'Systemspalte Designation / DataType ----------------------------------------------------
       '"Designation" aufteilen in Name, ggf. Nummerierung und Endung.
@@ -63,7 +63,7 @@ Public Class clDataChangeEvent_File
       End Try
     End If
 
-    If (lType And (clDataChangeEventMgr.enChangeEventMessageType.SaveIfNew Or clDataChangeEventMgr.enChangeEventMessageType.SaveIfExists)) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.ChangedArchiveStorage) = 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.ApplyConfig) = 0 Then
+    If (lType And (clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update)) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.ChangedArchiveStorage) = 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.ApplyConfig) = 0 Then
 
       If (MakeText(FixPath(strNewStorageProvider)).EqualsCI(FixPath(strOldStorageProvider)) = False) AndAlso strOldStorageProvider <> clArchive.cstrFilenameEMail Then
 
@@ -72,7 +72,7 @@ Public Class clDataChangeEvent_File
         If (IsNotEmpty(strOldStorageProvider) AndAlso Not strOldStorageProvider.EqualsCI(strNewStorageProvider)) OrElse
            ((oDiffRow.ContainsField("7Q803") AndAlso IsNotEmpty(strOldStorageProvider) AndAlso Not (strOldStorageProvider.EqualsCI(strNewStorageProvider)))) Then
 
-          If (lType And clDataChangeEventMgr.enChangeEventMessageType.DoCheckIn) > 0 AndAlso
+          If (lType And clDataChangeEventMgr.enChangeEventMessageType.Synchronizing) > 0 AndAlso
              clArchiveStorage.IsDefaulStorage(strOldStorageProvider) AndAlso Not clArchiveStorage.IsDefaulStorage(strNewStorageProvider) Then
 
             Throw New mimevel.common.Exceptions.MimevelException(mdGlobals._TF("Der Storageprovider darf beim FI-Datensatz {0} beim Sync nicht vom Default-Storage {1} zu einem anderen Storage {2} geändert werden.", oRowNew.Key, strOldStorageProvider, strNewStorageProvider))

@@ -126,7 +126,7 @@ Public Class clDataChangeEvent_FondsValue
         Continue For
       End If
       wam.BuchungsSumme = ldecSumme
-      If lType = clDataChangeEventMgr.enChangeEventMessageType.Check AndAlso ldecSumme = Decimal.Zero AndAlso wam.Row.Status = clRowData.enRowStatus.enPreparedForAdding Then
+      If lType = (clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete) AndAlso ldecSumme = Decimal.Zero AndAlso wam.Row.Status = clRowData.enRowStatus.enPreparedForAdding Then
         Continue For
       End If
       wam.Save()

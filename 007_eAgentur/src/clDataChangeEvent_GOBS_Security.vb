@@ -125,7 +125,7 @@ Public Class clDataChangeEvent_GOBS_Security
                         If lstDummies.Count > 0 Then
                             ' Without the Synchronizing flag the delete is refused. A synced
                             ' delete is only logged and goes ahead.
-                            If (lType And clDataChangeEventMgr.enChangeEventMessageType.Synchronizing) = clDataChangeEventMgr.enChangeEventMessageType.__Blank__ Then
+                            If (lType And clDataChangeEventMgr.enChangeEventMessageType.Synchronizing) = clDataChangeEventMgr.enChangeEventMessageType.NoFlags Then
                                 Throw New clLocalizedException("Löschen fehlgeschlagen: " & vbCrLf & "Die Buchung muss über den Stapelbuchungsdialog gelöscht werden." & vbCrLf & "{0}", String.Join(vbCrLf, lstDummies.ToArray()))
                             Else
                                 mdTracer.Trace(LogLevel.Information, "clDataChangeEvent_GOBS_Security:Import deleted transaction from sync", _TF("Import einer gelöschten Buchung {0} aus dem Sync, bei dem die offenen Posten nicht automtisch angepasst werden können." & vbCrLf & "{1}", oRowOld.Identifier.WebFullID, String.Join(vbCrLf, lstDummies.ToArray())))
@@ -156,7 +156,7 @@ Public Class clDataChangeEvent_GOBS_Security
                         End If
                     End If
             End Select
-        ElseIf (lType And clDataChangeEventMgr.enChangeEventMessageType.ExportDone) > 0 Then
+        ElseIf (lType And clDataChangeEventMgr.enChangeEventMessageType.After) > 0 Then
             Select Case oTbl.TableID
                 Case "60"
                     If oSQL.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_INSERT Then
@@ -191,7 +191,7 @@ Public Class clDataChangeEvent_GOBS_Security
                         Case clSQLQuery.STATEMENT_TYPE.TYPE_UPDATE
                             ' Skipped while configuration is being applied, so no dialog appears
                             ' then.
-                            If (lType And clDataChangeEventMgr.enChangeEventMessageType.ApplyConfig) = clDataChangeEventMgr.enChangeEventMessageType.__Blank__ Then
+                            If (lType And clDataChangeEventMgr.enChangeEventMessageType.ApplyConfig) = clDataChangeEventMgr.enChangeEventMessageType.NoFlags Then
                                 Dim iOldBuchungsGruppeId = oRowOld.FieldData("6166B").ValueInteger
                                 Dim iNewBuchungsGruppeId = oRowNew.FieldData("6166B").ValueInteger
                                 If iOldBuchungsGruppeId <> iNewBuchungsGruppeId Then

@@ -5,7 +5,7 @@ Public Class clDataChangeEvent_Inbox
 		' Returns early when foreign inbox creation is switched off in the database
 		' properties, and for every kind of delete message.
 		If Not Settings.DBProps.ForeignInboxElementCreation.Value Then Return Nothing
-		If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Delete) OrElse IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After_Delete) Then Return Nothing
+		If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Delete) OrElse IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete) Then Return Nothing
 
 		' Items are only created after a new row is added, never on update.
 		If CBool(lType And clDataChangeEventMgr.enChangeEventMessageType.After) AndAlso CBool(lType And clDataChangeEventMgr.enChangeEventMessageType.AddNew) Then
@@ -15,9 +15,9 @@ Public Class clDataChangeEvent_Inbox
 			Dim oCareAgreements As List(Of clCareAgreement)
 			Dim clBulk As clRowObjectsBulk
 
-			' Only T0000 items addressed to recipient tables 10, 20 or 80 and targeting table
-			' 7L produce T0010 items for care agreement holders.
-			If II.Type = xtbl.IT.T0000 AndAlso II.RecipientTable.IsAnyOf("10", "20", "80") AndAlso II.TargetTable = "7L" Then
+			' Only inbox items addressed to recipient tables 10, 20 or 80 and targeting table
+			' 7L produce foreign inbox items for care agreement holders.
+			If II.Type = clInboxItem.enRecipientItemType.enInbox AndAlso II.RecipientTable.IsAnyOf("10", "20", "80") AndAlso II.TargetTable = "7L" Then
 				dt = DateTime.Now
 
 				oBEIdOfPO = clInboxItem.GetInboxRecipient(DataBlock, II.Recipient)
@@ -42,7 +42,7 @@ Public Class clDataChangeEvent_Inbox
 								Dim NewInboxItem As New clInboxItem(DataBlock)
 								NewInboxItem.Target = II.Identifier
 								NewInboxItem.Recipient = oBE
-								NewInboxItem.Type = xtbl.IT.T0010
+								NewInboxItem.Type = clInboxItem.enRecipientItemType.enForeignInbox
 								NewInboxItem.Subject = oEventArgs.Subject
 								NewInboxItem.Published = oEventArgs.Published
 								NewInboxItem.SaveBulk(clBulk)

@@ -97,7 +97,7 @@ Public Class clDataChangeEvent_Newsletter
     Public Overrides Function Run(DataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
         If colNewsletterSettings.Count = 0 Then Return Nothing
 
-        Dim bNoSQLProtocol As Boolean = IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.atNoSQLProtocol)
+        Dim bNoSQLProtocol As Boolean = IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Synchronizing)
 
         For Each oSetting As clSettings.clWebSetting In colNewsletterSettings
             If MakeBool(oSetting.GetSetting("skip")) Then Continue For
@@ -118,7 +118,7 @@ Public Class clDataChangeEvent_Newsletter
                         If oRowNew.Fields.Contains(oMonitoredField) Then colChangedFields.Add(oMonitoredField.FieldID)
                     End If
                 Next
-                If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.atSearchFieldChanged) Then
+                If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Delete) Then
                     'If searchfield is changed, the newsletterID may be updated also!
                     colChangedFields.AddRange(xtbl.AD.Table.Fields.Select(Function(oField As FieldMap.Entry) oField.FieldID))
                 End If
@@ -160,7 +160,7 @@ Public Class clDataChangeEvent_Newsletter
 
 
                     Dim oNewsletterContact = oNewsLetter.CreateContact(oAddress)
-                    If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.atCreateSearchField) Then
+                    If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.AddNew) Then
                         If IsEmpty(oNewsletterContact.Email) Then Return Nothing
                         'If Newlestter Key is not set, we should add a contact here.
                         If bHasOptin Then
@@ -178,7 +178,7 @@ Public Class clDataChangeEvent_Newsletter
                             oNewsLetter.UpdateSubscribtion(oNewsletterContact)
                             oSQ.Message = _TF("{0} and {1} ID {2}", GetDescription(clNewsletter.enNewsletterAction.enUpdate), GetDescription(clNewsletter.enNewsletterAction.enSubscribe), strMailchimpID)
                         End If
-                    ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.lmDeleted) Then
+                    ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Anonymise) Then
                         If CType(oNewsLetter.DeleteAndAnoymiseAction, clNewsletter.enNewsletterAction) = clNewsletter.enNewsletterAction.enNoSet AndAlso IsNotEmpty(strMailchimpID) Then
                             oNewsLetter.DeleteContact(oNewsletterContact)
                             oRowNew.SetFieldData(oNewsLetter.NewsletterIDFieldID, Nothing, False)
@@ -191,7 +191,7 @@ Public Class clDataChangeEvent_Newsletter
                             End If
                             oSQ.Message = _TF("{0} ID {1}", GetDescription(clNewsletter.enNewsletterAction.enDelete), strMailchimpID)
                         End If
-                    ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.lmCreated) Then
+                    ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Update) Then
                         'Check Email
                         Dim blnDeletedOldContact As Boolean = False
                         Dim strDeleteContactMailchimpID As String = ""
@@ -291,7 +291,7 @@ Public Class clDataChangeEvent_Newsletter
 
                         End If
 
-                    ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.atSearchFieldChanged) AndAlso
+                    ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Delete) AndAlso
                     CType(oNewsLetter.DeleteAndAnoymiseAction, clNewsletter.enNewsletterAction) = clNewsletter.enNewsletterAction.enNoSet AndAlso
                     IsNotEmpty(strMailchimpID) Then
                         oNewsLetter.DeleteContact(oNewsletterContact)

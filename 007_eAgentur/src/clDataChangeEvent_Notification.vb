@@ -30,7 +30,7 @@ Public Class clDataChangeEvent_Notification : Inherits clDataChangeEventMgr.clMe
 
             ' A new record is read from RowNew. Otherwise RowOld is overlaid with the fields
             ' in DiffRow, so the row holds the new values plus the unchanged old ones.
-            If (lType And clDataChangeEventMgr.enChangeEventMessageType.enNewRecord) > 0 Then
+            If (lType And clDataChangeEventMgr.enChangeEventMessageType.AddNew) > 0 Then
                 oRowData = oSession.RowNew.Clone
             Else
                 oRowData = oSession.RowOld.Clone
@@ -504,7 +504,7 @@ Public Class clDataChangeEvent_Notification : Inherits clDataChangeEventMgr.clMe
     ''' enBeforeNotifyUser lets handlers change the list.
     ''' </summary>
     Private Shared Sub SetNotificationUsersOfCase(oDataBlock As clDataBlock, oCase As clCase, nNotification As Integer, oArgs As clNotificationEventArgs, Optional strCurrentUser As String = Nothing)
-        If oCase.Status = clCase.enCaseStatus.enNew Then
+        If oCase.Status = clCase.enCaseStatus.enOpen Then
             oArgs.AddNotificationUser(oCase.CreatedBy, "98")
         ElseIf oCase.Status = clCase.enCaseStatus.enAssigned Then
             oArgs.AddNotificationUser(oCase.AssignedTo, "98")

@@ -3,7 +3,7 @@ Public Class clDataChangeEvent_Payment : Inherits clDataChangeEventMgr.clMessage
     Public Overrides Function Run(DataBlock As eAgentur.clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType,
                                  oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
         ' Only new rows are checked, before they are written.
-        If (lType And clDataChangeEventMgr.enChangeEventMessageType.lECB_BeforeChanges) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.lEC_InsertedRow) > 0 Then
+        If (lType And clDataChangeEventMgr.enChangeEventMessageType.Before) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.AddNew) > 0 Then
             Dim oVerifySQL = New clSQLQueryNew(xtbl.ZV.Table, enSqlFlags.None)
             oVerifySQL.Fields.Add(New clSQLQueryNew.clGroupFunctionField("6J000", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, ""))
 

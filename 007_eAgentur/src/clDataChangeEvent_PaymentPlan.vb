@@ -2,7 +2,7 @@ Public Class clDataChangeEvent_PaymentPlan : Inherits clDataChangeEventMgr.clMes
 
     Public Overrides Function Run(DataBlock As eAgentur.clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType,
                                  oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
-        If (lType And clDataChangeEventMgr.enChangeEventMessageType.lECB_BeforeChanges) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.lEC_InsertedRow) > 0 Then
+        If (lType And clDataChangeEventMgr.enChangeEventMessageType.Before) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.AddNew) > 0 Then
             ' A number is assigned only when 6R806 is missing or empty; a number supplied by the
             ' caller is kept.
             If Not oRowNew.ContainsField("6R806") OrElse oRowNew.FieldData("6R806", Nothing).Empty Then

@@ -7,7 +7,7 @@ Public Class clDataChangeEvent_ProcessRule
 	''' </summary>
 	Public Overrides Function Run(oDataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
 		' wenn der request cancelt wurde, dann haben wir hier nichts mehr zu suchen
-		If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Cancatenate) Then Return Nothing
+		If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Synchronizing) Then Return Nothing
 
 		Try
 			If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.AddNew) AndAlso oRowNew.TableID = "77" Then
@@ -28,7 +28,7 @@ Public Class clDataChangeEvent_ProcessRule
 
 			' The cache refresh runs for every message that gets this far, whatever the table.
 			If MimevelLiveClient IsNot Nothing Then
-				MimevelLiveClient.RefreshCache(mimevel.apiclient.mimevelLive.backoffice.api.v1.system.cache.RefreshCacheType.TABLE_DEFINITIONS)
+				MimevelLiveClient.RefreshCache(mimevel.apiclient.mimevelLive.backoffice.api.v1.system.cache.RefreshCacheType.ProcessRule)
 			End If
 		Catch ex As Exception
 			ShowError(ex, _T("Error in clDataChangeEvent_ProcessRule"))
@@ -73,7 +73,7 @@ Public Class clDataChangeEvent_ProcessRule
 		oPZ.Where.AddSimplePart("A0999", oRowNew.FieldData("77999").ValueString)
 		oFirstRow = oPZ.GetFirstRowData(oDataBlock)
 
-		If oFirstRow.FieldData("A0808").ValueInteger <> enProcessStatus.ProcessDone Then
+		If oFirstRow.FieldData("A0808").ValueInteger <> clProcess.enProcessor.Web Then
 			Dim strActionKey = oRowNew.FieldData("77800").ValueString
 			For Each oEnum In [Enum].GetValues(GetType(clWiederVorlageRegel.enSpecialConditions))
 				If strActionKey.StartsWith(oEnum.ToString() & ",") Then
@@ -146,8 +146,8 @@ Public Class clDataChangeEvent_ProcessRule
 
 		Dim blRuleMatches = True
 		' Unlike the add path, a special condition prefix only blocks the rule while the A0
-		' process is not done.
-		If oFirstRow.FieldData("A0808").ValueInteger <> enProcessStatus.ProcessDone Then
+		' process does not run on the web.
+		If oFirstRow.FieldData("A0808").ValueInteger <> clProcess.enProcessor.Web Then
 			Dim strActionKey = GetFieldData(oDiffRow, oRowNew, oRowOld, "77800").ValueString
 			For Each oEnum In [Enum].GetValues(GetType(clWiederVorlageRegel.enSpecialConditions))
 				If strActionKey.StartsWith(oEnum.ToString() & ",") Then

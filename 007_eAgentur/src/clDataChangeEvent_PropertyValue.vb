@@ -3,7 +3,7 @@ Public Class clDataChangeEvent_PropertyValue
 
     Public Overrides Function Run(DataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
 
-        If (lType And clDataChangeEventMgr.enChangeEventMessageType.Delete) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.UnDelete) > 0 AndAlso oRowOld.ContainsField("7P67N") AndAlso Not oRowOld.FieldData("7P67N").Empty Then
+        If (lType And clDataChangeEventMgr.enChangeEventMessageType.Delete) > 0 AndAlso (lType And clDataChangeEventMgr.enChangeEventMessageType.After) > 0 AndAlso oRowOld.ContainsField("7P67N") AndAlso Not oRowOld.FieldData("7P67N").Empty Then
             Dim qPV As New clSQLQueryNew(xtbl.PJ.Table)
             qPV.Fields.Add(New clSQLQueryNew.clGroupFunctionField("7M000", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, ""))
             qPV.Where.AddSimplePart("7M67N", oRowOld.FieldData("7P67N").ValueString)

@@ -3,7 +3,7 @@ Public Class clDataChangeEvent_Right
 
     Public Overrides Function Run(DataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
 
-        If (lType And clDataChangeEventMgr.enChangeEventMessageType.Save) > 0 Then
+        If (lType And clDataChangeEventMgr.enChangeEventMessageType.After) > 0 Then
             Dim curID = GetFieldData(oDiffRow, oRowNew, oRowOld, "99698").ValueString
             If mdTools.IsNotEmpty(strUser) AndAlso MimevelLiveClient IsNot Nothing Then
                 mdTools.StartInThread(Sub() MimevelLiveClient.ReloadRights(curID))

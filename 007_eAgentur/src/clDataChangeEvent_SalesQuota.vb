@@ -2,7 +2,7 @@ Public Class clDataChangeEvent_SalesQuota
     Inherits clDataChangeEventMgr.clMessage
 
     Public Overrides Function Run(DataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
-        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.enDOM_InsertOccured) Then
+        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew) Then
             ' Daten wurden neu angelegt
             If oRowNew.TableID = "20" Then
                 ' Verträge die nicht auf einem Verkaufskontingent Produkt sind, werden nicht berücksichtigt.
@@ -16,7 +16,7 @@ Public Class clDataChangeEvent_SalesQuota
                 End If
             End If
 
-        ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.enDOM_UpdateOccured) Then
+        ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update) Then
             ' Daten wurden geändert
             If oRowNew.TableID = "20" Then
                 ' Verträge die nicht auf einem Verkaufskontingent Produkt sind, werden nicht berücksichtigt.
@@ -55,7 +55,7 @@ Public Class clDataChangeEvent_SalesQuota
                 End If
             End If
 
-        ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.enDOM_Before) Then
+        ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update) Then
             If oRowNew.TableID = "39" Then
                 ' Prüfung ob erfolgreiche Lastschriftsätze von Kunden mit einem Verkaufskontingent verbunden sind.
                 If Not oDiffRow.ContainsField("39804") Then Return Nothing
@@ -69,7 +69,7 @@ Public Class clDataChangeEvent_SalesQuota
                     Throw New mimevel.common.Exceptions.MimevelException(_T("Der Zahlungsstatus kann nicht geändert werden, weil er auf Grund bestehender Verbindungen dazu führen würde, dass Kunden nicht mehr Verkaufskontingenten zugeordnet sind."))
                 End If
             End If
-        ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.enDOM_Delete) Then
+        ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Delete) Then
             Dim bulk As New clRowObjectsBulk
             For Each oSQU As clSalesQuotaUsage In clSalesQuotaUsage.GetSalesQuotaUsage(DataBlock, oRowOld.Identifier)
                 oSQU.DeleteBulk(bulk)

@@ -25,7 +25,7 @@ Public Class clDataChangeEvent_ScriptManagerCache
         ' when a client exists and the server version is above 5.31.0323.
         StartInThread(Sub()
                           'Caches invalidieren. Achtung, das kostet dann später auch bei nächsten Abfragen wieder Zeit! (daher nicht auf allen Maschinen gleichzeitig ausführen)
-                          If MimevelLiveClient IsNot Nothing AndAlso GetMimevelLiveVersion() > New System.Version("5.31.0323") Then MimevelLiveClient.RefreshCache(RefreshCacheType.All)
+                          If MimevelLiveClient IsNot Nothing AndAlso GetMimevelLiveVersion() > New System.Version("5.31.0323") Then MimevelLiveClient.RefreshCache(RefreshCacheType.Script)
                       End Sub)
         Return Nothing
     End Function

@@ -4,7 +4,7 @@ Public Class clDataChangeEvent_Setting
     Public Overrides Function Run(DataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
         Try
             Select Case CoreFlags(lType)
-                Case clDataChangeEventMgr.enChangeEventMessageType.enDOM_UpdateOccured
+                Case clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update
                     If oRowNew.Key.Equals("WebServerSettings") AndAlso oDiffRow.ContainsField("93001") Then
                         ' Webserver Cache leeren
                         mdRestClients.ClearClients()
@@ -13,7 +13,7 @@ Public Class clDataChangeEvent_Setting
             End Select
             StartInThread(Sub()
                               If mdEService.GetMimevelLiveVersion > New Version("5.31.0323") Then
-                                  mimevelLiveClient.RefreshCache()
+                                  mimevelLiveClient.RefreshCache(mimevel.apiclient.mimevelLive.backoffice.api.v1.system.cache.RefreshCacheType.Setting)
                               End If
 
                           End Sub)

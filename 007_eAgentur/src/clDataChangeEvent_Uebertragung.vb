@@ -4,54 +4,54 @@ Public Class clDataChangeEvent_Uebertragung
     Inherits clDataChangeEventMgr.clMessage
 
     Public Overrides Function Run(oDataBlock As clDataBlock, lType As clDataChangeEventMgr.enChangeEventMessageType, oSQL As clSQLQuery, oDiffRow As clRowData, oRowNew As clRowData, oRowOld As clRowData, strUser As String) As Object
-        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Imported) Then Return Nothing
+        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Synchronizing) Then Return Nothing
 
-        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Updated) AndAlso oRowNew.TableID = "20" Then
+        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update) AndAlso oRowNew.TableID = "20" Then
             HandleUpdateVT(oDataBlock, oDiffRow, oRowNew, oRowOld)
         End If
 
-        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Created) AndAlso oRowNew.TableID = "G0" Then
+        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew) AndAlso oRowNew.TableID = "G0" Then
             Return HandleAddNewWE(oDataBlock, oRowNew)
-        ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Updated) AndAlso oRowNew.TableID = "G0" AndAlso oDiffRow.ContainsField("G0801") Then
+        ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update) AndAlso oRowNew.TableID = "G0" AndAlso oDiffRow.ContainsField("G0801") Then
             Return HandleUpdateWE(oDataBlock, oDiffRow, oRowNew, oRowOld)
         End If
 
-        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Deleted) AndAlso oRowOld.TableID = "G0" Then
+        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete) AndAlso oRowOld.TableID = "G0" Then
             HandleDeleteWE(oDataBlock, oRowOld)
         End If
 #Region "Buchungen"
 
-        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Created) AndAlso oRowNew.TableID = "60" Then
+        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew) AndAlso oRowNew.TableID = "60" Then
             Return HandleAddNewBD(oDataBlock, oRowNew)
         End If
 
-        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Deleted) AndAlso oRowOld.TableID = "60" Then
+        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete) AndAlso oRowOld.TableID = "60" Then
             HandleDeleteBD(oDataBlock, oRowOld)
         End If
 
 #End Region
 
 #Region "Anteilsbewegung"
-        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Created) AndAlso oRowNew.TableID = "8A" Then
+        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew) AndAlso oRowNew.TableID = "8A" Then
             Return HandleAddNewAB(oDataBlock, oRowNew)
-        ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Updated) AndAlso oRowNew.TableID = "8A" AndAlso oDiffRow.ContainsField("8A802") Then
+        ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update) AndAlso oRowNew.TableID = "8A" AndAlso oDiffRow.ContainsField("8A802") Then
             Return HandleUpdateAB(oDataBlock, oDiffRow, oRowNew, oRowOld)
         End If
 
-        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Deleted) AndAlso oRowOld.TableID = "8A" Then
+        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete) AndAlso oRowOld.TableID = "8A" Then
             HandleDeleteAB(oDataBlock, oRowOld)
         End If
 
 #End Region
 
 #Region "Provisionen"
-        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Created) AndAlso oRowNew.TableID = "30" Then
+        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew) AndAlso oRowNew.TableID = "30" Then
             Return HandleAddNewPV(oDataBlock, oRowNew)
-        ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Updated) AndAlso oRowNew.TableID = "30" AndAlso oDiffRow.ContainsField("30007") Then
+        ElseIf IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update) AndAlso oRowNew.TableID = "30" AndAlso oDiffRow.ContainsField("30007") Then
             Return HandleUpdatePV(oDataBlock, oDiffRow, oRowNew, oRowOld)
         End If
 
-        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.Deleted) AndAlso oRowOld.TableID = "30" Then
+        If IsFlagSet(lType, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete) AndAlso oRowOld.TableID = "30" Then
             HandleDeletePV(oDataBlock, oRowOld)
         End If
 

@@ -569,93 +569,9 @@ Partial Public Class clDataEngine
             ' Start runs at most once per stream; later calls return without doing anything.
             If moRunner Is Nothing Then
                 Using oConnManager As clDBConnManager = DataEngine.ExecLayer.BeginUseConnection()
-                    ' Everything inside this lambda runs on the runner thread and hands rows to
-                    ' consumers only through RowQueue, moFirstRow, Count and DataAvailable.
-                    moRunner = New Thread(Sub()
-                                              Using oConn = DataEngine.ExecLayer.BeginUseConnection()
-
-                                                  ' The reader owns its own connection usage;
-                                                  ' CommandBehavior.CloseConnection closes that
-                                                  ' connection when the reader is disposed at the end
-                                                  ' of this block.
-                                                  Using oReader As DbDataReader = DataEngine.ExecLayer.ExecuteDataReader(SQL, Parameters, Nothing, True, False, -1, CommandBehavior.CloseConnection)
-                                                      Count = 0
-                                                      Dim oLast As clRowData = Nothing
-
-                                                      Dim dtNormalData As DateTime = #1/1/2000#
-
-                                                      Dim strFields(oReader.FieldCount - 1) As String
-                                                      Dim lRuns As Integer = 0
-                                                      ' MaxLines = -1 means no limit; otherwise reading
-                                                      ' stops after MaxLines rows, even though the query
-                                                      ' may return MaxLines + 1.
-                                                      While oReader.Read() AndAlso (MaxLines = -1 OrElse Count < MaxLines)
-                                                          lRuns = lRuns + 1
-
-                                                          Dim oCurrentRow As clRowData = Nothing
-                                                          For lField As Integer = 0 To oReader.FieldCount - 1
-                                                              Dim Value As Object = oReader.Item(lField)
-
-                                                              Dim strData As String
-                                                              If TypeOf (Value) Is DateTime Then
-                                                                  strData = CType(Value, DateTime).ToString("HH:mm:ss")
-                                                              ElseIf TypeOf (Value) Is Long Then
-                                                                  strData = Date.FromFileTimeUtc(CType(Value, Long))
-                                                              Else
-                                                                  If vbTimerOutput Then
-                                                                      clProfiling.PrintTimer("Reader: ERROR")
-                                                                  End If
-                                                                  Throw New Exception("Value is of Type " + Value.GetType().Name() + ". Expected Datetime")
-                                                              End If
-
-                                                              Select Case lField
-                                                                  Case 0
-                                                                      oCurrentRow = New clRowData(VotingTable(), strData)
-                                                                  Case 1
-                                                                      dtNormalData.AddTicks(New TimeSpan(CLng(Value)).Ticks)
-                                                                      oCurrentRow.Timestamp = dtNormalData.ToFileTimeUtc()
-                                                                  Case 2
-                                                                  Case 3
-                                                                      oCurrentRow.Key = strData
-                                                                  Case Else
-                                                                      strFields(lField - 3) = strData
-                                                              End Select
-                                                          Next
-
-                                                          oCurrentRow.RawData = strFields.Clone()
-                                                          oCurrentRow.TypedRawData = {oReader.GetDateTime(0), oReader.GetInt64(1), oReader.GetString(2), oReader.GetString(3), strFields(0)}
-                                                          Count = Count + 1
-
-                                                          If vbTimerOutput Then
-                                                              clProfiling.PrintTimer("Reader: " & oReader.Item(3).ToString() & "; " & oReader.GetInt64(1) & " ; " & New TimeSpan(oCurrentRow.Timestamp))
-                                                          End If
-                                                          SyncLock RowQueue
-                                                              RowQueue.Enqueue(oCurrentRow)
-                                                              If Count = 1 Then moFirstRow = oCurrentRow
-
-                                                              ' DataAvailable is set as soon as the first row is
-                                                              ' queued, so consumers can begin while the rest is
-                                                              ' still being read.
-                                                              If Count = 1 Then
-                                                                  DataAvailable.Set()
-                                                              End If
-                                                          End SyncLock
-                                                      End While
-                                                      If vbTimerOutput Then clProfiling.PrintTimer("******Z")
-
-                                                      ' True whenever the limit was reached, which
-                                                      ' includes the case of exactly MaxLines rows
-                                                      ' existing.
-                                                      DataTruncated = (MaxLines <> -1 AndAlso Count = MaxLines)
-
-                                                      ' Set again after the loop so that consumers waiting
-                                                      ' in WaitForDataAvailable are also released when the
-                                                      ' query returns no rows.
-                                                      DataAvailable.Set()
-                                                  End Using
-                                              End Using
-
-                                          End Sub)
+                    ' The runner thread reads the rows with FetchData and hands them to consumers only
+                    ' through RowQueue, moFirstRow, Count and DataAvailable.
+                    moRunner = New Thread(Sub() FetchData(New clExecLayer.clLockedResource(oConnManager)))
 
                     moRunner.Start()
                     ' The connection usage opened on the calling thread is handed to the runner

@@ -260,7 +260,7 @@ SkipFields:
                     Dim oSession As New clDataChangeEventMgr.clSession With {.SQL = oNewRow, .DiffRow = oDiff, .RowNew = oOriginalRow, .RowOld = oRowInDB, .User = strUser, .SaveSession = oSaveSession}
                     If Me.EnableChangeObserver Then
                         ' A listener answering not OK drops only this row's statement.
-                        If mdGlobals.DataChangeEventMgr.Notify(DataBlock, clDataChangeEventMgr.enChangeEventMessageType.Update Or lAdditionalMessageEventType, oSession).OK = False Then
+                        If mdGlobals.DataChangeEventMgr.Notify(DataBlock, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update Or lAdditionalMessageEventType, oSession).OK = False Then
                             Continue For
                         End If
                         If mdGlobals.DataChangeEventMgr.IsEventRegistered(oOriginalRow.TableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update Or lAdditionalMessageEventType) Then

@@ -43,7 +43,7 @@ Public Class clEloArchiveStorageProvider
         End If
         oEloClient = New EloClient(url, user, pass, defaultmask)
     End Sub
-    Public Function TestConnection() As Boolean
+    Public Function TestConnection() As Boolean Implements IArchiveStorageProvider.TestConnection
         Return oEloClient.TestConnection()
     End Function
 

@@ -688,7 +688,7 @@ Public Class clFile
     End Sub
 
 #Region "Hilfsfunktionen"
-    Public Shared Function GetRelatedFile(oDataBlock As clDataBlock, riTarget As clRowIdentifier, strDMSType As String, arrPossibleExtensions As String()) As clFile
+    Public Shared Function GetRelatedFile(oDataBlock As clDataBlock, riTarget As clRowIdentifier, strDMSType As String, Optional arrPossibleExtensions As String() = Nothing) As clFile
         If riTarget Is Nothing OrElse Not mdTools.IsValidIdentifier(riTarget) Then _
        Throw New ArgumentException("riTarget is not a valid clRowIdentifier")
         If IsEmpty(strDMSType) Then _

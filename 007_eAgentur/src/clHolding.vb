@@ -313,7 +313,7 @@ Public Class clHolding
     Using oSQL As New clSQLQueryNew(AD.Table)
 
       Dim oCustomer As clCustomer = GetCustomer()
-      oSQL.Where.AddSimplePart(AD.ADDRESSID, oCustomer.AddressID)
+      oSQL.Where.AddSimplePart(AD.ID, oCustomer.AddressID)
       oSQL.Where.AddSimplePart(AD.OWNER, Owner)
 
       Dim nRows As Integer = oSQL.GetRows(DataBlock).Count

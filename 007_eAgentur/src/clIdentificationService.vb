@@ -257,7 +257,7 @@ Public Class clIdentificationService
                 Dim oRequest As customers.post.Request
                 ' Person addresses post a Person with names, birth date and citizenships. All
                 ' other types post an Organisation with the company name only.
-                If oAddress.Typ = clAddress.enAdressType.enAddrTypePerson Then
+                If oAddress.Typ = clAddress.enAddressType.enPerson Then
                     Dim oPerson As New customers.post.Person
                     DirectCast(oPerson, customers.post.Request).type = "PERSON"
                     If oAddress.GebDat.HasValue Then

@@ -161,7 +161,7 @@ Public Class clInetTransfer
             Dim strLogUrl As String = PostURL.Replace("&password=" & mdEService.UrlEncode(mdGlobals.Settings.DBProps.PWD.StringValue), "&password=*******")
 
             ' This is a process-wide setting and is set again on every call.
-            Net.ServicePointManager.DefaultConnectionLimit = 50
+            System.Net.ServicePointManager.DefaultConnectionLimit = 50
 
             Dim nRetries As Integer = mdGlobals.Settings.DBProps.MaxHttpConnectRetries.Value
             Dim strRedirect As String = Nothing

@@ -137,24 +137,24 @@ Public Class clInterfaceLog
         End If
 
         Dim oQuery As New clSQLQueryNew(xtbl.IR.Table, enSqlFlags.None) With {.SqlFlags = enSqlFlags.WithNoLock}
-        oQuery.Where.AddSimplePart(xtbl.IR.Field.Interface, If(oAPIClient Is Nothing, "UnknownAPIClient", oAPIClient.InterfaceName))
-        oQuery.Where.AddSimplePart(xtbl.IR.Field.InterfacePartner, If(oAPIClient Is Nothing, "UnknownAPIClientPartner", oAPIClient.PartnerName))
-        oQuery.Where.AddSimplePart(xtbl.IR.Field.ExtID, LOG_WITHOUT_TARGET_MARKER)
-        oQuery.Where.AddSimplePart(xtbl.IR.Field.TargetID, LOG_WITHOUT_TARGET_MARKER)
-        oQuery.Where.AddSimplePart(xtbl.IR.Field.TargetTable, LOG_WITHOUT_TARGET_MARKER)
-        oQuery.Where.AddSimplePart(xtbl.IR.Field.TargetOwner, LOG_WITHOUT_TARGET_MARKER)
+        oQuery.Where.AddSimplePart(xtbl.IR.Interface, If(oAPIClient Is Nothing, "UnknownAPIClient", oAPIClient.InterfaceName))
+        oQuery.Where.AddSimplePart(xtbl.IR.InterfacePartner, If(oAPIClient Is Nothing, "UnknownAPIClientPartner", oAPIClient.PartnerName))
+        oQuery.Where.AddSimplePart(xtbl.IR.ExtID, LOG_WITHOUT_TARGET_MARKER)
+        oQuery.Where.AddSimplePart(xtbl.IR.TargetID, LOG_WITHOUT_TARGET_MARKER)
+        oQuery.Where.AddSimplePart(xtbl.IR.TargetTable, LOG_WITHOUT_TARGET_MARKER)
+        oQuery.Where.AddSimplePart(xtbl.IR.TargetOwner, LOG_WITHOUT_TARGET_MARKER)
 
         ' When no row matches, one is created with all four target fields set to the marker, so
         ' the next lookup finds it.
         Dim oRow As clRowData = oQuery.GetFirstRowData(DataBlock)
         If oRow Is Nothing Then
             oRow = DataBlock.GetNewRowWithAutocounter(xtbl.IR.Table, Nothing)
-            oRow.SetFieldData(xtbl.IR.Field.Interface, oAPIClient.InterfaceName, False)
-            oRow.SetFieldData(xtbl.IR.Field.InterfacePartner, oAPIClient.PartnerName, False)
-            oRow.SetFieldData(xtbl.IR.Field.ExtID, LOG_WITHOUT_TARGET_MARKER, False)
-            oRow.SetFieldData(xtbl.IR.Field.TargetID, LOG_WITHOUT_TARGET_MARKER, False)
-            oRow.SetFieldData(xtbl.IR.Field.TargetTable, LOG_WITHOUT_TARGET_MARKER, False)
-            oRow.SetFieldData(xtbl.IR.Field.TargetOwner, LOG_WITHOUT_TARGET_MARKER, False)
+            oRow.SetFieldData(xtbl.IR.Interface, oAPIClient.InterfaceName, False)
+            oRow.SetFieldData(xtbl.IR.InterfacePartner, oAPIClient.PartnerName, False)
+            oRow.SetFieldData(xtbl.IR.ExtID, LOG_WITHOUT_TARGET_MARKER, False)
+            oRow.SetFieldData(xtbl.IR.TargetID, LOG_WITHOUT_TARGET_MARKER, False)
+            oRow.SetFieldData(xtbl.IR.TargetTable, LOG_WITHOUT_TARGET_MARKER, False)
+            oRow.SetFieldData(xtbl.IR.TargetOwner, LOG_WITHOUT_TARGET_MARKER, False)
             oRow.Save(DataBlock, Nothing, Nothing)
         End If
 

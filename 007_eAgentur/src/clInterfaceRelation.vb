@@ -95,12 +95,12 @@ Public Class clInterfaceRelation
         End If
 
         Dim oQ As New clSQLQueryNew(xtbl.IR.Table, enSqlFlags.None)
-        oQ.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(oId, xtbl.IR.Field.TargetID, xtbl.IR.Field.TargetOwner, xtbl.IR.Field.TargetTable))
-        oQ.Where.AddSimplePart(xtbl.IR.Field.Interface, strInterface)
-        oQ.Where.AddSimplePart(xtbl.IR.Field.InterfacePartner, strInterfacePartner)
+        oQ.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(oId, xtbl.IR.TargetID, xtbl.IR.TargetOwner, xtbl.IR.TargetTable))
+        oQ.Where.AddSimplePart(xtbl.IR.Interface, strInterface)
+        oQ.Where.AddSimplePart(xtbl.IR.InterfacePartner, strInterfacePartner)
         Dim oFilter As New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
-        oFilter.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.IR.Field.ExtID))
-        oFilter.AddSimplePart(xtbl.IR.Field.ExtID, strExtID)
+        oFilter.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.IR.ExtID))
+        oFilter.AddSimplePart(xtbl.IR.ExtID, strExtID)
         oQ.Where.Parts.Add(oFilter)
         Dim oRow As clRowData = oQ.GetFirstRowData(oDataBlock)
         Dim oReturnVal As clInterfaceRelation
@@ -146,19 +146,19 @@ Public Class clInterfaceRelation
         End If
         'Zuerst versuchen, eine Relation zu finden, die auch eine ExtID hat (die kann ja am ehesten verwendet werden)
         oQ = New clSQLQueryNew(xtbl.IR.Table, enSqlFlags.None)
-        oQ.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(oId, xtbl.IR.Field.TargetID, xtbl.IR.Field.TargetOwner, xtbl.IR.Field.TargetTable))
-        oQ.Where.AddSimplePart(xtbl.IR.Field.Interface, strInterface)
-        oQ.Where.AddSimplePart(xtbl.IR.Field.InterfacePartner, strInterfacePartner)
-        oQ.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.IR.Field.ExtID))
+        oQ.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(oId, xtbl.IR.TargetID, xtbl.IR.TargetOwner, xtbl.IR.TargetTable))
+        oQ.Where.AddSimplePart(xtbl.IR.Interface, strInterface)
+        oQ.Where.AddSimplePart(xtbl.IR.InterfacePartner, strInterfacePartner)
+        oQ.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.IR.ExtID))
         oRow = oQ.GetFirstRowData(oDataBlock)
         If oRow IsNot Nothing Then
             Return New clInterfaceRelation(oDataBlock, oRow)
         End If
         'keine gefunden? Dann den ersten kommends Ergebbnis verwenden
         oQ.Where.Parts.Clear()
-        oQ.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(oId, xtbl.IR.Field.TargetID, xtbl.IR.Field.TargetOwner, xtbl.IR.Field.TargetTable))
-        oQ.Where.AddSimplePart(xtbl.IR.Field.Interface, strInterface)
-        oQ.Where.AddSimplePart(xtbl.IR.Field.InterfacePartner, strInterfacePartner)
+        oQ.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(oId, xtbl.IR.TargetID, xtbl.IR.TargetOwner, xtbl.IR.TargetTable))
+        oQ.Where.AddSimplePart(xtbl.IR.Interface, strInterface)
+        oQ.Where.AddSimplePart(xtbl.IR.InterfacePartner, strInterfacePartner)
         oRow = oQ.GetFirstRowData(oDataBlock)
         If oRow IsNot Nothing Then
             Return New clInterfaceRelation(oDataBlock, oRow)
@@ -183,10 +183,10 @@ Public Class clInterfaceRelation
 
         ' All columns are selected so FillObject gets every field.
         oQ.Fields.AddRange(xtbl.IR.Table.Fields)
-        oQ.Where.AddSimplePart(xtbl.IR.Field.ExtID, strExtId)
-        oQ.Where.AddSimplePart(xtbl.IR.Field.Interface, strInterface)
-        oQ.Where.AddSimplePart(xtbl.IR.Field.TargetTable, strTargetTable)
-        oQ.Where.AddSimplePart(xtbl.IR.Field.InterfacePartner, strInterfacePartner)
+        oQ.Where.AddSimplePart(xtbl.IR.ExtID, strExtId)
+        oQ.Where.AddSimplePart(xtbl.IR.Interface, strInterface)
+        oQ.Where.AddSimplePart(xtbl.IR.TargetTable, strTargetTable)
+        oQ.Where.AddSimplePart(xtbl.IR.InterfacePartner, strInterfacePartner)
 
         oRow = oQ.GetFirstRowData(oDataBlock)
 
@@ -202,13 +202,13 @@ Public Class clInterfaceRelation
     ''' </summary>
     Public Shared Function GetImportedRelationWithExtId(ByVal oDataBlock As clDataBlock, riTarget As clRowIdentifier, strInterface As String, strInterfacePartner As String) As clInterfaceRelation
         Dim oQ As New clSQLQueryNew(xtbl.IR.Table, enSqlFlags.None)
-        oQ.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.IR.Field.TargetID, xtbl.IR.Field.TargetOwner, xtbl.IR.Field.TargetTable))
-        oQ.Where.AddSimplePart(xtbl.IR.Field.Interface, strInterface)
-        oQ.Where.AddSimplePart(xtbl.IR.Field.InterfacePartner, strInterfacePartner)
+        oQ.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.IR.TargetID, xtbl.IR.TargetOwner, xtbl.IR.TargetTable))
+        oQ.Where.AddSimplePart(xtbl.IR.Interface, strInterface)
+        oQ.Where.AddSimplePart(xtbl.IR.InterfacePartner, strInterfacePartner)
 
-        oQ.Where.AddSimplePart(xtbl.IR.Field.ExtID, Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
-        oQ.Where.AddSimplePart(xtbl.IR.Field.ExtID, "", enClause_Operator.Clause_NotEqual)
-        oQ.Where.AddSimplePart(xtbl.IR.Field.Imported, Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
+        oQ.Where.AddSimplePart(xtbl.IR.ExtID, Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
+        oQ.Where.AddSimplePart(xtbl.IR.ExtID, "", enClause_Operator.Clause_NotEqual)
+        oQ.Where.AddSimplePart(xtbl.IR.Imported, Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
         Dim oRow As clRowData = oQ.GetFirstRowData(oDataBlock)
         If oRow IsNot Nothing Then
             Return New clInterfaceRelation(oDataBlock, oRow)

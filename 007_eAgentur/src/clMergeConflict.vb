@@ -84,7 +84,7 @@ Partial Public Class clMergeConflict
         ''' The time is taken when the object is created, not from a log entry.
         ''' </summary>
         Public Sub New(infoXml As String)
-            MyBase.New(CInt(clDataChangeEventMgr.enChangeEventMessageType.MergeConflictInfo), Date.Now)
+            MyBase.New(CInt(clDataChangeEventMgr.enChangeEventMessageType.MergeConflict), Date.Now)
             Me.infoXml = infoXml
         End Sub
     End Class
@@ -520,7 +520,7 @@ continueParentLoop:
 
     Private Function FindLogEntriesForConflictingRecord(moIdentifier As clRowIdentifier, lastReplicationDate As Date) As List(Of clChangeSetEx)
         'Alle vom Server gesendeten Daten beginnend mit dem nächsten log-Eintrag nach der lastServerReplicationDate durchgehen und neuwerte eintragen
-        Dim changeTypes = clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.RestoredFromArchiv
+        Dim changeTypes = clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.ChangeID
         ' Reads only add, update, delete and archive-restore entries, at most 10000.
         ' Merge-conflict info entries are excluded.
         Return FindLogEntriesForConflictingRecord(Me.DataBlock, moIdentifier, lastReplicationDate, 10000, changeTypes)
@@ -588,7 +588,7 @@ continueParentLoop:
 
             ' Merge-conflict info entries become a clChangeSetMergeConflict holding the raw new
             ' XML. Its time is the moment of parsing, not LO_Created.
-            If CInt(r(2)) = CInt(clDataChangeEventMgr.enChangeEventMessageType.MergeConflictInfo) Then changeSet = New clChangeSetMergeConflict(DirectCast(If(r(1) Is DBNull.Value, Nothing, r(1)), String))
+            If CInt(r(2)) = CInt(clDataChangeEventMgr.enChangeEventMessageType.MergeConflict) Then changeSet = New clChangeSetMergeConflict(DirectCast(If(r(1) Is DBNull.Value, Nothing, r(1)), String))
 
             ' This row describes the log entry itself (LO_ID, creation time, creator), not the
             ' conflicting record.
@@ -653,7 +653,7 @@ continueParentLoop:
         Dim actChangeSets As List(Of clChangeSetEx)
         'Alle neuWerte seit dtUntil bis jetzt zurücknehmen und den Datensatz neu eintragen
 
-        actChangeSets = FindLogEntriesForConflictingRecord(oDataBlock, rid, Nothing, 10000, clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.RestoredFromArchiv)
+        actChangeSets = FindLogEntriesForConflictingRecord(oDataBlock, rid, Nothing, 10000, clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.ChangeID)
         'jetzt müsste es sortiert sein beginnend mit dem aktuellsten...
         'beginnend bei dem ältesten:
         'Alte Werte eintragen bis über gewünschten Zeitpunkt

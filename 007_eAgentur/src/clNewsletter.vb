@@ -31,6 +31,7 @@ Public Class clNewsletter
     End Function
 
     Enum enNewsletterAction
+        enNoSet = 0
         <System.ComponentModel.Description("Create")>
         enCreate = 1
         <System.ComponentModel.Description("Update")>

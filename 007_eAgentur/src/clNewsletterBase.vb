@@ -58,9 +58,10 @@ Public MustInherit Class clNewsletterBase
     End Sub
 
     Protected MustOverride ReadOnly Property DefaultMonitoredFieldIDs() As String()
+    Public MustOverride ReadOnly Property ProviderType As String Implements INewsletter.ProviderType
     Protected MustOverride Property dictJsonMapping As Dictionary(Of String, String)
 
-    Public Overridable ReadOnly Property NewsletterIDFieldID As String
+    Public Overridable ReadOnly Property NewsletterIDFieldID As String Implements INewsletter.NewsletterIDFieldID
         Get
             Return mstrNewsletterIDFieldID
         End Get
@@ -75,12 +76,12 @@ Public MustInherit Class clNewsletterBase
             Return dictJsonMapping
         End Get
     End Property
-    Public Overridable ReadOnly Property ListMapping As Dictionary(Of String, Integer)
+    Public Overridable ReadOnly Property ListMapping As Dictionary(Of String, Integer) Implements INewsletter.ListMapping
         Get
             Return mcolSubscriberLists
         End Get
     End Property
-    Public Overridable ReadOnly Property MonitoredFields() As mdFieldmap.FieldMap.Entry()
+    Public Overridable ReadOnly Property MonitoredFields() As mdFieldmap.FieldMap.Entry() Implements INewsletter.MonitoredFields
         Get
             Return marrMonitoredFields
         End Get
@@ -100,7 +101,7 @@ Public MustInherit Class clNewsletterBase
             Return marrExcludedFields.Select(Function(oField) oField.FieldID).ToArray
         End Get
     End Property
-    Public Overridable ReadOnly Property DeleteAndAnoymiseAction As enNewsletterDeleteAndAnonymiseAction
+    Public Overridable ReadOnly Property DeleteAndAnoymiseAction As enNewsletterDeleteAndAnonymiseAction Implements INewsletter.DeleteAndAnoymiseAction
         Get
             Return mNewsletterDeleteAndAnonymiseAction
         End Get

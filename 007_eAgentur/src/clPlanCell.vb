@@ -401,7 +401,7 @@ Public Class clPlanCell
 		' combined reason "first/second".
 		If EqualsCI(PlanPart.SourceType(PlanPart.GetReason(1)), "formel") Then
 			For Each Point As clPlanPoint In Points
-				Dim entry As clFondsTransactionPlan = Point.GetTemplateRow
+				Dim entry As clFondsTransactionPlan = Point.GetTemplateRow(Nothing)
 				' calculate
 				entry.Reason = PlanPart.GetReason(0) & "/" & PlanPart.GetReason(1)
 				entry.Value = Point.Value

@@ -70,12 +70,12 @@ Partial Public Class clProcessAction : Inherits clRowObjectsBase
     <FieldID("A2800")>
     Public Property ActionTypeName() As String
         Get
-            Return System.Enum.GetName(Of enActionType)(ActionType)
+            Return System.Enum.GetName(GetType(enActionType), ActionType)
         End Get
         Set(ByVal value As String)
             ' Nothing becomes "undefined". The value is lowercased before parsing, so "Button"
             ' is accepted, while an unknown name makes Enum.Parse throw.
-            ActionType = System.Enum.Parse(Of enActionType)(MakeText(Coalesce(value, "undefined")).ToLower())
+            ActionType = CType(System.Enum.Parse(GetType(enActionType), MakeText(Coalesce(value, "undefined")).ToLower()), enActionType)
         End Set
     End Property
 
@@ -100,12 +100,12 @@ Partial Public Class clProcessAction : Inherits clRowObjectsBase
     <FieldID("A2803")>
     Public Property RecipientClassName() As String
         Get
-            Return System.Enum.GetName(Of enRecipientClass)(RecipientClass)
+            Return System.Enum.GetName(GetType(enRecipientClass), RecipientClass)
         End Get
         Set(ByVal value As String)
             ' This uses the same rule as ActionTypeName: Nothing becomes "undefined", the
             ' value is lowercased, and unknown names throw.
-            RecipientClass = System.Enum.Parse(Of enRecipientClass)(MakeText(Coalesce(value, "undefined")).ToLower())
+            RecipientClass = CType(System.Enum.Parse(GetType(enRecipientClass), MakeText(Coalesce(value, "undefined")).ToLower()), enRecipientClass)
         End Set
     End Property
 

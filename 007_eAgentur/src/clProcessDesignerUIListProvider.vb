@@ -37,17 +37,17 @@ Public Class clProcessDesignerUIListProvider
             Select Case table
                 Case "91" ' Datenquelle
                     Dim oQuery As New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(CF.Field.Key)
-                    oQuery.AddSimpleWhereClause(CF.Field.OrgID, CF.Table.DefaultOwner)
-                    oQuery.AddOrderClause(CF.Field.Key)
+                    oQuery.AddFields(CF.Key)
+                    oQuery.AddSimpleWhereClause(CF.OrgID, CF.Table.DefaultOwner)
+                    oQuery.AddOrderClause(CF.Key)
 
                     Dim oPZRow As clRowData = Me.moDataBlock.GetRow(PZ.Table, False)
                     If Not oPZRow Is Nothing Then
                         Dim oColType As clRowData.clFieldData = oPZRow.FieldData("A0808", Nothing)
                         If oColType.ValueInteger = 2 Then
-                            oQuery.AddSimpleWhereClause(CF.Field.Taskname, New Object() {clCustomForm.enCFType.Web, clCustomForm.enCFType.XForms}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_IN)
+                            oQuery.AddSimpleWhereClause(CF.Taskname, New Object() {clCustomForm.enCFType.Web, clCustomForm.enCFType.XForms}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_IN)
                         Else
-                            oQuery.AddSimpleWhereClause(CF.Field.Taskname, New Object() {clCustomForm.enCFType.Form}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_IN)
+                            oQuery.AddSimpleWhereClause(CF.Taskname, New Object() {clCustomForm.enCFType.Form}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_IN)
                         End If
                     End If
 
@@ -61,9 +61,9 @@ Public Class clProcessDesignerUIListProvider
 
                 Case "90" ' textbaustein
                     Dim oQuery As New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(RE.Field.Key, RE.Field.Text)
-                    oQuery.AddSimpleWhereClause(RE.Field.OrgID, RE.Table.DefaultOwner)
-                    oQuery.AddOrderClause(RE.Field.Text)
+                    oQuery.AddFields(RE.Key, RE.Text)
+                    oQuery.AddSimpleWhereClause(RE.OrgID, RE.Table.DefaultOwner)
+                    oQuery.AddOrderClause(RE.Text)
 
                     Using reader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oQuery)
                         Do While reader.Read()
@@ -71,11 +71,11 @@ Public Class clProcessDesignerUIListProvider
                         Loop
                         reader.Close()
                     End Using
-                Case US.Field.ZU_Name
+                Case US.ZU_Name
                     Dim oQuery As New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(US.Field.Key)
-                    oQuery.AddSimpleWhereClause(US.Field.OrgID, US.Table.DefaultOwner)
-                    oQuery.AddSimpleWhereClause(US.Field.UserType, "user")
+                    oQuery.AddFields(US.Key)
+                    oQuery.AddSimpleWhereClause(US.OrgID, US.Table.DefaultOwner)
+                    oQuery.AddSimpleWhereClause(US.UserType, "user")
 
                     Using reader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oQuery)
                         Do While reader.Read()
@@ -86,9 +86,9 @@ Public Class clProcessDesignerUIListProvider
                     End Using
 
                     oQuery = New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(US.Field.Key)
-                    oQuery.AddSimpleWhereClause(US.Field.OrgID, US.Table.DefaultOwner)
-                    oQuery.AddSimpleWhereClause(US.Field.UserType, "group")
+                    oQuery.AddFields(US.Key)
+                    oQuery.AddSimpleWhereClause(US.OrgID, US.Table.DefaultOwner)
+                    oQuery.AddSimpleWhereClause(US.UserType, "group")
 
                     Using reader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oQuery)
                         Do While reader.Read()
@@ -100,9 +100,9 @@ Public Class clProcessDesignerUIListProvider
 
                 Case "script" ' Script
                     Dim oQuery As New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(PT.Field.Key)
-                    oQuery.AddSimpleWhereClause(PT.Field.OrgID, PT.Table.DefaultOwner)
-                    oQuery.AddOrderClause(PT.Field.Key)
+                    oQuery.AddFields(PT.Key)
+                    oQuery.AddSimpleWhereClause(PT.OrgID, PT.Table.DefaultOwner)
+                    oQuery.AddOrderClause(PT.Key)
 
                     Using reader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oQuery)
                         Do While reader.Read()
@@ -113,9 +113,9 @@ Public Class clProcessDesignerUIListProvider
                     End Using
 
                     oQuery = New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(AT.Field.Key)
-                    oQuery.AddSimpleWhereClause(AT.Field.OrgID, AT.Table.DefaultOwner)
-                    oQuery.AddOrderClause(AT.Field.Key)
+                    oQuery.AddFields(AT.Key)
+                    oQuery.AddSimpleWhereClause(AT.OrgID, AT.Table.DefaultOwner)
+                    oQuery.AddOrderClause(AT.Key)
 
                     Using reader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oQuery)
                         Do While reader.Read()
@@ -132,10 +132,10 @@ Public Class clProcessDesignerUIListProvider
                         pattern2 = "%\_olcp\_%"
                     End If
                     Dim oWSquery As clSQLQuery = New clSQLQuery(moDataBlock.GetDataEngine())
-                    oWSquery.AddFields(WS.Field.Name)
-                    oWSquery.AddSimpleWhereClause(WS.Field.OrgID, WS.Table.DefaultOwner)
-                    oWSquery.AddSimpleWhereClause(WS.Field.Name, pattern, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Like)
-                    oWSquery.AddOrderClause(WS.Field.Name)
+                    oWSquery.AddFields(WS.Name)
+                    oWSquery.AddSimpleWhereClause(WS.OrgID, WS.Table.DefaultOwner)
+                    oWSquery.AddSimpleWhereClause(WS.Name, pattern, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Like)
+                    oWSquery.AddOrderClause(WS.Name)
                     Using oReader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oWSquery)
                         Do While oReader.Read()
                             Dim name As String = "62/" + Decode(oReader.GetString(0))
@@ -148,12 +148,12 @@ Public Class clProcessDesignerUIListProvider
                         oReader.Close()
                     End Using
 
-                    oWSquery.AddSimpleWhereClause(WS.Field.Name, pattern2, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Like, WHERE_CLAUSE_LOGIC.LOGIC_OR)
+                    oWSquery.AddSimpleWhereClause(WS.Name, pattern2, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Like, WHERE_CLAUSE_LOGIC.LOGIC_OR)
                     oWSquery = New clSQLQuery(moDataBlock.GetDataEngine())
-                    oWSquery.AddFields(WS.Field.Name)
-                    oWSquery.AddSimpleWhereClause(WS.Field.OrgID, WS.Table.DefaultOwner)
-                    oWSquery.AddSimpleWhereClause(WS.Field.Name, pattern2, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Like)
-                    oWSquery.AddOrderClause(WS.Field.Name)
+                    oWSquery.AddFields(WS.Name)
+                    oWSquery.AddSimpleWhereClause(WS.OrgID, WS.Table.DefaultOwner)
+                    oWSquery.AddSimpleWhereClause(WS.Name, pattern2, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Like)
+                    oWSquery.AddOrderClause(WS.Name)
                     Using oReader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oWSquery)
                         Do While oReader.Read()
                             Dim name As String = "62/" + Decode(oReader.GetString(0))
@@ -196,10 +196,10 @@ Public Class clProcessDesignerUIListProvider
                 Case "A0"
 
                     Dim oQuery As New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(PZ.Field.Col0)
-                    oQuery.AddFields(PZ.Field.Col8)
-                    oQuery.AddSimpleWhereClause(PZ.Field.OrgID, PZ.Table.DefaultOwner)
-                    oQuery.AddOrderClause(PZ.Field.Col8)
+                    oQuery.AddFields(PZ.Col0)
+                    oQuery.AddFields(PZ.Col8)
+                    oQuery.AddSimpleWhereClause(PZ.OrgID, PZ.Table.DefaultOwner)
+                    oQuery.AddOrderClause(PZ.Col8)
 
                     Using reader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oQuery)
                         Do While reader.Read()

@@ -253,7 +253,7 @@ Public Class clProcessStep
 	Public Function CheckAction(Optional bSuppressUI As Boolean = False, Optional oCheckThisActionOnly As clProcessAction = Nothing) As clProcessTransition
 		' Kein CheckAction ausführen, wenn durch die Ausführung die 
 		' Beendigung aller Timer dieser Sequenz erfolgt ist
-		Dim Info As clDataEngine.clTransactionInfo = DataBlock.CurrentTransactionInfo
+		Dim Info As clDataEngine.clSimpleTransactionInfo = DataBlock.CurrentTransactionInfo
 		' Stop when the current transaction is a process-action transaction that already covers
 		' this state's sequence. Checking again here would re-trigger actions for a sequence whose
 		' timers have just been ended.

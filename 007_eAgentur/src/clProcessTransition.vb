@@ -24,9 +24,9 @@ Public Class clProcessTransition
         ' tracking is then skipped.
         If oDataBlock.CurrentTransactionInfo Is Nothing Then
             ' ProcessActionTransactionInfo wird nur im Prozesskontext verwendet, siehe MarkAttributeAsDeleted
-            oDataBlock.CurrentTransactionInfo = New clProcessActionTransactionInfo(oCurrentStep.State.SequenceID)
-        ElseIf TypeOf oDataBlock.CurrentTransactionInfo Is clProcessActionTransactionInfo Then
-            With DirectCast(oDataBlock.CurrentTransactionInfo, clProcessActionTransactionInfo)
+            oDataBlock.CurrentTransactionInfo = New clDataEngine.clProcessActionTransactionInfo(oCurrentStep.State.SequenceID)
+        ElseIf TypeOf oDataBlock.CurrentTransactionInfo Is clDataEngine.clProcessActionTransactionInfo Then
+            With DirectCast(oDataBlock.CurrentTransactionInfo, clDataEngine.clProcessActionTransactionInfo)
                 If Not .Sequences.Contains(oCurrentStep.State.SequenceID) Then
                     .AddSequence(oCurrentStep.State.SequenceID)
                 End If
@@ -58,8 +58,8 @@ Public Class clProcessTransition
             If Action.ExecutesScript Then Action.ExecuteActionScript(Me)
             If Not NextStep Is Nothing AndAlso Not NextStep.State Is Nothing Then
                 ' Aktion wurde bereits für Batch ausgeführt
-                If TypeOf moDataBlock.CurrentTransactionInfo Is clProcessActionTransactionInfo Then
-                    With DirectCast(moDataBlock.CurrentTransactionInfo, clProcessActionTransactionInfo)
+                If TypeOf moDataBlock.CurrentTransactionInfo Is clDataEngine.clProcessActionTransactionInfo Then
+                    With DirectCast(moDataBlock.CurrentTransactionInfo, clDataEngine.clProcessActionTransactionInfo)
                         ' The seventh run of the same action into one target sequence throws,
                         ' because six earlier runs are already recorded. The sequence is dropped
                         ' first so the failed chain leaves no tracking behind.
@@ -74,7 +74,7 @@ Public Class clProcessTransition
                         If .Sequences.Contains(NextStep.State.SequenceID) Then
                             ' Müsste eigentlich auch vorher der Fall sein. Die Sequence ist also schon als Zielstatus bekannt ...
                             NextStep.State.DeleteAttributes(String.Join(",", .DeletedAttributes(NextStep.State.SequenceID)))
-                            NextStep.State.AddAttributes(String.Join(",", .Item(NextStep.State.SequenceID)))
+                            NextStep.State.AddAttributes(String.Join(",", .AddedAttributes(NextStep.State.SequenceID)))
                             NextStep.State.AddAdditionalTargets(.AddedAdditionalTargets(NextStep.State.SequenceID))
                         End If
                     End With
@@ -103,16 +103,16 @@ Public Class clProcessTransition
             CurrentStep.State.Done(Action.Key)
             CurrentStep.State.Save()
             ' ProcessActionTransactionInfo wird nur im Prozesskontext verwendet, siehe MarkAttributeAsDeleted
-            If Not moDataBlock.CurrentTransactionInfo Is Nothing AndAlso TypeOf moDataBlock.CurrentTransactionInfo Is clProcessActionTransactionInfo Then
-                With DirectCast(moDataBlock.CurrentTransactionInfo, clProcessActionTransactionInfo)
+            If Not moDataBlock.CurrentTransactionInfo Is Nothing AndAlso TypeOf moDataBlock.CurrentTransactionInfo Is clDataEngine.clProcessActionTransactionInfo Then
+                With DirectCast(moDataBlock.CurrentTransactionInfo, clDataEngine.clProcessActionTransactionInfo)
                     If .Sequences.Contains(CurrentStep.State.SequenceID) Then .RemoveSequence(CurrentStep.State.SequenceID)
                 End With
             End If
             ' A missing next step counts as the end of the workflow, just like a terminating one.
             If NextStep Is Nothing OrElse NextStep.IsTerminate Then OnTerminate()
             If NextStep Is Nothing Then
-                If TypeOf moDataBlock.CurrentTransactionInfo Is clProcessActionTransactionInfo Then
-                    With DirectCast(moDataBlock.CurrentTransactionInfo, clProcessActionTransactionInfo)
+                If TypeOf moDataBlock.CurrentTransactionInfo Is clDataEngine.clProcessActionTransactionInfo Then
+                    With DirectCast(moDataBlock.CurrentTransactionInfo, clDataEngine.clProcessActionTransactionInfo)
                         ' Tracking info is cleared only after the last sequence is gone, so
                         ' enclosing transitions keep their counters.
                         If .Sequences.Length = 0 Then moDataBlock.CurrentTransactionInfo = Nothing
@@ -123,8 +123,8 @@ Public Class clProcessTransition
             NextStep.State.Save()
             ' Proof: Nächsten Schritt möglicherweise gleich abarbeiten
             Dim oNextTransition As clProcessTransition = Coalesce(NextStep.CheckAction(True, Nothing), Me)
-            If oNextTransition Is Me AndAlso TypeOf moDataBlock.CurrentTransactionInfo Is clProcessActionTransactionInfo Then
-                With DirectCast(moDataBlock.CurrentTransactionInfo, clProcessActionTransactionInfo)
+            If oNextTransition Is Me AndAlso TypeOf moDataBlock.CurrentTransactionInfo Is clDataEngine.clProcessActionTransactionInfo Then
+                With DirectCast(moDataBlock.CurrentTransactionInfo, clDataEngine.clProcessActionTransactionInfo)
                     .RemoveSequenceComplete(CurrentStep.State.SequenceID)
                     If .Sequences.Length = 0 Then moDataBlock.CurrentTransactionInfo = Nothing
                 End With

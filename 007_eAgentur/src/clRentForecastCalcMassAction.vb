@@ -106,17 +106,17 @@ Public Class clRentForecastCalcMassAction
 					oTDRow = New clRowData(xtbl.TD.Table)
 					oTDRow.Status = clRowData.enRowStatus.enPreparedForAdding
 					oTDRow.Owner = oForecastValue.Owner
-					oTDRow.SetFieldData(Fields.xtblTD.Text, oForecastValue.Text)
-					oTDRow.SetFieldData(Fields.xtblTD.Reason, oForecastValue.Reason)
-					oTDRow.SetFieldData(Fields.xtblTD.DataKey, oForecastValue.DataKey)
-					oTDRow.SetFieldData(Fields.xtblTD.Type, oForecastValue.Type)
-					oTDRow.SetFieldData(Fields.xtblTD.ExtId, oForecastValue.ExtId)
-					oTDRow.SetFieldData(Fields.xtblTD.Comment, oForecastValue.Comment)
+					oTDRow.SetFieldData(xtblTD.Text, oForecastValue.Text)
+					oTDRow.SetFieldData(xtblTD.Reason, oForecastValue.Reason)
+					oTDRow.SetFieldData(xtblTD.DataKey, oForecastValue.DataKey)
+					oTDRow.SetFieldData(xtblTD.Type, oForecastValue.Type)
+					oTDRow.SetFieldData(xtblTD.ExtId, oForecastValue.ExtId)
+					oTDRow.SetFieldData(xtblTD.Comment, oForecastValue.Comment)
 				End If
 
-				oTDRow.SetFieldData(Fields.xtblTD.Value, oForecastValue.Value)
-				oTDRow.SetFieldData(Fields.xtblTD.Valuedate, oForecastValue.Date)
-				oTDRow.SetFieldData(Fields.xtblTD.Unit, oForecastValue.Unit)
+				oTDRow.SetFieldData(xtblTD.Value, oForecastValue.Value)
+				oTDRow.SetFieldData(xtblTD.Date, oForecastValue.Date)
+				oTDRow.SetFieldData(xtblTD.Unit, oForecastValue.Unit)
 
 				oTDRow.SaveBulk(oBulk)
 			End If
@@ -130,10 +130,10 @@ Public Class clRentForecastCalcMassAction
 
 	Private Sub DeleteOldForecastValues(oBulk As clRowObjectsBulk, strOwner As String, dDeleteFrom As Date)
 		Dim sql As New clSQLQueryNew(xtbl.TD.Table, enSqlFlags.None)
-		sql.Fields.AddRange({Fields.xtblTD.ID, Fields.xtblTD.Owner})
-		sql.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(Fields.xtblTD.DataKey, 600002000, 600002999))
-		sql.Where.AddSimplePart(Fields.xtblTD.Owner, strOwner)
-		sql.Where.AddSimplePart(Fields.xtblTD.Valuedate, dDeleteFrom, enClause_Operator.Clause_EqualorGreater)
+		sql.Fields.AddRange({xtblTD.ID, xtblTD.Owner})
+		sql.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(xtblTD.DataKey, 600002000, 600002999))
+		sql.Where.AddSimplePart(xtblTD.Owner, strOwner)
+		sql.Where.AddSimplePart(xtblTD.Date, dDeleteFrom, enClause_Operator.Clause_EqualorGreater)
 
 		Dim oValues As List(Of clRowData) = sql.GetRowDataList(Me.DataBlock)
 
@@ -658,7 +658,7 @@ Public Class clRentForecastCalcMassAction
 										Me.AdditionalInfos.AddTimeseriesValue(New clTempTimeseriesValue(600002999, 6, timeseriesKey, 0, currency, calcDate, oCalcItem.Lease.AgreementIdentifier, oForecast.CalculationDetails))
 										Continue For
 									Else
-										Dim rateChangeDate As Date = oTDPlanRecord.FieldData(Fields.xtblTD.Valuedate).ValueDate
+										Dim rateChangeDate As Date = oTDPlanRecord.FieldData(xtblTD.Date).ValueDate
 
 										' The plan value only takes effect in the month of its own
 										' date. Earlier months fall through to the rules below.
@@ -670,12 +670,12 @@ Public Class clRentForecastCalcMassAction
 											' Plan values in 'eur_sqm' are per m² and are
 											' multiplied by the area: 12.50 × 70 m² = 875.00.
 											' Other values are totals.
-											If oTDPlanRecord.FieldData(Fields.xtblTD.Unit).ValueString = "eur_sqm" Then
-												newRateValue = RoundKfm(oTDPlanRecord.FieldData(Fields.xtblTD.Value).ValueDouble * oCalculatableUnit.Area)
-												newRateValueSqm = oTDPlanRecord.FieldData(Fields.xtblTD.Value).ValueDouble
+											If oTDPlanRecord.FieldData(xtblTD.Unit).ValueString = "eur_sqm" Then
+												newRateValue = RoundKfm(oTDPlanRecord.FieldData(xtblTD.Value).ValueDouble * oCalculatableUnit.Area)
+												newRateValueSqm = oTDPlanRecord.FieldData(xtblTD.Value).ValueDouble
 											Else
-												newRateValue = oTDPlanRecord.FieldData(Fields.xtblTD.Value).ValueDouble
-												newRateValueSqm = If(oCalculatableUnit.Area >= 0.01, RoundKfm(oTDPlanRecord.FieldData(Fields.xtblTD.Value).ValueDouble / oCalculatableUnit.Area), 0)
+												newRateValue = oTDPlanRecord.FieldData(xtblTD.Value).ValueDouble
+												newRateValueSqm = If(oCalculatableUnit.Area >= 0.01, RoundKfm(oTDPlanRecord.FieldData(xtblTD.Value).ValueDouble / oCalculatableUnit.Area), 0)
 											End If
 
 											If oCalculatableUnit.AssetSubType = "parking" Then
@@ -994,12 +994,12 @@ Public Class clRentForecastCalcMassAction
 
 			Dim sql As New clSQLQueryNew(xtbl.TD.Table, enSqlFlags.None)
 			sql.MaxRecords = 1
-			sql.Fields.AddRange({Fields.xtblTD.ID, Fields.xtblTD.Owner, Fields.xtblTD.Value, Fields.xtblTD.DataKey, Fields.xtblTD.Unit, Fields.xtblTD.Valuedate})
-			sql.Where.AddSimplePart(Fields.xtblTD.DataKey, 600000200)
-			sql.Where.AddSimplePart(Fields.xtblTD.Type, 6)
-			sql.Where.AddSimplePart(Fields.xtblTD.Owner, oAsset.Owner)
-			sql.Where.AddSimplePart(Fields.xtblTD.Valuedate, dCurrentDate, enClause_Operator.Clause_EqualorGreater)
-			sql.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(Fields.xtblTD.Valuedate, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
+			sql.Fields.AddRange({xtblTD.ID, xtblTD.Owner, xtblTD.Value, xtblTD.DataKey, xtblTD.Unit, xtblTD.Date})
+			sql.Where.AddSimplePart(xtblTD.DataKey, 600000200)
+			sql.Where.AddSimplePart(xtblTD.Type, 6)
+			sql.Where.AddSimplePart(xtblTD.Owner, oAsset.Owner)
+			sql.Where.AddSimplePart(xtblTD.Date, dCurrentDate, enClause_Operator.Clause_EqualorGreater)
+			sql.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtblTD.Date, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
 
 			Return sql.GetFirstRowData(Me.Datablock)
 
@@ -1593,15 +1593,15 @@ Public Class clRentForecastCalcMassAction
 		Private Function GetTargetRent(oAsset As clCalcableAsset, dCalcDate As Date?) As Double
 
 			Dim Sql As New clSQLQueryNew(xtbl.TE.Table, enSqlFlags.None)
-			Sql.Fields.Add(Fields.xtblTD.Value)
+			Sql.Fields.Add(xtblTD.Value)
 			Sql.From.AddTable(xtbl.TU.Table, JOIN_TYPE.INNER_JOIN)
 			Sql.From.AddTable(xtbl.TI.Table, JOIN_TYPE.INNER_JOIN)
 			Sql.From.AddTable(xtbl.TD.Table, JOIN_TYPE.INNER_JOIN)
-			Sql.Where.AddSimplePart(Fields.xtblTE.Owner, oAsset.Owner)
-			Sql.Where.AddSimplePart(Fields.xtblTE.Type, 6)
-			Sql.Where.AddSimplePart(Fields.xtblTD.DataKey, 600000001)
-			Sql.Where.AddSimplePart(Fields.xtblTD.Valuedate, dCalcDate.Value, enClause_Operator.Clause_EqualorLess)
-			Sql.Sort.Add(Fields.xtblTD.Valuedate, False)
+			Sql.Where.AddSimplePart(xtblTE.Owner, oAsset.Owner)
+			Sql.Where.AddSimplePart(xtblTE.Type, 6)
+			Sql.Where.AddSimplePart(xtblTD.DataKey, 600000001)
+			Sql.Where.AddSimplePart(xtblTD.Date, dCalcDate.Value, enClause_Operator.Clause_EqualorLess)
+			Sql.Sort.Add(xtblTD.Date, False)
 			Sql.MaxRecords = 1
 
 			Return Me.Datablock.GetDataEngine().GetDblFromQuery(Sql.GetSQL)
@@ -1700,7 +1700,7 @@ Public Class clRentForecastCalcMassAction
 			Dim parms As New List(Of DbParameter) From {mdGlobals.DBLayer.CreateIdOwnerListSqlDataRecord("@Units", arrID)}
 
 			Dim sql As New clSQLQueryNew(xtbl.TE.Table, enSqlFlags.None)
-			sql.Fields.AddRange({xtblTE.ID, xtblTE.Owner, xtblTE.ExtId, xtblTE.ExtOwner})
+			sql.Fields.AddRange({xtblTE.ID, xtblTE.Owner, xtblTE.TargetID, xtblTE.TargetOwner})
 			sql.Where.AddSimplePart(xtblTE.Type, 6)
 			sql.Where.AddSimplePart(xtblTE.TargetTable, "L0")
 			' The table parameter restricts rows to this run's units, with the owner matching both
@@ -1708,7 +1708,7 @@ Public Class clRentForecastCalcMassAction
 			sql.From.SpecialJoins = " INNER JOIN (SELECT Id, Owner FROm @Units) units ON TE_TargetID = units.Id AND TE_TargetOwner = units.Owner AND TE_Owner = units.owner "
 
 			For Each oRowTE As clRowData In clDataEngine.GetRowDataList(oDataBlock, sql.GetSQL(), parms.ToArray)
-				oDetails.CacheCalcTimeSeries.Add(New clRowIdentifier(oRowTE.FieldData(xtblTE.ExtId).ValueString, oRowTE.FieldData(xtblTE.ExtOwner).ValueString, xtbl.IA.Table), oRowTE.Identifier)
+				oDetails.CacheCalcTimeSeries.Add(New clRowIdentifier(oRowTE.FieldData(xtblTE.TargetID).ValueString, oRowTE.FieldData(xtblTE.TargetOwner).ValueString, xtbl.IA.Table), oRowTE.Identifier)
 			Next
 
 			' Units without a time series get one here, saved at once rather than in a bulk.
@@ -1760,19 +1760,19 @@ Public Class clRentForecastCalcMassAction
 			' create timeseries for asset
 			Dim oTE As clRowData = clRowData.GetRowForAddNew(oDataBlock, xtbl.TE.Table, riAsset.Owner)
 
-			oTE.SetFieldData(Fields.xtblTE.Type, 6)
-			oTE.SetFieldData(Fields.xtblTE.ExtId, riAsset.Key)
-			oTE.SetFieldData(Fields.xtblTE.ExtOwner, riAsset.Owner)
-			oTE.SetFieldData(Fields.xtblTE.TargetTable, riAsset.TableID)
-			oTE.SetFieldData(Fields.xtblTE.TargetType, 4)
-			oTE.SetFieldData(Fields.xtblTE.Scenario, 2)
-			oTE.SetFieldData(Fields.xtblTE.DataSource, "Planung")
-			oTE.SetFieldData(Fields.xtblTE.Active, 1)
+			oTE.SetFieldData(xtblTE.Type, 6)
+			oTE.SetFieldData(xtblTE.TargetID, riAsset.Key)
+			oTE.SetFieldData(xtblTE.TargetOwner, riAsset.Owner)
+			oTE.SetFieldData(xtblTE.TargetTable, riAsset.TableID)
+			oTE.SetFieldData(xtblTE.TargetType, 4)
+			oTE.SetFieldData(xtblTE.Scenario, 2)
+			oTE.SetFieldData(xtblTE.DataSource, "Planung")
+			oTE.SetFieldData(xtblTE.Active, 1)
 
 			Dim strText = "Assetmanagement - " & MakeText(oDataBlock.GetDom("L0800", enDOMFunction.DOMFirst, "L0000," & riAsset.Key & "&L0999," & riAsset.Owner)).Trim
 			' The text is cut to 200 characters.
 			strText = If(strText.Length > 200, strText.Substring(0, 200), strText)
-			oTE.SetFieldData(Fields.xtblTE.Text, strText)
+			oTE.SetFieldData(xtblTE.Text, strText)
 
 			oTE.Save(oDataBlock)
 
@@ -1792,7 +1792,7 @@ Public Class clRentForecastCalcMassAction
 			Dim sqlCalcRentCompare As XElement = <sql><%= $"
 							SELECT
 								  {xtblTD.Owner.QuotedVariable}				= TD_Owner
-								, {xtblTD.Valuedate.QuotedVariable}			= TD_Date
+								, {xtblTD.Date.QuotedVariable}			= TD_Date
 								, {clField.GetAlias(xtblTD.Transaction, "TransactionNumber")}		= TD_Transaction
 								, Indexmiete		= SUM(CASE WHEN {xtblTD.DataKey.FullName} = {Settings.ForecastAndPlanningDBProps.TSDataKeyIndexedRent.Value} THEN {xtblTD.Value.FullName} ELSE 0 END)
 								, Staffelmiete		= SUM(CASE WHEN {xtblTD.DataKey.FullName} = {Settings.ForecastAndPlanningDBProps.TSDataKeyGraduatedRent.Value} THEN {xtblTD.Value.FullName} ELSE 0 END)
@@ -1838,7 +1838,7 @@ Public Class clRentForecastCalcMassAction
 			' Abfrage der Mieten orientiert an clImmoAsset.LoadLeases
 			Dim sql As XElement = <sql><%= $"
 					SELECT 
-						  Sort = Row_Number() Over (PARTITION BY {xtblAG.ID.FullName} ORDER BY (CASE WHEN {xtblIY.LeaseRateTypeCategory.FullName} = 'parkingSpace' THEN 1 ELSE 2 END), {xtblAG.DurationStart.FullName}, {xtblIE.DurationStart.FullName})
+						  Sort = Row_Number() Over (PARTITION BY {xtblAG.ID.FullName} ORDER BY (CASE WHEN {xtblIY.Category.FullName} = 'parkingSpace' THEN 1 ELSE 2 END), {xtblAG.DurationStart.FullName}, {xtblIE.DurationStart.FullName})
 						, {xtblAG.ID.FullName}, {xtblAG.Owner.FullName}, {xtblAG.DurationStart.FullName}, {xtblAG.DurationEnd.FullName}, {xtblAG.Status.FullName}  
 						, {xtblAI.ID.FullName}, {xtblAI.Owner.FullName}, {xtblAI.PartyType.FullName}, {xtblAI.MandatorID.FullName}  
 
@@ -1861,14 +1861,14 @@ Public Class clRentForecastCalcMassAction
 							  {xtblIV.ID.FullName}, {xtblIV.Owner.FullName}  
 							, {xtblIE.ID.FullName}, {xtblIE.Owner.FullName}, {xtblIE.Type.FullName}, {xtblIE.AdjustmentType.FullName}, {xtblIE.Currency.FullName}, {xtblIE.DurationStart.FullName}, {xtblIE.DurationEnd.FullName}, {xtblIE.PreviousAdjustment.FullName}  
 							, {xtblIE.Value.FullName}, {xtblIE.ValueSqm.FullName}, {xtblIE.ValueType.FullName}, {xtblIE.VAT.FullName}, {xtblIE.Index.FullName}, {xtblIE.IndexAdjustment.FullName}, {xtblIE.IndexForwardingPercent.FullName}  
-							, {xtblIY.Name.FullName}, {xtblIY.LeaseRateTypeCategory.FullName}, {xtblIY.IsDefaultLeaseRateType.FullName}
+							, {xtblIY.Name.FullName}, {xtblIY.Category.FullName}, {xtblIY.IsDefaultLeaseRateType.FullName}
 						FROM {xtbl.IV.Table} 
 						LEFT OUTER JOIN {xtbl.IE.Table} ON {xtblIE.LeaseID.FullName} = {xtblIV.ID.FullName} AND {xtblIE.Owner.FullName} = {xtblIV.Owner.FullName} 
 						LEFT OUTER JOIN {xtbl.IY.Table} ON {xtblIY.ID.FullName} = {xtblIE.Type.FullName} AND {xtblIY.Owner.FullName} = {xtblIE.Owner.FullName} 
-						WHERE {xtblIV.AgreementParty.FullName} = {xtblAI.ID.FullName} 
+						WHERE {xtblIV.AgreementPartyID.FullName} = {xtblAI.ID.FullName} 
 						  AND {xtblIV.Owner.FullName} = {xtblAI.Owner.FullName} 
-						  AND (		({xtblIY.IsDefaultLeaseRateType.FullName} != 0 AND {xtblIY.LeaseRateTypeCategory.FullName} = 'baseRent')
-									OR	({xtblIY.LeaseRateTypeCategory.FullName} = 'parkingSpace') )
+						  AND (		({xtblIY.IsDefaultLeaseRateType.FullName} != 0 AND {xtblIY.Category.FullName} = 'baseRent')
+									OR	({xtblIY.Category.FullName} = 'parkingSpace') )
 
 						  -- ungültige Raten haben ein Endedatum einen Tag vor dem Startdatum
 						  AND NOT Convert(DATE, IsNull({xtblIE.DurationStart.FullName}, '19000101')) >= Convert(DATE, IsNull({xtblIE.DurationEnd.FullName}, '21001231'))
@@ -1933,16 +1933,16 @@ Public Class clRentForecastCalcMassAction
 			mstrAddress = MakeText(oRow("Address"))
 		End Sub
 
-		<FieldID(Fields.xtblL0.AssetType)>
+		<FieldID(xtblIA.AssetType)>
 		Public Property AssetType As String
 
-		<FieldID(Fields.xtblL0.AssetSubType)>
+		<FieldID(xtblIA.AssetSubType)>
 		Public Property AssetSubType As String
 
-		<FieldID(Fields.xtblL0.Area)>
+		<FieldID(xtblIA.Area)>
 		Public Property Area As Double
 
-		<FieldID(Fields.xtblL0.Projektname)>
+		<FieldID(xtblIA.Projektname)>
 		Public Property Projektname As String
 
 

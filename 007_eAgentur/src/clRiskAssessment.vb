@@ -70,7 +70,7 @@ Public Class clRiskAssessment
     Public ReadOnly Property BaseRisk As clRowData
         Get
             If rdBaseRisk IsNot Nothing Then Return rdBaseRisk
-            rdBaseRisk = DataBlock.QueryRow(New clRowIdentifier(Risk.FieldData(xtbl.RI.R76R0).ValueString, Risk.Owner, xtbl.RB.Table))
+            rdBaseRisk = DataBlock.QueryRow(New clRowIdentifier(Risk.FieldData(xtbl.RI.BasisRisikoID).ValueString, Risk.Owner, xtbl.RB.Table))
             Return rdBaseRisk
         End Get
     End Property
@@ -79,7 +79,7 @@ Public Class clRiskAssessment
     Public ReadOnly Property Mandator As clRowData
         Get
             If rdMO IsNot Nothing Then Return rdMO
-            rdMO = DataBlock.QueryRow(New clRowIdentifier(Risk.FieldData(xtbl.RI.R76H0).ValueString, xtbl.MO.Table))
+            rdMO = DataBlock.QueryRow(New clRowIdentifier(Risk.FieldData(xtbl.RI.MandatorID).ValueString, xtbl.MO.Table))
             Return rdMO
         End Get
     End Property
@@ -88,8 +88,8 @@ Public Class clRiskAssessment
         Get
             If Completed Is Nothing Then Return Nothing
             If Term Is Nothing Then
-                Dim nTermType? As Integer = Risk.FieldData(xtbl.RI.R7803).ValueIntegerNullable
-                If nTermType Is Nothing Then nTermType = BaseRisk.FieldData(xtbl.RB.R0803).ValueIntegerNullable
+                Dim nTermType? As Integer = Risk.FieldData(xtbl.RI.Intervall).ValueIntegerNullable
+                If nTermType Is Nothing Then nTermType = BaseRisk.FieldData(xtbl.RB.Intervall).ValueIntegerNullable
                 If nTermType Is Nothing Then nTermType = 0
                 Term = nTermType
             End If
@@ -102,8 +102,8 @@ Public Class clRiskAssessment
         Get
             If Completed Is Nothing Then Return Nothing
             If Term Is Nothing Then
-                Dim nTermType? As Integer = Risk.FieldData(xtbl.RI.R7803).ValueIntegerNullable
-                If nTermType Is Nothing Then nTermType = BaseRisk.FieldData(xtbl.RB.R0803).ValueIntegerNullable
+                Dim nTermType? As Integer = Risk.FieldData(xtbl.RI.Intervall).ValueIntegerNullable
+                If nTermType Is Nothing Then nTermType = BaseRisk.FieldData(xtbl.RB.Intervall).ValueIntegerNullable
                 If nTermType Is Nothing Then nTermType = 0
                 Term = nTermType
             End If
@@ -135,7 +135,7 @@ Public Class clRiskAssessment
         Dim vb As New clVBA(DataBlock, "clRiskAssessment:RecalculateWertGewichtet")
 
         ' get the boundaries
-        Dim BoundaryData As clRiskAssingmentImpactBoundary = GetBoundaries(DataBlock, vb, Mandator.FieldData(xtbl.MO.H0817).ValueString)
+        Dim BoundaryData As clRiskAssingmentImpactBoundary = GetBoundaries(DataBlock, vb, Mandator.FieldData(xtbl.MO.Type).ValueString)
         If BoundaryData Is Nothing Then Return
 
         If BoundaryData.FactorBased AndAlso ProbabilityFactor IsNot Nothing AndAlso ImpactFactor IsNot Nothing AndAlso Impact IsNot Nothing Then
@@ -230,7 +230,7 @@ Public Class clRiskAssessment
         Dim vb As New clVBA(DataBlock, "clRiskAssessment:GetImpactLevel")
 
         ' get the boundaries
-        Dim BoundaryData As clRiskAssingmentImpactBoundary = GetBoundaries(DataBlock, vb, Mandator.FieldData(xtbl.MO.H0817).ValueString)
+        Dim BoundaryData As clRiskAssingmentImpactBoundary = GetBoundaries(DataBlock, vb, Mandator.FieldData(xtbl.MO.Type).ValueString)
 
         If BoundaryData Is Nothing Then Return Nothing
 
@@ -273,23 +273,23 @@ Public Class clRiskAssessment
 
 
         Dim query As New clSQLQueryNew(xtbl.RN.Table)
-        query.Where.AddSimplePart(xtbl.RN.R3810, strMandatorType, enOperator)
+        query.Where.AddSimplePart(xtbl.RN.MandatorType, strMandatorType, enOperator)
         Dim boundaries = query.GetRowDataList(DataBlock)
 
         If boundaries.Count > 0 Then
             Dim result As New clRiskAssingmentImpactBoundary
-            result.FactorBased = IsEmpty(boundaries(0).FieldData(xtbl.RN.R3808).ValueString) AndAlso IsEmpty(boundaries(0).FieldData(xtbl.RN.R3809).ValueString)
+            result.FactorBased = IsEmpty(boundaries(0).FieldData(xtbl.RN.ValueFrom).ValueString) AndAlso IsEmpty(boundaries(0).FieldData(xtbl.RN.ValueTo).ValueString)
             For Each boundary In boundaries
                 If result.FactorBased Then
-                    result.Entries.Add(New clRiskAssingmentImpactBoundary.clRiskAssignmentImpactBoundaryEntry(boundary.FieldData(xtbl.RN.R3806).ValueIntegerNullable,
-                                                                                                              boundary.FieldData(xtbl.RN.R3807).ValueIntegerNullable,
-                                                                                                              boundary.FieldData(xtbl.RN.R3800).ValueInteger,
-                                                                                                              vb.Lookup("RiskImpact", boundary.FieldData(xtbl.RN.R3800).ValueString, "73802")))
+                    result.Entries.Add(New clRiskAssingmentImpactBoundary.clRiskAssignmentImpactBoundaryEntry(boundary.FieldData(xtbl.RN.FaktorAb).ValueIntegerNullable,
+                                                                                                              boundary.FieldData(xtbl.RN.FaktorBis).ValueIntegerNullable,
+                                                                                                              boundary.FieldData(xtbl.RN.Name).ValueInteger,
+                                                                                                              vb.Lookup("RiskImpact", boundary.FieldData(xtbl.RN.Name).ValueString, "73802")))
                 Else
-                    result.Entries.Add(New clRiskAssingmentImpactBoundary.clRiskAssignmentImpactBoundaryEntry(boundary.FieldData(xtbl.RN.R3808).ValueIntegerNullable,
-                                                                                                                 boundary.FieldData(xtbl.RN.R3809).ValueIntegerNullable,
-                                                                                                                 boundary.FieldData(xtbl.RN.R3800).ValueInteger,
-                                                                                                                 vb.Lookup("RiskImpact", boundary.FieldData(xtbl.RN.R3800).ValueString, "73802")))
+                    result.Entries.Add(New clRiskAssingmentImpactBoundary.clRiskAssignmentImpactBoundaryEntry(boundary.FieldData(xtbl.RN.ValueFrom).ValueIntegerNullable,
+                                                                                                                 boundary.FieldData(xtbl.RN.ValueTo).ValueIntegerNullable,
+                                                                                                                 boundary.FieldData(xtbl.RN.Name).ValueInteger,
+                                                                                                                 vb.Lookup("RiskImpact", boundary.FieldData(xtbl.RN.Name).ValueString, "73802")))
                 End If
             Next
             Return result
@@ -325,9 +325,9 @@ Public Class clRiskAssessment
 
             ' query the first available risk
             Dim qRU As New clSQLQueryNew(xtbl.RU.Table)
-            qRU.Where.AddSimplePart(xtbl.RU.R86R7, rdBase.Key)
-            qRU.Sort.Add(xtbl.RU.R8803)
-            qRU.Sort.Add(xtbl.RU.R8000)
+            qRU.Where.AddSimplePart(xtbl.RU.RisikoID, rdBase.Key)
+            qRU.Sort.Add(xtbl.RU.Ende)
+            qRU.Sort.Add(xtbl.RU.ID)
             Dim rdFirst As clRowData = qRU.GetFirstRowData(oDataBlock)
             If rdFirst Is Nothing Then
                 ShowInfo([_T]("Kein Risiko vorhanden"), [_T]("Zu der gewählten Risiko-Karte, die Sie kopieren wollen, exitiert keine Bewertung"))
@@ -339,7 +339,7 @@ Public Class clRiskAssessment
 
                 ' get new rowdata by cloning the risk
                 Dim rdNew As clRowData = rdFirst.CloneRowForAddNew(oDataBlock)
-                rdNew.SetFieldData(xtbl.RU.R86R7, rd.Key)
+                rdNew.SetFieldData(xtbl.RU.RisikoID, rd.Key)
 
                 ' save by bulk
                 rdNew.SaveBulk(Bulks)
@@ -357,34 +357,34 @@ Public Class clRiskAssessment
                     Dim qRU As New clSQLQueryNew(xtbl.RU.Table)
                     qRU.Fields.AddRange(xtbl.RU.Table.NormalFields)
                     qRU.From.AddTable(xtbl.RI.Table, JOIN_TYPE.INNER_JOIN)
-                    qRU.Where.AddSimplePart(xtbl.RI.R76H0, rdTarget.Key)
-                    qRU.Where.AddSimplePart(xtbl.RI.R76R0, rdRisk.Key)
-                    qRU.Where.AddSimplePart(xtbl.RI.R7507, "", enClause_Operator.Clause_EqualOrNull)
+                    qRU.Where.AddSimplePart(xtbl.RI.MandatorID, rdTarget.Key)
+                    qRU.Where.AddSimplePart(xtbl.RI.BasisRisikoID, rdRisk.Key)
+                    qRU.Where.AddSimplePart(xtbl.RI.BewOffenID, "", enClause_Operator.Clause_EqualOrNull)
 
-                    qRU.Where.AddSimplePart(xtbl.RI.R7804, False)
-                    qRU.Where.AddSimplePart(xtbl.RU.R8816, False)
-                    qRU.Sort.Add(xtbl.RU.R86R7)
-                    qRU.Sort.Add(xtbl.RU.R8803)
-                    qRU.Sort.Add(xtbl.RU.R8000)
+                    qRU.Where.AddSimplePart(xtbl.RI.Inaktiv, False)
+                    qRU.Where.AddSimplePart(xtbl.RU.Completed, False)
+                    qRU.Sort.Add(xtbl.RU.RisikoID)
+                    qRU.Sort.Add(xtbl.RU.Ende)
+                    qRU.Sort.Add(xtbl.RU.ID)
 
                     ' get only one value for each product
                     Dim lstProducts As New List(Of String)
                     For Each rdRU As clRowData In qRU.GetRowDataList(oDataBlock)
-                        If Not lstProducts.Contains(rdRU.FieldData(xtbl.RU.R86R7).ValueString) Then
-                            lstProducts.Add(rdRU.FieldData(xtbl.RU.R86R7).ValueString)
+                        If Not lstProducts.Contains(rdRU.FieldData(xtbl.RU.RisikoID).ValueString) Then
+                            lstProducts.Add(rdRU.FieldData(xtbl.RU.RisikoID).ValueString)
 
                             ' dont copy products, which completion date is above destination date
-                            If Not dEnd Is Nothing AndAlso rdRU.FieldData(xtbl.RU.R8803).ValueDateNullable.Value > dEnd.Value.Date Then Continue For
+                            If Not dEnd Is Nothing AndAlso rdRU.FieldData(xtbl.RU.Ende).ValueDateNullable.Value > dEnd.Value.Date Then Continue For
 
                             ' clone the rowdata
                             Dim rdClone As clRowData = rdRU.CloneRowForAddNew(oDataBlock)
 
                             ' set date if set
-                            If Not dEnd Is Nothing Then rdClone.SetFieldData(xtbl.RU.R8803, dEnd)
+                            If Not dEnd Is Nothing Then rdClone.SetFieldData(xtbl.RU.Ende, dEnd)
 
                             ' calculate the next evaluation date
                             Dim RA As New clRiskAssessment(oDataBlock, rdClone)
-                            rdClone.SetFieldData(xtbl.RU.R8805, RA.GetNextEvaluationDate())
+                            rdClone.SetFieldData(xtbl.RU.NaechsterTermin, RA.GetNextEvaluationDate())
 
                             ' save it with bulk for speed up
                             rdClone.SaveBulk(Bulks)
@@ -411,7 +411,7 @@ Public Class clRiskAssessment
     ''' <returns></returns>
     Public Shared Function QueryRiskBase(strMandatorType As String, enOperator As enClause_Operator) As clSQLQueryNew
         Dim result As New clSQLQueryNew(xtbl.RN.Table)
-        result.Where.AddSimplePart(xtbl.RN.R3810, strMandatorType, enOperator)
+        result.Where.AddSimplePart(xtbl.RN.MandatorType, strMandatorType, enOperator)
         Return result
     End Function
 
@@ -427,13 +427,13 @@ Public Class clRiskAssessment
 
         Dim dictRisklevels As New Dictionary(Of KeyValuePair(Of Integer?, Integer?), KeyValuePair(Of Integer, String))
 
-        bFactorBased = IsEmpty(QueryRiskBase(strMandatorType, enOperator).GetFirstRowData(oDataBlock).FieldData(xtbl.RN.R3808).ValueString) AndAlso IsEmpty(QueryRiskBase(strMandatorType, enOperator).GetFirstRowData(oDataBlock).FieldData(xtbl.RN.R3809).ValueString)
+        bFactorBased = IsEmpty(QueryRiskBase(strMandatorType, enOperator).GetFirstRowData(oDataBlock).FieldData(xtbl.RN.ValueFrom).ValueString) AndAlso IsEmpty(QueryRiskBase(strMandatorType, enOperator).GetFirstRowData(oDataBlock).FieldData(xtbl.RN.ValueTo).ValueString)
 
         For Each r In QueryRiskBase(strMandatorType, enOperator).GetRowDataList(oDataBlock)
             If bFactorBased Then
-                dictRisklevels.Add(New KeyValuePair(Of Integer?, Integer?)(r.FieldData(xtbl.RN.R3806).ValueIntegerNullable, r.FieldData(xtbl.RN.R3807).ValueIntegerNullable), New KeyValuePair(Of Integer, String)(r.FieldData(xtbl.RN.R3800).ValueInteger, vb.Lookup("RiskImpact", r.FieldData(xtbl.RN.R3800).ValueString, "73802")))
+                dictRisklevels.Add(New KeyValuePair(Of Integer?, Integer?)(r.FieldData(xtbl.RN.FaktorAb).ValueIntegerNullable, r.FieldData(xtbl.RN.FaktorBis).ValueIntegerNullable), New KeyValuePair(Of Integer, String)(r.FieldData(xtbl.RN.Name).ValueInteger, vb.Lookup("RiskImpact", r.FieldData(xtbl.RN.Name).ValueString, "73802")))
             Else
-                dictRisklevels.Add(New KeyValuePair(Of Integer?, Integer?)(r.FieldData(xtbl.RN.R3808).ValueIntegerNullable, r.FieldData(xtbl.RN.R3809).ValueIntegerNullable), New KeyValuePair(Of Integer, String)(r.FieldData(xtbl.RN.R3800).ValueInteger, vb.Lookup("RiskImpact", r.FieldData(xtbl.RN.R3800).ValueString, "73802")))
+                dictRisklevels.Add(New KeyValuePair(Of Integer?, Integer?)(r.FieldData(xtbl.RN.ValueFrom).ValueIntegerNullable, r.FieldData(xtbl.RN.ValueTo).ValueIntegerNullable), New KeyValuePair(Of Integer, String)(r.FieldData(xtbl.RN.Name).ValueInteger, vb.Lookup("RiskImpact", r.FieldData(xtbl.RN.Name).ValueString, "73802")))
             End If
         Next
 

@@ -834,7 +834,7 @@ Public Class clRowData
     ''' oData is kept by reference, not copied, and replaces the array that the identifier
     ''' setter filled. The caller must set Fields to match its order.
     ''' </summary>
-    Public Sub New(oIdentifier As clRowIdentifier, oData() As Object)
+    Public Sub New(oIdentifier As clRowIdentifier, ParamArray oData() As Object)
         Me.New(oIdentifier)
         Me.RawData = oData
     End Sub
@@ -1666,6 +1666,11 @@ Public Class clRowData
             Return result
         End Get
     End Property
+
+    ''' <summary>
+    ''' Connection group of the row: UpdateData_int saves the rows of one group in one batched SQL.
+    ''' </summary>
+    Public Property ConnID As Integer
 
     ''' <summary>
     ''' New rows start as enEmpty, and only enReady and enPreparedForAdding can be saved.
@@ -2711,7 +2716,7 @@ Public Class clRowData
     ''' table has.
     ''' </summary>
     Public Sub WriteTo(oValueRow As DataRow)
-        For Each value In ToFieldDataArray()
+        For Each value As clFieldData In ToFieldDataArray()
             If oValueRow.Table.Columns.Contains(value.Field.RealFieldName) Then
                 oValueRow(value.Field.RealFieldName) = value.Value
             End If

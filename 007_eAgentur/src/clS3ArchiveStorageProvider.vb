@@ -44,7 +44,7 @@ Friend Class clS3ArchiveStorageProvider
         s3Client = New MimevelS3ArchiveFileStorage(strUrl, strBucket, strKey, strS3Secret, Settings.DBProps.ArchiveStorageEncryptionKey.Value)
     End Sub
 
-    Public Function TestConnection() As Boolean
+    Public Function TestConnection() As Boolean Implements IArchiveStorageProvider.TestConnection
         Return s3Client.TestConnection()
     End Function
 

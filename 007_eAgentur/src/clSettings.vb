@@ -656,7 +656,7 @@ Public Class clSettings
 			Dim oRowIdentifier As New clRowIdentifier(strKey, cstrParametersOwner, strSaveModule)
 			clDataChangeEvent_Logger.LogEvent(moDataEngine.ExecLayer,
 												oRowIdentifier,
-												If(bAddNew, clDataChangeEventMgr.enChangeEventMessageType.INSERTION, clDataChangeEventMgr.enChangeEventMessageType.VALUEUPDATE),
+												If(bAddNew, clDataChangeEventMgr.enChangeEventMessageType.AddNew, clDataChangeEventMgr.enChangeEventMessageType.Update),
 												User?.UserID, strOldValue, strValue, Date.MinValue, Nothing)
 
 			If bConfigmanagementParamTag = True Then

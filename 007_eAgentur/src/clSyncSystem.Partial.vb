@@ -178,13 +178,15 @@ Partial Public Class clSyncSystem
         Dim oEngine As clDataEngine = DataBlock.GetDataEngine()
         Dim oTable As mdFieldmap.TableMap.Entry = TableMap(oTask.TableID)
         Dim bDeleted As Boolean = oTask.Action = enSyncType.UploadDeleted
-        Dim strWhere As String = " WHERE " & oEngine.GetSQLPart(oTable.OwnerField, oTask.Owner, False, enClause_Operator.Clause_Equals)
+        ' Wie beim Export: die Tabellen 93, H0 und 24 gehören immer dem System.
+        Dim strAccessOwner As String = If(oTask.TableID.IsAnyOf("93", "H0", "24"), clDataEngine.constSystemOwner, oTask.Owner)
+        Dim strWhere As String = " WHERE " & clDataEngine.GetSQLPart(oTable.OwnerField, strAccessOwner, False, enClause_Operator.Clause_Equals)
         If bDeleted Then
             strWhere &= " AND 1 = 0"
         ElseIf bOnlyLocalChanges Then
-            strWhere &= " AND " & oEngine.GetSQLPart(oTable.ChangedField, 0, False, enClause_Operator.Clause_NotEqual)
+            strWhere &= " AND " & clDataEngine.GetSQLPart(oTable.ChangedField, 0, False, enClause_Operator.Clause_NotEqual)
         End If
-        Dim strDeletedWhere As String = If(bOnlyLocalChanges, " AND " & oEngine.GetSQLPart(xtbl.DL.Table.ChangedField, 0, False, enClause_Operator.Clause_NotEqual), "")
+        Dim strDeletedWhere As String = If(bOnlyLocalChanges, " AND " & clDataEngine.GetSQLPart(xtbl.DL.Table.ChangedField, 0, False, enClause_Operator.Clause_NotEqual), "")
         Dim lstFields As New List(Of mdFieldmap.FieldMap.Entry)
         Dim strSQL As String = oEngine.GetExportTableQueryCore(oTask.TableID, strWhere, strDeletedWhere, oTask.Owner, bDeleted, 0, lstFields)
         Dim strXml As String = DataBlock.ExecLayer.ExportXmltransferServerXml(oTask.TableID, lstFields, strSQL, 0)

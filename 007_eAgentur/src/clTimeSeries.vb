@@ -71,7 +71,7 @@ Partial Public Class clTimeSeries
             Dim dOldNewMapAcct As New Dictionary(Of String, String)
             ' Account types are numbered from CounterStartPlanType. They advance once per copied
             ' account only when bCheckNewAccounts is set.
-            Dim nNewAcctType As Integer = clPlanPart.GetNextAcctType(DataBlock, Settings.DBProps.CounterStartPlanType.Value, xtbl.TI.Table, oCopyFrom.Owner, oCopyFrom.FieldData(FieldMap!I0801).ValueIntegerNullable)
+            Dim nNewAcctType As Integer = clPlanPart.GetNextAcctType(DataBlock, Settings.DBProps.CounterStartPlanType.Value, xtbl.TI.TableID, oCopyFrom.Owner, oCopyFrom.FieldData(FieldMap!I0801).ValueIntegerNullable)
             'copy existing accounts
             Dim oFilterDuplicate As New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
             ' Each linked account gets a new counter key and the target's owner. Its relation to

@@ -9,6 +9,10 @@ Partial Public Class clTransferParams
         Private Sub New(fProvider As Func(Of Object))
             mfProvider = fProvider
         End Sub
+        ''' <summary>Parameter mit festem Wert.</summary>
+        Public Sub New(oValue As Object)
+            Me.New(Function() oValue)
+        End Sub
         Public ReadOnly Property IsEmpty As Boolean
             Get
                 Return IsBad(Value)

@@ -339,7 +339,7 @@ Public Class clTransparenzregisterService
                     If oStatusOfApplication Is Nothing Then Return Nothing
 
                     oLegalEntity.DocumentViewStatusInquiryDate = Date.Now
-                    oLegalEntity.ApplicationStatus = [Enum].Parse(Of enLegalEntityStatus)(oStatusOfApplication.status)
+                    oLegalEntity.ApplicationStatus = CType([Enum].Parse(GetType(enLegalEntityStatus), oStatusOfApplication.status), enLegalEntityStatus)
 
                     If oLegalEntity.ApplicationStatus = enLegalEntityStatus.PROCESSED Then
                         Dim colDocuments As New List(Of clCheckableMetaData)
@@ -418,7 +418,7 @@ Public Class clTransparenzregisterService
 
                     If oStatusOfBasket IsNot Nothing Then
                         oDoc.FileStatusInquiryDate = Date.Now
-                        oDoc.FileStatus = [Enum].Parse(Of enLegalEntityStatus)(oStatusOfBasket.status)
+                        oDoc.FileStatus = CType([Enum].Parse(GetType(enLegalEntityStatus), oStatusOfBasket.status), enLegalEntityStatus)
 
                         If oDoc.FileStatus = enLegalEntityStatus.EXPIRED Then
                             Dim oEventRow = DataBlock.QueryRow(New clRowIdentifier(oDoc.EventId, xtbl.EE.Table))

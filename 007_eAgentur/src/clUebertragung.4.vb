@@ -128,7 +128,7 @@ Partial Public Class clUebertragung
 		' Auf Vorhandensein prüfen:
 		Dim strTargetSQL As New clSQLQueryNew(enSqlFlags.None)
 		strTargetSQL.From.Table = xtbl.UT.Table
-		strTargetSQL.Where.AddSimplePart(xtbl.UT.Fields.Owner, oContract.Owner)
+		strTargetSQL.Where.AddSimplePart(xtbl.UT.Owner, oContract.Owner)
 		strTargetSQL.Where.AddSimplePart(xtbl.UT.Fields.ContractNo, oContract.VertragsNr)
 		strTargetSQL.Where.AddSimplePart(xtbl.UT.Fields.TargetCustomerOwner, oTargetContract.KuOwner)
 		strTargetSQL.Where.AddSimplePart(xtbl.UT.Fields.TargetCustomerNo, oTargetContract.KundenNr)

@@ -63,7 +63,7 @@ Partial Public Class clUebertragung
                 ' fails, the record is kept with its TransferDate cleared.
                 If TransferType.Category = enTransferCategory.enFinalization AndAlso
                     IsEmpty(UT.ZielVertragsNr) Then
-                    If (CType(oRevokeTransferInteraction.DataBlock.DataEngine.DeleteRecord(oRevokeTransferInteraction.DataBlock, UT.Row, Nothing, Nothing, Nothing), eAgentur.clRowData.enDeleteErrors) <> clRowData.enDeleteErrors.Success) Then
+                    If oRevokeTransferInteraction.DataBlock.DataEngine.DeleteRecord(oRevokeTransferInteraction.DataBlock, UT.Row, Nothing, Nothing, Nothing) <> clDataEngine.enDataChangeResult.enDataChangeOK Then
                         LogProgress(_TF("Fehler: Übertragungs-Verknüpfung zur Beendigung vom Vertrag {0} konnte nicht gelöscht werden!", oRevokeTransferInteraction.SourceContract.Key), oRevokeTransferInteraction.Log, oRevokeTransferInteraction.Progress)
                         UT.TransferDate = Nothing
                         UT.Save(Nothing, New clDataBlock.clSaveSession(UT.Identifier, oRevokeTransferInteraction.RevokeCase))
@@ -114,7 +114,7 @@ Partial Public Class clUebertragung
                 ' The transfer link is deleted only after all records hanging off it are gone.
                 ' If deletion fails, the target contract is blocked and the link is kept with
                 ' its TransferDate cleared.
-                If (CType(oRevokeTransferInteraction.DataBlock.DataEngine.DeleteRecord(oRevokeTransferInteraction.DataBlock, UT.Row, Nothing, Nothing, Nothing), eAgentur.clRowData.enDeleteErrors) <> clRowData.enDeleteErrors.Success) Then
+                If oRevokeTransferInteraction.DataBlock.DataEngine.DeleteRecord(oRevokeTransferInteraction.DataBlock, UT.Row, Nothing, Nothing, Nothing) <> clDataEngine.enDataChangeResult.enDataChangeOK Then
                     LogProgress(_TF("Fehler: Übertragungs-Verknüpfung zu Vertrag {0} konnte nicht gelöscht werden!", TargetContract.Key), oRevokeTransferInteraction.Log, oRevokeTransferInteraction.Progress)
                     If Not BlockingVTs.Contains(TargetContract.Key) Then BlockingVTs.Add(TargetContract.Key)
                     UT.TransferDate = Nothing

@@ -115,7 +115,7 @@ Partial Public Class clWiedervorlageList
 	Friend Sub ReleaseLock()
 		Monitor.Exit(moRequeryReentrancyLock)
 	End Sub
-	Public Sub Requery(bReselectMainFormRecord As Boolean)
+	Public Sub Requery(Optional bReselectMainFormRecord As Boolean = False)
 		' No refresh while an edit dialog is open, so the item being edited stays in the list.
 		' DialogClose clears WiedervorlageForm before it requeries.
 		If WiedervorlageForm IsNot Nothing Then Exit Sub
@@ -209,7 +209,7 @@ Partial Public Class clWiedervorlageList
 		BeginAsynchronousRequery(bRequeryMainFormRecord, e)
 	End Sub
 
-	Public Sub BeginAsynchronousRequery(bRequeryMainFormRecord As Boolean, Optional e As clRowIdentifier = Nothing)
+	Public Sub BeginAsynchronousRequery(Optional bRequeryMainFormRecord As Boolean = False, Optional e As clRowIdentifier = Nothing)
 		' With auto-close set, a change of the selected record closes an open edit dialog first.
 		If WiedervorlageForm IsNot Nothing Then If mdGlobals.Settings.DBProps.WiedervorlageEditAutoClose.Value Then WiedervorlageForm.RaiseDialogClose()
 

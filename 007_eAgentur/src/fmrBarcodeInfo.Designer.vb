@@ -93,7 +93,7 @@ Partial Class fmrBarcodeInfo
         Me.txtBarCode.Name = "txtBarCode"
         Me.txtBarCode.Size = New System.Drawing.Size(205, 20)
         Me.txtBarCode.TabIndex = 0
-        Me.txtBarCode.ValidatorType = mimevel.clControlValidatorType.enCustomScript
+        Me.txtBarCode.ValidatorType = clControlValidatorType.enCustomScript
         '
         'dDate
         '

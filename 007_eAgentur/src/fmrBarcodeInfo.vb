@@ -36,7 +36,7 @@ Public Class fmrBarcodeInfo
         End If
     End Sub
 
-    Private Sub txtBarcode_ValidateControlData(ByVal sender As System.Object, ByRef result As mimevel.clControlValidatorResult) Handles txtBarCode.ValidateControlData
+    Private Sub txtBarcode_ValidateControlData(ByVal sender As System.Object, ByRef result As clControlValidatorResult) Handles txtBarCode.ValidateControlData
         Dim sBarCode As String = txtBarCode.Text
         Dim oFoundRow As clRowIdentifier = clDMSTools.clScanQueue.CheckBarcode(DataBlock, txtBarCode.Text)
 

@@ -291,7 +291,7 @@ Public Class frmAdresseRollen
         Do
             finished = True
             Using form As New frmCustomFormDialog(oDataBlock, CustomForm, _T("Neue Adresse verknüpfen"), Help:=True)
-                If form.ShowAndFill(oNewRow.Identifier, True, parent:=Me) = DialogResult.OK Then
+                If form.ShowAndFill(oNewRow.Identifier, True, ParentWindow:=Me) = DialogResult.OK Then
                     Dim FD As List(Of clRowData.clFieldData) = form.GetFieldData
                     Dim FDT As List(Of clRowData.clFieldData) = form.GetFieldData
                     Dim FieldData As Dictionary(Of String, clRowData.clFieldData) = FDT.ToDictionary(Function(x) x.FieldID)
@@ -350,7 +350,7 @@ jump1:
         Do
             finished = True
             Using form As New frmCustomFormDialog(oDataBlock, strCustomForm, strCaption, Help:=True)
-                If form.ShowAndFill(Bearbeitung, True, parent:=oParentWindow) = DialogResult.OK Then
+                If form.ShowAndFill(Bearbeitung, True, ParentWindow:=oParentWindow) = DialogResult.OK Then
                     If Bearbeitung.Status = clRowData.enRowStatus.enEmpty Then oDataBlock.GetRow(Bearbeitung.Identifier, True)
                     Dim FD As List(Of clRowData.clFieldData) = form.GetFieldData()
                     Dim FDT As List(Of clRowData.clFieldData) = form.GetFieldData()
@@ -613,7 +613,7 @@ jump1:
         Dim caption As String = If(oRowData.FieldData("B0891").ValueInteger <> clAddress.enAddressType.enSpouse, _T("Neue Anschrift anlegen"), _T("Neue Adresse verknüpfen"))
 
         Using form As New frmCustomFormDialog(oDataBlock, CustomForm, caption, Help:=True)
-            If form.ShowAndFill(oRowData, True, parent:=Me) = DialogResult.OK Then
+            If form.ShowAndFill(oRowData, True, ParentWindow:=Me) = DialogResult.OK Then
                 oRowData.SetFieldData(form.GetFieldData())
                 ' Registering the row applies its usage bits, taking them from their previous
                 ' owners.

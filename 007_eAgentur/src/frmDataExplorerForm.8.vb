@@ -99,7 +99,7 @@ Partial Public Class frmDataExplorerForm
             Try
                 If (IsNotEmpty(Menu.Form)) Then
                     'Eingabeformular für Zusatzfunktion anzeigen
-                    Dim o = New FormsCommon.frmCustomFormDialog(DataBlock, Menu.Form, _TF("Zusatzfunktionen {0}", Menu.Name), "")
+                    Dim o = New frmCustomFormDialog(DataBlock, Menu.Form, _TF("Zusatzfunktionen {0}", Menu.Name), "")
                     o.ShowAndFill(ridSelected, Menu.Modal)
                 ElseIf (IsNotEmpty(Menu.Script)) Then
                     Call (New clVBA(DataBlock, "frmMain.DynamicMenuButton_click")).ExecuteScript(Menu.Module, Menu.Script)

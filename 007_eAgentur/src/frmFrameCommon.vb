@@ -79,7 +79,7 @@ Public Class frmFrameCommon
                 Return
             End If
 
-            dlg.ShowAndFill(DataRow:=row)
+            dlg.ShowAndFill(oRI:=row)
 
         Catch ex As Exception
             mdTools.ShowError(ex)

@@ -134,7 +134,7 @@ Partial Class frmMimevelOnlineAPIConfigurationEditor
         '
         'txtValue1
         '
-        Me.txtValue1.Alignment = ucCustomFormTextBox._enAlign.enAlign_Left
+        Me.txtValue1.Alignment = HorizontalAlignment.Left
         Me.txtValue1.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.txtValue1.ControlName = Nothing

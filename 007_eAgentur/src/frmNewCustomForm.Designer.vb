@@ -57,7 +57,7 @@ Partial Class frmNewCustomForm
         '
         'txtName
         '
-        Me.txtName.Alignment = eCoreControlAlignment.ccaLeft
+        Me.txtName.Alignment = HorizontalAlignment.Left
         Me.txtName.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.txtName.ControlName = Nothing
@@ -102,7 +102,7 @@ Partial Class frmNewCustomForm
         '
         'cboForms
         '
-        Me.cboForms.Alignment = eCoreControlAlignment.ccaLeft
+        Me.cboForms.Alignment = HorizontalAlignment.Left
         Me.cboForms.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.cboForms.AutoCompleteSource = System.Windows.Forms.AutoCompleteSource.CustomSource

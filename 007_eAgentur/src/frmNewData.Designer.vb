@@ -235,7 +235,7 @@ Partial Class frmNewData
         '
         'txtNumber
         '
-        Me.txtNumber.Alignment = eAgentur.ucCustomFormControl.enAlignment.menLeft
+        Me.txtNumber.Alignment = HorizontalAlignment.Left
         Me.txtNumber.ControlName = Nothing
         Me.txtNumber.Data = ""
         Me.txtNumber.Format = ""

@@ -46,7 +46,7 @@ Partial Class frmNewRisk
         '
         'txtAdditionalName
         '
-        Me.txtAdditionalName.Alignment = Global.eAgentur.ucControl.enHorizontalAlignment.Left
+        Me.txtAdditionalName.Alignment = HorizontalAlignment.Left
         Me.txtAdditionalName.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.txtAdditionalName.ControlName = Nothing
@@ -84,7 +84,7 @@ Partial Class frmNewRisk
         '
         'cboForms
         '
-        Me.cboForms.Alignment = Global.eAgentur.ucControl.enHorizontalAlignment.Left
+        Me.cboForms.Alignment = HorizontalAlignment.Left
         Me.cboForms.CategoryControlName = Nothing
         Me.cboForms.CategoryFilterFieldID = Nothing
         Me.cboForms.ControlName = Nothing

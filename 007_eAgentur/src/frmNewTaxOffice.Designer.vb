@@ -44,7 +44,7 @@ Partial Class frmNewTaxOffice
         '
         'txtKey
         '
-        Me.txtKey.Alignment = CustomFormTextBoxTextAlignment.Left
+        Me.txtKey.Alignment = HorizontalAlignment.Left
         Me.txtKey.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
                     Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.txtKey.ControlName = Nothing
@@ -82,7 +82,7 @@ Partial Class frmNewTaxOffice
         '
         'cboForms
         '
-        Me.cboForms.Alignment = CustomFormTextBoxTextAlignment.Left
+        Me.cboForms.Alignment = HorizontalAlignment.Left
         Me.cboForms.CategoryControlName = Nothing
         Me.cboForms.CategoryFilterFieldID = Nothing
         Me.cboForms.ControlName = Nothing
@@ -179,7 +179,7 @@ Partial Class frmNewTaxOffice
         '
         'sbCountry
         '
-        Me.sbCountry.Alignment = CustomFormTextBoxTextAlignment.Left
+        Me.sbCountry.Alignment = HorizontalAlignment.Left
         Me.sbCountry.CategoryControlName = Nothing
         Me.sbCountry.CategoryFilterFieldID = Nothing
         Me.sbCountry.ControlName = Nothing

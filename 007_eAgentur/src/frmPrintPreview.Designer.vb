@@ -207,7 +207,7 @@ Partial Class frmPrintPreview
         '
         'ucSearchBoxFilterFieldId1
         '
-        Me.ucSearchBoxFilterFieldId1.Alignment = eAgentur.ucSearchBox.HorizontalAlignment.Left
+        Me.ucSearchBoxFilterFieldId1.Alignment = HorizontalAlignment.Left
         Me.ucSearchBoxFilterFieldId1.CategoryControlName = Nothing
         Me.ucSearchBoxFilterFieldId1.CategoryFilterFieldID = Nothing
         Me.ucSearchBoxFilterFieldId1.ControlName = Nothing

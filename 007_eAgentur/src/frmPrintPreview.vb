@@ -927,9 +927,9 @@ Public Class frmPrintPreview
                 ' document number is drawn here at print time rather than at preview time.
                 If moCurrentJob IsNot Nothing AndAlso moCurrentJob.WithBelegNo AndAlso Not moCurrentJob.IncrementDocumentNumber Then
                     If mdGlobals.Settings.DBProps.UseCentralEvents.Value Then
-                        moCurrentJob.Documentnumber = clReceipt.GenerateDocumentNumber(DataBlock, moCurrentJob.WithBelegNo, moCurrentJob.ReportData.BelegTyp, "", "7Q", moCurrentJob.InternalKey, moCurrentJob.DocumentDate.Value)
+                        moCurrentJob.Documentnumber = clReceipt.GenerateDocumentNumber(DataBlock, moCurrentJob.WithBelegNo, moCurrentJob.ReportData.BelegTyp, "", "7Q", moCurrentJob.InternalKey, moCurrentJob.DocumentDate.Value, True)
                     Else
-                        moCurrentJob.Documentnumber = clReceipt.GenerateDocumentNumber(DataBlock, moCurrentJob.WithBelegNo, moCurrentJob.ReportData.BelegTyp, "", moCurrentJob.Receipt.TableID, moCurrentJob.InternalKey, moCurrentJob.DocumentDate.Value)
+                        moCurrentJob.Documentnumber = clReceipt.GenerateDocumentNumber(DataBlock, moCurrentJob.WithBelegNo, moCurrentJob.ReportData.BelegTyp, "", moCurrentJob.Receipt.TableID, moCurrentJob.InternalKey, moCurrentJob.DocumentDate.Value, True)
                         moCurrentJob.Receipt.DocumentNumber = moCurrentJob.Documentnumber
                     End If
                 End If

@@ -1,6 +1,6 @@
 Imports System.Collections.ObjectModel
 
-Partial Class frmTracerQueryAnalyzer
+Partial Public Class frmTracerQueryAnalyzer
 
     ''' <summary>
     ''' Most recent entry is at index 0.

@@ -186,7 +186,7 @@ Partial Class frmWebDocuments
         '
         'ucSearchRecipient
         '
-        Me.ucSearchRecipient.Alignment = mdDatabase.clControlAlignment.Left
+        Me.ucSearchRecipient.Alignment = HorizontalAlignment.Left
         Me.ucSearchRecipient.ControlName = Nothing
         Me.ucSearchRecipient.Data = Nothing
         Me.ucSearchRecipient.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))

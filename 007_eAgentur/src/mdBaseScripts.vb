@@ -602,6 +602,12 @@ Partial Public Module mdBaseScripts
     End Property
 
     Public MustOverride Sub UpdateContact(strId As String, oNewsletterContact As clNewsletterContact) Implements INewsletter.UpdateContact
+    Public MustOverride ReadOnly Property NewsletterIDFieldID As String Implements INewsletter.NewsletterIDFieldID
+    Public MustOverride ReadOnly Property ListMapping As Dictionary(Of String, Integer) Implements INewsletter.ListMapping
+    Public MustOverride ReadOnly Property MonitoredFields As mdFieldmap.FieldMap.Entry() Implements INewsletter.MonitoredFields
+    Public MustOverride ReadOnly Property ProviderType As String Implements INewsletter.ProviderType
+    Public MustOverride ReadOnly Property DeleteAndAnoymiseAction As clNewsletterBase.enNewsletterDeleteAndAnonymiseAction Implements INewsletter.DeleteAndAnoymiseAction
+    Public MustOverride ReadOnly Property JsonMapping As Dictionary(Of String, String)
     Public MustOverride Sub UpdateContact(oNewsletterContact As clNewsletterContact) Implements INewsletter.UpdateContact
 
     Public Function GetJsonFromContact(oNewsletterContact As clNewsletterContact) As String Implements INewsletter.GetJsonFromContact

@@ -43,7 +43,7 @@ Partial Public Module mdConfigurationManagement
         End If
         If change.FileName.EndsWith(MandatorConfigFileName) Then
             mdConfigurationManagement.ApplyMandatorConfiguration(oDataBlock, oBulkSave, oGit, change)
-            oBulkSave.Save(oDataBlock, vbNullString, vbNullString, True)
+            oBulkSave.Save(oDataBlock, vbNullString, Nothing, True)
 
             Return bResult
         End If
@@ -192,7 +192,7 @@ Partial Public Module mdConfigurationManagement
                     End If
                 End If
                 If rowServer.TableID = "7Q" Then
-                    Dim sqlFinds As New clSQLQueryNew(eAgentur.xtbl.FI.Table, SqlFlags:=enSqlFlags.None)
+                    Dim sqlFinds As New clSQLQueryNew(eAgentur.xtbl.FI.Table, eFlags:=enSqlFlags.None)
                     sqlFinds.Where.AddSimplePart(rowServer.FieldData("7Q813"))
                     sqlFinds.Where.AddSimplePart("7Q809", False)
                     sqlFinds.Where.Parts.Add(New clSQLQueryNew.clConditionNOT(New clSQLQueryNew.clCondition("7Q000", rowServer.Key).GetSQL))

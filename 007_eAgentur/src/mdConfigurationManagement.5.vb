@@ -90,8 +90,8 @@ Partial Public Module mdConfigurationManagement
                                                     ' Field IDs are built as the ZZ011 value, "_", and
                                                     ' the row key.
                                                     colConfigIgnoreFields.AddRange(From oRow As clRowData In oBuildSql.GetRowDataList(oDataBlock) Select New mdFieldmap.FieldMap.Entry(
-                                                                         oRow.FieldData("ZZ011", oDataBlock).ValueString & "_" & oRow.Identity.Dot1, oRow.FieldData("ZZ012", oDataBlock).ValueString, "ZZ" & oRow.Identity.Dot1,
-                                                                         TableMap("ZZ"), DatenType.Text, 255, "ZZ" & oRow.Identity.Dot1 & mdDataReference.REFERENCE_SUFFIX, Nothing, True, True, True, 0, 0, Nothing, Nothing, Nothing, Nothing, Nothing))
+                                                                         oRow.FieldData("ZZ011", oDataBlock).ValueString & "_" & oRow.Key, oRow.FieldData("ZZ012", oDataBlock).ValueString, "ZZ" & oRow.Key,
+                                                                         TableMap("ZZ"), DatenType.Text, 255, "ZZ" & oRow.Key & mdDataReference.REFERENCE_SUFFIX, Nothing, True, True, True, 0, 0, Nothing, Nothing, Nothing, Nothing, Nothing))
                                                 End Select
                                               End If
 
@@ -146,8 +146,8 @@ Partial Public Module mdConfigurationManagement
       If dctSingle.Value IsNot Nothing OrElse dctSingle.Key Is xtbl.CS.Table Then
 
         ' Rows not in the database anymore
-        ConfigCache(oConfigType).Keys.ToList.FindAll(Function(sRow As clRowIdentifier) sRow.Identity.Dot4 = dctSingle.Key.Key AndAlso
-                                                       Not sRow.Identity.Dot5 = ConfigurationOwner).ForEach(
+        ConfigCache(oConfigType).Keys.ToList.FindAll(Function(sRow As clRowIdentifier) sRow.TableID = dctSingle.Key.TableID AndAlso
+                                                       Not sRow.Owner = ConfigurationOwner).ForEach(
                                                        Sub(sKey As clRowIdentifier)
                                                          Dim datRow As clRowData = ConfigCache(oConfigType)(sKey)
                                                        End Sub)
@@ -172,7 +172,7 @@ Partial Public Module mdConfigurationManagement
         ' partial entries are found as well.
         If dctSingle.Key.TableID = "46" Then
           'Also delete normal entries being replaced by partial entries
-          Dim colDataBlock As List(Of clRowIdentifier) = ConfigCache(oConfigType).Keys.ToList.FindAll(Function(sRow As clRowIdentifier) sRow.Identity.Dot4 = dctSingle.Key.Key).ToList
+          Dim colDataBlock As List(Of clRowIdentifier) = ConfigCache(oConfigType).Keys.ToList.FindAll(Function(sRow As clRowIdentifier) sRow.TableID = dctSingle.Key.TableID).ToList
           Dim colStandardList As List(Of clRowIdentifier) = sql.GetRowDataList(oDataBlock).Cast(Of clRowIdentifier).ToList
           ' Uses clRowIdentifier equality to find cached rows that the current query no longer
           ' returns.
@@ -183,7 +183,7 @@ Partial Public Module mdConfigurationManagement
                                                          End Sub)
         Else
           ' Rows not in the database anymore
-          ConfigCache(oConfigType).Keys.ToList.FindAll(Function(sRow As clRowIdentifier) sRow.Identity.Dot4 = dctSingle.Key.Key AndAlso Not sRow.Identity.Dot5 = ConfigurationOwner).Except(
+          ConfigCache(oConfigType).Keys.ToList.FindAll(Function(sRow As clRowIdentifier) sRow.TableID = dctSingle.Key.TableID AndAlso Not sRow.Owner = ConfigurationOwner).Except(
                           sql.GetRowDataList(oDataBlock)?.Cast(Of clRowIdentifier)).ToList.ForEach(
                                                          Sub(sKey As clRowIdentifier)
                                                            Dim datRow As clRowData = ConfigCache(oConfigType)(sKey)
@@ -241,7 +241,7 @@ Partial Public Module mdConfigurationManagement
           ' Attaches each WR row whose first key character equals the CT key; for example, WR key
           ' "A1" goes under CT key "A". WR is loaded once and sorted by key, so subrows keep key
           ' order.
-          For Each datLR As clRowData In datWR.FindAll(Function(L) L.Identity.Dot1(0) = datCT.Identity.Dot1)
+          For Each datLR As clRowData In datWR.FindAll(Function(L) L.Key(0) = datCT.Key)
             datCT.SubRows.Add(datLR)
           Next
           colAllData.Add(datCT)

@@ -223,7 +223,7 @@ Partial Public Module mdEService
     For nLoop = 1 To UpperCaseChars
       ' Mid is 1-based and GetInt32 excludes its upper bound, so the +1 yields every position from
       ' 1 to Len. The sets leave out J, M, Q and W, and digit 0.
-      strPassword = strPassword & Mid("ABCDEFGHIKLNOPRSTUVXYZ", RandomNumberGenerator.GetInt32(1, Len("ABCDEFGHIKLNOPRSTUVXYZ") + 1), 1)
+      strPassword = strPassword & Mid("ABCDEFGHIKLNOPRSTUVXYZ", GetRandomInt32(1, Len("ABCDEFGHIKLNOPRSTUVXYZ") + 1), 1)
       If strPassword.EndsWithAnyOf(arrExcludeChars) Then
         strPassword = strPassword.Substring(0, strPassword.Length - 1)
         ' The excluded character is removed and the loop counter is stepped back, so the same slot
@@ -240,7 +240,7 @@ Partial Public Module mdEService
     Next nLoop
 
     For nLoop = 1 To LowerCaseChars
-      strPassword = strPassword & Mid("abcdefghiklnoprstuvxyz", RandomNumberGenerator.GetInt32(1, Len("abcdefghiklnoprstuvxyz") + 1), 1)
+      strPassword = strPassword & Mid("abcdefghiklnoprstuvxyz", GetRandomInt32(1, Len("abcdefghiklnoprstuvxyz") + 1), 1)
       If strPassword.EndsWithAnyOf(arrExcludeChars) Then
         strPassword = strPassword.Substring(0, strPassword.Length - 1)
         nLoop -= 1
@@ -253,7 +253,7 @@ Partial Public Module mdEService
     Next nLoop
 
     For nLoop = 1 To NumericChars
-      strPassword = strPassword & Mid("123456789", RandomNumberGenerator.GetInt32(1, Len("123456789") + 1), 1)
+      strPassword = strPassword & Mid("123456789", GetRandomInt32(1, Len("123456789") + 1), 1)
       If strPassword.EndsWithAnyOf(arrExcludeChars) Then
         strPassword = strPassword.Substring(0, strPassword.Length - 1)
         nLoop -= 1
@@ -266,7 +266,7 @@ Partial Public Module mdEService
     Next nLoop
 
     For nLoop = 1 To SpecialSignChars
-      strPassword = strPassword & Mid("!#$%&*-+.", RandomNumberGenerator.GetInt32(1, Len("!#$%&*-+.") + 1), 1)
+      strPassword = strPassword & Mid("!#$%&*-+.", GetRandomInt32(1, Len("!#$%&*-+.") + 1), 1)
       If strPassword.EndsWithAnyOf(arrExcludeChars) Then
         strPassword = strPassword.Substring(0, strPassword.Length - 1)
         nLoop -= 1
@@ -282,7 +282,7 @@ Partial Public Module mdEService
     ' Characters are taken out at random positions one by one, so the result is a random order
     ' rather than upper, then lower, then digits, then specials.
     Do While Len(strPassword) > 0
-      nLoop = RandomNumberGenerator.GetInt32(1, Len(strPassword) + 1)
+      nLoop = GetRandomInt32(1, Len(strPassword) + 1)
       strCode = strCode & Mid(strPassword, nLoop, 1)
       strLeft = ""
       If nLoop > 1 Then
@@ -738,7 +738,7 @@ Partial Public Module mdEService
     Dim oRIPR As New clRowIdentifier(strOwner, strOwner, xtbl.PR.Table)
     Dim oRecord As clRowData = oDataBlock.QueryRow(oRIPR)
     ' A record that fails to load stops everything before anything is sent to the server.
-    If oRecord.Status <> ModuleerrorCodes.Normal Then
+    If oRecord.Status <> clRowData.enRowStatus.enReady Then
       Throw New clLocalizedException("Der Datensatz zum Produkt {0} konnte nicht geladen werden", strOwner)
     End If
     ' this also covers the product replication dates, webcounters, and initial archive keys

@@ -36,9 +36,8 @@ Partial Public Module mdEService
 
         Else
             Dim objKeys As New JArray
-            ' Each Serialize result must be a JValue, otherwise DirectCast throws. Only its raw
-            ' value goes into "keys".
-            colIdentifiers.ForEach(Sub(x) objKeys.Add(DirectCast(x.Serialize, JValue).Value))
+            ' Each identifier goes into "keys" as its serialized text.
+            colIdentifiers.ForEach(Sub(x) objKeys.Add(x.Serialize))
 
             Dim jobject As New JObject(New JProperty("keys", objKeys))
 
@@ -310,10 +309,10 @@ Partial Public Module mdEService
                 ' Only customer and contract identifiers are sent. Any other table is dropped
                 ' silently, and both arrays are sent even when empty.
                 Select Case x.TableID
-                    Case mdCRMData.ID_CUSTOMER
-                        customerKeys.Add(DirectCast(x.Serialize, JValue).Value)
-                    Case mdCRMData.ID_PRODUCT_CONTRACT
-                        contractKeys.Add(DirectCast(x.Serialize, JValue).Value)
+                    Case xtbl.KU.TableID
+                        customerKeys.Add(x.Serialize)
+                    Case xtbl.VT.TableID
+                        contractKeys.Add(x.Serialize)
                 End Select
             End Sub)
 

@@ -167,7 +167,7 @@ Partial Public Module mdEService
 					oQuery.MaxRecords = 1
 					Dim rdRowData As clRowData = oQuery.GetFirstRowData(oDataBlock)
 
-					If rdRowData IsNot Nothing Then clDataChangeEvent_ConfigHash.CreateConfigInfo(oDataBlock, rdRowData, clDataChangeEventMgr.enChangeEventMessageType.PublicDataUpdated)
+					If rdRowData IsNot Nothing Then clDataChangeEvent_ConfigHash.CreateConfigInfo(oDataBlock, rdRowData, clDataChangeEventMgr.enChangeEventMessageType.Update)
 
 				End If
 
@@ -216,7 +216,7 @@ Partial Public Module mdEService
 				Dim rdNewRow = rdServerRow.Clone()
 				rdNewRow.Changed = True
 				Dim strOwner = $"{User?.UserID};publicdata-update"
-				DataBlock.GetDataEngine().UpdateData_int(DataBlock, {rdLocalRow}, {rdNewRow}, strOwner, clDataChangeEventMgr.enChangeEventMessageType.Synchronizing)
+				DataBlock.GetDataEngine().UpdateData_int(DataBlock, {rdLocalRow}, {rdNewRow}, strOwner, clDataChangeEventMgr.enChangeEventMessageType.Synchronizing, Nothing, Nothing)
 
 			End If
 

@@ -1,6 +1,7 @@
 Option Compare Text
 
 Imports System.Text
+Imports Newtonsoft.Json.Linq
 Imports mimevel.common.Exceptions
 
 Partial Public Module mdEService
@@ -32,6 +33,11 @@ Partial Public Module mdEService
             LogException("mdEService.CheckProductLogin", ex)
             Return False
         End Try
+    End Function
+
+    ''' <summary> Die lokale Zeile zu einer Server-Zeile; gibt es sie lokal noch nicht, hat sie den Status enPreparedForAdding. </summary>
+    Private Function EvaluateRowDiff(ByVal DataBlock As clDataBlock, ByVal rdServerRow As clRowData) As clRowData
+        Return DataBlock.QueryRow(rdServerRow.Identifier, False)
     End Function
 
     ''' <summary>Lädt eine Seite einer Tabelle vom Sync-Server als Stream (mit XmlReader) für den Import.</summary>
@@ -124,6 +130,50 @@ Partial Public Module mdEService
             LogException("mdEService.SubmitCodeBase", ex)
             Return "Es ist ein Fehler bei der Übertragung aufgetreten: " & ex.Message
         End Try
+    End Function
+
+    ''' <summary> Holt von der Middleware den Anmeldelink eines Kunden (Tabelle 10) für das Kundenportal. </summary>
+    ''' <param name="bWebLogin">strLogin ist ein Web-Login (sonst die Kundennummer)</param>
+    ''' <param name="strLoginForEmployee">Web-Login, mit dem stellvertretend angemeldet wird</param>
+    ''' <param name="bThrowOnError">Fehler weitergeben (sonst protokollieren und leer zurückgeben)</param>
+    Public Function GetEAgenturKundenWebLink(ByVal strLogin As String, ByVal strPassword As String, ByVal bWebLogin As Boolean,
+                                             ByVal strLoginForEmployee As String, Optional ByVal bThrowOnError As Boolean = False) As String
+        Return GetEAgenturWebLink(xtbl.KU.TableID, strLogin, "", strPassword, bWebLogin, strLoginForEmployee, bThrowOnError)
+    End Function
+
+    ''' <summary> Holt von der Middleware den Anmeldelink eines Vermittlers (Tabelle 50) im Mandanten strMandant für das Portal. </summary>
+    Public Function GetEAgenturWebLinkNeu(ByVal strLogin As String, ByVal strMandant As String, ByVal strPassword As String, ByVal bWebLogin As Boolean,
+                                          ByVal strLoginForEmployee As String, Optional ByVal bThrowOnError As Boolean = False) As String
+        Return GetEAgenturWebLink("50", strLogin, strMandant, strPassword, bWebLogin, strLoginForEmployee, bThrowOnError)
+    End Function
+
+    Private Function GetEAgenturWebLink(ByVal strTableID As String, ByVal strLogin As String, ByVal strMandant As String, ByVal strPassword As String,
+                                        ByVal bWebLogin As Boolean, ByVal strLoginForEmployee As String, Optional ByVal bThrowOnError As Boolean = False) As String
+        Dim oBody As New JObject(New JProperty("table", strTableID), New JProperty("login", strLogin), New JProperty("mandant", strMandant),
+                                 New JProperty("password", strPassword), New JProperty("weblogin", bWebLogin), New JProperty("employee", strLoginForEmployee))
+        Try
+            Dim oAnswer As JObject = TryParseJsonHash(MakeText(ExecuteMwApiMethod("action/weblink", Encoding.UTF8.GetBytes(oBody.ToString()), "application/json")), False)
+            If oAnswer Is Nothing OrElse oAnswer("data") Is Nothing Then Return ""
+            Return MakeText(oAnswer("data")("link"))
+        Catch ex As Exception When Not bThrowOnError
+            LogException("mdEService.GetEAgenturWebLink", ex)
+            Return ""
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Ruft die EService-API der Middleware synchron auf (JSON-Nutzlast, ohne Nutzlast als GET) und gibt den Wert
+    ''' strResultKey der Antwort zurück (auf oberster Ebene oder unter "data").
+    ''' </summary>
+    Public Function CallEServiceApi(Of T)(ByVal strUri As String, ByVal oPayload As JObject, ByVal strResultKey As String) As T
+        Dim arrPayload As Byte() = If(oPayload Is Nothing, Nothing, Encoding.UTF8.GetBytes(oPayload.ToString()))
+        ' Eigener Task, damit das Warten im UI-Thread nicht auf dessen Synchronisationskontext blockiert.
+        Dim arrAnswer As Byte() = Threading.Tasks.Task.Run(Function() CallEServiceApiAsync(EServiceUri(strUri), arrPayload, "application/json")).Result
+        Dim oJson As JObject = JObject.Parse(Encoding.UTF8.GetString(arrAnswer))
+        Dim oToken As JToken = oJson(strResultKey)
+        If oToken Is Nothing AndAlso TypeOf oJson("data") Is JObject Then oToken = oJson("data")(strResultKey)
+        If oToken Is Nothing Then Return Nothing
+        Return oToken.ToObject(Of T)()
     End Function
 
 End Module

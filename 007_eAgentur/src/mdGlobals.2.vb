@@ -244,7 +244,7 @@ Partial Public Module mdGlobals
         If mdLicense.LicenseCheckPositive(mdLicense.enLicenseTask.StartIxbeRenCaseManagement) AndAlso Software <> mdFieldmap.enSoftware.enDalmeRia Then
             Dim oComplianceCheck As New clDataChangeEvent_Compliance()
 
-            Dim eComplianceFlags As clDataChangeEventMgr.enChangeEventMessageType = clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete
+            Dim eComplianceFlags As clDataChangeEventMgr.enChangeEventMessageType = clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete
             ' AddNew is included only when the hours value is 0. With any grace period after
             ' creation, new rows are not checked on AddNew.
             If oComplianceCheck.BackofficeComplianceFieldConfiguration.IgnoreFirstChangesAfterCreationInHours = 0 Then
@@ -256,7 +256,7 @@ Partial Public Module mdGlobals
             Next
 
             If Software = mdFieldmap.enSoftware.enMimevelLive Then
-                eComplianceFlags = clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete
+                eComplianceFlags = clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete
                 If oComplianceCheck.FrontdeskComplianceFieldConfiguration.IgnoreFirstChangesAfterCreationInHours = 0 Then
                     eComplianceFlags = eComplianceFlags Or clDataChangeEventMgr.enChangeEventMessageType.AddNew
                 End If
@@ -267,91 +267,91 @@ Partial Public Module mdGlobals
         End If
 
         Dim oAddress = New clDataChangeEvent_Address
-        DataChangeEventMgr.RegisterMessage2("B0", clDataChangeEventMgr.enChangeEventMessageType.UpdateImportant, oAddress, clDataChangeEventMgr.enChangeEventHandlerPriority.AddressUpdate)
+        DataChangeEventMgr.RegisterMessage2("B0", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oAddress, clDataChangeEventMgr.enChangeEventHandlerPriority.AddressUpdate)
 
         ' GOBS
         If Settings.DBProps.GOBSModus.Value Then
             Dim oGOBSCheck = New clDataChangeEvent_GOBS_Security
-            DataChangeEventMgr.RegisterMessage2("60", clDataChangeEventMgr.enChangeEventMessageType.Delete, oGOBSCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.BTRGOBS)
-            DataChangeEventMgr.RegisterMessage2("61", clDataChangeEventMgr.enChangeEventMessageType.Delete, oGOBSCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.BTRGOBSUnits)
+            DataChangeEventMgr.RegisterMessage2("60", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oGOBSCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.BTRGOBS)
+            DataChangeEventMgr.RegisterMessage2("61", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oGOBSCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.BTRGOBSUnits)
         End If
 
         ' Fonds
         Dim oFondsCheck = New clDataChangeEvent_FondsTransaction()
-        DataChangeEventMgr.RegisterMessage2("60", clDataChangeEventMgr.enChangeEventMessageType.AddNew, oFondsCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.FondsTransaction)
+        DataChangeEventMgr.RegisterMessage2("60", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oFondsCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.FondsTransaction)
 
         ' MLM
         If Settings.DBProps.MLMModus.Value Then
             Dim oMLMCheck As New clDataChangeEvent_MLM
-            DataChangeEventMgr.RegisterMessage2("50", clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.InitialAdd, oMLMCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.MLM)
+            DataChangeEventMgr.RegisterMessage2("50", clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oMLMCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.MLM)
         End If
 
         'z.B. für GW
         Dim oGenesisCheck = New clDataChangeEvent_GenesisWorld
-        DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.PreserveSearchmask, oGenesisCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.GenesisWorld)
+        DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oGenesisCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.GenesisWorld)
         Dim oDataCheckT20 = New clDataChangeEvent_DataSanityT20
-        DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oDataCheckT20, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
-        DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.DuplicateRevocation, oDataCheckT20, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
+        DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oDataCheckT20, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
+        DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oDataCheckT20, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
 
         ' The same handler instance is registered for several tables and messages, so any state it
         ' keeps is shared between them.
         Dim oDataCheck40 = New clDataChangeEvent_DataSanity_BetNr_Field
-        DataChangeEventMgr.RegisterMessage2("60", clDataChangeEventMgr.enChangeEventMessageType.UpdateKey, oDataCheck40, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
-        DataChangeEventMgr.RegisterMessage2("65", clDataChangeEventMgr.enChangeEventMessageType.UpdateKey, oDataCheck40, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
-        DataChangeEventMgr.RegisterMessage2("68", clDataChangeEventMgr.enChangeEventMessageType.UpdateKey, oDataCheck40, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
+        DataChangeEventMgr.RegisterMessage2("60", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oDataCheck40, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
+        DataChangeEventMgr.RegisterMessage2("65", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oDataCheck40, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
+        DataChangeEventMgr.RegisterMessage2("68", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oDataCheck40, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
 
         ' Uebertragen
         Dim oUebertragen = New clDataChangeEvent_Uebertragung
-        DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.PreserveSearchmask, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
-        DataChangeEventMgr.RegisterMessage2("G0", clDataChangeEventMgr.enChangeEventMessageType.Create, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
-        DataChangeEventMgr.RegisterMessage2("G0", clDataChangeEventMgr.enChangeEventMessageType.PreserveSearchmask, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
-        DataChangeEventMgr.RegisterMessage2("G0", clDataChangeEventMgr.enChangeEventMessageType.DuplicateRevocation, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
-        DataChangeEventMgr.RegisterMessage2("60", clDataChangeEventMgr.enChangeEventMessageType.Create, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
-        DataChangeEventMgr.RegisterMessage2("60", clDataChangeEventMgr.enChangeEventMessageType.DuplicateRevocation, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
-        DataChangeEventMgr.RegisterMessage2("8A", clDataChangeEventMgr.enChangeEventMessageType.Create, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
-        DataChangeEventMgr.RegisterMessage2("8A", clDataChangeEventMgr.enChangeEventMessageType.PreserveSearchmask, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
-        DataChangeEventMgr.RegisterMessage2("8A", clDataChangeEventMgr.enChangeEventMessageType.DuplicateRevocation, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
-        DataChangeEventMgr.RegisterMessage2("30", clDataChangeEventMgr.enChangeEventMessageType.Create, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
-        DataChangeEventMgr.RegisterMessage2("30", clDataChangeEventMgr.enChangeEventMessageType.PreserveSearchmask, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
-        DataChangeEventMgr.RegisterMessage2("30", clDataChangeEventMgr.enChangeEventMessageType.DuplicateRevocation, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
+        DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
+        DataChangeEventMgr.RegisterMessage2("G0", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
+        DataChangeEventMgr.RegisterMessage2("G0", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
+        DataChangeEventMgr.RegisterMessage2("G0", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
+        DataChangeEventMgr.RegisterMessage2("60", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
+        DataChangeEventMgr.RegisterMessage2("60", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
+        DataChangeEventMgr.RegisterMessage2("8A", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
+        DataChangeEventMgr.RegisterMessage2("8A", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
+        DataChangeEventMgr.RegisterMessage2("8A", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
+        DataChangeEventMgr.RegisterMessage2("30", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
+        DataChangeEventMgr.RegisterMessage2("30", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
+        DataChangeEventMgr.RegisterMessage2("30", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
 
-        Dim oDataCheckT50 = New clDataChangeEvent_DataSanityT50
-        DataChangeEventMgr.RegisterMessage2("50", clDataChangeEventMgr.enChangeEventMessageType.DeleteKey, oDataCheckT50, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
+        Dim oDataCheckT50 = New xtbl.clDataChangeEvent_DataSanityT50
+        DataChangeEventMgr.RegisterMessage2("50", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oDataCheckT50, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
 
         ' Konsistenzen T21,T23,T2A und TH0
         Dim oDataAddressFieldCheck = New clDataChangeEvent_DataSanity_AddressFields_T21_T23_T2A_TH0
-        DataChangeEventMgr.RegisterMessage2("21", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oDataAddressFieldCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressFields)
-        DataChangeEventMgr.RegisterMessage2("23", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oDataAddressFieldCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressFields)
-        DataChangeEventMgr.RegisterMessage2("2A", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oDataAddressFieldCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressFields)
-        DataChangeEventMgr.RegisterMessage2("H0", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oDataAddressFieldCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressFields)
+        DataChangeEventMgr.RegisterMessage2("21", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oDataAddressFieldCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressFields)
+        DataChangeEventMgr.RegisterMessage2("23", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oDataAddressFieldCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressFields)
+        DataChangeEventMgr.RegisterMessage2("2A", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oDataAddressFieldCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressFields)
+        DataChangeEventMgr.RegisterMessage2("H0", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oDataAddressFieldCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressFields)
 
         ' Registered unless the flag is explicitly false, because its default is True.
         If mdTools.IsDebugFlagTrue("PREVENT_ADDRESSID_CHANGE", True) Then
             Dim oDataAddressIDCheck = New clDataChangeEvent_DataSanity_AdressID_Field
-            DataChangeEventMgr.RegisterMessage2("10", clDataChangeEventMgr.enChangeEventMessageType.UpdateKey, oDataAddressIDCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressIDRules)
-            DataChangeEventMgr.RegisterMessage2("50", clDataChangeEventMgr.enChangeEventMessageType.UpdateKey, oDataAddressIDCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressIDRules)
-            DataChangeEventMgr.RegisterMessage2("13", clDataChangeEventMgr.enChangeEventMessageType.UpdateKey, oDataAddressIDCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressIDRules)
+            DataChangeEventMgr.RegisterMessage2("10", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update, oDataAddressIDCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressIDRules)
+            DataChangeEventMgr.RegisterMessage2("50", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update, oDataAddressIDCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressIDRules)
+            DataChangeEventMgr.RegisterMessage2("13", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update, oDataAddressIDCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.DatasanityAddressIDRules)
         End If
 
         ' File (Archiv)
         Dim oFileCheck = New clDataChangeEvent_File
-        DataChangeEventMgr.RegisterMessage2("7Q", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oFileCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ArchiveFiles)
+        DataChangeEventMgr.RegisterMessage2("7Q", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oFileCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ArchiveFiles)
 
         ' Event (Wiedervorlage)
         Dim oEventCheck = New clDataChangeEvent_Event
-        DataChangeEventMgr.RegisterMessage2("7K", clDataChangeEventMgr.enChangeEventMessageType.Create, oEventCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Events)
+        DataChangeEventMgr.RegisterMessage2("7K", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update, oEventCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Events)
         ' These tables are optional in the field map, so their registration depends on TableMap.
         If TableMap.ContainsKey("72") Then   ' Vorkalkulation
-            DataChangeEventMgr.RegisterMessage2("72", clDataChangeEventMgr.enChangeEventMessageType.Create, oEventCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Events)
+            DataChangeEventMgr.RegisterMessage2("72", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update, oEventCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Events)
         End If
         If TableMap.ContainsKey("70") Then   ' Schadenfall
-            DataChangeEventMgr.RegisterMessage2("70", clDataChangeEventMgr.enChangeEventMessageType.Create, oEventCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Events)
+            DataChangeEventMgr.RegisterMessage2("70", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update, oEventCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Events)
         End If
         If TableMap.ContainsKey("71") Then   ' Deckungsprüfung
-            DataChangeEventMgr.RegisterMessage2("71", clDataChangeEventMgr.enChangeEventMessageType.Create, oEventCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Events)
+            DataChangeEventMgr.RegisterMessage2("71", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update, oEventCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Events)
         End If
         If TableMap.ContainsKey("7A") Then   ' Evaluierung
-            DataChangeEventMgr.RegisterMessage2("7A", clDataChangeEventMgr.enChangeEventMessageType.Create, oEventCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Events)
+            DataChangeEventMgr.RegisterMessage2("7A", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update, oEventCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Events)
         End If
 
         ' Config-Gruppen-Check
@@ -359,81 +359,82 @@ Partial Public Module mdGlobals
         ' Only product-owned tables with a config group column get the check.
         For Each oTable In TableMap()
             If oTable.Value.ContainsConfigGroupColumn() AndAlso oTable.Value.OwnerType = mdFieldmap.enOwnerType.enOwnerProdukt Then
-                DataChangeEventMgr.RegisterMessage2(oTable.Key, clDataChangeEventMgr.enChangeEventMessageType.CheckIntegrity, oConfigGroupCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ConfigFields)
+                DataChangeEventMgr.RegisterMessage2(oTable.Key, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oConfigGroupCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ConfigFields)
             End If
         Next
 
         ' Tickler-Case-Check
         If mdLicense.LicenseCheckPositive(mdLicense.enLicenseTask.StartIxbeRenCaseManagement) Then
             Dim oCaseCheck = New clDataChangeEvent_Case
-            DataChangeEventMgr.RegisterMessage2("7R", clDataChangeEventMgr.enChangeEventMessageType.UpdateKey Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oCaseCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.CaseGrid)
+            DataChangeEventMgr.RegisterMessage2("7R", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oCaseCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.CaseGrid)
             ' Linkloeschung aufgrund von Case Aenderung
             Dim oLinkCheck = New clDataChangeEvent_Link
-            DataChangeEventMgr.RegisterMessage2("C4", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oLinkCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Link)
+            DataChangeEventMgr.RegisterMessage2("C4", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oLinkCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Link)
         End If
 
         ' Newsletter-Check
         Dim oNewsletterCheck = New clDataChangeEvent_Newsletter(Datablock)
-        DataChangeEventMgr.RegisterMessage2("B0", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.UpdateImportant, oNewsletterCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Newsletter)
+        DataChangeEventMgr.RegisterMessage2("B0", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.Update, oNewsletterCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Newsletter)
 
         ' Report-Sicherheitsabfrage
         Dim oReportCheck = New clDataChangeEvent_Report
-        DataChangeEventMgr.RegisterMessage2("90", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.UpdateImportant, oReportCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ChangeReport)
+        DataChangeEventMgr.RegisterMessage2("90", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oReportCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ChangeReport)
 
         ' Settings deleted (in case of an re-import in the system base of the settings mandant)
         Dim oSettingsCheck = New clDataChangeEvent_Setting
-        DataChangeEventMgr.RegisterMessage2("93", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oSettingsCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Settings)
+        DataChangeEventMgr.RegisterMessage2("93", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update, oSettingsCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Settings)
+        DataChangeEventMgr.RegisterMessage2("91", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, New clDataChangeEvent_CustomForm)
 
         ' Reset Calc results
-        DataChangeEventMgr.RegisterMessage2("6I", clDataChangeEventMgr.enChangeEventMessageType.Delete, New clDataChangeEvent_CalcParameter, clDataChangeEventMgr.enChangeEventHandlerPriority.Payment)
-        DataChangeEventMgr.RegisterMessage2("6R", clDataChangeEventMgr.enChangeEventMessageType.PreserveSearchmask, New clDataChangeEvent_PaymentPlan, clDataChangeEventMgr.enChangeEventHandlerPriority.Payment)
-        DataChangeEventMgr.RegisterMessage2("6J", clDataChangeEventMgr.enChangeEventMessageType.PreserveSearchmask, New clDataChangeEvent_Payment, clDataChangeEventMgr.enChangeEventHandlerPriority.Payment)
+        DataChangeEventMgr.RegisterMessage2("6I", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update, New clDataChangeEvent_CalcParameter, clDataChangeEventMgr.enChangeEventHandlerPriority.Payment)
+        DataChangeEventMgr.RegisterMessage2("6R", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, New clDataChangeEvent_PaymentPlan, clDataChangeEventMgr.enChangeEventHandlerPriority.Payment)
+        DataChangeEventMgr.RegisterMessage2("6J", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, New clDataChangeEvent_Payment, clDataChangeEventMgr.enChangeEventHandlerPriority.Payment)
 
         ' Update SalesQuota
         Dim oSalesQuota = New clDataChangeEvent_SalesQuota
-        DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.InitialOrPriorityCustom, oSalesQuota, clDataChangeEventMgr.enChangeEventHandlerPriority.SalesQuota)
-        DataChangeEventMgr.RegisterMessage2("39", clDataChangeEventMgr.enChangeEventMessageType.Update, oSalesQuota, clDataChangeEventMgr.enChangeEventHandlerPriority.SalesQuota)
+        DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oSalesQuota, clDataChangeEventMgr.enChangeEventHandlerPriority.SalesQuota)
+        DataChangeEventMgr.RegisterMessage2("39", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update, oSalesQuota, clDataChangeEventMgr.enChangeEventHandlerPriority.SalesQuota)
 
         ' Change notifier for property values
         Dim oPropertyValueChangeEvent = New clDataChangeEvent_PropertyValue
-        DataChangeEventMgr.RegisterMessage2("7P", clDataChangeEventMgr.enChangeEventMessageType.Create, oPropertyValueChangeEvent, clDataChangeEventMgr.enChangeEventHandlerPriority.PropertyValue)
+        DataChangeEventMgr.RegisterMessage2("7P", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oPropertyValueChangeEvent, clDataChangeEventMgr.enChangeEventHandlerPriority.PropertyValue)
 
         ' Check if accounting mandator primary key is changed (prevent integrity breaking data change)
         Dim oCheckMandator = New clDataChangeEvent_CheckAccountingMandator
-        DataChangeEventMgr.RegisterMessage2("21", clDataChangeEventMgr.enChangeEventMessageType.Chooser, oCheckMandator, clDataChangeEventMgr.enChangeEventHandlerPriority.CheckOwner)
-        DataChangeEventMgr.RegisterMessage2("23", clDataChangeEventMgr.enChangeEventMessageType.Chooser, oCheckMandator, clDataChangeEventMgr.enChangeEventHandlerPriority.CheckOwner)
-        DataChangeEventMgr.RegisterMessage2("2A", clDataChangeEventMgr.enChangeEventMessageType.Chooser, oCheckMandator, clDataChangeEventMgr.enChangeEventHandlerPriority.CheckOwner)
+        DataChangeEventMgr.RegisterMessage2("21", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oCheckMandator, clDataChangeEventMgr.enChangeEventHandlerPriority.CheckOwner)
+        DataChangeEventMgr.RegisterMessage2("23", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oCheckMandator, clDataChangeEventMgr.enChangeEventHandlerPriority.CheckOwner)
+        DataChangeEventMgr.RegisterMessage2("2A", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oCheckMandator, clDataChangeEventMgr.enChangeEventHandlerPriority.CheckOwner)
 
         Dim oCheckAccountingMandator = New clDataChangeEvent_AccountingMandator
-        DataChangeEventMgr.RegisterMessage2("24", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oCheckAccountingMandator, clDataChangeEventMgr.enChangeEventHandlerPriority.DelayedAdd)
+        DataChangeEventMgr.RegisterMessage2("24", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oCheckAccountingMandator, clDataChangeEventMgr.enChangeEventHandlerPriority.DelayedAdd)
 
         ' Process 
         Dim oProcessRuleCheck = New clDataChangeEvent_ProcessRule
-        DataChangeEventMgr.RegisterMessage2("77", clDataChangeEventMgr.enChangeEventMessageType.CheckIntegrity, oProcessRuleCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ProcessRules)
-        DataChangeEventMgr.RegisterMessage2("A0", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oProcessRuleCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ProcessRules)
+        DataChangeEventMgr.RegisterMessage2("77", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oProcessRuleCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ProcessRules)
+        DataChangeEventMgr.RegisterMessage2("A0", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oProcessRuleCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ProcessRules)
 
         'Rights for Reporting
         Dim oReportRightsCheck = New clDataChangeEvent_Right
         If TableMap.ContainsKey("99") Then
-            DataChangeEventMgr.RegisterMessage2("99", clDataChangeEventMgr.enChangeEventMessageType.CheckIntegrity, oReportRightsCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Rights)
+            DataChangeEventMgr.RegisterMessage2("99", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oReportRightsCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Rights)
         End If
 
         'Fex/Received_Email_Attachment Streams
         If Settings.DBProps.UseCentralEvents.Value Then
             Dim oArchiveMetaDataChangedCheck As New clDataChangeEvent_ArchiveMetaData
-            DataChangeEventMgr.RegisterMessage2("7L", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oArchiveMetaDataChangedCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Rights)
-            DataChangeEventMgr.RegisterMessage2("7K", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oArchiveMetaDataChangedCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Rights)
-            DataChangeEventMgr.RegisterMessage2("7Q", clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oArchiveMetaDataChangedCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Rights)
+            DataChangeEventMgr.RegisterMessage2("7L", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oArchiveMetaDataChangedCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Rights)
+            DataChangeEventMgr.RegisterMessage2("7K", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oArchiveMetaDataChangedCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Rights)
+            DataChangeEventMgr.RegisterMessage2("7Q", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oArchiveMetaDataChangedCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Rights)
         End If
 
         Dim oNotificationCheck = New clDataChangeEvent_Notification
         For Each strTableID In clDataChangeEvent_Notification.NotificationTables
-            DataChangeEventMgr.RegisterMessage2(strTableID, clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oNotificationCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Notification)
+            DataChangeEventMgr.RegisterMessage2(strTableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oNotificationCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Notification)
         Next
 
         'Change Notifier
         Dim oChangeNotifyCheck = New clDataChangeEvent_ChangeNotifier
-        DataChangeEventMgr.RegisterMessage2("7R", clDataChangeEventMgr.enChangeEventMessageType.Chooser, oChangeNotifyCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ChangeMinder)
+        DataChangeEventMgr.RegisterMessage2("7R", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oChangeNotifyCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ChangeMinder)
 
         Dim oLogCheck = New clDataChangeEvent_Logger
 
@@ -444,7 +445,7 @@ Partial Public Module mdGlobals
                 DataChangeEventMgr.RegisterMessage2(oTable.TableID, clDataChangeEventMgr.enChangeEventMessageType.CoreFlags, oConfigHashCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ConfigHash)
             End If
             If oTable.LogType <> mdFieldmap.enLogType.enNone Then
-                DataChangeEventMgr.RegisterMessage2(oTable.TableID, clDataChangeEventMgr.enChangeEventMessageType.Logger, oLogCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Logger)
+                DataChangeEventMgr.RegisterMessage2(oTable.TableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oLogCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Logger)
             End If
         Next
 
@@ -458,43 +459,43 @@ Partial Public Module mdGlobals
         Next
 
         Dim oAddressMusterEventCheck = New clDataChangeEvent_AddressmusterRegenerate
-        DataChangeEventMgr.RegisterMessage2("B1", clDataChangeEventMgr.enChangeEventMessageType.UpdateImportant Or clDataChangeEventMgr.enChangeEventMessageType.ExtendedMessage Or clDataChangeEventMgr.enChangeEventMessageType.ExplicitRevokeOnly, oAddressMusterEventCheck, -1)
+        DataChangeEventMgr.RegisterMessage2("B1", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.Synchronizing Or clDataChangeEventMgr.enChangeEventMessageType.Before, oAddressMusterEventCheck, -1)
 
         Dim oLookupRegenerate = New clDataChangeEvent_LookupRegenerate
         For Each strTableID In {"73", "79"}
-            DataChangeEventMgr.RegisterMessage2(strTableID, clDataChangeEventMgr.enChangeEventMessageType.Open Or clDataChangeEventMgr.enChangeEventMessageType.ExtendedMessage Or clDataChangeEventMgr.enChangeEventMessageType.ExplicitRevokeOnly, oLookupRegenerate, -1)
+            DataChangeEventMgr.RegisterMessage2(strTableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.Synchronizing Or clDataChangeEventMgr.enChangeEventMessageType.Before, oLookupRegenerate, -1)
         Next
 
         'ScriptManager Calculations
         Dim oScriptManagerCheck As New clDataChangeEvent_ScriptManagerCache
         For Each strT As String In clScriptManager.Tables
-            DataChangeEventMgr.RegisterMessage2(strT, clDataChangeEventMgr.enChangeEventMessageType.PriorityCustom, oScriptManagerCheck, -1)
+            DataChangeEventMgr.RegisterMessage2(strT, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oScriptManagerCheck, -1)
         Next
 
         'Registration for fonds value change
         If Not mdTools.IsDebugFlagTrue("DISABLE_54846", False) Then
             Dim oFondsValueCheck = New clDataChangeEvent_FondsValue()
-            DataChangeEventMgr.RegisterMessage2("G0", clDataChangeEventMgr.enChangeEventMessageType.CheckIntegrity Or clDataChangeEventMgr.enChangeEventMessageType.UpdateImportant, oFondsValueCheck)
+            DataChangeEventMgr.RegisterMessage2("G0", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oFondsValueCheck)
         End If
 
         'Registration for deletion of worldcheck one result file
         If clMoneyLaundering.WorldCheckOneAvailable() Then
             Dim oWorldCheckOneAdressDeletion = New clDataChangeEvent_WorldCheckOneAdressDelete()
-            DataChangeEventMgr.RegisterMessage2("B0", clDataChangeEventMgr.enChangeEventMessageType.Delete, oWorldCheckOneAdressDeletion)
+            DataChangeEventMgr.RegisterMessage2("B0", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oWorldCheckOneAdressDeletion)
         End If
 
-        DataChangeEventMgr.RegisterMessage2("I0", clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.InitialAdd, New clDataChangeEvent_Timeseries)
-        DataChangeEventMgr.RegisterMessage2("I2", clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.InitialAdd, New clDataChangeEvent_TimeseriesItem)
-        DataChangeEventMgr.RegisterMessage2("I3", clDataChangeEventMgr.enChangeEventMessageType.CheckIntegrity, New clDataChangeEvent_TimeseriesData)
+        DataChangeEventMgr.RegisterMessage2("I0", clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update, New clDataChangeEvent_Timeseries)
+        DataChangeEventMgr.RegisterMessage2("I2", clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update, New clDataChangeEvent_TimeseriesItem)
+        DataChangeEventMgr.RegisterMessage2("I3", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, New clDataChangeEvent_TimeseriesData)
 
-        DataChangeEventMgr.RegisterMessage2("S0", clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, New clDataChangeEvent_Measurements)
-        DataChangeEventMgr.RegisterMessage2("S1", clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, New clDataChangeEvent_Damages)
+        DataChangeEventMgr.RegisterMessage2("S0", clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, New clDataChangeEvent_Measurements)
+        DataChangeEventMgr.RegisterMessage2("S1", clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, New clDataChangeEvent_Damages)
 
-        DataChangeEventMgr.RegisterMessage2("7J", clDataChangeEventMgr.enChangeEventMessageType.InitialAdd, New clDataChangeEvent_Inbox)
+        DataChangeEventMgr.RegisterMessage2("7J", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, New clDataChangeEvent_Inbox)
 
         Dim oChangeReport = New clDataChangeEvent_ChangeReport
-        DataChangeEventMgr.RegisterMessage2("21", clDataChangeEventMgr.enChangeEventMessageType.Update, oChangeReport)
-        DataChangeEventMgr.RegisterMessage2("B0", clDataChangeEventMgr.enChangeEventMessageType.Update, oChangeReport)
+        DataChangeEventMgr.RegisterMessage2("21", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update, oChangeReport)
+        DataChangeEventMgr.RegisterMessage2("B0", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update, oChangeReport)
 
     End Sub
 

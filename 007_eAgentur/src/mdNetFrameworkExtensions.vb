@@ -44,6 +44,23 @@ Public Module mdNetFrameworkExtensions
     End Sub
 
     <Extension()>
+    Public Sub ReadExactly(ByVal oStream As Stream, ByVal arrBuffer As Byte())
+        oStream.ReadExactly(arrBuffer, 0, arrBuffer.Length)
+    End Sub
+
+    ''' <summary> CollectionExtensions.Remove neuerer .NET-Versionen: entfernt oKey und liefert dessen Wert in oValue.</summary>
+    <Extension()>
+    Public Function Remove(Of TKey, TValue)(ByVal colDictionary As IDictionary(Of TKey, TValue), ByVal oKey As TKey, ByRef oValue As TValue) As Boolean
+        Return colDictionary.TryGetValue(oKey, oValue) AndAlso colDictionary.Remove(oKey)
+    End Function
+
+    ''' <summary> Enumerable.Order neuerer .NET-Versionen: aufsteigend nach dem Element selbst.</summary>
+    <Extension()>
+    Public Function Order(Of T)(ByVal colSource As IEnumerable(Of T)) As IOrderedEnumerable(Of T)
+        Return colSource.OrderBy(Function(x) x)
+    End Function
+
+    <Extension()>
     Public Function TryAdd(Of TKey, TValue)(ByVal dict As Dictionary(Of TKey, TValue), ByVal oKey As TKey, ByVal oValue As TValue) As Boolean
         If dict.ContainsKey(oKey) Then Return False
         dict.Add(oKey, oValue)
@@ -54,6 +71,23 @@ Public Module mdNetFrameworkExtensions
     Public Function GetValueOrDefault(Of TKey, TValue)(ByVal dict As IReadOnlyDictionary(Of TKey, TValue), ByVal oKey As TKey, Optional ByVal oDefault As TValue = Nothing) As TValue
         Dim oValue As TValue = Nothing
         Return If(dict.TryGetValue(oKey, oValue), oValue, oDefault)
+    End Function
+
+    ''' <summary>
+    ''' RandomNumberGenerator.GetInt32 neuerer .NET-Versionen: eine kryptografisch zufällige Zahl von
+    ''' nFromInclusive bis unter nToExclusive, gleich verteilt.
+    ''' </summary>
+    Public Function GetRandomInt32(ByVal nFromInclusive As Integer, ByVal nToExclusive As Integer) As Integer
+        Dim nRange As Long = CLng(nToExclusive) - nFromInclusive
+        Dim nLimit As Long = (&H100000000L \ nRange) * nRange
+        Dim arrBytes(3) As Byte
+        Using oRng = Security.Cryptography.RandomNumberGenerator.Create()
+            Do
+                oRng.GetBytes(arrBytes)
+                Dim nValue As Long = BitConverter.ToUInt32(arrBytes, 0)
+                If nValue < nLimit Then Return CInt(nFromInclusive + nValue Mod nRange)
+            Loop
+        End Using
     End Function
 
 End Module

@@ -49,11 +49,11 @@ Public Module mdPaymentPlanForecast
         Dim oQ As clSQLQueryNew = New clSQLQueryNew(xtbl.ZI.Table, enSqlFlags.None)
         oQ.Where.AddSimplePart("6Q620", riContract.Key)
         oQ.Where.AddSimplePart("6Q999", riContract.Owner)
-        oQ.Where.AddSimplePart(xtbl.ZI._6Q898, False)
+        oQ.Where.AddSimplePart(xtbl.ZI.Deactivated, False)
 
         ' The sort order decides the processing order and which item comes first in a group.
-        oQ.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.ZI._6Q835, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
-        oQ.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.ZI._6Q899, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
+        oQ.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.ZI.CalcWithRestAmount, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
+        oQ.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.ZI.Sort, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
 
         'procreate shares and fixed values
         Dim oPPIDict As New Dictionary(Of String, Dictionary(Of String, List(Of clPaymentPlanItem)))
@@ -154,13 +154,13 @@ Public Module mdPaymentPlanForecast
                         Dim lPaymentPlanValues As List(Of clPaymentPlanValue) = lValuesata.Where(Function(oValue) oValue.PaymentPlanItemID = oFC.Key).ToList()
                         'Zwischensumme der bereits genutzen Beträge ermitteln
                         Dim sqlZT As New clSQLQueryNew(xtbl.ZT.Table, enSqlFlags.None)
-                        sqlZT.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.ZT._6R800, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMSum, ""))
-                        sqlZT.Where.AddSimplePart(xtbl.ZT._6R620, oContract.Key)
-                        sqlZT.Where.AddSimplePart(xtbl.ZT._6R999, oContract.Owner)
-                        sqlZT.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.ZT._6R660))
+                        sqlZT.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.ZT.Amount, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMSum, ""))
+                        sqlZT.Where.AddSimplePart(xtbl.ZT.VertragsNr, oContract.Key)
+                        sqlZT.Where.AddSimplePart(xtbl.ZT.Owner, oContract.Owner)
+                        sqlZT.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.ZT.BuchungsdatenID))
 
                         'Only posting rules have to be observed.
-                        sqlZT.Where.AddSimplePart(xtbl.ZT._6R66Q, oFC.Key)
+                        sqlZT.Where.AddSimplePart(xtbl.ZT.PaymentPlanItemID, oFC.Key)
 
                         ' Only values that have _6R660 filled and belong to this item are summed.
                         ' Abs makes the result independent of the sign of the stored amounts.
@@ -429,10 +429,10 @@ Public Module mdPaymentPlanForecast
         Dim sVZ As String = "ztvv"
 
         Dim oZTQ As New clSQLQueryNew(xtbl.ZT.Table, enSqlFlags.None)
-        oZTQ.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.ZT._6R800, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMSum, ""))
+        oZTQ.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.ZT.Amount, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMSum, ""))
         oZTQ.From.AddTable(xtbl.ZI.Table, JOIN_TYPE.INNER_JOIN)
-        oZTQ.Where.AddSimplePart(xtbl.ZT._6R620, oContract.Key)
-        oZTQ.Where.AddSimplePart(xtbl.ZT._6R999, oContract.Owner)
+        oZTQ.Where.AddSimplePart(xtbl.ZT.VertragsNr, oContract.Key)
+        oZTQ.Where.AddSimplePart(xtbl.ZT.Owner, oContract.Owner)
 
         ' These conditions tie the subquery to the outer row through the alias, so each group sums
         ' only its own values.
@@ -489,22 +489,22 @@ Public Module mdPaymentPlanForecast
             ' The key filter applies only to contract rows, and the owner filter only to
             ' product-owned tables.
             If riTarget.TableID = "20" Then
-                oPPVQ.Where.AddSimplePart(xtbl.ZT._6R620, riTarget.Key)
+                oPPVQ.Where.AddSimplePart(xtbl.ZT.VertragsNr, riTarget.Key)
             End If
 
             If riTarget.Table.OwnerType = enOwnerType.enOwnerProdukt Then
-                oPPVQ.Where.AddSimplePart(xtbl.ZT._6R999, riTarget.Owner)
+                oPPVQ.Where.AddSimplePart(xtbl.ZT.Owner, riTarget.Owner)
             End If
 
             ' Both date bounds are inclusive, and either one may be left open.
             If dFrom IsNot Nothing Then
-                oPPVQ.Where.AddSimplePart(xtbl.ZT._6R801, dFrom.Value, enClause_Operator.Clause_EqualorGreater)
+                oPPVQ.Where.AddSimplePart(xtbl.ZT.Valuta, dFrom.Value, enClause_Operator.Clause_EqualorGreater)
             End If
             If dTo IsNot Nothing Then
-                oPPVQ.Where.AddSimplePart(xtbl.ZT._6R801, dTo.Value, enClause_Operator.Clause_EqualorLess)
+                oPPVQ.Where.AddSimplePart(xtbl.ZT.Valuta, dTo.Value, enClause_Operator.Clause_EqualorLess)
             End If
 
-            oPPVQ.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.ZT._6R806, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
+            oPPVQ.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.ZT.Number, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
 
             oRet.AddRange(oPPVQ.GetRows(Of clPaymentPlanValue)(oDataBlock, Function(db, rd) New clPaymentPlanValue(db, rd)))
         End If

@@ -42,6 +42,30 @@ Partial Public Module mdTools
         Return Convert.ToInt64(oValue).ToString
     End Function
 
+    ''' <summary>
+    ''' Die Werte eines Enums (als Typ oder mit seinem Namen wie bei GetEnumDescription) als
+    ''' Auswahlliste: Schlüssel ist der Zahlwert, Text die Description. strFilter (Zahlwerte durch
+    ''' Komma getrennt, wie GetCategory sie liefert) begrenzt die Liste.
+    ''' </summary>
+    Public Function GetEnumAsListData(ByVal oEnum As Object, Optional ByVal strFilter As String = "") As clDataEngine.clGetListData
+        Dim oType As Type = TryCast(oEnum, Type)
+        If oType Is Nothing Then
+            Dim strName As String = MakeText(oEnum)
+            oType = GetType(mdTools).Assembly.GetTypes.FirstOrDefault(Function(t) t.IsEnum AndAlso
+                (t.FullName.Replace("+"c, "."c).EndsWith("." & strName) OrElse t.FullName.Replace("+"c, "."c) = strName))
+        End If
+        Dim oResult As New clDataEngine.clGetListData
+        If oType Is Nothing Then Return oResult
+        Dim colFilter = MakeText(strFilter).Split(","c).Select(Function(s) s.Trim).Where(Function(s) s <> "").ToList
+        For Each oValue As [Enum] In [Enum].GetValues(oType)
+            Dim strKey As String = Convert.ToInt64(oValue).ToString
+            If colFilter.Count = 0 OrElse colFilter.Contains(strKey) Then
+                oResult.Rows.Add(New clRowData(New clRowIdentifier(strKey, Nothing, DummyTable), GetDescription(oValue), GetDescription(oValue)))
+            End If
+        Next
+        Return oResult
+    End Function
+
     ''' <summary> Schreibt eine Tabelle als CSV in eine temporäre Datei und öffnet sie (z.B. in Excel).
     ''' </summary>
     Public Sub ExportDataTableToExcel(ByVal dt As DataTable)

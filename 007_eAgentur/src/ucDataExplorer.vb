@@ -1050,6 +1050,7 @@ Public Class ucDataExplorer
   Public Delegate Sub ShowFormEventHandler(ByVal Sender As ucDataExplorer, ByVal frmNew As frmDataPaneForm)
   Public Event ShowForm As ShowFormEventHandler
 
+  Public Delegate Sub StyleNodeEventHandler(ByVal Sender As ucDataExplorer, ByVal oElement As Object)
   Public Event StyleNode As StyleNodeEventHandler
 
   Public Delegate Sub PreUpdateUIEventHandler(ByVal Sender As ucDataExplorer, ByVal rid As clRowIdentifier, ByVal bNew As Boolean)

@@ -703,7 +703,7 @@ Public Class ucFilterTree
         FilterItems(strFilter, bLongQueryWarning)
     End Sub
 
-    Private Sub Search()
+    Public Sub Search()
         Search(clStrUtil.Trim(txtFilter.Text), True)
     End Sub
 

@@ -455,7 +455,7 @@ Partial Public Class ucSearchDialog
                 For Each sField As String In AllFields
                     ' Field cells are inserted after the leading cells. Example: with owner
                     ' columns, AllFields(0) goes to cell 2 and comes from record column 5.
-                    oItem.SubItems.Insert(lCol + lItemFields, New ListViewItem.ListViewSubItem(Nothing, If(Settings.DBProps.XmlEncodeDatabaseFields, mimevel.mdDeEncode.Decode(MakeText(oRecords(lRecordNr, lCol + lHierarchyFields))), MakeText(oRecords(lRecordNr, lCol + lHierarchyFields)))))
+                    oItem.SubItems.Insert(lCol + lItemFields, New ListViewItem.ListViewSubItem(Nothing, If(Settings.DBProps.XmlEncodeDatabaseFields, mdDeEncode.Decode(MakeText(oRecords(lRecordNr, lCol + lHierarchyFields))), MakeText(oRecords(lRecordNr, lCol + lHierarchyFields)))))
                     lCol += 1
                 Next
 

@@ -231,7 +231,7 @@ Partial Public Class clDataEngine
                         }
 
 #Region "DataChangeEventMgr OnDelete (after actual delete... meh)"
-                    If EnableChangeObserver AndAlso oDataBlock IsNot Nothing AndAlso DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.Delete Or lAdditionalMessageEventType, oSession).OK AndAlso DataChangeEventMgr.IsEventRegistered(oDeleteRecord.TableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or lAdditionalMessageEventType) Then
+                    If EnableChangeObserver AndAlso oDataBlock IsNot Nothing AndAlso DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or lAdditionalMessageEventType, oSession).OK AndAlso DataChangeEventMgr.IsEventRegistered(oDeleteRecord.TableID, clDataChangeEventMgr.enChangeEventMessageType.After Or (clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Delete) Or lAdditionalMessageEventType) Then
                         oSaveSessions.Add(Function()
                                               DataChangeEventMgr.Notify(oDataBlock, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or lAdditionalMessageEventType, oSession)
                                               Return Nothing

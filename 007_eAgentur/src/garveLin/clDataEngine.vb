@@ -358,7 +358,7 @@ Partial Public Class clDataEngine
           }
 
           If EnableChangeObserver AndAlso DataBlock IsNot Nothing Then
-            If mdGlobals.DataChangeEventMgr.Notify(DataBlock, clDataChangeEventMgr.enChangeEventMessageType.AddNew Or lAdditionalMessageEventType, oChangeEventActions).OK = False Then
+            If mdGlobals.DataChangeEventMgr.Notify(DataBlock, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or lAdditionalMessageEventType, oChangeEventActions).OK = False Then
               'Die Validierung oder eine andere Art von Prüfung ist nicht in Ordnung. Der Vorgang muss abgebrochen werden
               'Andernfalls würden differente Datenstände gespeichert
               Continue For

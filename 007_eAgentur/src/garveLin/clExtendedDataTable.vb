@@ -101,7 +101,6 @@ Public Class clExtendedDataTable
     ''' </summary>
     Public Class clSummaryDataRow
         Inherits DataRow
-        Implements ExcelDataReader.ISummaryRow
 
         Protected dt As clExtendedDataTable
         Private moSummaryRowDefinitions As New List(Of SummaryFunction)

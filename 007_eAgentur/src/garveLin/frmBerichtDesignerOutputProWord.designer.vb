@@ -118,7 +118,7 @@ Partial Class frmBerichtDesignerOutputProWord
         Me.frmFields.Location = New System.Drawing.Point(0, 0)
         Me.frmFields.Name = "frmFields"
         Me.frmFields.Readonly = False
-        Me.frmFields.RightsStateCreate = garveLin.clRightsManagement.enRightsState.enAllow
+        Me.frmFields.RightsStateCreate = eAgentur.clRightsManagement.enRightsState.enAllow
         Me.frmFields.ShowCheckbox = False
         Me.frmFields.Size = New System.Drawing.Size(350, 500)
         Me.frmFields.TabIndex = 9
@@ -238,7 +238,7 @@ Partial Class frmBerichtDesignerOutputProWord
         Me.cboSubTable.UnselectEnabled = True
         Me.cboSubTable.ValidatorErrorMessage = Nothing
         Me.cboSubTable.ValidatorRegEx = Nothing
-        Me.cboSubTable.ValidatorType = garveLin.clControlValidatorType.enNone
+        Me.cboSubTable.ValidatorType = eAgentur.clControlValidatorType.enNone
         '
         'lblFormat
         '
@@ -271,7 +271,7 @@ Partial Class frmBerichtDesignerOutputProWord
         Me.cboFormat.UnselectEnabled = True
         Me.cboFormat.ValidatorErrorMessage = Nothing
         Me.cboFormat.ValidatorRegEx = Nothing
-        Me.cboFormat.ValidatorType = garveLin.clControlValidatorType.enNone
+        Me.cboFormat.ValidatorType = eAgentur.clControlValidatorType.enNone
         '
         'txtSearch
         '

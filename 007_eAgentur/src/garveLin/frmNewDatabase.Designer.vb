@@ -51,7 +51,7 @@ Partial Class frmNewDatabase
         ' 
         ' txtOwner
         ' 
-        txtOwner.Alignment = ucCustomFormTextBox.clControlAlignment.Left
+        txtOwner.Alignment = HorizontalAlignment.Left
         txtOwner.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         txtOwner.ControlName = Nothing
         txtOwner.Data = ""
