@@ -774,8 +774,8 @@ Public Class clCarer
 		' A quota matches when its tariff equals strTarif or when its tariff is empty or NULL,
 		' so quotas without a tariff apply to every tariff.
 		Dim oFilter = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
-		oFilter.AddSimplePart(xtbl.KO.Tarif, strTarif)
-		oFilter.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.KO.Tarif))
+		oFilter.AddSimplePart(xtbl.KO.Tariff, strTarif)
+		oFilter.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.KO.Tariff))
 		oSQLQuery.Where.Parts.Add(oFilter)
 		Dim oFilterField = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
 		oFilterField.AddSimplePart(xtbl.KO.BeNr, Me.Key)
@@ -821,8 +821,8 @@ Public Class clCarer
 		oSQLQuery.Fields.AddRange(xtbl.KO.Table.Fields)
 		oSQLQuery.Where.AddSimplePart(xtbl.KO.ProduktName, strProduct)
 		Dim oFilter = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
-		oFilter.AddSimplePart(xtbl.KO.Tarif, strTarif)
-		oFilter.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.KO.Tarif))
+		oFilter.AddSimplePart(xtbl.KO.Tariff, strTarif)
+		oFilter.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.KO.Tariff))
 		oSQLQuery.Where.Parts.Add(oFilter)
 		Dim oFilterField = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
 		oFilterField.AddSimplePart(xtbl.KO.BeNr, Me.Key)

@@ -15,7 +15,7 @@ Imports mimevel
 Partial Public Class clDataEngine
     Implements IDisposable
 
-    Private Sub FillMissingAddressField(oProgress As clProgressCallback, strFriendlyName As String, strAddressFieldId As String, strAddressTemplateName As String, strFilter As String)
+    Private Sub FillMissingAddressField(oProgress As clProgressCallback, strFriendlyName As String, strAddressFieldId As String, strAddressTemplateName As String, Optional strFilter As String = Nothing)
         Dim strAddressFieldName As String = FieldMap(strAddressFieldId).RealFieldName
         Dim nMissingAddressFields As Integer = MakeInt(ExecLayer.ExecuteScalar("SELECT count(*) FROM Agentur_AD_Adressen WHERE IsNull(" & strAddressFieldName & ", '') = ''", Nothing, -1, True))
 

@@ -119,8 +119,8 @@ Partial Public Class clPrintJob
                             End If
                             oAttPrintJob.Recipient = Me.Recipient
                             ' The attachment is archived only when the parent report has the
-                            ' dtlArchiveEMailCover flag.
-                            oAttPrintJob.ArchiveReport = (ReportData.ArchiveFlags And mdEnums.enArchiveFlags.dtlArchiveEMailCover) > 0
+                            ' ArchiveAttachmentReports flag.
+                            oAttPrintJob.ArchiveReport = (ReportData.ArchiveFlags And clReportData.enReportArchiveFlags.ArchiveAttachmentReports) > 0
                             oAttPrintJob.ShowFile = False
                             oAttPrintJob.WithBelegNo = Me.WithBelegNo
                             oAttPrintJob.FirstPages = 0
@@ -149,7 +149,7 @@ Partial Public Class clPrintJob
                             ' gives "Offer.pdf". Without a designation the stored file name is
                             ' used. Without a file type the stored file's extension is used.
                             oResult.Add(FixPath(oFile.File), If(mdTools.IsEmpty(oFile.Designation), clArchiveStoragePath.GetFileName(oFile.File), $"{oFile.Designation.TrimEnd("."c)}.{If(mdTools.IsEmpty(oFile.FileType), clArchiveStoragePath.GetExtension(oFile.File).TrimStart("."c), oFile.FileType)}"))
-                            If (ReportData.ArchiveFlags And mdEnums.enArchiveFlags.dtlArchiveAttachmentsDMS) > 0 Then
+                            If (ReportData.ArchiveFlags And clReportData.enReportArchiveFlags.ArchiveAttachmentFiles) > 0 Then
                                 Dim oArchive = New clArchiveManager(DataBlock, Me.Recipient)
                                 oArchive.EventType = "DMS"
                                 oArchive.Subject = oFile.Designation
@@ -455,7 +455,7 @@ Partial Public Class clPrintJob
     Public Function BeginLoadAndRunReport(Optional ThrowExceptions As Boolean = False) As IAsyncResult
         Dim result As New ThreadAsyncResult()
         result.thread = New Threading.Thread(
-                Sub() result.ReturnValue = LoadAndRunReport(ThrowExceptions)
+                Sub() result.value = LoadAndRunReport(ThrowExceptions)
             )
         result.thread.SetApartmentState(Threading.ApartmentState.STA)
         result.thread.Start()

@@ -471,7 +471,7 @@ Public Module mdBankToolGlobal
 #Region "Bank workdays"
     ''' <param name="dDate">Das Datum des frühesten Auftrages</param>
     ''' <param name="nDirection">positiv oder neutral, wenn nur nach oben gezählt kann. Negativ, wenn nach unten gezählt wird</param>
-    Public Function GetNextPossibleBankWorkDay(dDate As Date, nDirection As Integer) As Date
+    Public Function GetNextPossibleBankWorkDay(dDate As Date, Optional nDirection As Integer = 0) As Date
         ' A direction of 0 is treated as forward. Only the sign of nDirection is used, so any
         ' step is exactly one calendar day. If dDate is already a working day, it is returned
         ' unchanged.
