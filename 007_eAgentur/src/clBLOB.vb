@@ -23,7 +23,7 @@ Public Class clBLOB
 	''' An empty array is returned as Nothing, and setting Nothing stores an empty array, so there
 	''' is a single "no data" value.
 	''' </summary>
-	<DefaultValue(Nothing)>
+	<DefaultValue(CType(Nothing, Object))>
 	Public Property BinaryData() As Byte()
 		Get
 			If oData.Length > 0 Then

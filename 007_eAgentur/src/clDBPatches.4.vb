@@ -1200,25 +1200,25 @@ Partial Public Class clDBPatches
                     End If
 
                     Dim strCaseID As String = rdFile.FieldData("7Q67R").ValueString
-                    Dim rdIdEvent As New clRowIdentifier(clCounter.GetInstance.CounterValue(DataEngine, xtbl.EV.Table), Settings.DBProps.UID.Value, xtbl.EV.Table)
+                    Dim rdIdEvent As New clRowIdentifier(clCounter.GetInstance.CounterValue(DataEngine, xtbl.EE.TableID), Settings.DBProps.UID.Value, xtbl.EE.Table)
                     Dim rdEvent As New clRowData(rdIdEvent)
                     rdEvent.Status = clRowData.enRowStatus.enPreparedForAdding
 
-                    Dim rdIdEvU As New clRowIdentifier(clCounter.GetInstance.CounterValue(DataEngine, xtbl.EU.Table), Settings.DBProps.UID.Value, xtbl.EU.Table)
+                    Dim rdIdEvU As New clRowIdentifier(clCounter.GetInstance.CounterValue(DataEngine, xtbl.ER.TableID), Settings.DBProps.UID.Value, xtbl.ER.Table)
                     Dim rdEvU As New clRowData(rdIdEvU)
                     rdEvU.Status = clRowData.enRowStatus.enPreparedForAdding
                     rdEvU.SetFieldData("7L67K", rdIdEvent.Key)
-                    rdEvU.SetFieldData(xtbl.EU.DocumentID, strCaseID)
-                    rdEvU.SetFieldData(xtbl.EU.SourceTable, xtbl.CA.Table.TableID)
-                    rdEvU.SetFieldData(xtbl.EU.UserID, rdFile.Owner)
+                    rdEvU.SetFieldData(xtbl.ER.TargetID, strCaseID)
+                    rdEvU.SetFieldData(xtbl.ER.TargetTable, xtbl.CA.Table.TableID)
+                    rdEvU.SetFieldData(xtbl.ER.TargetOwner, rdFile.Owner)
 
-                    rdEvent.SetFieldData(xtbl.EV.TargetID, strCaseID)
-                    rdEvent.SetFieldData(xtbl.EV.TargetTable, xtbl.CA.Table.TableID)
-                    rdEvent.SetFieldData(xtbl.EV.TargetOwner, rdFile.Owner)
-                    rdEvent.SetFieldData(xtbl.EV.Bezeichnung, DataEngine.GetValueFromQuery(String.Format("SELECT CA_Subject FROM crm_CA_Cases WHERE CA_ID = '{0}' AND CA_Owner = '{1}'", strCaseID, rdFile.Owner)))
-                    rdEvent.SetFieldData(xtbl.EV.KontaktAufnahme, rdFile.FieldData(xtbl.FI.RecordAddress).ValueBoolean)
-                    rdEvent.SetFieldData(xtbl.EV.EreignisArt, "DMS")
-                    rdEvent.SetFieldData(xtbl.EV.ErledigtAm, rdFile.FieldData(xtbl.FI.DateCreated).ValueDate)
+                    rdEvent.SetFieldData(xtbl.EE.SourceID, strCaseID)
+                    rdEvent.SetFieldData(xtbl.EE.SourceTable, xtbl.CA.Table.TableID)
+                    rdEvent.SetFieldData(xtbl.EE.SourceOwner, rdFile.Owner)
+                    rdEvent.SetFieldData(xtbl.EE.Subject, DataEngine.GetValueFromQuery(String.Format("SELECT CA_Subject FROM crm_CA_Cases WHERE CA_ID = '{0}' AND CA_Owner = '{1}'", strCaseID, rdFile.Owner)))
+                    rdEvent.SetFieldData(xtbl.EE.Public, rdFile.FieldData(xtbl.FI.Public).ValueBoolean)
+                    rdEvent.SetFieldData(xtbl.EE.Event, "DMS")
+                    rdEvent.SetFieldData(xtbl.EE.DateBegin, rdFile.FieldData(xtbl.FI.Created).ValueDate)
 
                     Dim strUpdateSQL As String = String.Format("UPDATE crm_FI_Files SET FI_EventID = '{0}', FI_Changed = 1 " &
                                                " WHERE FI_ID = '{1}' AND FI_Owner ='{2}'",
@@ -1360,7 +1360,7 @@ End Sub)  '! 2019.1.27 XPC-9391
                     For Each owner In arr
                         Dim rd As New clRowData(New clRowIdentifier(9, owner, xtbl.SS.Table))
                         rd.Status = clRowData.enRowStatus.enPreparedForAdding
-                        rd.SetFieldData(xtbl.SS.SollState, "vorbereitet")
+                        rd.SetFieldData(xtbl.SS.Description, "vorbereitet")
                         rd.SetFieldData(xtbl.SS.Changed, True)
                         rowData.Add(rd)
                     Next

@@ -239,7 +239,7 @@ Public Class clDataChangeEvent_Uebertragung
                             Const clFor6A999 As String = "6A999"
                             Dim oOPOSC As New clOposClearing With {
                                 .Pool = clOposTransaction.QueryOpos(oDataBlock, True, oFT.Transaction.Value, ri, Nothing, Nothing),
-                                .TransSet = New clFondsTransactionSet(oDataBlock, oDataBlock.QueryRow(New clRowIdentifier(MakeText(oDataBlock.GetDomFirst(clForP0000, {{clFor6A800, MakeText(oFT.Transaction.Value)}, {clFor6A999, oFT.Owner}})), oFT.Owner, "6A"))),
+                                .TransSet = New clFondsTransactionSet(oDataBlock, oDataBlock.QueryRow(New clRowIdentifier(MakeText(oDataBlock.GetDomFirst(clForP0000, {clFor6A800, MakeText(oFT.Transaction.Value)}, {clFor6A999, oFT.Owner})), oFT.Owner, "6A"))),
                                 .AccountingMandator = New clAccountingMandator(oDataBlock, oFT.Owner)
                             }
                             Call oOPOSC.Clear(oDataBlock, oFT.ValutaDate, oFT.JournalDate, TriState.False, TriState.False)

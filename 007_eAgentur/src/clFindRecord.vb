@@ -22,7 +22,7 @@ Public Class clFindRecord
     ''' <summary>
     ''' Dieser Filter wird immer mitgegeben
     ''' </summary>
-    Public StaticFilter As clSQLQueryNew.clFilter = New clSQLQueryNew.clFilter(enWhereLogic.LOGIC_AND)
+    Public StaticFilter As clSQLQueryNew.clFilter = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_AND)
 
     Public Sub New(ByVal DataBlock As clDataBlock, ByVal strTableID As String)
         MyBase.New(DataBlock)
@@ -74,8 +74,8 @@ Public Class clFindRecord
                                                                                ' switched to OR, so the parts inside one tier are
                                                                                ' alternatives: a search word matches if any one
                                                                                ' field matches it.
-                                                                               StaticFilters(nTier) = New clSQLQueryNew.clFilter(enWhereLogic.LOGIC_AND)
-                                                                               StaticFilters(nTier).Logic = enWhereLogic.LOGIC_OR
+                                                                               StaticFilters(nTier) = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_AND)
+                                                                               StaticFilters(nTier).Logic = WHERE_CLAUSE_LOGIC.LOGIC_OR
                                                                            End If
                                                                            Return StaticFilters(nTier)
                                                                        End Function

@@ -11,6 +11,7 @@ Imports mimevel.interfaces
 ''' </summary>
 Public Class clInterfaceLog
     Inherits clManagedClass
+    Implements IAPIClientLogger
 
     ''' <summary>
     ''' Written into ExtID, TargetID, TargetTable and TargetOwner of a relation row that stands for
@@ -36,7 +37,7 @@ Public Class clInterfaceLog
     ''' Never throws: any failure, including one from the trace, is passed to LogException. The
     ''' trace is always attempted; the database row is written only when DataBlock is set.
     ''' </summary>
-    Public Sub LogRequest(ByVal oTraceLevel As LogLevel, ByVal oRelation As Object, ByVal strRequestURL As String, ByVal strPayload As String, ByVal nResponseCode As Integer?, ByVal strResponse As String, ByVal strCaller As String, ByVal strMethod As String, Optional oHeaders As IEnumerable(Of LogHeader) = Nothing, Optional ByVal strSpoolerID As String = Nothing, Optional nRequestTime As Double = 0, Optional dictResponseHeader As Dictionary(Of String, String) = Nothing)
+    Public Sub LogRequest(ByVal oTraceLevel As LogLevel, ByVal oRelation As Object, ByVal strRequestURL As String, ByVal strPayload As String, ByVal nResponseCode As Integer?, ByVal strResponse As String, ByVal strCaller As String, ByVal strMethod As String, Optional oHeaders As IEnumerable(Of LogHeader) = Nothing, Optional ByVal strSpoolerID As String = Nothing, Optional nRequestTime As Double = 0, Optional dictResponseHeader As Dictionary(Of String, String) = Nothing) Implements IAPIClientLogger.LogRequest
         Try
 
             ' Traced before the insert, so the call still shows in the trace if the insert fails.
@@ -109,7 +110,7 @@ Public Class clInterfaceLog
     ''' <summary>
     ''' Writes to the trace only. The request URL is also used as the caller of the trace entry.
     ''' </summary>
-    Public Sub TraceRequest(ByVal oTraceLevel As LogLevel, ByVal strRequestURL As String, ByVal strPayload As String, ByVal nResponseCode As Integer?, ByVal strResponse As String, ByVal strMethod As String, Optional oHeaders As IEnumerable(Of LogHeader) = Nothing, Optional nRequestTime As Double = 0, Optional dictResponseHeader As Dictionary(Of String, String) = Nothing)
+    Public Sub TraceRequest(ByVal oTraceLevel As LogLevel, ByVal strRequestURL As String, ByVal strPayload As String, ByVal nResponseCode As Integer?, ByVal strResponse As String, ByVal strMethod As String, Optional oHeaders As IEnumerable(Of LogHeader) = Nothing, Optional nRequestTime As Double = 0, Optional dictResponseHeader As Dictionary(Of String, String) = Nothing) Implements IAPIClientLogger.TraceRequest
         Dim nTraceLvl As LogLevel = oTraceLevel
 
         Dim strCaller As String = strRequestURL
@@ -126,7 +127,7 @@ Public Class clInterfaceLog
     ''' for the client's interface and partner. The cast to T throws InvalidCastException unless
     ''' clInterfaceRelation can be cast to T.
     ''' </summary>
-    Public Function GetDummyRelationForLogging(Of T As IInterfaceRelation)(oAPIClient As IAPIClient) As IInterfaceRelation
+    Public Function GetDummyRelationForLogging(Of T As IInterfaceRelation)(oAPIClient As IAPIClient) As IInterfaceRelation Implements IAPIClientLogger.GetDummyRelationForLogging
 
         If smDictDummyRelations Is Nothing Then smDictDummyRelations = New Dictionary(Of String, IInterfaceRelation)
 

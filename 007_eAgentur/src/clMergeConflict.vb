@@ -558,7 +558,7 @@ continueParentLoop:
         Dim oResult As New List(Of clChangeSetEx)
 
         Dim cmd As Data.Common.DbCommand = Nothing
-        GetSqlStringFromCommandAndParameters(sSQL, parameters.ToArray())
+        DBLayer.GetSqlStringFromCommandAndParameters(sSQL, parameters.ToArray())
         Dim dt As DataTable = DataBlock.ExecLayer.ExecuteDataTable(sSQL, parameters, cmd, True, -1)
         For Each dRecord In dt.Rows
             Dim r As Object() = dRecord.ItemArray
@@ -881,7 +881,7 @@ continueParentLoop:
 
         Dim flags = clSyncSystem.enConflictSolvingStrategy.enDefaultSetting
 
-        For Each str In strategyString.Split(";"c)
+        For Each str As String In strategyString.Split(";"c)
             Select Case LCase(str)
                 Case "preferserver" : flags = flags Or clSyncSystem.enConflictSolvingStrategy.enPreferServerChanges
                 Case "preferclient" : flags = flags And Not clSyncSystem.enConflictSolvingStrategy.enPreferServerChanges

@@ -18,6 +18,7 @@ Public Class clOpenDataAPI
 
 	''' <summary>The internal module database object</summary>
 	Private mDataBlock As clDataBlock
+	Private mLogPrivider As IAPIClientLogger
 
 	''' <summary>settings of the OpenData connection</summary>
 	Private OpenDataSettings As clOpenDataSettings

@@ -565,7 +565,7 @@ Public Class clSQLQueryNew
 				If TypeOf oValue Is Array OrElse TypeOf oValue Is IEnumerable(Of Object) Then
 					If Not TypeOf oValue Is String Then
 						Dim values As New List(Of Object)
-						For Each value In oValue
+						For Each value As Object In oValue
 							values.Add(value)
 						Next
 						' BETWEEN must get exactly two values. This is checked before any part

@@ -53,20 +53,20 @@ Public Class clTag
             ' Products use their own key as owner; contracts and holdings are owned by their
             ' product, the rest by this tag's Owner. An unknown ObjectTableID gives Nothing.
             Select Case ObjectTableID
-                Case xtbl.JA.TableID
-                    Return New clRowIdentifier(Product, Product, xtbl.JA.TableID)
+                Case xtbl.PR.TableID
+                    Return New clRowIdentifier(Product, Product, xtbl.PR.TableID)
                 Case xtbl.KU.TableID
                     Return New clRowIdentifier(Customer, Owner, xtbl.KU.TableID)
                 Case xtbl.PV.TableID
                     Return New clRowIdentifier(Contract, Product, xtbl.PV.TableID)
-                Case xtbl.PV_BB.TableID
-                    Return New clRowIdentifier(Holding, Product, xtbl.PV_BB.TableID)
+                Case xtbl.BN.TableID
+                    Return New clRowIdentifier(Holding, Product, xtbl.BN.TableID)
                 Case xtbl.LD.TableID
                     Return New clRowIdentifier(Country, Owner, xtbl.LD.TableID)
                 Case xtbl.VE.TableID
                     Return New clRowIdentifier(Person, Owner, xtbl.VE.TableID)
-                Case xtbl.VM.TableID
-                    Return New clRowIdentifier(Agent, Owner, xtbl.VM.TableID)
+                Case xtbl.BE.TableID
+                    Return New clRowIdentifier(Agent, Owner, xtbl.BE.TableID)
                 Case Else
                     Return Nothing
             End Select
@@ -76,7 +76,7 @@ Public Class clTag
             ' it; for an unlisted table only ObjectTableID changes.
             ObjectTableID = Value.TableID
             Select Case ObjectTableID
-                Case xtbl.JA.TableID
+                Case xtbl.PR.TableID
                     Product = Value.Key
                 Case xtbl.KU.TableID
                     Customer = Value.Key
@@ -84,7 +84,7 @@ Public Class clTag
                     ' The person comes from the customer row, and the QueryRow result is used
                     ' without a check, so the target row must exist.
                     Person = DataBlock.QueryRow(Value).FieldData("106B0").ValueString
-                Case xtbl.VM.TableID
+                Case xtbl.BE.TableID
                     Agent = Value.Key
                     Owner = Value.Owner
                     ' For agents the person comes from field 506B0 of the agent row.
@@ -101,7 +101,7 @@ Public Class clTag
                     Owner = rdContract.FieldData("20710").ValueString
                     ' Runs after Customer is assigned above, because the customer lookup uses it.
                     Person = DataBlock.QueryRow(New clRowIdentifier(Customer, xtbl.KU.Table)).FieldData("106B0").ValueString
-                Case xtbl.PV_BB.TableID
+                Case xtbl.BN.TableID
                     Holding = Value.Key
                     Product = Value.Owner
                     Customer = Value.Key
@@ -118,17 +118,17 @@ Public Class clTag
     Public ReadOnly Property TargetToString As String
         Get
             Select Case ObjectTableID
-                Case xtbl.JA.TableID
+                Case xtbl.PR.TableID
                     Return _TF("Produkt {0}", Product)
                 Case xtbl.KU.TableID
                     Return _TF("Kunde {0}", Customer)
                 Case xtbl.PV.TableID
                     Return _TF("Vertrag {0}/{1}", Contract, Product)
-                Case xtbl.PV_BB.TableID
+                Case xtbl.BN.TableID
                     Return _TF("Beteiligung {0}/{1}", Holding, Product)
                 Case xtbl.LD.TableID
                     Return _TF("Land {0}", Country)
-                Case xtbl.VM.TableID
+                Case xtbl.BE.TableID
                     Return _TF("Vermittler {0}", Agent)
                 Case xtbl.VE.TableID
                     Return _TF("Person {0}", Person)
@@ -144,9 +144,9 @@ Public Class clTag
             ' Only a non-empty result is kept, so an empty lookup is repeated on every read.
             If IsEmpty(mstrSeachName) Then
                 Select Case ObjectTableID
-                    Case xtbl.VE.TableID, xtbl.VM.TableID, xtbl.KU.TableID, xtbl.PV.TableID, xtbl.PV_BB.TableID
+                    Case xtbl.VE.TableID, xtbl.BE.TableID, xtbl.KU.TableID, xtbl.PV.TableID, xtbl.BN.TableID
                         mstrSeachName = MakeText(DataBlock.GetDomFirst("B0890", {"B0000", Person}, {"B0999", xtbl.AD.Table.DefaultOwner}))
-                    Case xtbl.JA.TableID
+                    Case xtbl.PR.TableID
                         ' Products are looked up by product key in both key and owner positions.
                         mstrSeachName = MakeText(DataBlock.GetDomFirst("21001", {"21999", Product}, {"21999", Product}))
                     Case xtbl.LD.TableID

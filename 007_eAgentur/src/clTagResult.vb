@@ -289,7 +289,7 @@ Public Class clTagResult
                                 $"/* RI{nCount} {xtbl.PR.Table.Token} */ ({FieldMap("2F621").RealFieldName} = @ID{nCount}          AND HA_TableID = '{xtbl.PR.Table.Token}')"))
                     End If
 
-                Case xtbl.LD.Token
+                Case xtbl.LD.Table.Token
                     If bIncludeTagsFromSubRecords Then
                         oWhere.Parts.Add(
                             New clSQLQueryNew.clConditionComplex(
@@ -297,7 +297,7 @@ Public Class clTagResult
                     Else
                         oWhere.Parts.Add(
                          New clSQLQueryNew.clConditionComplex(
-                             $"/* RI{nCount} {xtbl.LD.Table.Token} */ ({FieldMap("2F608").RealFieldName} = @ID{nCount}          AND HA_TableID = '{xtbl.LD.Token}')"))
+                             $"/* RI{nCount} {xtbl.LD.Table.Token} */ ({FieldMap("2F608").RealFieldName} = @ID{nCount}          AND HA_TableID = '{xtbl.LD.Table.Token}')"))
                     End If
 
                 Case "80"

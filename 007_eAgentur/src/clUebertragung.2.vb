@@ -247,7 +247,7 @@ Partial Public Class clUebertragung
 			For Each oTarget In arrTargets
 				Dim oQuery As New clSQLQueryNew(xtbl.KV.Table, enSqlFlags.None)
 				With oQuery
-					.Fields.Add(New clGroupFunctionField("B2000", GROUPFUNC.GROUPFUNC_DOMCount, ""))
+					.Fields.Add(New clSQLQueryNew.clGroupFunctionField("B2000", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, ""))
 					.Where.AddSimplePart("B26B0", oTarget.AddressID)
 					.Where.AddSimplePart("B2999", Settings.UID)
 					.Where.AddSimplePart("B2807", 0)
@@ -485,7 +485,7 @@ Partial Public Class clUebertragung
 				oCheckIfOPOSAccount.Fields.Add(New clConstantField("61000").GroupFunction(GROUPFUNC.GROUPFUNC_DOMCount))
 				oCheckIfOPOSAccount.Where.AddSimplePart("61999", oBD.Owner)
 				oCheckIfOPOSAccount.Where.Parts.Add(New clSQLQueryNew.clConditionIn("61000", {oIOp.Account, oIOp.ContraAccount}))
-				Dim oSubClause = New clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
+				Dim oSubClause = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
 				oSubClause.AddSimplePart("61816", True)
 				oSubClause.AddSimplePart("61817",, enClause_Operator.Clause_NotEqual)
 				oCheckIfOPOSAccount.Where.Parts.Add(oSubClause)

@@ -7,7 +7,7 @@ Public Class clWinWord2007Report
     Private moWordFileHandler As clWinWord2007FileHandler
     Private moJob As clPrintJob
     Private mstrSql As String, mstrCode As String = ""
-    Private moFillBasis As clRowData.clIdentifier
+    Private moFillBasis As clRowIdentifier
     Protected ParameterCache As New mdReport.ReportParameterCache
     Protected ReportLevel As Integer = 0
     Private mbThumbExists As Boolean = False

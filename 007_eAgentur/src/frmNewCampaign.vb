@@ -8,6 +8,13 @@ Public Class frmNewCampaign
 
     Private moDefaultValues As clRowData
 
+    ''' <summary>Die Kampagnentabelle (9E).</summary>
+    Private Shared ReadOnly Property Table As mdFieldmap.TableMap.Entry
+        Get
+            Return xtbl.KP.Table
+        End Get
+    End Property
+
     Public Sub New(oDatablock As clDataBlock, oDefaultValues As clRowData)
         MyBase.New(oDatablock)
         moDefaultValues = oDefaultValues

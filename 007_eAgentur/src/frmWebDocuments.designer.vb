@@ -201,7 +201,7 @@ Partial Class frmWebDocuments
         Me.ucSearchRecipient.UnselectEnabled = True
         Me.ucSearchRecipient.ValidatorErrorMessage = Nothing
         Me.ucSearchRecipient.ValidatorRegEx = Nothing
-        Me.ucSearchRecipient.ValidatorType = mdDatabase.clControlValidatorType.enNone
+        Me.ucSearchRecipient.ValidatorType = clControlValidatorType.enNone
         '
         'Label2
         '

@@ -445,7 +445,7 @@ Partial Public Module mdGlobals
                 DataChangeEventMgr.RegisterMessage2(oTable.TableID, clDataChangeEventMgr.enChangeEventMessageType.CoreFlags, oConfigHashCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.ConfigHash)
             End If
             If oTable.LogType <> mdFieldmap.enLogType.enNone Then
-                DataChangeEventMgr.RegisterMessage2(oTable.TableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oLogCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Logger)
+                DataChangeEventMgr.RegisterMessage2(oTable.TableID, clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oLogCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.Logger)
             End If
         Next
 
@@ -459,11 +459,11 @@ Partial Public Module mdGlobals
         Next
 
         Dim oAddressMusterEventCheck = New clDataChangeEvent_AddressmusterRegenerate
-        DataChangeEventMgr.RegisterMessage2("B1", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.Synchronizing Or clDataChangeEventMgr.enChangeEventMessageType.Before, oAddressMusterEventCheck, -1)
+        DataChangeEventMgr.RegisterMessage2("B1", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.Synchronizing, oAddressMusterEventCheck, -1)
 
         Dim oLookupRegenerate = New clDataChangeEvent_LookupRegenerate
         For Each strTableID In {"73", "79"}
-            DataChangeEventMgr.RegisterMessage2(strTableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.Synchronizing Or clDataChangeEventMgr.enChangeEventMessageType.Before, oLookupRegenerate, -1)
+            DataChangeEventMgr.RegisterMessage2(strTableID, clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.Synchronizing, oLookupRegenerate, -1)
         Next
 
         'ScriptManager Calculations
@@ -645,6 +645,18 @@ Partial Public Module mdGlobals
 #End Region
 
     ''' <summary>
+    ''' Translates an XText expression into the VB expression text that a script line evaluates.
+    ''' </summary>
+    Public Function ParseXText(ByVal strXText As String) As String
+        Dim oParser As New clXText.Parser(New clXText.Scanner())
+        Dim oTree As clXText.ParseTree = oParser.Parse(strXText)
+        If oTree.Errors.Count > 0 Then
+            Throw New mimevel.common.Exceptions.MimevelException(_TF("Fehler im XText {0}: {1}", strXText, String.Join(", ", oTree.Errors.Select(Function(oError) oError.Message))))
+        End If
+        Return oParser.ProcessNodes(oTree.Nodes(0))
+    End Function
+
+    ''' <summary>
     ''' Runs an XText expression as a script line and returns the trimmed, unescaped result. Empty
     ''' input returns "" without parsing.
     ''' </summary>
@@ -735,7 +747,7 @@ Partial Public Module mdGlobals
                 gmAvailableLanguages = oDataEngine.GetCollectionFromQuery("SELECT distinct IN_Language FROM Agentur_IN_Internationalisierung").Keys.ToList
 
                 If gmAvailableLanguages.Count > 0 Then
-                    Dim ShiftLanguageSelect As Windows.Forms.Keys = Keys.Control
+                    Dim ShiftLanguageSelect As Keys = Keys.Control
                     ' Holding Control during startup opens the language chooser, which overrides
                     ' every other source.
                     If KeyIsDown(ShiftLanguageSelect) Then

@@ -500,7 +500,7 @@ Public Module mdReport
 
     Public Function GetReportNameFromID(DataBlock As clDataBlock, strID As String) As String
 
-        Dim RE As clTableDef = xtbl.RE.Table
+        Dim RE As mdFieldmap.TableMap.Entry = xtbl.RE.Table
 
         Return MakeText(DataBlock.GetDom("90001", enDOMFunction.DOMFirst, clDataEngine.WhereCollectionFactory(New String()() {New String() {"90000", strID}}), Nothing))
 

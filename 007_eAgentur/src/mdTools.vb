@@ -260,6 +260,13 @@ Partial Public Module mdTools
         Return mdGlobals.CommandLine IsNot Nothing AndAlso mdGlobals.CommandLine.Switches.ContainsKey(clCommandLineArgs.Switch_Debug)
     End Function
 
+    ''' <summary>
+    ''' Entwicklerumgebung: eine mit /debug gestartete Sitzung.
+    ''' </summary>
+    Public Function DevDomain() As Boolean
+        Return DebugMode()
+    End Function
+
     <DebuggerHidden()>
     Public Sub DebugBreak()
         If Debugger.IsAttached Then Debugger.Break()

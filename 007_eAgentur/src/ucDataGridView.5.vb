@@ -112,7 +112,7 @@ Partial Public Class ucDataGridView
 
     End Sub
 
-	<DefaultValue(Nothing)>
+	<DefaultValue(CType(Nothing, Object))>
 	Public Shadows Property BindingSource As System.Windows.Forms.BindingSource
         Get
             ' The getter expects DataSource to be a BindingSource or Nothing. Any other data
@@ -124,7 +124,7 @@ Partial Public Class ucDataGridView
 		End Set
 	End Property
 
-	<DefaultValue(Nothing)>
+	<DefaultValue(CType(Nothing, Object))>
 	Public Shadows Property SelectedRow As DataGridViewRow
 		Get
 			If Me.SelectedRows.Count = 0 Then Return Nothing
@@ -152,7 +152,7 @@ Partial Public Class ucDataGridView
         End Set
     End Property
 
-    <DefaultValue(Nothing)>
+    <DefaultValue(CType(Nothing, Object))>
     Public Shadows Property SelectedItem As Object
         Get
             If Me.SelectedRows.Count = 0 Then

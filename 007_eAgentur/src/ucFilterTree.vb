@@ -722,7 +722,7 @@ Public Class ucFilterTree
         End Get
     End Property
 
-    <ComponentModel.DefaultValue(Nothing)> _
+    <ComponentModel.DefaultValue(CType(Nothing, Object))> _
     Public Property RowStyler As ucDataGridView.RowStylerDelegate
         Get
             Return mctrListView?.RowStyler

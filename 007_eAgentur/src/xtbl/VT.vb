@@ -40,6 +40,10 @@ Public Class VT
     ''' </summary>
     Public Const Tranche = TableID + "62D"
     Public Const BeNr = TableID + "650"
+    ''' <summary>
+    ''' Ends in 80, the TableID of BN, like BD.BetNr.
+    ''' </summary>
+    Public Const BetNr = TableID + "680"
     Public Const SSKonto = TableID + "661"
     Public Const MarketingCode = TableID + "69G"
     <Obsolete> Public Const WB = TableID + "6B0"
