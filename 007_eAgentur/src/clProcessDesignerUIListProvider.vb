@@ -37,17 +37,17 @@ Public Class clProcessDesignerUIListProvider
             Select Case table
                 Case "91" ' Datenquelle
                     Dim oQuery As New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(CF.Key)
-                    oQuery.AddSimpleWhereClause(CF.OrgID, CF.Table.DefaultOwner)
-                    oQuery.AddOrderClause(CF.Key)
+                    oQuery.AddFields(CF.ID)
+                    oQuery.AddSimpleWhereClause(CF.Owner, CF.Table.DefaultOwner)
+                    oQuery.AddOrderClause(CF.ID)
 
                     Dim oPZRow As clRowData = Me.moDataBlock.GetRow(PZ.Table, False)
                     If Not oPZRow Is Nothing Then
                         Dim oColType As clRowData.clFieldData = oPZRow.FieldData("A0808", Nothing)
                         If oColType.ValueInteger = 2 Then
-                            oQuery.AddSimpleWhereClause(CF.Taskname, New Object() {clCustomForm.enCFType.Web, clCustomForm.enCFType.XForms}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_IN)
+                            oQuery.AddSimpleWhereClause(CF.Type, New Object() {clCustomForm.enCFType.Web, clCustomForm.enCFType.XForms}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_IN)
                         Else
-                            oQuery.AddSimpleWhereClause(CF.Taskname, New Object() {clCustomForm.enCFType.Form}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_IN)
+                            oQuery.AddSimpleWhereClause(CF.Type, New Object() {clCustomForm.enCFType.Form}, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_IN)
                         End If
                     End If
 
@@ -61,9 +61,9 @@ Public Class clProcessDesignerUIListProvider
 
                 Case "90" ' textbaustein
                     Dim oQuery As New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(RE.Key, RE.Text)
-                    oQuery.AddSimpleWhereClause(RE.OrgID, RE.Table.DefaultOwner)
-                    oQuery.AddOrderClause(RE.Text)
+                    oQuery.AddFields(RE.ID, RE.ReportName)
+                    oQuery.AddSimpleWhereClause(RE.Owner, RE.Table.DefaultOwner)
+                    oQuery.AddOrderClause(RE.ReportName)
 
                     Using reader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oQuery)
                         Do While reader.Read()
@@ -71,11 +71,11 @@ Public Class clProcessDesignerUIListProvider
                         Loop
                         reader.Close()
                     End Using
-                Case US.ZU_Name
+                Case US.TableID
                     Dim oQuery As New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(US.Key)
-                    oQuery.AddSimpleWhereClause(US.OrgID, US.Table.DefaultOwner)
-                    oQuery.AddSimpleWhereClause(US.UserType, "user")
+                    oQuery.AddFields(US.Group)
+                    oQuery.AddSimpleWhereClause(US.Owner, US.Table.DefaultOwner)
+                    oQuery.AddSimpleWhereClause(US.EntryType, "user")
 
                     Using reader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oQuery)
                         Do While reader.Read()
@@ -86,9 +86,9 @@ Public Class clProcessDesignerUIListProvider
                     End Using
 
                     oQuery = New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(US.Key)
-                    oQuery.AddSimpleWhereClause(US.OrgID, US.Table.DefaultOwner)
-                    oQuery.AddSimpleWhereClause(US.UserType, "group")
+                    oQuery.AddFields(US.Group)
+                    oQuery.AddSimpleWhereClause(US.Owner, US.Table.DefaultOwner)
+                    oQuery.AddSimpleWhereClause(US.EntryType, "group")
 
                     Using reader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oQuery)
                         Do While reader.Read()
@@ -100,9 +100,9 @@ Public Class clProcessDesignerUIListProvider
 
                 Case "script" ' Script
                     Dim oQuery As New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(PT.Key)
-                    oQuery.AddSimpleWhereClause(PT.OrgID, PT.Table.DefaultOwner)
-                    oQuery.AddOrderClause(PT.Key)
+                    oQuery.AddFields(PT.Typname)
+                    oQuery.AddSimpleWhereClause(PT.Owner, PT.Table.DefaultOwner)
+                    oQuery.AddOrderClause(PT.Typname)
 
                     Using reader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oQuery)
                         Do While reader.Read()
@@ -113,9 +113,9 @@ Public Class clProcessDesignerUIListProvider
                     End Using
 
                     oQuery = New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(AT.Key)
-                    oQuery.AddSimpleWhereClause(AT.OrgID, AT.Table.DefaultOwner)
-                    oQuery.AddOrderClause(AT.Key)
+                    oQuery.AddFields(AT.Typname)
+                    oQuery.AddSimpleWhereClause(AT.Owner, AT.Table.DefaultOwner)
+                    oQuery.AddOrderClause(AT.Typname)
 
                     Using reader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oQuery)
                         Do While reader.Read()
@@ -133,7 +133,7 @@ Public Class clProcessDesignerUIListProvider
                     End If
                     Dim oWSquery As clSQLQuery = New clSQLQuery(moDataBlock.GetDataEngine())
                     oWSquery.AddFields(WS.Name)
-                    oWSquery.AddSimpleWhereClause(WS.OrgID, WS.Table.DefaultOwner)
+                    oWSquery.AddSimpleWhereClause(WS.Owner, WS.Table.DefaultOwner)
                     oWSquery.AddSimpleWhereClause(WS.Name, pattern, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Like)
                     oWSquery.AddOrderClause(WS.Name)
                     Using oReader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oWSquery)
@@ -151,7 +151,7 @@ Public Class clProcessDesignerUIListProvider
                     oWSquery.AddSimpleWhereClause(WS.Name, pattern2, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Like, WHERE_CLAUSE_LOGIC.LOGIC_OR)
                     oWSquery = New clSQLQuery(moDataBlock.GetDataEngine())
                     oWSquery.AddFields(WS.Name)
-                    oWSquery.AddSimpleWhereClause(WS.OrgID, WS.Table.DefaultOwner)
+                    oWSquery.AddSimpleWhereClause(WS.Owner, WS.Table.DefaultOwner)
                     oWSquery.AddSimpleWhereClause(WS.Name, pattern2, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Like)
                     oWSquery.AddOrderClause(WS.Name)
                     Using oReader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oWSquery)
@@ -196,10 +196,10 @@ Public Class clProcessDesignerUIListProvider
                 Case "A0"
 
                     Dim oQuery As New clSQLQuery(moDataBlock.DataEngine)
-                    oQuery.AddFields(PZ.Col0)
-                    oQuery.AddFields(PZ.Col8)
-                    oQuery.AddSimpleWhereClause(PZ.OrgID, PZ.Table.DefaultOwner)
-                    oQuery.AddOrderClause(PZ.Col8)
+                    oQuery.AddFields(PZ.ID)
+                    oQuery.AddFields(PZ.Name)
+                    oQuery.AddSimpleWhereClause(PZ.Owner, PZ.Table.DefaultOwner)
+                    oQuery.AddOrderClause(PZ.Name)
 
                     Using reader As DbDataReader = moDataBlock.DataEngine.GetDataReaderFromQuery(oQuery)
                         Do While reader.Read()
