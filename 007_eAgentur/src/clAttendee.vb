@@ -134,9 +134,9 @@ Partial Public Class clAttendee
     ''' </summary>
     Public Shared Function HasAccessToAgendaItem(oDataBlock As clDataBlock, strAgendaItemId As String, strConventionId As String) As Boolean
         Dim oSQL = New clSQLQueryNew(xtbl.TP.Table, enSqlFlags.None)
-        oSQL.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.TP.fConventionID, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount))
+        oSQL.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.TP.VeranstaltungsID, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount))
         oSQL.Where.AddSimplePart(oDataBlock.FieldMap.Item(xtbl.TP.fConventionAgendaID), strAgendaItemId)
-        oSQL.Where.AddSimplePart(oDataBlock.FieldMap.Item(xtbl.TP.fConventionID), strConventionId)
+        oSQL.Where.AddSimplePart(oDataBlock.FieldMap.Item(xtbl.TP.VeranstaltungsID), strConventionId)
         oSQL.Where.AddSimplePart(oDataBlock.FieldMap.Item(xtbl.TP.fInternalDelete), Settings.UID)
         Return oDataBlock.GetDataEngine().GetBoolFromQuery(oSQL)
     End Function

@@ -15,6 +15,12 @@ Public Class clBindingListView(Of T)
     ''' LoadWithArray empty it.
     ''' </summary>
     Public Deleted As New List(Of T)
+
+    ''' <summary>How many rows of the grid are checked (ucDataGridView.CheckedRows); None is no row.</summary>
+    Public Enum enmChecked
+        None = 0
+    End Enum
+
     Public Shadows Sub Clear()
         Deleted.Clear()
         ' BaseList and Deleted are changed outside this lock; only the inner list is guarded.

@@ -66,7 +66,7 @@ Public Class clCarer
 		Me.SetField(xtbl.BE.Owner, xtbl.BE.Table.DefaultOwner)
 	End Sub
 
-	<FieldID(xtbl.BE.BetreuerNr)> _
+	<FieldID(xtbl.BE.BeNr)> _
 	Public Property BetreuerNr() As String
 		Get
 			Return Me._BetreuerNr
@@ -86,7 +86,7 @@ Public Class clCarer
 		End Set
 	End Property
 
-	<FieldID(xtbl.BE.Datum3)> _
+	<FieldID(xtbl.BE.Eintritt)> _
 	Public Property Eintrittsdatum() As Object
 		Get
 			Return Me._Eintrittsdatum
@@ -96,7 +96,7 @@ Public Class clCarer
 		End Set
 	End Property
 
-	<FieldID(xtbl.BE.KarrierestufeOhneHistorie)> _
+	<FieldID(xtbl.BE.Karriere)> _
 	Public Property KarrierestufeOhneHistorie() As Integer
 		Get
 			Return Me._KarrierestufeOhneHistorie
@@ -106,7 +106,7 @@ Public Class clCarer
 		End Set
 	End Property
 
-	<FieldID(xtbl.BE.VAT)> _
+	<FieldID(xtbl.BE.USt)> _
 	Public Property VAT() As Boolean
 		Get
 			Return Me._VAT
@@ -126,7 +126,7 @@ Public Class clCarer
 		End Set
 	End Property
 
-	<FieldID(xtbl.BE.StrukturBetreuer)> _
+	<FieldID(xtbl.BE.StrukturBeNr)> _
 	Public Property StrukturBetreuer() As String
 		Get
 			Return Me._StrukturBetreuer
@@ -515,7 +515,7 @@ Public Class clCarer
 				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Datum_bis, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreaterorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
-			oSQLQuery.AddField(xtbl.EB.PrimKey, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+			oSQLQuery.AddField(xtbl.EB.ID, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
 
 			Dim oListData = Me.DataBlock.DataEngine.GetListFromQuery(oSQLQuery, True)
 
@@ -767,10 +767,10 @@ Public Class clCarer
 		oSQLQuery.Fields.AddRange(xtbl.KO.Table.Fields)
 		oSQLQuery.From.AddTable(xtbl.BE.Table, JOIN_TYPE.INNER_JOIN)
 		If dDateSold IsNot Nothing Then
-			oSQLQuery.Where.AddSimplePart(xtbl.KO.DatumBis, dDateSold, enClause_Operator.Clause_EqualorLessorNull)
-			oSQLQuery.Where.AddSimplePart(xtbl.KO.DatumVon, dDateSold, enClause_Operator.Clause_EqualorGreaterorNull)
+			oSQLQuery.Where.AddSimplePart(xtbl.KO.ValidUntil, dDateSold, enClause_Operator.Clause_EqualorLessorNull)
+			oSQLQuery.Where.AddSimplePart(xtbl.KO.ValidFrom, dDateSold, enClause_Operator.Clause_EqualorGreaterorNull)
 		End If
-		oSQLQuery.Where.AddSimplePart(xtbl.KO.ProduktName, strProduct)
+		oSQLQuery.Where.AddSimplePart(xtbl.KO.Produkt, strProduct)
 		' A quota matches when its tariff equals strTarif or when its tariff is empty or NULL,
 		' so quotas without a tariff apply to every tariff.
 		Dim oFilter = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
@@ -789,10 +789,10 @@ Public Class clCarer
 			oFilterField.Parts.Add(oFilterStruct)
 		End If
 		oSQLQuery.Where.Parts.Add(oFilterField)
-		oSQLQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.KO.DatumBis, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enNullsLast))
+		oSQLQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.KO.ValidUntil, True, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enNullsLast))
 		' The carer's own quotas sort before those of structure carers. Among the structure
 		' carers' quotas, they are ordered by career level.
-		oSQLQuery.Sort.Add(New clSQLQueryNew.clSortList.clComplexSortListEntry($"CASE WHEN {FieldMap(xtbl.KO.BeNr).GetSQL} = '{Replace(Key, "'", "''")}' THEN 1 ELSE 2 END, {FieldMap(xtbl.BE.Karrierestufe).GetSQL} "))
+		oSQLQuery.Sort.Add(New clSQLQueryNew.clSortList.clComplexSortListEntry($"CASE WHEN {FieldMap(xtbl.KO.BeNr).GetSQL} = '{Replace(Key, "'", "''")}' THEN 1 ELSE 2 END, {FieldMap(xtbl.BE.Karriere).GetSQL} "))
 
 		' With a required sum, the first quota in sort order wins if it still has at least
 		' that amount left, or if it does not enforce its limit. When none qualifies, the
@@ -819,7 +819,7 @@ Public Class clCarer
 		Dim oSQLQuery = New clSQLQueryNew(enSqlFlags.None)
 		oSQLQuery.From.Table = xtbl.KO.Table
 		oSQLQuery.Fields.AddRange(xtbl.KO.Table.Fields)
-		oSQLQuery.Where.AddSimplePart(xtbl.KO.ProduktName, strProduct)
+		oSQLQuery.Where.AddSimplePart(xtbl.KO.Produkt, strProduct)
 		Dim oFilter = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
 		oFilter.AddSimplePart(xtbl.KO.Tariff, strTarif)
 		oFilter.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.KO.Tariff))
@@ -831,9 +831,9 @@ Public Class clCarer
 			oFilterField.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.KO.BeNr, strCarerStructure.ToArray))
 		End If
 		oSQLQuery.Where.Parts.Add(oFilterField)
-		oSQLQuery.Sort.Add(xtbl.KO.DatumVon)
-		oSQLQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.KO.DatumBis, True, True, clSQLQueryNew.clSortList.enSortNullBehaviour.enNullsLast))
-		oSQLQuery.Sort.Add(xtbl.KO.Nennbetrag_Sum)
+		oSQLQuery.Sort.Add(xtbl.KO.ValidFrom)
+		oSQLQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.KO.ValidUntil, True, True, clSQLQueryNew.clSortList.enSortNullBehaviour.enNullsLast))
+		oSQLQuery.Sort.Add(xtbl.KO.Summe)
 		Return oSQLQuery.GetRowDataList(DataBlock).ConvertAll(Function(r) New clSalesQuota(DataBlock, r))
 	End Function
 
@@ -903,7 +903,7 @@ Public Class clCarer
 		Dim oQuery = clCareAgreement.GetCareAgreementQuery(riCarer, riCustomer, dStichtag)
 
 		' The count of matching agreement keys is read as a Boolean, so any match gives True.
-		oQuery.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.SC.Key, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, "SCEntryExists"))
+		oQuery.Fields.Add(New clSQLQueryNew.clGroupFunctionField(xtbl.SC.ID, clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, "SCEntryExists"))
 
 
 		Return oDataBlock.DataEngine.GetBoolFromQuery(oQuery)
@@ -926,22 +926,22 @@ Public Class clCarer
 		Dim strBeNr As String
 
 		Select Case riTarget.TableID
-			Case xtbl.KD.Table.ID
-				strBeNr = mdTypes.MakeText(oDataBlock.GetDomFirst(xtbl.KD.BeNr, New String()() {
-					New String() {xtbl.KD.PrimKey, riTarget.Key},
-					New String() {xtbl.KD.Owner, riTarget.Owner}
+			Case xtbl.KU.Table.TableID
+				strBeNr = mdTypes.MakeText(oDataBlock.GetDomFirst(xtbl.KU.BeNr, New String()() {
+					New String() {xtbl.KU.MgNr, riTarget.Key},
+					New String() {xtbl.KU.Owner, riTarget.Owner}
 					}))
 				' A customer without its own carer falls back to the carer of its newest
 				' contract.
 				If mdTools.IsEmpty(strBeNr) Then
 					Dim oQuery2 As New clSQLQueryNew(xtbl.VT.Table, enSqlFlags.None)
 					oQuery2.Fields.Add(xtbl.VT.BeNr)	'Name des Beraters aus dem Vertrag noch ermitteln
-					oQuery2.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.VT.Kunde_BeNr, xtbl.VT.Kunde_Owner))
+					oQuery2.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.VT.MgNr, xtbl.VT.t20t10owner))
 					'Order by (So können Verträge bei verschiedenen Beratern mit selber KdNr existieren (5-stellige KDnr als Vorschlag))
 					'	a. DatumVon DESC	(neuester Kunde wird bevorzugt (falls mehrere aktive (ohne DatumBis))
 					'	b. VT_ID DESC	(neuester Vertrag wird bevorzugt)
-					oQuery2.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.DatumVon, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
-					oQuery2.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.ID, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
+					oQuery2.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.Beginn, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
+					oQuery2.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.VertragsNr, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
 					oQuery2.MaxRecords = 1
 
 					strBeNr = oDataBlock.DataEngine.GetStrFromQuery(oQuery2)
@@ -949,7 +949,7 @@ Public Class clCarer
 				End If
 			Case xtbl.VT.Table.TableID
 				strBeNr = mdTypes.MakeText(oDataBlock.GetDomFirst(xtbl.VT.BeNr, New String()() {
-					New String() {xtbl.VT.PrimKey, riTarget.Key},
+					New String() {xtbl.VT.VertragsNr, riTarget.Key},
 					New String() {xtbl.VT.Owner, riTarget.Owner}
 					}))
 				If mdTools.IsNotEmpty(strBeNr) Then
@@ -962,14 +962,14 @@ Public Class clCarer
 				Dim oQuery As New clSQLQueryNew(xtbl.VT.Table, enSqlFlags.None)
 				oQuery.From.AddTable(xtbl.BN.Table, JOIN_TYPE.INNER_JOIN)
 				oQuery.Fields.Add(xtbl.VT.BeNr)      'Name des Veranstalters aus dem Vertrag noch ermitteln
-				oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.BN.VTNr, xtbl.BN.Owner))
+				oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.BN.BetNr, xtbl.BN.Owner))
 				' Only BN rows whose context equals the current Settings.UID are considered.
 				oQuery.Where.AddSimplePart(xtbl.BN.Kontext, Settings.UID)
 				'Order by (So können Verträge bei verschiedenen Veranstaltern mit selber KdNr existieren (8-stellige KdNr als Vorschlag))
 				'	a. DatumVon DESC	(neuester Kunde wird bevorzugt (falls mehrere aktive (ohne DatumBis))
 				'	b. VT_ID DESC	(neuester Vertrag wird bevorzugt)
-				oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.DatumVon, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
-				oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.ID, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
+				oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.Beginn, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
+				oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.VT.VertragsNr, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enEmptyLast))
 				oQuery.MaxRecords = 1
 
 				strBeNr = oDataBlock.DataEngine.GetStrFromQuery(oQuery)

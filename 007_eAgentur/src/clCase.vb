@@ -703,7 +703,7 @@ Public Class clCase
     Public Sub ExecuteAction(strActionID As String, Optional bRaiseStatusChanged As Boolean = True)
         Dim oAction As New clProcessAction(DataBlock, DataBlock.QueryRow(New clRowIdentifier(strActionID, xtbl.PA.Table), False))
         If CanFire(oAction) Then
-            Dim eNecessary As clProcessAction.enRecipientClass = [Enum].Parse(Of clProcessAction.enRecipientClass)(mdTypes.MakeText(mdTools.Coalesce(mdTypes.MakeText(DataBlock.GetDom("A2803", enDOMFunction.DOMFirst, "A2000," & strActionID)), "undefined")).ToLower)
+            Dim eNecessary As clProcessAction.enRecipientClass = CType([Enum].Parse(GetType(clProcessAction.enRecipientClass), mdTypes.MakeText(mdTools.Coalesce(mdTypes.MakeText(DataBlock.GetDom("A2803", enDOMFunction.DOMFirst, "A2000," & strActionID)), "undefined")).ToLower), clProcessAction.enRecipientClass)
             Dim strNextUser As String = User.LogonUserID
             If eNecessary = clProcessAction.enRecipientClass.select Then
                 strNextUser = frmComboBoxBox.AskUser(DataBlock, Nothing, User.LogonUserID)

@@ -149,7 +149,7 @@ Public Class clCompany
     End Property
 
     Public Sub CurrentCompany(ByVal strFirmaID As String)
-        CurrentCompany(New clRowIdentifier(strFirmaID, xtbl.AF.Table.DefaultOwner))
+        CurrentCompany(New clRowIdentifier(strFirmaID, xtbl.AF.Table.DefaultOwner, xtbl.AF.Table))
     End Sub
 
     Public Sub CurrentCompany(ByVal oRI As clRowIdentifier)

@@ -122,14 +122,14 @@ Public Class clCorporation
         Dim oSQLQuery = New clSQLQueryNew
         oSQLQuery.From.Table = xtbl.PR.Table
 
-        oSQLQuery.Fields.Add(xtbl.PR.FIELD_NAME)
+        oSQLQuery.Fields.Add(xtbl.PR.Produktname)
         ' Products are matched by their corporation ID equal to this row's Key, so the row must
         ' already have a key.
-        oSQLQuery.Where.AddSimplePart(xtbl.PR.FIELD_CORPORATIONID, Key)
+        oSQLQuery.Where.AddSimplePart(xtbl.PR.Gesellschaft, Key)
         ' Runs a fresh query on every call with no caching, so callers should keep the result
         ' rather than call this repeatedly.
         For Each dtrRow As clRowData In Me.DataBlock.GetDataEngine.GetListNew(oSQLQuery).Rows
-            oProductList.Add(dtrRow.FieldData(xtbl.PR.FIELD_NAME).ValueString)
+            oProductList.Add(dtrRow.FieldData(xtbl.PR.Produktname).ValueString)
         Next
         Return oProductList
     End Function

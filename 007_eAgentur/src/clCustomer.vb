@@ -43,7 +43,7 @@ Public Class clCustomer
 
     Public Overrides Sub SetDefaults()
         ' New rows default to the table's default owner.
-        Call SetField(xtbl.KU.Fields.UID.FieldID, Table.DefaultOwner)
+        Call SetField(xtbl.KU.Owner, Table.DefaultOwner)
     End Sub
 
     <FieldID("10000")>

@@ -29,9 +29,8 @@ Public Class clDataChangeEvent_GOBS_Security
         Dim oTbl = If(oRowNew, oRowOld).Table
         ' Messages are collected so that one exception at the end lists every failed rule.
         Dim sError As New System.Text.StringBuilder
-        ' Because of the ElseIf, a message carrying both the Update and ExportDone flags only gets
-        ' the checks, never the export follow-up.
-        If (lType And clDataChangeEventMgr.enChangeEventMessageType.Update) > 0 Then
+        ' Messages before the write get the checks, messages after it the export follow-up.
+        If (lType And clDataChangeEventMgr.enChangeEventMessageType.Before) > 0 Then
             Select Case oTbl.TableID
                 Case "60"
                     If oSQL.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_INSERT OrElse oSQL.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_UPDATE Then

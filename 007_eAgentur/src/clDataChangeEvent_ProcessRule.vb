@@ -93,7 +93,7 @@ Public Class clDataChangeEvent_ProcessRule
 		' run if the selection is empty or contains the correct system char
 		addProcessAction.Task = clDataChangeEvent_StartProcess.enTask.enStartProcess
 		' The start fires on AddNew messages of the table named in 77802, not on table 77.
-		addProcessAction.Message = clDataChangeEventMgr.enChangeEventMessageType.AddNew
+		addProcessAction.Message = clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew
 		addProcessAction.TableID = oRowNew.FieldData("77802").ValueString
 		addProcessAction.Condition = oRowNew.FieldData("77800").ValueString
 		addProcessAction.ProcessID = oRowNew.FieldData("776A0").ValueString
@@ -171,7 +171,7 @@ Public Class clDataChangeEvent_ProcessRule
 		' run if the selection is empty or contains the correct system char
 		addProcessAction.Task = clDataChangeEvent_StartProcess.enTask.enStartProcess
 		' As on add, the start fires on AddNew messages of the table named in 77802.
-		addProcessAction.Message = clDataChangeEventMgr.enChangeEventMessageType.AddNew
+		addProcessAction.Message = clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew
 		addProcessAction.TableID = GetFieldData(oDiffRow, oRowNew, oRowOld, "77802").ValueString
 		addProcessAction.Condition = GetFieldData(oDiffRow, oRowNew, oRowOld, "77800").ValueString
 		addProcessAction.ProcessID = GetFieldData(oDiffRow, oRowNew, oRowOld, "776A0").ValueString

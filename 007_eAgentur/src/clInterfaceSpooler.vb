@@ -104,17 +104,17 @@ Public Class clInterfaceSpooler
     Dim lstCalls As New List(Of clRowData)
     Dim oSQLQuery = New clSQLQueryNew(xtbl.SP.Table)
     Dim oF1 = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
-    oF1.AddSimplePart(xtbl.SP.Fields.C5818, Nothing)
-    oF1.AddSimplePart(xtbl.SP.Fields.C5818, DateTime.Now, enClause_Operator.Clause_LessThan)
+    oF1.AddSimplePart(xtbl.SP.DueDate, Nothing)
+    oF1.AddSimplePart(xtbl.SP.DueDate, DateTime.Now, enClause_Operator.Clause_LessThan)
     oSQLQuery.Where.Parts.Add(oF1)
 
-    oSQLQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.SP.Fields.C5800, APIClients.Keys.ToArray))
+    oSQLQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.SP.Providertyp, APIClients.Keys.ToArray))
     Dim oF2 = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
-    oF2.Parts.Add(New clSQLQueryNew.clConditionNOT(New clSQLQueryNew.clCondition(New clRowData.clFieldData(xtbl.SP.Fields.C5804, cstr_JobDonePrefix), enClause_Operator.Clause_StartsWith).GetSQL()))
-    oF2.AddSimplePart(xtbl.SP.Fields.C5804, Nothing)
+    oF2.Parts.Add(New clSQLQueryNew.clConditionNOT(New clSQLQueryNew.clCondition(New clRowData.clFieldData(xtbl.SP.JobStatus, cstr_JobDonePrefix), enClause_Operator.Clause_StartsWith).GetSQL()))
+    oF2.AddSimplePart(xtbl.SP.JobStatus, Nothing)
     oSQLQuery.Where.Parts.Add(oF2)
     If arrFilterAPIs IsNot Nothing AndAlso arrFilterAPIs.Length > 0 Then
-      oSQLQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.SP.Fields.C5800, arrFilterAPIs))
+      oSQLQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.SP.Providertyp, arrFilterAPIs))
     End If
     lstCalls.AddRange(oSQLQuery.GetRowDataList(oDataBlock))
     Return lstCalls

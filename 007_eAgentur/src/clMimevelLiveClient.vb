@@ -227,7 +227,7 @@ Public Class clMimevelLiveClient
 	''' The wrappers below trace failures and return Nothing. In the Integer functions that
 	''' becomes 0, which cannot be told apart from a real 0 result.
 	''' </summary>
-	Public Function GetQueries() As outputpro.queries.get.Response
+	Public Function GetQueries() As backoffice.api.v1.outputpro.queries.get.Response
 		Try
 			Return moClient.GetQueries()
 		Catch ex As Exception
@@ -236,7 +236,7 @@ Public Class clMimevelLiveClient
 		End Try
 	End Function
 
-	Public Function GetAllowedTemplates(queryId As String) As outputpro.queries.allowed_templates.get.Response
+	Public Function GetAllowedTemplates(queryId As String) As backoffice.api.v1.outputpro.queries.allowed_templates.get.Response
 		Try
 			Return moClient.GetAllowedTemplates(queryId)
 		Catch ex As Exception
@@ -245,7 +245,7 @@ Public Class clMimevelLiveClient
 		End Try
 	End Function
 
-	Public Function GetDataContainers() As outputpro.data_containers.get.Response
+	Public Function GetDataContainers() As backoffice.api.v1.outputpro.data_containers.get.Response
 		Try
 			Return moClient.GetDataContainers()
 		Catch ex As Exception
@@ -254,7 +254,7 @@ Public Class clMimevelLiveClient
 		End Try
 	End Function
 
-	Public Function CreateDataContainers(payload As outputpro.data_containers.post.Request) As outputpro.data_containers.get.Response
+	Public Function CreateDataContainers(payload As backoffice.api.v1.outputpro.data_containers.post.Request) As backoffice.api.v1.outputpro.data_containers.get.Response
 		Try
 			Return moClient.CreateDataContainers(payload)
 		Catch ex As Exception
@@ -263,7 +263,7 @@ Public Class clMimevelLiveClient
 		End Try
 	End Function
 
-	Public Function CreateTask(payload As outputpro.print.tasks.post.Request) As outputpro.print.tasks.post.Response
+	Public Function CreateTask(payload As backoffice.api.v1.outputpro.print.tasks.post.Request) As backoffice.api.v1.outputpro.print.tasks.post.Response
 		Try
 			Return moClient.CreateTask(payload)
 		Catch ex As Exception
@@ -272,7 +272,7 @@ Public Class clMimevelLiveClient
 		End Try
 	End Function
 
-	Public Function GetTasks(templateId As String) As outputpro.print.tasks.get.Response
+	Public Function GetTasks(templateId As String) As backoffice.api.v1.outputpro.print.tasks.get.Response
 		Try
 			Return moClient.GetTasks(templateId)
 		Catch ex As Exception
@@ -281,7 +281,7 @@ Public Class clMimevelLiveClient
 		End Try
 	End Function
 
-	Public Function GetTask(taskId As String) As outputpro.print.tasks.post.Response
+	Public Function GetTask(taskId As String) As backoffice.api.v1.outputpro.print.tasks.post.Response
 		Try
 			Return moClient.GetTask(taskId)
 		Catch ex As Exception
@@ -299,7 +299,7 @@ Public Class clMimevelLiveClient
 		End Try
 	End Function
 
-	Public Function UpdateDocument(taskId As String, containerId As String, fileId As String, payload As outputpro.print.tasks.containers.documents.edit.put.Request) As Integer
+	Public Function UpdateDocument(taskId As String, containerId As String, fileId As String, payload As backoffice.api.v1.outputpro.print.tasks.containers.documents.edit.put.Request) As Integer
 		Try
 			Return moClient.UpdateDocument(taskId, containerId, fileId, payload)
 		Catch ex As Exception
@@ -338,7 +338,7 @@ Public Class clMimevelLiveClient
 	''' <summary>
 	''' The -1 defaults are passed to the API client unchanged.
 	''' </summary>
-	Public Function GetDataContainerDetails(containerId As String, Optional offset As Integer = -1, Optional limit As Integer = -1) As outputpro.data_containers.get.DataContainerInfoResponse
+	Public Function GetDataContainerDetails(containerId As String, Optional offset As Integer = -1, Optional limit As Integer = -1) As backoffice.api.v1.outputpro.data_containers.get.DataContainerInfoResponse
 		Try
 			Return moClient.GetDataContainerDetails(containerId, offset, limit)
 		Catch ex As Exception
@@ -347,7 +347,7 @@ Public Class clMimevelLiveClient
 		End Try
 	End Function
 
-	Public Function ArchivePrintTask(containerId As String, payload As outputpro.print.tasks.archive.post.Request) As outputpro.print.tasks.archive.post.Response
+	Public Function ArchivePrintTask(containerId As String, payload As backoffice.api.v1.outputpro.print.tasks.archive.post.Request) As backoffice.api.v1.outputpro.print.tasks.archive.post.Response
 		Try
 			Return moClient.ArchivePrintTask(containerId, payload)
 		Catch ex As Exception
@@ -409,7 +409,7 @@ Public Class clMimevelLiveClient
 		End Try
 	End Function
 
-	Public Function GetTemplateDetails(templateId As String) As outputpro.templates.get.Response
+	Public Function GetTemplateDetails(templateId As String) As backoffice.api.v1.outputpro.templates.get.Response
 		Try
 			Return moClient.GetTemplateDetails(templateId)
 		Catch ex As Exception
@@ -418,7 +418,7 @@ Public Class clMimevelLiveClient
 		End Try
 	End Function
 
-	Public Function PostAllowedTemplates(queryId As String, payload As outputpro.queries.allowed_templates.post.Request) As Integer
+	Public Function PostAllowedTemplates(queryId As String, payload As backoffice.api.v1.outputpro.queries.allowed_templates.post.Request) As Integer
 		Try
 			Return moClient.PostAllowedTemplates(queryId, payload)
 		Catch ex As Exception

@@ -426,7 +426,7 @@ Public Class clPlanCell
 		End If
 		Return sVal &
 						If(IsNotEmpty(Me.TrendFull), vbCrLf & "Trend: " & Me.TrendFull, "") &
-						If(HasComment, vbCrLf & WordWrap("Kommentar: " & Me.Comment, 80), "") &
+						If(HasComment, vbCrLf & String.Join(vbCrLf, WordWrap("Kommentar: " & Me.Comment, 80)), "") &
 						If(HasFile, vbCrLf & "Datei: " & Me.File, "") &
 						If(IsNotEmpty(Me.LimitDesc), vbCrLf & Me.LimitDesc, "")
 	End Function

@@ -177,7 +177,7 @@ Public Class clSalesQuotaUsage
                     ' A contract without its own BeOwner falls back to the default owner of the BE
                     ' table.
                     mriAgentIdentifier = New clRowIdentifier(oContract.BetreuerNr, mdTools.Coalesce(oContract.BeOwner, xtbl.BE.Table.DefaultOwner), xtbl.BE.TableID)
-                    mstrAgentName = mdTypes.MakeText(DataBlock.GetDom(xtbl.BE.ColBEName, enDOMFunction.DOMFirst, mriAgentIdentifier))
+                    mstrAgentName = mdTypes.MakeText(DataBlock.GetDom(xtbl.BE.Suchname, enDOMFunction.DOMFirst, mriAgentIdentifier))
                 End If
             End If
             Return mriAgentIdentifier
@@ -212,7 +212,7 @@ Public Class clSalesQuotaUsage
                 Dim oSalesQuota As New clSalesQuota(DataBlock, SalesQuotaIdentifier)
                 If mdTools.IsNotEmpty(oSalesQuota.BeNr) Then
                     mriSalesQuotaAgentIdentifier = New clRowIdentifier(oSalesQuota.BeNr, mdTools.Coalesce(oSalesQuota.Owner, xtbl.BE.Table.DefaultOwner), xtbl.BE.TableID)
-                    mstrSalesQuotaAgentName = mdTypes.MakeText(DataBlock.GetDom(xtbl.BE.ColBEName, enDOMFunction.DOMFirst, mriSalesQuotaAgentIdentifier))
+                    mstrSalesQuotaAgentName = mdTypes.MakeText(DataBlock.GetDom(xtbl.BE.Suchname, enDOMFunction.DOMFirst, mriSalesQuotaAgentIdentifier))
                     mbSalesQuotaAgentSet = True
                 End If
             End If

@@ -56,7 +56,7 @@ Public Class clSendMetaData
             ' With NoSplitting the single ungrouped row is kept even when its count is 0, so
             ' callers always get one entry. Grouped queries return no rows for an empty run, and
             ' rows whose values are all empty or 0 are dropped.
-            If Not IsEmpty(oMetaData.RecipientCountry) OrElse oMetaData.DocumentPageCount <> 0 OrElse oMetaData.DocumentsCount <> 0 OrElse oSortOption = clPrintReportMassActionRunner.enSplitMasterfile.NoSplitting Then
+            If Not IsEmpty(oMetaData.RecipientCountry) OrElse oMetaData.DocumentPageCount <> 0 OrElse oMetaData.DocumentsCount <> 0 OrElse oSortOption = clPrintReportMassActionRunner.enSplitMasterfile.NoSplit Then
                 GetSendMetaData.Add(oMetaData)
             End If
         Next

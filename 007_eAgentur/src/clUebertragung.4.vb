@@ -129,19 +129,19 @@ Partial Public Class clUebertragung
 		Dim strTargetSQL As New clSQLQueryNew(enSqlFlags.None)
 		strTargetSQL.From.Table = xtbl.UT.Table
 		strTargetSQL.Where.AddSimplePart(xtbl.UT.Owner, oContract.Owner)
-		strTargetSQL.Where.AddSimplePart(xtbl.UT.Fields.ContractNo, oContract.VertragsNr)
+		strTargetSQL.Where.AddSimplePart(xtbl.UT.QuellVertragsNr, oContract.VertragsNr)
 		strTargetSQL.Where.AddSimplePart(xtbl.UT.Fields.TargetCustomerOwner, oTargetContract.KuOwner)
-		strTargetSQL.Where.AddSimplePart(xtbl.UT.Fields.TargetCustomerNo, oTargetContract.KundenNr)
+		strTargetSQL.Where.AddSimplePart(xtbl.UT.ZielMgNr, oTargetContract.KundenNr)
 		Dim nResult As clUebertragung = Nothing
 
 		For Each oTargetRow As clRowData In From dr In oDataBlock.DataEngine.GetDataTableFromQuery(strTargetSQL.GetSQL, True).Rows.Cast(Of DataRow) _
 										 Select New clRowData(dr)
-			If Not oTargetRow.FieldData(xtbl.UT.Type).ValueString.EqualsCI(strType) Then
-				Dim oTransfertype As New clTransferType(oDataBlock, oDataBlock.QueryRow(New clRowIdentifier(oTargetRow.FieldData(xtbl.UT.Type).ValueString, oContract.GetCustomer.Owner, "6U"), False))
+			If Not oTargetRow.FieldData(xtbl.UT.Typ).ValueString.EqualsCI(strType) Then
+				Dim oTransfertype As New clTransferType(oDataBlock, oDataBlock.QueryRow(New clRowIdentifier(oTargetRow.FieldData(xtbl.UT.Typ).ValueString, oContract.GetCustomer.Owner, "6U"), False))
 				Throw New MimevelException(_TF("Zum Rechtsnachfolger {0} ist für den Vertrag {1}/{2} bereits ein Übertragungs-Datensatz mit dem Typ '{3}' ({4}) vorhanden!", oTargetContract.KundenNr, oContract.Owner, oContract.VertragsNr, oTransfertype.Key, oTransfertype.Description))
 			Else
-				If Not oTargetRow.FieldData(xtbl.UT.TargetContractNo).Empty Then
-					If oTargetRow.FieldData(xtbl.UT.TargetContractNo).ValueString <> oTargetContract.VertragsNr Then
+				If Not oTargetRow.FieldData(xtbl.UT.ZielVertragsNr).Empty Then
+					If oTargetRow.FieldData(xtbl.UT.ZielVertragsNr).ValueString <> oTargetContract.VertragsNr Then
 						Continue For
 					End If
 

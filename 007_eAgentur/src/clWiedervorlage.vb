@@ -122,8 +122,8 @@ Public Class clWiedervorlage
       sql.From.Table = PZ.Table
       sql.From.AddTable(ZU.Table, JOIN_TYPE.INNER_JOIN)
       sql.Fields.Add(ZU.ID)
-      sql.Fields.Add(ZU.Bemerkung)
-      sql.Fields.Add(PZ.Bemerkung)
+      sql.Fields.Add(ZU.Description)
+      sql.Fields.Add(PZ.Description)
       cache = New Dictionary(Of String, String)
       Using sr = Datablock.GetDataEngine.GetDataReaderFromQuery(sql)
         While sr.Read()

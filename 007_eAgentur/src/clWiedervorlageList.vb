@@ -341,7 +341,7 @@ INNER JOIN [TIDA1] ON [FIDA1000] = [FID786A1] AND [FIDA1999] = [FID78999]
 		End If
 
 		strSQL &= "WHERE " & vbCrLf &
-			If(bHideWebProcesses, "COALESCE(PZ_Processor," & mdEnums.enProcessorType.NoProcessor & ") IN (" & mdEnums.enProcessorType.NoProcessor & "," & mdEnums.enProcessorType.WebProcessor & ") AND " & vbCrLf, "") &
+			If(bHideWebProcesses, "COALESCE(PZ_Processor," & clProcess.enProcessor.Everywhere & ") IN (" & clProcess.enProcessor.Everywhere & "," & clProcess.enProcessor.Web & ") AND " & vbCrLf, "") &
 			IIf(mdTools.CheckBit(nFilter, enWVFilter.enShowForEveryUser), " 1 = 1 ",
 			"  ( " & clDataEngine.GetSQLPart("78804", mdGlobals.User.LogonUserID) & vbCrLf &
 			"    OR " & clDataEngine.GetSQLPart("78804", If(mdGlobals.User.Groups.Length > 0, mdGlobals.User.Groups, New String() {""}), False, mdPublicEnums.enClause_Operator.Clause_IN) & vbCrLf &

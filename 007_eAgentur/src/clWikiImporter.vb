@@ -190,7 +190,7 @@ Public Class clWikiImporter
 
         Private Sub PrepareMentions(oDatablock As clDataBlock, cp As clWikiPage)
             'ri:userkey
-            For Each user In allUsers
+            For Each user As ConfluenceUserImpl In allUsers
                 Dim uname = user.Name
                 If String.IsNullOrEmpty(uname) Then Continue For
 
@@ -288,7 +288,7 @@ Public Class clWikiImporter
 
                                         Next
 
-                                        For Each user In acl.GetContainedUsers
+                                        For Each user As String In acl.GetContainedUsers
                                             If Not SecureACLUsers.Contains(user) Then
                                                 SecureACLUsers.Add(user)
                                             End If

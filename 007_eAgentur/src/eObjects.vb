@@ -147,7 +147,7 @@ End Class
 Public Class FieldIDsSetOnly
     Inherits Attribute
     Private arrFields As String()
-    Public Sub New(FieldIDs As String())
+    Public Sub New(ParamArray FieldIDs As String())
         arrFields = FieldIDs
     End Sub
     ''' <summary>

@@ -288,7 +288,7 @@ Partial Public Module mdGlobals
 
         'z.B. für GW
         Dim oGenesisCheck = New clDataChangeEvent_GenesisWorld
-        DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, oGenesisCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.GenesisWorld)
+        DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update, oGenesisCheck, clDataChangeEventMgr.enChangeEventHandlerPriority.GenesisWorld)
         Dim oDataCheckT20 = New clDataChangeEvent_DataSanityT20
         DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oDataCheckT20, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
         DataChangeEventMgr.RegisterMessage2("20", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oDataCheckT20, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
@@ -316,7 +316,7 @@ Partial Public Module mdGlobals
         DataChangeEventMgr.RegisterMessage2("30", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oUebertragen, clDataChangeEventMgr.enChangeEventHandlerPriority.TransferAddress)
 
         Dim oDataCheckT50 = New xtbl.clDataChangeEvent_DataSanityT50
-        DataChangeEventMgr.RegisterMessage2("50", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.Delete, oDataCheckT50, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
+        DataChangeEventMgr.RegisterMessage2("50", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, oDataCheckT50, clDataChangeEventMgr.enChangeEventHandlerPriority.Datasanity)
 
         ' Konsistenzen T21,T23,T2A und TH0
         Dim oDataAddressFieldCheck = New clDataChangeEvent_DataSanity_AddressFields_T21_T23_T2A_TH0
@@ -488,8 +488,8 @@ Partial Public Module mdGlobals
         DataChangeEventMgr.RegisterMessage2("I2", clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.Update, New clDataChangeEvent_TimeseriesItem)
         DataChangeEventMgr.RegisterMessage2("I3", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update, New clDataChangeEvent_TimeseriesData)
 
-        DataChangeEventMgr.RegisterMessage2("S0", clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, New clDataChangeEvent_Measurements)
-        DataChangeEventMgr.RegisterMessage2("S1", clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, New clDataChangeEvent_Damages)
+        DataChangeEventMgr.RegisterMessage2("S0", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, New clDataChangeEvent_Measurements)
+        DataChangeEventMgr.RegisterMessage2("S1", clDataChangeEventMgr.enChangeEventMessageType.Before Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, New clDataChangeEvent_Damages)
 
         DataChangeEventMgr.RegisterMessage2("7J", clDataChangeEventMgr.enChangeEventMessageType.After Or clDataChangeEventMgr.enChangeEventMessageType.AddNew, New clDataChangeEvent_Inbox)
 

@@ -471,7 +471,7 @@ Module mdToolsPrivate
                     "&ticketnumber=" & mdEService.UrlEncode(frmMain.TicketNumber))
 
                     If Not addedEventHandler Then
-                        AddHandler Windows.Forms.Application.ApplicationExit, Sub(sender As Object, e As EventArgs)
+                        AddHandler System.Windows.Forms.Application.ApplicationExit, Sub(sender As Object, e As EventArgs)
                                                                                   clInetTransfer.DownloadPage("https://lic.vendor.example/support/log.php?status=Programmende&detail=Programmende" &
                                                                                                                "&UID=" & mdEService.UrlEncode(Settings.UID) &
                                                                                                                "&computer=" & mdEService.UrlEncode(Environment.GetEnvironmentVariable("COMPUTERNAME")) &

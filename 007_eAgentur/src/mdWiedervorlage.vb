@@ -81,7 +81,7 @@ Public Module mdWiedervorlage
                       " ON WV_ClosedDate IS NULL AND WV_ZUID = PA_ZUID " &
                       " AND PA_Type = 'timeout' AND IsNumeric(PA_Value)!=0 " & vbNewLine &
                       "INNER JOIN Agentur_ZU_ProzessZustaende ON ZU_ID = WV_ZUID AND ZU_Owner = WV_Owner" & vbNewLine &
-                      "INNER JOIN Agentur_PZ_Prozesse ON PZ_ID = ZU_PZID AND PZ_Owner = ZU_Owner AND COALESCE(PZ_Processor," & clProcessState.enProcessor.Scripts & ") IN (" & clProcessState.enProcessor.Scripts & "," & clProcessState.enProcessor.Accounting & ") " & vbNewLine &
+                      "INNER JOIN Agentur_PZ_Prozesse ON PZ_ID = ZU_PZID AND PZ_Owner = ZU_Owner AND COALESCE(PZ_Processor," & clProcess.enProcessor.Everywhere & ") IN (" & clProcess.enProcessor.Everywhere & "," & clProcess.enProcessor.IxbeRen & ") " & vbNewLine &
                       "WHERE DateAdd(S, CONVERT(Integer, PA_Value), WV_Created) <= GetDate()"
         If IsNotEmpty(strProcessID) Then
             ' The process ID is passed as a parameter, not written into the SQL text.
@@ -124,7 +124,7 @@ Public Module mdWiedervorlage
                                     " ON WV_ClosedDate IS NULL AND WV_ZUID = PA_ZUID " &
                                     " AND PA_Type = 'immediate' " & vbNewLine &
                                     "INNER JOIN Agentur_ZU_ProzessZustaende ON ZU_ID = WV_ZUID AND ZU_Owner = WV_Owner" & vbNewLine &
-                                    "INNER JOIN Agentur_PZ_Prozesse ON PZ_ID = ZU_PZID AND PZ_Owner = ZU_Owner AND COALESCE(PZ_Processor," & clProcessState.enProcessor.Scripts & ") IN (" & clProcessState.enProcessor.Scripts & "," & clProcessState.enProcessor.Accounting & ") " & vbNewLine
+                                    "INNER JOIN Agentur_PZ_Prozesse ON PZ_ID = ZU_PZID AND PZ_Owner = ZU_Owner AND COALESCE(PZ_Processor," & clProcess.enProcessor.Everywhere & ") IN (" & clProcess.enProcessor.Everywhere & "," & clProcess.enProcessor.IxbeRen & ") " & vbNewLine
         If Not bIncludeScriptConditions Then
             ' Without script conditions, only actions with an empty parameter are taken.
             PendingImmediateQuery &= vbNewLine & "WHERE IsNull(PA_Parameter,'') = '' "

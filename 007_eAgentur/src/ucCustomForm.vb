@@ -61,7 +61,8 @@ Public Class ucCustomForm
         {"calendar", GetType(ucCustomFormCalendar)}, {"validation", GetType(ucCustomFormValidationResult)},
         {"additionaldatabox", GetType(ucCustomFormAdditionalDataBox)}, {"blobcontrol", GetType(ucCustomFormBlobControl)},
         {"printercombo", GetType(ucPrinterCombo)}, {"datenavigator", GetType(ucCustomFormDateNavigator)},
-        {"radiobutton", GetType(ucCustomFormRadioButton)}}
+        {"radiobutton", GetType(ucCustomFormRadioButton)},
+        {"address", GetType(ucCustomFormAddress)}, {"richtextbox", GetType(ucRichTextBox)}}
 
     Public Shared ReadOnly ComboBoxDropdownWidth As New Lazy(Of Integer)(Function() SystemInformation.VerticalScrollBarWidth + 2)
     Private Shared gm_nComboBoxItemHeight As Integer = 0

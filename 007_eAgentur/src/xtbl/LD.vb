@@ -11,9 +11,5 @@ Public Class LD
       Return mdGlobals.TableMap(TableID)
     End Get
   End Property
-
-  Public Const ID As String = "08000"
-  Public Const NameDE As String = "08801"
-  Public Const Owner As String = "08999"
 End Class
 End Namespace
