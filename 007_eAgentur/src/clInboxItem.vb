@@ -232,7 +232,7 @@ Public Class clInboxItem
     End Function
 
     Public Shared Function GetDefaultPublishDate() As Date
-        If Settings.DBProps.Environment = xEnvironment.DEV Then
+        If Settings.DBProps.Environment = enEnvironmentType.DEV Then
             ' In DEV, publication is delayed by PostBoxPublishDelay seconds.
             Return Date.Now.AddSeconds(Settings.DBProps.PostBoxPublishDelay.Value)
         Else

@@ -145,7 +145,7 @@ Public Class clNotification
         SetRead(Now)
         If IsNotEmpty(Me.TargetTable) Then
             Dim oTargetRow = Me.DataBlock.QueryRow(Target, False)
-            If oTargetRow.Status = clRowData.rowStatusFlag.Filled Then
+            If oTargetRow.Status = clRowData.enRowStatus.enReady Then
                 Select Case oTargetRow.TableID
                     Case "7R"
 

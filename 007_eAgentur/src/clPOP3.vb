@@ -24,13 +24,13 @@ Friend Class clIMap4Client
         Return moImap4Client.FetchMessageAsEML(mlstMessages(nMail))
     End Function
 
-    Friend ReadOnly Property ServerName As String
+    Friend ReadOnly Property ServerName As String Implements ISimpleMailClient.ServerName
         Get
             Return mstrServerx
         End Get
     End Property
 
-    Friend ReadOnly Property UserName As String
+    Friend ReadOnly Property UserName As String Implements ISimpleMailClient.UserName
         Get
             Return mstrUser
         End Get
@@ -137,13 +137,13 @@ Public Class clPOP3
 
     Public Property Progress As clProgressCallback Implements ISimpleMailClient.Progress
 
-    Friend ReadOnly Property ServerName As String
+    Friend ReadOnly Property ServerName As String Implements ISimpleMailClient.ServerName
         Get
             Return mstrServer
         End Get
     End Property
 
-    Friend ReadOnly Property UserName As String
+    Friend ReadOnly Property UserName As String Implements ISimpleMailClient.UserName
         Get
             Return mstrUser
         End Get

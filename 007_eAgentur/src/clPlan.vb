@@ -152,7 +152,7 @@ Public Class clPlan
 
     End Sub
 
-    Public Shared Sub PostenAktualisieren(DataBlock As clDataBlock, rdPlan As clRowData, oRights As Dictionary(Of mdFieldmap.TableMap.Entry, clImport.clImportRights), oProgress As clProgressCallback, Optional ByRef nDeleteCount As Integer? = Nothing)
+    Public Shared Sub PostenAktualisieren(DataBlock As clDataBlock, rdPlan As clRowData, oRights As Dictionary(Of mdFieldmap.TableMap.Entry, clImport.clImportRights), Optional oProgress As clProgressCallback = Nothing, Optional ByRef nDeleteCount As Integer? = Nothing)
 
         Dim strTableStruct As String = ""
         If rdPlan.TableID = "P0" Then

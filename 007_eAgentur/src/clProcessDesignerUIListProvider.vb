@@ -173,7 +173,7 @@ Public Class clProcessDesignerUIListProvider
                     If Not targetId Is Nothing Then
                         ' try to evaluate process_attr of A0000
                         Dim oFound As clRowData = Me.moDataBlock.QueryRow(New clRowIdentifier(targetId, PZ.Table.DefaultOwner, "A0"), False)
-                        If oFound.Status <> eRowStatus.EmptyRow Then
+                        If oFound.Status <> clRowData.enRowStatus.enEmpty Then
                             ' search for row which uses this row (if any)
                             Dim strA_ID As String = MakeText(moDataBlock.GetDomFirst("A0000", New String()() {New String() {"A0800", targetId}}))
 

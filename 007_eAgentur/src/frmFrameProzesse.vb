@@ -138,7 +138,7 @@ Public Class frmFrameProzesse
                 oTabDef.RealLevels(0)(0).Pages.Add(New ucDataExplorer.clPageList.clPageDescriptorMasterDetail("TabRechteBenutzerIndividualSettings", "Individuelle Parameter", "User_Parameter", "9I", String.Join(",", {"9I000", "9I800", "9I801"}), "9I800", "9I800," & String.Join(",", LookupList.GetList("BackOfficeUserParameter", False, "").Select(Function(oEntry) oEntry.Key).ToArray), "", False, "", Nothing, -1))
             Else
                 Dim sMsg = _T("Es wurden im System keine individuellen Parameter konfiguriert.", Nothing)
-                If Settings.DBProps.Environment = clDBProps.Environments.Productive Then
+                If Settings.DBProps.Environment = enEnvironmentType.PRODUCTION Then
                     mdLogger.LogError("frmFrameProzesse.LoadDataExplorer", sMsg, Nothing)
                 Else
                     ShowInfoOnce(Me, sMsg)
