@@ -215,7 +215,7 @@ Public Class clInetTransfer
 
                     Return DownloadResponse(oHTTP, myWebResponse, gZip)
 
-                Catch ex As Security.Authentication.AuthenticationException
+                Catch ex As System.Security.Authentication.AuthenticationException
                     LogException("clINetTransfer.GetStream", ex)
                     Throw
 

@@ -18,7 +18,7 @@ Public Class clInterfaceSpooler
   Public Shared Sub WorkOpenAPICalls(oDataBlock As clDataBlock, Optional arrFilterAPIs As String() = Nothing)
     For Each oRowData In GetOpenCalls(oDataBlock, arrFilterAPIs)
       Dim strInterface = oRowData.FieldData("C5800").ValueString
-      Dim oRI = mimevel.apiclient.clRowIdentifier.DeSerializeWithUnderscores(oRowData.FieldData("C5803").ValueString)
+      Dim oRI = clRowIdentifier.DeSerializeWithUnderscores(oRowData.FieldData("C5803").ValueString)
 
       Select Case oRI.TableID
         Case "C7"
@@ -26,7 +26,7 @@ Public Class clInterfaceSpooler
           ' C5805 is optional. When it cannot be read, orelsource stays Nothing and the
           ' relation's Target is passed instead.
           Try
-            orelsource = mimevel.apiclient.clRowIdentifier.DeSerializeWithUnderscores(oRowData.FieldData("C5805").ValueString)
+            orelsource = clRowIdentifier.DeSerializeWithUnderscores(oRowData.FieldData("C5805").ValueString)
           Catch ex As Exception
             mdLogger.SilentlyIgnoreException(ex)
           End Try

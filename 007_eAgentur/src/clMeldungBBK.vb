@@ -507,7 +507,7 @@ Public Class clMeldungBBK
                     Else
                         Dim strFileName = IO.Path.GetFileNameWithoutExtension(dictEntry("dateiname"))
                         Dim oSQL_File As New clSQLQueryNew(xtbl.FI.Table)
-                        oSQL_File.Where.AddSimplePart(xtbl.FI_.Designation, strFileName, enClause_Operator.Clause_Like)
+                        oSQL_File.Where.AddSimplePart(xtbl.FI.Designation, strFileName, enClause_Operator.Clause_Like)
                         Dim drFile = oSQL_File.GetFirstRowData(oDataBlock)
                         If drFile Is Nothing Then
                             'Create new file
@@ -556,7 +556,7 @@ Public Class clMeldungBBK
             Else
                 Dim strFileName = IO.Path.GetFileNameWithoutExtension(dictEntry("dateiname"))
                 Dim oSQL_File As New clSQLQueryNew(xtbl.FI.Table)
-                oSQL_File.Where.AddSimplePart(xtbl.FI_.Designation, strFileName, enClause_Operator.Clause_Like)
+                oSQL_File.Where.AddSimplePart(xtbl.FI.Designation, strFileName, enClause_Operator.Clause_Like)
                 Dim drFile = oSQL_File.GetFirstRowData(oDataBlock)
                 If drFile Is Nothing Then
                     Continue For

@@ -179,7 +179,7 @@ Public Class clOpenDataSettings
 
     Dim customObjects As String = mdTypes.MakeText(mSettings.GetSetting(OPENDATA_CUSTOMOBJECTS))
     If mdTools.IsNotEmpty(customObjects) Then
-      For Each value In customObjects.Split({",", ";"}, StringSplitOptions.None)
+      For Each value As String In customObjects.Split({",", ";"}, StringSplitOptions.None)
         value = value.Trim
         If value.Contains("~") AndAlso value.Length = 5 Then
           mdictCustomObjects.Add(value.Split("~"c)(0), value.Split("~"c)(1))

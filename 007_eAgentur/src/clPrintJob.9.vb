@@ -131,6 +131,22 @@ Partial Public Class clPrintJob
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Setzt die gleichnamige beschreibbare Eigenschaft von oTarget auf den Text des Elements, wenn sie
+    ''' Text, Zahl, Datum, Wahrheitswert oder Enum ist. Elemente mit Kindern (Archiv, Kontext) und andere
+    ''' Typen bleiben unberührt.
+    ''' </summary>
+    Private Shared Sub SetXmlValueToObject(ByVal oTarget As Object, ByVal oElement As XElement)
+        Dim oProp = oTarget.GetType().GetProperty(oElement.Name.LocalName, Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        If oProp Is Nothing OrElse Not oProp.CanWrite OrElse oElement.HasElements Then Exit Sub
+        Dim tType = If(Nullable.GetUnderlyingType(oProp.PropertyType), oProp.PropertyType)
+        If tType.IsEnum Then
+            oProp.SetValue(oTarget, [Enum].Parse(tType, oElement.Value))
+        ElseIf tType Is GetType(String) OrElse tType.IsPrimitive OrElse tType Is GetType(Date) OrElse tType Is GetType(Decimal) Then
+            oProp.SetValue(oTarget, If(oElement.Value = "" AndAlso tType IsNot GetType(String), Nothing, Convert.ChangeType(oElement.Value, tType, Globalization.CultureInfo.InvariantCulture)))
+        End If
+    End Sub
+
     Private Function GetSerializedIdentifier(ByVal oAddress As clAddress) As Object
         If oAddress Is Nothing Then
             ' Returning "" writes an empty element instead of leaving it out.
@@ -163,27 +179,27 @@ Partial Public Class clPrintJob
                 Dim stmt As New clSQLQueryNew(xtbl.IN.Table, enSqlFlags.None)
                 ' This matches every text key of the form "report", separator, report key,
                 ' separator, and anything after.
-                stmt.Where.AddSimplePart(xfld.IN.TableID, "report" & TablecodeSeparator & Me.ReportData.Key & TablecodeSeparator & "%", enClause_Operator.Clause_Like)
+                stmt.Where.AddSimplePart(xtbl.IN.ID, "report|" & Me.ReportData.Key & "|%", enClause_Operator.Clause_Like)
                 ' The result is cached under the SQL text, so repeated jobs for the same report
                 ' reuse one query result.
                 Dim listI18n As List(Of clRowData) = SessionInfo.Cache.GetCacheEntryOrCreate(Of List(Of clRowData))(stmt.GetSQL(),
-                                                                                                            XTable1List(xtbl.IN.Table),
-                                                                                                            AddressOf ExecStatementForCache)
+                                                                                                            {xtbl.IN.TableID},
+                                                                                                            Function() DataBlock.GetDataEngine.GetListNew(stmt).Rows)
 
                 For Each ird As clRowData In listI18n
-                    If Not ird.FieldData(xfld.IN.LanguageCode, Nothing).Empty Then
+                    If Not ird.FieldData(xtbl.IN.Language, Nothing).Empty Then
                         ' The first five characters after the report prefix select the text kind.
                         ' A shorter remainder throws and ends the loop in the catch.
-                        Dim strTst As String = ird.Key.Replace("report" & TablecodeSeparator & Me.ReportData.Key & TablecodeSeparator, "").Substring(0, 5)
+                        Dim strTst As String = ird.Key.Replace("report|" & Me.ReportData.Key & "|", "").Substring(0, 5)
                         Select Case strTst
-                            Case xItem.Archive_Subject
+                            Case xtbl.RE.ArchivSubject
                                 ' A later row for the same language code overwrites the earlier
                                 ' one.
-                                mColi18nArchivSubject(ird.FieldData(xfld.IN.LanguageCode, Nothing).ValueString) = ird.FieldData(xfld.IN.StringValue, Nothing).ValueString
-                            Case xItem.Archive_EMailSubject
-                                mColi18nArchivEmailSubject(ird.FieldData(xfld.IN.LanguageCode, Nothing).ValueString) = ird.FieldData(xfld.IN.StringValue, Nothing).ValueString
-                            Case xItem.Archive_EMailBody
-                                mColi18nArchivEMailBody(ird.FieldData(xfld.IN.LanguageCode, Nothing).ValueString) = ird.FieldData(xfld.IN.StringValue, Nothing).ValueString
+                                mColi18nArchivSubject(ird.FieldData(xtbl.IN.Language, Nothing).ValueString) = ird.FieldData(xtbl.IN.Text, Nothing).ValueString
+                            Case xtbl.RE.ArchivEMailSubject
+                                mColi18nArchivEmailSubject(ird.FieldData(xtbl.IN.Language, Nothing).ValueString) = ird.FieldData(xtbl.IN.Text, Nothing).ValueString
+                            Case xtbl.RE.ArchivEMailBody
+                                mColi18nArchivEMailBody(ird.FieldData(xtbl.IN.Language, Nothing).ValueString) = ird.FieldData(xtbl.IN.Text, Nothing).ValueString
                             Case Else
                                 'Nix Machen
                         End Select

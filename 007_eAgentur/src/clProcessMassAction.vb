@@ -183,7 +183,7 @@ Public Class clProcessMassAction
 				Else
 					Dim wvState = oStep.State
 					Dim dstStep As clProcessStep = New clProcessStep(DataBlock, newStateKey)
-					If dstStep.Row.Status <> xtbl.enStatus.Read Then
+					If dstStep.Row.Status <> clRowData.enRowStatus.enReady Then
 						Throw New MimevelException("Der angegebene Zustand (" + newStateKey + ") konnte nicht geladen werden")
 					Else
 						' The new state is a copy of the old one, moved to the target step

@@ -1772,7 +1772,7 @@ Public Class clRentForecastCalcMassAction
 			Dim strText = "Assetmanagement - " & MakeText(oDataBlock.GetDom("L0800", enDOMFunction.DOMFirst, "L0000," & riAsset.Key & "&L0999," & riAsset.Owner)).Trim
 			' The text is cut to 200 characters.
 			strText = If(strText.Length > 200, strText.Substring(0, 200), strText)
-			oTE.SetFieldData(xtblTE.Text, strText)
+			oTE.SetFieldData(xtblTE.Name, strText)
 
 			oTE.Save(oDataBlock)
 

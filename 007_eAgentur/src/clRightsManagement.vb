@@ -703,6 +703,11 @@ Public Class clRightsManagement
         enAllow = 2     'Benutzer darf
     End Enum
 
+    ''' <summary>Rang eines Administratorrechts, das ein Kunde einem Benutzer gibt (clUser.AddAdminRight).</summary>
+    Public Enum enFuncAdmin
+        enCustomer = Level_User
+    End Enum
+
     Public Sub SetRightState(ByVal strRightName As String, ByVal eRightsState As enRightsState)
         ' Unlike ChechRightDataHide, this does not create an unknown right; it throws instead.
         Dim oRight = moRights._FindBaseRight(strRightName)

@@ -3,11 +3,33 @@ Imports System.Collections.Concurrent
 Imports eAgentur.clRowData
 
 Public Class clRowObjectsBulk
+    Implements IDisposable
 
     Public DeleteList As New List(Of Tuple(Of clRowData, Action(Of clRowData)))
     Public UpdateList As New List(Of Tuple(Of clRowData, Action(Of clRowData)))
     Public AddNewList As New List(Of Tuple(Of clRowData, Action(Of clRowData)))
     Public DeDupe As New List(Of clRowData)
+    ''' <summary>Die zuletzt mit AddNew angelegte Zeile, deren Felder FieldValue setzt.</summary>
+    Private moNewRow As clRowData
+
+    ''' <summary> Legt eine neue Zeile der Tabelle an (Schlüssel beim Speichern, Besitzer Standard) und sammelt sie.
+    ''' </summary>
+    Public Sub AddNew(oTable As mdFieldmap.TableMap.Entry)
+        moNewRow = New clRowData(New clRowIdentifier(Nothing, oTable))
+        moNewRow.Status = enRowStatus.enPreparedForAdding
+        AddSave(moNewRow, Nothing)
+    End Sub
+
+    ''' <summary> Feldwert der zuletzt mit AddNew angelegten Zeile.
+    ''' </summary>
+    Public Property FieldValue(strFieldID As String) As Object
+        Get
+            Return moNewRow.FieldData(strFieldID).Value
+        End Get
+        Set(value As Object)
+            moNewRow.SetFieldData(strFieldID, value)
+        End Set
+    End Property
 
     Friend Sub AddSave(oRowObject As clRowObjectsBase, fFinalizer As Action(Of clRowData))
         AddSave(oRowObject.Row, fFinalizer)
@@ -60,7 +82,7 @@ Public Class clRowObjectsBulk
         End SyncLock
     End Sub
 
-    Friend Sub AddDelete(oRowObject As clRowData, fFinalizer As Action(Of clRowData))
+    Friend Sub AddDelete(oRowObject As clRowData, Optional fFinalizer As Action(Of clRowData) = Nothing)
         SyncLock Me
             If DeDupe.Contains(oRowObject) Then Exit Sub
             DeDupe.Add(oRowObject)
@@ -147,6 +169,17 @@ Public Class clRowObjectsBulk
 
         Return lstIdentifiersNewRecords
     End Function
+
+    ''' <summary> Verwirft, was noch nicht gespeichert wurde.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        SyncLock Me
+            AddNewList.Clear()
+            UpdateList.Clear()
+            DeleteList.Clear()
+            DeDupe.Clear()
+        End SyncLock
+    End Sub
 
 
 End Class

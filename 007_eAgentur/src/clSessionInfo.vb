@@ -330,8 +330,8 @@ Public Class clSessionInfo
 
         With New clSQLQueryNew(xtbl.LK.Table, Nothing)
             .Where.AddSimplePart(xtbl.LK.Type, clLink.enLinktype.enLink_enFavorite)
-            .Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(New clRowIdentifier(Me.User.UserID, xtbl.US.Table), xtbl.LK.Target_Company, xtbl.LK.Target_Tablesort, xtbl.LK.Target_Reference))
-            .Where.AddSimplePart(xtbl.LK.Concern_Tablesort, "90", enClause_Operator.Modifier_NOT)
+            .Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(New clRowIdentifier(Me.User.UserID, xtbl.US.Table), xtbl.LK.TargetID, xtbl.LK.TargetOwner, xtbl.LK.TargetTable))
+            .Where.AddSimplePart(xtbl.LK.ConcernTable, "90", enClause_Operator.Modifier_NOT)
             .Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.LK.Seqnb, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
             mFAVListInternal.AddRange(.GetRows(Of clLink)(DataBlock, Function(d As clDataBlock, r As clRowData) New clLink(d, r)))
         End With
@@ -345,7 +345,7 @@ Public Class clSessionInfo
 
                 oItem.TargetIdentifier = New clRowIdentifier(User.UserID, xtbl.US.Table)
                 oItem.ConcernIdentifier = oEntry.Identifier
-                oItem.Typ = xtbl.LK.Type_enFavorite
+                oItem.Typ = clLink.enLinktype.enLink_enFavorite
                 oItem.SaveBulk(oBulk)
                 mFAVListInternal.Add(oItem)
             End If

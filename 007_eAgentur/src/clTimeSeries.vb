@@ -65,7 +65,7 @@ Partial Public Class clTimeSeries
             qCheatSearchAccounts.From.AddTable(xtbl.TI.Table, JOIN_TYPE.INNER_JOIN)
             qCheatSearchAccounts.Where.AddSimplePart(FieldMap!I16I0, oCopyFrom.Key)
             qCheatSearchAccounts.Where.AddSimplePart(FieldMap!I17I0, oCopyFrom.Owner)
-            qCheatSearchAccounts.Sort.Add(FieldMap!I1800)
+            qCheatSearchAccounts.Sort.Add("I1800")
 
             Dim aNewAccounts As New List(Of clRowData)
             Dim dOldNewMapAcct As New Dictionary(Of String, String)

@@ -391,7 +391,7 @@ Partial Public Class clUebertragung
 		IEnumerable(Of clRowData)
 		Dim colRows = New List(Of clRowData)
 
-		Dim oIOp = New clFondsTransaction(oDataBlock, oBD.Row.CloneForAddNew) With {
+		Dim oIOp = New clFondsTransaction_new(oDataBlock, oBD.Row.CloneForAddNew) With {
 			.Gespiegelt = False
 		}
 

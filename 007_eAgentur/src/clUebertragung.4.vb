@@ -247,7 +247,7 @@ Partial Public Class clUebertragung
 				End Using
 			Next
 
-			StoreTransactionSet(oTransferInteraction.DataBlock, nCombinedTransaction, 16, oTarget.Owner)
+			clFondsTransactionSet.StoreTransactionSet(oTransferInteraction.DataBlock, nCombinedTransaction, 16, oTarget.Owner)
 			oTransferInteraction.DataBlock.ExecLayer.CommitTrans()
 			Return True
 		Catch ex As Exception

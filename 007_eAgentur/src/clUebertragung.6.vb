@@ -191,7 +191,7 @@ Partial Public Class clUebertragung
                     ppv.Flags = 0
                 End If
 
-                ppv.Flags = mdTools.SetBit(ppv.Flags.Value, 2)
+                ppv.Flags = CInt(mdTools.SetBit(ppv.Flags.Value, 2))
                 ppv.SaveBulk(oRowObjectBulk)
             Next
         End If
@@ -263,7 +263,7 @@ Partial Public Class clUebertragung
                     ' Each found KontoZweck value sets one bit of the mask. For example,
                     ' values 8 and 10 set bits 8 and 10 of kz.
                     For Each li In arrRet
-                        kz = mdTools.SetBit(kz, mdTypes.MakeInt(li))
+                        kz = CInt(mdTools.SetBit(kz, mdTypes.MakeInt(li)))
                     Next
 
                     oRowUsage.SetFieldData("19800", kz, False)

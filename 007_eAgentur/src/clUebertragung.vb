@@ -106,6 +106,10 @@ Partial Public Class clUebertragung
         Return New clRowIdentifier(ZielVertragsNr, Owner, xtbl.VT.Table)
     End Function
 
+    Public Function GetTargetContract() As clContract
+        Return New clContract(DataBlock, GetTargetRI())
+    End Function
+
     Public Function GetTransferDate(dOrigTrans As Date, nTransDat As enTransferDate, bFinalize As Boolean, bCheckJournalUntil As Boolean) As Date
         Dim dReturn As Date = dOrigTrans
         Select Case nTransDat

@@ -128,8 +128,8 @@ Public Class clWiedervorlage
       Using sr = Datablock.GetDataEngine.GetDataReaderFromQuery(sql)
         While sr.Read()
           Dim strID = sr.GetString(0)
-          Dim strZUBemerkung = MakeText(DeEncode.Decode(sr.GetString(1)))
-          Dim strPZBemerkung = MakeText(DeEncode.Decode(sr.GetString(2)))
+          Dim strZUBemerkung = MakeText(mdDeEncode.Decode(sr.GetString(1)))
+          Dim strPZBemerkung = MakeText(mdDeEncode.Decode(sr.GetString(2)))
           ' Equal remarks are shown once; otherwise they are joined as "ZU - PZ".
           If (strZUBemerkung = strPZBemerkung) Then
             cache(strID) = strZUBemerkung

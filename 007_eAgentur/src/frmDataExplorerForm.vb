@@ -295,6 +295,26 @@ Partial Public Class frmDataExplorerForm
                             End Sub)
     End Sub
 
+    ''' <summary>
+    ''' The item strItemName in the drop-down of the action strActionKey; it is added there, running
+    ''' fnHandler on click, when it is missing. Nothing when the action has no drop-down.
+    ''' </summary>
+    Private Function GetToolbarSubMenuItemByName(strActionKey As String, strItemName As String, fnHandler As Action(Of Object)) As ToolStripMenuItem
+        If Not Actions.ContainsKey(strActionKey) Then Return Nothing
+        For Each oElement In Actions(strActionKey).Elements.OfType(Of clAction.clToolStripElement)
+            Dim oDropDown As ToolStripDropDownItem = TryCast(oElement.BaseElement, ToolStripDropDownItem)
+            If oDropDown Is Nothing Then Continue For
+            Dim oItem As ToolStripMenuItem = TryCast(oDropDown.DropDownItems(strItemName), ToolStripMenuItem)
+            If oItem Is Nothing Then
+                oItem = New xtToolstripMenuItem With {.Name = strItemName}
+                AddHandler oItem.Click, Sub(sender, e) fnHandler(sender)
+                oDropDown.DropDownItems.Add(oItem)
+            End If
+            Return oItem
+        Next
+        Return Nothing
+    End Function
+
     Public Sub UpdateWatcher(ByVal oIdentifier As clRowIdentifier)
         If Actions.ContainsKey("mnuObserver") Then
             ' A link without a concern identifier matches every record, so such a link shows the

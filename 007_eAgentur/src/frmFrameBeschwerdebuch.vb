@@ -28,7 +28,7 @@ Public Class frmFrameBeschwerdebuch
         If ConfigurationAvailable Then
             Dim configRoot As Xml.Linq.XElement = Configuration.GetConfig("RibbonBar")
             If configRoot IsNot Nothing Then
-                CreateBar(configRoot, mctrToolbar)
+                CreateBar(configRoot, mctrToolbar, Nothing)
                 WireMenuActions()
                 InitToolbarDefaultActions()
             End If

@@ -130,7 +130,7 @@ Public Class frmNewCaseType
         oDb.Fields.Add(DataBlock.FieldMap.Item("7S000"))
         oDb.Where.AddSimplePart(New clRowData.clFieldData(DataBlock.FieldMap.Item("7S000"), strID))
 
-        Dim oListRead = DataBlock.GetDataEngine.GetListNew(oDb, -1)
+        Dim oListRead = DataBlock.GetDataEngine.GetListNew(oDb, -1, 0)
         ' Any matching row means the ID is taken. A nonzero count converts to True.
         If oListRead.Rows.Count Then
 
@@ -157,7 +157,7 @@ Public Class frmNewCaseType
 
         'Hole Defaults
 
-        Dim colDefaults As clDefaultEntries = clDefaultEntries.LoadDefaults(mdFieldmap.enOwnerType.enOwnerVertrieb)
+        Dim colDefaults As clBindingListView(Of clDefaultEntries.clDefaultElement) = clDefaultEntries.LoadDefaults(mdFieldmap.enOwnerType.enOwnerVertrieb)
         For Each oCollection As clDefaultEntries.clDefaultElement In colDefaults
             ' Only the group with exactly this description is offered as templates. All other
             ' default groups are skipped.

@@ -148,7 +148,7 @@ Public Class frmNewProcess
 
         oQuery.Where.AddSimplePart(New clRowData.clFieldData(Me.DataBlock.FieldMap("A0800"), strName))
 
-        Dim oRows As DataTable = Me.DataBlock.GetDataEngine.GetListNew(oQuery, -1, 0)
+        Dim oRows As clDataEngine.clGetListData = Me.DataBlock.GetDataEngine.GetListNew(oQuery, -1, 0)
 
         ' A name is unique only if no A0 row has exactly this A0800 value.
         Return oRows.Rows.Count = 0

@@ -67,7 +67,7 @@ Public Class frmNewTaxOffice
         oQuery.Fields.Add(Datablock.FieldMap("02000"))
         oQuery.Where.AddSimplePart(New clRowData.clFieldData("02000", strName))
 
-        Dim lstData As DataTable = Datablock.GetDataEngine().GetListNew(oQuery)
+        Dim lstData As clDataEngine.clGetListData = Datablock.GetDataEngine().GetListNew(oQuery)
         Return lstData.Rows.Count = 0
     End Function
 

@@ -71,13 +71,13 @@ Public Class frmPlanEingabe
         FillGrid()
     End Sub
 
-    ''' <summary>One row per item in the order of the structure, one column per reason and view period.</summary>
+    ''' <summary>One row per item in the order of the structure, one column per reason and view period; each column is bound by its caption, so Export writes the captions that Import reads back.</summary>
     Private Sub FillGrid()
         mbLoading = True
         DataGrid.Rows.Clear()
         DataGrid.Columns.Clear()
-        DataGrid.AddColumn(Of DataGridViewColumn)(_T("Nr."), "PartKey", "PartKey", GetType(String), "").ReadOnly = True
-        With DataGrid.AddColumn(Of DataGridViewColumn)(_T("Posten"), "PartName", "PartName", GetType(String), "")
+        DataGrid.AddColumn(Of DataGridViewColumn)(_T("Nr."), "PartKey", _T("Nr."), GetType(String), "").ReadOnly = True
+        With DataGrid.AddColumn(Of DataGridViewColumn)(_T("Posten"), "PartName", _T("Posten"), GetType(String), "")
             .ReadOnly = True
             .Frozen = True
         End With
@@ -85,7 +85,7 @@ Public Class frmPlanEingabe
         For nReason = 0 To nReasons - 1
             For nView = 0 To Calculator.Intervalls.ViewColumns.Count - 1
                 Dim strCaption = Calculator.Intervalls.ViewColumns(nView) & If(nReasons > 1, " " & Calculator.Intervalls.Reasons(nReason), "")
-                DataGrid.AddColumn(Of DataGridViewColumn)(strCaption, $"C{nReason}_{nView}", $"C{nReason}_{nView}", GetType(clPlanCell), "").Tag = Tuple.Create(nReason, nView)
+                DataGrid.AddColumn(Of DataGridViewColumn)(strCaption, $"C{nReason}_{nView}", strCaption, GetType(clPlanCell), "")
             Next
         Next
         For Each oPart In SortedParts()
@@ -258,9 +258,12 @@ Public Class frmPlanEingabe
 
     ''' <summary>Deletes the values of the selected cells; their bookings are deleted on saving.</summary>
     Public Sub DeleteTransactions(sender As Object)
+        If Calculator Is Nothing Then Exit Sub
         Dim liCells = SelectedCells.Where(Function(c) Not c.Calculated AndAlso Not MakeBool(c.Locked)).ToList
         For Each oCell In liCells
-            oCell.Value = Nothing
+            For Each oEntry In Calculator.Intervalls.DateToViewColumns.Where(Function(kv) kv.Value = oCell.ViewIndex)
+                oCell.PlanPart.GetPoint(oCell.Anlass, oEntry.Key).Value = Nothing
+            Next
         Next
         RecalcCells(liCells)
     End Sub
@@ -274,11 +277,8 @@ Public Class frmPlanEingabe
         DataGrid.Invalidate()
     End Sub
 
-    Private Sub Navigator_Navigated(sender As Object) Handles Navigator.Navigated
-        If Not mbLoading Then LoadCalculator()
-    End Sub
-
-    Private Sub Settings_Changed(sender As Object, e As EventArgs) Handles AnsichtsIntervall.SelectedIndexChanged, txtPeriods.ValueChanged, cboReason1.SelectedIndexChanged, cboReason2.SelectedIndexChanged
+    ''' <summary>Another period, view interval, number of periods or reason: changed values are saved, then the plan is loaded anew.</summary>
+    Private Sub Settings_Changed() Handles AnsichtsIntervall.SelectedIndexChanged, txtPeriods.ValueChanged, cboReason1.SelectedIndexChanged, cboReason2.SelectedIndexChanged, Navigator.Navigated
         If mbLoading OrElse Calculator Is Nothing Then Exit Sub
         If Calculator.Dirty Then Save()
         LoadCalculator()

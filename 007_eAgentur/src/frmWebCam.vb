@@ -98,7 +98,7 @@ Public Class frmWebCam
                 Me.Invoke(Sub() ProcessFrame())
             Else
 
-                Barcode = GetFirstElement(rd).Value.Data
+                Barcode = rd.First().Value.Data
                 Me.Invoke(Sub() CloseDialog(Windows.Forms.DialogResult.OK))
 
             End If

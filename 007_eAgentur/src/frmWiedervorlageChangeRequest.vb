@@ -153,7 +153,7 @@ Public Class frmWiedervorlageChangeRequest
             '''''''''''''''''''''''''
             Select Case oTransition.Action.ActionType
                 Case clProcessAction.enActionType.report
-                    oTransition.Action.ExecuteActionPrint(oCurrentStep.State, CurrentPrinter, CurrentArchiveReport, True)
+                    oTransition.Action.ExecuteActionPrint(oCurrentStep.State, CurrentPrinter, CurrentArchiveReport, True, Nothing, False, Nothing)
             End Select
             oTransition.ExecuteAction()
 

@@ -79,8 +79,8 @@ Public Class frmWiedervorlageReminder
 
 		GetInstance = GetSingletonFormInstance(GetType(frmWiedervorlageReminder), New Object() {DataBlock}, False)
 
-		DataBlock.FillControlList(GetInstance.cbReminderDate)
-		DataBlock.FillControlList(GetInstance.searchUser)
+		DataBlock.FillControlList(GetInstance.cbReminderDate, Nothing)
+		DataBlock.FillControlList(GetInstance.searchUser, Nothing)
 
 	End Function
 

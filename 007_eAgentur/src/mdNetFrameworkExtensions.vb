@@ -48,6 +48,12 @@ Public Module mdNetFrameworkExtensions
         oStream.ReadExactly(arrBuffer, 0, arrBuffer.Length)
     End Sub
 
+    ''' <summary> Stream.Write(ReadOnlySpan) neuerer .NET-Versionen: schreibt das ganze Array.</summary>
+    <Extension()>
+    Public Sub Write(ByVal oStream As Stream, ByVal arrBuffer As Byte())
+        oStream.Write(arrBuffer, 0, arrBuffer.Length)
+    End Sub
+
     ''' <summary> CollectionExtensions.Remove neuerer .NET-Versionen: entfernt oKey und liefert dessen Wert in oValue.</summary>
     <Extension()>
     Public Function Remove(Of TKey, TValue)(ByVal colDictionary As IDictionary(Of TKey, TValue), ByVal oKey As TKey, ByRef oValue As TValue) As Boolean

@@ -275,7 +275,7 @@ Public Module mdOpenData
             ' DeSerializeFromJson reads with the same pattern.
             gJSONSerializerSettings.DateFormatString = "yyyy-MM-dd'T'HH:mm:ssZ"
         End If
-        Return JsonConvert.SerializeObject(oOpenDataObject, Formatting.Indented, gJSONSerializerSettings)
+        Return JsonConvert.SerializeObject(oOpenDataObject, Newtonsoft.Json.Formatting.Indented, gJSONSerializerSettings)
     End Function
 
     Public Function DeSerializeFromJson(Of t)(strOpenDataJson As String) As t

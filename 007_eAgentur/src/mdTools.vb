@@ -323,8 +323,12 @@ Partial Public Module mdTools
         Return ShowInfo(CType(Nothing, IWin32Window), SoftwareName, strMainMessage)
     End Function
 
-    Public Function ShowInfo(ByVal strTitle As String, ByVal strMainMessage As String, Optional ByVal strSubMessage As String = Nothing,
-                             Optional ByVal strDetails As String = Nothing, Optional ByVal buttons As String() = Nothing) As Integer
+    Public Function ShowInfo(ByVal strTitle As String, ByVal strMainMessage As String, Optional ByVal strSubMessage As String = Nothing) As Integer
+        Return ShowInfo(CType(Nothing, IWin32Window), strTitle, strMainMessage, strSubMessage)
+    End Function
+
+    Public Function ShowInfo(ByVal strTitle As String, ByVal strMainMessage As String, ByVal strSubMessage As String,
+                             ByVal strDetails As String, ByVal buttons As String()) As Integer
         Return ShowInfo(CType(Nothing, IWin32Window), strTitle, strMainMessage, strSubMessage, strDetails, buttons)
     End Function
 
@@ -334,7 +338,7 @@ Partial Public Module mdTools
     ''' Nach nTimeoutMs Millisekunden (-1: nie) schließt der Dialog mit nTimeoutResult. Ohne
     ''' Oberfläche (ConsoleOnly) wird die Meldung protokolliert und die erste Auswahl geliefert.
     ''' </summary>
-    Public Function ShowInfo(ByVal oParent As IWin32Window, ByVal strTitle As String, ByVal strMainMessage As String,
+    Public Function ShowInfo(Optional ByVal oParent As IWin32Window = Nothing, Optional ByVal strTitle As String = Nothing, Optional ByVal strMainMessage As String = Nothing,
                              Optional ByVal strSubMessage As String = Nothing, Optional ByVal strDetails As String = Nothing,
                              Optional ByVal buttons As String() = Nothing,
                              Optional ByVal eIcon As TaskDialogIcon = TaskDialogIcon.Information,
@@ -663,6 +667,10 @@ Partial Public Module mdTools
                 End Try
             End If
         End Sub
+
+        Public Shared Widening Operator CType(ByVal oFile As clTemporaryFile) As String
+            Return oFile?.Path
+        End Operator
     End Class
 
 #End Region
@@ -938,8 +946,10 @@ Partial Public Module mdTools
         Return GetDescription([Enum].ToObject(oEnumType, nValue))
     End Function
 
-    Public Function GetEnumFromDescription(Of T)(ByVal strDescription As String) As T
-        For Each v As T In [Enum].GetValues(GetType(T))
+    ''' <summary> Der Wert des Enums oEnumType mit der Description strDescription, sonst Nothing.
+    ''' </summary>
+    Public Function GetEnumFromDescription(ByVal oEnumType As Type, ByVal strDescription As String) As Object
+        For Each v In [Enum].GetValues(oEnumType)
             If GetDescription(v) = strDescription Then Return v
         Next
         Return Nothing

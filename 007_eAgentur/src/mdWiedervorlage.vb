@@ -47,7 +47,7 @@ Public Module mdWiedervorlage
         For Each eExcluded As clWiederVorlageRegel.enSpecialConditions In System.Enum.GetValues(GetType(clWiederVorlageRegel.enSpecialConditions))
             filter.AddSimplePart(xtbl.WR.fldSpecialConditions.Entry, eExcluded.ToString() & ",", (enClause_Operator.Clause_Like Or enClause_Operator.Modifier_NOT))
         Next
-        If IsNotEmpty(strProcessID) Then filter.AddSimplePart(xtbl.WR.fldProzessID.Entry, strProcessID)
+        If IsNotEmpty(strProcessID) Then filter.AddSimplePart(xtbl.WR.ProcessID, strProcessID)
         Dim cRows = DataBlock.GetDataEngine.GetListNew(xtbl.WR.Table, filter).Rows
         ' Each rule gets a sub-range of 1000. For example, 3 rules give a maximum of 3000.
         oProgress.ProgressMax = cRows.Count * 1000

@@ -408,6 +408,20 @@ CheckBoxState.CheckedPressed).Width
 		''' </summary>
 		Private arrStyles As New Dictionary(Of Func(Of DataGridViewRow, Boolean), String)
 
+		''' <summary>
+		''' The style names a row style may use, case-insensitive, each with what it does to the row.
+		''' </summary>
+		Public Shared ReadOnly RowStyles As New Dictionary(Of String, Action(Of DataGridViewRow))(StringComparer.OrdinalIgnoreCase) From {
+			{"bold", Sub(r) r.DefaultCellStyle.Font = New Font(r.InheritedStyle.Font, r.InheritedStyle.Font.Style Or FontStyle.Bold)},
+			{"italic", Sub(r) r.DefaultCellStyle.Font = New Font(r.InheritedStyle.Font, r.InheritedStyle.Font.Style Or FontStyle.Italic)},
+			{"strikeout", Sub(r) r.DefaultCellStyle.Font = New Font(r.InheritedStyle.Font, r.InheritedStyle.Font.Style Or FontStyle.Strikeout)},
+			{"readonly", Sub(r) r.ReadOnly = True},
+			{"gray", Sub(r) r.DefaultCellStyle.ForeColor = Color.Gray},
+			{"red", Sub(r) r.DefaultCellStyle.ForeColor = Color.Red},
+			{"green", Sub(r) r.DefaultCellStyle.ForeColor = Color.Green},
+			{"blue", Sub(r) r.DefaultCellStyle.ForeColor = Color.Blue}
+		}
+
 		Public Sub New(eStyles As XElement)
 			For Each eRowStyle As XNode In eStyles.Nodes
 				If TypeOf (eRowStyle) Is XElement Then

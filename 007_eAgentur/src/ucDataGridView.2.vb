@@ -42,6 +42,24 @@ Partial Public Class ucDataGridView
     End Try
   End Sub
 
+  ''' <summary>
+  ''' The debounced search of the plain TextBox: empty text clears all filters, any other text
+  ''' filters all columns.
+  ''' </summary>
+  Private Sub SearchBoxTextChangedInternal(sender As Object, e As EventArgs)
+    searchBoxTextChangedDelayTimer.Stop()
+    Try
+      If String.IsNullOrEmpty(mctlSearchTextBoxControl?.Text) Then
+        ClearAllFilters(Me, Nothing)
+      Else
+        SetFilterOnAllColumns(mctlSearchTextBoxControl.Text)
+      End If
+      UpdateRowsCounter()
+    Catch ex As Exception
+      LogException("ucDataGridView.SearchBoxTextChangedInternal", ex)
+    End Try
+  End Sub
+
   '=======================================================
 
   <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
@@ -507,7 +525,7 @@ Partial Public Class ucDataGridView
         Dim strToMatch As String = "^[A-Za-z]{2}_"
 
 
-        If DataGridView.Columns.Contains(fullname) Then
+        If Me.Columns.Contains(fullname) Then
           If Not Regex.IsMatch(fullname, strToMatch) Then
             matchedValue = Columns(fullname).HeaderText
           Else
@@ -519,8 +537,8 @@ Partial Public Class ucDataGridView
           Else
             ' For other unknown names, the name fragment itself is listed once if any column name
             ' contains it. Entries are joined with " & ".
-            Dim arrColumns(DataGridView.Columns.Count - 1) As String
-            For i As Integer = 0 To DataGridView.Columns.Count - 1
+            Dim arrColumns(Me.Columns.Count - 1) As String
+            For i As Integer = 0 To Me.Columns.Count - 1
 
               arrColumns(i) = Columns(i).Name
             Next

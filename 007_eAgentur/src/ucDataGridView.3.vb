@@ -41,6 +41,27 @@ Partial Public Class ucDataGridView
                               End Sub
     End Sub
 
+    ''' <summary>
+    ''' Offers the hidden columns and the fields of the bound data that have no column yet at the
+    ''' mouse; the chosen one is shown, or added as a text column.
+    ''' </summary>
+    Private Sub ColumnDesigner()
+        Dim oMenu As New ContextMenuStrip
+        For Each oCol As DataGridViewColumn In Me.Columns
+            Dim oHidden As DataGridViewColumn = oCol
+            If Not oHidden.Visible Then oMenu.Items.Add(oHidden.HeaderText, Nothing, Sub() oHidden.Visible = True)
+        Next
+        If MyBase.DataSource IsNot Nothing Then
+            For Each oProp As PropertyDescriptor In ListBindingHelper.GetListItemProperties(MyBase.DataSource)
+                Dim strName As String = oProp.Name
+                If Me.Columns.Cast(Of DataGridViewColumn).Any(Function(c) c.DataPropertyName.EqualsCI(strName)) Then Continue For
+                oMenu.Items.Add(oProp.DisplayName, Nothing, Sub() Me.Columns.Add(New DataGridViewTextBoxColumn With {.Name = strName, .DataPropertyName = strName, .HeaderText = strName}))
+            Next
+        End If
+        If oMenu.Items.Count = 0 Then oMenu.Items.Add(_T("Keine weiteren Spalten")).Enabled = False
+        oMenu.Show(Cursor.Position)
+    End Sub
+
     Private Sub AddExport(oMenu As ContextMenuStrip)
         Dim btnExportCSV As New ToolStripButton(_T("Export CSV"))
         Dim btnExportXLSX As New ToolStripButton(_T("Export XLSX"))
@@ -151,7 +172,7 @@ Partial Public Class ucDataGridView
             Next
 
             ' Only tables with more than one matching column qualify.
-            Dim GrouppedFieldEntries = From oFieldEntry As FieldMap.Entry In aFieldEntry Group By tbl = oFieldEntry.TableEntry.TableName Into Group, ColCount = Count
+            Dim GrouppedFieldEntries = From oFieldEntry As FieldMap.Entry In aFieldEntry Group By tbl = oFieldEntry.Table.TableID Into Group, ColCount = Count
                                         Where ColCount > 1
 
             If GrouppedFieldEntries.Any Then

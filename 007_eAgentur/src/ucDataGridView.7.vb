@@ -182,7 +182,7 @@ Partial Public Class ucDataGridView
                 ElseIf mdTools.IsNotEmpty(oField.FieldFormat) Then
                     ' The field format provider is used only when none of the parameter prefixes
                     ' applies and the field is not translatable.
-                    oColumn.DefaultCellStyle.FormatProvider = New clFormatProviderFormatter(Nothing, oField)
+                    oColumn.DefaultCellStyle.FormatProvider = New clFormatProviderFormatter(oField)
                 End If
 
                 Try

@@ -449,7 +449,7 @@ Partial Public Class ucDataGridView
         Public Sub New()
             CellTemplate = New clNumericTrendCell
             MinimumWidth = 160
-            FontIndicator = mdToolsPrivate.FontChangeSize(MainForm.Font, 6)
+            FontIndicator = mdToolsPrivate.FontChangeSize(CType(MainForm, Form).Font, 6)
         End Sub
 
 #Region "Column-Funktionen"

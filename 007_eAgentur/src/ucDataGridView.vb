@@ -296,6 +296,27 @@ Partial Public Class ucDataGridView
         ForAllAutoFilterColumnHeaderCells(Sub(oCol) oCol.ResetDropDown())
     End Sub
 
+    Private Sub drw(sender As Object, e As EventArgs)
+        ResetDropDownOnAllColumnHeaders()
+    End Sub
+
+    ''' <summary>
+    ''' A new filter on the grid's binding source is passed on to the grid's own FilterChanged.
+    ''' </summary>
+    Private Sub BindingSourceOnFilterChanged()
+        RaiseEvent FilterChanged(TryCast(MyBase.DataSource, IBindingListView))
+    End Sub
+
+    ''' <summary>
+    ''' A checkable row of a bound clBindingListView changed: the counter follows and
+    ''' ItemCheckedChanged is raised for it.
+    ''' </summary>
+    Private Sub DataSource_ListChanged(sender As Object, e As ListChangedEventArgs)
+        If e.ListChangedType <> ListChangedType.ItemChanged OrElse e.NewIndex < 0 Then Return
+        UpdateRowsCounter()
+        RaiseEvent ItemCheckedChanged(Me, TryCast(DirectCast(sender, IList)(e.NewIndex), ICheckableRow))
+    End Sub
+
     Private Sub DataGridView_Scroll(sender As Object, e As ScrollEventArgs)
         ' Only horizontal scrolling moves the header cells sideways, so vertical scrolling leaves
         ' the drop-downs where they are.

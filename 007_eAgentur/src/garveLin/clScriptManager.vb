@@ -101,7 +101,7 @@ Namespace Global.garveLin
 
                         ' Startup errors are only collected while startup is running outside
                         ' production. The dialog below is shown in every case.
-                        If StartupProgress IsNot Nothing AndAlso StartupProgress.Running AndAlso Settings.DBProps.Environment <> enEnvironment.Production Then
+                        If StartupProgress IsNot Nothing AndAlso StartupProgress.Running AndAlso Settings.DBProps.Environment <> enEnvironmentType.Production Then
                             StartUpInfo.AddStartUpError("Scriptfehler", strText)
                         End If
                         ShowError(Nothing, _T("Scriptfehler"), _T("Fehler beim compilieren einer oder mehrerer Scriptdateien"), strText, Nothing)
