@@ -6,8 +6,8 @@
 Public Class clField
 
 	Public Shared Function GetAlias(strFieldID As String, Optional strAlias As String = Nothing) As String
-		If String.IsNullOrEmpty(strAlias) Then Return strFieldID.QuotedVariable()
-		Return QuoteColumnAlias(strAlias)
+		If String.IsNullOrEmpty(strAlias) Then Return mimevelDataTools.QuotedVariable(strFieldID)
+		Return mimevelDataTools.QuoteColumnAlias(strAlias)
 	End Function
 
 End Class

@@ -5,7 +5,10 @@ Imports System.Runtime.CompilerServices
 ''' reads from such an ID the column as the query needs it: FullName, the table-qualified column
 ''' (as FieldMap.Entry.GetSQL gives it), Value, the bare column name, and QuotedVariable, the
 ''' quoted result-column name (the field's FriendlyName) that the row readers look for.
+''' They stand in the namespace mimevelDataTools, which their callers import, so that the name Value
+''' reaches no other file (loops such as For Each Value In Values).
 ''' </summary>
+Namespace Global.mimevelDataTools
 Public Module mdFieldExtensions
 
 	<Extension>
@@ -32,3 +35,4 @@ Public Module mdFieldExtensions
 	End Function
 
 End Module
+End Namespace
