@@ -414,7 +414,7 @@ Public Class DataGridViewSearchBoxCell
     End Function
 
     Public ReadOnly Property EditingPanelCursor() As Cursor _
-      Implements IDataGridViewEditingControl.EditingControlCursor
+      Implements IDataGridViewEditingControl.EditingPanelCursor
       Get
         Return MyBase.Cursor
       End Get

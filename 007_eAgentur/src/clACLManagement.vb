@@ -11,7 +11,7 @@ Public Class clACLManagement
                     Return clWikiSpace.GetSpace(DataBlock, oP.SpaceID).CheckRight(oP, clACL.enAccess.read)
                     'explicitly objects without ACL. Space is "attached"
                 Case "Y0"
-                    Return clWikiSpace.GetSpace(DataBlock, oItem.Key).CheckRight(, clACL.enAccess.read)
+                    Return clWikiSpace.GetSpace(DataBlock, oItem.Key).CheckRight(Nothing, clACL.enAccess.read)
                 Case Else
                     ' Tables without an ACL column, and any unlisted table, fall through to allow
                     ' reading.

@@ -37,6 +37,12 @@ Public Class clBaseSpooler
   ''' </summary>
   Public Const c_strProcessStatusCanceled As String = c_strJobStatusPrefix9xxAbgeschlossen & "20 - Storniert"
 
+  ' Spaltennamen der Übersichtstabellen der Spooler-Dialoge
+  Public Const c_strColumnCreationDate As String = "Auftragsdatum"
+  Public Const c_strColumnStatus As String = "Status"
+  Public Const c_strColumnSpoolID As String = "SP_ID"
+  Public Const c_strColumnSpoolObject As String = "SP_OBJ"
+
   Public Sub New()
     dataBlock = clDataEngine.GetNewDataBlock("clBaseSpooler:new")
   End Sub

@@ -135,7 +135,7 @@ Public Class clCryptoAPI
             For Each strItem In arr
                 Dim nProcessedBytes = 0
                 Dim bCompleted = False
-                System.Text.Encoding.UTF8.GetEncoder.Convert(strItem, md5ByteBuffer, True, 0, nProcessedBytes, bCompleted)
+                System.Text.Encoding.UTF8.GetEncoder.Convert(strItem.ToCharArray, 0, strItem.Length, md5ByteBuffer, 0, md5ByteBuffer.Length, True, 0, nProcessedBytes, bCompleted)
                 md5Hasher.TransformBlock(md5ByteBuffer, 0, nProcessedBytes, Nothing, Nothing)
             Next
         End SyncLock

@@ -570,7 +570,11 @@ Partial Public Class clDataEngine
         Public Sub AddFieldmapField(strFieldID As String, strFriendlyName As String, strRealFieldName As String, strTableID As String, strTableName As String, lFType As Int32, strFFormat As String, Optional strFParameter As String = "", Optional dtReplicationDate As DateTime? = Nothing, Optional bChanged As Boolean = True, Optional strModifiedBy As String = Nothing, Optional strGroup As String = "")
             moDataEngine._AddFieldmapField(Me, strFieldID, strFriendlyName, strRealFieldName, strTableID, strTableName, lFType, strFFormat, strFParameter, dtReplicationDate, bChanged, Coalesce(strModifiedBy, clDataEngine.GetUsernameForLogging(Nothing)), strGroup)
         End Sub
-        Public Sub ChangeFieldmapField(strFieldID As String, Optional strFriendlyName As String = "", Optional strRealFieldName As String = "", Optional strTableID As String = "", Optional strTableName As String = "", Optional lFType As Int32 = -1, Optional strFFormat As String = "", Optional strGroup As String = "", Optional strFParameter As String = "", Optional dtReplicationDate As DateTime? = Nothing, Optional bChanged As Boolean = True, Optional strModifiedBy As String = Nothing, Optional bDeprecated As Boolean? = Nothing)
+        Public Sub ChangeFieldmapField(strFieldID As String, Optional strFriendlyName As String = "", Optional strRealFieldName As String = "", Optional strTableID As String = "", Optional strTableName As String = "", Optional lFType As Int32 = -1, Optional strFFormat As String = "", Optional strGroup As String = "", Optional strFParameter As String = "", Optional dtReplicationDate As DateTime? = Nothing, Optional bChanged As Boolean = True, Optional strModifiedBy As String = Nothing, Optional bDeprecated As Boolean? = Nothing,
+                                       Optional nDecimalDigits As Int32 = -1, Optional enumParameters As String = "")
+            ' nDecimalDigits gives the number format "N<Stellen>", enumParameters the field parameters.
+            If nDecimalDigits >= 0 Then strFFormat = "N" & nDecimalDigits
+            If IsNotEmpty(enumParameters) Then strFParameter = enumParameters
             moDataEngine._ChangeFieldmapField(Me, strFieldID, strFriendlyName, strRealFieldName, strTableID, strTableName, lFType, strFFormat, strGroup, strFParameter, dtReplicationDate, bChanged, Coalesce(strModifiedBy, clDataEngine.GetUsernameForLogging(Nothing)), bDeprecated)
         End Sub
 

@@ -47,7 +47,7 @@ Public Class clBindingListViewForRowObjects(Of T As clRowObjectsBase)
 
     Public Overloads Sub AddRange(oDatabBlock As clDataBlock, items As IEnumerable(Of clRowData))
         DataBlock = oDatabBlock
-        For Each item In items
+        For Each item As clRowData In items
             ' T needs a public constructor taking a clDataBlock and a clRowData, or this fails at
             ' run time.
             Dim ro As T = GetType(T).InvokeMember("New", Reflection.BindingFlags.CreateInstance, Nothing, Nothing, {DataBlock, item})

@@ -22,7 +22,7 @@ Public Class clInterfaceSpooler
 
       Select Case oRI.TableID
         Case "C7"
-          Dim orelsource As mimevel.apiclient.clRowIdentifier = Nothing
+          Dim orelsource As clRowIdentifier = Nothing
           ' C5805 is optional. When it cannot be read, orelsource stays Nothing and the
           ' relation's Target is passed instead.
           Try

@@ -53,7 +53,7 @@ Public Class clKiStAMSpooler
         ' bGetBatches selects batch records instead of single requests. A null
         ' strRequestingCompanyBzSt leaves out the company filter and returns entries of all
         ' companies.
-        Return clBaseSpooler.GetSpoolerEntriesEx(Of T)(dataBlock, fields, If(bGetBatches, {clSpool.c_strSpoolEntryKiStAMBatch}, {clKiStAMSpoolEntry.c_strSpoolEntryKiStAM}), Sub(ByVal oSql As clSQLQuery)
+        Return clBaseSpooler.GetSpoolerEntriesEx(Of T)(dataBlock, fields, If(bGetBatches, {clKiStAMManager.clKiStAMSpoolerBatchEntry.c_strSpoolEntryKiStAM_Batch}, {clKiStAMSpoolEntry.c_strSpoolEntryKiStAM}), Sub(ByVal oSql As clSQLQuery)
                                                                                                                                                                               If strRequestingCompanyBzSt IsNot Nothing Then
                                                                                                                                                                                   oSql.AddSimpleWhereClause("C5810", strRequestingCompanyBzSt, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_Equals, mdPublicEnums.WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
                                                                                                                                                                               End If
@@ -309,8 +309,8 @@ Public Class clKiStAMSpooler
 
     Private Shared Function GetActiveForm() As clFormWrapper
         ' Form.ActiveForm is Nothing when no form of this application is active, and then this
-        ' returns Nothing. Any other active form type throws InvalidCastException.
-        Return DirectCast(Form.ActiveForm, clFormWrapper)
+        ' returns Nothing.
+        Return CType(Form.ActiveForm, clFormWrapper)
     End Function
 
     Private Shared Sub ShowKiStWarning(strMessage As String)

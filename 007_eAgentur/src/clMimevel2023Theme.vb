@@ -799,7 +799,7 @@ Public Class clMimevel2023Theme
             oCheckbox.Appearance = Appearance.Button
             oCheckbox.FlatAppearance.BorderSize = 0
             oCheckbox.AutoSize = False
-            oCheckbox.TextAlign = ContentAlignment.MiddleLeft
+            oCheckbox.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
             oCheckbox.FlatAppearance.MouseOverBackColor = Color.Transparent
             oCheckbox.FlatAppearance.MouseDownBackColor = Color.Transparent
             oCheckbox.Margin = New Padding(0, 0, 0, 0)

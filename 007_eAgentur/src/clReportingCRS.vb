@@ -850,7 +850,7 @@ Public Class clReportingCRS
                     Dim dlgResult = res
                     If dlgResult = DialogResult.No Then
                         Return oFiles
-                    ElseIf parts.BooleanResult = clUserInteraction.TriBool.False Then
+                    ElseIf parts.BooleanResult = TriState.False Then
                         Continue For
                     ElseIf mdTools.IsDebugFlagTrue("ADD_OPTION_CREATE_REPORT_WITH_ERRORS", False) Then
                         Dim parts2 As New clUserInteraction.clPart("error in xsd")
@@ -979,7 +979,7 @@ Public Class clReportingCRS
                     Dim res2 = Await oProgress.ShowUserActionAsync(New clUserInteraction() With {.Parts = {parts2}, .Style = New clUserInteraction.clStyle() With {.Icon = "info"}})
 
                     Dim dlgResult2 = res2
-                    If dlgResult2 = DialogResult.No OrElse parts2.BooleanResult = clUserInteraction.TriBool.False Then
+                    If dlgResult2 = DialogResult.No OrElse parts2.BooleanResult = TriState.False Then
                         Continue For
                     End If
                 End If

@@ -39,7 +39,7 @@ Public Class clRightsList
                     ' Only rows without a user name are definitions of the known rights. Rows
                     ' with a name are assignments and are read by QueryRightsList.
                     Using reader As IDataReader = .DataEngine.GetDataReaderFromQuery(
-                            xtbl.RS.Table(oLease.DataBlock) & " WHERE RS_Username IS NULL OR  RS_Username=''")
+                            xtbl.RS.Table(oLease.DataBlock, False) & " WHERE RS_Username IS NULL OR  RS_Username=''")
                         If reader IsNot Nothing Then
                             While reader.Read
                                 Dim recID As String = "<unknown>"

@@ -97,6 +97,14 @@ Public Class clSpool
     <FieldID("C5911")>
     Public Property VerifiedBy As String
 
+    ''' <summary> Feld-IDs der Spooler-Tabelle für Abfragen.</summary>
+    Public Class enColspooler
+        Public Const ID As String = "C5000"
+        Public Const Startdatum As String = "C5801"
+        Public Const BatchId As String = "C5802"
+        Public Const JobStatus As String = "C5804"
+    End Class
+
 #End Region
 
     Public Overloads Function Save() As String

@@ -496,7 +496,7 @@ Public Class frmCodeCenter
     Try
       Dim frm = frmFrameBerichtsdesigner.GetInstance(Me.DataBlock)
       If Not frm.Visible Then
-        frm.ShowWithPos(Nothing)
+        frm.ShowWithPos()
       End If
       Dim [Module] = DirectCast(TabMain.SelectedTab, CodeTabPage).CodeItem.Identifier
       frm.mctrDataExplorer.SelectItem([Module], False)
@@ -508,7 +508,7 @@ Public Class frmCodeCenter
   Private Sub tbtnShowCustomForm_Click(sender As Object, e As EventArgs) Handles tbtnShowCustomForm.Click
     Dim frm = frmFrameCustomForms.GetInstance(Me.DataBlock.GetDataEngine().GetNewDataBlock("frmMain:mnuCustomizeFormDesigner_Click", False))
     Using frmIndeterminatedProgress.Show()
-      frm.ShowWithPos(Nothing)
+      frm.ShowWithPos()
       frm.SelectedCustomForm = DirectCast(TabMain.SelectedTab, CodeTabPage).CodeItem.Identifier.Key
     End Using
   End Sub

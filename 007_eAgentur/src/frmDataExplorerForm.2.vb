@@ -19,7 +19,7 @@ Partial Public Class frmDataExplorerForm
             Using FormOposAuswahl As New frmOposAuswahl(oDataBlock)
                 ' Continue only if the dialog was confirmed and at least one open item was chosen.
                 ' Cancel or an empty selection ends the command silently.
-                If FormOposAuswahl.RunDialog(Me, True, False, DataExplorer.ActiveTab.SelectedItem) = DialogResult.OK AndAlso FormOposAuswahl.DataTrans.Count > 0 Then
+                If FormOposAuswahl.RunDialog(Me, True, False, DataExplorer.ActiveTab.SelectedItem, Nothing) = DialogResult.OK AndAlso FormOposAuswahl.DataTrans.Count > 0 Then
                     ' Items without a due date are skipped. The distinct dates are sorted
                     ' ascending, so the choice buttons list the earliest date first.
                     Dim arrDistinctDates As DateTime() = (
@@ -117,7 +117,7 @@ Partial Public Class frmDataExplorerForm
                         Else
                             strM = _TF("Bei der Erstellung des Zahlungsverkehrs sind Fehler aufgetreten. Es wurden {0} gültigen Daten erzeugt.", arrSB.Length)
                         End If
-                        If mdTools.ShowInfo(New mdGlobals.clFormWrapper.clWinformsParentForm(Me), _T("Zahlungsverkehr"), strM, Options:={_Option("Fehlerliste anzeigen", 1000), _Option("Dialog schließen", 2000)}) = 1000 Then
+                        If ShowInfo(_T("Zahlungsverkehr"), strM, Options:={_Option("Fehlerliste anzeigen", 1000), _Option("Dialog schließen", 2000)}) = 1000 Then
                             clSollTransactionWorker.ShowErrors(DataBlock, Me, dtmADate.Value, oError)
                         End If
 
@@ -392,7 +392,7 @@ Partial Public Class frmDataExplorerForm
         }
 
         ' 9000 and closing the dialog both fall through without action.
-        Dim intR = mdTools.ShowInfo(Nothing, strHead, strText, Options:=arrOptions, icon:=TaskDialogIcon.Light)
+        Dim intR = mdTools.ShowInfo(Nothing, strHead, strText, buttons:=arrOptions)
 
         Select Case intR
             Case 1000 : OpenTemplateFile("Import_Gesellschaft_Stammdaten")

@@ -208,7 +208,7 @@ Partial Public Class frmDataExplorerForm
    End Sub
 
    Public Sub mnuHelpContactInformation(sender As Object)
-      Dim iKey As Keys = Keys.ShiftKey
+      Dim iKey As Keys = System.Windows.Forms.Keys.ShiftKey
       If KeyIsDown(iKey) Then
          ChangeUser(sender)
       Else
@@ -302,7 +302,7 @@ Partial Public Class frmDataExplorerForm
                   If iUV IsNot Nothing Then
                      Dim iCase As New clCase(Me.DataBlock, iUV)
                      Dim iAntwort As Integer = ShowInfo(_T(""), _TF("Der Vertrag ist aktuell im Vorgang {0} {1} zur Übertragung hinterlegt. Eine manuelle Übertragung sollte nicht durchgeführt werden" & vbCrLf & "Soll der Vorgang geöffnet werden ?", iCase.Key, iCase.Subject), _T(""), Nothing, {_T("") & "|1000", _T("") & "|2000", _T("")})
-                     If iAntwort = 1000 Then iCase.ShowEditDialog(Me, False) 'Vorterung Zur Bearbeitung
+                     If iAntwort = 1000 Then iCase.ShowEditDialog(Me, False, Nothing) 'Vorterung Zur Bearbeitung
                      If iAntwort <> 2000 Then Exit Sub 'Trotzdem anzeigen
                   End If
                                           

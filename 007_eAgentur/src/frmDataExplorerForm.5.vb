@@ -177,7 +177,7 @@ WHERE RI_ID IS NULL", Replace(User.LogonUserID, "'", "''"))
          _T("Fehlende Risiken erstellen"), _T("Für welche Mandanten sollen Risiken angelegt werden?"),
          Nothing, Nothing,
          New String() {"Alle Mandanten", "Auswahl", "Abbruch"},
-         TaskDialog.TaskDialogIcon.TaskDialogIconInformation, False, -1, -1)
+         TaskDialog.TaskDialogIcon.Information, False, -1, -1)
          ' The buttons return 1000, 2000 and 3000 in order. "Alle Mandanten" (1000) matches no
          ' case, so it continues with an empty mandator list.
          Case 2000

@@ -352,7 +352,7 @@ Partial Public Class frmDataExplorerForm
         Try
             ' The default recipient is the first item of the first selection level of the active
             ' tab. A passed riRecipient replaces it.
-            job.Recipient = mctrDataExplorer.ActiveTab.SelectedItemLevels.Item(0).Item(0)
+            job.Recipient = mctrDataExplorer.ActiveTab.SelectedItemLevels(0)(0)
 
             If riRecipient IsNot Nothing Then
                 job.Recipient = riRecipient

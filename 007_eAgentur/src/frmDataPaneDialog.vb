@@ -13,7 +13,7 @@ Public Class frmDataPaneDialog
 
         Dim tbToBeAnalyzed As ucDataExplorer.TabDefinition = ucDataExplorer.Configuration.GetSerializerFull(GetType(ucDataExplorer.TabDefinition)).Deserialize(New IO.StringReader(GetCustomForm(oDataBlock, strFormName).XML))
         ' Only the first tab of level nLevel is shown.
-        moPageDescriptor = tbToBeAnalyzed.RealLevels.Item(nLevel)(0)
+        moPageDescriptor = tbToBeAnalyzed.RealLevels(nLevel)(0)
 
         moPageDescriptor.Name = Coalesce(moPageDescriptor.NewRecordToolTip, moPageDescriptor.Name)
 

@@ -13,24 +13,24 @@ Public Module mdFieldExtensions
 
 	<Extension>
 	Public Function FullName(strFieldID As String) As String
-		Return mdGlobals.FieldMap(strFieldID).GetSQL()
+		Return eAgentur.mdGlobals.FieldMap(strFieldID).GetSQL()
 	End Function
 
 	<Extension>
 	Public Function Value(strFieldID As String) As String
-		Return mdGlobals.FieldMap(strFieldID).RealFieldName
+		Return eAgentur.mdGlobals.FieldMap(strFieldID).RealFieldName
 	End Function
 
 	<Extension>
 	Public Function QuotedVariable(strFieldID As String) As String
-		Return QuoteColumnAlias(mdGlobals.FieldMap(strFieldID).FriendlyName)
+		Return QuoteColumnAlias(eAgentur.mdGlobals.FieldMap(strFieldID).FriendlyName)
 	End Function
 
 	''' <summary>
 	''' A result-column name in the quotes of the current database: [Name] on SQL Server, "Name" else.
 	''' </summary>
 	Friend Function QuoteColumnAlias(strName As String) As String
-		If mdGlobals.DBLayer.SQLServer() Then Return "[" & strName.Replace("]", "]]") & "]"
+		If eAgentur.mdGlobals.DBLayer.SQLServer() Then Return "[" & strName.Replace("]", "]]") & "]"
 		Return """" & strName.Replace("""", """""") & """"
 	End Function
 
