@@ -785,7 +785,7 @@ Imports Veldevik.Syntax
                 Me.SetField(fieldName, Left(MakeText(GetField(fieldName)), 1).PadRight(10, "x"c))
             Else
                 Dim fmEntry As FieldMap.Entry = FieldMap(fieldName)
-                If IsOneOf(fmEntry.FieldType, clSQLQuery.enFieldType.Char, clSQLQuery.enFieldType.VarChar) AndAlso
+                If fmEntry.FieldType = enFieldType.enString AndAlso
                          IsEmpty(fmEntry.FieldFormat) Then
                     Me.SetField(fieldName, "xxxxxxxxxx")
                 Else
@@ -836,7 +836,7 @@ Imports Veldevik.Syntax
                     ' Non-empty text becomes ten x and empty text becomes Nothing, so no
                     ' placeholder appears where there was no value. Other types are always
                     ' cleared.
-                    If IsOneOf(fmEntry.FieldType, clSQLQuery.enFieldType.Char, clSQLQuery.enFieldType.VarChar) Then
+                    If fmEntry.FieldType = enFieldType.enString Then
                         Dim fd As clRowData.clFieldData = rd.FieldData(fieldName)
                         If IsNotEmpty(fd.ValueString) Then
                             rd.SetFieldData(fieldName, "xxxxxxxxxx")
@@ -1014,7 +1014,7 @@ Imports Veldevik.Syntax
 
                 'Anzahl der Beteiligungen, die an Intermediaries gehen, ermitteln
                 Dim sql3 As New clSQLQueryNew(xtbl.PR.Table)
-                sql3.From.AddTable(xtbl.AD.Table, JOIN_TYPE.INNER_JOIN, New FieldMap.JoinMapEntry("21", "B0", "216B0", "B0000", "21724", "B0999", Nothing, True))
+                sql3.From.AddTable(xtbl.AD.Table, JOIN_TYPE.INNER_JOIN, New mdFieldmap.JoinMapEntry("21", "B0", "216B0", "B0000", "21724", "B0999", Nothing, True))
                 sql3.Fields.Add(New clSQLQueryNew.clGroupFunctionField("21000", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount))
                 sql3.Where.Parts.Add(New clSQLQueryNew.clConditionIn("21000", sql1))
                 sql3.Where.AddSimplePart("B0808", oRow.FieldData("B0808").ValueString, enClause_Operator.Clause_NotEqual)
@@ -1027,7 +1027,7 @@ Imports Veldevik.Syntax
                 sql4.Distinct = False
                 sql4.Fields.Clear()
                 sql4.Fields.Add(New clSQLQueryNew.clGroupFunctionField("21000", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount))
-                sql4.From.AddTable(xtbl.PR.Table, JOIN_TYPE.INNER_JOIN, New FieldMap.JoinMapEntry("21", "80", "21999", "80999", "21999", "80999", Nothing, True))
+                sql4.From.AddTable(xtbl.PR.Table, JOIN_TYPE.INNER_JOIN, New mdFieldmap.JoinMapEntry("21", "80", "21999", "80999", "21999", "80999", Nothing, True))
                 sql4.Where.Parts.Add(filter1)
 
                 If oDataBlock.DataEngine.GetIntFromQuery(sql2.GetSQL) Then

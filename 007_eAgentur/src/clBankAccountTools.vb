@@ -85,7 +85,7 @@ Public Class clBankAccountTools
 
   Public Shared Sub CheckSetBank(oDataBlock As clDataBlock, txtBankName As ucCustomFormTextBox, strAccountCountry As String, strAccountBLZ As String, strAccountBIC As String)
     ' A bank name already entered is never replaced. The bank code is used first and the BIC only
-    ' when there is no bank code. Stored KA records are read before the account checker of the
+    ' when there is no bank code. Stored KV account records are read before the account checker of the
     ' country.
     If Not IsNotEmpty(txtBankName.Text) Then
       Dim strBankCode As String = clStrUtil.StripSpaces(strAccountBLZ)
@@ -94,14 +94,14 @@ Public Class clBankAccountTools
       Dim newbank As String = txtBankName.Text
 
       If IsNotEmpty(strBankCode) Then
-        newbank = mdTypes.MakeText(oDataBlock.GetDom(xtbl.KA.f_BLZBank, enDOMFunction.DOMFirst, xtbl.KA.f_BLZ & "," & strBankCode & "&" & xtbl.KA.f_BLZCountry & "," & strCountry))
+        newbank = mdTypes.MakeText(oDataBlock.GetDom(xtbl.KV.Bank, enDOMFunction.DOMFirst, xtbl.KV.BLZ & "," & strBankCode & "&" & xtbl.KV.Land & "," & strCountry))
 
         ' The account checker is asked only when a country is known.
         If IsEmpty(newbank) And IsNotEmpty(strCountry) Then
           newbank = mdBankToolGlobal.AccountChecker(strCountry).Item(strBankCode).KreditInstitut
         End If
       ElseIf IsNotEmpty(strBIC) Then
-        newbank = mdTypes.MakeText(oDataBlock.GetDom(xtbl.KA.f_BLZBank, enDOMFunction.DOMFirst, xtbl.KA.f_BIC & "," & strBIC & "&" & xtbl.KA.f_BLZCountry & "," & strCountry))
+        newbank = mdTypes.MakeText(oDataBlock.GetDom(xtbl.KV.Bank, enDOMFunction.DOMFirst, xtbl.KV.BIC & "," & strBIC & "&" & xtbl.KV.Land & "," & strCountry))
 
         If IsEmpty(newbank) And IsNotEmpty(strCountry) Then
           newbank = mdBankToolGlobal.AccountChecker(strCountry).GetBankName(strBIC)
@@ -158,12 +158,12 @@ Public Class clBankAccountTools
   Public Shared Function GetBICForBankCode(oDataBlock As clDataBlock, strCountryCode As String, strBLZ As String) As String
     Dim strResult As String
 
-    ' Known countries use the account checker. Other countries take the first BIC from stored KA
+    ' Known countries use the account checker. Other countries take the first BIC from stored KV
     ' records for this bank code and country.
     If clBanks.KnownCountry(strCountryCode) Then
       strResult = mdBankToolGlobal.AccountChecker(strCountryCode).GetBIC(strBLZ)
     Else
-      strResult = mdTypes.MakeText(oDataBlock.GetDom(xtbl.KA.f_BIC, enDOMFunction.DOMFirst, xtbl.KA.f_BLZ & "," & strBLZ & "&" & xtbl.KA.f_BLZCountry & "," & strCountryCode))
+      strResult = mdTypes.MakeText(oDataBlock.GetDom(xtbl.KV.BIC, enDOMFunction.DOMFirst, xtbl.KV.BLZ & "," & strBLZ & "&" & xtbl.KV.Land & "," & strCountryCode))
     End If
 
     Return strResult

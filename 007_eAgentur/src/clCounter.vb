@@ -44,7 +44,7 @@ Public Class clCounter
                 ' Web-Pattern relevant. Für die Backoffice API greift immer das lokale Pattern
                 If enAPIType = mdFieldmap.enAPIType.enBackoffice Then
                     strPattern = If(Settings.DBProps.ActAsXmltransferServer.Value, Coalesce(fonds.WebCounterPattern, fonds.CounterPattern), fonds.CounterPattern)
-                ElseIf enAPIType = mdFieldmap.enAPIType.enEService Then
+                ElseIf enAPIType = mdFieldmap.enAPIType.enFrontdesk Then
                     strPattern = Coalesce(fonds.WebCounterPattern, fonds.CounterPattern)
                 Else
                     Throw New ArgumentException("Undefined API Type")

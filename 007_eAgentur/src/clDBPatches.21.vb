@@ -397,7 +397,7 @@ Partial Public Class clDBPatches
 			If mdGlobals.Settings.DBProps.MandatorStructureDisplayFields.Value.Contains("H1808") = False Then
 				If FieldMap.ContainsKey("H1805") AndAlso mdGlobals.Settings.DBProps.MandatorStructureDisplayFields.Value.Contains("H1805") = True Then
 					'IBAN soll nach insolvenzverfahren angezeigt werden
-					Dim strSplit As String() = mdGlobals.Settings.DBProps.MandatorStructureDisplayFields.Value.Split("H1805")
+					Dim strSplit As String() = mdGlobals.Settings.DBProps.MandatorStructureDisplayFields.Value.Split({"H1805"}, StringSplitOptions.None)
 					mdGlobals.Settings.DBProps.MandatorStructureDisplayFields.Value = strSplit(0) & "H1805" & "," & "H1808" & strSplit(1)
 				Else
 					mdGlobals.Settings.DBProps.MandatorStructureDisplayFields.Value += "," & "H1808"

@@ -331,7 +331,7 @@ Public Class clMimevelData
             Try
                 Dim intPrefixLength = MIMEVEL_DATA_FIELD_PLACEHOLDER_PREFIX.Length()
 
-                Dim parts = strValue.Substring(intPrefixLength + 1, strValue.Length - intPrefixLength - 2).Split("][")
+                Dim parts = strValue.Substring(intPrefixLength + 1, strValue.Length - intPrefixLength - 2).Split({"]["}, StringSplitOptions.None)
 
                 oParsedValue = New clFieldPlaceholder(parts(0), parts(1))
                 Return True

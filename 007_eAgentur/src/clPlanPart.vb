@@ -837,7 +837,7 @@ Public Class clPlanPart
                 End If
                 ' The source code holds owner and key separated by ", ", with one delimiter
                 ' character at each end. "[O1, A12345678]" gives owner "O1" and key "A12345678".
-                Dim referenceParts = drData.FieldData("I2807").ValueString.Split(", ")
+                Dim referenceParts = drData.FieldData("I2807").ValueString.Split({", "}, StringSplitOptions.None)
                 Dim drReference = Datablock.QueryRow(New clRowIdentifier(referenceParts(1).Substring(0, referenceParts(1).Length - 1), referenceParts(0).Substring(1), Table))
                 Dim oReference = New clPlanPart(Datablock, drReference)
                 ' Recursion stops at nMaxDepth (default 10), which ends cycles of items that refer

@@ -284,14 +284,22 @@ Partial Public Class clReportingAIFMD
                                                       Function(kvp)
                                                           Return <PrincipalExposure>
                                                                      <%= ElementOrNothing("Ranking", MakeText(kvp.Value.F094_Ranking), kvp.Key.ToString) %>
-                                                                     <%= ElementOrNothing("AssetClass", kvp.Value.F095_AssetClassCode, "NTA_NTA_NOTA") %>
-                                                                     <%= If(kvp.Value.F095_AssetClassCode <> "NTA_NTA_NOTA", ElementOrNothing("InvestmentStrategy", kvp.Value.F096_InvestStrategyCode, "NTA_NTA_NOTA"), Nothing) %>
-                                                                     <%= ElementOrNothing("TotalNetExposure", kvp.Value.F097_NetExposure) %>
-                                                                     <%= If(kvp.Value.F095_AssetClassCode <> "NTA_NTA_NOTA", ElementOrNothing("TotalLongExposure", kvp.Value.F098_LongPositions), Nothing) %>
-                                                                     <%= If(kvp.Value.F095_AssetClassCode <> "NTA_NTA_NOTA", ElementOrNothing("TotalShortExposure", kvp.Value.F099_ShortPositions), Nothing) %>
-                                                                     <%= ElementOrNothing("TotalGrossExposure", kvp.Value.F100_GrossExposure) %>
-                                                                     <%= ElementOrNothing("TotalSoldShortCashAmount", kvp.Value.F101_CashSoldShort) %>
-                                                                     <%= ElementOrNothing("BorrowedCash", kvp.Value.F102_BorrowedCash) %>
+                                                                     <AssetMacroType><%= Coalesce(kvp.Value.F095_MacroAssetType, "NTA") %></AssetMacroType>
+                                                                     <%= If(Coalesce(kvp.Value.F095_MacroAssetType, "NTA") <> "NTA",
+                                                                            <dummy>
+                                                                                <%= ElementOrNothing("SubAssetType", kvp.Value.F096_SubAssetType) %>
+                                                                                <%= ElementOrNothing("PositionType", kvp.Value.F097_PositionType) %>
+                                                                                <%= ElementOrNothing("AggregatedValueAmount", kvp.Value.F098_SumValue) %>
+                                                                                <%= ElementOrNothing("AggregatedValueRate", kvp.Value.F099_SumValuePerc) %>
+                                                                                <%= If(IsNotEmpty(kvp.Value.F100_CounterpartyName),
+                                                                                       <CounterpartyIdentification>
+                                                                                           <%= ElementOrNothing("EntityName", kvp.Value.F100_CounterpartyName) %>
+                                                                                           <%= ElementOrNothing("EntityIdentificationBIC", kvp.Value.F102_CounterpartyBIC) %>
+                                                                                           <%= ElementOrNothing("EntityIdentificationLEI", kvp.Value.F101_CounterpartyLEI) %>
+                                                                                       </CounterpartyIdentification>,
+                                                                                       Nothing) %>
+                                                                            </dummy>.Nodes,
+                                                                            Nothing) %>
                                                                  </PrincipalExposure>
                                                       End Function) %>
                                           </PrincipalExposures>

@@ -395,7 +395,7 @@ Public Class clSearchEngine
 					owner = ""
 				Else
 					' The setter expects the key__owner form that the getter builds.
-					Dim s As String() = value.Split("__")
+					Dim s As String() = value.Split({"__"}, StringSplitOptions.None)
 					key = s(0)
 					owner = s(1)
 				End If

@@ -12,7 +12,7 @@ Public Class clTagResult
         Tags = New clBindingListView(Of clTag)()
     End Sub
 
-    Sub New(oDataBlock As clDataBlock, oRI As clRowIdentifier, nAction As clTagAction.enTagActionBitNo?, bFullTags As Boolean)
+    Sub New(oDataBlock As clDataBlock, oRI As clRowIdentifier, Optional nAction As clTagAction.enTagActionBitNo? = Nothing, Optional bFullTags As Boolean = False)
         Tags = New clBindingListView(Of clTag)()
         ObjectID = oRI
 

@@ -391,7 +391,7 @@ Partial Public Class clUebertragung
 		IEnumerable(Of clRowData)
 		Dim colRows = New List(Of clRowData)
 
-		Dim oIOp = New clFondsTransaction_new(oDataBlock, oBD.Row.CloneForAddNew) With {
+		Dim oIOp = New clFondsTransaction_new(oDataBlock, oBD.Row.CloneForAddNew(Nothing)) With {
 			.Gespiegelt = False
 		}
 
@@ -482,7 +482,7 @@ Partial Public Class clUebertragung
 				' Muss darf immer gesetzt bleiben. Kann aber einen DB Constraint verletzen. Deshalb der Check auf BT_Mussfeld. 
 				' "OposID darf nur für Opos relevante Buchungskonten gefüllt sein."
 				Dim oCheckIfOPOSAccount As New clSQLQueryNew(xtbl.BT)
-				oCheckIfOPOSAccount.Fields.Add(New clConstantField("61000").GroupFunction(GROUPFUNC.GROUPFUNC_DOMCount))
+				oCheckIfOPOSAccount.Fields.Add(New clSQLQueryNew.clGroupFunctionField("61000", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount))
 				oCheckIfOPOSAccount.Where.AddSimplePart("61999", oBD.Owner)
 				oCheckIfOPOSAccount.Where.Parts.Add(New clSQLQueryNew.clConditionIn("61000", {oIOp.Account, oIOp.ContraAccount}))
 				Dim oSubClause = New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
@@ -492,7 +492,7 @@ Partial Public Class clUebertragung
 
 				' Neu. Wenn die Buchungsart auch Offene Posten Gegenkonten hat, dann auch hier die Prüfung:
 				Dim oCheckIfHasOPOSContraAccount As New clSQLQueryNew(xtbl.BT)
-				oCheckIfHasOPOSContraAccount.Fields.Add(New clConstantField("61000").GroupFunction(GROUPFUNC.GROUPFUNC_DOMCount))
+				oCheckIfHasOPOSContraAccount.Fields.Add(New clSQLQueryNew.clGroupFunctionField("61000", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount))
 				oCheckIfHasOPOSContraAccount.Where.AddSimplePart("61999", oBD.Owner)
 				oCheckIfHasOPOSContraAccount.Where.Parts.Add(New clSQLQueryNew.clConditionIn("61817", {oIOp.Account, oIOp.ContraAccount}))
 

@@ -62,7 +62,7 @@ Public Class clUserWeb
       End If
       Dim UserRD = sql.GetFirstRowData(oDataBlock)
       If (UserRD Is Nothing) Then Return Nothing
-      If CheckPassword(strKey, UserRD.FieldData("98813", Nothing).ValueString) Then
+      If mdTools.CheckPassword(strKey, UserRD.FieldData("98813", Nothing).ValueString) Then
         Return New clUser(oDataBlock, UserRD.Key, enUserType.enUser, False)
       End If
     Catch ex As Exception

@@ -2447,7 +2447,7 @@ WHERE OR_PLZ = @Zip
         If (String.IsNullOrEmpty(strCode) AndAlso mdGlobals.Settings.DBProps.UseNewQueryDesigner.Value) OrElse strCode.Contains("--GeneratedBySqlDesignerV2") Then 'Leerer Report
             ' Holding Shift skips both designers and opens the plain editor.
             If Not mdTools.KeyIsDown(Keys.ShiftKey) Then
-                Dim xDoc As Xml.Linq.XDocument = If(String.IsNullOrEmpty(strCode), Nothing, Xml.Linq.XDocument.Parse(strCode.Split("--GeneratedBySqlDesignerV2")(1)))
+                Dim xDoc As Xml.Linq.XDocument = If(String.IsNullOrEmpty(strCode), Nothing, Xml.Linq.XDocument.Parse(strCode.Split({"--GeneratedBySqlDesignerV2"}, StringSplitOptions.None)(1)))
                 Dim Designer As New frmSqlDesigner(oDataBlock, True, xDoc)
                 If Designer.ShowDialog() = DialogResult.OK Then
                     '#69243 - Hinweis zum DesignerOutput in Code

@@ -342,7 +342,7 @@ Partial Public Class frmDataExplorerForm
                            _TF("Die Umhängung ist nur für sehr einfache Verträge möglich und berücksichtigt KEINERLEI steuerliche Aspekte. Bitte nutzen Sie im Regelfall das ""Übertragungsmodul""."),
                            Nothing, {_T(""), _TF("Vertrag {0} wirklich auf den neuen Kunden {1} umhängen", iContractID.Key, sNewKunde)}) = 1000 Then Exit Sub
                Dim iContract As New clContract(Me.DataBlock, iContractID)
-               Dim iNewContractID = iContract.ChangeKundenNr(iKundenIdent)
+               Dim iNewContractID = iContract.ChangeKundenNr(iCustomer.Row.Identifier)
                If iNewContractID IsNot Nothing Then
                   Me.DataExplorer.RemoveItem(iContractID)
                   Me.DataExplorer.SelectItem(iNewContractID)

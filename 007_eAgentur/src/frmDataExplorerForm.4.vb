@@ -524,7 +524,7 @@ Partial Public Class frmDataExplorerForm
     End Sub
 
     Public Sub SetCalcterm()
-        SetCurrentCalcTerm(frmCalcTermInput.ShowInputBox(CurrentCalcTerm).Term)
+        SetCurrentCalcTerm(frmCalcTermInput.ShowInputBox(CurrentCalcTerm, True).Term)
     End Sub
 
 End Class

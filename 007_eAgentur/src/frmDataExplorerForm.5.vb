@@ -112,7 +112,7 @@ Partial Public Class frmDataExplorerForm
       ' string passed to ShowAndProcessSQL above.
       dMinDate = MakeDate(vba.ReportParamCache.Item("ParamInputBox:5:Startdatum"))
       dMaxDate = MakeDate(vba.ReportParamCache.Item("ParamInputBox:5:Endedatum"))
-      Using pcb As New clProgressCallback(owner:=Me)
+      Using pcb As New clProgressCallback(1, Me)
          clExchangeRateManager.UpdateRatesGlobal(Me.DataBlock, pcb, Me.DataBlock("21999").ValueString, dMinDate, dMaxDate, True)
       End Using
       ' Reselects the item so that the shown data reflects the new rates.
@@ -144,7 +144,7 @@ Partial Public Class frmDataExplorerForm
          Exit Sub
       End If
 
-      Using pcb As New clProgressCallback(owner:=Me)
+      Using pcb As New clProgressCallback(1, Me)
          clExchangeRateManager.UpdateRatesDataFeed(Me.DataBlock, pcb, dMinDate, dMaxDate, sCurrency, sForeignCurrency, True, "ECB")
       End Using
 
@@ -468,7 +468,7 @@ WHERE RI_ID IS NULL", Replace(User.LogonUserID, "'", "''"))
             Dim strTempFile As String = TempPath & fnExport.FileName & "." & fnExport.Extension
             xlsxWriter.WriteXLSX(strTempFile, DataBlock.DataEngine.GetDataTableFromQuery(stmtLimits.GetSQL(), True, Nothing, -1), True, liHeader?.ToArray(), True, False)
             clArchiveStorage.Move(strTempFile, fnExport.BuildUp(), True)
-            ShellExecute("OPEN", CStr(clArchiveStorage.DefaultStorage.AccessAsWindowsFile(fnExport.BuildUp())))
+            ShellExecute("OPEN", CStr(clArchiveStorage.DefaultStorage.AccessAsWindowsFile(fnExport.BuildUp(), Nothing)))
          End If
       Else
          ShowError(_T("Export nicht möglich"))

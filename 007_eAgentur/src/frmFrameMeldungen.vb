@@ -1117,7 +1117,7 @@ Public Class frmFrameMeldungen
         If oFrm.ShowAndProcessSQL(strAU, False) = DialogResult.OK Then
             ' The dialog result is read from strAU: the first part is the end date, the second the
             ' user the reminders are assigned to.
-            Dim lstSplits = strAU.Split("#,#")
+            Dim lstSplits = strAU.Split({"#,#"}, StringSplitOptions.None)
             Dim dtUpToDate As Date = MakeDate(lstSplits(0).Trim())
             Dim usedUserId As String = lstSplits(1)
             Dim oSQL = New clSQLQueryNew(xtbl.MT.Table)

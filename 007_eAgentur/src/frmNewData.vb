@@ -646,10 +646,10 @@ Public Class frmNewData
             ' Allowed characters here: all characters allowed by xtbl.VT.VT0000
 
             If If(Mode = enDataMode.enPreentered,
-                  txtNumber.Text.Split(", ")(0),
+                  txtNumber.Text.Split({", "}, StringSplitOptions.None)(0),
                   txtNumber.Text) <>
                 StripSpaces(StripChar(If(Mode = enDataMode.enPreentered,
-                                         txtNumber.Text.Split(", ")(0),
+                                         txtNumber.Text.Split({", "}, StringSplitOptions.None)(0),
                                          txtNumber.Text),
                                       "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz_-.#\@" &
                                       Settings.DBProps.AdditionalAllowedIDCharacters.Value, True)) Then

@@ -16,6 +16,12 @@ Partial Public Module mdFieldmap
             ShowDeprecationErrorOnce("mdFieldMap.JoinMapEntry.New")
         End Sub
 
+        ''' <summary> Verknüpfung nur für eine Abfrage (From.AddTable): ohne Oberfläche, Löschsperre, Referenz und Index.
+        ''' </summary>
+        Public Sub New(strTable1 As String, strTable2 As String, strField1 As String, strField2 As String, strOwner1 As String, strOwner2 As String)
+            Me.New(strTable1, strTable2, strField1, strField2, strOwner1, strOwner2, Nothing, False, False, False, False, False, False)
+        End Sub
+
 
         Public Sub New(strTable1 As String, strTable2 As String, strField1 As String, strField2 As String,
             strOwner1 As String, strOwner2 As String,

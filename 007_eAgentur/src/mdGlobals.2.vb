@@ -983,7 +983,7 @@ Partial Public Module mdGlobals
     ''' Serializers built with overrides or extra types generate a new assembly on each
     ''' construction, which is why instances are reused rather than recreated.
     ''' </summary>
-    Public Function GetCachedXmlSerializer(type As Type, attrOverrides As System.Xml.Serialization.XmlAttributeOverrides, extraTypes() As Type, root As XmlRootAttribute, defaultNamespace As String, ByVal initFunc As Action(Of XmlSerializer)) As XmlSerializer
+    Public Function GetCachedXmlSerializer(type As Type, attrOverrides As System.Xml.Serialization.XmlAttributeOverrides, extraTypes() As Type, root As XmlRootAttribute, Optional defaultNamespace As String = Nothing, Optional ByVal initFunc As Action(Of XmlSerializer) = Nothing) As XmlSerializer
         Dim builder As New Text.StringBuilder
         builder.Append(type.FullName & type.GetHashCode())
         If extraTypes IsNot Nothing Then

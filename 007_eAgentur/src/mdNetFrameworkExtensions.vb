@@ -96,6 +96,29 @@ Public Module mdNetFrameworkExtensions
         End Using
     End Function
 
+    ''' <summary> Enumerable.FirstOrDefault/LastOrDefault neuerer .NET-Versionen mit eigenem Vorgabewert.</summary>
+    <Extension()>
+    Public Function FirstOrDefault(Of T)(ByVal colSource As IEnumerable(Of T), ByVal oDefault As T) As T
+        For Each oItem In colSource
+            Return oItem
+        Next
+        Return oDefault
+    End Function
+
+    <Extension()>
+    Public Function LastOrDefault(Of T)(ByVal colSource As IEnumerable(Of T), ByVal oDefault As T) As T
+        Return If(colSource.Any(), colSource.Last(), oDefault)
+    End Function
+
+    ''' <summary> HttpClient.GetStringAsync mit CancellationToken neuerer .NET-Versionen; wirft bei einem Fehlerstatus.</summary>
+    <Extension()>
+    Public Async Function GetStringAsync(ByVal oClient As Net.Http.HttpClient, ByVal strUri As String, ByVal oCancelToken As Threading.CancellationToken) As Task(Of String)
+        Using oResponse = Await oClient.GetAsync(strUri, oCancelToken)
+            oResponse.EnsureSuccessStatusCode()
+            Return Await oResponse.Content.ReadAsStringAsync()
+        End Using
+    End Function
+
 End Module
 
 End Namespace

@@ -122,7 +122,7 @@ Public Class clUrl
                         Redirect = $"/{Url(0)}/{Url(1)}/{PrefixKey}{Key}/{PrefixOwner}{Owner}"
                     Else
                         'Als Seite zurückgeben
-                        FullUrl = FullUrl.Split("\Page\")(0) & ".html"
+                        FullUrl = FullUrl.Split({"\Page\"}, StringSplitOptions.None)(0) & ".html"
                         MimeType = clMimeData.GetMimeType(FullUrl)
                         UrlType = enUrlType.enPage
                     End If
