@@ -4,7 +4,7 @@ Public Class MusterPdfReport
 
     Public Overrides Sub Report_Start(sender As clPDFReport, e As mdBaseScripts.BasePdfReport.PdfReportEventArgs)
 
-        Dim oPDF As garveLin.Net.Tools.WritablePdf
+        Dim oPDF As garveLin.Net.Tools.Pdf
         Dim oPage As garveLin.Net.Tools.WritablePdfPage
         ' The upper bound is PageCount, so slot 0 stays 0. With 3 pages, slots 1 to 3 hold 3, 2,
         ' 1.

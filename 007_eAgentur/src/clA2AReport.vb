@@ -431,7 +431,7 @@ Partial Public Class clA2AReport
         Dim strSQLTmp = mstrSQL
         Dim strPersNameSql = "'Unbekannt'"
 
-        Dim SqlFilterGrid = New mdSQLSplit.clSQLSplit(strSQLTmp)
+        Dim SqlFilterGrid = New clSQLSplit(strSQLTmp)
         ' DECLARE parameters are split off the inner query and re-emitted ahead of the outer
         ' SELECT, because they cannot stay inside the derived table.
         Dim sqlParamNewStatement2 = SqlFilterGrid.SQLParameters 'vars

@@ -1014,7 +1014,7 @@ Imports Veldevik.Syntax
 
                 'Anzahl der Beteiligungen, die an Intermediaries gehen, ermitteln
                 Dim sql3 As New clSQLQueryNew(xtbl.PR.Table)
-                sql3.From.AddTable(xtbl.AD.Table, JOIN_TYPE.INNER_JOIN, New mdFieldmap.JoinMapEntry("21", "B0", "216B0", "B0000", "21724", "B0999", Nothing, True))
+                sql3.From.AddTable(xtbl.AD.Table, JOIN_TYPE.INNER_JOIN, New mdFieldmap.JoinMapEntry("21", "B0", "216B0", "B0000", "21724", "B0999", Nothing, True, False, False, False, False, False))
                 sql3.Fields.Add(New clSQLQueryNew.clGroupFunctionField("21000", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount))
                 sql3.Where.Parts.Add(New clSQLQueryNew.clConditionIn("21000", sql1))
                 sql3.Where.AddSimplePart("B0808", oRow.FieldData("B0808").ValueString, enClause_Operator.Clause_NotEqual)
@@ -1027,7 +1027,7 @@ Imports Veldevik.Syntax
                 sql4.Distinct = False
                 sql4.Fields.Clear()
                 sql4.Fields.Add(New clSQLQueryNew.clGroupFunctionField("21000", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount))
-                sql4.From.AddTable(xtbl.PR.Table, JOIN_TYPE.INNER_JOIN, New mdFieldmap.JoinMapEntry("21", "80", "21999", "80999", "21999", "80999", Nothing, True))
+                sql4.From.AddTable(xtbl.PR.Table, JOIN_TYPE.INNER_JOIN, New mdFieldmap.JoinMapEntry("21", "80", "21999", "80999", "21999", "80999", Nothing, True, False, False, False, False, False))
                 sql4.Where.Parts.Add(filter1)
 
                 If oDataBlock.DataEngine.GetIntFromQuery(sql2.GetSQL) Then

@@ -137,7 +137,7 @@ Public Class clAddressTemplates
                                                          Dim oFieldEntry = FieldMap.FieldbyRealName(strFieldName)
 
                                                          If oFieldEntry IsNot Nothing Then
-                                                             Dim strParamType As String = DBLayer.GetSQLFieldType(oFieldEntry.FieldType)
+                                                             Dim strParamType As String = DBLayer.GetSQLFieldType(oFieldEntry.FieldType, oFieldEntry.FieldID.EndsWith("999"))
                                                              udfParams.Add(strFieldName, strParamType)
                                                          Else
                                                              Return oMatch.Value

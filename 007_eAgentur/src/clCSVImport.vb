@@ -584,15 +584,23 @@ Public Class clCSVImport
     End Function
 
     Private Function GetRecordsetFromXLS(oInput As System.IO.Stream) As DataTable
-        Dim oExcelReader As ExcelDataReader.ExcelDataReader
+        Dim oExcelReader As ExcelDataReader.IExcelDataReader
         Try
-            oExcelReader = New ExcelDataReader.ExcelDataReader(oInput)
+            oExcelReader = ExcelDataReader.ExcelReaderFactory.CreateBinaryReader(oInput)
 
             ' Only the first worksheet is read. A workbook without sheets returns Nothing.
-            If oExcelReader.WorkbookData.Tables.Count > 0 Then
+            If oExcelReader.ResultsCount > 0 Then
                 Dim rs As New DataTable
                 Dim oRow As DataRow
-                Dim oWS = oExcelReader.WorkbookData.Tables(0)
+                Dim oWS As New DataTable
+                For c As Integer = 1 To oExcelReader.FieldCount
+                    oWS.Columns.Add(Nothing, GetType(Object))
+                Next
+                While oExcelReader.Read()
+                    Dim arrValues(oExcelReader.FieldCount - 1) As Object
+                    oExcelReader.GetValues(arrValues)
+                    oWS.Rows.Add(arrValues)
+                End While
                 Dim arrRow(oWS.Columns.Count - 1 - CellOffsetColumn + 1) As String
                 Dim i As Integer = CellOffsetRow
                 Dim y As Integer = oWS.Rows.Count - 1

@@ -357,44 +357,44 @@ Public Class clCarer
 			oSQLQuery = New clSQLQuery(Me.DataBlock)
 
 			oSQLQuery.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_SELECTGROUP
-			oSQLQuery.AddTable(xtbl.KB.Table.ID, "")
-			oSQLQuery.AddField(xtbl.KB.Summe, "", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMSum, clSQLQuery.enExpressionType.NormalField, "")
+			oSQLQuery.AddTable(xtbl.BB.TableID, "")
+			oSQLQuery.AddField(xtbl.BB.BuchungsSumme, "", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMSum, clSQLQuery.enExpressionType.NormalField, "")
 			' Grouping by the VAT rate yields one summed row per rate, so the loop below can
 			' convert each rate group separately before adding it to the balance.
-			oSQLQuery.AddField(xtbl.KB.UStSatz, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+			oSQLQuery.AddField(xtbl.BB.VAT, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
 
 			' An array of booking types is OR'ed together. A single value of -1, the default,
 			' means no booking-type filter.
 			If IsArray(lType) Then
 				For Each vBuchungsart In lType
-					oSQLQuery.AddSimpleWhereClause(xtbl.KB.BuchungsArt, vBuchungsart, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_SUB_OR, False)
+					oSQLQuery.AddSimpleWhereClause(xtbl.BB.BuchungsSchluessel, vBuchungsart, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_SUB_OR, False)
 				Next
 			Else
 				If mdTypes.MakeInt(lType) <> -1 Then
-					oSQLQuery.AddSimpleWhereClause(xtbl.KB.BuchungsArt, lType, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_SUB_OR, False)
+					oSQLQuery.AddSimpleWhereClause(xtbl.BB.BuchungsSchluessel, lType, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_SUB_OR, False)
 				End If
 			End If
 
 			' Both date bounds are inclusive, and a Nothing bound is left open.
 			If Not dFromDate Is Nothing Then
-				oSQLQuery.AddSimpleWhereClause(xtbl.KB.Buchungsdatum, dFromDate, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreater, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.BB.BuchungsDatum, dFromDate, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreater, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
 			If Not dToDate Is Nothing Then
-				oSQLQuery.AddSimpleWhereClause(xtbl.KB.Buchungsdatum, dToDate, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorLess, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.BB.BuchungsDatum, dToDate, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorLess, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
 			If mdTools.IsNotEmpty(strZahlfirma) Then
-				oSQLQuery.AddSimpleWhereClause(xtbl.KB.Zahlungsfirma, strZahlfirma, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.BB.Zahlfirma, strZahlfirma, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
 			If strCurrency <> "" Then
-				oSQLQuery.AddSimpleWhereClause(xtbl.KB.Waehrung, strCurrency, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.BB.Currency, strCurrency, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
 			' Always restricted to this carer and owner, whatever the other filters are.
-			oSQLQuery.AddSimpleWhereClause(xtbl.KB.BeNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.KB.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.BB.BeNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.BB.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 
 			objVBs = Me.DataBlock.GetDataEngine.GetListFromQuery(oSQLQuery)
 
@@ -480,18 +480,18 @@ Public Class clCarer
 				oRowData.SetAutoCounterKey(xtbl.EB.Table, Me.DataBlock)
 				oRowData.Owner = Me.Owner
 
-				oRowData.SetFieldData(xtbl.EB.BetreuerNr, Me.Key, False)
-				oRowData.SetFieldData(xtbl.EB.Aktiv, True, False)
-				oRowData.SetFieldData(xtbl.EB.Bezeichnung, strProperty, False)
+				oRowData.SetFieldData(xtbl.EB.Key, Me.Key, False)
+				oRowData.SetFieldData(xtbl.EB.IsProperty, True, False)
+				oRowData.SetFieldData(xtbl.EB.[Property], strProperty, False)
 
 				' A Nothing date leaves the field empty, which the queries in HasProperty and
 				' GetPropertyValue treat as open.
 				If dVon <> Nothing Then
-					oRowData.SetFieldData(xtbl.EB.Datum, dVon, False)
+					oRowData.SetFieldData(xtbl.EB.TerminBeginn, dVon, False)
 				End If
 
 				If dBis <> Nothing Then
-					oRowData.SetFieldData(xtbl.EB.Datum_bis, dBis, False)
+					oRowData.SetFieldData(xtbl.EB.TerminEnde, dBis, False)
 				End If
 
 				oRowData.Save(Me.DataBlock)
@@ -506,13 +506,13 @@ Public Class clCarer
 			Dim oSQLQuery As clSQLQuery
 			oSQLQuery = New clSQLQuery(Me.DataBlock)
 
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.BetreuerNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Key, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Aktiv, True, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Bezeichnung, strProperty, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.IsProperty, True, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.[Property], strProperty, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			If dStichtag <> Nothing Then
-				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Datum, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorLessorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Datum_bis, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreaterorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.EB.TerminBeginn, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorLessorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.EB.TerminEnde, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreaterorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
 			oSQLQuery.AddField(xtbl.EB.ID, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
@@ -532,13 +532,13 @@ Public Class clCarer
 			Dim oSQLQuery As clSQLQuery
 			oSQLQuery = New clSQLQuery(Me.DataBlock)
 
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.BetreuerNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Key, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Aktiv, True, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Bezeichnung, strProperty, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.IsProperty, True, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.[Property], strProperty, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			If dStichtag <> Nothing Then
-				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Datum, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorLessorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-				oSQLQuery.AddSimpleWhereClause(xtbl.EB.Datum_bis, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreaterorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.EB.TerminBeginn, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorLessorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+				oSQLQuery.AddSimpleWhereClause(xtbl.EB.TerminEnde, dStichtag, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_EqualorGreaterorNull, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			End If
 
 			oSQLQuery.AddField(xtbl.EB.Bemerkung, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
@@ -567,10 +567,10 @@ Public Class clCarer
 
 			Dim strOldProperties, strNewProperties, strProperties As String
 			strOldProperties = ""
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.BetreuerNr, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Key, Me.BetreuerNr, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
 			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Owner, Me.Owner, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddSimpleWhereClause(xtbl.EB.Aktiv, True, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
-			oSQLQuery.AddField(xtbl.EB.Bezeichnung, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
+			oSQLQuery.AddSimpleWhereClause(xtbl.EB.IsProperty, True, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, enClause_Operator.Clause_Equals, WHERE_CLAUSE_LOGIC.LOGIC_AND, False)
+			oSQLQuery.AddField(xtbl.EB.[Property], "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, clSQLQuery.enExpressionType.NormalField, "")
 
 			objVBs = Me.DataBlock.DataEngine.GetListFromQuery(oSQLQuery, True)
 

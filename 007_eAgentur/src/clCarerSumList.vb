@@ -211,19 +211,19 @@ Public Class clCarerSumList
                             Else
 
                                 ' Without central events the receipt is a DO row for the
-                                ' intermediary and receipt number whose T55808 is null. Only
-                                ' the first row in T55000 order is used.
+                                ' intermediary and receipt number whose Invalidated is null. Only
+                                ' the first row in ID order is used.
                                 Dim oReceipts As New clSQLQuery(DataBlock)
-                                oReceipts.AddFields({xtbl.DO.T55000, xtbl.DO.T55809})
-                                oReceipts.AddSimpleWhereClause(xtbl.DO.T55650, osum.BeNr)
-                                oReceipts.AddSimpleWhereClause(xtbl.DO.T55800, osum.BelegNr)
-                                oReceipts.AddSimpleWhereClause(xtbl.DO.T55808, Nothing, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_IS)
-                                oReceipts.AddOrderClause(xtbl.DO.T55000, True)
+                                oReceipts.AddFields({xtbl.DO.ID, xtbl.DO.Uploaded})
+                                oReceipts.AddSimpleWhereClause(xtbl.DO.BeNr, osum.BeNr)
+                                oReceipts.AddSimpleWhereClause(xtbl.DO.DocumentNr, osum.BelegNr)
+                                oReceipts.AddSimpleWhereClause(xtbl.DO.Invalidated, Nothing, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_IS)
+                                oReceipts.AddOrderClause(xtbl.DO.ID, True)
                                 oReceipts.MaxRecords = 1
                                 Dim oT As DataTable = DataBlock.GetDataEngine().GetDataTableFromQuery(oReceipts.SQL)
                                 If oT.Rows.Count > 0 Then
                                     osum.ReceiptID = MakeText(oT.Rows(0)(0))
-                                    ' A null T55809 leaves Uploaded as Nothing instead of
+                                    ' A null Uploaded leaves Uploaded as Nothing instead of
                                     ' DBNull.
                                     osum.Uploaded = IIf(oT.Rows(0)(1) Is DBNull.Value, Nothing, oT.Rows(0)(1))
                                 End If
@@ -354,11 +354,11 @@ Public Class clCarerSumList
                             Else
 
                                 Dim oReceipts As New clSQLQuery(DataBlock)
-                                oReceipts.AddFields({xtbl.DO.T55000, xtbl.DO.T55809})
-                                oReceipts.AddSimpleWhereClause(xtbl.DO.T55650, osum.BeNr)
-                                oReceipts.AddSimpleWhereClause(xtbl.DO.T55800, osum.BelegNr)
-                                oReceipts.AddSimpleWhereClause(xtbl.DO.T55808, Nothing, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_IS)
-                                oReceipts.AddOrderClause(xtbl.DO.T55000, True)
+                                oReceipts.AddFields({xtbl.DO.ID, xtbl.DO.Uploaded})
+                                oReceipts.AddSimpleWhereClause(xtbl.DO.BeNr, osum.BeNr)
+                                oReceipts.AddSimpleWhereClause(xtbl.DO.DocumentNr, osum.BelegNr)
+                                oReceipts.AddSimpleWhereClause(xtbl.DO.Invalidated, Nothing, "", clSQLQuery.GROUPFUNC.GROUPFUNC_GROUP, mdPublicEnums.enClause_Operator.Clause_IS)
+                                oReceipts.AddOrderClause(xtbl.DO.ID, True)
                                 oReceipts.MaxRecords = 1
                                 Dim oT As DataTable = DataBlock.GetDataEngine().GetDataTableFromQuery(oReceipts.SQL)
                                 If oT.Rows.Count > 0 Then
@@ -849,7 +849,7 @@ Public Class clCarerSumList
                             ' A RecNr of 0 means no stored document. Otherwise the DO row and
                             ' document number are removed only if DeleteDocument reports
                             ' success; on failure both stay.
-                            Dim RecNr As Integer = BEDeleteRow.FieldData(xtbl.DO.T55810).ValueInteger
+                            Dim RecNr As Integer = BEDeleteRow.FieldData(xtbl.DO.UploadID).ValueInteger
 
                             If RecNr = 0 OrElse DeleteDocument(DataBlock, osum.Carer, RecNr) Then
                                 If osum.ReceiptID IsNot Nothing Then

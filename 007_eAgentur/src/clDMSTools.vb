@@ -1026,7 +1026,7 @@ Public Class clDMSTools
                     Else
                         'FI, VA, ...
                         Dim oRow = DataBlock.QueryRow(oIdentifier, False)
-                        If oRow.Status <> clDataEngine.enQueryStatus.enQueryOk Then
+                        If oRow.Status <> clRowData.enRowStatus.enReady Then
                             Return " Record not found " & oIdentifier.ToString()
                         End If
 

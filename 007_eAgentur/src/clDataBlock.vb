@@ -61,6 +61,9 @@ Public Class clDataBlock
     enFillDescAndLists = enFillDesc Or enFillLists
     enFillFieldsAndLists = enFillFields Or enFillLists
     enFillAll = enFillDesc Or enFillFields Or enFillLists
+    ''' <summary>The parent record (base) of a detail control is replaced or reset.</summary>
+    enReplaceBase = 8
+    enResetBase = 16
   End Enum
 #End Region
 

@@ -126,9 +126,9 @@ Public Class clDataChangeEvent_AccountingMandator
 		' Skipped unless at least one mapped accounting field exists in FieldMap. Only product
 		' fields whose mapped target exists are copied.
 		If mdGlobals.FieldMap.Keys.Any(Function(strTest) mdFieldmap.ProductAccountingFieldMapping.Values.ToList.Contains(strTest)) Then
-			Dim oSql As New clSQLQueryNew(xtbl.AcountingItem.Table)
-			oSql.Where.AddSimplePart(xtbl.AcountingItem.Me_ProductID.FieldID, oRow.Key)
-			oSql.Where.AddSimplePart(xtbl.AcountingItem.Owner_ProductID.FieldID, oRow.Key)
+			Dim oSql As New clSQLQueryNew(xtbl.PR.Table)
+			oSql.Where.AddSimplePart(xtbl.PR.Produktname, oRow.Key)
+			oSql.Where.AddSimplePart(xtbl.PR.Owner, oRow.Key)
 			For Each oRowItem In oSql.GetRowDataList(oDataBlock)
 				For Each oFieldData In oRow.Fields
 					If mdFieldmap.ProductAccountingFieldMapping.ContainsKey(oFieldData.FieldID) Then
@@ -153,10 +153,10 @@ Public Class clDataChangeEvent_AccountingMandator
 	End Sub
 
 	Private Shared Sub UpdateDistributor(oDataBlock As clDataBlock, oRow As clRowData, lType As clDataChangeEventMgr.enChangeEventMessageType)
-		' Same pattern as UpdateProduct, matching accounting items by their Distributor field.
+		' Same pattern as UpdateProduct, for the distributor (AF) row whose key is the accounting mandator's.
 		If mdGlobals.FieldMap.Keys.Any(Function(strTest) mdFieldmap.DistributorAccountingFieldMapping.Values.ToList.Contains(strTest)) Then
-			Dim oSql As New clSQLQueryNew(xtbl.AcountingItem.Table)
-			oSql.Where.AddSimplePart(xtbl.AcountingItem.Distributor.FieldID, oRow.Key)
+			Dim oSql As New clSQLQueryNew(xtbl.AF.Table)
+			oSql.Where.AddSimplePart(xtbl.AF.FirmaID, oRow.Key)
 			For Each oRowItem In oSql.GetRowDataList(oDataBlock)
 				For Each oFieldData In oRow.Fields
 					If mdFieldmap.DistributorAccountingFieldMapping.ContainsKey(oFieldData.FieldID) Then

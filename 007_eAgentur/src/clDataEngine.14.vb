@@ -17,6 +17,7 @@ Partial Public Class clDataEngine
         enCannotChangeID = 20    'ID kann zwar gelesen werden, aber nicht geschrieben (Berechtigungsfehler?)
         enIDAlreadyExists = 21    'Die neue ID existiert bereits
         enTargetRecordDirtyInDeletedTable = 30  'ziehl record ist dirty in deleted tabelle (wenn er geloscht wurde) (nur SQL version1)
+        enPreviousRecordDirtyInDeletedTable = 31  'bisheriger record ist dirty in deleted tabelle
 
     End Enum
 

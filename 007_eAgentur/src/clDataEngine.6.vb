@@ -354,7 +354,7 @@ Partial Public Class clDataEngine
 #End Region
 
 #Region "Add Data"
-    Public Function PrepareAddnew(DataBlock As clDataBlock, oIdentifier As clRowIdentifier, oParentIdentifier As clRowIdentifier) As clRowData
+    Public Function PrepareAddnew(DataBlock As clDataBlock, oIdentifier As clRowIdentifier, Optional oParentIdentifier As clRowIdentifier = Nothing) As clRowData
         Dim recData As clRowData = Nothing
 
         If Not oIdentifier Is Nothing Then

@@ -378,6 +378,19 @@ Partial Public Class clDataEngine
         Return GetDataReaderFromQuery(ExecLayer, oQuery, False, Nothing, arrParameters, bThrowExceptions, bTrace, nCommandTimeoutSecs)
     End Function
 
+    ''' <summary>
+    ''' Runs the query and adds one object per row, made by oRowFactoryFunction from the reader, to a new list T.
+    ''' </summary>
+    Public Function Query(Of T As {IList, New})(oQuery As Object, oRowFactoryFunction As Func(Of IDataReader, Object)) As T
+        Dim colResult As New T
+        Using oReader As DbDataReader = GetDataReaderFromQuery(oQuery)
+            While oReader.Read()
+                colResult.Add(oRowFactoryFunction(oReader))
+            End While
+        End Using
+        Return colResult
+    End Function
+
     Friend Shared Function GetDataReaderFromQuery(oExecLayer As clExecLayer, oQuery As Object, bDisconnectRecordset As Boolean, oChangeHandler As Microsoft.Data.SqlClient.OnChangeEventHandler, arrParameters() As DbParameter, bThrowExceptions As Boolean, bTrace As Boolean, nCommandTimeoutSecs As Integer, Optional enComandBehavior As CommandBehavior = CommandBehavior.SequentialAccess) As DbDataReader
         Dim strQuery As String
         ' Anything that is neither query class is converted to a String and run as SQL text.

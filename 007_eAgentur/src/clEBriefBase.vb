@@ -314,7 +314,7 @@ Public MustInherit Class clEBriefBase
                                     ' Outside server storage, or when the target folder is
                                     ' missing, the blob goes to a new temporary file instead
                                     ' of the spool path.
-                                    If storage.StorageProvider.ArchiveStorageType <> enArchiveStorageType.SERVER Then
+                                    If storage.StorageProvider.ArchiveStorageType <> enArchiveStorageProvider.WindowsFileSystem Then
 
                                         path = GetTemporaryFileName(fn.Extension, False, "", "").BuildUp
                                     ElseIf Not IO.Directory.Exists(New IO.FileInfo(path).Directory.FullName) Then

@@ -393,13 +393,13 @@ Partial Public Class clExecLayer
     ''' <summary>
     ''' Wie ExportXml, im Format, das der XML-Transferserver ausliefert und clSyncSystem einliest: die Texte
     ''' sind nicht kodiert (info StringEncoding="None"), leere Werte stehen als [[NULL]], und am Ende nennt
-    ''' result rows die Zahl der Zeilen.
+    ''' result rows die Zahl der Zeilen. arrParams sind die Parameter der Abfrage.
     ''' </summary>
-    Public Function ExportXmltransferServerXml(ByVal strTableID As String, ByVal lstFields As List(Of mdFieldmap.FieldMap.Entry), ByVal strSQL As String, ByVal nTimeout As Integer) As String
-        Return ExportXmlCore(lstFields, strSQL, nTimeout, True)
+    Public Function ExportXmltransferServerXml(ByVal strTableID As String, ByVal lstFields As List(Of mdFieldmap.FieldMap.Entry), ByVal strSQL As String, ByVal nTimeout As Integer, Optional ByVal arrParams As IEnumerable(Of DbParameter) = Nothing) As String
+        Return ExportXmlCore(lstFields, strSQL, nTimeout, True, arrParams)
     End Function
 
-    Private Function ExportXmlCore(ByVal lstFields As List(Of mdFieldmap.FieldMap.Entry), ByVal strSQL As String, ByVal nTimeout As Integer, ByVal bTransferServer As Boolean) As String
+    Private Function ExportXmlCore(ByVal lstFields As List(Of mdFieldmap.FieldMap.Entry), ByVal strSQL As String, ByVal nTimeout As Integer, ByVal bTransferServer As Boolean, Optional ByVal arrParams As IEnumerable(Of DbParameter) = Nothing) As String
         Dim oText As New IO.StringWriter(Globalization.CultureInfo.InvariantCulture)
         Dim nRows As Integer = 0
         Using oWriter = Xml.XmlWriter.Create(oText, New Xml.XmlWriterSettings With {.OmitXmlDeclaration = True})
@@ -409,7 +409,7 @@ Partial Public Class clExecLayer
                 oWriter.WriteAttributeString("StringEncoding", "None")
                 oWriter.WriteEndElement()
             End If
-            Using oReader = ExecuteDataReader(strSQL, Nothing, Nothing, True, True, nTimeout)
+            Using oReader = ExecuteDataReader(strSQL, arrParams, Nothing, True, True, nTimeout)
                 Do While oReader.Read()
                     nRows += 1
                     oWriter.WriteStartElement("row")

@@ -1040,7 +1040,7 @@ Partial Public Class clFileTransmission
                                 vbNewLine & "Hinweise: " & vbNewLine & String.Join(vbNewLine, colHints.ToArray)
                         End If
                     Catch ex As Exception
-                        ShowInfo(, _T("Fehler beim Parsen des XMLs"), _T("Das Ergebnis-GetXmlNamespace konnte nicht korrekt geparst werden" & vbNewLine & "Die Rückmeldung wurde korrekt gespeichert."), strData)
+                        ShowInfo(Nothing, _T("Fehler beim Parsen des XMLs"), _T("Das Ergebnis-GetXmlNamespace konnte nicht korrekt geparst werden" & vbNewLine & "Die Rückmeldung wurde korrekt gespeichert."), strData)
                     End Try
                 Else
                     oResult.InnerText = strData
@@ -1664,6 +1664,25 @@ Partial Public Class clFileTransmission
             Save()
         End If
     End Sub
+
+    ''' <summary>
+    ''' Lädt die Datei über DIP hoch. Die Datentransfernummer des Uploads wird die ExtID der Datei, unter
+    ''' der UpdateSingleFeedbackDIP das Protokoll später abholt.
+    ''' </summary>
+    Private Function SubmitDIP() As Boolean
+        Dim oDIP As New clDIPAPI(DataBlock, GetDIPSettings())
+        Dim strTransferID As String = oDIP.UploadStart()
+        oDIP.Upload(clArchiveStorage.ReadAllBytes(FilePath), FileName, strTransferID)
+        oDIP.UploadFinish(strTransferID)
+
+        File.ExtID = strTransferID
+        File.Save()
+        Submitted = Now
+        SubmittedBy = User.UserID
+        Save()
+
+        Return True
+    End Function
 
     Private Function GetDIPSettings() As clSettings.clWebSetting
         Dim oActConf = clKiStAMManager.clElmaAccountConfiguration.GetConfiguration(GetIssuerKey)

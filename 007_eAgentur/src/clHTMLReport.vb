@@ -472,6 +472,19 @@ Partial Public Class clHTMLReport
     End Function
 
     ''' <summary>
+    ''' Die Übersetzungszeilen (Tabelle IN) zu arrKeys: je Schlüssel die der Sprache strLanguage oder,
+    ''' fehlt sie, die der Sprache strDefaultLanguage.
+    ''' </summary>
+    Private Shared Function GetTranslations(oDataBlock As clDataBlock, arrKeys As String(), strLanguage As String, strDefaultLanguage As String) As Dictionary(Of String, clRowData)
+        Dim oSQL As New clSQLQueryNew(xtbl.IN.Table, enSqlFlags.None)
+        oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.IN.ID, arrKeys))
+        oSQL.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.IN.Language, {strLanguage, strDefaultLanguage}))
+        Dim colRows = oDataBlock.GetDataEngine.GetListNew(oSQL).Rows
+        Dim GetRow = Function(strKey As String, strLang As String) colRows.FirstOrDefault(Function(r) r.FieldData(xtbl.IN.ID, Nothing).ValueString = strKey AndAlso r.FieldData(xtbl.IN.Language, Nothing).ValueString = strLang)
+        Return arrKeys.Distinct().ToDictionary(Function(strKey) strKey, Function(strKey) If(GetRow(strKey, strLanguage), GetRow(strKey, strDefaultLanguage)))
+    End Function
+
+    ''' <summary>
     ''' Wraps a DataRow so the shared FillHTMLPart can read fields by column name.
     ''' </summary>
     Public Class DataRowAccessor

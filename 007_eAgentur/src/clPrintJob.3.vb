@@ -522,6 +522,7 @@ Partial Public Class clPrintJob
                                                                         oWRInfo.RecordState = .GetString(12)
                                                                         oWRInfo.CaseType = .GetString(13)
                                                                       End With
+                                                                      Return oWRInfo
                                                                     End Function)
             Return oWRList
           End Function)

@@ -427,7 +427,7 @@ Partial Public Class clPrintJob
 			' 7C row that 7D67C points to. If 7C621 is empty, the foreign-key search runs instead.
 			fd = row.FieldData("7D610")
 			If IsNotEmpty(fd.Text) Then
-				fd = DataBlock.GetRow(row.FieldData("7D67C").ValueString, value.Owner, "7C").FieldData("7C621")
+				fd = DataBlock.GetRow(row.FieldData("7D67C").ValueString, value.Owner, "7C", False).FieldData("7C621")
 				Dim KuVId As String = fd.ValueString
 				If IsNotEmpty(KuVId) Then
 					fd = row.FieldData("7D610")

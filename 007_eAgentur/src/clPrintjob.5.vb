@@ -60,7 +60,7 @@ Partial Public Class clPrintJob
                                     ' The exception thrown here is caught just below, so the
                                     ' attachment is only reported and skipped; it never aborts the
                                     ' mail.
-                                    If DataBlock.Rows.ContainsKey(oContextTableMapEntry) AndAlso Not DataBlock.Rows(oContextTableMapEntry).Identifier.IsEmpty AndAlso DataBlock.Rows(oContextTableMapEntry).Status = clDataRow.enStatus.Unchanged Then
+                                    If DataBlock.Rows.ContainsKey(oContextTableMapEntry) AndAlso Not DataBlock.Rows(oContextTableMapEntry).Identifier.IsEmpty AndAlso DataBlock.Rows(oContextTableMapEntry).Status = clRowData.enRowStatus.enReady Then
                                         oContextIdentifier = DataBlock.GetRow(oContextTableMapEntry, False).Identifier
                                     Else
                                         Throw New MimevelException(_TF("Datensatz zur Tabelle {0} fehlt im Datablock. Ein Contextabhänger Anhang kann deshalb nicht gefunden werden.", oTableMapEntry.FriendlyName))

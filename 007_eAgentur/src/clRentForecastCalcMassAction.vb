@@ -1846,7 +1846,7 @@ Public Class clRentForecastCalcMassAction
 
 						, tenants	= (SELECT STRING_AGG({xtblAD.Suchname.FullName}, '; ')  
 										FROM {xtbl.AD.Table}  
-										INNER JOIN {xtbl.MO.Table} ON {xtblMO.AddressID.FullName} = {xtblAD.ID.FullName} AND {xtblMO.Mandator.FullName} = {xtblAD.Owner.FullName}  
+										INNER JOIN {xtbl.MO.Table} ON {xtblMO.AddressID.FullName} = {xtblAD.ID.FullName} AND {xtblMO.Vertrieb.FullName} = {xtblAD.Owner.FullName}  
 										INNER JOIN {xtbl.AI.Table} aiTenant ON aiTenant.{xtblAI.MandatorID.Value} = {xtblMO.ID.Value} AND aiTenant.{xtblAI.MandatorID.Value} = {xtblMO.ID.Value}  
 										WHERE aiTenant.{xtblAI.AgreementID.Value} = {xtblAG.ID.FullName}  
 										  AND aiTenant.{xtblAI.Owner.Value} = {xtblAG.Owner.FullName}  

@@ -449,10 +449,10 @@ Public MustInherit Class clReportingBBk
                     ' An existing share booking is updated in place. Zero values are stored as
                     ' DBNull, and the currency becomes DBNull unless both rows have the field.
                     If rdABFromDB IsNot Nothing Then
-                        rdABFromDB.SetFieldData("8A803", IIf(Not rdAB.ContainsField("8A803") OrElse rdAB.FieldData("8A803").ValueDecimal = 0, DBNull.Value, rdAB.FieldData("8A803").ValueDecimal))
-                        rdABFromDB.SetFieldData("8A802", IIf(Not rdAB.ContainsField("8A802") OrElse rdAB.FieldData("8A802").ValueDecimal = 0, DBNull.Value, rdAB.FieldData("8A802").ValueDecimal))
+                        rdABFromDB.SetFieldData("8A803", IIf(Of Object)(Not rdAB.ContainsField("8A803") OrElse rdAB.FieldData("8A803").ValueDecimal = 0, DBNull.Value, rdAB.FieldData("8A803").ValueDecimal))
+                        rdABFromDB.SetFieldData("8A802", IIf(Of Object)(Not rdAB.ContainsField("8A802") OrElse rdAB.FieldData("8A802").ValueDecimal = 0, DBNull.Value, rdAB.FieldData("8A802").ValueDecimal))
                         If rdAB.ContainsField("8A664") AndAlso rdABFromDB.ContainsField("8A664") Then
-                            rdABFromDB.SetFieldData("8A664", IIf(IsEmpty(rdAB.FieldData("8A664").ValueString), DBNull.Value, rdAB.FieldData("8A664").ValueString))
+                            rdABFromDB.SetFieldData("8A664", IIf(Of Object)(IsEmpty(rdAB.FieldData("8A664").ValueString), DBNull.Value, rdAB.FieldData("8A664").ValueString))
                         Else
                             rdABFromDB.SetFieldData("8A664", DBNull.Value)
                         End If
@@ -529,22 +529,22 @@ Public MustInherit Class clReportingBBk
 
 
     Public Shared Sub FetchValuesFromPreviousPeriod(oCalcTerm As clCalcTerms, dtBD As DataTable, DataBlock As clDataBlock, Optional oForm As clFormWrapper = Nothing, Optional oProgress As clProgressCallback = Nothing)
-        ' The buttons map to Ok (Ja), Custom2 (Auswahl) and Custom3 (Nur leere Werte). Abbruch or
+        ' The buttons map to Button1 (Ja), Button2 (Auswahl) and Button3 (Nur leere Werte). Abbruch or
         ' closing the dialog ends in Case Else.
         Dim nResult As Integer = ShowInfo(oForm, _T("Werte aus der Vorperiode kopieren"), _T("Sollen die Werte aus der Vorperiode kopiert werden?"), , , {_T("Ja"), _T("Auswahl"), _T("Nur leere Werte"), _T("Abbruch")}, TaskDialogIcon.Information)
         Dim bOnlyEmptyValues As Boolean = False
         Dim rdPPFilters As clRowData() = Nothing
         Select Case nResult
-            Case mdGlobals.enResultCodes.Custom2                'Auswahl
+            Case mdTools.enButtons.Button2                'Auswahl
                 rdPPFilters = clReporting.GetMultiValueBoxForReports(DataBlock, DataBlock.GetRow(xtbl.MK.Table))
                 ' An empty selection ends the method here without finishing or disposing a
                 ' progress object passed in by the caller.
                 If rdPPFilters Is Nothing OrElse rdPPFilters.Length = 0 Then Exit Sub
                 GoTo Weiter
-            Case mdGlobals.enResultCodes.Custom3                'Nur leere Werte
+            Case mdTools.enButtons.Button3                'Nur leere Werte
                 bOnlyEmptyValues = True
                 GoTo Weiter
-            Case mdGlobals.enResultCodes.Ok
+            Case mdTools.enButtons.Button1
 Weiter:
                 If oProgress Is Nothing Then oProgress = New clProgressCallback(1)
                 oProgress.ProgressMax = dtBD.Rows.Count

@@ -82,8 +82,8 @@ Partial Public Class clReportingBBkAWS
                                            <FORMULAR-K4 neu=<%= MeldungsTeil.NeuMeldungGrund %> selbstaendig=<%= ConvertBool(MeldungsTeil.MelderSelbstaendig) %>>
                                                <WIRTSCHAFTSZWEIG><%= clReporting.FixString(MeldungsTeil.MelderWirtschaftszweig) %></WIRTSCHAFTSZWEIG>
                                                <RECHTSFORM><%= Produkt.GetAddress.Rechtsform %></RECHTSFORM>
-                                               <%= mDetailsKx.Where(Function(md) (Not md.Mittelbar)).Select(Function(md) md.GetPaket) %>
-                                               <%= mDetailsKx.Where(Function(md) md.Mittelbar).Select(Function(md) md.GetMittelbar) %>
+                                               <%= mDetailsKx.Where(Function(md) (Not md.Mittelbar)).Select(Function(md) md.GetK4D(MeldungsTeil)) %>
+                                               <%= mDetailsKx.Where(Function(md) md.Mittelbar).Select(Function(md) md.GetK4I(MeldungsTeil)) %>
                                                <%= mDetailsAbgang.Select(Function(md) md.GetAbgang) %>
                                                <MITTEILUNG><%= clReporting.FixString(RemoveVbCrLf(MeldungsTeil.Mitteilung)) %></MITTEILUNG>
                                            </FORMULAR-K4>

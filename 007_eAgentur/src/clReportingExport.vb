@@ -222,7 +222,7 @@ Public Class clReportingExport
             Dim oJob As New clPrintJob(DataBlock, rdRE.Identifier)
             oJob.AdditionalFillValues.AddOrSet("PL_Produkt", strProduct)
 
-            Dim rrpt As New clDataReport(DataBlock, rdRE, oJob)
+            Dim rrpt As New clDataReport(DataBlock, rdRE, oJob, Nothing, False, Nothing)
             rrpt.RunReport()
             Return rrpt.FillPlaceholders(rdRE.FieldData("90807").ValueString)
         End If

@@ -418,7 +418,7 @@ Public Class clReportingFATCA
 
         clControlValidator.ValidateValue(strGIIN, clControlValidatorType.enGIIN, "", strDescription, oValidationRes)
 
-        If oValidationRes.Result <> clControlValidatorResult.enResult.Success Then
+        If oValidationRes.Result <> clControlValidatorResult.enValidationResult.enOK Then
             Dim oError As New clError
             oError.Description = strDescription
             oError.AdditionalInfo = oValidationRes.Message

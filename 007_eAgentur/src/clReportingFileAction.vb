@@ -311,7 +311,7 @@ Public Class clReportingFileAction
 				 enReportingFileAction.enCreateCorrectionFile,
 				 enReportingFileAction.enCreateDeletionFile,
 				 enReportingFileAction.enCreateChangeFile
-				ReportingInteraction = New clReportingCreateReportInteraction(oProgress, oRI, ReportingType, GetSubmissionType(bTest), Nothing)
+				ReportingInteraction = New clReportingCreateReportInteraction(oProgress, oRI, GetSubmissionType(bTest), Nothing)
 			Case enReportingFileAction.enApprove
 				ReportingInteraction = New clApproveFileInteraction(oProgress, oRI, ReportingType)
 			Case enReportingFileAction.enSubmit

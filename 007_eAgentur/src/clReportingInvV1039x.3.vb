@@ -66,8 +66,8 @@ Partial Public Class clReportingInvV1039x
                     row.SetFieldData("60812", 1)
                 End If
             Else
-                Dim oRate As clExchangeRate = clExchangeRate.GetExchangeRate(Datablock, dtInitialDate, "ECB", curr, DBConst.BaseCurrency)
-                If (curr = DBConst.BaseCurrency) Then
+                Dim oRate As clExchangeRate = clExchangeRate.GetExchangeRate(Datablock, dtInitialDate, "ECB", curr, "EUR")
+                If (curr = "EUR") Then
                     row.SetFieldData("60812", 1)
                 Else
                     row.SetFieldData("60812", If(oRate Is Nothing, 1, oRate.Rate))

@@ -219,7 +219,7 @@ Partial Public Class clReportingInvV1039x
 
             ' Only the first definition row with this keyword is used. Any further rows with
             ' the same keyword are ignored.
-            Dim rdPP = arrAufbau.Where(Function(r As clRowData) r.FieldValue("KEYWORD") = keyword).FirstOrDefault()
+            Dim rdPP = arrAufbau.Where(Function(r As clRowData) r.FieldData(xtbl.MA.Keyword).ValueString = keyword).FirstOrDefault()
             Dim nFilterToSign As Integer? = Nothing
             If Not rdPP Is Nothing Then
                 If mdGlobals.FieldMap.ContainsKey("Q13P5") Then
@@ -254,7 +254,7 @@ Partial Public Class clReportingInvV1039x
             If mdGlobals.FieldMap.ContainsKey("Q13P5") Then
                 ' The proceeds rows are merged into the result for every requested keyword,
                 ' not only for one item.
-                rßPP = arrAufbau.Where(Function(r As clRowData) r.FieldValue("KEYWORD") = "ERLOES").FirstOrDefault()
+                rßPP = arrAufbau.Where(Function(r As clRowData) r.FieldData(xtbl.MA.Keyword).ValueString = "ERLOES").FirstOrDefault()
             End If
 
             If Not rßPP Is Nothing Then

@@ -192,7 +192,7 @@ Public Class clSQLQuery
         Next
     End Sub
 
-    Public Overloads Sub AddFields(Args() As String)
+    Public Overloads Sub AddFields(ParamArray Args() As String)
         For Each sField In Args
             AddField(sField)
         Next

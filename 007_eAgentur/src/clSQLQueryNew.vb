@@ -535,7 +535,7 @@ Public Class clSQLQueryNew
 		Public Sub AddSimplePart(ByVal oFieldValue As clRowData.clFieldData, op As enClause_Operator)
 			Parts.Add(New clCondition(oFieldValue, op))
 		End Sub
-		Public Sub AddSimplePart(ByVal strField As String, ByVal oValue As Object, op As enClause_Operator)
+		Public Sub AddSimplePart(ByVal strField As String, Optional ByVal oValue As Object = Nothing, Optional op As enClause_Operator = enClause_Operator.Clause_IS)
 			' The temporary clFieldData only resolves the field ID; the value travels
 			' separately.
 			HandleAddSimplePart(New clRowData.clFieldData(strField, Nothing), oValue, op)

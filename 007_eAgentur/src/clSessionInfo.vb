@@ -43,6 +43,8 @@ Public Class clSessionInfo
     End Function
 
     Public Class clLockAction
+        Implements IDisposable
+
         Private moDataEngine As clDataEngine
         Private mnAction As enLockAction
         Private mstrOwner As String
@@ -141,6 +143,11 @@ Public Class clSessionInfo
 
         Public Sub ReleaseAction()
             ReleaseAction(False)
+        End Sub
+
+        ' The end of a Using block releases the action; a lock of another session stays.
+        Public Sub Dispose() Implements IDisposable.Dispose
+            ReleaseAction()
         End Sub
 
         Friend Sub ReleaseAction(bForce As Boolean)

@@ -29,13 +29,13 @@ Public Class clSocketIOClient
         Dim serverName As String = strServerUrl
         Dim socketOptions As SocketIOOptions = New SocketIOOptions() With {
                 .AutoUpgrade = True,
-                .EIO = EngineIO.V4,
+                .EIO = 4,
                 .ExtraHeaders = oExtraHeaders,
                 .Path = strPath
         }
-        socketOptions.Proxy = mdEService.GetProxy(New Uri(serverName))
 
         taskWebsocket = New SocketIOClient.SocketIO(serverName, socketOptions)
+        taskWebsocket.HttpClient = New System.Net.Http.HttpClient(New System.Net.Http.HttpClientHandler With {.Proxy = mdEService.GetProxy(New Uri(serverName))})
 
         ' Subscribers always receive a JArray. If the payload cannot be parsed, the exception text
         ' is sent as a one-element array under the same event name.
@@ -77,7 +77,7 @@ Public Class clSocketIOClient
             ' socket is connected.
             System.Threading.Tasks.Task.Run(Function() taskWebsocket.ConnectAsync())
         Catch ae As AggregateException
-            If ae.InnerExceptions.Count = 0 AndAlso TypeOf ae.InnerExceptions(0) Is SocketIOClient.ConnectionException Then
+            If ae.InnerExceptions.Count = 0 AndAlso TypeOf ae.InnerExceptions(0) Is System.Net.WebSockets.WebSocketException Then
                 mdLogger.SilentlyIgnoreException(ae)
             End If
         End Try

@@ -411,7 +411,7 @@ Public Class clSollTransaction
       ' item.
       If IsEmpty(strTextPattern) Then strTextPattern = GetDTATextPattern(DataBlock, Me.TransactionValue < 0, (New clOposTransaction(DataBlock, oOpos.Identifier).Target).TableID, oOpos.UsageType)
       Dim scriptToUse As mdScriptEngine.clSingleLineScript = mdScriptEngine.clSingleLineScript.GetScript(DataBlock, strTextPattern, "frmZahlungsVorbereitung.btnCalc")
-      Me.TransactionDescription = MakeText(scriptToUse.Execute(DataBlock,
+      Me.TransactionDescription = mdTypes.MakeText(scriptToUse.Execute(DataBlock,
           Function(field As String) As Object
              Dim oEntry As mdFieldmap.FieldMap.Entry = mdGlobals.FieldMap.FieldLookup(field)
              If oEntry IsNot Nothing Then field = oEntry.FieldID

@@ -238,7 +238,7 @@ Public Class clSollTransactionSet
         End If
 
         Dim strResult As String = MakeText(oSession.RunBankConnect(nTask, strFilename, Nothing))
-        If Not MakeText(strResult).StartsWithCI("[EBICS_OK] OK") Then
+        If Not mdTypes.MakeText(strResult).StartsWithCI("[EBICS_OK] OK") Then
             ShowError(_TF("Die Übermittlung des Auftrags ist fehlgeschlagen. {0}", strResult))
             Return
         End If

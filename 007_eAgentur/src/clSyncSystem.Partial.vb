@@ -180,7 +180,9 @@ Partial Public Class clSyncSystem
         Dim bDeleted As Boolean = oTask.Action = enSyncType.UploadDeleted
         ' Wie beim Export: die Tabellen 93, H0 und 24 gehören immer dem System.
         Dim strAccessOwner As String = If(oTask.TableID.IsAnyOf("93", "H0", "24"), clDataEngine.constSystemOwner, oTask.Owner)
-        Dim strWhere As String = " WHERE " & clDataEngine.GetSQLPart(oTable.OwnerField, strAccessOwner, False, enClause_Operator.Clause_Equals)
+        ' Der Besitzer geht als Parameter in die Abfrage.
+        Dim arrParams As System.Data.Common.DbParameter() = {DBLayer.NewParameter("@AccessOwner", strAccessOwner)}
+        Dim strWhere As String = " WHERE " & oTable.OwnerField.GetSQL & " = @AccessOwner"
         If bDeleted Then
             strWhere &= " AND 1 = 0"
         ElseIf bOnlyLocalChanges Then
@@ -189,7 +191,7 @@ Partial Public Class clSyncSystem
         Dim strDeletedWhere As String = If(bOnlyLocalChanges, " AND " & clDataEngine.GetSQLPart(xtbl.DL.Table.ChangedField, 0, False, enClause_Operator.Clause_NotEqual), "")
         Dim lstFields As New List(Of mdFieldmap.FieldMap.Entry)
         Dim strSQL As String = oEngine.GetExportTableQueryCore(oTask.TableID, strWhere, strDeletedWhere, oTask.Owner, bDeleted, 0, lstFields)
-        Dim strXml As String = DataBlock.ExecLayer.ExportXmltransferServerXml(oTask.TableID, lstFields, strSQL, 0)
+        Dim strXml As String = DataBlock.ExecLayer.ExportXmltransferServerXml(oTask.TableID, lstFields, strSQL, 0, arrParams)
 
         Dim oOut As New clInetTransfer.clRequestStream()
         Dim strError As String

@@ -73,7 +73,7 @@ WHERE TB_ID IN
 	LEFT JOIN crm_TB_Textbausteine ON TB_ID = TV_TextbausteinID AND TB_Owner = TV_Owner) AND RE_ID = '{0}' 
 ORDER BY TV_Sort", If(riReport.Key, "").Replace("'", "''"))
         ' The query only takes effect once the report row is saved.
-        rdTextReport.SetFieldData(xtbl.RE.TextFieldID, strTextQuery)
+        rdTextReport.SetFieldData(xtbl.RE.Query, strTextQuery)
         rdTextReport.Save(oDataBlock)
     End Sub
 End Class

@@ -43,7 +43,7 @@ Public Class clTransparenzregisterService
         End If
         oAddressQuery.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(FieldMap.Item("B0891"),
                                                              clAddress.enAddressType.enLegalEntitity, clAddress.enAddressType.enDomesticGovernmentBody))
-        oAddressQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotIn(FieldMap.Item("B0891"), {clAddress.enAddressType.enBeneficialOwner, clAddress.enAddressType.enLegalRepresentative}))
+        oAddressQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotIn(FieldMap.Item("B0891"), {clAddress.enAddressType.enParticipant, clAddress.enAddressType.enLegalRepresentative}))
 
         Return oAddressQuery
     End Function
@@ -57,7 +57,7 @@ Public Class clTransparenzregisterService
         oEventQuery.From.AddTable(xtbl.PJ.Table, JOIN_TYPE.LEFT_JOIN, New mdFieldmap.JoinMapEntry("7M800", "7K", "7M801", "7K000", "7M802", "7K999"))
 
         oEventQuery.Where.Parts.Add(New clSQLQueryNew.clConditionBetween(FieldMap.Item("B0891"), clAddress.enAddressType.enLegalEntitity, clAddress.enAddressType.enDomesticGovernmentBody))
-        oEventQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotIn(FieldMap.Item("B0891"), {clAddress.enAddressType.enBeneficialOwner, clAddress.enAddressType.enLegalRepresentative}))
+        oEventQuery.Where.Parts.Add(New clSQLQueryNew.clConditionNotIn(FieldMap.Item("B0891"), {clAddress.enAddressType.enParticipant, clAddress.enAddressType.enLegalRepresentative}))
         oEventQuery.Where.AddSimplePart("7K800", EVENT_NAME)
         oEventQuery.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull("7K67K"))
         Return oEventQuery

@@ -58,7 +58,7 @@ Partial Public Class clUebertragung
                 Q2.Where.AddSimplePart("20610", sTargetKundennummer)
                 ' Selects the other contracts of this customer number, leaving out the source
                 ' contract itself. Their identifiers form an OR filter over 6T620/6T999.
-                Q2.Where.AddSimplePart("20000", oSourceContract.Key, Clause_Operator:=Clause_NotEqual)
+                Q2.Where.AddSimplePart("20000", oSourceContract.Key, enClause_Operator.Clause_NotEqual)
                 Dim oFilter As New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_OR)
                 For Each oRD In Q2.GetRowDataList(oDataBlock)
                     oFilter.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(oRD.Identifier, "6T620", "6T999"))
@@ -69,7 +69,7 @@ Partial Public Class clUebertragung
                     Dim Q2A As New clSQLQueryNew(xtbl.UT.Table)
                     Q2A.Fields.Add(New clSQLQueryNew.clGroupFunctionField("6T000", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount, ""))
                     Q2A.Where.AddSimplePart("6T610", oTargetContract.KundenNr)
-                    Q2A.Where.AddSimplePart("6T620", oSourceContract.Key, Clause_Operator:=Clause_NotEqual)
+                    Q2A.Where.AddSimplePart("6T620", oSourceContract.Key, enClause_Operator.Clause_NotEqual)
                     Q2A.Where.Parts.Add(oFilter)
                     ' Customer-level events are deleted only when at least one transfer row of the
                     ' target customer refers to one of those other contracts.
@@ -175,7 +175,7 @@ Partial Public Class clUebertragung
         Next
         ' This save runs even when no key was cleared. It must come before the deletions below so
         ' the cleared keys are written first.
-        oBulk.Save(oDataBlock, save2odbc:=True)
+        oBulk.Save(oDataBlock)
 
         ' Every loaded value is deleted, whether or not its key was cleared above.
         For Each oZT In oZTList

@@ -21,7 +21,7 @@ Partial Public Class clUebertragung
 		If CheckTransferType(oDataBlock, strTransferType, enTransferCategory.enCombination, nTransferPayType, nAcquisitionType) Is Nothing Then Return False
 
 		Using oProgress As New clProgressCallback(0, clProgressCallback.GetActiveFormAsCallbackParent())
-			Using oInteraction As New clTransferContractInteraction(oProgress, New clRowIdentifier(strTransferType, xtbl.UA))
+			Using oInteraction As New clTransferContractInteraction(oProgress, New clRowIdentifier(strTransferType, xtbl.UA.Table))
 				oInteraction.TargetCustomer = oCustomer
 				oInteraction.NewStatus = strStatus
 				oInteraction.Transition = dUebergangVertrag
@@ -70,7 +70,7 @@ Partial Public Class clUebertragung
 		If CheckTransferType(oDataBlock, strTransferType, enTransferCategory.enFinalization, enTransferPayType.enPredecessor, enAcquisitionType.enPredecessor) Is Nothing Then Return False
 
 		Using oProgress As New clProgressCallback(0, clProgressCallback.GetActiveFormAsCallbackParent())
-			Using oInteraction As New clTransferContractInteraction(oProgress, New clRowIdentifier(strTransferType, xtbl.UA))
+			Using oInteraction As New clTransferContractInteraction(oProgress, New clRowIdentifier(strTransferType, xtbl.UA.Table))
 				oInteraction.SourceContract = oContract
 				oInteraction.NewStatus = strStatus
 				oInteraction.Transition = dEndVertrag
@@ -143,7 +143,7 @@ Partial Public Class clUebertragung
 			strStatus = MakeText(oDataBlock.GetDom("22000", enDOMFunction.DOMFirst, "22000,~8.4%+22999," & oContract.Owner,,, False))
 		End If
 
-		Using oInteraction As New clTransferContractInteraction(oProgress, New clRowIdentifier(strTransferType, xtbl.UA))
+		Using oInteraction As New clTransferContractInteraction(oProgress, New clRowIdentifier(strTransferType, xtbl.UA.Table))
 			oInteraction.SourceContract = oContract
 			oInteraction.NewStatus = strStatus
 			oInteraction.Transition = dUebergangVertrag
@@ -183,7 +183,7 @@ Partial Public Class clUebertragung
 			strStatus = MakeText(oDataBlock.GetDom("22000", enDOMFunction.DOMFirst, "22000,~8.1%+22999," & oContract.Owner,,, False))
 		End If
 
-		Using oInteraction As New clTransferContractInteraction(oProgress, New clRowIdentifier(strTransferType, xtbl.UA))
+		Using oInteraction As New clTransferContractInteraction(oProgress, New clRowIdentifier(strTransferType, xtbl.UA.Table))
 			oInteraction.SourceContract = oContract
 			oInteraction.NewStatus = strStatus
 			oInteraction.Transition = dUebergangVertrag
@@ -279,7 +279,7 @@ Partial Public Class clUebertragung
 	Public Shared Function GetContractsWithMissingBankAccountUsages(oDataBlock As clDataBlock, oSourceContract As clContract) As List(Of clContract)
 		Dim colContracts As New List(Of clContract)
 
-		With New clSQLQueryNew(xtbl.UT)
+		With New clSQLQueryNew(xtbl.UT.Table)
 			.Where.AddSimplePart("6T620", oSourceContract.VertragsNr)
 			.Where.AddSimplePart("6T999", oSourceContract.Owner)
 			.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty("6T320"))
@@ -422,7 +422,7 @@ Partial Public Class clUebertragung
 			oIOp.BeteiligungsNr = oTargetContract.KundenNr
 
 			If IsNotEmpty(oBD.WertID) Then
-				Dim oTransferedFondsValueGlobal = New clRowIdentifier(oBD.WertID, oBD.Owner)
+				Dim oTransferedFondsValueGlobal = New clRowIdentifier(oBD.WertID, oBD.Owner, xtbl.WE.Table)
 				' soTransferedValues must be assigned before this runs, or Count throws. Copies
 				' made in this run are checked first so the new booking points at the fund value
 				' copy on the same target contract.
@@ -435,7 +435,7 @@ Partial Public Class clUebertragung
 					' Fallback for values copied outside this run: look up the copy whose parent
 					' is the source value on the target contract. If none is found, WertID keeps
 					' the cloned source value.
-					With New clSQLQueryNew(xtbl.WE)
+					With New clSQLQueryNew(xtbl.WE.Table)
 						.Fields.Add("G0000")
 						.Where.AddSimplePart("G06G0", oBD.WertID)
 						.Where.AddSimplePart("G0999", oBD.Owner)
@@ -453,8 +453,8 @@ Partial Public Class clUebertragung
 		oIOp.ContraAccount = If(bContraAccount2, oRule.ContraAccount2, oRule.ContraAccount)
 
 		' Type lookups are keyed by account number, rule owner and the BT table.
-		Dim oTargetAccountGlobalID As New clRowIdentifier(CStr(oIOp.Account), oRule.Owner, xtbl.BT)
-		Dim oTargetContraAccountGlobalID As New clRowIdentifier(CStr(oIOp.ContraAccount), oRule.Owner, xtbl.BT)
+		Dim oTargetAccountGlobalID As New clRowIdentifier(CStr(oIOp.Account), oRule.Owner, xtbl.BT.Table)
+		Dim oTargetContraAccountGlobalID As New clRowIdentifier(CStr(oIOp.ContraAccount), oRule.Owner, xtbl.BT.Table)
 		' When transaction types were preloaded, a missing type for the account or contra account
 		' skips this booking. The empty row list is returned, and the key is recorded once in
 		' soMissingTransferTransactionTypes for later reporting.
@@ -481,7 +481,7 @@ Partial Public Class clUebertragung
 
 				' Muss darf immer gesetzt bleiben. Kann aber einen DB Constraint verletzen. Deshalb der Check auf BT_Mussfeld. 
 				' "OposID darf nur für Opos relevante Buchungskonten gefüllt sein."
-				Dim oCheckIfOPOSAccount As New clSQLQueryNew(xtbl.BT)
+				Dim oCheckIfOPOSAccount As New clSQLQueryNew(xtbl.BT.Table)
 				oCheckIfOPOSAccount.Fields.Add(New clSQLQueryNew.clGroupFunctionField("61000", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount))
 				oCheckIfOPOSAccount.Where.AddSimplePart("61999", oBD.Owner)
 				oCheckIfOPOSAccount.Where.Parts.Add(New clSQLQueryNew.clConditionIn("61000", {oIOp.Account, oIOp.ContraAccount}))
@@ -491,7 +491,7 @@ Partial Public Class clUebertragung
 				oCheckIfOPOSAccount.Where.Parts.Add(oSubClause)
 
 				' Neu. Wenn die Buchungsart auch Offene Posten Gegenkonten hat, dann auch hier die Prüfung:
-				Dim oCheckIfHasOPOSContraAccount As New clSQLQueryNew(xtbl.BT)
+				Dim oCheckIfHasOPOSContraAccount As New clSQLQueryNew(xtbl.BT.Table)
 				oCheckIfHasOPOSContraAccount.Fields.Add(New clSQLQueryNew.clGroupFunctionField("61000", clSQLQuery.GROUPFUNC.GROUPFUNC_DOMCount))
 				oCheckIfHasOPOSContraAccount.Where.AddSimplePart("61999", oBD.Owner)
 				oCheckIfHasOPOSContraAccount.Where.Parts.Add(New clSQLQueryNew.clConditionIn("61817", {oIOp.Account, oIOp.ContraAccount}))
@@ -537,8 +537,8 @@ Partial Public Class clUebertragung
 		End Using
 
 		If oTargetContract IsNot Nothing AndAlso IsNotEmpty(oBD.OposID) Then
-			Dim oOldOposType = oBD.GetOposType
-			Dim oOldOposCompensationType = oBD.GetOposCompensationType
+			Dim oOldOposType = oBD.GetOposType(oDataBlock)
+			Dim oOldOposCompensationType = oBD.GetOposCompensationType(oDataBlock)
 
 			If oOldOposType IsNot Nothing OrElse oOldOposCompensationType IsNot Nothing Then
 				oIOp.OposID = oBD.OposID

@@ -194,7 +194,7 @@ Partial Public Class clUebertragung : Inherits clRowObjectsBase
       Return oDataBlock.DataEngine.Cache.GetCacheEntryOrCreate(Of clFondsTransactionRule)(strCacheID, {"G2"}, Function()
                                                                                                 Dim oRule As clFondsTransactionRule = oFixedRule
                                                                                                 If oRule Is Nothing Then
-                                                                                                   oRule = oDataBlock.QueryRow(New clRowIdentifier(strTransferType & "_" & nAccount.ToString, strOwner, xtbl.VV.Table))
+                                                                                                   oRule = New clFondsTransactionRule(oDataBlock, oDataBlock.QueryRow(New clRowIdentifier(strTransferType & "_" & nAccount.ToString, strOwner, xtbl.VV.Table)))
                                                                                                 End If
                                                                                                 Return oRule
                                                                                              End Function)
@@ -206,7 +206,7 @@ Partial Public Class clUebertragung : Inherits clRowObjectsBase
    Friend Shared Function GetValueTransRule(oDataBlock As clDataBlock, strTransferType As String, strValueType As String, strOwner As String) As clFondsTransactionRule
       Dim strCacheID As String = "ValueTransRule_" & strOwner & "_" & strTransferType & "_" & strValueType
       Return oDataBlock.DataEngine.Cache.GetCacheEntryOrCreate(Of clFondsTransactionRule)(strCacheID, {"G2"}, Function()
-                                                                                                Return oDataBlock.QueryRow(New clRowIdentifier(strTransferType & "_" & strValueType, strOwner, xtbl.VV.Table))
+                                                                                                Return New clFondsTransactionRule(oDataBlock, oDataBlock.QueryRow(New clRowIdentifier(strTransferType & "_" & strValueType, strOwner, xtbl.VV.Table)))
                                                                                              End Function)
    End Function
 
@@ -218,7 +218,7 @@ Partial Public Class clUebertragung : Inherits clRowObjectsBase
       ' type and a value type with the same name resolve to the same cached rule.
       Dim strCacheID As String = "ValueTransRule_" & strOwner & "_" & strTransferType & "_" & strShareType
       Return oDataBlock.DataEngine.Cache.GetCacheEntryOrCreate(Of clFondsTransactionRule)(strCacheID, {"G2"}, Function()
-                                                                                                Dim oRule = oDataBlock.QueryRow(New clRowIdentifier(strTransferType & "_" & strShareType, strOwner, xtbl.VV.Table))
+                                                                                                Dim oRule = New clFondsTransactionRule(oDataBlock, oDataBlock.QueryRow(New clRowIdentifier(strTransferType & "_" & strShareType, strOwner, xtbl.VV.Table)))
                                                                                                 Return oRule
                                                                                              End Function)
    End Function
@@ -226,7 +226,7 @@ Partial Public Class clUebertragung : Inherits clRowObjectsBase
    Friend Shared Function GetProvTransRule(oDataBlock As clDataBlock, strTransferType As String, strProvType As String, strOwner As String) As clFondsTransactionRule
       Dim strCacheID As String = "ProvTransRule_" & strOwner & "_" & strTransferType & "_" & strProvType
       Return oDataBlock.DataEngine.Cache.GetCacheEntryOrCreate(Of clFondsTransactionRule)(strCacheID, {"G2"}, Function()
-                                                                                                Return oDataBlock.QueryRow(New clRowIdentifier(strTransferType & "_" & strProvType, strOwner, xtbl.VV.Table))
+                                                                                                Return New clFondsTransactionRule(oDataBlock, oDataBlock.QueryRow(New clRowIdentifier(strTransferType & "_" & strProvType, strOwner, xtbl.VV.Table)))
                                                                                              End Function)
    End Function
 

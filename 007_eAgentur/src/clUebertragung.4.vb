@@ -130,7 +130,7 @@ Partial Public Class clUebertragung
 		strTargetSQL.From.Table = xtbl.UT.Table
 		strTargetSQL.Where.AddSimplePart(xtbl.UT.Owner, oContract.Owner)
 		strTargetSQL.Where.AddSimplePart(xtbl.UT.QuellVertragsNr, oContract.VertragsNr)
-		strTargetSQL.Where.AddSimplePart(xtbl.UT.Fields.TargetCustomerOwner, oTargetContract.KuOwner)
+		strTargetSQL.Where.AddSimplePart(xtbl.UT.Vertrieb, oTargetContract.KuOwner)
 		strTargetSQL.Where.AddSimplePart(xtbl.UT.ZielMgNr, oTargetContract.KundenNr)
 		Dim nResult As clUebertragung = Nothing
 

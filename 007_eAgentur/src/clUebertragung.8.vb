@@ -130,7 +130,7 @@ Partial Public Class clUebertragung
                 Else
                     ' A failed deletion adds the contract to the blocking set, so it gets its
                     ' open items updated and is cancelled further down.
-                    If CType(oRevokeTransferInteraction.DataBlock.DataEngine.DeleteRecord(oRevokeTransferInteraction.DataBlock, oRevokeTransferInteraction.DataBlock.QueryRow(TargetContract.Identifier, False), Nothing, Nothing, Nothing), eAgentur.clRowData.enDeleteErrors) <> clRowData.enDeleteErrors.Success Then
+                    If oRevokeTransferInteraction.DataBlock.DataEngine.DeleteRecord(oRevokeTransferInteraction.DataBlock, oRevokeTransferInteraction.DataBlock.QueryRow(TargetContract.Identifier, False), Nothing, Nothing, Nothing) <> clDataEngine.enDataChangeResult.enDataChangeOK Then
                         LogProgress(_TF("Fehler: Vertrag {0} konnte NICHT gelöscht werden!", TargetContract.Key) & vbNewLine, oRevokeTransferInteraction.Log, oRevokeTransferInteraction.Progress)
                         BlockingVTs.Add(TargetContract.Key)
                     Else

@@ -131,7 +131,7 @@ Partial Public Class clUebertragung
     If oDataTable IsNot Nothing AndAlso oDataTable.Rows.Count > 0 Then
       LogProgress(_TF("Nachträgliche Übertragungs-Buchungen löschen ({0} Buchungen)", oDataTable.Rows.Count), oLog, oProgress)
       For Each oRow As DataRow In oDataTable.Rows
-        If oDataBlock.DataEngine.DeleteRecord(oDataBlock, New clRowData(xtbl.BD.Table, oRow), Nothing, Nothing, Nothing) <> enDataEngineReturns.OK Then
+        If oDataBlock.DataEngine.DeleteRecord(oDataBlock, New clRowData(xtbl.BD.Table, oRow), Nothing, Nothing, Nothing) <> clDataEngine.enDataChangeResult.enDataChangeOK Then
           LogProgress(_TF("Fehler: Buchung {0} zum {1} konnte nicht gelöscht werden!", oRow("BD_ID"), oRow("BD_BelegDatum")), oLog, oProgress)
           If (oUT IsNot Nothing) AndAlso Not oBlockingVTs.Contains(oUT.ZielVertragsNr) Then oBlockingVTs.Add(oUT.ZielVertragsNr)
         End If
@@ -150,7 +150,7 @@ Partial Public Class clUebertragung
         Dim strError As String = Nothing
         If IsEmpty(MakeText(oRow("WV_MaxClosed"))) Then
           If Not IsValidDate(MakeText(oRow("WV_ClosedDate"))) Then strError = "Hinweis: Wiedervorlage '{0}' ist noch nicht erledigt und wurde nicht gelöscht!"
-        ElseIf oDataBlock.DataEngine.DeleteRecord(oDataBlock, New clRowData(xtbl.WV.Table, oRow), Nothing, Nothing, Nothing) <> enDataEngineReturns.OK Then
+        ElseIf oDataBlock.DataEngine.DeleteRecord(oDataBlock, New clRowData(xtbl.WV.Table, oRow), Nothing, Nothing, Nothing) <> clDataEngine.enDataChangeResult.enDataChangeOK Then
           strError = "Fehler: Wiedervorlage '{0}' konnte nicht gelöscht werden!"
         End If
         If IsNotEmpty(strError) Then

@@ -56,7 +56,7 @@ Partial Public Class frmCampaign
                 If IsNotEmpty(strTag) Then
                     ' A group is shown only when its Tag parses to the selected action. A Tag that
                     ' is not an enCampaignAction name throws here.
-                    oGroup.Visible = [Enum].Parse(Of clCampaign.enCampaignAction)(strTag) = value
+                    oGroup.Visible = CType([Enum].Parse(GetType(clCampaign.enCampaignAction), strTag), clCampaign.enCampaignAction) = value
                     If strTag.Equals("enPrintReport") Then
                         ' The report group also serves enPrintCaseStartDocument. It stays visible,
                         ' shows a single report box plus the case type controls, and gets the

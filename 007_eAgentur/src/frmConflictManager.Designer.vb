@@ -23,9 +23,10 @@ Partial Class frmConflictManager
         lblMessage = New Label()
         RecordMerge = New ucRecordMerge()
         pnlButtons = New FlowLayoutPanel()
-        btnApply = New MimevelControlsButton()
+        btnSolve = New MimevelControlsButton()
         btnCancel = New MimevelControlsButton()
         lblCount = New Label()
+        chkUseForAll = New CheckBox()
         pnlButtons.SuspendLayout()
         SuspendLayout()
         ' 
@@ -47,20 +48,21 @@ Partial Class frmConflictManager
         ' 
         pnlButtons.AutoSize = True
         pnlButtons.Controls.Add(btnCancel)
-        pnlButtons.Controls.Add(btnApply)
+        pnlButtons.Controls.Add(btnSolve)
+        pnlButtons.Controls.Add(chkUseForAll)
         pnlButtons.Controls.Add(lblCount)
         pnlButtons.Dock = DockStyle.Bottom
         pnlButtons.FlowDirection = FlowDirection.RightToLeft
         pnlButtons.Name = "pnlButtons"
         pnlButtons.TabIndex = 2
         ' 
-        ' btnApply
+        ' btnSolve
         ' 
-        btnApply.Name = "btnApply"
-        btnApply.Size = New Size(100, 23)
-        btnApply.TabIndex = 0
-        btnApply.Text = "Übernehmen"
-        btnApply.UseVisualStyleBackColor = True
+        btnSolve.Name = "btnSolve"
+        btnSolve.Size = New Size(100, 23)
+        btnSolve.TabIndex = 0
+        btnSolve.Text = "Übernehmen"
+        btnSolve.UseVisualStyleBackColor = True
         ' 
         ' btnCancel
         ' 
@@ -77,6 +79,14 @@ Partial Class frmConflictManager
         lblCount.Name = "lblCount"
         lblCount.Padding = New Padding(0, 6, 0, 0)
         lblCount.TabIndex = 2
+        ' 
+        ' chkUseForAll
+        ' 
+        chkUseForAll.AutoSize = True
+        chkUseForAll.Name = "chkUseForAll"
+        chkUseForAll.Padding = New Padding(0, 4, 0, 0)
+        chkUseForAll.TabIndex = 3
+        chkUseForAll.Text = "Für alle übernehmen"
         ' 
         ' frmConflictManager
         ' 
@@ -99,7 +109,8 @@ Partial Class frmConflictManager
     Friend WithEvents lblMessage As Label
     Friend WithEvents RecordMerge As ucRecordMerge
     Friend WithEvents pnlButtons As FlowLayoutPanel
-    Friend WithEvents btnApply As MimevelControlsButton
+    Friend WithEvents btnSolve As MimevelControlsButton
     Friend WithEvents btnCancel As MimevelControlsButton
     Friend WithEvents lblCount As Label
+    Friend WithEvents chkUseForAll As CheckBox
 End Class

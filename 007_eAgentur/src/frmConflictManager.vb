@@ -34,14 +34,18 @@ Public Class frmConflictManager
         RecordMerge.ShowConflict(mlstConflicts(mnIndex))
     End Sub
 
-    Private Sub btnApply_Click(sender As Object, e As EventArgs) Handles btnApply.Click
-        Try
-            mlstConflicts(mnIndex).SolveConflict(RecordMerge.GetResult())
-        Catch ex As Exception
-            ShowError(ex)
-            Return
-        End Try
-        ShowConflict(mnIndex + 1)
+    ''' <summary> Mit "Für alle übernehmen" gilt die gewählte Seite auch für die übrigen Konflikte.
+    ''' </summary>
+    Private Sub btnSolve_Click(sender As Object, e As EventArgs) Handles btnSolve.Click
+        Do
+            Try
+                mlstConflicts(mnIndex).SolveConflict(RecordMerge.GetResult())
+            Catch ex As Exception
+                ShowError(ex)
+                Return
+            End Try
+            ShowConflict(mnIndex + 1)
+        Loop While chkUseForAll.Checked AndAlso mnIndex < mlstConflicts.Count
     End Sub
 
 End Class

@@ -15,7 +15,7 @@ Partial Public Class frmCustomFormDialog
     ''' <summary> Aus dem Konstruktor: ShowAndFill zeigt den Dialog immer modal.</summary>
     Private mbModal As Boolean = False
 
-    Public Sub New(oDataBlock As clDataBlock, strCFTemplateID As String, strTitle As String, Optional strInitTag As String = "", Optional bShowOKCancel As Boolean = False, Optional bShowLogButton As Boolean = False, Optional IconName As String = Nothing, Optional bReadOnly As Boolean = False, Optional bShowSaveButton As Boolean = False, Optional bModal As Boolean = False)
+    Public Sub New(oDataBlock As clDataBlock, strCFTemplateID As String, strTitle As String, Optional strInitTag As String = "", Optional bShowOKCancel As Boolean = False, Optional bShowLogButton As Boolean = False, Optional IconName As String = Nothing, Optional bReadOnly As Boolean = False, Optional bShowSaveButton As Boolean = False, Optional bModal As Boolean = False, Optional Help As Boolean = False)
         MyBase.New(oDataBlock, True)
 
         moDataBlock = oDataBlock
@@ -53,6 +53,7 @@ Partial Public Class frmCustomFormDialog
         ' This must come after InitializeControls, because that is where moCF is created.
         moCF.ReadOnly = bReadOnly
         mbModal = bModal
+        Me.HelpButton = Help
     End Sub
 
     Public Overridable Function ShowAndFill(Optional oRI As clRowIdentifier = Nothing, Optional bModal As Boolean = False, Optional oControlData As Dictionary(Of String, Object) = Nothing, Optional ParentWindow As Form = Nothing) As DialogResult

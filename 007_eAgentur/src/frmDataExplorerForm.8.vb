@@ -278,7 +278,7 @@ Partial Public Class frmDataExplorerForm
         If Me.DataExplorer.SelectedItem.CheckTagAccess(Me.DataBlock, clTagAction.enTagActionBitNo.enAccessShowInfo).CheckFailed Then
             Dim oTagResult As clTagResult = New clTagResult(Me.DataBlock,
                                                             Me.DataExplorer.SelectedItem,
-                                                             clTagAction.enTagActionBitNo.enAccessShowInfo)
+                                                             nAction:=clTagAction.enTagActionBitNo.enAccessShowInfo)
 
             ShowInfo(_T("Achtung beachten!"),
                             _T("Folgende Hinweise mit Anzeigeverpflichtung sind für diesen Datensatz vorhanden:" & vbCrLf &
@@ -298,7 +298,7 @@ Partial Public Class frmDataExplorerForm
                     User.FullName,
                     Nothing,
                     Nothing,
-                    Now)
+                    Now, Nothing)
 
             Me.DataExplorer.SelectItem(New clRowIdentifier("", Me.DataExplorer.SelectedItem.Owner, Me.DataExplorer.SelectedItem.Table), True)
 

@@ -55,7 +55,7 @@ Public Class frmFrameMeldungBbkAWZEL : Inherits frmFrameMeldungen
 
 		Dim sqlQueryStaticProducts As New clSQLQueryNew(enSqlFlags.None)
 		sqlQueryStaticProducts.Fields.AddRange(xtbl.PL.Table.Fields)
-		sqlQueryStaticProducts.Where.AddSimplePart(xtbl.PL.Table.Field("P06Q2"), "AWZEL")
+		sqlQueryStaticProducts.Where.AddSimplePart(FieldMap("P06Q2"), "AWZEL")
 
 		Dim riProduct = GetPossibleReports("P06Q2,~%AWZEL%")
 
@@ -192,7 +192,7 @@ Public Class frmFrameMeldungAIFMD : Inherits frmFrameMeldungen
 
 		Dim sqlQueryStaticProducts As New clSQLQueryNew(enSqlFlags.None)
 		sqlQueryStaticProducts.Fields.AddRange(xtbl.PL.Table.Fields)
-		sqlQueryStaticProducts.Where.AddSimplePart(xtbl.PL.Table.Field("P06Q2"), "AIFMD")
+		sqlQueryStaticProducts.Where.AddSimplePart(FieldMap("P06Q2"), "AIFMD")
 
 		Dim riProduct = GetPossibleReports("P06Q2,~%AIFM%")
 
@@ -281,7 +281,7 @@ Public Class frmFrameMeldungAIFMD : Inherits frmFrameMeldungen
 			Dim MLSQLQuery = New clSQLQueryNew(xtbl.ML.Table, enSqlFlags.None)
 
 			MLSQLQuery.Fields.AddRange(xtbl.ML.Table.Fields)
-			MLSQLQuery.Where.AddSimplePart(xtbl.ML.Table.Field("Q06Q3"), rowQ3.Key)
+			MLSQLQuery.Where.AddSimplePart(FieldMap("Q06Q3"), rowQ3.Key)
 
 			Dim Meldungen As clRowData() = MLSQLQuery.GetRowDataList(DataBlock).ToArray
 
@@ -342,7 +342,7 @@ Public Class frmFrameMeldungAIFMD : Inherits frmFrameMeldungen
 		sqlAIFMDProducts.Where.AddSimplePart("P06Q2", v_Q2000)
 
 		Using progress As New clProgressCallback(MakeInt(
-				DataBlock.GetDom(xtbl.P1.Table.Field("P0621"), enDOMFunction.DOMCount, $"P06Q2,{v_Q2000}", Nothing, Nothing, False))
+				DataBlock.GetDom(FieldMap("P0621"), enDOMFunction.DOMCount, $"P06Q2,{v_Q2000}", Nothing, Nothing, False))
 		)
 			progress.Message = _T("Produkte zum tatsächlichen Datum aktualisieren", Nothing)
 			progress.ShowDialog(Me)
@@ -358,11 +358,11 @@ Public Class frmFrameMeldungAIFMD : Inherits frmFrameMeldungen
 				End If
 
 				If Not existingProducts.Contains(strStaticProduct) Then
-					Dim rowProduct = New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, xtbl.P1.Field("P0000")), xtbl.PL.Table.DefaultOwner(), xtbl.PL.Table.TableID))
+					Dim rowProduct = New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, FieldMap("P0000")), xtbl.PL.Table.DefaultOwner(), xtbl.PL.Table.TableID))
 
-					rowProduct.SetFieldData(xtbl.P1.Field("P0621"), strStaticProduct, False)
-					rowProduct.SetFieldData(xtbl.P1.Field("P06Q2"), v_Q2000, False)
-					rowProduct.SetFieldData(xtbl.P1.Field("P0800"), v_Q2000 & " " & strStaticProduct, False)
+					rowProduct.SetFieldData(FieldMap("P0621"), strStaticProduct, False)
+					rowProduct.SetFieldData(FieldMap("P06Q2"), v_Q2000, False)
+					rowProduct.SetFieldData(FieldMap("P0800"), v_Q2000 & " " & strStaticProduct, False)
 					rowProduct.Status = clRowData.enRowStatus.enPreparedForAdding
 					rowProduct.Save(DataBlock, Nothing, Nothing)
 				End If

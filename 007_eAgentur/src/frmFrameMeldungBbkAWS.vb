@@ -232,7 +232,7 @@ Public Class frmFrameMeldungBbkAWS
                 End If
             Next
 
-            clImport.ImportData(DataBlock, oRights, oData, dsDstFields, oProgress.SubProgress(oProgress.ProgressMax \ 4))
+            clImport.ImportData(DataBlock, oRights, oData, dsDstFields, oProgress.SubProgress(oProgress.ProgressMax \ 4), "", False, New clImport.clImportConfiguration())
             oProgress.Done()
             ' Commit comes last; an exception is rethrown and Finally rolls back whatever is still
             ' open.

@@ -64,7 +64,7 @@ Public Class frmFrameMeldungDAC6
 							  End Sub)
 
 				Catch ex As Exception
-					mdTools.ShowError(,
+					mdTools.ShowError(Nothing,
 									  _T("Die Abholung ist fehlgeschlagen. Bitte überprüfen Sie Ihre Zugangsdaten und Ihr Zertifikat."),
 									  ex.Message
 									  )

@@ -519,7 +519,7 @@ Public Class frmFrameMeldungen
                             strField = strField.Trim
                             If strField.StartsWith(kvp.Key) Then
                                 blnProcessed = True
-                                If FieldMap(strField).FieldType.IsOneOf(FieldTypes.Memo, FieldTypes.String) Then
+                                If FieldMap(strField).FieldType.IsOneOf(enFieldType.enMemo, enFieldType.enString) Then
                                     If IsNotEmpty(rd.FieldData(strField).ValueString) Then
                                         rd.SetFieldData(strField, "xxxxxxxxxx")
                                     Else
@@ -592,7 +592,7 @@ Public Class frmFrameMeldungen
 
         rdMeldungNeu.SetFieldData("Q0813", False)
 
-        rdMeldungNeu.Save()
+        rdMeldungNeu.Save(DataBlock)
 
 
         Dim sqlOldMeldDetail = New clSQLQueryNew()
@@ -607,11 +607,11 @@ Public Class frmFrameMeldungen
             'Hauptschlüssel wird übergeben
             rdMeldungsdetails.SetFieldData("Q46Q0", rdMeldungNeu.Key)
 
-            rdMeldungsdetails.Save()
+            rdMeldungsdetails.Save(DataBlock)
 
 
             Dim sqlOldMeldSubDetail = New clSQLQueryNew()
-            sqlOldMeldSubDetail.Fields.AddRange(xtbl.MS.Table.Fields())
+            sqlOldMeldSubDetail.Fields.AddRange(xtbl.MS.Table.Fields)
             sqlOldMeldSubDetail.Where.AddSimplePart("Q66Q4", rdOldMeldungsdetails.Key)
 
             For Each rdOldSubDetails In sqlOldMeldSubDetail.GetRowDataList(DataBlock)
@@ -619,7 +619,7 @@ Public Class frmFrameMeldungen
                 'Hauptschlüssel wird übergeben
                 rdSubDetail.SetFieldData("Q66Q4", rdMeldungsdetails.FieldData("Q4000").Value)
 
-                rdSubDetail.Save()
+                rdSubDetail.Save(DataBlock)
             Next
         Next
 
@@ -760,7 +760,7 @@ Public Class frmFrameMeldungen
                 Dim strFilename = ""
                 If oFC.VBGetOpenFileName(strFilename, , True, , , ,
                                          "Excel (*.xlsx)|*.xlsx",
-                                          clCommonDialog.enCDFilterIndex.enUserDefined) AndAlso
+                                          1) AndAlso
                    IO.File.Exists(strFilename) Then
 
                     Using strm = clArchiveStorage.OpenArchiveFileStreamForReading(strFilename, True)

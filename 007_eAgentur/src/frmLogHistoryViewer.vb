@@ -194,7 +194,7 @@ Public Class frmLogHistoryViewer
 
 		Dim sqlQuery As New clSQLQueryNew(enSqlFlags.None)
 		sqlQuery.Fields.Add("21000")
-		Dim dt As DataTable = Me.DataBlock.GetDataEngine().GetDataTableFromQuery(sqlQuery, True, vbNullString, -1)
+		Dim dt As DataTable = Me.DataBlock.GetDataEngine().GetDataTableFromQuery(sqlQuery, True, Nothing, -1)
 		For Each dr As DataRow In dt.Rows
 			Me.cbOwner.Items.Add(dr(0))
 		Next

@@ -594,7 +594,7 @@ Partial Public Class frmMain
         ' provider only exports PDFs to a folder.
         Actions("mnuEBriefStatus").Locked = Not bHasEBriefSync OrElse Settings.DBProps.EBriefProvider = "Export PDFs to Folder"
 
-        Actions("mnuKirchensteuermerkmale").Locked = Not clKiStAMManager.clElmaAccountConfiguration.GetConfiguration().IsValid
+        Actions("mnuKirchensteuermerkmale").Locked = Not clKiStAMManager.clElmaAccountConfiguration.GetConfiguration(Nothing).IsValid
 
         If Actions.ContainsKey("mnuTabMainBestellungen") Then
             If LicenseCheckPositive(enLicenseTask.StartIxbeRenMaterialManagement) Then
@@ -695,7 +695,7 @@ Partial Public Class frmMain
                             ' The country value is used as the key of an LD row, and that row's
                             ' tag must also allow a new contract.
                             oCheckAccessResult = (New clRowIdentifier(strTagIdOfRoutingAddress,
-                                                                      xtbl.LD.Table.DefaultOwner(Nothing),
+                                                                      xtbl.LD.Table.DefaultOwner(),
                                                                       xtbl.LD.Table)).CheckTagAccess(DataBlock, clTagAction.enTagActionBitNo.enDataNoNewContract)
 
                             If oCheckAccessResult.CheckFailed Then

@@ -111,7 +111,7 @@ Public Class frmMandatorManagementDataExplorerForm
         ' The status is evaluated as of oTerms.LastDate, not as of today.
         Dim oTerms = New clCalcTerms(oRowResult.FieldData("S3807").ValueInteger, Date.Now, -1)
         Dim dateAsof = oTerms.LastDate
-        dicThresholds.AddOrSet(oThreshold, clThreshold.GetStatus(oRowResult, dateAsof, DataBlock))
+        dicThresholds.AddOrSet(oThreshold, clThreshold.GetStatus(oRowResult, dateAsof, DataBlock, True))
 
         Return GetThresholdIconFromRanking(dicThresholds(oThreshold))
     End Function
@@ -168,10 +168,10 @@ Public Class frmMandatorManagementDataExplorerForm
         If oParameterForm.ShowAndProcessSQL(strFormula) <> DialogResult.Cancel Then
             ' The cache keys must match the formula exactly: call name, 5, and the same
             ' translated label. Otherwise no value is found.
-            Dim dateStart = mdTypes.MakeDate(oParamCache.ReportParamCache("ParamInputBox:5:" & _T("Startdatum")))
-            Dim dateEnd = mdTypes.MakeDate(oParamCache.ReportParamCache("ParamInputBox:5:" & _T("Endedatum")))
-            Dim strCurrency = mdTypes.MakeText(oParamCache.ReportParamCache("ParamSearchBox:5:" & _T("Währung")))
-            Dim strForeignCurrency = mdTypes.MakeText(oParamCache.ReportParamCache("ParamSearchBox:5:" & _T("Zielwährung")))
+            Dim dateStart = mdTypes.MakeDate(oParamCache.ReportParamCache.Item("ParamInputBox:5:" & _T("Startdatum")))
+            Dim dateEnd = mdTypes.MakeDate(oParamCache.ReportParamCache.Item("ParamInputBox:5:" & _T("Endedatum")))
+            Dim strCurrency = mdTypes.MakeText(oParamCache.ReportParamCache.Item("ParamSearchBox:5:" & _T("Währung")))
+            Dim strForeignCurrency = mdTypes.MakeText(oParamCache.ReportParamCache.Item("ParamSearchBox:5:" & _T("Zielwährung")))
 
             ' Only the currencies are checked here. The dates are passed on as MakeDate
             ' returns them.

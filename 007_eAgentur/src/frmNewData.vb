@@ -516,7 +516,7 @@ Public Class frmNewData
 
         ' Removes every panel whose page is not in Pages. What remains must line up one-to-one, in
         ' order, with the breadcrumbs built below.
-        For Each oPage As enDataPages In Exclude(System.Enum.GetValues(GetType(enDataPages)).Cast(Of enDataPages)(), Pages)
+        For Each oPage As enDataPages In System.Enum.GetValues(GetType(enDataPages)).Cast(Of enDataPages)().Except(Pages)
 
             TabManager.MainControl.Controls.Remove(TabManager.MainControl.Controls("Tab" & CInt(oPage).ToString))
         Next

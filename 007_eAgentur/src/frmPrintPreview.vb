@@ -1014,7 +1014,7 @@ Public Class frmPrintPreview
         ' filter.
         cbReportGroups.Items.Add(New clRowData(DummyTable))
 
-        For Each row As clRowData In DataBlock.GetDataEngine.GetListNew(oTable, Nothing, oFields, Nothing, oFilters, oSorts, -1).Rows
+        For Each row As clRowData In DataBlock.GetDataEngine.GetListNew(oTable, Nothing, oFields, Nothing, oFilters, oSorts, -1, 0, False).Rows
             cbReportGroups.ComboBox.Items.Add(row)
         Next
 
@@ -1457,7 +1457,7 @@ Public Class frmPrintPreview
                 ' The archive metadata is copied from the stored archive row only when that row
                 ' loads successfully.
                 Dim RowData As clRowData = DataBlock.GetRow(moCurrentJob.Archive.Identifier.TableID)
-                If RowData.Status = clRowData.enRowDataStatus.enSuccessfullyLoaded Then
+                If RowData.Status = clRowData.enRowStatus.enReady Then
                     Dim archiv As New clArchiveManager(DataBlock, RowData.Identifier)
 
                     moCurrentJob.Archive.PrimaryFile.DMSType = archiv.PrimaryFile.DMSType

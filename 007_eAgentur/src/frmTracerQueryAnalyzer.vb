@@ -304,7 +304,7 @@ Partial Public Class frmTracerQueryAnalyzer
 
     Private Sub btnClearHistory_Click(sender As Object, e As EventArgs) Handles btnClearHistory.Click
 
-        If (ShowInfo(_T("Liste löschen?", Nothing), _T("Wollen Sie die Liste der zuletzt ausgeführten Abfragen wirklich löschen?", Nothing), Nothing, Nothing, {_T("Liste löschen", Nothing), _T("Löschen abbrechen", Nothing)}) = clDialog.DialogResult.Button_1) Then
+        If (ShowInfo(_T("Liste löschen?", Nothing), _T("Wollen Sie die Liste der zuletzt ausgeführten Abfragen wirklich löschen?", Nothing), Nothing, Nothing, {_T("Liste löschen", Nothing), _T("Löschen abbrechen", Nothing)}) = enButtons.Button1) Then
             mbBlockUpdate = True
             QueryList.Clear()
             QueryList.Serialize()

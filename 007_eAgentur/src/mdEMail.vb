@@ -426,7 +426,7 @@ Public Module mdEMail
       If Not String.IsNullOrEmpty(oSMTPSetting.Username) Then
 
         If (oSMTPSetting.Username.ToLower()).IsAnyOf("auto", "windows", "ntlm") Then
-          oSmtp.Authenticate(New SaslMechanismNtlmIntegrated()) ' Fix #1762: Use Integrated NTLM (if username is auto or windows or ntlm)
+          oSmtp.Authenticate(New SaslMechanismNtlm()) ' Fix #1762: Use Integrated NTLM (if username is auto or windows or ntlm)
         Else
 
           If hostSpec.OAuth2 Then

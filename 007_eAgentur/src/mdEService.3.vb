@@ -30,7 +30,12 @@ Partial Module mdEService
   Public Const BaseAddress As String = "https://updates.example/update/"
   Private moMwVersion As Version
   Private moMimevelLiveVersion As Version
-  Private moMwSettingsValue As Dictionary(Of String, String)
+  Private moMwSettingsValue As New Dictionary(Of String, String)
+  ''' <summary>
+  ''' Ob die Middleware Feldwerte ohne XML-Kodierung annimmt: das tut sie, wenn sie die Einstellung
+  ''' use-xml-encoded-field-values kennt. Einmal je Programmlauf gefragt.
+  ''' </summary>
+  Friend ReadOnly MwSupportsNonXmlEncodedValues As New Lazy(Of Boolean)(Function() GetMwSetting("use-xml-encoded-field-values") IsNot Nothing)
 #Region "MW Patch System"
   Public Function MwIxbeRenPatchAvailable() As Boolean
     If GetMwVersion().Equals(New Version(0, 0, 0)) Then Return False

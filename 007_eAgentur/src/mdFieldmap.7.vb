@@ -196,6 +196,8 @@ Partial Public Module mdFieldmap
         enOwnerSystem = 4
         enOwnerMimevel = 5
         enUnknown = 6
+        ''' <summary>Systemdaten, die mehrere Systeme teilen (Systemkonfiguration).</summary>
+        enOwnerMultiSystem = 7
     End Enum
 
     Public Enum enSearchMode

@@ -164,7 +164,7 @@ Public Module mdLicense
     End Function
 
     Private Function RequestWebService(strURL As String, Optional data As String = Nothing) As String
-        Dim w As Net.WebClient = mdEService.CreateWebClient
+        Dim w As System.Net.WebClient = mdEService.CreateWebClient
         Dim str As String
 
         If IsNotEmpty(data) Then

@@ -54,6 +54,17 @@ Public Module mdNetFrameworkExtensions
         oStream.Write(arrBuffer, 0, arrBuffer.Length)
     End Sub
 
+    ''' <summary> RSA.ExportPkcs8PrivateKeyPem neuerer .NET-Versionen: der private Schlüssel als PEM "PRIVATE KEY".</summary>
+    <Extension()>
+    Public Function ExportPkcs8PrivateKeyPem(ByVal oRsa As Security.Cryptography.RSA) As String
+        Dim arrPkcs8 = Org.BouncyCastle.Pkcs.PrivateKeyInfoFactory.CreatePrivateKeyInfo(Org.BouncyCastle.Security.DotNetUtilities.GetRsaKeyPair(oRsa).Private).GetEncoded()
+        Using oWriter As New StringWriter()
+            Dim oPem As New Org.BouncyCastle.Utilities.IO.Pem.PemWriter(oWriter)
+            oPem.WriteObject(New Org.BouncyCastle.Utilities.IO.Pem.PemObject("PRIVATE KEY", arrPkcs8))
+            Return oWriter.ToString()
+        End Using
+    End Function
+
     ''' <summary> CollectionExtensions.Remove neuerer .NET-Versionen: entfernt oKey und liefert dessen Wert in oValue.</summary>
     <Extension()>
     Public Function Remove(Of TKey, TValue)(ByVal colDictionary As IDictionary(Of TKey, TValue), ByVal oKey As TKey, ByRef oValue As TValue) As Boolean
@@ -112,7 +123,7 @@ Public Module mdNetFrameworkExtensions
 
     ''' <summary> HttpClient.GetStringAsync mit CancellationToken neuerer .NET-Versionen; wirft bei einem Fehlerstatus.</summary>
     <Extension()>
-    Public Async Function GetStringAsync(ByVal oClient As Net.Http.HttpClient, ByVal strUri As String, ByVal oCancelToken As Threading.CancellationToken) As Task(Of String)
+    Public Async Function GetStringAsync(ByVal oClient As Global.System.Net.Http.HttpClient, ByVal strUri As String, ByVal oCancelToken As Threading.CancellationToken) As Task(Of String)
         Using oResponse = Await oClient.GetAsync(strUri, oCancelToken)
             oResponse.EnsureSuccessStatusCode()
             Return Await oResponse.Content.ReadAsStringAsync()

@@ -65,7 +65,7 @@ Module mdQuickRecord
                         Dim strSQL = String.Format("@@vb.ParamSearchBox(5, ""Vertragsnummer"", ""list,C0000,C0000,C0806,C0802,C0803,C0804|filter,C0804,>{0}&C0999,{1}"", """")@@", Date.Now.ToString("d"), xtbl.FE.Table.DefaultOwner)
                         If oParameter.ShowAndProcessSQL(strSQL) = DialogResult.Cancel Then Exit Sub
 
-                        Dim strTempkey = String.Format("C0{0}+{1}", MakeText(oVBA.ReportParamCache("ParamSearchBox:5:vertragsnummer")), xtbl.FE.Table.DefaultOwner)
+                        Dim strTempkey = String.Format("C0{0}+{1}", MakeText(oVBA.ReportParamCache.Item("ParamSearchBox:5:vertragsnummer")), xtbl.FE.Table.DefaultOwner)
                         Dim oTempData = frmNewData.FindData(oDataBlock, strTempkey)
 
                         If Not oTempData Is Nothing Then

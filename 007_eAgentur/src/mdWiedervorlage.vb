@@ -40,12 +40,12 @@ Public Module mdWiedervorlage
 
     Private Sub CheckNewReminders(ByVal DataBlock As clDataBlock, ByVal oProgress As clProgressCallback, Optional strProcessID As String = Nothing)
         Dim filter As New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_AND)
-        filter.AddSimplePart(xtbl.WR.fldIsRunning.Entry, False)
-        filter.AddSimplePart(xtbl.WR.fldCompleted.Entry, False)
+        filter.AddSimplePart(xtbl.WR.Disabled, False)
+        filter.AddSimplePart(xtbl.WR.Disabled, False)
         ' Leaves out any rule whose special conditions contain an enum name followed by a
         ' comma. Only rules without such a condition are started here.
         For Each eExcluded As clWiederVorlageRegel.enSpecialConditions In System.Enum.GetValues(GetType(clWiederVorlageRegel.enSpecialConditions))
-            filter.AddSimplePart(xtbl.WR.fldSpecialConditions.Entry, eExcluded.ToString() & ",", (enClause_Operator.Clause_Like Or enClause_Operator.Modifier_NOT))
+            filter.AddSimplePart(xtbl.WR.Condition, eExcluded.ToString() & ",", (enClause_Operator.Clause_Like Or enClause_Operator.Modifier_NOT))
         Next
         If IsNotEmpty(strProcessID) Then filter.AddSimplePart(xtbl.WR.ProcessID, strProcessID)
         Dim cRows = DataBlock.GetDataEngine.GetListNew(xtbl.WR.Table, filter).Rows

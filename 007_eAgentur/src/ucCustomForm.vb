@@ -79,6 +79,8 @@ Public Class ucCustomForm
     Public Property ConstantValues As String
     Public Property ShowLogButton As Boolean = True
     Public Property LogButtonPos As Point
+    ''' <summary>Set by the designer code of the hosting forms; the component's own DesignMode is protected and read-only.</summary>
+    Public Shadows Property DesignMode As Boolean
     Public Property ParentControl As Control
     Public Property CloseNotified As Boolean
     ''' <summary>Field ID -> control that shows it (tags get/set/desc).</summary>

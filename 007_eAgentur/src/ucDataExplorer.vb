@@ -203,6 +203,15 @@ Public Class ucDataExplorer
       Return l.ToArray
     End Function
 
+    ''' <summary>
+    ''' The page descriptors of a flat Pages or SubPages element, read as the Pages of a tab level,
+    ''' so they take the same form (and Include, Import, ShowCondition) as there.
+    ''' </summary>
+    Private Shared Function DeserializeArrayOfTabPages(ByVal oElement As XmlElement) As ucDataExplorer.clPageList
+      Dim strXml As String = "<TabLevel xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema""><Pages>" & oElement.InnerXml & "</Pages></TabLevel>"
+      Return CType(GetSerializerFull(GetType(ucDataExplorer.TabLevel)).Deserialize(New IO.StringReader(strXml)), ucDataExplorer.TabLevel).Pages
+    End Function
+
     Private Shared Function GetSerializerTabs() As XmlSerializer
       ' The list format registers fewer types than the full format. Web form pages and filter
       ' items are not known to this serializer.
@@ -1704,7 +1713,7 @@ Public Class ucDataExplorer
         ' A tab without a filter tree collapses the left panel.
         DataPane_Expand(True, Me)
       Else
-        oNewActiveTab.FilterTree.LoadAsSubControl(SplitContainerDockingForm.Panel1)
+        oNewActiveTab.FilterTree.LoadAsSubControl(SplitContainerDockingForm.Panel1, True)
       End If
       If ActiveTab IsNot Nothing Then
         If oNewActiveTab.FilterTree.RowCount = 0 Then

@@ -285,6 +285,15 @@ Partial Public Class ucDataGridView
         Return Nothing
     End Function
 
+    ''' <summary> Index der ersten Zeile, deren Zelle nColumn den Wert oValue hat oder die an oValue gebunden ist; sonst -1.
+    ''' </summary>
+    Public Function GetRowIndexByCellValue(ByVal nColumn As Integer, ByVal oValue As Object) As Integer
+        For Each row As DataGridViewRow In Me.Rows
+            If row.DataBoundItem Is oValue OrElse Equals(row.Cells(nColumn).Value, oValue) Then Return row.Index
+        Next
+        Return -1
+    End Function
+
     Public Sub ScrollToSelection()
         ' Invoke runs the scroll synchronously on the UI thread.
         If Me.InvokeRequired Then

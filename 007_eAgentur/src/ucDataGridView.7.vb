@@ -94,6 +94,7 @@ Partial Public Class ucDataGridView
             mbSelectionChangedPending = True
         Else
             MyBase.OnSelectionChanged(e)
+            If SelectedRow IsNot Nothing Then RaiseEvent NodeSelectionChanged(Me, SelectedRow)
         End If
     End Sub
 

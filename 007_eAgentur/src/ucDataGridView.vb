@@ -27,6 +27,8 @@ Partial Public Class ucDataGridView
     Public Event DesignColumns As DesignColumnsEventHandler
     Public Event CellOnClick As CellOnClickEventHandler
     Public Event AfterDataSourceSet As AfterDataSourceSetEventHandler
+    ''' <summary>Raised after SelectionChanged with the first selected row, when there is one.</summary>
+    Public Event NodeSelectionChanged As NodeSelectionChangedEventHandler
     ''' <summary>
     ''' List of Fields that change the search
     ''' </summary>

@@ -138,7 +138,7 @@ Public Class ucDataPane
     Private Sub InitHeader()
         mctrHeader = New ucCustomForm(Me.DataBlock, moTabLevel.Header)
         mctrHeader.LoadAsSubControl(pnlHeader, True)
-        mctrHeader.LoadXML(Me.DataBlock, moTabLevel.Header)
+        mctrHeader.LoadXML(Me.DataBlock, moTabLevel.Header, Nothing)
         If clTag.ValidTargetTable(Me.TableId) Then
             btnTag.Image = IconStore.GetImage("tag_grey", 48, clIconStore.enIconState.NormalIcon)
             btnTag.Visible = True

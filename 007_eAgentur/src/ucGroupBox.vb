@@ -280,7 +280,7 @@ Public Class ucGroupBox
                     If moFieldInfoToolTip.Active Then _
                         moFieldInfoToolTip.Hide(Me)
                     moFieldInfoToolTip.Show(
-                        WordWrap(sTooltipText, 80), Me, e.X + 30, e.Y, 10000)
+                        String.Join(vbCrLf, WordWrap(sTooltipText, 80)), Me, e.X + 30, e.Y, 10000)
                 End If
             Else
                 If Not moFieldInfoToolTip Is Nothing Then

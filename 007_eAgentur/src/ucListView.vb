@@ -845,7 +845,7 @@ Public Class ucListView
                 If bChecked Then
                     strNewValue = Key2Str(MakeText(oItem.Tag))
                     oFieldData = New clRowData.clFieldData(oField, strNewValue)
-                    oCondition = New clSQLQueryNew.clCondition(oFieldData)
+                    oCondition = New clSQLQueryNew.clCondition(oFieldData, enClause_Operator.Clause_Equals)
                     Query.Exclude.Parts.Add(oCondition)
                 End If
             End If

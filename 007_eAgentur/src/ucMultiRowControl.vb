@@ -346,7 +346,7 @@ Partial Public MustInherit Class ucMultiRowControl
 
     <Browsable(False)>
     <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
-    Public Shadows Property DataBlock As clDataBlock
+    Public Shadows Property DataBlock As clDataBlock Implements IContextDataBlockProvider.DataBlock
         Get
             If Me.moCurrentDatablock Is Nothing Then
                 moCurrentDatablock = MyBase.DataBlock.Clone("ucMasterDetail:CurrentDataBlock", clDataBlock.enCloneFlags.CloneRows, False)
@@ -539,7 +539,7 @@ Partial Public MustInherit Class ucMultiRowControl
 
                 If oFieldData.Field Is Nothing Then Exit Sub
                 Try
-                    loRow.Item(oFieldData.Field) = oFieldData.Text
+                    loRow(oFieldData.Field) = oFieldData.Text
                     If mdTools.IsNotEmpty(Me.LinkTableID) AndAlso oFieldData.Field.Table.TableID = Me.LinkTableID AndAlso loRow.SubRows.Count > 0 Then
                         loRow.SubRows(0)(oFieldData.Field) = oFieldData.Text
                     End If
@@ -560,7 +560,7 @@ Partial Public MustInherit Class ucMultiRowControl
     Public Function GetCurrentRowField(oField As mdFieldmap.FieldMap.Entry) As Object
         Try
 
-            Return Me.ActiveRow?.Item(oField)
+            Return Me.ActiveRow?(oField)
         Catch ex As Exception
             ShowError(ex)
         End Try

@@ -1504,7 +1504,7 @@ Public Class ucSearchBox
                 Case mdFieldmap.enOwnerType.enOwnerProdukt
                     strSql = "SELECT DISTINCT PR_Owner FROM Agentur_PR_Produkte"
                 Case Else
-                    mdTracer.TraceWarn($"ucSearchBox: Invalid Owner Type {System.Enum.GetName(Table.OwnerType)}")
+                    mdTracer.TraceWarn($"ucSearchBox: Invalid Owner Type {Table.OwnerType}")
                     Return Nothing
             End Select
 
@@ -1619,7 +1619,7 @@ Public Class ucSearchBox
 
         ' The marker is added to the parent's controls only while there is an error, so Parent
         ' must be set before validating.
-        If moValidatorControl.ValidationResult.Result = IValidatableControl.enValidationResult.enOK Then
+        If moValidatorControl.ValidationResult.Result = clControlValidatorResult.enValidationResult.enOK Then
             moValidatorControl.Hide()
             If Me.Parent.Controls.Contains(moValidatorControl) Then
                 Me.Parent.Controls.Remove(moValidatorControl)

@@ -771,7 +771,7 @@ Partial Public Class ucSearchDialog
                                 Exit Sub
                             End If
 
-                            oDB.GatherControlDataForUpdate(frm2.Controls, "10")
+                            oDB.GatherControlDataForUpdate(frm2.Controls, "10", False)
 
                             oRD.Save(oDB)
 

@@ -414,7 +414,7 @@ Public Class ucSearchPopUp
         If arrTag Is Nothing Then
             Return Nothing
         ElseIf FieldMap Is Nothing Then
-            Return New clRowIdentifier(arrTag(1), arrTag(2), Nothing)
+            Return New clRowIdentifier(arrTag(1), arrTag(2), CType(Nothing, String))
         Else
             Return New clRowIdentifier(arrTag(1), arrTag(2), TableMap(arrTag(0)))
         End If

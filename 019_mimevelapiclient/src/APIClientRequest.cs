@@ -75,7 +75,7 @@ namespace mimevel.apiclient
             this.authNeeded = authNeeded;
         }
 
-        public APIClientRequest(string method, string path, string contentType, RequestLogLevel logLevel)
+        public APIClientRequest(string method, string path, string contentType, RequestLogLevel logLevel = RequestLogLevel.EveryRequest)
         {
             if (!string.IsNullOrEmpty(method))
             {

@@ -55,7 +55,7 @@ Public Class clUrl
             Owner = Url.FirstOrDefault(Function(u) u.StartsWith(PrefixOwner))
             If mdTools.IsNotEmpty(Owner) Then Owner = Owner.Substring(PrefixOwner.Length)
 
-            If Owner = "undefined" AndAlso mdTools.IsNotEmpty(TableID) AndAlso DataBlock.TableMap(TableID).OwnerType <> mdFieldmap.enOwnerType.enGlobal Then
+            If Owner = "undefined" AndAlso mdTools.IsNotEmpty(TableID) AndAlso DataBlock.TableMap(TableID).OwnerType <> mdFieldmap.enOwnerType.enUnknown Then
                 Owner = DataBlock.TableMap(TableID).DefaultOwner
             End If
 
@@ -149,10 +149,10 @@ Public Class clUrl
 
     Function GetIDentifier() As clRowIdentifier
         Dim Table = eAgentur.mdGlobals.TableMap(TableID)
-        If String.IsNullOrEmpty(Key) AndAlso Table.KeyField.FieldType = mdFieldmap.enFieldType.enAutoInc Then
+        If String.IsNullOrEmpty(Key) AndAlso Table.KeyField.FieldType = mdFieldmap.enFieldType.enAutoCounterInt Then
             Key = DataBlock.GetDataEngine.CounterValue(DataBlock, Table.KeyField)
         End If
-        If String.IsNullOrEmpty(Owner) AndAlso Table.OwnerType <> mdFieldmap.enOwnerType.enGlobal Then
+        If String.IsNullOrEmpty(Owner) AndAlso Table.OwnerType <> mdFieldmap.enOwnerType.enUnknown Then
             Owner = Table.DefaultOwner
         End If
         Return New clRowIdentifier(Key, Owner, TableID)

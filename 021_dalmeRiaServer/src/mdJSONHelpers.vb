@@ -10,10 +10,10 @@ Public Module mdJSONHelpers
             Return True
         End Function
         Public Overrides Function ReadJson(reader As JsonReader, objectType As Type, existingValue As Object, serializer As JsonSerializer) As Object
-            Return garveLin.mdTypes.MakeDate(reader.Value, Nothing)
+            Return eAgentur.mdTypes.MakeDate(reader.Value, Nothing)
         End Function
         Public Overrides Sub WriteJson(writer As JsonWriter, value As Object, serializer As JsonSerializer)
-            Dim dat As Date = garveLin.mdTypes.MakeDate(value, Nothing)
+            Dim dat As Date = eAgentur.mdTypes.MakeDate(value, Nothing)
             ' Minimum or empty dates become an empty string instead of "0001-01-01".
             If dat > Date.MinValue Then
                 ' Time of day is dropped.

@@ -102,9 +102,9 @@ namespace garveLin
         /// Warten bis eine Task fertig ist. Achtung: Während der Abarbeitung können Events vom Hauptthread verarbeitet werden!
         /// </summary>
         /// <param name="This"></param>
-        /// <param name="millisecondsTimeout"></param>
+        /// <param name="millisecondsTimeout">-1 (default): without a time limit</param>
         /// <returns></returns>
-        public static bool WaitWithEvents(this System.Threading.Tasks.Task This, int millisecondsTimeout)
+        public static bool WaitWithEvents(this System.Threading.Tasks.Task This, int millisecondsTimeout = -1)
         {
             Exception oCatchedException = null;
             ManualResetEvent oSendAsyncCompleted = new ManualResetEvent(false);
@@ -578,6 +578,16 @@ namespace garveLin
                 valid |= Convert.ToUInt64((Enum)v);
 
             return (value & ~(int)valid) == 0;
+        }
+
+        /// <summary>
+        /// Text des DescriptionAttribute eines Enum-Werts; ohne Attribut sein Name.
+        /// </summary>
+        public static string Description(this Enum This)
+        {
+            var field = This.GetType().GetField(This.ToString());
+            var attr = field == null ? null : (DescriptionAttribute)Attribute.GetCustomAttribute(field, typeof(DescriptionAttribute));
+            return attr == null ? This.ToString() : attr.Description;
         }
 
         /// <summary>

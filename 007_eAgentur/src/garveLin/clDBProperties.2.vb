@@ -783,7 +783,7 @@ Partial Public Class clDBProperties
 			Dim key = OidcServerPrivateKeyEncrypted.Value
 			If String.IsNullOrWhiteSpace(key) Then
 				'neu erzeugen
-				Using rsa = Security.Cryptography.RSA.Create(2048)
+				Using rsa = System.Security.Cryptography.RSA.Create(2048)
 					key = rsa.ExportPkcs8PrivateKeyPem()
 				End Using
 

@@ -394,7 +394,7 @@ Partial Public Class frmDataExplorerForm
     ' Look for external population forms
     If form Is Nothing Then
       Dim oItem = Me.DataExplorer.Config.Tabs.FirstOrDefault(Function(item)
-                                                               Return ((item.Populationform = sender.Table & ".xml") Or (item.Table = sender.Table))
+                                                               Return item.Tables.Contains(sender.Table)
                                                              End Function)
       'Unser aktuelles Formular besitzt die PopulationsForm oder Tabellenaufruf => entsprechen Tab anzeigen -> data must be contained on the same form
       If oItem IsNot Nothing Then
@@ -437,7 +437,7 @@ Partial Public Class frmDataExplorerForm
     If Not Me.mbWiedervorlageEnabled Then Return
     Try
       If Not ConsoleOnly Then
-        GetRunningMainForm.moWiedervorlageList.BeginAsynchronousRequery(bLoadItems:=True)
+        GetRunningMainForm.moWiedervorlageList.BeginAsynchronousRequery()
       End If
     Catch e As Exception
       SilentlyIgnoreException(e)
@@ -509,7 +509,7 @@ Partial Public Class frmDataExplorerForm
     If dlFrmCombo.Ask(_T(""),
                       "Mögliche Prozesse:", ' Message
                       strAllProcesses, ' Datenquelle 
-                      GetSetting("NewProcessType"), ' Last value (unbedingt speichern, Benutzerfreundlichkeit!)
+                      GetSetting("NewProcessType", ""), ' Last value (unbedingt speichern, Benutzerfreundlichkeit!)
                       strNewProcess,
                       frmComboBoxBox.enComboBoxData.enIsTag,
                       Me,

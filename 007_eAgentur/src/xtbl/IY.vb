@@ -16,6 +16,7 @@ Public Class IY
   Public Const Comment as string = "L3801"
   Public Const AdjustmentDefault as string = "L3802"
   Public Const Category As String = "L3803"
+  Public Const IsDefaultLeaseRateType As String = "L3804"
   Public Const Changed As String = "L3900"
   Public Const ReplicationDate As String = "L3901"
   Public Const Created As String = "L3903"
