@@ -488,9 +488,9 @@ Public Class clAccountTransaction
 	End Function
 	Public Function CheckHashExist() As Boolean
 		Dim oQuery As New clSQLQueryNew(enSqlFlags.None)
-		oQuery.Fields.Add(IDS.Key)
-		oQuery.Where.AddSimplePart(DataBlock.FieldMap.Item(IDS.Hash), Hash)
-		oQuery.Where.AddSimplePart(New clRowData.clFieldData(DataBlock.FieldMap.Item(IDS.TransNr), Transaktion), enClause_Operator.Clause_NotEqual)
+		oQuery.Fields.Add(xtbl.IB.ID)
+		oQuery.Where.AddSimplePart(DataBlock.FieldMap.Item(xtbl.IB.Hash), Hash)
+		oQuery.Where.AddSimplePart(New clRowData.clFieldData(DataBlock.FieldMap.Item(xtbl.IB.Transaction), Transaktion), enClause_Operator.Clause_NotEqual)
 
 		Dim oTable As DataTable = DataBlock.GetDataEngine.GetDataTableFromQuery(oQuery.GetSQL)
 
@@ -524,12 +524,12 @@ Public Class clAccountTransaction
 
 		Dim oQuery As New clSQLQueryNew(enSqlFlags.None)
 
-		oQuery.Fields.Add(IDS.Key)
-		oQuery.Fields.Add(xsel.VT.KVID)
-		oQuery.Fields.Add(xsel.VT.KVOwner)
+		oQuery.Fields.Add(xtbl.VT.MgNr)
+		oQuery.Fields.Add(xtbl.VT.VertragsNr)
+		oQuery.Fields.Add(xtbl.VT.Owner)
 
-		oQuery.Where.AddSimplePart(oDataBlock.FieldMap.Item(xsel.VT.KundenNr), clStrUtil.StripSpaces(strNumber))
-		oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(oDataBlock.FieldMap.Item(xsel.VT.KVOwner), strAllowedFonds))
+		oQuery.Where.AddSimplePart(oDataBlock.FieldMap.Item(xtbl.VT.MgNr), clStrUtil.StripSpaces(strNumber))
+		oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(oDataBlock.FieldMap.Item(xtbl.VT.Owner), strAllowedFonds))
 
 		Dim oTable As DataTable = oDataBlock.GetDataEngine.GetDataTableFromQuery(oQuery.GetSQL)
 
@@ -553,10 +553,10 @@ Public Class clAccountTransaction
 
 		oQuery.From.Table = xtbl.ZV.Table
 
-		oQuery.Where.AddSimplePart(xsel.ZV.ExecutionDate, Nothing, enClause_Operator.Clause_IS)
-		oQuery.Where.AddSimplePart(xsel.ZV.ValutaDate, Nothing, enClause_Operator.Clause_IS)
-		oQuery.Where.AddSimplePart(xsel.ZV.EndToEndID, strID)
-		oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(DataBlock.FieldMap.Item(xsel.ZV.Produkt), strAllowedFonds))
+		oQuery.Where.AddSimplePart(xtbl.ZV.DateBooking, Nothing, enClause_Operator.Clause_IS)
+		oQuery.Where.AddSimplePart(xtbl.ZV.DeletionDate, Nothing, enClause_Operator.Clause_IS)
+		oQuery.Where.AddSimplePart(xtbl.ZV.TransactionID, strID)
+		oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(DataBlock.FieldMap.Item(xtbl.ZV.Owner), strAllowedFonds))
 
 		Dim oTable As DataTable = DataBlock.GetDataEngine.GetDataTableFromQuery(oQuery.GetSQL)
 
@@ -574,15 +574,15 @@ Public Class clAccountTransaction
 		End If
 		Dim oQuery As New clSQLQueryNew(enSqlFlags.None)
 
-		oQuery.Fields.Add(xsel.SB.ValueDate)
-		oQuery.Fields.Add(xsel.SB.Interval)
-		oQuery.Fields.Add(xsel.SB.Value)
-		oQuery.Fields.Add(xsel.SB.VertragsNr)
-		oQuery.Fields.Add(xsel.SB.BeteiligungsNr)
-		oQuery.Fields.Add(xsel.SB.Produkt)
+		oQuery.Fields.Add(xtbl.SB.DueDate)
+		oQuery.Fields.Add(xtbl.SB.State)
+		oQuery.Fields.Add(xtbl.SB.Value)
+		oQuery.Fields.Add(xtbl.SB.VertragsNr)
+		oQuery.Fields.Add(xtbl.SB.BetNr)
+		oQuery.Fields.Add(xtbl.SB.Owner)
 
-		oQuery.Where.AddSimplePart(DataBlock.FieldMap.Item(xsel.SB.Key), strID)
-		oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(DataBlock.FieldMap.Item(xsel.SB.Produkt), strAllowedFonds))
+		oQuery.Where.AddSimplePart(DataBlock.FieldMap.Item(xtbl.SB.ID), strID)
+		oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(DataBlock.FieldMap.Item(xtbl.SB.Owner), strAllowedFonds))
 
 		Dim oTable As DataTable = DataBlock.GetDataEngine.GetDataTableFromQuery(oQuery.GetSQL)
 
@@ -637,7 +637,7 @@ Public Class clAccountTransaction
 			Dim lFullIDs As New List(Of String)
 			For Each oListEntry In AssignList
 				Select Case oListEntry.TableID
-					Case xbtl.VT.Table, xbtl.BN.Table
+					Case xtbl.VT.TableID, xtbl.BN.TableID
 						If Not lFullIDs.Contains(oListEntry.FullID) Then
 							lListEx.Add(oListEntry)
 							lFullIDs.Add(oListEntry.FullID)
@@ -648,7 +648,7 @@ Public Class clAccountTransaction
 
 			If lListEx.Count = 1 Then
 				Me.ObjektID = lListEx(0)
-			ElseIf lListEx.Count = 2 AndAlso lListEx(0).TableID = xbtl.VT.Table AndAlso lListEx(1).TableID = xbtl.BN.Table Then
+			ElseIf lListEx.Count = 2 AndAlso lListEx(0).TableID = xtbl.VT.TableID AndAlso lListEx(1).TableID = xtbl.BN.TableID Then
 				Me.ObjektID = lListEx(0)
 			End If
 
@@ -675,9 +675,9 @@ Public Class clAccountTransaction
 
 		Dim Values As New Collection()
 
-		Values.Add(New Object() {xsel.BN.Key, Me.FondsID})
+		Values.Add(New Object() {xtbl.MN.ID, Me.FondsID})
 
-		Dim strPattern As String = MakeText(DataBlock.GetDom(xbln.BN.ImportErkennungMuster, enDOMFunction.DOMFirst, Values))
+		Dim strPattern As String = MakeText(DataBlock.GetDom(xtbl.MN.RegExp, enDOMFunction.DOMFirst, Values))
 
 		If Not String.IsNullOrEmpty(strPattern) Then
 			Dim oRegex As New Regex(strPattern)
@@ -804,21 +804,21 @@ Public Class clAccountTransaction
 
 				oQuery.From.AddTable(xtbl.KV.Table, JOIN_TYPE.INNER_JOIN)
 
-				oQuery.Fields.Add(xsel.KV.Owner)
-				oQuery.Fields.Add(xsel.KV.Fonds)
+				oQuery.Fields.Add(xtbl.KV.MgNr)
+				oQuery.Fields.Add(xtbl.KV.Owner)
 
-				oQuery.Fields.Add(xsel.VT.KVID)
-				oQuery.Fields.Add(xsel.VT.KVOwner)
+				oQuery.Fields.Add(xtbl.VT.VertragsNr)
+				oQuery.Fields.Add(xtbl.VT.Owner)
 
 				If Char.IsLetter(AccountNumber, 0) AndAlso Char.IsLetter(AccountNumber, 1) Then
-					oQuery.Where.AddSimplePart(xsel.KV.IBAN, AccountNumber)
+					oQuery.Where.AddSimplePart(xtbl.KV.IBAN, AccountNumber)
 				Else
 					'blz
-					oQuery.Where.AddSimplePart(xsel.KV.BankCode, Me.BankCode)
+					oQuery.Where.AddSimplePart(xtbl.KV.BLZ, Me.BankCode)
 					'account number
-					oQuery.Where.AddSimplePart(xsel.KV.KontoNr, AccountNumber)
+					oQuery.Where.AddSimplePart(xtbl.KV.KontoNr, AccountNumber)
 				End If
-                oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(DataBlock.FieldMap.Item(xsel.KV.Fonds), strAllowedFonds))
+                oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(DataBlock.FieldMap.Item(xtbl.KV.Owner), strAllowedFonds))
                 strSQL = oQuery.GetSQL
 			End If
 
@@ -840,22 +840,22 @@ Public Class clAccountTransaction
 
 	Public Sub TryAssign3(ByRef PossibleContracts As List(Of clRowIdentifier), strAllowedFonds As String())
 		Dim oQuery As New clSQLQueryNew(enSqlFlags.None)
-		oQuery.From.Table = DataBlock.TableMap.Item(xtbl.XF.Table)
+		oQuery.From.Table = DataBlock.TableMap.Item(xtbl.IB.TableID)
 		oQuery.From.AddTable(xtbl.VT.Table, JOIN_TYPE.INNER_JOIN)
-		oQuery.Fields.Add(DataBlock.FieldMap.Item(xsel.XF.Knr))
-        oQuery.Fields.Add(DataBlock.FieldMap.Item(xsel.VT.Fonds))
-		oQuery.Fields.Add(DataBlock.FieldMap.Item(xsel.XF.Text))
-		oQuery.Fields.Add(DataBlock.FieldMap.Item(xsel.VT.ImportMemo))
+		oQuery.Fields.Add(DataBlock.FieldMap.Item(xtbl.IB.VertragsNr))
+        oQuery.Fields.Add(DataBlock.FieldMap.Item(xtbl.VT.Owner))
+		oQuery.Fields.Add(DataBlock.FieldMap.Item(xtbl.IB.BuchungsText))
+		oQuery.Fields.Add(DataBlock.FieldMap.Item(xtbl.IB.BuchungsText))
 
 		Dim strContent As String = String.Concat(ClientName, "|", ClientNameExtension, "|")
 
 		If Valutadate IsNot Nothing Then
-			oQuery.Where.Parts.Add(New clSQLQueryNew.clCondition(New clRowData.clFieldData(xsel.VT.ImportDate, MakeDate(Me.Valutadate).AddDays(-100)), enClause_Operator.Clause_GreaterThan))
+			oQuery.Where.Parts.Add(New clSQLQueryNew.clCondition(New clRowData.clFieldData(xtbl.IB.ValutaDatum, MakeDate(Me.Valutadate).AddDays(-100)), enClause_Operator.Clause_GreaterThan))
 		End If
-		oQuery.Where.Parts.Add(New clSQLQueryNew.clCondition(New clRowData.clFieldData(xsel.VT.ImportMemo, strContent), enClause_Operator.Clause_StartsWith))
-		oQuery.Where.Parts.Add(New clSQLQueryNew.clCondition(New clRowData.clFieldData(xsel.VT.KundenNr, Nothing), enClause_Operator.Clause_NotEqual))
-		oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(DataBlock.FieldMap.Item(xsel.XF.Fonds), strAllowedFonds))
-		oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xsel.VT.ImportDate, False))
+		oQuery.Where.Parts.Add(New clSQLQueryNew.clCondition(New clRowData.clFieldData(xtbl.IB.BuchungsText, strContent), enClause_Operator.Clause_StartsWith))
+		oQuery.Where.Parts.Add(New clSQLQueryNew.clCondition(New clRowData.clFieldData(xtbl.VT.MgNr, Nothing), enClause_Operator.Clause_NotEqual))
+		oQuery.Where.Parts.Add(New clSQLQueryNew.clConditionIn(DataBlock.FieldMap.Item(xtbl.IB.FondsID), strAllowedFonds))
+		oQuery.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.IB.ValutaDatum, False))
 
 		Dim oList As clDataEngine.clGetListData = DataBlock.GetDataEngine.GetListNew(oQuery)
 		Dim stripped As String = StripTextContent(Me.TextContent)
@@ -1216,10 +1216,10 @@ Public Class clAccountTransaction
 		If Me.ErrorMsg = enImportErrors.enParked Then
 			Dim oQuery As New clSQLQueryNew.clFilter(WHERE_CLAUSE_LOGIC.LOGIC_AND)
 			Dim oSort As New clSQLQueryNew.clSortList()
-			oQuery.AddSimplePart(IDS.ImportID, Me.Key)
-			oQuery.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(fMap(xsel.FT.OposID)))
-			oSort.Add(New clSQLQueryNew.clSortList.clSortListEntry(fMap.Item(xsel.FT.DocumentDate), True))
-			oSort.Add(New clSQLQueryNew.clSortList.clSortListEntry(fMap.Item(xsel.FT.Key), False))
+			oQuery.AddSimplePart(xtbl.BD.ImportBuchungsID, Me.Key)
+			oQuery.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(DataBlock.FieldMap(xtbl.BD.OPOS)))
+			oSort.Add(New clSQLQueryNew.clSortList.clSortListEntry(DataBlock.FieldMap.Item(xtbl.BD.BelegDatum), True))
+			oSort.Add(New clSQLQueryNew.clSortList.clSortListEntry(DataBlock.FieldMap.Item(xtbl.BD.ID), False))
 			Dim oList As New clFondsTransactionCollection(DataBlock, oQuery, oSort)
 
 			If oList.Count = 0 Then

@@ -262,7 +262,7 @@ Public Class clArchive
         End If
 
         rd.Owner = TargetOwner
-        If mdTools.IsEmpty(rd.Owner) AndAlso rd.Table.OwnerType = enTableOwnerType.enOwnerOptional Then
+        If mdTools.IsEmpty(rd.Owner) AndAlso rd.Table.OwnerType = enOwnerType.enOwnerVertrieb Then
             rd.Owner = rd.Table.DefaultOwner
         End If
 

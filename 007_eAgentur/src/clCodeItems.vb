@@ -13,7 +13,7 @@ Partial Public Class clCodeItems
 
     Public Sub New(Datablock As clDataBlock, bLazyFill As Boolean, Optional ByVal bIncludeHiddenItems As Boolean = False, Optional ByVal dtModifiedSince As Date? = Nothing)
         For Each strFieldID In GetFields(False)
-            Dim oSql = New clSQLQueryNew(Nothing)
+            Dim oSql = New clSQLQueryNew()
             oSql.From.Table = Datablock.FieldMap(strFieldID).Table
             oSql.Fields.Add(oSql.From.Table.KeyField)
             oSql.Fields.Add(oSql.From.Table.OwnerField)
@@ -647,7 +647,7 @@ Partial Public Class clCodeItems
                                     oWordHandler.FileOpen(strPath)
                                 Else
                                     If oRow.FieldData("90818").Value IsNot Nothing Then
-                                        oWordHandler.DocumentBlob = New clBLOB(oRow.FieldData("90818").Value)
+                                        oWordHandler.DocumentBlob = New clBLOB(CType(oRow.FieldData("90818").Value, Byte()))
                                     Else
                                         oWordHandler.DocumentBlob = New clBLOB(oRow.FieldData("90800").ValueString)
                                     End If

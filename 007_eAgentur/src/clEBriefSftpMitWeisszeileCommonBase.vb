@@ -720,7 +720,7 @@ Partial Public MustInherit Class clEBriefSftpMitWeisszeileCommonBase
 
             ' The text goes on page 1 only, 18 mm from the left edge. PDF coordinates start at the
             ' bottom, so height minus 5 mm puts it 5 mm below the top edge.
-            oPdfPage.DrawText(strWeisszeile, Pdf.MMtoPdf(18), oPdfPage.Size.Height - Pdf.MMtoPdf(5), "Arial")
+            oPdfPage.DrawText(strWeisszeile, Pdf.MMtoPdf(18), oPdfPage.Size.Height - Pdf.MMtoPdf(5), "Arial", 8)
 
             ' The upload uses the connection opened in BeginBatch and does not go through
             ' ExecuteWithSFTPConnection. It must be called between BeginBatch and Commit.

@@ -424,8 +424,8 @@ Public Class clFile
     End Property
 
     Public Function GetFileName(strSuffix As String, strExtension As String) As String
-        If mdTools.IsEmpty(Me.Key) Then Me.Key = DataBlock.GetDataEngine().CounterValue(DataBlock, SQLTables.FI.TableID)
-        Return clArchiveStorage.FormatFinalStorageFileName(New clRowIdentifier(Me.Key, xtbl.FI.Table.DefaultOwner, SQLTables.FI.TableID), strSuffix, strExtension)
+        If mdTools.IsEmpty(Me.Key) Then Me.Key = DataBlock.GetDataEngine().CounterValue(DataBlock, xtbl.FI.TableID)
+        Return clArchiveStorage.FormatFinalStorageFileName(New clRowIdentifier(Me.Key, xtbl.FI.Table.DefaultOwner, xtbl.FI.TableID), strSuffix, strExtension)
     End Function
 
     Public Property Target As clRowIdentifier
@@ -472,7 +472,7 @@ Public Class clFile
         ' Make sure that a local ArchiveFile object version exists
         Dim temporaryFile As mdTools.clTemporaryFile = DataBlock.Cache.GetCacheEntryOrCreate(Of mdTools.clTemporaryFile)(
             clCache.BuildCachePath("file_data", Identifier.WebFullID, File),
-            {SQLTables.FI.TableID},
+            {xtbl.FI.TableID},
             clCache.clCacheDurations.FileData,
             Function()
                 Dim tempFile = New mdTools.clTemporaryFile(Me.FileType, True)
@@ -696,18 +696,18 @@ Public Class clFile
 
         Dim row As clRowData = oDataBlock.Cache.GetCacheEntryOrCreate(Of clRowData)(
         clCache.BuildCachePath("related_file", riTarget.WebFullID, strDMSType),
-        {SQLTables.FI.TableID},
+        {xtbl.FI.TableID},
         clCache.clCacheDurations.RelatedFile,
         Function()
             Dim query = New clSQLQueryNew(xtbl.FI.Table, enSqlFlags.None)
             query.Where.AddSimplePart(xtbl.FI.DMSType, strDMSType)
             query.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.FI.TargetID, xtbl.FI.TargetOwner, xtbl.FI.TargetTable))
             query.Where.AddSimplePart(xtbl.FI.Obsolete, False)
-            query.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(SQLTables.FI.fiEventID))
-            query.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(SQLTables.FI.fiCaseID))
+            query.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.FI.EventID))
+            query.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.FI.CaseID))
 
             If arrPossibleExtensions IsNot Nothing AndAlso arrPossibleExtensions.Length > 0 Then
-                query.Where.Parts.Add(New clSQLQueryNew.clConditionIn(SQLTables.FI.FileType, arrPossibleExtensions))
+                query.Where.Parts.Add(New clSQLQueryNew.clConditionIn(xtbl.FI.DataType, arrPossibleExtensions))
             End If
             query.Sort.Add(New clSQLQueryNew.clSortList.clSortListEntry(xtbl.FI.ScanDate, False, False, clSQLQueryNew.clSortList.enSortNullBehaviour.enDefault))
 
@@ -840,7 +840,7 @@ Public Class clFile
     Public Shared Function GetRelatedFiles(oDataBlock As clDataBlock, riTarget As clRowIdentifier) As List(Of clFile)
         Return oDataBlock.Cache.GetCacheEntryOrCreate(Of List(Of clFile))(
         clCache.BuildCachePath("related_file", riTarget.WebFullID),
-        {SQLTables.FI.TableID},
+        {xtbl.FI.TableID},
         clCache.clCacheDurations.RelatedFile,
         Function()
             Dim query = New clSQLQueryNew(xtbl.FI.Table, enSqlFlags.None)
@@ -862,8 +862,8 @@ Public Class clFile
         query.Where.AddSimplePart(xtbl.FI.DMSType, strDMSType)
         query.Where.Parts.Add(New clSQLQueryNew.clConditionRowIdentifier(riTarget, xtbl.FI.TargetID, xtbl.FI.TargetOwner, xtbl.FI.TargetTable))
         query.Where.AddSimplePart(xtbl.FI.Obsolete, False)
-        query.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(SQLTables.FI.fiEventID))
-        query.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(SQLTables.FI.fiCaseID))
+        query.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.FI.EventID))
+        query.Where.Parts.Add(New clSQLQueryNew.clConditionEmptyOrNull(xtbl.FI.CaseID))
         Return query.GetFirstRowData(oDataBlock)
     End Function
 

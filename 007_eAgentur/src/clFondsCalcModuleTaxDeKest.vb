@@ -57,7 +57,7 @@ Public Class clFondsCalcModuleTaxDeKest
         Dim Address = Customer.Address
         ' Church tax applies only to persons and non-assessment addresses; for all others the rate
         ' below is 0.
-        Dim KiStPflicht As Boolean = vb.IsOneOf(Address.Typ, enAddressTyp.enPerson, enAddressTyp.enNichtVeranlagung)
+        Dim KiStPflicht As Boolean = vb.IsOneOf(Address.Typ, clAddress.enAddressType.enPerson, clAddress.enAddressType.enNichtVeranlagung)
         Dim colKiStSatz As Dictionary(Of clRowIdentifier, clSteuerlicheBeteiligung) = Customer.KiStSaetze(oParams.Buchungsdatum)
 
         vb.Trace("Berechnung clFondsCalcModuleTaxDeKest")

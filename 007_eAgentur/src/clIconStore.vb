@@ -76,11 +76,8 @@ Public Class clIconStore
         Dim oBase = GetImage(strName, nSize)
         If oBase Is Nothing OrElse nCount <= 0 Then Return oBase
         Dim oResult As New Bitmap(oBase)
-        Using g = Graphics.FromImage(oResult), oFont As New Font(SystemFonts.DefaultFont.FontFamily, nBadgeSize * 0.5F, FontStyle.Bold, GraphicsUnit.Pixel)
-            Dim oRect As New Rectangle(oResult.Width - nBadgeSize, 0, nBadgeSize - 1, nBadgeSize - 1)
-            g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-            g.FillEllipse(Brushes.Red, oRect)
-            TextRenderer.DrawText(g, If(nCount > 99, "99+", nCount.ToString), oFont, oRect, Color.White, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
+        Using g = Graphics.FromImage(oResult), oBadge = iof.BadgeBubble(nCount, nBadgeSize, nBadgeSize)
+            g.DrawImage(oBadge, oResult.Width - nBadgeSize, 0)
         End Using
         Return oResult
     End Function

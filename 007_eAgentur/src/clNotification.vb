@@ -25,7 +25,7 @@ Public Class clNotification
         Me.Type = 1
         ' Owner field 7J999 starts as the default owner of the EM table.
         SetField("7J999", xtbl.EM.Table.DefaultOwner)
-        Me.NotificationType = CShort(xcon.NotificationType.ofNone)
+        Me.NotificationType = CShort(clDataChangeEvent_Notification.enNotificationType.enNone)
     End Sub
 
 
@@ -161,7 +161,7 @@ Public Class clNotification
                     Case "7Q"
                         ' File-acknowledged notifications open the address data for the file
                         ' instead of the file record.
-                        If NotificationType = xcon.NotificationType.ofFileAcknowledged Then
+                        If NotificationType = clDataChangeEvent_Notification.enNotificationType.enRequestedTransparencyRegisterDocumentDownloaded Then
                             clMRUList.Navigate(DataBlock, clTransparenzregisterService.GetAddressDataForFile(DataBlock, oTargetRow), Nothing)
                         Else
                             ' Navigation is possible only when the data explorer has a tab for

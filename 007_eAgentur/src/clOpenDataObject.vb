@@ -585,7 +585,7 @@ Public MustInherit Class clOpenDataObject
     ''' Import.
     ''' </summary>
     Protected Overridable Function GetOwner(oSettings As clOpenDataSettings, Optional riTarget As clRowIdentifier = Nothing) As String
-        If TableMap(Me.TableID).OwnerType = enOwnerType.enOwnerCode Then
+        If TableMap(Me.TableID).OwnerType = enOwnerType.enOwnerVertrieb Then
             Return TableMap(Me.TableID).DefaultOwner()
         ElseIf TableMap(Me.TableID).OwnerType = enOwnerType.enOwnerProdukt AndAlso riTarget IsNot Nothing AndAlso riTarget.Table.OwnerType = enOwnerType.enOwnerProdukt Then
             Return riTarget.Owner

@@ -528,7 +528,7 @@ Public Class clTransparenzregisterService
         Dim oBulkSave As New clRowObjectsBulk()
         colDocReady.ForEach(Sub(doc)
                                 Dim oNotification = New clNotification(DataBlock) With {.Target = doc.File.Identifier, .UserIdentifier = oUgIdent, .Subject = $"Transparenzregisterauszug für {doc.CompanyName} wurde heruntergaladen",
-                                                                                        .NotificationType = xcon.NotificationType.ofFileAcknowledged, .Type = decType.DOC_DownloadableDocuments, .Published = Date.Now}
+                                                                                        .NotificationType = clDataChangeEvent_Notification.enNotificationType.enRequestedTransparencyRegisterDocumentDownloaded, .Type = decType.DOC_DownloadableDocuments, .Published = Date.Now}
                                 oNotification.SaveBulk(oBulkSave)
                             End Sub)
         oBulkSave.Save(DataBlock)

@@ -616,7 +616,7 @@ Partial Public Class clUebertragung : Inherits clRowObjectsBase
          oOPFilter.Parts.Add(New clSQLQueryNew.clConditionComplex("(SELECT OP_Rest FROM Fonds_OP_OffenePosten WHERE OP_Owner = BD_Owner AND OP_ID = BD_OPOS) != 0"))
          oWhereComp.Parts.Add(oOPFilter)
       End If
-      Return New clFondsTransactionCollection(oDataBlock, oWhereComp)
+      Return New clFondsTransactionCollection(oDataBlock, oWhereComp, Nothing)
    End Function
 
 End Class

@@ -240,7 +240,7 @@ WHERE BD_Owner = @FilterOwner AND BD_VertragsNr = @FilterContractNo "
         If (oDataTable.Rows.Count > 0) Then
             Dim strReturn As String = _TF("Offene Posten beim Vertrag {0}/{1} vorhanden; ", riVT.Key, riVT.Owner) & vbCrLf
             Dim nTransCount As Integer = 0
-            For Each oOpos As clOposTransaction In clOposTransaction.QueryOpos(oDataBlock, False, Nothing, riVT)
+            For Each oOpos As clOposTransaction In clOposTransaction.QueryOpos(oDataBlock, False, Nothing, riVT, Nothing)
                 If IsNotEmpty(oOpos.SollBuchungsID) AndAlso (Math.Abs(oOpos.SummeOffen) > 0.00001) Then
                     ' read the Soll Transaction
                     If oOpos.SollBuchung Is Nothing Then

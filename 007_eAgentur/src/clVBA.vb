@@ -203,7 +203,7 @@ Public Class clVBA
     End Function
 
     Public Function GetListFromQuery(ByVal strSQL As String, bUseCache As Boolean, bThrowErrors As Boolean, ByVal ParamArray arrParams() As DbParameter) As Object(,)
-        Return DataBlock.DataEngine.GetListFromQuery(strSQL, bUseCache, arrParams:=arrParams, bThrowErrors:=bThrowErrors)
+        Return DataBlock.DataEngine.GetListFromQuery(strSQL, bUseCache, arrParams:=arrParams, bThrowExceptions:=bThrowErrors)
     End Function
 
     Public Function GetDataTableFromQuery(strQuery As String) As DataTable
@@ -448,7 +448,7 @@ Public Class clVBA
 
     Public Function ParamList(ByVal strCaption As String, ByVal strListTag As String, Optional ByVal ri As clRowIdentifier = Nothing) As clRowIdentifier
         Dim objList As New frmDataGridBox(DataBlock)
-        Return objList.Ask(_T(strCaption), strListTag, ri)
+        Return objList.Ask(_T(strCaption), strListTag, ri, Nothing)
     End Function
 
 
@@ -576,7 +576,7 @@ Public Class clVBA
         Else
             ' Only the first row counts. Column 0 is decoded into the query text, and column 1 is
             ' the filter, passed only when bApplyFilter is set.
-            GetReportQuery = mdReport.BuildReportQuery(DataBlock, mdDeEncode.Decode(MakeText(vData(0, 0))), If(bApplyFilter, MakeText(vData(0, 1)), Nothing))
+            GetReportQuery = mdReport.BuildReportQuery(DataBlock, mdDeEncode.Decode(MakeText(vData(0, 0))), If(bApplyFilter, MakeText(vData(0, 1)), Nothing), Nothing)
         End If
     End Function
 
@@ -911,7 +911,7 @@ Public Class clVBA
         Dim dlg As New clCommonDialog
 
         Dim strResult As String = ""
-        If dlg.VBGetOpenFileName(strResult, Directory:=strInitDir, Filter:=strFilter) Then
+        If dlg.VBGetOpenFileName(strResult, InitDir:=strInitDir, strFilter:=strFilter) Then
             Return strResult
         Else
             Return ""
@@ -1632,12 +1632,13 @@ WHERE OR_PLZ = @Zip
                 Date.Today,
                 CDec(dValue(nCarer)),
                 "EUR",
-                strText(nCarer).Split("|"c))
+                strText(nCarer).Split("|"c),
+                Nothing)
 
             colPayment.Add(payment)
         Next
 
-        Dim OP As New garveLin.Net.BankTools.clPaymentFile(False, garveLin.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.DTALastschriftBetreuer, oAccOfPayer, colPayment, Date.Today, strMessageID, bInitial)
+        Dim OP As New garveLin.Net.BankTools.clPaymentFile(False, garveLin.Net.BankTools.mdBankToolGlobal.enZahlungsverkehrsart.SEPA_LASTSCHRIFT, oAccOfPayer, colPayment, Date.Today, strMessageID, bInitial)
 
 
         'Write File

@@ -49,7 +49,7 @@ Public Class clWikiImporter
             Wiki = ParseZipBackup(Datablock, oZip)
             Dim R As New List(Of String)
             Dim w As New clWikiSpace(Datablock, Wiki.Key)
-            If w.Row.Status = clWikiSpace.enStatus.heReadTable_fgRecordFound Then
+            If w.Row.Status = clRowData.enRowStatus.enReady Then
                 R.Add("space exists")
             End If
 

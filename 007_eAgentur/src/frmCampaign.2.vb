@@ -71,7 +71,7 @@ Partial Public Class frmCampaign
         End If
     End Sub
 
-    Private Sub Progressstart(ByVal sender As ucSpecialProgress, ByVal oProgress As mdProgress.clProgressCallback) Handles Progress.Start
+    Private Sub Progressstart(ByVal sender As ucSpecialProgress, ByVal oProgress As clProgressCallback) Handles Progress.Start
         Try
 
             If DataBlock.DataEngine.CheckUniqueID(FillBase) Then

@@ -101,4 +101,22 @@ Public Class frmFrameCommon
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Lists the portal translations (key and text) in a window of their own, searchable and
+    ''' exportable through the grid's menus.
+    ''' </summary>
+    Private Sub ShowTranslation(oDataBlock As clDataBlock, lstTranslations As List(Of Tuple(Of String, String)))
+        Dim oTable As New DataTable
+        oTable.Columns.Add(_T("Schlüssel"))
+        oTable.Columns.Add(_T("Text"))
+        For Each oTranslation In lstTranslations
+            oTable.Rows.Add(oTranslation.Item1, oTranslation.Item2)
+        Next
+        Dim oForm As New Form With {.Text = _T("Frontend-Übersetzungen"), .Size = New Size(700, 500), .Icon = IconStore.GetImageAsIcon("world", 16)}
+        Dim oGrid As New ucDataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True}
+        oForm.Controls.Add(oGrid)
+        oGrid.DataSource = oTable
+        oForm.Show(Me)
+    End Sub
+
 End Class

@@ -342,7 +342,7 @@ Public Class frmFrameMeldungAIFMD : Inherits frmFrameMeldungen
 		sqlAIFMDProducts.Where.AddSimplePart("P06Q2", v_Q2000)
 
 		Using progress As New clProgressCallback(MakeInt(
-				DataBlock.GetDom(FieldMap("P0621"), enDOMFunction.DOMCount, $"P06Q2,{v_Q2000}", Nothing, Nothing, False))
+				DataBlock.GetDom("P0621", enDOMFunction.DOMCount, $"P06Q2,{v_Q2000}", Nothing, Nothing, False))
 		)
 			progress.Message = _T("Produkte zum tatsächlichen Datum aktualisieren", Nothing)
 			progress.ShowDialog(Me)
@@ -360,9 +360,9 @@ Public Class frmFrameMeldungAIFMD : Inherits frmFrameMeldungen
 				If Not existingProducts.Contains(strStaticProduct) Then
 					Dim rowProduct = New clRowData(New clRowIdentifier(DataBlock.DataEngine.CounterValue(DataBlock, FieldMap("P0000")), xtbl.PL.Table.DefaultOwner(), xtbl.PL.Table.TableID))
 
-					rowProduct.SetFieldData(FieldMap("P0621"), strStaticProduct, False)
-					rowProduct.SetFieldData(FieldMap("P06Q2"), v_Q2000, False)
-					rowProduct.SetFieldData(FieldMap("P0800"), v_Q2000 & " " & strStaticProduct, False)
+					rowProduct.SetFieldData("P0621", strStaticProduct, False)
+					rowProduct.SetFieldData("P06Q2", v_Q2000, False)
+					rowProduct.SetFieldData("P0800", v_Q2000 & " " & strStaticProduct, False)
 					rowProduct.Status = clRowData.enRowStatus.enPreparedForAdding
 					rowProduct.Save(DataBlock, Nothing, Nothing)
 				End If

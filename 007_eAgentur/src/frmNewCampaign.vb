@@ -58,7 +58,7 @@ Public Class frmNewCampaign
         ' The counter value is fetched once before branching, so all three paths save under this
         ' same new ID.
         Dim strID = Table.GetCounterValue(DataBlock)
-        Dim oRow As New clRowData(New clRowIdentifier(strID, Table.DefaultOwner(Nothing), Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+        Dim oRow As New clRowData(New clRowIdentifier(strID, Table.DefaultOwner(), Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
         Try
             If tcOptions.SelectedTab Is tpNewCampaign Then
                 ' DirectCast throws if no type is chosen; UpdateOkEnabledState keeps OK disabled
@@ -88,7 +88,7 @@ Public Class frmNewCampaign
 "ORDER BY SP_ID DESC", False)
                 End Select
             ElseIf tcOptions.SelectedTab Is tpCopy Then
-                oRow = DataBlock.QueryRow(New clRowIdentifier(cboCampaigns.SelectedKey, Table.DefaultOwner(Nothing), Table), False).CloneForAddNew(strID)
+                oRow = DataBlock.QueryRow(New clRowIdentifier(cboCampaigns.SelectedKey, Table.DefaultOwner(), Table), False).CloneForAddNew(strID)
                 ' The clone gets the same prepared-for-adding status as the row built for a new
                 ' campaign.
                 oRow.Status = clRowData.enRowStatus.enPreparedForAdding
@@ -146,7 +146,7 @@ Public Class frmNewCampaign
     Public Sub AddCampaignRow(data As Byte(), strFile As String)
         Dim oRow As New clRowData(DataBlock.TableMap("9E"))
         oRow.FromValidXML(Encoding.UTF8.GetString(data))
-        oRow.Owner = Table.DefaultOwner(Nothing)
+        oRow.Owner = Table.DefaultOwner()
         Dim oImage = IconStore.GetImageSmall("campaign")
         Dim strName = oRow.FieldData(DataBlock.FieldMap.Item("9E800"), Nothing).ValueStringNullable
         Dim strInfo = oRow.FieldData(DataBlock.FieldMap.Item("9E801"), Nothing).ValueStringNullable

@@ -189,7 +189,7 @@ Public Class frmPaymentFile
 							If oFile IsNot Nothing AndAlso mdTools.IsNotEmpty(oFile.File) Then
 								Dim oStorageSpec = clArchiveStorage.GetStorageSpec(oFile.File)
 								' Files held in database storage are never offered for copying.
-								If Not oStorageSpec.StorageProvider.ArchiveStorageType = enArchiveStorageTypes.Database Then
+								If Not oStorageSpec.StorageProvider.ArchiveStorageType = enArchiveStorageProvider.Database Then
 									If oResult = TriState.UseDefault Then
 										If ShowInfo(_T("Zahldateien im Dateisystem ablegen"), _TF("Die erzeugten Dateien liegen im {0}." & vbCrLf & "Sollen diese zusätzlich im Ordner {1} abgelegt werden?", mdTools.GetDescription(oStorageSpec.StorageProvider.ArchiveStorageType), txtFileName.Text), Nothing, Nothing, {_Option("Ja", 1000), _Option("Nein", 2000)}) = 1000 Then
 											oResult = TriState.True

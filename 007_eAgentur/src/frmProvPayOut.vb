@@ -77,7 +77,7 @@ Public Class frmProvPayOut
     Private Sub frmProvisionBelege_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Navigator.Intervall = CurrentCalcTerm.TermType
 
-        If Navigator.Intervall = enCalcTerm.CalcTermSingleStorno Then
+        If Navigator.Intervall = clCalcTerms.enCalcTermTypes.CalcTermSingleStorno Then
             Navigator.PossibleDays.Clear()
             Navigator.ExistingDates.Clear()
 
@@ -148,58 +148,58 @@ Public Class frmProvPayOut
                 tcCompany.TabPages.Clear()
                 tcCompany.ImageList = IconStore.GetImageList
 
-                Dim sqlBetreuer As New clSQLQueryNew(TBL.AF, QUERY_TYPE.enSelect)
+                Dim sqlBetreuer As New clSQLQueryNew(xtbl.AF.Table, enSqlFlags.None)
 
-                sqlBetreuer.Fields.Add(COL.AF.AF_Anzeigename)
-                sqlBetreuer.Fields.Add(COL.AF.AF_StrategyType)
+                sqlBetreuer.Fields.Add(xtbl.AF.FirmaID)
+                sqlBetreuer.Fields.Add(xtbl.AF.ProvProcedure)
 
-                sqlBetreuer.Sort.Add(COL.AF.AF_Anzeigename)
+                sqlBetreuer.Sort.Add(xtbl.AF.FirmaID)
 
                 If IsNotEmpty(mstrSelectedAccountingMandator) Then
-                    sqlBetreuer.Where.AddSimplePart(COL.AF.AF_Anzeigename, mstrSelectedAccountingMandator)
+                    sqlBetreuer.Where.AddSimplePart(xtbl.AF.FirmaID, mstrSelectedAccountingMandator)
                 End If
 
                 Dim intCurrencyConditionIndex As Integer = -1
 
                 If Settings.DBProps.UseNewProvBookingSystem.Value Then
-                    sqlBetreuer.From.AddTable(TBL.BD, JOIN_TYPE.INNER_JOIN)
+                    sqlBetreuer.From.AddTable(xtbl.BD.Table, JOIN_TYPE.INNER_JOIN)
 
-                    sqlBetreuer.Fields.Add(COL.BD.BD_Multi_Vertrieb_Waehrung)
-                    sqlBetreuer.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(COL.BD.BD_Multi_Vertrieb_Waehrung))
-                    sqlBetreuer.Where.AddSimplePart(COL.BD.BD_Multi_Vertrieb_Waehrung, Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
+                    sqlBetreuer.Fields.Add(xtbl.BD.Currency)
+                    sqlBetreuer.Where.Parts.Add(New clSQLQueryNew.clConditionNotEmpty(xtbl.BD.Currency))
+                    sqlBetreuer.Where.AddSimplePart(xtbl.BD.Currency, Nothing, (enClause_Operator.Clause_IS Or enClause_Operator.Modifier_NOT))
 
                     sqlBetreuer.Distinct = True
 
                     intCurrencyConditionIndex = 2
-                ElseIf FieldMap.ContainsKey(COL.AF.AF_Currency) AndAlso IsDebugFlagTrue("ENABLE_127710_FILTER_BB_ON_AF_CURRENCY") Then
-                    sqlBetreuer.Fields.Add(COL.AF.AF_Currency)
+                ElseIf FieldMap.ContainsKey(xtbl.AF.Currency) AndAlso IsDebugFlagTrue("ENABLE_127710_FILTER_BB_ON_AF_CURRENCY") Then
+                    sqlBetreuer.Fields.Add(xtbl.AF.Currency)
 
                     intCurrencyConditionIndex = 2
                 End If
 
-                RightsManager.AddFilterConditionToFilter(DataBlock, TBL.AF.Table, sqlBetreuer.Where)
+                RightsManager.AddFilterConditionToFilter(DataBlock, xtbl.AF.TableID, sqlBetreuer.Where)
 
                 Dim lstBetreuerEntries As List(Of clRowData) = clDataEngine.GetRowDataList(DataBlock, sqlBetreuer.GetSQL, Nothing)
 
                 If Settings.DBProps.UseNewProvBookingSystem.Value Then
-                    Dim sqlBetreuerFromBD As New clSQLQueryNew(TBL.AF, QUERY_TYPE.enSelect)
+                    Dim sqlBetreuerFromBD As New clSQLQueryNew(xtbl.AF.Table, enSqlFlags.None)
 
-                    sqlBetreuerFromBD.Fields.Add(COL.AF.AF_Anzeigename)
-                    sqlBetreuerFromBD.Fields.Add(COL.AF.AF_StrategyType)
+                    sqlBetreuerFromBD.Fields.Add(xtbl.AF.FirmaID)
+                    sqlBetreuerFromBD.Fields.Add(xtbl.AF.ProvProcedure)
 
-                    sqlBetreuerFromBD.Sort.Add(COL.AF.AF_Anzeigename)
+                    sqlBetreuerFromBD.Sort.Add(xtbl.AF.FirmaID)
 
                     If IsNotEmpty(mstrSelectedAccountingMandator) Then
-                        sqlBetreuerFromBD.Where.AddSimplePart(COL.AF.AF_Anzeigename, mstrSelectedAccountingMandator)
+                        sqlBetreuerFromBD.Where.AddSimplePart(xtbl.AF.FirmaID, mstrSelectedAccountingMandator)
                     End If
 
-                    sqlBetreuerFromBD.From.AddTable(TBL.MN, JOIN_TYPE.INNER_JOIN)
+                    sqlBetreuerFromBD.From.AddTable(xtbl.MN.Table, JOIN_TYPE.INNER_JOIN)
 
                     sqlBetreuerFromBD.Fields.Add("CONCAT(MN_Vorname, ' ', MN_Name1) as ag_member")
 
                     sqlBetreuerFromBD.Distinct = True
 
-                    RightsManager.AddFilterConditionToFilter(DataBlock, TBL.AF.Table, sqlBetreuerFromBD.Where)
+                    RightsManager.AddFilterConditionToFilter(DataBlock, xtbl.AF.TableID, sqlBetreuerFromBD.Where)
 
                     lstBetreuerEntries.AddRange(clDataEngine.GetRowDataList(DataBlock, sqlBetreuerFromBD.GetSQL, Nothing))
 

@@ -71,6 +71,7 @@ Friend Class frmTaskDialog
             Case TaskDialogIcon.Error : Return SystemIcons.Error
             Case TaskDialogIcon.Warning : Return SystemIcons.Warning
             Case TaskDialogIcon.Shield : Return SystemIcons.Shield
+            Case TaskDialogIcon.Question : Return SystemIcons.Question
             Case TaskDialogIcon.None : Return Nothing
         End Select
         Return SystemIcons.Information

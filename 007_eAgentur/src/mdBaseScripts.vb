@@ -2149,7 +2149,7 @@ Partial Public Module mdBaseScripts
     End Sub
     Public Overridable Sub ReportGenerated(oPrintJob As clPrintJob, lType As mdReport.enExportFormat, resultFileName As String)
       ' EndsWith is case-sensitive, so a name ending in ".PDF" skips this block.
-      If lType = mdReport.enExportFormat.enPdf AndAlso resultFileName.EndsWith(".pdf") Then
+      If lType = mdReport.enExportFormat.PDF AndAlso resultFileName.EndsWith(".pdf") Then
         Dim oPdf As New Pdf(resultFileName, AddressOf clArchiveStorage.OpenArchiveFileStreamForReading)
 
         Dim oPdfGeneratedEventArgs As New clPrintJob.PdfGeneratedEventArgs(oPdf)
@@ -2315,6 +2315,7 @@ Partial Public Module mdBaseScripts
     ''' Standard Report _UserScript.vb, es gibt nur eine EndPrint(), darum: s. Job , in einer stapelung wie Sepa ist es etwas anders, 
     ''' </summary>
     Public Job As clPrintJob
+    Public Rpt As clActiveReport
 
     Public Overrides Sub AddObject(name As String, val As Object)
       MyBase.AddObject(name, val)

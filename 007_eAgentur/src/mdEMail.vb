@@ -758,7 +758,7 @@ Public Module mdEMail
 
       Dim oMessage As New OutlookStorage.Message(ms)
 
-      For Each omAttachment As OutlookStorage.Attachment In oMessage.Attachments
+      For Each omAttachment As OutlookStorage.Message.Attachment In oMessage.Attachments
         '2017: avoid twice file name
         Dim file_name As String = omAttachment.Filename
         Dim cnt As Integer = 1

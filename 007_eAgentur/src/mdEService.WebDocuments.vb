@@ -6,12 +6,13 @@ Imports Newtonsoft.Json.Linq
 
 Partial Public Module mdEService
 
-    ''' <summary> SOAP-Dienst der Middleware (Archiv, Sms, Contact) unter der eingestellten Middleware-Adresse. </summary>
+    ''' <summary> Bindung für einen SOAP-Dienst: mit TLS, wenn die Adresse https ist. </summary>
     Private Function CreateSoapBinding(ByVal strUrl As String) As BasicHttpBinding
         Dim oMode As BasicHttpSecurityMode = If(strUrl.StartsWith("https:", StringComparison.OrdinalIgnoreCase), BasicHttpSecurityMode.Transport, BasicHttpSecurityMode.None)
         Return New BasicHttpBinding(oMode) With {.MaxReceivedMessageSize = Integer.MaxValue, .MaxBufferSize = Integer.MaxValue, .AllowCookies = True}
     End Function
 
+    ''' <summary> SOAP-Dienst der Middleware (Archiv, Sms, Contact) unter der eingestellten Middleware-Adresse. </summary>
     Private Function GetSoapServiceUrl(ByVal strService As String) As String
         Return GetMWServerAddress("/axis/services/" & strService)
     End Function
@@ -80,8 +81,8 @@ Partial Public Module mdEService
             Dim dDelivery As Date = If(dSendDate = Nothing, Now, dSendDate)
             Dim nFlags As Integer = If(bSendEMail, 1, 0) Or If(bSendSMS, 2, 0)
             Dim oClient = CreateArchivClient()
-            Dim oAnswer = Threading.Tasks.Task.Run(Function() oClient.uploadExAsync(GetSoapUser(), Settings.DBProps.PWD.Value, Settings.DBProps.UID.Value,
-                                                                                    arrRecipients.Select(AddressOf GetInboxRecipient).ToArray(), mdTools.GetMimeType(strDocName),
+            Dim oAnswer = Threading.Tasks.Task.Run(Function() oClient.uploadExAsync(GetSoapUser(), Settings.DBProps.PWD.Value, Nothing,
+                                                                                    arrRecipients.Select(AddressOf GetInboxRecipient).ToArray(), clMimeData.GetMimeType(strDocName),
                                                                                     strDocName, strDescription, Date.MaxValue, dDelivery, arrDocument, strEMailFrom,
                                                                                     strMailSubject, strMailBody, strBodyType, strSMSText, nFlags)).Result
             Return CInt(oAnswer.uploadExReturn)
@@ -101,11 +102,12 @@ Partial Public Module mdEService
         Return If(oAnswer.getUploadedDocumentListReturn, {})
     End Function
 
-    ''' <summary> Entfernt das Dokument nDocumentID aus dem Postfach des Empfängers. </summary>
-    Public Sub DeleteDocument(ByVal DataBlock As clDataBlock, ByVal riRecipient As clRowIdentifier, ByVal nDocumentID As Long)
+    ''' <summary> Entfernt das Dokument nDocumentID aus dem Postfach des Empfängers. Gibt True zurück, wenn das Portal den Auftrag ohne Fehler angenommen hat. </summary>
+    Public Function DeleteDocument(ByVal DataBlock As clDataBlock, ByVal riRecipient As clRowIdentifier, ByVal nDocumentID As Long) As Boolean
         Dim oClient = CreateArchivClient()
         Threading.Tasks.Task.Run(Function() oClient.deleteDocumentAsync(GetSoapUser(), Nothing, Settings.DBProps.PWD.Value, nDocumentID, GetInboxRecipient(riRecipient))).Wait()
-    End Sub
+        Return True
+    End Function
 
     ''' <summary> Meldet ein archiviertes Ereignis mit seinem Dokument an das Portal-Postfach des Empfängers, sichtbar ab dDelivery. </summary>
     Public Sub SubmitEventToInbox(ByVal riEvent As clRowIdentifier, ByVal strDocumentName As String, ByVal riRecipient As clRowIdentifier, ByVal strDescription As String,
@@ -125,7 +127,7 @@ Partial Public Module mdEService
             Using oResponse = request.GetResponse()
                 Return clInetTransfer.ReadResponse(oResponse)
             End Using
-        Catch ex As Net.WebException
+        Catch ex As System.Net.WebException
             Return ex.Message & vbNewLine & clInetTransfer.ReadResponse(ex.Response)
         End Try
     End Function

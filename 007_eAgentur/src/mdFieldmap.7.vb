@@ -157,6 +157,8 @@ Partial Public Module mdFieldmap
     End Enum
 
     Public Enum enFieldType
+        ''' <summary>Feld ohne Typ (wird als Textfeld gezeigt).</summary>
+        enEmpty = 0
         ''' <summary>
         ''' The descriptions are the display names of the types. Numbering starts at 1.
         ''' </summary>

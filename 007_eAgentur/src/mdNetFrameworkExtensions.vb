@@ -5,7 +5,8 @@ Namespace Global.eAgentur.NetFrameworkExtensions
 
 ''' <summary>
 ''' Members of newer .NET versions that the code calls and .NET Framework 4.8 lacks, with the same
-''' behaviour: String.Split with one separator, Stream.ReadExactly, Dictionary.TryAdd and
+''' behaviour: String.Split with one separator, Stream.ReadExactly and Write(Byte()),
+''' RSA.ExportPkcs8PrivateKeyPem, Dictionary.TryAdd and
 ''' GetValueOrDefault. In a namespace of its own (imported by the project), so that calls without a
 ''' receiver still find mdToolsPrivate.Split.
 ''' </summary>

@@ -458,7 +458,7 @@ Public Module mdScriptEngine
                     Throw New clScriptException("Code-Imports von Tabelle " & ri.Table.TableID & " sind nicht implementiert!", ri.TableID & "/" & ri.Key)
             End Select
 
-            If rd.Status <> enDataStatus.Normal Then
+            If rd.Status <> clRowData.enRowStatus.enReady Then
                 Throw New clScriptException("Import-Script '" & ri.TableID & "/" & ri.Key & "' nicht gefunden!", ri.TableID & "/" & ri.Key)
             End If
 

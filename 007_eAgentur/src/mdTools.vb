@@ -888,6 +888,11 @@ Partial Public Module mdTools
         Public Overrides Function ToString() As String
             Return Text
         End Function
+
+        ''' <summary> Wählt im Kombinationsfeld den Eintrag mit dem Wert oValue; gibt es keinen, ist danach keiner gewählt. </summary>
+        Public Shared Sub SelectItemWithValue(ByVal oCombo As ComboBox, ByVal oValue As T)
+            oCombo.SelectedItem = oCombo.Items.OfType(Of clListboxEntry(Of T)).FirstOrDefault(Function(oEntry) Object.Equals(oEntry.Value, oValue))
+        End Sub
     End Class
 
 #End Region

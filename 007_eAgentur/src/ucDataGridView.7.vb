@@ -195,7 +195,7 @@ Partial Public Class ucDataGridView
                     ' The saved width is read under "ColWidth" plus the column name from
                     ' "ListView_Settings". The default is the current width times the font scale
                     ' factor: 100 at a factor of 1.25 gives 125.
-                    oColumn.Width = gr(Of Integer)("ColWidth" & oColumn.Name, oColumn.Width * FontAutoScaleFactor.Width, "ListView_Settings", 20)
+                    oColumn.Width = mdRegistry.GetSetting("ColWidth" & oColumn.Name, CInt(oColumn.Width * FontAutoScaleFactor.Width), "ListView_Settings", 20)
 
                 Catch ex As Exception
                     'Falls der Schlüssel bereits vorhanden ist, dann ignorieren.

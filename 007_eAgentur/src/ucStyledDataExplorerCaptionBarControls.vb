@@ -169,6 +169,9 @@ Public Class ucStyledDataExplorerCaptionBarControls
         ' Post the WM_SYSCOMMAND message with the given command identifier
         PostMessage(New HandleRef(ParentForm, Me.ParentForm.Handle), &H112, sysCmdId, 0)
     End Sub
+    <DllImport("user32.dll", CharSet:=CharSet.Auto)>
+    Private Shared Function PostMessage(hWnd As HandleRef, nMsg As Integer, wParam As Integer, lParam As Integer) As Boolean
+    End Function
     ''' <summary>
     ''' WM_SYSCOMMAND command ids. ICON and ZOOM share values with MINIMIZE and MAXIMIZE. The click
     ''' handlers use the literal values of CLOSE, RESTORE, MAXIMIZE and MINIMIZE.

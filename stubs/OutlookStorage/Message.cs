@@ -15,12 +15,6 @@ namespace OutlookStorage
         Unknown,
     }
 
-    public class Attachment
-    {
-        public string Filename { get; internal set; }
-        public byte[] Data { get; internal set; }
-    }
-
     public class Message : IDisposable
     {
         private const string TransportMessageHeadersProperty = "007D";
@@ -31,6 +25,12 @@ namespace OutlookStorage
             public RecipientType Type { get; internal set; }
             public string Email { get; internal set; }
             public string DisplayName { get; internal set; }
+        }
+
+        public class Attachment
+        {
+            public string Filename { get; internal set; }
+            public byte[] Data { get; internal set; }
         }
 
         public Message(Stream stream)

@@ -9,6 +9,8 @@ namespace garveLin.Net.Tools.TaskDialog
         Warning     = 0xFFFF,
         Error       = 0xFFFE,
         Information = 0xFFFD,
-        Shield      = 0xFFFC
+        Shield      = 0xFFFC,
+        // the system's question icon, by its resource id (IDI_QUESTION)
+        Question    = 0x7F02
     }
 }
