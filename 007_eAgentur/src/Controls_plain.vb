@@ -121,7 +121,7 @@ Public Class ucCustomFormAdditionalDataBox
 								Continue For
 							Else
 								oLabel = New ucCustomFormLabel : oLabel.Text = _T(oItem.PropertyName)
-								Dim oPropertyRequest As New clMimevelData.clPropertyRequest(oCF.DataBlock)
+								Dim oPropertyRequest As New clMimevelData.clPropertyRequest(oCF.DataBlock, Nothing, "root/" & oItem.PropertyName)
 								oPropertyRequest.Property = oItem.PropertyName
 								oPropertyRequest.PropertyGroup = AdditionalDataGroup
 								oPropertyRequest.moTable = TableMap(mstrMainTable)
@@ -131,7 +131,7 @@ Public Class ucCustomFormAdditionalDataBox
 								If oCF.Prefetch Is Nothing Then
 									' The root row is created only once and is shared by all later
 									' property items.
-									oCF.Prefetch = New clMimevelData.clResult(New clMimevelData.clRow(oCF.DataBlock) With {.moTable = TableMap(mstrMainTable), .mstrId = "root"})
+									oCF.Prefetch = New clMimevelData.clResult(New clMimevelData.clRow(oCF.DataBlock, Nothing, "root") With {.moTable = TableMap(mstrMainTable), .mstrId = "root"})
 								End If
 								' All requests gathered so far are copied again into Prefetch on
 								' every property item, so earlier entries are rewritten each time.

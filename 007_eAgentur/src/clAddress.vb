@@ -20,6 +20,12 @@ Imports Veldevik.Syntax
         enHeritage = 3
         <Description("Bank"), Category("Person")>
         enBank = 4
+        <Description("Nichtveranlagung"), Category("Person")>
+        enNichtVeranlagung = 5
+        <Description("Juristische Person"), Category("Person")>
+        enLegalEntitity = 6
+        <Description("Inländische Behörde"), Category("Person")>
+        enDomesticGovernmentBody = 7
         <Description("Sonst. Organisation"), Category("Person")>
         enOtherOrga = 9
         <Description("Ehepartner"), Category("SubPerson")>
@@ -57,6 +63,8 @@ Imports Veldevik.Syntax
         enRegistrar = 85
         <Description("handelnde Person"), Category("Link")>
         enActingPerson = 86
+        <Description("Gesetzl. Vertreter"), Category("Link")>
+        enLegalRepresentative = 87
 
         <Description("Versandadresse für Beteiligung"), Category("Link")>
         enDispatchAddressForShareLevel = 90

@@ -111,6 +111,33 @@ Public Class clConfigurationElement
 
         End Get
     End Property
+    ''' <summary>TableID der Tabelle, die der Pfad des Elements zeigt (TablePathMapping).</summary>
+    <NoColumn>
+    Public ReadOnly Property TableID As String
+        Get
+            Return mdConfigurationManagement.GetTableFromPath(If(FileName, "")).TableID
+        End Get
+    End Property
+    ''' <summary>"CMS" für Elemente unter einem cms-Ordner, sonst die Entity der Tabelle.</summary>
+    <NoColumn>
+    Public ReadOnly Property TableName As String
+        Get
+            Return If(If(FileName, "").Contains("/cms/"), "CMS", Entity)
+        End Get
+    End Property
+    ''' <summary>Kennung der Daten: der Dateiname ohne Pfad und Endung (bei CMS-Dateien die Dateisequenz).</summary>
+    <NoColumn>
+    Public ReadOnly Property DataIdent As String
+        Get
+            Return IO.Path.GetFileNameWithoutExtension(If(FileName, ""))
+        End Get
+    End Property
+    <NoColumn>
+    Public ReadOnly Property ElementId As String
+        Get
+            Return DataIdent
+        End Get
+    End Property
     <ColumnStyle(FriendlyName:="Beschreibung", Width:=100)>
     Public Property Information As String
     <ColumnStyle(FriendlyName:="Geändert am", Width:=100)>

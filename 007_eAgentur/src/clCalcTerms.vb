@@ -15,6 +15,7 @@ Public Class clCalcTerms
         <Description("Halbjährlich")> enHalfYearly = 6
         <Description("Dreivierteljährlich (1-3|2-4)")> enThreeQuarterly = 9
         <Description("Jährlich")> enYearly = 7
+        <Description("Einzelstorno")> CalcTermSingleStorno = 10
     End Enum
 
     Enum enMonths

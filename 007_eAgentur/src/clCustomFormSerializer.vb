@@ -727,7 +727,7 @@ Public Class clCustomFormSerializer
         ' Only a hint is shown; the conflicting settings are still saved.
         If oItem.HasAttribute("UnselectEnabled") AndAlso MakeBool(oItem.Attributes("UnselectEnabled").InnerText) _
         AndAlso oItem.HasAttribute("DefaultValue") AndAlso IsNotEmpty(oItem.Attributes("DefaultValue").InnerText) Then
-            ShowHint(DirectCast(Form.ActiveForm, clFormWrapper), _TF("Unselect Enabled=tue und ein gesetzter DefaultValue ({0}) bei Control {1} ist nicht erlaubt", oItem.Attributes("DefaultValue").InnerText, oCtr.ControlName))
+            ShowHint(CType(Form.ActiveForm, clFormWrapper), _TF("Unselect Enabled=tue und ein gesetzter DefaultValue ({0}) bei Control {1} ist nicht erlaubt", oItem.Attributes("DefaultValue").InnerText, oCtr.ControlName))
         End If
 
 

@@ -2630,4 +2630,7 @@ Public Class clDataBlock
   Public Property CounterValueCacheFillCount As Integer = 0
 #End Region
 
+  ''' <summary>Zusatzangaben zu Tabellen dieses Datenblocks (z.B. ERList.BEAField).</summary>
+  Public ReadOnly Property xta As New clTableAttributes
+
 End Class

@@ -353,6 +353,46 @@ Partial Public Class clDataEngine
 
 #End Region
 
+    ''' <summary>Art eines Protokolleintrags, den WriteLogEntry schreibt.</summary>
+    Public Enum enLogType
+        enChanged = 0
+    End Enum
+
+    ''' <summary>
+    ''' Macht eine (geklonte) Zeile zu einem neuen Eintrag, wie PrepareAddnew: ohne Replikationsdatum,
+    ''' geändert und zum Hinzufügen vorbereitet.
+    ''' </summary>
+    Public Sub MakeValidForNewEntry(oRow As clRowData)
+        oRow.ReplicationDate = Nothing
+        Me.SetChanged(oRow)
+        oRow.InitialFillFinished.Clear()
+        oRow.Status = clRowData.enRowStatus.enPreparedForAdding
+    End Sub
+
+    ''' <summary>
+    ''' Lenkt Verweise über Tabelle und Schlüssel (FieldMap.Tripplejoins) vom alten auf den neuen Datensatz um.
+    ''' </summary>
+    Public Sub ReplaceDataID(strOldTableID As String, strOldKey As String, strNewTableID As String, strNewKey As String)
+        For Each arrJoin In mdGlobals.FieldMap.Tripplejoins
+            If Not mdGlobals.TableMap.ContainsKey(arrJoin(0)) Then Continue For
+            Dim oStmt As New clSQLQuery(Me)
+            oStmt.StatementType = clSQLQuery.STATEMENT_TYPE.TYPE_UPDATE
+            oStmt.AddTable(arrJoin(0), "")
+            oStmt.AddFieldAndValue(arrJoin(1), strNewTableID)
+            oStmt.AddFieldAndValue(arrJoin(2), strNewKey)
+            oStmt.AddSimpleWhereClause(arrJoin(1), strOldTableID)
+            oStmt.AddSimpleWhereClause(arrJoin(2), strOldKey)
+            oStmt.Execute()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Schreibt die Zeile als Protokolleintrag (Änderung) mit ihren Daten als neuem Stand.
+    ''' </summary>
+    Public Sub WriteLogEntry(oRow As clRowData, lLogType As enLogType, bHideBlobs As Boolean)
+        clDataChangeEvent_Logger.LogEvent(ExecLayer, oRow.Identifier, clDataChangeEventMgr.enChangeEventMessageType.Update, GetUsernameForLogging(), Nothing, oRow.ToXML(bHideBlobs), Date.Now, Nothing)
+    End Sub
+
 #Region "Add Data"
     Public Function PrepareAddnew(DataBlock As clDataBlock, oIdentifier As clRowIdentifier, Optional oParentIdentifier As clRowIdentifier = Nothing) As clRowData
         Dim recData As clRowData = Nothing

@@ -446,6 +446,23 @@ Partial Friend Class clEPostApiMultiUseWrapper
         Return mEPostApi.UploadLetter(fileBytes, addressLabelLines, zip, city, countryISO3166_1, batchID, uploadID, testFlags, color, duplex, einschreibenModus)
     End Function
 
+    ''' <summary>
+    ''' Briefe eines Auftrags: die E-Brief-Spooler-Einträge des Batches mit dem Anlagedatum ihres Briefs beim
+    ''' Anbieter; mit onlyOlderThan nur die vorher angelegten.
+    ''' </summary>
+    Friend Function ListFolder(batchId As String, onlyOlderThan As Date?) As List(Of mimevel.ePostApi.ePostApi.LetterInfo)
+        Dim lstResult As New List(Of mimevel.ePostApi.ePostApi.LetterInfo)
+        Using pooledBlock = clDataBlockPool.Acquire("clEPostApiMultiUseWrapper.ListFolder")
+            For Each oEntry In clBaseSpooler.GetSpoolerEntriesByBatchId(Of clSpool)(pooledBlock.DataBlock, batchId)
+                If IsEmpty(oEntry.JobID) Then Continue For
+                Dim oStatus = GetLetterStatus(MakeInt(oEntry.JobID))
+                If onlyOlderThan.HasValue AndAlso oStatus.createdDate >= onlyOlderThan.Value Then Continue For
+                lstResult.Add(New mimevel.ePostApi.ePostApi.LetterInfo With {.LetterID = oEntry.JobID, .Datum = oStatus.createdDate})
+            Next
+        End Using
+        Return lstResult
+    End Function
+
     Friend Function GetLetterStatus(nLetterID As Integer) As mimevel.ePostApi.ePostApi.LetterStatus
         Return mEPostApi.QueryLetterStatus(nLetterID)
     End Function

@@ -151,6 +151,9 @@ Public Class clFondsTransaction_new
     ''' </summary>
     <FieldID("6076W")> Public Property TargetOwner As String
 
+    ''' <summary>Gegenbuchung (Spiegelbuchung) zu einer anderen Buchung; wird nicht gespeichert.</summary>
+    Public Property Gespiegelt As Boolean
+
     Dim mReason As String
     <FieldID("60816")> Public Property Reason As String
         Get

@@ -518,6 +518,15 @@ continueParentLoop:
         Return True
     End Function
 
+    ''' <summary>
+    ''' Das Script MergeConflict.AutoSolve (Modul Sync/MergeConflict) löst den Konflikt über SolveConflict
+    ''' und gibt True zurück, wenn er gelöst ist.
+    ''' </summary>
+    Public Function AutoSolveTroughScript(strategyFlags As clSyncSystem.enConflictSolvingStrategy) As Boolean
+        Dim oVBA As New clVBA(DataBlock, "clMergeConflict.AutoSolveTroughScript")
+        Return MakeBool(oVBA.ExecuteScript("Sync/MergeConflict", "AutoSolve", Me, strategyFlags))
+    End Function
+
     Private Function FindLogEntriesForConflictingRecord(moIdentifier As clRowIdentifier, lastReplicationDate As Date) As List(Of clChangeSetEx)
         'Alle vom Server gesendeten Daten beginnend mit dem nächsten log-Eintrag nach der lastServerReplicationDate durchgehen und neuwerte eintragen
         Dim changeTypes = clDataChangeEventMgr.enChangeEventMessageType.AddNew Or clDataChangeEventMgr.enChangeEventMessageType.Update Or clDataChangeEventMgr.enChangeEventMessageType.Delete Or clDataChangeEventMgr.enChangeEventMessageType.ChangeID

@@ -39,6 +39,13 @@ Partial Public Class clReportingInvV1039x
 
          Public Kryptowert As String = ""
 
+         ''' <summary>Art eines Bankguthabens (ART): seine Fristigkeit (P1815).</summary>
+         Public ReadOnly Property Bankguthaben As String
+            Get
+               Return Fristigkeit
+            End Get
+         End Property
+
          Friend Function GetTEURWert() As Decimal
             Return RoundKfmDec(EURWert / 1000, 0)
          End Function

@@ -3,6 +3,40 @@ Partial Public Class clReportingInvV1039x
     Partial Public Class clInvV_1039x
         Inherits clRowObjectsBase
 
+        ''' <summary>
+        ''' Allgemeine Angaben 10390 eines Fonds: Kennung, Art der Meldung mit Grund, Gesellschaft,
+        ''' übergeordneter Fonds und Master-Feeder-Status. Andere Meldungsarten liefern Nothing.
+        ''' </summary>
+        Public Function GetInvvs_10390(bNew2026Scheme As Boolean, ByRef lstErrors As List(Of String)) As XElement
+            If Not MeldungTyp = "InvV_10390" Then Return Nothing
+
+            Return <ALLGEMEIN_INVV xmlns="http://www.bundesbank.de/statistik/invv/v1">
+                       <%= New XComment("Allgemein 10390 mimevel://" & Row.Identifier.ToString & " " & Produkt) %>
+                       <BBK_INSTITUTS_ID><%= MakeText(oFonds.BundesbankID) %></BBK_INSTITUTS_ID>
+                       <INVV_NAME><%= clReporting.FixString(MakeText(oFonds.GetAddress.Firma)) %></INVV_NAME>
+                       <%= If(IsNotEmpty(oFonds.ISIN), <ISIN><%= oFonds.ISIN %></ISIN>, <INTERNE_KNR><%= MakeText(oFonds.BundesbankID) %></INTERNE_KNR>) %>
+                       <%= If(Erstmeldung, <ERSTMELDUNG><%= ElementOrNothing("GRUND", GrundErstmeldung) %></ERSTMELDUNG>, Nothing) %>
+                       <%= If(Aenderungsmeldung, <AENDERUNGSMELDUNG><%= ElementOrNothing("GRUND", GrundAenderungsmeldung) %></AENDERUNGSMELDUNG>, Nothing) %>
+                       <%= If(Letztmeldung, <LETZTMELDUNG/>, Nothing) %>
+                       <%= If(IsNotEmpty(GesellschaftName) OrElse IsNotEmpty(GesellschaftISIN),
+                           <GESELLSCHAFT>
+                               <%= ElementOrNothing("ISIN", GesellschaftISIN) %>
+                               <%= ElementOrNothing("NAME", clReporting.FixString(GesellschaftName)) %>
+                               <%= ElementOrNothing("SITZLAND", GesellschaftSitzland) %>
+                           </GESELLSCHAFT>, Nothing) %>
+                       <%= GetParentFonds() %>
+                       <%= ElementOrNothing("MASTER_FEEDER_STATUS", MasterFeederStatus) %>
+                   </ALLGEMEIN_INVV>
+        End Function
+
+        ''' <summary>
+        ''' Teile einer Meldung im Schema ab 2026 nach den allgemeinen Angaben: 10391 (sammelt Fehler in
+        ''' lstErrors) und 10392.
+        ''' </summary>
+        Public Function CreateXml(lstErrors As List(Of String)) As IEnumerable(Of XElement)
+            Return {GetMonatlichInvv_10391(True, lstErrors), GetMonatlichBereinigungen_10392()}
+        End Function
+
         Private Function GetParentFonds() As XElement
             ' A parent is only described when both the relation type and the ISIN are filled; if
             ' either is empty, the report states that no parent fund exists.

@@ -112,6 +112,14 @@ Partial Public Class clReportingInvV1039x
             Return xeBEREINIGUNGEN
         End Function
 
+        ''' <summary>Änderung einer Gruppe zum Vormonat (TEUR) mit ihrem Land.</summary>
+        Private Function GetGroupXml(g As clGroup) As XElement
+            Return <ANGABEN>
+                       <BETRAG><%= g.TEURWert - g.TEURWertVorPeriode %></BETRAG>
+                       <LAND><%= g.Land %></LAND>
+                   </ANGABEN>
+        End Function
+
         ''' <summary>
         ''' Liefert Differenz im aktuellen Monat für den Markwert im Vergleich zum Vormonat 
         ''' ausgehend von Bewertungen

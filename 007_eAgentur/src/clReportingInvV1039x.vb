@@ -130,6 +130,16 @@ Partial Public Class clReportingInvV1039x
 		Return xItem
 	End Function
 
+	''' <summary>Meldung eines Fonds im Schema bis 2026 mit seinen Meldungsteilen.</summary>
+	Private Function CreateFondsElement(strFonds As String) As XElement
+		Return GetMeldungUntil2026(strFonds, MeldungsKopf, Konzern, New clFonds(DataBlock, strFonds), MeldungsTeile.Where(Function(m) m.Produkt = strFonds))
+	End Function
+
+	''' <summary>Allgemeine Angaben (10390) eines Meldungsteils im Schema ab 2026.</summary>
+	Private Function CreateMeldungsteilElement(oTeil As clInvV_1039x) As XElement
+		Return oTeil.GetInvvs_10390(True, Nothing)
+	End Function
+
 	Public Shared Function Limit(strIn As String, nMaxLength As Integer) As String
 		' Nothing and empty input both give an empty string.
 		If String.IsNullOrEmpty(strIn) Then Return String.Empty

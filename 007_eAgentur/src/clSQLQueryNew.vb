@@ -402,6 +402,23 @@ Public Class clSQLQueryNew
 	End Function
 
 	''' <summary>
+	''' Ergebnis der Abfrage als Einträge, deren FieldDictionary je Zeile die Werte nach FieldID hält.
+	''' </summary>
+	Public Function GetAdvancedDataList(ByVal DataBlock As clDataBlock) As List(Of clAdvancedResultDataEntry)
+		Return GetRowDataList(DataBlock).Select(Function(oRow) New clAdvancedResultDataEntry(oRow)).ToList
+	End Function
+
+	Public Class clAdvancedResultDataEntry
+		Public ReadOnly Property FieldDictionary As New Dictionary(Of String, Object)
+
+		Public Sub New(oRow As clRowData)
+			For Each oEntry In oRow.Fields
+				If oEntry IsNot Nothing Then FieldDictionary(oEntry.FieldID) = oRow.FieldData(oEntry).Value
+			Next
+		End Sub
+	End Class
+
+	''' <summary>
 	''' Streams rows through RowFactory using this query and turns each row into T via oFactory.
 	''' </summary>
 	Friend Function GetRows(Of T)(Datablock As clDataBlock, oFactory As clDataEngine.clRowStream.FactoryDelegate(Of T), bTrace As Boolean) As List(Of T)

@@ -608,4 +608,12 @@ Public Class clSollTransaction
       Sammler = 101
    End Enum
 
+   ''' <summary>
+   ''' Zahlungszweck einer Sollbuchung (ZahlungsZweck).
+   ''' </summary>
+   Public Enum enZahlungsZweck
+      AusschüttungBeendigung = 1
+      Rücklastschrift = 2
+   End Enum
+
 End Class

@@ -13,6 +13,7 @@ Partial Public Class clUebertragung
         <Description("Zusammenführung")> enCombination = 1
         <Description("Herabsetzung")> enReduction = 5
         <Description("Beendigung")> enFinalization = 9
+        <Description("Auszahlung Bankkonto")> BankAccount_PayOut = 10
 
     End Enum
 

@@ -36,6 +36,15 @@ Public Class clWiederVorlageRegel
 
     <FieldID("77806")> Public Property [AutoStart] As Boolean
     <FieldID("77807")> Public Property [AdditionalProcessData] As String
+    ' Angaben der Regel aus WVR (clPrintJob), ohne Feld in WR.
+    Public Property Description As String
+    Public Property Figure As String
+    Public Property Individual As Boolean
+    Public Property IsIntegrated As Boolean
+    Public Property OnlyImmediately As Boolean
+    Public Property EntryDateLimit As Integer
+    Public Property Target As String
+    Public Property RecordState As String
 
 End Class
 

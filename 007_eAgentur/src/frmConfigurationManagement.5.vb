@@ -223,9 +223,9 @@ Partial Public Class frmConfigurationManagement
                         Dim findCMS As New List(Of clConfigurationElement)
                         Dim unfoundFiles As New List(Of String)
                         For Each unfoundSequence In oResult.UnfoundFileSequences
-                            ' Elements are matched by ElementId equal to the sequence. Sequences
+                            ' Elements are matched by DataIdent equal to the sequence. Sequences
                             ' with no match are still passed on in unfoundFiles.
-                            Dim found = listCMSElements.ToList.Find(Function(oElmnt) oElmnt.ElementId = unfoundSequence)
+                            Dim found = listCMSElements.ToList.Find(Function(oElmnt) oElmnt.DataIdent = unfoundSequence)
                             If found IsNot Nothing Then
                                 findCMS.Add(found)
                             End If

@@ -14,8 +14,10 @@ Partial Public Class frmCustomFormDialog
     Public ShowSaveButton As Boolean = False
     ''' <summary> Aus dem Konstruktor: ShowAndFill zeigt den Dialog immer modal.</summary>
     Private mbModal As Boolean = False
+    ''' <summary> Aus dem Konstruktor: ShowAndFill öffnet die Form auch, wenn dieselbe Form schon offen ist.</summary>
+    Private mbAllowMultipleAdd As Boolean = False
 
-    Public Sub New(oDataBlock As clDataBlock, strCFTemplateID As String, strTitle As String, Optional strInitTag As String = "", Optional bShowOKCancel As Boolean = False, Optional bShowLogButton As Boolean = False, Optional IconName As String = Nothing, Optional bReadOnly As Boolean = False, Optional bShowSaveButton As Boolean = False, Optional bModal As Boolean = False, Optional Help As Boolean = False)
+    Public Sub New(oDataBlock As clDataBlock, strCFTemplateID As String, strTitle As String, Optional strInitTag As String = "", Optional bShowOKCancel As Boolean = False, Optional bShowLogButton As Boolean = False, Optional IconName As String = Nothing, Optional bReadOnly As Boolean = False, Optional bShowSaveButton As Boolean = False, Optional bModal As Boolean = False, Optional Help As Boolean = False, Optional allowMultipleAdd As Boolean = False)
         MyBase.New(oDataBlock, True)
 
         moDataBlock = oDataBlock
@@ -54,6 +56,7 @@ Partial Public Class frmCustomFormDialog
         moCF.ReadOnly = bReadOnly
         mbModal = bModal
         Me.HelpButton = Help
+        mbAllowMultipleAdd = allowMultipleAdd
     End Sub
 
     Public Overridable Function ShowAndFill(Optional oRI As clRowIdentifier = Nothing, Optional bModal As Boolean = False, Optional oControlData As Dictionary(Of String, Object) = Nothing, Optional ParentWindow As Form = Nothing) As DialogResult
@@ -75,6 +78,9 @@ Partial Public Class frmCustomFormDialog
         If bModal OrElse mbModal Then
             Return Me.ShowDialogWithPos(ParentWindow)
         Else
+            ' Without allowMultipleAdd an open dialog of the same custom form is brought to the front instead of adding a second one.
+            Dim frmOpen As frmCustomFormDialog = If(mbAllowMultipleAdd, Nothing, Application.OpenForms.OfType(Of frmCustomFormDialog)().FirstOrDefault(Function(f) f IsNot Me AndAlso f.CustomForm = CustomForm))
+            If frmOpen IsNot Nothing Then frmOpen.ShowWithPos(ParentWindow) : Return DialogResult.OK
             Me.ShowWithPos(ParentWindow)
             Return DialogResult.OK
         End If

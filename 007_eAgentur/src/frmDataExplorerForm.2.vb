@@ -435,7 +435,7 @@ Partial Public Class frmDataExplorerForm
         AddHandler FormSplash.Shown, Sub()
                                          RunFuncAsync(
                                              Sub()
-                                                 Call Sleep(3000)
+                                                 Call Threading.Thread.Sleep(3000)
                                                  Me.BeginInvoke(Sub() FormSplash.HideAfterLogin())
                                              End Sub)
                                      End Sub

@@ -119,7 +119,7 @@ Public Class frmSqlDesignerPanel
         MyBase.Save(oSaveSession)
 
         With Me.DataBlock.GetRow(Me.FillBase, False, False)
-            If .Status <> enStatus.NoChange Then
+            If .Status <> clRowData.enRowStatus.enEmpty Then
 
                 If mdTools.IsEmpty(.FieldData("90001", Nothing).ValueStringNullable) Then
                     Dim sQueryTitel As String = String.Empty

@@ -45,6 +45,28 @@ Partial Public Module mdFieldmap
         Me.ReplicationDate = ReplicationDate
       End Sub
 
+      ''' <summary>
+      ''' Feld einer benutzerdefinierten Tabelle (ZZ): Kennung, Anzeigename, SQL-Name, Typ und Länge;
+      ''' strReferenceFieldID nennt das Feld mit dem Anzeigewert einer Referenz.
+      ''' </summary>
+      Public Sub New(strFieldID As String, strFriendlyName As String, strRealFieldName As String, oTable As TableMap.Entry, lType As fmCustomization.DatenType, nLength As Integer,
+                     strReferenceFieldID As String, strParameters As String, bVisible As Boolean, bEditable As Boolean, bCustom As Boolean, nMin As Integer, nMax As Integer,
+                     strGroup As String, strFormat As String, strDefault As String, strDescription As String, strModifiedBy As String)
+        Me.New(strFieldID, strRealFieldName, CType(lType, enFieldType), oTable, strParameters, strFriendlyName, strGroup, Nothing, strModifiedBy)
+      End Sub
+
+      ''' <summary>Hat die Tabelle dieses Felds die Spalten des Konfigurationsausschlusses?</summary>
+      Public ReadOnly Property ContainsConfigIgnoreColumn As Boolean
+        Get
+          Return Table IsNot Nothing AndAlso Table.ContainsConfigIgnoreColumn
+        End Get
+      End Property
+      Public ReadOnly Property ContainsConfigIgnoreValueColumn As Boolean
+        Get
+          Return Table IsNot Nothing AndAlso Table.ContainsConfigIgnoreValueColumn
+        End Get
+      End Property
+
       Public Sub New(otherEntry As Entry)
         Me.FieldID = otherEntry.FieldID
         ' Owner is reset to the default owner rather than copied from the other entry.

@@ -166,6 +166,40 @@ Partial Public Module mdFieldmap
                     ConfigHashField = Me.FieldMap.Item(TableID & enPostfixFM_ConfigHash)
                 End Get
             End Property
+            ''' <summary>Feld mit dem Wert, der eine Zeile vom Konfigurationsexport ausnimmt (Postfix 919).</summary>
+            Public Overridable ReadOnly Property ConfigIgnoreValueField() As FieldMap.Entry
+                Get
+                    Return Me.FieldMap.Item(TableID & enPostfixFM_ConfigIgnoreValue)
+                End Get
+            End Property
+            Public Overridable ReadOnly Property ContainsConfigIgnoreValueColumn() As Boolean
+                Get
+                    Return Me.FieldMap.ContainsKey(Me.TableID & enPostfixFM_ConfigIgnoreValue)
+                End Get
+            End Property
+            ''' <summary>Feld, das einen Eintrag der Tabelle benennt: ihr Schlüsselfeld.</summary>
+            Public ReadOnly Property EntryFieldID() As FieldMap.Entry
+                Get
+                    Return KeyField
+                End Get
+            End Property
+
+            ''' <summary>
+            ''' Eintrag einer benutzerdefinierten Tabelle (ZZ/ZB): Kennung, SQL-Name, Schlüssel- und Owner-Feld;
+            ''' ohne eigene FieldMap teilt er die der Basistabelle.
+            ''' </summary>
+            Public Sub New(bStandardOwner As Boolean, strTableID As String, strSQLTableName As String, lTableType As fmCustomization.Tabelle, strOwner As String, oFieldMap As FieldMap,
+                           strKeyFieldID As String, strOwnerFieldID As String, oBaseTable As Entry, nCounterMin As Integer, nCounterMax As Integer, bCustom As Boolean,
+                           strToken As String, strTypeFieldID As String, strFriendlyName As String, strDescription As String,
+                           bReadOnly As Boolean, bHidden As Boolean, bSystem As Boolean, bConfigIgnore As Boolean, bNoLog As Boolean, bNoSync As Boolean)
+                Me.New(strTableID, strSQLTableName, If(oFieldMap, If(oBaseTable IsNot Nothing, oBaseTable.FieldMap, New FieldMap())),
+                       If(bStandardOwner, enOwnerType.enOwnerSystem, enOwnerType.enOwnerVertrieb))
+                Token = strToken
+                FriendlyName = If(strFriendlyName, strTableID)
+                Description = strDescription
+                If bNoLog Then LogType = enLogType.enNone
+            End Sub
+
             Public Overridable ReadOnly Property ConfigIgnoreField() As FieldMap.Entry
                 Get
                     ConfigIgnoreField = Me.FieldMap.Item(TableID & enPostfixFM_ConfigIgnore)

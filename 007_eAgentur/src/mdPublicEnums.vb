@@ -182,6 +182,7 @@ Public Module mdPublicEnums
 		<Description("S3-Storage")> S3 = 1
 		<Description("ELO-Archiv")> ELO = 2
 		<Description("Easy-Archiv")> EASY = 3
+		<Description("Datenbank")> Database = 4
 	End Enum
 	Friend Enum enArchiveStorageTarget
 		<Description("Archiv")> Archive = 0

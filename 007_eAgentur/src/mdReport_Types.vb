@@ -831,6 +831,8 @@ Partial Public Module mdReport
 
         '''<summary>OutputPro Berichte</summary>
         <Description("Serienbriefvorlage")> enRC_OutputProReport = 2 ^ 28
+        <Description("Provisionsdruck Ausgang")> enRC_PrintOutput = 2 ^ 22
+        <Description("Provisionsdruck Eingang")> enRC_PrintInput = 2 ^ 29
     End Enum
 
     ''' <summary>

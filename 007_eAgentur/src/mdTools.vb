@@ -267,6 +267,13 @@ Partial Public Module mdTools
         Return DebugMode()
     End Function
 
+    ''' <summary>
+    ''' Entwickler-Informationen zeigen (und Testsysteme nutzen): Debug-Modus oder angehängter Debugger.
+    ''' </summary>
+    Public Function ShowDevInfo() As Boolean
+        Return DebugMode(True)
+    End Function
+
     <DebuggerHidden()>
     Public Sub DebugBreak()
         If Debugger.IsAttached Then Debugger.Break()
@@ -1092,6 +1099,23 @@ Partial Public Module mdTools
             If bShowFile Then ShowFile(strFileName)
         End If
         Return sb.ToString
+    End Function
+
+#End Region
+
+#Region "Daten"
+
+    ''' <summary>
+    ''' Enthält die Tabelle eine Spalte (Realname oder FieldID) eines Feldes aus FieldsToAnonymise?
+    ''' </summary>
+    Public Function ContainsSensitiveData(ByVal oTable As DataTable) As Boolean
+        If oTable Is Nothing OrElse mdGlobals.Settings Is Nothing OrElse mdGlobals.Settings.DBProps Is Nothing Then Return False
+        Dim arrFields = MakeText(mdGlobals.Settings.DBProps.FieldsToAnonymise.Value).Split(","c).Select(Function(s) s.Trim).ToList
+        For Each oColumn As DataColumn In oTable.Columns
+            Dim strFieldID = If(mdGlobals.FieldMap Is Nothing, Nothing, mdGlobals.FieldMap.FieldIDbyRealName(oColumn.ColumnName))
+            If arrFields.Contains(Coalesce(strFieldID, oColumn.ColumnName)) Then Return True
+        Next
+        Return False
     End Function
 
 #End Region

@@ -249,7 +249,7 @@ Public Class ucCustomFormTextBox
       moPopOutButton.Tag = "TextBoxButton"
       Controls.Add(moPopOutButton)
 
-      AddHandler moPopOutButton.Click, AddressOf Me.OpenTextBoxDialog
+      AddHandler moPopOutButton.Click, Sub() OpenTextBoxDialog()
     End If
 
     Dim iXPos As Integer = Size.Width - moPopOutButton.Size.Width - 2
@@ -290,7 +290,7 @@ Public Class ucCustomFormTextBox
       moCopyButton.Tag = "TextBoxButton"
       Controls.Add(moCopyButton)
 
-      AddHandler moCopyButton.Click, AddressOf Me.CopyToClipboard
+      AddHandler moCopyButton.Click, Sub() CopyToClipboard()
     End If
 
     Dim iXPos As Integer = Size.Width - moCopyButton.Width - 2
@@ -348,7 +348,7 @@ Public Class ucCustomFormTextBox
       moStamperButton.Name = "moStamperButton"
       moStamperButton.Tag = "TextBoxButton"
       Controls.Add(moStamperButton)
-      AddHandler moStamperButton.Click, AddressOf Me.AddStamp
+      AddHandler moStamperButton.Click, Sub() AddStamp()
     End If
 
     Dim iXPos As Integer = Size.Width - moStamperButton.Size.Width - moStamperButton.Width - 1

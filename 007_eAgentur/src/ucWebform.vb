@@ -59,7 +59,7 @@ Public Class ucWebform
                         oNewRow.Status = clRowData.enRowStatus.enReady
                     End If
                     If IsValidIdentifier(oNewRow) Then
-                        Fill_FormOrUserControl(Me, clDataBlock.enFillMode.enSingleRow, oNewRow)
+                        Fill(clDataBlock.enFillMode.enFillFields, oNewRow)
                     End If
                 End If
             End If

@@ -755,7 +755,7 @@ Partial Public Class clMetaReport
         ' printed.
         moJob.PrintBarcode = False  ' We never want the barcode here as we already printed it onto each and every page of the result.
 
-        clPdfPrinter.PrintPdf(New MemoryStream(ResultPrintPDF, False), QRBarcodeLocations, strPrinter, moJob,
+        clPdfPrinter.PrintPdf(New MemoryStream(ResultPrintPDF, False), Nothing, strPrinter, moJob,
                  lFirstPages, True)
 
         ' Only parts that are already archived move on to Printed; the others keep their status.

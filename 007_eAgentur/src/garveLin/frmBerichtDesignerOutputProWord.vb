@@ -87,7 +87,7 @@ Public Class frmBerichtDesignerOutputProWord
             lvwFields.Items.Clear()
             mcolFields.Clear()
 
-            Dim ctrField As clRowData.clFieldData = DataBlock.Rows(xtbl.RE.Table).FieldData(IDOutputproSelectReportFromQuery,, Nothing)
+            Dim ctrField As clRowData.clFieldData = DataBlock.Rows(xtbl.RE.Table).FieldData(xtbl.RE.Query)
 
             Dim strQueryName As String
 
@@ -174,7 +174,7 @@ Public Class frmBerichtDesignerOutputProWord
 
     Public Overrides Sub Fill(ByVal nMode As clDataBlock.enFillMode, ByVal oIdentifier As clRowIdentifier)
 
-        If (nMode And enFillMode.enRow) > 0 Then
+        If (nMode And enFillMode.enFillFields) > 0 Then
             ' This must run before the sub-table combo is loaded, because a selection change there
             ' calls FillList, which needs the service.
             moOutputProService = CType(ParentForm.ParentForm, frmFrameBerichtsdesigner).OutputProService
@@ -340,13 +340,13 @@ Public Class frmBerichtDesignerOutputProWord
                 End If
 
             Else
-                moWordReport.InsertFormField(strText, strName)
+                moWordReport.InsertFormField(strText, strName, 0)
                 ' The new line puts the next inserted element on its own line.
                 moWordReport.AddNewLine()
 
             End If
 
-            RaiseChanged(sender, IDReportText)
+            RaiseChanged(sender, xtbl.RE.TableID)
 
         Catch oExc As Exception
 

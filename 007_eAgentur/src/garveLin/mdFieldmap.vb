@@ -87,6 +87,9 @@ Partial Public Module mdFieldmap
     Public Const enPostfixFM_Version = "916"
     Public Const enPostfixFM_ConfigPath = "917"
     Public Const enPostfixFM_ACL = "918"
+    Public Const enPostfixFM_ConfigIgnoreValue = "919"
+    ''' <summary>Owner der Standard-Einträge (System).</summary>
+    Public Const OWNER_STANDARD As String = clDataEngine.constSystemOwner
     Public Const enPostfixFM_Search = "930"
     Public Const enPostfixFM_Owner = "999"
 

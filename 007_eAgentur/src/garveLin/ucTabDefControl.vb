@@ -109,7 +109,7 @@ Public Class ucTabDefControl
         mbCFLoaded = True
         SuspendLayout()
 
-        Dim oExplorer As New ucDataExplorer(CurrentDatablock)
+        Dim oExplorer As New ucDataExplorer(CurrentDatablock, TryCast(FindForm(), frmDataExplorerForm))
 
         Dim oTabDef As ucDataExplorer.TabDefinition = CType(ucDataExplorer.Configuration.GetSerializerFull(GetType(ucDataExplorer.TabDefinition)).Deserialize(New IO.StringReader(mdCustomForm.GetCustomForm(CurrentDatablock, Config).XML)), ucDataExplorer.TabDefinition)
         ' Only the first level of the first real level of the stored tab definition is shown.
@@ -124,7 +124,7 @@ Public Class ucTabDefControl
             .Visible = True
         End With
 
-        moDataPaneForm.LoadAsSubControl(Me)
+        moDataPaneForm.LoadAsSubControl(Me, False)
         moDataPaneForm.ShowHeader = False
 
         ' The pane is never smaller than its minimum size. If the client area is smaller, it
@@ -144,7 +144,7 @@ Public Class ucTabDefControl
             InitCF()
         End If
 
-        moDataPaneForm.Fill(oIdentifier)
+        moDataPaneForm.Fill(oIdentifier, True)
 
     End Sub
 

@@ -522,6 +522,7 @@ Public Class LK  ' eAgentur.xtbl.LK gen - Klasse enthält Konstanten für Tabell
 	''' reached through the class name.
 	''' </summary>
 	Public Const [Type] As String = TableID & "808"
+	Public Const Seqnb As String = TableID & "809"
 	Public Const Changed As String = TableID & "900"
 	''' <summary>
 	''' Spelled Replicationdate here and in several other tables, but ReplicationDate elsewhere.
@@ -1064,6 +1065,10 @@ Public Class TE  ' eAgentur.xtbl.TE gen - Klasse enthält Konstanten für Tabell
 	Public Const TargetTable As String = TableID & "813"
 	Public Const TargetID As String = TableID & "814"
 	Public Const TargetOwner As String = TableID & "815"
+	Public Const TargetType As String = TableID & "816"
+	Public Const Scenario As String = TableID & "817"
+	Public Const DataSource As String = TableID & "818"
+	Public Const Active As String = TableID & "819"
 	Public Const Changed As String = TableID & "900"
 	Public Const ReplicationDate As String = TableID & "901"
 	Public Const Created As String = TableID & "903"

@@ -782,6 +782,20 @@ Public Class EU
 	'Aufschrift
 	Public Const Caption As String = "74804"
 
+	' -- Felder über ihren Namen (Realname EU_<Name>) --
+	Public Const SourceTable As String = "SourceTable"
+	Public Const SubDocumentID As String = "SubDocumentID"
+	Public Shared ReadOnly Property DocumentID As String
+		Get
+			Return FieldNametoFormID("DocumentID")
+		End Get
+	End Property
+
+	''' <summary>FieldID zum Feldnamen, z.B. "SourceTable" über den Realnamen EU_SourceTable.</summary>
+	Public Shared Function FieldNametoFormID(strFieldName As String) As String
+		Return mdGlobals.FieldMap.FieldIDbyRealName("EU_" & strFieldName)
+	End Function
+
 	' -- Systemfelder --
 	'Letze Änderung
 	Public Const Changed As String = "74900"

@@ -321,6 +321,8 @@ Namespace xtbl
         Public Const Mehrheitsbeschluss As String = "7G813"
         Public Const AbstimmbarTarif As String = "7G814"
         Public Const VoteOptions As String = "7G815"
+        Public Const fConventionAgendaID As String = "7G816"
+        Public Const fInternalDelete As String = "7G817"
         Public Const Changed As String = "7G900"
         Public Const ReplicationDate As String = "7G901"
 
@@ -977,6 +979,7 @@ Namespace xtbl
 
         <Obsolete()> Public Const ExtBetNr As String = "80800" '(Nicht mehr bef., nicht eindeutig!)
         Public Const TaxOfficeHoldingId As String = "80801" 'Neu 04/17
+        Public Const Kontext As String = "80802"
 
         Public Const Changed As String = "80900"
         Public Const ReplicationDate As String = "80901"

@@ -1,0 +1,6 @@
+''' <summary>
+''' Art eines Vergleichswerts in clSQLStringBuilder-Bedingungen: enValue ist ein fester Wert.
+''' </summary>
+Public Enum enValueType
+    enValue = 0
+End Enum
