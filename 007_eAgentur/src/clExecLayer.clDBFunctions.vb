@@ -40,7 +40,13 @@ Partial Public Class clExecLayer
         ''' <summary> Gibt es die Datenbank? Mit bThrowErrors werden Fehler der Abfrage geworfen, sonst gilt sie als fehlend.
         ''' </summary>
         Public Function ExistsDatabase(ByVal strName As String, Optional ByVal bThrowErrors As Boolean = True) As Boolean
-            Return moExecLayer.ExecuteScalar(mdGlobals.DBLayer.GetExistsDatabaseQuery(strName), Nothing, -1, bThrowErrors) IsNot Nothing
+            ' The query is already in the server's dialect and runs on any database of the server,
+            ' also one without the T-SQL conversion functions: it is sent unconverted.
+            Try
+                Return moExecLayer.ExecuteScalarThrowingErrorsNoReplace(mdGlobals.DBLayer.GetExistsDatabaseQuery(strName)) IsNot Nothing
+            Catch ex As Exception When Not bThrowErrors
+                Return False
+            End Try
         End Function
 
         Public Sub CreateDatabase(ByVal strName As String)
@@ -61,8 +67,8 @@ Partial Public Class clExecLayer
             End If
             If Not ExistsDatabase(strName) Then Return
             If IsPostgres Then
-                moExecLayer.ExecuteWithParameters("SELECT pg_terminate_backend(pid) FROM pg_stat_activity WHERE datname = @db AND pid <> pg_backend_pid()",
-                                                  {mdGlobals.DBLayer.NewParameter("db", strName)}, True)
+                moExecLayer.ExecuteScalarThrowingErrorsNoReplace("SELECT count(pg_terminate_backend(pid)) FROM pg_stat_activity WHERE datname = @db AND pid <> pg_backend_pid()",
+                                                                 {mdGlobals.DBLayer.NewParameter("db", strName)})
                 moExecLayer.Execute("DROP DATABASE " & QuoteName(strName), True, -1, False)
             Else
                 moExecLayer.Execute("ALTER DATABASE " & QuoteName(strName) & " SET SINGLE_USER WITH ROLLBACK IMMEDIATE", True, -1, False)

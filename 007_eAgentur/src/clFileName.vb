@@ -137,6 +137,9 @@ Public Class clFileName
                 ' "C:" and "C:\" both give "C:\".
                 Drive = mdToolsPrivate.Left(strTemp, 2) & IO.Path.DirectorySeparatorChar
                 strTemp = mdToolsPrivate.Mid(strTemp, 3, Integer.MaxValue)
+            ElseIf mdToolsPrivate.Left(strTemp, 1) = IO.Path.DirectorySeparatorChar Then
+                ' a rooted path without drive letter (every absolute path under Unix) keeps its root
+                Drive = IO.Path.DirectorySeparatorChar
             End If
         End If
 

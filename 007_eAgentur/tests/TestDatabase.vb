@@ -22,7 +22,9 @@ Public Module TestDatabase
             ConsoleOnly = True
             clSystemBoot.InitHostServices()
 
-            Settings.Init(Path.Combine(Path.GetTempPath(), "eAgentur.tests.settings.xml"))
+            Dim strSettings = Path.Combine(Path.GetTempPath(), "eAgentur.tests.settings.xml")
+            File.Delete(strSettings)
+            Settings.Init(strSettings)
             Settings.DBType = clDataEngine.enDBType.SQL_Postgres
             Using oServer As New clExecLayer(ServerDSN & ";Database=postgres", "Tests", 60, False)
                 Dim oFunctions = oServer.GetDBFunctions()

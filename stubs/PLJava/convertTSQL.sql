@@ -128,6 +128,7 @@ BEGIN
   s := regexp_replace(s, '\s*\mWITH\s*\(\s*NOLOCK\s*(,\s*\w+\s*)*\)', '', 'gi');
   s := regexp_replace(s, '\s*\(\s*NOLOCK\s*\)', '', 'gi');
   s := regexp_replace(s, '(\m\w+\.)?\mdbo\.', '', 'gi');
+  s := regexp_replace(s, '\s+\m(NON)?CLUSTERED\M', '', 'gi');
   s := regexp_replace(s, '\mISNULL\s*\(', 'COALESCE(', 'gi');
   s := regexp_replace(s, '\mGETDATE\s*\(\s*\)', 'LOCALTIMESTAMP', 'gi');
   s := regexp_replace(s, '\mLEN\s*\(', 'LENGTH(', 'gi');
