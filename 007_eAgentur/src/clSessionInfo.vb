@@ -30,6 +30,8 @@ Public Class clSessionInfo
         <DescriptionAttribute("ProvPayOut_")> enProvPayOut = 17
         <DescriptionAttribute("AssetForecast_")> enAssetForecast = 18
         <DescriptionAttribute("CalcSollTransactions_")> enCalcSollTransactions = 19
+        <DescriptionAttribute("Unlock_")> enUnlock_finished = 20
+        <DescriptionAttribute("UnlockSoft_")> enUnlock_soft = 21
     End Enum
 
     Public Enum enSessionType

@@ -19,6 +19,7 @@ Public Class ServerTests
         clSystemBoot.InitHostServices()
         Settings.Init(IO.Path.Combine(IO.Path.GetTempPath(), "dalmeRia.tests.settings.xml"))
         Settings.DBType = clDataEngine.enDBType.SQL_Postgres
+        DBLayer = New clDBLayerPostgres(False)
         Using oServer As New clExecLayer(strServer & ";Database=postgres", "Tests", 60, False)
             Dim oFunctions = oServer.GetDBFunctions()
             If oFunctions.ExistsDatabase(strDatabase) Then oFunctions.DeleteDatabase(strDatabase)
