@@ -20,7 +20,6 @@ Public Module TestDatabase
             StartupProgress = New clProgressCallback(1)
             CommandLine = New clCommandLineArgs({"eAgentur.exe"})
             ConsoleOnly = True
-            mdTracer.TraceLogger = Sub(l, e, m) If l >= Microsoft.Extensions.Logging.LogLevel.Error Then IO.File.AppendAllText("/tmp/h_trace.txt", e & ": " & m & vbLf)
             clSystemBoot.InitHostServices()
 
             Dim strSettings = Path.Combine(Path.GetTempPath(), "eAgentur.tests.settings.xml")

@@ -59,10 +59,11 @@ namespace mimevel.IxbeRenProtocol
                             npss.Disconnect();
                         }
                     }
-                    catch (Exception exp)
+                    catch (Exception exp) when (!(exp is ThreadAbortException))
                     {
                         // Errors are shown and the loop continues, so one failing client does not
-                        // stop the server.
+                        // stop the server; the abort of the thread when the process ends is no
+                        // client's error (a message box then would hold the process open).
                         MessageBox.Show("Error in InitServer:" + exp.Message,
                             "ixbeRentocolHandler");
                     }
