@@ -78,7 +78,12 @@ Partial Public Class clExecLayer
 
         Public Function EnumerateDatabases() As String()
             Dim strSQL = If(IsPostgres, "SELECT datname FROM pg_database WHERE datistemplate = false ORDER BY datname", "SELECT name FROM sys.databases ORDER BY name")
-            Return moExecLayer.ExecuteDataTable(strSQL, Nothing, Nothing, True, -1, True).Rows.Cast(Of DataRow).Select(Function(r) MakeText(r(0))).ToArray
+            ' Runs on any database of the server, also one without the T-SQL conversion functions: sent unconverted.
+            Dim dt As New DataTable
+            Using oReader = moExecLayer.PrepareCommand(strSQL, Nothing, -1, False).ExecuteReader()
+                dt.Load(oReader)
+            End Using
+            Return dt.Rows.Cast(Of DataRow).Select(Function(r) MakeText(r(0))).ToArray
         End Function
 
         Public Function EnumerateIndizes() As List(Of String)
