@@ -403,10 +403,11 @@ Partial Public Module mdTools
     ''' <summary> Nachricht in der Statuszeile des Hauptfensters, ohne Oberfläche ins Protokoll.
     ''' </summary>
     Public Sub ShowMessage(ByVal strMessage As String)
-        If ConsoleOnly Then
+        Dim oMain = TryCast(GetRunningSingletonFormInstance(GetType(frmMain)), frmMain)
+        If ConsoleOnly OrElse oMain Is Nothing Then
             LogInfo("ShowMessage", strMessage)
         Else
-            ShowInfo(CType(Nothing, IWin32Window), SoftwareName, strMessage)
+            oMain.ShowMessage(strMessage)
         End If
     End Sub
 
