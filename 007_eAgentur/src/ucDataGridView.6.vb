@@ -561,17 +561,18 @@ Partial Public Class ucDataGridView
 	End Sub
 
 
+	' The internal update lock is .NET's own: Mono's DataGridView has none.
 	'Alle Aktualisierungen die in OnPaint stattfinden können diese behindern wenn Datenbindung im Gange ist, daher diese wenn notwendig unterbinden.
 	'http://stackoverflow.com/questions/15163429/datagridview-insertrows-exception-operation-is-not-valid-due-to-the-current-st
 	Friend Sub BeginUpdate()
 		mNumColumnsUpdatingLocks += 1
-		GetType(DataGridView).InvokeMember("BeginUpdateInternal", BindingFlags.Instance Or BindingFlags.NonPublic Or
+		If Type.GetType("Mono.Runtime") Is Nothing Then GetType(DataGridView).InvokeMember("BeginUpdateInternal", BindingFlags.Instance Or BindingFlags.NonPublic Or
 										   BindingFlags.InvokeMethod, Nothing, Me, Nothing)
 	End Sub
 
 	Friend Sub EndUpdate(Optional bWithoutSelect As Boolean = False)
 		mNumColumnsUpdatingLocks -= 1
-		GetType(DataGridView).InvokeMember("EndUpdateInternal", BindingFlags.Instance Or BindingFlags.NonPublic Or
+		If Type.GetType("Mono.Runtime") Is Nothing Then GetType(DataGridView).InvokeMember("EndUpdateInternal", BindingFlags.Instance Or BindingFlags.NonPublic Or
 										   BindingFlags.InvokeMethod, Nothing, Me, Nothing)
 		If Not IsUpdating Then
 			ResetDropDownOnAllColumnHeaders()
