@@ -82,8 +82,8 @@ Partial Public Class ucDataGridView
         Get
             ' Combines this grid's own column-update lock count with the base DataGridView's
             ' non-public IsUpdating method, read by reflection on every call, so either kind of
-            ' update counts as updating.
-            Return mNumColumnsUpdatingLocks > 0 OrElse CBool(GetType(Windows.Forms.DataGridView).GetMethod("IsUpdating", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic).Invoke(Me, Nothing))
+            ' update counts as updating. Mono's DataGridView has no such method.
+            Return mNumColumnsUpdatingLocks > 0 OrElse (Type.GetType("Mono.Runtime") Is Nothing AndAlso CBool(GetType(Windows.Forms.DataGridView).GetMethod("IsUpdating", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic).Invoke(Me, Nothing)))
         End Get
     End Property
 
