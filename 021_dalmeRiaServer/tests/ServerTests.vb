@@ -30,7 +30,7 @@ Public Class ServerTests
         clNewDatabase.SaveOwnerAndAllDefaults(StartupProgress, oDataBlock, Settings.UID)
         Settings.LoadDBSettings()
         clSystemBoot.OpenSession(oDataBlock)
-        Call New clProduct() With {.Key = "TP", .Owner = "TP", .Name = "Testprodukt"}.Save(oDataBlock)
+        Call New clProduct() With {.Owner = "TP", .Name = "Testprodukt"}.Save(oDataBlock)
 
         Dim oFree As New Sockets.TcpListener(IPAddress.Loopback, 0)
         oFree.Start()
@@ -49,7 +49,7 @@ Public Class ServerTests
             Dim strPage = oClient.DownloadString(mstrBase & "List/Page/Table:21/?tag=list,21000")
             Assert.Contains("<ul id=""list"">", strPage)
             Assert.DoesNotContain("{{>", strPage)
-            Assert.Contains("""Key"": ""TP""", oClient.DownloadString(mstrBase & "List/Data/Table:21/?tag=list,21000"))
+            Assert.Contains("""Key"": ""Testprodukt""", oClient.DownloadString(mstrBase & "List/Data/Table:21/?tag=list,21000"))
         End Using
     End Sub
 End Class

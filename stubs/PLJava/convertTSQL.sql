@@ -43,6 +43,66 @@ BEGIN
 END
 $f$;
 
+-- Helper: a T-SQL select list with "alias = expression" items, as PostgreSQL's "expression AS alias".
+CREATE OR REPLACE FUNCTION public.tsql_select_aliases(s text) RETURNS text
+LANGUAGE plpgsql IMMUTABLE AS $f$
+DECLARE
+  starts integer[] := '{}';
+  p integer;
+  q integer;
+  e integer;
+  depth integer;
+  c text;
+  items text[];
+  item text;
+  m text[];
+  list text;
+  pos integer := 1;
+BEGIN
+  LOOP
+    p := regexp_instr(s, '\mSELECT\M', pos, 1, 1, 'i');
+    EXIT WHEN p = 0;
+    starts := starts || p;
+    pos := p;
+  END LOOP;
+  FOR k IN REVERSE cardinality(starts) .. 1 LOOP
+    q := starts[k];
+    depth := 0;
+    e := q;
+    items := '{}';
+    p := q;
+    WHILE e <= length(s) LOOP
+      c := substr(s, e, 1);
+      IF c = '(' THEN depth := depth + 1;
+      ELSIF c = ')' THEN
+        EXIT WHEN depth = 0;
+        depth := depth - 1;
+      ELSIF depth = 0 AND (c = ';' OR (upper(c) IN ('F', 'I', 'W', 'U', 'O', 'G')
+                                         AND substr(s, e, 6) ~* '^(FROM|INTO|WHERE|UNION|ORDER|GROUP)\M'
+                                         AND substr(s, e - 1, 1) !~ '\w')) THEN
+        EXIT;
+      ELSIF depth = 0 AND c = ',' THEN
+        items := items || substr(s, p, e - p);
+        p := e + 1;
+      END IF;
+      e := e + 1;
+    END LOOP;
+    items := items || substr(s, p, e - p);
+    list := '';
+    FOR i IN 1 .. cardinality(items) LOOP
+      item := items[i];
+      m := regexp_match(item, '^(\s*)([A-Za-z_]\w*|"[^"]+")\s*=(?!=)\s*(.*?)(\s*)$', 's');
+      IF m IS NOT NULL AND m[3] <> '' THEN
+        item := m[1] || m[3] || ' AS ' || m[2] || m[4];
+      END IF;
+      list := list || CASE WHEN i > 1 THEN ',' ELSE '' END || item;
+    END LOOP;
+    s := left(s, q - 1) || list || substr(s, e);
+  END LOOP;
+  RETURN s;
+END
+$f$;
+
 CREATE OR REPLACE FUNCTION public.converttsql(sql text) RETURNS text LANGUAGE plpgsql IMMUTABLE AS $f$
 DECLARE
   s text := '';
@@ -200,7 +260,10 @@ BEGIN
     EXIT WHEN s = prev;
   END LOOP;
 
-  -- 7. The literals and comments come back.
+  -- 7. alias = expression in select lists.
+  s := tsql_select_aliases(s);
+
+  -- 8. The literals and comments come back.
   FOR k IN REVERSE cardinality(kept) .. 1 LOOP
     s := replace(s, chr(1) || k || chr(2), kept[k]);
   END LOOP;
