@@ -3,7 +3,8 @@
 ''' clSystemBoot.Boot does after the licence check. The database is created new for each test run.
 ''' </summary>
 Public Module TestDatabase
-    Public Const DatabaseName As String = "eagentur_test"
+    ' EAGENTUR_TEST_DB names another database, so that two runs side by side don't share one.
+    Public ReadOnly DatabaseName As String = If(Environment.GetEnvironmentVariable("EAGENTUR_TEST_DB"), "eagentur_test")
     Public Const ServerDSN As String = "Host=127.0.0.1;Port=5432;Username=eagentur;Password=eagentur"
 
     Private moDataBlock As clDataBlock
@@ -22,7 +23,7 @@ Public Module TestDatabase
             ConsoleOnly = True
             clSystemBoot.InitHostServices()
 
-            Dim strSettings = Path.Combine(Path.GetTempPath(), "eAgentur.tests.settings.xml")
+            Dim strSettings = Path.Combine(Path.GetTempPath(), DatabaseName & ".settings.xml")
             File.Delete(strSettings)
             Settings.Init(strSettings)
             Settings.DBType = clDataEngine.enDBType.SQL_Postgres
