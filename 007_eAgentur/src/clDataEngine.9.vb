@@ -379,11 +379,11 @@ Partial Public Class clDataEngine
     End Function
 
     ''' <summary>
-    ''' Runs the query and adds one object per row, made by oRowFactoryFunction from the reader, to a new list T.
+    ''' Runs the query (with its parameters, if any) and adds one object per row, made by oRowFactoryFunction from the reader, to a new list T.
     ''' </summary>
-    Public Function Query(Of T As {IList, New})(oQuery As Object, oRowFactoryFunction As Func(Of IDataReader, Object)) As T
+    Public Function Query(Of T As {IList, New})(oQuery As Object, oRowFactoryFunction As Func(Of IDataReader, Object), Optional arrParameters() As DbParameter = Nothing) As T
         Dim colResult As New T
-        Using oReader As DbDataReader = GetDataReaderFromQuery(oQuery)
+        Using oReader As DbDataReader = GetDataReaderFromQuery(ExecLayer, oQuery, True, Nothing, arrParameters, True, True, -1)
             While oReader.Read()
                 colResult.Add(oRowFactoryFunction(oReader))
             End While

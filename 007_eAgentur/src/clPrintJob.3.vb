@@ -503,7 +503,7 @@ Partial Public Class clPrintJob
             oSql.Parentheses.EndParentheses()
             oSql.InnerJoin.Table(clTableRegistry.ASR).ON(clTableRegistry.WVR, "W00ID").IsEqual(clTableRegistry.ASR, "W00IDS")
 
-            oWRList = DataBlock.DataEngine.Query(Of List(Of clWiederVorlageRegel))(oSql.ToString,
+            oWRList = DataBlock.DataEngine.Query(Of List(Of clWiederVorlageRegel))(oSql.ToString, arrParameters:=oSql.Parameters.ToArray,
                                                oRowFactoryFunction:=Function(oReader As IDataReader)
                                                                       oWRInfo = New clWiederVorlageRegel
                                                                       With oReader

@@ -1,10 +1,10 @@
-Imports System.Globalization
+Imports System.Data.Common
 Imports System.Text
 
 ''' <summary>
 ''' Baut eine SELECT-Anweisung über Tabellen aus clTableRegistry. Spalten und Text gehen in den
 ''' SELECT-Teil; From, InnerJoin und Where füllen ihre eigenen Teile, die ToString in SQL-Reihenfolge
-''' zusammensetzt.
+''' zusammensetzt. Die Werte der Bedingungen gehen als Parameter (@p0, @p1, ...) in Parameters.
 ''' </summary>
 Public Class clSQLStringBuilder
     Private ReadOnly moSelect As StringBuilder
@@ -12,6 +12,9 @@ Public Class clSQLStringBuilder
     Private ReadOnly moJoins As New StringBuilder
     Private ReadOnly moWhere As New StringBuilder
     Private mnOpenParentheses As Integer = 0
+
+    ''' <summary>Die Parameter der Werte, die Where.Condition eingesetzt hat, in ihrer Reihenfolge.</summary>
+    Public ReadOnly Property Parameters As New List(Of DbParameter)
 
     Public Sub New(nColumns As Integer)
         moSelect = New StringBuilder(nColumns * 32)
@@ -45,15 +48,6 @@ Public Class clSQLStringBuilder
 
     Public Overrides Function ToString() As String
         Return moSelect.ToString & moFrom.ToString & moJoins.ToString & moWhere.ToString & New String(")"c, mnOpenParentheses)
-    End Function
-
-    ''' <summary>Fester Wert als SQL-Literal: Text in N'...' mit verdoppelten Hochkommas, Zahlen invariant.</summary>
-    Private Shared Function ValueSQL(oValue As Object) As String
-        If oValue Is Nothing OrElse IsDBNull(oValue) Then Return "NULL"
-        If TypeOf oValue Is Boolean Then Return If(CBool(oValue), "1", "0")
-        If TypeOf oValue Is Date Then Return "'" & CDate(oValue).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) & "'"
-        If IsNumeric(oValue) AndAlso Not TypeOf oValue Is String Then Return Convert.ToString(oValue, CultureInfo.InvariantCulture)
-        Return "N'" & oValue.ToString.Replace("'", "''") & "'"
     End Function
 
     Public Class clFromPart
@@ -91,7 +85,7 @@ Public Class clSQLStringBuilder
         Friend Sub New(oBuilder As clSQLStringBuilder)
             moBuilder = oBuilder
         End Sub
-        ''' <summary>Bedingung "Spalte = Wert"; die erste öffnet "WHERE (", weitere folgen mit AND.</summary>
+        ''' <summary>Bedingung "Spalte = @pN", der Wert als Parameter; die erste öffnet "WHERE (", weitere folgen mit AND.</summary>
         Public Function Condition(oTable As clTableRegistry, strColumn As String, lValueType As enValueType, oValue As Object) As clSQLStringBuilder
             If moBuilder.moWhere.Length = 0 Then
                 moBuilder.moWhere.Append(" WHERE (")
@@ -99,7 +93,8 @@ Public Class clSQLStringBuilder
             Else
                 moBuilder.moWhere.Append(" AND ")
             End If
-            moBuilder.moWhere.Append(oTable.ColumnSQL(strColumn)).Append(" = ").Append(ValueSQL(oValue))
+            moBuilder.moWhere.Append(oTable.ColumnSQL(strColumn)).Append(" = @p").Append(moBuilder.Parameters.Count)
+            moBuilder.Parameters.Add(DBLayer.NewParameter("@p" & moBuilder.Parameters.Count, If(oValue, DBNull.Value)))
             Return moBuilder
         End Function
     End Class
