@@ -418,6 +418,7 @@ stable language sql as 'SELECT now()';"
 		moDataEngine.ExecuteStoredSQL("SollProvisionPsql", False)
 		moDataEngine.ExecuteStoredSQL("GetAdressIdPsql", False)
 		moDataEngine.ExecuteStoredSQL("GetAdressIdForEtikettPsql", False)
+		moDataEngine.ExecuteStoredSQL("GetAdressIdWithDistributionLockedPsql", False)
 		moDataEngine.ExecuteStoredSQL("GetAdressePrDummyPsql", False)
 		moDataEngine.ExecuteStoredSQL("GetAdresseExPsql", False)
 		moDataEngine.ExecuteStoredSQL("GetZweckkontenPsql", False)
