@@ -205,12 +205,24 @@ namespace GrapeCity.ActiveReports.Printing
     /// <summary>The printer of a document: a print document whose page size the report can set.</summary>
     public class Printer : PrintDocument
     {
+        // Without a valid printer (none installed) the page settings would throw: the paper is kept
+        // here then, A4 by default.
+        private System.Drawing.Printing.PaperSize paperSize = new System.Drawing.Printing.PaperSize("A4", 827, 1169);
+        private bool landscape;
         public string PrinterName { get => PrinterSettings.PrinterName; set => PrinterSettings.PrinterName = value; }
-        public System.Drawing.Printing.PaperSize PaperSize { get => DefaultPageSettings.PaperSize; set => DefaultPageSettings.PaperSize = value; }
+        public System.Drawing.Printing.PaperSize PaperSize
+        {
+            get => PrinterSettings.IsValid ? DefaultPageSettings.PaperSize : paperSize;
+            set { paperSize = value; if (PrinterSettings.IsValid) DefaultPageSettings.PaperSize = value; }
+        }
         /// <summary>In inches.</summary>
-        public float PaperWidth => DefaultPageSettings.PaperSize.Width / 100f;
-        public float PaperHeight => DefaultPageSettings.PaperSize.Height / 100f;
-        public bool Landscape { get => DefaultPageSettings.Landscape; set => DefaultPageSettings.Landscape = value; }
+        public float PaperWidth => PaperSize.Width / 100f;
+        public float PaperHeight => PaperSize.Height / 100f;
+        public bool Landscape
+        {
+            get => PrinterSettings.IsValid ? DefaultPageSettings.Landscape : landscape;
+            set { landscape = value; if (PrinterSettings.IsValid) DefaultPageSettings.Landscape = value; }
+        }
     }
 }
 
