@@ -88,4 +88,51 @@ Public Class ReportsAndDocumentsTests
         Assert.Equal("900 - Abgeschlossen", New clSpool(moDataBlock, oSpooled.Identifier).JobStatus)
         Assert.Contains("Dora Klein", PdfText(Directory.GetFiles(strFolder, "*.pdf").Single()))
     End Sub
+    <Fact>
+    Public Sub PrintJobIsRefusedForUnknownReportOrArchiveWithoutSuffix()
+        AddNameListReport("Beleg", "SELECT 'x' AS name")
+        Assert.Throws(Of mimevel.common.Exceptions.MimevelException)(Function() clPrintJob.PreparePrintJob(moDataBlock, "Kein solcher Bericht", clPrintJob.PDFExport))
+        ' A document number needs a unique suffix, so that archived copies don't overwrite each other.
+        Assert.Throws(Of mimevel.common.Exceptions.MimevelException)(Function() clPrintJob.PreparePrintJob(moDataBlock, "Beleg", clPrintJob.PDFExport, bArchive:=True, bWithBelegNr:=True, strSuffix:=""))
+    End Sub
+
+    <Fact>
+    Public Sub ReportWithoutRecordsIsNotPrinted()
+        CreateRecords("test_empty_names")
+        AddNameListReport("Leere Liste", "SELECT name FROM test_empty_names")
+        Dim oJob = clPrintJob.PreparePrintJob(moDataBlock, "Leere Liste", clPrintJob.PDFExport)
+        Assert.Contains("liefert keine Daten", oJob.LoadAndRunReport(False))
+    End Sub
+
+    <Fact>
+    Public Sub LetterWithoutArchivingIsRefused()
+        CreateRecords("test_unarchived_names", "Emil Roth")
+        AddNameListReport("Brief ohne Archiv", "SELECT name FROM test_unarchived_names")
+        Dim ex = Assert.ThrowsAny(Of Exception)(Function() clPrintJob.PrintReport(moDataBlock, "Brief ohne Archiv", clPrintJob.EBriefVersandDruck, oRecipient:=Nothing, bShowFile:=False))
+        Assert.IsType(Of clEBriefException)(ex.InnerException)
+    End Sub
+
+    <Fact>
+    Public Sub ExportSuffixFollowsReportTypeBeforeFormat()
+        Assert.Equal("pdf", clPrintJob.GetExportSuffix(mdReport.enExportFormat.DOC, mdReport.enReportType.enRT_MetaReport))
+        Assert.Equal("rtf", clPrintJob.GetExportSuffix(mdReport.enExportFormat.PDF, mdReport.enReportType.enRT_SimpleRtfOrDocx))
+        Assert.Equal("csv", clPrintJob.GetExportSuffix(mdReport.enExportFormat.XLS, mdReport.enReportType.enRT_Query))
+        Assert.Equal("xls", clPrintJob.GetExportSuffix(mdReport.enExportFormat.CSV, mdReport.enReportType.enRT_ActiveReports))
+    End Sub
+
+    <Fact>
+    Public Sub LetterExportFolderFromXmlSettingsWithoutBatchPrefix()
+        Dim strFolder = Path.Combine(Path.GetTempPath(), TestDatabase.DatabaseName & "_briefe_ohne_stapel")
+        If Directory.Exists(strFolder) Then Directory.Delete(strFolder, True)
+        Directory.CreateDirectory(strFolder)
+        Dim strPdf = Path.Combine(Path.GetTempPath(), TestDatabase.DatabaseName & "_rechnung.pdf")
+        File.WriteAllText(strPdf, "%PDF-1.4")
+        Settings.DBProps.EBriefProvider = clEBriefBase.cstrExportPdfsToFolder
+        Settings.DBProps.EBriefProviderAccount = New XElement("ExportAsPDFConfig", New XElement("ExportPath", strFolder), New XElement("ExportBatchID", False)).ToString()
+        clEBriefBase.ClearInstance()
+
+        clEBriefBase.Spooler.AddPdf(moDataBlock, "Rechnung-1", strPdf, Nothing, "<PrintJob/>", Nothing, "Post", "", "", 0, Nothing)
+
+        Assert.Equal({Path.GetFileName(strPdf)}, Directory.GetFiles(strFolder).Select(Function(f) Path.GetFileName(f)).ToArray())
+    End Sub
 End Class
