@@ -3,7 +3,7 @@ Imports Npgsql
 Public Class ReportsAndDocumentsTests
     Private ReadOnly moDataBlock As clDataBlock = TestDatabase.Open()
 
-    ''' <summary>Two records in a table of their own, for the queries of the reports below.</summary>
+    ''' <summary>Records (one name each) in a table of their own, for the queries of the reports below.</summary>
     Private Sub CreateRecords(strTable As String, ParamArray arrNames() As String)
         Dim oExec = moDataBlock.ExecLayer
         oExec.Execute($"CREATE TABLE IF NOT EXISTS {strTable} (name VARCHAR(50))", True)
