@@ -499,7 +499,7 @@ Partial Public Class clDataEngine
 
     Public Shared Function GetObjectsFromQuery(Of T As clRowObjectsBase)(ByVal oDataBlock As clDataBlock, ByVal strTableId As String, ByVal strSql As String, ByVal arrParameters As DbParameter(), ByVal createInstanceFunction As Func(Of clRowData, T)) As IEnumerable(Of T)
         If createInstanceFunction Is Nothing Then createInstanceFunction = Function(oRowData As clRowData) As T
-                                                                               Return CType(Activator.CreateInstance(GetType(T), oRowData), T)
+                                                                               Return CType(Activator.CreateInstance(GetType(T), oDataBlock, oRowData), T)
                                                                            End Function
 
         Dim oTable As mdFieldmap.TableMap.Entry = oDataBlock.TableMap(strTableId)

@@ -197,6 +197,7 @@ BEGIN
   s := regexp_replace(s, '(\mSCOPE_IDENTITY\s*\(\s*\)|@@IDENTITY\M)', 'lastval()', 'gi');
   s := regexp_replace(s, '\m(DATEADD|DATEDIFF|DATEPART|DATENAME)\s*\(\s*(\w+)\s*,', '\1(''\2'',', 'gi');
   s := regexp_replace(s, '\m0x([0-9A-Fa-f]*)\M', '''\\x\1''::bytea', 'g');
+  s := regexp_replace(s, '(\mId\)?\s+FROM\s+)@(\w+)', '\1unnest(@\2) AS \2(Id)', 'gi');
   FOR m IN SELECT regexp_matches(s, '\mAS\s+(n?varchar\s*\(\s*max\s*\)|n?text|datetime2?|smalldatetime|bit|tinyint|money|uniqueidentifier|float|nvarchar(?:\s*\(\s*\d+\s*\))?|nchar(?:\s*\(\s*\d+\s*\))?)(?=\s*\))', 'gi') LOOP
     s := replace(s, m[1] || ')', tsql_type(m[1]) || ')');
   END LOOP;
