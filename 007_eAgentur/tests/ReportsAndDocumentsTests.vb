@@ -89,6 +89,21 @@ Public Class ReportsAndDocumentsTests
         Assert.Contains("Dora Klein", PdfText(Directory.GetFiles(strFolder, "*.pdf").Single()))
     End Sub
     <Fact>
+    Public Sub SpooledLetterIsPrintedFromHistoryAndMarkedDone()
+        CreateRecords("test_history_names", "Fritz Lang")
+        AddNameListReport("Nachdruck", "SELECT name FROM test_history_names")
+        Dim strPdf = clPrintJob.PrintReport(moDataBlock, "Nachdruck", clPrintJob.PDFExport, oRecipient:=Nothing, bShowFile:=False).ExportFileName
+        Dim oAddress As New clRowData(xtbl.AD.Table) With {.Key = xtbl.AD.Table.GetCounterValue(moDataBlock), .Owner = xtbl.AD.Table.DefaultOwner(), .Status = clRowData.enRowStatus.enPreparedForAdding}
+        oAddress.Save(moDataBlock, Nothing, Nothing)
+        Dim oSpooled = clEBriefBase.Spooler.AddPdf(moDataBlock, "Nachdruck-1", strPdf, New clAddress(moDataBlock, oAddress.Identifier), "<PrintJob/>", Nothing, "Post", "", "", 0, Nothing)
+
+        ' The print history prints the selected spool entries and marks them done.
+        clPrintSpoolerDocumentsMassAction.Process(moDataBlock, New clProgressCallback(1), {oSpooled.Identifier}, clPrintJob.PDFExport, False, "")
+
+        Assert.Equal("902 collected finished", New clSpool(moDataBlock, oSpooled.Identifier).JobStatus)
+    End Sub
+
+    <Fact>
     Public Sub PrintJobIsRefusedForUnknownReportOrArchiveWithoutSuffix()
         AddNameListReport("Beleg", "SELECT 'x' AS name")
         Assert.Throws(Of mimevel.common.Exceptions.MimevelException)(Function() clPrintJob.PreparePrintJob(moDataBlock, "Kein solcher Bericht", clPrintJob.PDFExport))
