@@ -4,14 +4,15 @@ Imports System.ComponentModel
 ''' A right of the rights list: its definition (Base) and the entries (clRightElement) of default,
 ''' groups and user that were merged into it. The entries of the highest level decide; among them the
 ''' last added sets the value, and the elements of those with that value limit the right.
-''' The public properties are the columns of the rights grid in the user administration.
+''' The public properties are the columns of the rights grid in the user administration; a click on
+''' Value or ElementList goes to clRightsList, which toggles the value or edits the elements.
 ''' </summary>
 Public Class clRight
-    <Browsable(False)> Public Property Base As clRightsManagement.clBaseRight
+    <mdColumnStyle.NoColumn> Public Property Base As clRightsManagement.clBaseRight
     ''' <summary>The element keys of the deciding entries (e.g. mandator or product keys).</summary>
-    <Browsable(False)> Public ReadOnly Property Elements As New List(Of String)
-    <Browsable(False)> Public ReadOnly Property RightElements As New List(Of clRightElement)
-    <Browsable(False)> Public Property Dirty As Boolean
+    <mdColumnStyle.NoColumn> Public ReadOnly Property Elements As New List(Of String)
+    <mdColumnStyle.NoColumn> Public ReadOnly Property RightElements As New List(Of clRightElement)
+    <mdColumnStyle.NoColumn> Public Property Dirty As Boolean
     Private mlstDeleted As New List(Of clRightElement)
     Private mnValue As clRightsManagement.enRightsState = clRightsManagement.enRightsState.enDefault
     Private mnMaxLevel As Integer = Integer.MinValue
@@ -29,13 +30,13 @@ Public Class clRight
         End Get
     End Property
 
-    Public ReadOnly Property Value As clRightsManagement.enRightsState
+    <mdColumnStyle.ColumnStyle(EnableCellOnClick:=True)> Public ReadOnly Property Value As clRightsManagement.enRightsState
         Get
             Return mnValue
         End Get
     End Property
 
-    Public ReadOnly Property ElementList As String
+    <mdColumnStyle.ColumnStyle(EnableCellOnClick:=True)> Public ReadOnly Property ElementList As String
         Get
             Return String.Join(", ", Elements)
         End Get
@@ -53,7 +54,7 @@ Public Class clRight
         End Get
     End Property
 
-    <Browsable(False)> Public ReadOnly Property MaxLevel As Integer
+    <mdColumnStyle.NoColumn> Public ReadOnly Property MaxLevel As Integer
         Get
             Return If(mnMaxLevel = Integer.MinValue, 0, mnMaxLevel)
         End Get

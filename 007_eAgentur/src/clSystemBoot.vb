@@ -136,7 +136,7 @@ Public MustInherit Class clSystemBoot
         End If
 
         OpenSession(DataBlock)
-        If CommandLine.SwitchUsed(clCommandLineArgs.Switch_Admin) Then clRightsManagement.CheckAdminPWD()
+        If CommandLine.SwitchUsed(clCommandLineArgs.Switch_Admin) AndAlso clRightsManagement.CheckAdminPWD() Then RightsManager.AddFullAccess()
         If Not RightsManager.CheckRight(clRightsManagement.Right_fnStartup) Then
             ShowError(_TF("Der Benutzer {0} darf {1} nicht starten.", User.UserID, SoftwareName))
             ExitApplication()
