@@ -98,8 +98,24 @@ Public Class ucFlyGrid
         Return ImageList.Images(strKey)
     End Function
 
+    ''' <summary>
+    ''' The change is reported once the caller that selected is done (ucListView selects with its
+    ''' events held back), with the node that is current then.
+    ''' </summary>
     Protected Overrides Sub OnSelectionChanged(e As EventArgs)
         MyBase.OnSelectionChanged(e)
+        If Not IsHandleCreated Then
+            ReportSelection()
+        ElseIf Not mbSelectionPending Then
+            mbSelectionPending = True
+            BeginInvoke(New Action(AddressOf ReportSelection))
+        End If
+    End Sub
+
+    Private mbSelectionPending As Boolean
+
+    Private Sub ReportSelection()
+        mbSelectionPending = False
         Dim oNode = TryCast(CurrentRow, clTreeNode)
         If oNode Is moLastSelected Then Exit Sub
         If moLastSelected IsNot Nothing Then RaiseEvent ItemDeSelecting(moLastSelected)

@@ -113,6 +113,7 @@ Public Class MainWindowAndRightsTests
                     Assert.IsType(Of frmFrameProzesse)(frm)
                     frm.ShowWithPos(xtbl.US.TableID)
                     frm.DataExplorer.SelectItem(New clRowIdentifier("explorer_user", xtbl.US.Table.DefaultOwner, xtbl.US.Table))
+                    Application.DoEvents()
                     Dim oPane = frm.DataExplorer.ActiveTab.ActiveDataPane
                     Assert.Equal("explorer_user", frm.DataExplorer.SelectedItem.Key)
                     Assert.IsType(Of frmCustomForm)(oPane.ActiveTab.ChildForm)
