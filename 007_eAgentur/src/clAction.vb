@@ -168,6 +168,7 @@ Public Class clAction
                                oBase As Object, oParent As clElement, Optional strShortcut As String = Nothing) As clElement
         Dim oElement As clElement
         If eType = enElementType.enRibbonElement Then
+            If oBase Is Nothing Then Return Nothing
             oElement = AddRibbonElement(strText, strType, strKey, strIcon, strSize, oBase, oParent)
             If oElement Is Nothing Then Return Nothing
         Else

@@ -103,15 +103,17 @@ Public Class MainWindowAndRightsTests
     End Sub
 
     <Fact>
-    Public Sub ExplorerOpensThePagesOfATablesRecord()
+    Public Sub MainWindowGoesToATableAndShowsTheRecordsPages()
         SaveRow(moDB, xtbl.US.Table, "explorer_user", xtbl.US.Table.DefaultOwner, "98800", "user")
         AsAdministrator(
             Sub()
-                ' As the main window's Navigator goes to a table: the frame form that holds it, its tab.
-                Dim frm = frmDataExplorerForm.GetForm(moDB, xtbl.US.TableID)
+                Dim oMain = frmMain.GetInstance(moDB)
+                Dim frm As frmDataExplorerForm = Nothing
                 Try
-                    Assert.IsType(Of frmFrameProzesse)(frm)
-                    frm.ShowWithPos(xtbl.US.TableID)
+                    ' The main window's users and rights entry goes to the frame form that holds the table.
+                    oMain.Actions("mnuExtrasCustomizeUsers").InvokeAction(oMain)
+                    frm = frmFrameProzesse.GetInstance()
+                    Assert.True(frm.Visible)
                     frm.DataExplorer.SelectItem(New clRowIdentifier("explorer_user", xtbl.US.Table.DefaultOwner, xtbl.US.Table))
                     Application.DoEvents()
                     Dim oPane = frm.DataExplorer.ActiveTab.ActiveDataPane
@@ -119,7 +121,8 @@ Public Class MainWindowAndRightsTests
                     Assert.IsType(Of frmCustomForm)(oPane.ActiveTab.ChildForm)
                     Assert.Equal("TabBenutzerAllgemein", oPane.ActiveTab.ChildForm.Name)
                 Finally
-                    frm.Close()
+                    frm?.Close()
+                    oMain.Close()
                 End Try
             End Sub)
     End Sub
