@@ -143,10 +143,9 @@ Public Class clDataChangeEvent_Address
 
 			Case enChangeEventMessageType.After Or enChangeEventMessageType.AddNew
 				UpdateEttikett(DataBlock, oRowNew.Key, oSession.SaveSession)
-				' After an insert the diff row drives the geo check and propagation. After an
-				' update the new row does.
-				CheckGeoLocation(DataBlock, oDiffRow)
-				UpdateProductOrDistributor(oDiffRow, enChangeEventMessageType.Before Or enChangeEventMessageType.Update, oSession.SaveSession)
+				' An insert has no diff row: the new row drives the geo check and propagation.
+				CheckGeoLocation(DataBlock, oRowNew)
+				UpdateProductOrDistributor(oRowNew, enChangeEventMessageType.Before Or enChangeEventMessageType.Update, oSession.SaveSession)
 
 			Case enChangeEventMessageType.Before Or enChangeEventMessageType.Delete
 

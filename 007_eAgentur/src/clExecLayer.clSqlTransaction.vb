@@ -7,6 +7,8 @@ Partial Public Class clExecLayer
     Public Class clSqlTransaction
         Public ReadOnly ExecLayer As clExecLayer
         Public ReadOnly IsOwner As Boolean
+        ' Set by CommitTrans: a later RollbackTrans of the same part (as in a Finally) does nothing.
+        Friend Committed As Boolean
 
         Friend Sub New(ByVal oExecLayer As clExecLayer, ByVal bIsOwner As Boolean)
             ExecLayer = oExecLayer

@@ -316,7 +316,9 @@ Partial Public Class clExecLayer
     ''' sie stattdessen zurückgerollt und eine Ausnahme geworfen.
     ''' </summary>
     Public Sub CommitTrans(ByVal oTrans As clSqlTransaction)
-        If oTrans Is Nothing OrElse Not oTrans.IsOwner Then Return
+        If oTrans Is Nothing Then Return
+        oTrans.Committed = True
+        If Not oTrans.IsOwner Then Return
         SyncLock moConnectionLock
             If moTransaction Is Nothing Then Return
             If mbRollbackOnly Then
@@ -340,7 +342,7 @@ Partial Public Class clExecLayer
     ''' zum Zurückrollen. Nothing (Fehler vor dem Beginn) tut nichts.
     ''' </summary>
     Public Sub RollbackTrans(ByVal oTrans As clSqlTransaction)
-        If oTrans Is Nothing Then Return
+        If oTrans Is Nothing OrElse oTrans.Committed Then Return
         SyncLock moConnectionLock
             If moTransaction Is Nothing Then Return
             If oTrans.IsOwner Then

@@ -264,7 +264,7 @@ namespace mimevel.NetCore.Compatibility.Microsoft.VisualBasic
                 var reference = reference_raw;
                 // The check is case-sensitive, so "Foo.DLL" becomes "Foo.DLL.dll" and is then
                 // found only by the case-insensitive lookups further down.
-                if (!reference.EndsWith(".dll"))
+                if (!reference.EndsWith(".dll") && !reference.EndsWith(".exe"))
                 {
                     reference += ".dll";
                 }
