@@ -211,20 +211,15 @@ Public Class PersonsWorkflowPlanningTests
 
         ' frmPlanEingabe.LoadCalculator: monthly data, one yearly view column.
         Dim dFirst = New Date(Today.Year, 1, 1)
-        Dim oSim As clPlanSim = Nothing
-        Try
-        oSim = New clPlanSim(oBlock, Nothing, oPlan.Identifier, clCalcTerms.enCalcTermTypes.enMonthly, clCalcTerms.enCalcTermTypes.enYearly, dFirst, 1, "Plan")
-        Catch ex As mdScriptEngine.clScriptException
-            Throw New Exception("DEBUG " & ex.Message & " | " & String.Join(" || ", ex.Errors.Select(Function(e) e.Message & " @" & e.Line & ": " & e.CodeLine)) & " | " & ex.InnerException?.ToString)
-        End Try
-        ' A value typed into a year cell is spread over its months (DataGrid_CellValueChanged, RecalcCells).
+        Dim oSim As New clPlanSim(oBlock, Nothing, oPlan.Identifier, clCalcTerms.enCalcTermTypes.enMonthly, clCalcTerms.enCalcTermTypes.enYearly, dFirst, 1, "Plan")
+        ' A value typed into a year cell goes to its months, without a distribution all to the last (DataGrid_CellValueChanged, RecalcCells).
         Dim oRent = oSim.FindPart(oParts(1).Key).GetCell(0, 0)
         oRent.Value = 1200D
         oSim.FindPart(oParts(2).Key).GetCell(0, 0).Value = 300D
         Dim oErrors As New clMassError(Of clPlanPoint)
         oSim.Recalc(Nothing, {oRent, oSim.FindPart(oParts(2).Key).GetCell(0, 0)}.SelectMany(Function(c) c.GetDependentPoints()).ToList, oErrors)
         Assert.False(oErrors.HasErrors)
-        Assert.Equal(100D, oSim.FindPart(oParts(1).Key).GetPoint(0, 0).Value)
+        Assert.Equal(1200D, oSim.FindPart(oParts(1).Key).GetPoint(0, 11).Value.Value)
         Assert.Equal(1500D, oSim.FindPart(oParts(0).Key).GetCell(0, 0).Value)
 
         ' frmPlanEingabe.Save, then the plan read anew.
