@@ -341,6 +341,9 @@ CREATE OR REPLACE FUNCTION public.datediff(part text, a timestamp, b timestamp) 
     ELSE floor(extract(epoch FROM date_trunc('second', b) - date_trunc('second', a)))::integer END
 $f$;
 
+-- T-SQL joins strings with +, also between columns and function results that the rewriting above leaves alone.
+CREATE OR REPLACE FUNCTION public.tsql_concat(text, text) RETURNS text LANGUAGE sql IMMUTABLE STRICT AS 'SELECT $1 || $2';
+DO $f$ BEGIN IF to_regoperator('public.+(text,text)') IS NULL THEN CREATE OPERATOR public.+ (LEFTARG = text, RIGHTARG = text, FUNCTION = public.tsql_concat); END IF; END $f$;
 -- T-SQL compares and assigns bit columns with 1 and 0: boolean = integer, and integer into boolean.
 CREATE OR REPLACE FUNCTION public.tsql_bool_eq_int(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 = ($2 <> 0)';
 CREATE OR REPLACE FUNCTION public.tsql_int_eq_bool(integer, boolean) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT ($1 <> 0) = $2';
