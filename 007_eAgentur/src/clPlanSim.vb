@@ -81,6 +81,8 @@ Public Class clPlanSim
             For Each oPart In Parts.Where(Function(p) p.HasFormula(strReason))
                 oPart.PrepareFormula(oScript, strReason)
                 For Each strField In oPart.ScriptFields
+                    ' "subsum" uses the sub-items in the same period.
+                    If strField.ToLower.IsAnyOf("subsum", "subsumme") Then Parts.Where(Function(p) p.ParentPartID = oPart.Key).ToList.ForEach(Sub(p) p.AddDependentPart(oPart, 0)) : Continue For
                     Dim nOffset As Integer = 0
                     Dim oSource = ResolveField(oPart, strField, nOffset, Nothing)
                     If oSource IsNot Nothing Then oSource.AddDependentPart(oPart, -nOffset)
@@ -124,7 +126,7 @@ Public Class clPlanSim
     End Function
 
     ''' <summary>
-    ''' Rechnet die Posten mit Formel neu: alle, oder nur die Punkte, die von oPoints abhängen. Ein
+    ''' Rechnet die Posten mit Formel neu: alle, oder nur die Formelpunkte unter oPoints und die Punkte, die von oPoints abhängen. Ein
     ''' Fehler wird bei seinem Punkt in oResult gemeldet, die übrigen Punkte rechnen weiter.
     ''' </summary>
     Public Sub Recalc(oProgress As clProgressCallback, oPoints As IEnumerable(Of clPlanPoint), oResult As clMassError(Of clPlanPoint))
@@ -140,7 +142,7 @@ Public Class clPlanSim
                 Next
             Next
         Else
-            colPoints = oPoints.SelectMany(Function(p) p.GetDependentPoints()).Distinct().ToList
+            colPoints = oPoints.Where(Function(p) p.PlanPart.HasFormula(p.Reason)).Concat(oPoints.SelectMany(Function(p) p.GetDependentPoints())).Distinct().OrderBy(Function(p) p.PlanPart.CalcRank).ToList
         End If
         If oProgress IsNot Nothing Then oProgress.ProgressMax = colPoints.Count
         For Each oPoint In colPoints

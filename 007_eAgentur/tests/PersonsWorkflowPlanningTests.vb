@@ -219,8 +219,8 @@ Public Class PersonsWorkflowPlanningTests
         Dim oErrors As New clMassError(Of clPlanPoint)
         oSim.Recalc(Nothing, {oRent, oSim.FindPart(oParts(2).Key).GetCell(0, 0)}.SelectMany(Function(c) c.GetDependentPoints()).ToList, oErrors)
         Assert.False(oErrors.HasErrors)
-        Assert.Equal(1200D, oSim.FindPart(oParts(1).Key).GetPoint(0, 11).Value.Value)
-        Assert.Equal(1500D, oSim.FindPart(oParts(0).Key).GetCell(0, 0).Value)
+        Assert.Equal(New Decimal?(1200D), oSim.FindPart(oParts(1).Key).GetPoint(0, 11).Value)
+        Assert.Equal(New Decimal?(1500D), oSim.FindPart(oParts(0).Key).GetCell(0, 0).Value)
 
         ' frmPlanEingabe.Save, then the plan read anew.
         Dim oBulk As New clRowObjectsBulk
@@ -229,7 +229,7 @@ Public Class PersonsWorkflowPlanningTests
         Next
         oBulk.Save(oBlock)
         Dim oReloaded As New clPlanSim(NewBlock(), Nothing, oPlan.Identifier, clCalcTerms.enCalcTermTypes.enMonthly, clCalcTerms.enCalcTermTypes.enYearly, dFirst, 1, "Plan")
-        Assert.Equal(1200D, oReloaded.FindPart(oParts(1).Key).GetCell(0, 0).Value)
-        Assert.Equal(1500D, oReloaded.FindPart(oParts(0).Key).GetCell(0, 0).Value)
+        Assert.Equal(New Decimal?(1200D), oReloaded.FindPart(oParts(1).Key).GetCell(0, 0).Value)
+        Assert.Equal(New Decimal?(1500D), oReloaded.FindPart(oParts(0).Key).GetCell(0, 0).Value)
     End Sub
 End Class
