@@ -199,6 +199,7 @@ Public Class PersonsWorkflowPlanningTests
             Dim oPart = clRowData.GetRowForAddNew(oBlock, xtbl.PP.Table)
             oPart.SetFieldData("P1800", strName)
             oPart.SetFieldData("P1802", 4000 + oParts.Count)
+            oPart.SetFieldData("P1808", "EUR")
             oPart.SetFieldData("P1810", oParts.Count.ToString)
             If strName = "Summe" Then oPart.SetFieldData("P1803", "[subsum]") Else oPart.SetFieldData("P16P1", oParts(0).Key)
             oPart.Save(oBlock)
