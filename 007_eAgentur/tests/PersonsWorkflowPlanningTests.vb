@@ -97,10 +97,11 @@ Public Class PersonsWorkflowPlanningTests
 
     ' A process: start step, two working steps and an end step. The start passes on at once to the
     ' first step; "weiter" leads from the first to the second step, "fertig" from the second to the end.
-    Private Function NewProcess(oBlock As clDataBlock) As Dictionary(Of String, String)
+    Private Function NewProcess(oBlock As clDataBlock, Optional nMaxActive As Integer = 0, Optional strStartAttribute As String = Nothing) As Dictionary(Of String, String)
         Dim oIDs As New Dictionary(Of String, String)
         Dim oPZ = clRowData.GetRowForAddNew(oBlock, xtbl.PZ.Table)
         oPZ.SetFieldData("A0800", "Testprozess " & Guid.NewGuid.ToString("N").Substring(0, 8))
+        If nMaxActive > 0 Then oPZ.SetFieldData("A0803", nMaxActive)
         clDataEngine.AddNewData(oBlock, oPZ, Nothing, Nothing)
         oIDs("process") = oPZ.Key
         For Each strStep In {"start", "step1", "step2", "end"}
@@ -120,6 +121,7 @@ Public Class PersonsWorkflowPlanningTests
             oPA.SetFieldData("A26A1", oIDs(arrAction(2)))
             oPA.SetFieldData("A2802", oIDs(arrAction(3)))
             oPA.SetFieldData("A2803", "keep")
+            If arrAction(0) = "go" AndAlso strStartAttribute IsNot Nothing Then oPA.SetFieldData("A2806", strStartAttribute)
             oPA.Save(oBlock)
             oIDs(arrAction(0)) = oPA.Key
         Next
@@ -232,5 +234,73 @@ Public Class PersonsWorkflowPlanningTests
         Dim oReloaded As New clPlanSim(NewBlock(), Nothing, oPlan.Identifier, clCalcTerms.enCalcTermTypes.enMonthly, clCalcTerms.enCalcTermTypes.enYearly, dFirst, 1, "Plan")
         Assert.Equal(New Decimal?(1200D), oReloaded.FindPart(oParts(1).Key).GetCell(0, 0).Value)
         Assert.Equal(New Decimal?(1500D), oReloaded.FindPart(oParts(0).Key).GetCell(0, 0).Value)
+    End Sub
+    <Fact>
+    Public Sub LinkAddressTakesThePersonsDataButNotAMainPersonType()
+        Dim oBlock = NewBlock()
+        Dim oPerson = NewPerson(oBlock, "Lina", "Link" & moSuffix, "Allee 7", "01067", "Dresden")
+        Assert.Throws(Of clLocalizedException)(Sub() clAddress.GetNewLinkAddressRow(oBlock, clAddress.enAddressType.enPerson, oPerson))
+
+        Dim oLink = clAddress.GetNewLinkAddressRow(oBlock, clAddress.enAddressType.enDispatchAddress, oPerson)
+        Assert.Equal(oPerson.Key, oLink.FieldData("B0895").ValueString)
+        Assert.NotEqual(oPerson.Key, oLink.Key)
+        Assert.Equal("Allee 7", oLink.FieldData("B0807").ValueString)
+        Assert.Equal(CInt(clAddress.enAddressType.enDispatchAddress), oLink.FieldData("B0891").ValueInteger)
+    End Sub
+
+    <Fact>
+    Public Sub PersonMarkedNotADuplicateIsLeftOutOfTheSearch()
+        Dim oBlock = NewBlock()
+        Dim strLast = "Einzeln" & moSuffix
+        Dim oA = NewPerson(oBlock, "Otto", strLast, "Gasse 4", "04109", "Leipzig")
+        Dim oB = NewPerson(oBlock, "Otto", strLast, "Gasse 4", "04109", "Leipzig")
+        ' frmDuplikate.btnIgnoreDupe_Click
+        Dim rd = oBlock.QueryRow(oB.Identifier, False)
+        rd.SetFieldData("B0899", True, False)
+        rd.Save(oBlock)
+        Dim dt = oBlock.GetDataEngine.GetDataTableFromQuery(clFindRecord.GetDuplicatesQuery(oBlock, {"B0", "B0804", "B0805", "B0809"}, xtbl.AD.Table, {oA.Key, oB.Key}), True, Nothing, -1)
+        Assert.Equal(0, dt.Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ProcessRulesAttributesLimitAndForeignActions()
+        Dim oBlock = NewBlock()
+        Dim oPerson = NewPerson(oBlock, "Regel", "Werk" & moSuffix, "Hof 1", "30159", "Hannover")
+
+        ' The start action needs the attribute "vip": without it the process stays at its start.
+        Dim oGated = NewProcess(oBlock, strStartAttribute:="vip")
+        Assert.Equal(oGated("start"), clProcess.StartProcess(oBlock, oGated("process"), oPerson.Identifier).CurrentStep.ID)
+        Assert.Equal(oGated("step1"), clProcess.StartProcess(oBlock, oGated("process"), oPerson.Identifier, "vip").CurrentStep.ID)
+
+        ' One running process per target: a second start returns the open one.
+        Dim oLimited = NewProcess(oBlock, nMaxActive:=1)
+        Dim strFirst = clProcess.StartProcess(oBlock, oLimited("process"), oPerson.Identifier).CurrentStep.State.Key
+        Assert.Equal(strFirst, clProcess.StartProcess(oBlock, oLimited("process"), oPerson.Identifier).CurrentStep.State.Key)
+
+        ' An action of another step can't be taken from this one.
+        Dim oStep = New clProcess(NewBlock(), strFirst).CurrentStep
+        Assert.ThrowsAny(Of Exception)(Sub() oStep.InitTransition(oLimited("fertig")))
+    End Sub
+
+    <Fact>
+    Public Sub PlanFormulaWithAnUnknownItemReportsItsError()
+        Dim oBlock = NewBlock()
+        Dim oPlan = clRowData.GetRowForAddNew(oBlock, xtbl.PL.Table)
+        oPlan.SetFieldData("P0800", "Fehlerplan " & moSuffix)
+        oPlan.Save(oBlock)
+        Dim oPart = clRowData.GetRowForAddNew(oBlock, xtbl.PP.Table)
+        oPart.SetFieldData("P1800", "Verweis")
+        oPart.SetFieldData("P1803", "[A99999999] * 2")
+        oPart.Save(oBlock)
+        Dim oStructure = clRowData.GetRowForAddNew(oBlock, xtbl.PN.Table)
+        oStructure.SetFieldData("P26P0", oPlan.Key)
+        oStructure.SetFieldData("P26P1", oPart.Key)
+        oStructure.Save(oBlock)
+
+        ' frmPlanEingabe.Recalc: the error is reported at its point, the run goes on.
+        Dim oSim As New clPlanSim(oBlock, Nothing, oPlan.Identifier, clCalcTerms.enCalcTermTypes.enMonthly, clCalcTerms.enCalcTermTypes.enYearly, New Date(Today.Year, 1, 1), 1, "Plan")
+        Dim oErrors As New clMassError(Of clPlanPoint)
+        oSim.Recalc(Nothing, Nothing, oErrors)
+        Assert.True(oErrors.HasErrors)
     End Sub
 End Class
