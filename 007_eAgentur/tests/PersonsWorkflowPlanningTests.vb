@@ -1,5 +1,3 @@
-Imports Npgsql
-
 ''' <summary>
 ''' Persons, addresses and contracts (A17), workflow and resubmissions (A18) and planning (A19),
 ''' through the classes that the program's pages, dialogs and menu commands call.
@@ -13,20 +11,8 @@ Public Class PersonsWorkflowPlanningTests
 
     Private Shared ReadOnly moSuffix As String = Guid.NewGuid.ToString("N").Substring(0, 6)
 
-    ' The address type of a natural person (Art 0), as the lookup list holds it.
-    Private Sub EnsurePersonAddressType(oBlock As clDataBlock)
-        If oBlock.GetDom("B9000", enDOMFunction.DOMMin, "B9805,0") IsNot Nothing AndAlso
-            Not IsDBNull(oBlock.GetDom("B9000", enDOMFunction.DOMMin, "B9805,0")) Then Exit Sub
-        Dim oType = clRowData.GetRowForAddNew(oBlock, xtbl.TA.Table)
-        oType.Key = "1"
-        oType.SetFieldData("B9800", "Einzelperson")
-        oType.SetFieldData("B9805", 0)
-        oType.Save(oBlock)
-    End Sub
-
     ' A person row as the person wizard of AddNewPerson gets it (clAddress.GetNewAddressRow).
     Private Function NewPerson(oBlock As clDataBlock, strFirst As String, strLast As String, strStreet As String, strZip As String, strCity As String) As clRowData
-        EnsurePersonAddressType(oBlock)
         Dim oAD = clAddress.GetNewAddressRow(oBlock, clAddress.enAddressArt.enPerson)
         oAD.SetFieldData("B0804", strFirst)
         oAD.SetFieldData("B0805", strLast)
@@ -67,6 +53,8 @@ Public Class PersonsWorkflowPlanningTests
         Dim oFound As New clAddress(NewBlock(), oPerson.Key)
         Assert.Equal("Hauptstraße 5", oFound.Strasse)
         Assert.Equal("10115", oFound.PLZ)
+        ' The label the address handler writes on saving (address pattern AD_Anschrift).
+        Assert.Contains("10115 Berlin", oFound.Adressfeld)
         Dim oContract As New clContract(NewBlock(), riContract)
         Assert.Equal(oCustomer.Key, oContract.KundenNr)
         Assert.Equal(oPerson.Key, New clCustomer(NewBlock(), oContract.KundenNr).Address.Key)
