@@ -339,7 +339,7 @@ Partial Public Class clExecLayer
 
     ''' <summary>
     ''' Rollt die Transaktion zurück, wenn oTrans sie begonnen hat; ein Teilnehmer markiert sie nur
-    ''' zum Zurückrollen. Nothing (Fehler vor dem Beginn) tut nichts.
+    ''' zum Zurückrollen. Nothing (Fehler vor dem Beginn) und ein schon bestätigter Teil tun nichts.
     ''' </summary>
     Public Sub RollbackTrans(ByVal oTrans As clSqlTransaction)
         If oTrans Is Nothing OrElse oTrans.Committed Then Return

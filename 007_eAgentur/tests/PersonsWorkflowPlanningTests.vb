@@ -158,6 +158,19 @@ Public Class PersonsWorkflowPlanningTests
     End Sub
 
     <Fact>
+    Public Sub ResubmissionOfAnotherUserIsListedOnlyForEveryone()
+        Dim oBlock = NewBlock()
+        Dim oIDs = NewProcess(oBlock)
+        Dim oPerson = NewPerson(oBlock, "Andere", "Person" & moSuffix, "Markt 9", "99084", "Erfurt")
+        Dim strWV = clProcess.StartProcess(oBlock, oIDs("process"), oPerson.Identifier).CurrentStep.State.Key
+        Dim oState As New clProcessState(NewBlock(), strWV)
+        oState.Recipient = "jemand.anderes"
+        oState.Save()
+        Assert.DoesNotContain(strWV, ListedKeys(NewBlock(), clWiedervorlageList.enWVFilter.enShowDue, oPerson.Identifier))
+        Assert.Contains(strWV, ListedKeys(NewBlock(), clWiedervorlageList.enWVFilter.enShowDue Or clWiedervorlageList.enWVFilter.enShowForEveryUser, oPerson.Identifier))
+    End Sub
+
+    <Fact>
     Public Sub CaseMovesThroughTwoProcessSteps()
         Dim oBlock = NewBlock()
         Dim oIDs = NewProcess(oBlock)
