@@ -316,7 +316,9 @@ Partial Public Class clExecLayer
     ''' sie stattdessen zurückgerollt und eine Ausnahme geworfen.
     ''' </summary>
     Public Sub CommitTrans(ByVal oTrans As clSqlTransaction)
-        If oTrans Is Nothing OrElse Not oTrans.IsOwner Then Return
+        If oTrans Is Nothing Then Return
+        oTrans.Committed = True
+        If Not oTrans.IsOwner Then Return
         SyncLock moConnectionLock
             If moTransaction Is Nothing Then Return
             If mbRollbackOnly Then
@@ -337,10 +339,10 @@ Partial Public Class clExecLayer
 
     ''' <summary>
     ''' Rollt die Transaktion zurück, wenn oTrans sie begonnen hat; ein Teilnehmer markiert sie nur
-    ''' zum Zurückrollen. Nothing (Fehler vor dem Beginn) tut nichts.
+    ''' zum Zurückrollen. Nothing (Fehler vor dem Beginn) und ein schon bestätigter Teil tun nichts.
     ''' </summary>
     Public Sub RollbackTrans(ByVal oTrans As clSqlTransaction)
-        If oTrans Is Nothing Then Return
+        If oTrans Is Nothing OrElse oTrans.Committed Then Return
         SyncLock moConnectionLock
             If moTransaction Is Nothing Then Return
             If oTrans.IsOwner Then
