@@ -83,9 +83,8 @@ Public Module mdCommonTypes
     End Function
 
     ''' <summary>
-    ''' Text of a value: "" for Nothing and DBNull, JValue by its value; usable as extension method
+    ''' Text of a value: "" for Nothing and DBNull, JValue by its value
     ''' </summary>
-    <System.Runtime.CompilerServices.Extension>
     Public Function MakeText(oDing As Object) As String
         If oDing Is Nothing OrElse Convert.IsDBNull(oDing) Then
             Return ""
@@ -102,7 +101,6 @@ Public Module mdCommonTypes
     ''' <summary>
     ''' Boolean of a value: True, "true" and numbers other than 0 are True; Nothing, DBNull and any other text are False
     ''' </summary>
-    <System.Runtime.CompilerServices.Extension>
     Public Function MakeBool(oDing As Object) As Boolean
         If IsBad(oDing) Then
             Return False
