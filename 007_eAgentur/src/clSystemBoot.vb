@@ -229,6 +229,8 @@ Public MustInherit Class clSystemBoot
         Dim oServices As New clHostServices
         mimevel.common.Globals.Init(oServices)
         mimevel.apiclient.Services.InitSite(oServices)
+        ' The program runs: forms and controls take the data blocks they are given.
+        frmManagedForm.InDesignMode = False : ucManagedControl.InDesignMode = False
     End Sub
 
     ''' <summary>Releases what Boot opened; also called with Nothing by ExitApplication.</summary>

@@ -94,10 +94,12 @@ Public Class ucCustomForm
 
     Public Sub New(DataBlock As clDataBlock)
         MyBase.New(DataBlock)
+        Initialized = True
     End Sub
 
     Public Sub New(DataBlock As clDataBlock, strCustomFormName As String)
         MyBase.New(DataBlock)
+        Initialized = True
         mstrCustomFormName = strCustomFormName
         Name = strCustomFormName
     End Sub

@@ -128,8 +128,9 @@ Public MustInherit Class ucCustomFormWindowlessTextBox
         ' A windowless text box never gets a Win32 window. It only raises HandleCreated so
         ' handle-dependent setup still runs, and the manager then treats it as painted by the
         ' parent. The designer, multiline boxes and parents other than ucCustomForm or ucGroupBox
-        ' always get a real handle.
-        If CanCreateWindowless AndAlso Not DesignMode Then
+        ' always get a real handle, and so does every box under Mono, whose text box asks for its
+        ' window while the handle is being created.
+        If CanCreateWindowless AndAlso Not DesignMode AndAlso Type.GetType("Mono.Runtime") Is Nothing Then
             'Factored out the behavior of the windowless control to send the basic events and create a few requisites (like handle-ability/initiated )
             OnHandleCreated(EventArgs.Empty)
             'Then specify it's windowless
