@@ -99,6 +99,105 @@ Public Class CustomFormAndQueryTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FormMissingInTheDatabaseIsRegisteredFromTheDefaultThenReadFromThere()
+        Dim strName As String = "Test_Maske_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Assert.Equal(GetDefaultForm("Default"), GetCustomForm(moDataBlock, strName).XML)
+        Dim oExec = moDataBlock.GetDataEngine().ExecLayer
+        Dim strSet As String = $"UPDATE {TableMap("91").SQLTableName} SET {FieldMap("91001").RealFieldName} = @xml WHERE {FieldMap("91000").RealFieldName} = @name"
+        Assert.True(oExec.ExecuteWithParameters(strSet, {New NpgsqlParameter("xml", PersonFormXml), New NpgsqlParameter("name", strName)}).IsOk)
+        moDataBlock.GetDataEngine().EmptyCache("91")
+        Using frm As New frmCustomFormDialog(moDataBlock, strName, "Person")
+            Assert.Equal(strName, frm.CustomForm)
+            Assert.NotNull(FindTextBox(frm, "txtMail"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BadFormXmlAndUnknownControlTypesAreRefused()
+        Using oForm As New ucCustomForm(moDataBlock)
+            Dim exXml = Assert.Throws(Of mimevel.common.Exceptions.MimevelException)(Function() oForm.LoadXML("<xml><item", "Kaputt"))
+            Assert.Equal("Die XML-Beschreibung ist nicht gültig", exXml.Message)
+            Dim exType = Assert.Throws(Of mimevel.common.Exceptions.MimevelException)(Function() oForm.LoadXML("<xml><item Type=""Zauberstab""/></xml>", "Unbekannt"))
+            Assert.Contains("Zauberstab", exType.Message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FormSavedByTheSerializerLoadsBackTheSameControls()
+        Using oForm As New ucCustomForm(moDataBlock), oCopy As New ucCustomForm(moDataBlock)
+            oForm.LoadXML(PersonFormXml, "Person")
+            oCopy.LoadXML(New clCustomFormSerializer(oForm).XML, "Person")
+            For Each strName In {"txtName", "txtMail"}
+                Dim oOld = oForm.GetControl(Of ucCustomFormTextBox)(strName), oNew = oCopy.GetControl(Of ucCustomFormTextBox)(strName)
+                Assert.Equal(oOld.Bounds, oNew.Bounds)
+                Assert.Equal(oOld.Extension.TagHandler.Tag, oNew.Extension.TagHandler.Tag)
+                Assert.Equal(oOld.ValidatorType, oNew.ValidatorType)
+            Next
+            Assert.Equal(clControlValidatorType.enEMail, oCopy.GetControl(Of ucCustomFormTextBox)("txtMail").ValidatorType)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ValidationErrorThatDoesNotPreventSavingLetsTheDialogClose()
+        Dim oPerson = NewPerson("Schulz", "schulz@example.org")
+        Using frm As New frmCustomFormDialog(moDataBlock, PersonFormXml.Replace("ValidationErrorPreventsSave=""1""", "ValidationErrorPreventsSave=""-1"""), "Person")
+            frm.ShowAndFill(oPerson)
+            Application.DoEvents()
+            FindTextBox(frm, "txtMail").Text = "kaputt"
+            frm.Close()
+            Assert.False(frm.Visible)
+            Assert.Equal("kaputt", frm.GetControlData()("txtMail"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ValidatorRules()
+        Dim oResult As New clControlValidatorResult
+        clControlValidator.ValidateValue("AB-12", clControlValidatorType.enRegExp, "^[A-Z]{2}\d+$", "Nur Buchstaben und Ziffern", oResult)
+        Assert.Equal(clControlValidatorResult.enValidationResult.enError, oResult.Result)
+        Assert.Equal("Nur Buchstaben und Ziffern", oResult.Message)
+        clControlValidator.ValidateValue("", clControlValidatorType.enNotEmpty, Nothing, Nothing, oResult)
+        Assert.Equal(clControlValidatorResult.enValidationResult.enWarn, oResult.Result)
+        clControlValidator.ValidateValue("DE89 3704 0044 0532 0130 00", clControlValidatorType.enIBAN, Nothing, Nothing, oResult)
+        Assert.Equal(clControlValidatorResult.enValidationResult.enOK, oResult.Result)
+        clControlValidator.ValidateValue("DE89 3704 0044 0532 0130 01", clControlValidatorType.enIBAN, Nothing, Nothing, oResult)
+        Assert.Equal(clControlValidatorResult.enValidationResult.enWarn, oResult.Result)
+        Assert.Throws(Of mimevel.common.Exceptions.MimevelException)(Sub() clControlValidator.ValidateValue("x", clControlValidatorType.enNone, Nothing, Nothing, oResult))
+    End Sub
+
+    <Fact>
+    Public Sub QueryDesignerRefusesTablesTheUserMayNotQuery()
+        Dim oDesigner As New clSqlDesigner(moDataBlock)
+        oDesigner.AddSelectedTable(New clSqlDesignerSelectedTable(moDataBlock, TableMap("B0")))
+        Using New PersonQueryRight(clRightsManagement.enRightsState.enDefault)
+            Assert.Throws(Of clSqlDesignerRightsException)(Sub() oDesigner.GetAsSql())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub QueryConditionsAreCombinedInTheirBrackets()
+        NewPerson("Klammer1", "k1@example.org")
+        NewPerson("Klammer2", "k2@example.org")
+        Dim oDesigner As New clSqlDesigner(moDataBlock)
+        Dim oTable As New clSqlDesignerSelectedTable(moDataBlock, TableMap("B0"))
+        oDesigner.AddSelectedTable(oTable)
+        oDesigner.AddSelectedField(New clSqlDesignerSelectedField(FieldMap("B0805"), oTable))
+        ' (name = Klammer1 OR name = Klammer2) AND e-mail = k2@example.org
+        oDesigner.AddCondition("B0805", "Klammer1")
+        oDesigner.AddCondition("B0805", "Klammer2")
+        oDesigner.AddCondition("B0822", "k2@example.org")
+        Dim colConditions = oDesigner.GetSelectedConditionList()
+        colConditions(0).SetBracketLevel(1)
+        colConditions(0).SetCombinationOperator(clSqlDesignerSelectedConditionBase.CombinationOperator.OR)
+        colConditions(1).SetBracketLevel(1)
+        Dim oTable2 As DataTable
+        Using New PersonQueryRight(clRightsManagement.enRightsState.enAllow)
+            oTable2 = moDataBlock.GetDataEngine().ExecLayer.ExecuteDataTable(oDesigner.GetAsSql())
+        End Using
+        Assert.Equal({"Klammer2"}, oTable2.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
     ''' <summary>Gives the session the right to query persons (DataHideB0) until disposed.</summary>
     Private Class PersonQueryRight
         Implements IDisposable
