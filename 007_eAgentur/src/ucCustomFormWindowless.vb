@@ -720,7 +720,8 @@ Public Class ucCustomFormWindowlessDateControl
     End Property
 
     Protected Overrides Sub CreateHandle()
-        If CanCreateWindowless AndAlso Not DesignMode Then
+        ' Under Mono the box asks for its window while the handle is created: it gets a real one.
+        If CanCreateWindowless AndAlso Not DesignMode AndAlso Type.GetType("Mono.Runtime") Is Nothing Then
             OnHandleCreated(EventArgs.Empty)
 
             manager.SetIsWindowLessCreated(True)
