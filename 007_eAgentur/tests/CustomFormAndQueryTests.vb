@@ -1,22 +1,25 @@
 Imports System.Drawing
 Imports System.Windows.Forms
-Imports System.Xml.Linq
 Imports Npgsql
 
 Public Class CustomFormAndQueryTests
     Private ReadOnly moDataBlock As clDataBlock = TestDatabase.Open()
 
-    ' A person form: last name, and e-mail checked by the e-mail validator, whose error prevents saving.
+    ' A person form: labelled last name, e-mail checked by the e-mail validator (whose error prevents
+    ' saving) and birthday.
     Private Const PersonFormXml As String =
-        "<xml DesignWidth=""6000"" DesignHeight=""1500"">" &
-        "<item Type=""TextBox"" Name=""txtName"" Left=""100"" Top=""100"" Width=""3000"" Height=""330""><tag Type=""get"" Value=""B0805""/><tag Type=""set"" Value=""B0805""/></item>" &
-        "<item Type=""TextBox"" Name=""txtMail"" Left=""100"" Top=""600"" Width=""3000"" Height=""330"" ValidatorType=""2"" ValidationErrorPreventsSave=""1""><tag Type=""get"" Value=""B0822""/><tag Type=""set"" Value=""B0822""/></item>" &
+        "<xml DesignWidth=""6000"" DesignHeight=""2000"">" &
+        "<item Type=""Label"" Name=""lblName"" Left=""100"" Top=""100"" Width=""1400"" Height=""330""><tag Type=""desc"" Value=""B0805""/></item>" &
+        "<item Type=""TextBox"" Name=""txtName"" Left=""1600"" Top=""100"" Width=""3000"" Height=""330""><tag Type=""get"" Value=""B0805""/><tag Type=""set"" Value=""B0805""/></item>" &
+        "<item Type=""TextBox"" Name=""txtMail"" Left=""1600"" Top=""600"" Width=""3000"" Height=""330"" ValidatorType=""2"" ValidationErrorPreventsSave=""1""><tag Type=""get"" Value=""B0822""/><tag Type=""set"" Value=""B0822""/></item>" &
+        "<item Type=""DateField"" Name=""datBirth"" Left=""1600"" Top=""1100"" Width=""3000"" Height=""330""><tag Type=""get"" Value=""B0833""/><tag Type=""set"" Value=""B0833""/></item>" &
         "</xml>"
 
     Private Function NewPerson(strName As String, strMail As String) As clRowIdentifier
         Dim oRow = moDataBlock.GetNewRowWithAutocounter(TableMap("B0"))
         oRow.SetFieldDataFromUser(FieldMap("B0805"), strName)
         oRow.SetFieldDataFromUser(FieldMap("B0822"), strMail)
+        oRow.SetFieldDataFromUser(FieldMap("B0833"), New Date(1980, 5, 17))
         clDataEngine.AddNewData(moDataBlock, oRow)
         Return oRow.Identifier
     End Function
@@ -45,6 +48,8 @@ Public Class CustomFormAndQueryTests
             Assert.True(frm.Visible)
             Assert.Equal("Mustermann", FindTextBox(frm, "txtName").Text)
             Assert.Equal("max@example.org", FindTextBox(frm, "txtMail").Text)
+            Assert.Equal(New Date(1980, 5, 17), CDate(frm.GetFieldData("datBirth")))
+            Assert.Equal(_T(FieldMap("B0805").FriendlyName), frm.Controls.Find("lblName", True).Single().Text)
         End Using
     End Sub
 
