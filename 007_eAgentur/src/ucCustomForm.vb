@@ -90,6 +90,7 @@ Public Class ucCustomForm
 
     Public Sub New()
         MyBase.New()
+        Initialized = True
     End Sub
 
     Public Sub New(DataBlock As clDataBlock)
@@ -99,9 +100,9 @@ Public Class ucCustomForm
 
     Public Sub New(DataBlock As clDataBlock, strCustomFormName As String)
         MyBase.New(DataBlock)
-        Initialized = True
         mstrCustomFormName = strCustomFormName
         Name = strCustomFormName
+        Initialized = True
     End Sub
 
 #Region "Loading"
