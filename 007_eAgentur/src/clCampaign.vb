@@ -197,6 +197,12 @@ Public Class clCampaign
             Case enCampaignAction.enExecuteScript
                 Dim oVBA As New clVBA(oDataBlock, "clCampaign.DoAction", oParameterCache)
                 ForEachRecipient(oProgress, listItems, Sub(oID) oVBA.ExecuteScript(oMisc.ScriptModuleName, oMisc.ScriptMethod, oID))
+            Case enCampaignAction.enAddContractsToKiStAMQuery
+                ' Each contract's persons are queued for the BZSt account of the access data; Commit builds and checks the request.
+                Dim oManager As New clKiStAMManager(oDataBlock, clKiStAMManager.clElmaAccountConfiguration.GetConfiguration(Nothing).KiStAvDL_AccountID)
+                oManager.Begin()
+                ForEachRecipient(oProgress, listItems, Sub(oID) oManager.AddSingleRequestToQueue(oDataBlock, clElmaKiStAM.enAbfrageart.KiStAm, oMisc.Anlassanfrage, oID))
+                oManager.Commit()
             Case Else
                 Throw New mimevel.common.Exceptions.MimevelException(_TF("Die Kampagnenart {0} kann hier nicht ausgeführt werden.", GetDescription(nAction)))
         End Select

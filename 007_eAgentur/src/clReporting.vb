@@ -136,6 +136,7 @@ Partial Public Class clReporting
     ''' </summary>
     Public Shared Function GetReports(DataBlock As clDataBlock, rdMK As clRowData, oRI As clRowIdentifier) As List(Of clRowData)
         Dim sqlReports As New clSQLQueryNew(xtbl.ML.Table)
+        sqlReports.Fields.AddRange(xtbl.ML.Table.Fields)
         sqlReports.Where.AddSimplePart("Q06Q3", rdMK.Key)
         sqlReports.Where.AddSimplePart("Q0999", rdMK.Owner)
         If mdTypes.MakeText(oRI?.TableID) = "Q0" Then
