@@ -56,6 +56,9 @@ Public Class RegulatoryReportingTests
         Dim rdMK = NewRow(xtbl.MK.Table, "Q3800", "2024Q2", "Q362A", rdGS.Key, "Q3815", clReporting.ESMA_DE, "Q3806", "Muster", "Q3807", "069 1", "Q3808", "a@b.de")
         Dim rdPL = NewRow(xtbl.PL.Table, "P0621", "FONDSC", "P06Q2", "AIFMD", "P0999", rdMK.Owner)
         NewRow(xtbl.ML.Table, "Q06Q3", rdMK.Key, "Q0999", rdMK.Owner, "Q06P0", rdPL.Key)
+        For Each strReport In {"AIFMD_Meldung_AIFM", "AIFMD_Meldung_AIF"}
+            NewRow(xtbl.RE.Table, "90001", strReport, "90801", 2, "90003", "SELECT ML_ID FROM AIFM_ML_Meldungen")
+        Next
         Dim strFile As String = Nothing
         Try
             strFile = clReporting.CreateDatei(moDB, rdMK.Identifier, clReporting.AIFMD)
@@ -70,10 +73,12 @@ Public Class RegulatoryReportingTests
     <Fact>
     Public Sub KiStAMRequestIsBuiltForAPerson()
         Settings.DBProps.KiStAMAccountConfiguration.StringValue = New clKiStAMManager.clElmaAccountConfiguration With {
-            .KiStAvDL_AccountID = "1234567", .KiStAvDL_BZStNr = "BZ1234567", .KiStAvDL_Zulassungsnummer = "1234567", .KiStAvDL_Zulassungsname = "Test KVG"}.ToXML()
+            .KiStAvDL_AccountID = "1234567", .KiStAvDL_BZStNr = "BZ123456789", .KiStAvDL_Zulassungsnummer = "1234567", .KiStAvDL_Zulassungsname = "Test KVG"}.ToXML()
         NewRow(xtbl.PR.Table, "21000", "FONDSK", "21999", "FONDSK", "21883", "1234567", "21884", "Test KVG")
-        Dim rdKU = NewRow(xtbl.KU.Table, "10800", "Mustermann", "10801", "Erika", "10011", New Date(1970, 5, 1), "10007", "Hauptstr. 1", "10008", "60311", "10009", "Frankfurt", "10010", "DE")
+        Dim rdAD = NewRow(xtbl.AD.Table, "B0805", "Mustermann", "B0804", "Erika", "B0833", New Date(1970, 5, 1), "B0807", "Hauptstr. 1", "B0809", "60311", "B0810", "Frankfurt", "B0808", "DE")
+        Dim rdKU = NewRow(xtbl.KU.Table, "106B0", rdAD.Key)
         Dim rdVT = NewRow(xtbl.VT.Table, "20003", "FONDSK", xtbl.VT.MgNr, rdKU.Key, xtbl.VT.t20t10owner, rdKU.Owner, "20999", "FONDSK")
+        Settings.DBProps.UseNewAddresses.Value = True
         Dim oManager As New clKiStAMManager(moDB, "1234567")
         Try
             oManager.AddSingleRequestToQueue(moDB, Meldewesen.clElmaKiStAM.enAbfrageart.KiStAm, False, rdVT.Identifier)
@@ -82,6 +87,34 @@ Public Class RegulatoryReportingTests
         Catch ex As Exception
             IO.File.AppendAllText("/tmp/a1112/trace.log", "TESTEXC KISTA " & ex.ToString)
             Throw
+        Finally
+            Settings.DBProps.UseNewAddresses.Value = False
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub CRSReportFileIsBuiltForTwoAccounts()
+        Settings.DBProps.KiStAMAccountConfiguration.StringValue = New clKiStAMManager.clElmaAccountConfiguration With {
+            .KiStAvDL_AccountID = "1234567", .KiStAvDL_BZStNr = "BZ123456789", .KiStAvDL_Zulassungsnummer = "1234567", .KiStAvDL_Zulassungsname = "Test KVG"}.ToXML()
+        NewRow(xtbl.LD.Table, "08000", "AT", "08805", "2016")
+        Dim rdGS = NewRow(xtbl.GS.Table, "2A801", "1234569", "2A6B0", NewAddress("Test CRS KVG").Key)
+        NewRow(xtbl.PR.Table, "21000", "FONDSR", "21999", "FONDSR", "216B0", NewAddress("Fonds R").Key)
+        Dim rdMK = NewRow(xtbl.MK.Table, "Q3800", "2024", "Q362A", rdGS.Key, "Q3815", clReporting.CRS_DE, "Q3806", "Muster", "Q3807", "069 1", "Q3808", "a@b.de")
+        Dim rdPL = NewRow(xtbl.PL.Table, "P0621", "FONDSR", "P06Q2", "CRS", "P0999", rdMK.Owner)
+        Dim rdML = NewRow(xtbl.ML.Table, "Q06Q3", rdMK.Key, "Q0999", rdMK.Owner, "Q06P0", rdPL.Key)
+        For Each strAccount In {"DE0001", "DE0002"}
+            Dim rdMD = NewRow(xtbl.MD.Table, "Q46Q0", rdML.Key, "Q4114", strAccount, "Q4118", 1000D, "Q4119", "EUR")
+            NewRow(xtbl.MS.Table, "Q66Q4", rdMD.Key, "Q6001", True, "Q6002", "12345678", "Q6003", "AT", "Q6004", "Max", "Q6005", "Konto" & strAccount, "Q6006", True, "Q6010", "AT", "Q6011", "Ring 1", "Q6013", New Date(1970, 1, 1))
+        Next
+        Dim strFile As String = Nothing
+        Try
+            strFile = clReporting.CreateDatei(moDB, rdMK.Identifier, clReporting.BZSt_CRS)
+        Catch ex As Exception
+            IO.File.AppendAllText("/tmp/a1112/trace.log", "TESTEXC CRS " & ex.ToString)
+            Throw
+        End Try
+        IO.File.AppendAllText("/tmp/a1112/trace.log", "TESTRESULT CRS " & strFile)
+        Assert.NotNull(strFile)
+        IO.File.AppendAllText("/tmp/a1112/trace.log", "TESTXML CRS " & Text.Encoding.UTF8.GetString(clArchiveStorage.ReadAllBytes(strFile)))
     End Sub
 End Class
