@@ -19,6 +19,12 @@ Public Class RegulatoryReportingTests
         Return rd
     End Function
 
+    ' The setting is read from the database on every use; the test sets it as data and puts it back.
+    Private Sub SetUseNewAddresses(strValue As String)
+        moDB.GetDataEngine().ExecLayer.ExecuteWithParameters("UPDATE Config_PM_Parameters SET PM_Value = @value WHERE PM_Key = 'UseNewAddresses'",
+                                                             {New Npgsql.NpgsqlParameter("value", strValue)})
+    End Sub
+
     Private Function NewAddress(strFirma As String) As clRowData
         Return NewRow(xtbl.AD.Table, "B0870", strFirma, "B0807", "Taunusanlage 1", "B0809", "60329", "B0810", "Frankfurt", "B0808", "DE")
     End Function
@@ -73,13 +79,13 @@ Public Class RegulatoryReportingTests
     <Fact>
     Public Sub KiStAMRequestIsBuiltForAPerson()
         Settings.DBProps.KiStAMAccountConfiguration.StringValue = New clKiStAMManager.clElmaAccountConfiguration With {
-            .KiStAvDL_AccountID = "1234567", .KiStAvDL_BZStNr = "BZ123456789", .KiStAvDL_Zulassungsnummer = "1234567", .KiStAvDL_Zulassungsname = "Test KVG"}.ToXML()
+            .KiStAvDL_AccountID = "1234567890", .KiStAvDL_BZStNr = "BZ123456789", .KiStAvDL_Zulassungsnummer = "1234567", .KiStAvDL_Zulassungsname = "Test KVG"}.ToXML()
         NewRow(xtbl.PR.Table, "21000", "FONDSK", "21999", "FONDSK", "21883", "1234567", "21884", "Test KVG")
         Dim rdAD = NewRow(xtbl.AD.Table, "B0805", "Mustermann", "B0804", "Erika", "B0833", New Date(1970, 5, 1), "B0807", "Hauptstr. 1", "B0809", "60311", "B0810", "Frankfurt", "B0808", "DE")
         Dim rdKU = NewRow(xtbl.KU.Table, "106B0", rdAD.Key)
         Dim rdVT = NewRow(xtbl.VT.Table, "20003", "FONDSK", xtbl.VT.MgNr, rdKU.Key, xtbl.VT.t20t10owner, rdKU.Owner, "20999", "FONDSK")
-        Settings.DBProps.UseNewAddresses.Value = True
-        Dim oManager As New clKiStAMManager(moDB, "1234567")
+        SetUseNewAddresses("1")
+        Dim oManager As New clKiStAMManager(moDB, "1234567890")
         Try
             oManager.AddSingleRequestToQueue(moDB, Meldewesen.clElmaKiStAM.enAbfrageart.KiStAm, False, rdVT.Identifier)
             Dim oElma = oManager.ProcessAddedEntries(Nothing, Sub(e, b, m) IO.File.AppendAllText("/tmp/a1112/trace.log", "KISTAENTRY " & b & " " & m))
@@ -88,14 +94,14 @@ Public Class RegulatoryReportingTests
             IO.File.AppendAllText("/tmp/a1112/trace.log", "TESTEXC KISTA " & ex.ToString)
             Throw
         Finally
-            Settings.DBProps.UseNewAddresses.Value = False
+            SetUseNewAddresses("0")
         End Try
     End Sub
 
     <Fact>
     Public Sub CRSReportFileIsBuiltForTwoAccounts()
         Settings.DBProps.KiStAMAccountConfiguration.StringValue = New clKiStAMManager.clElmaAccountConfiguration With {
-            .KiStAvDL_AccountID = "1234567", .KiStAvDL_BZStNr = "BZ123456789", .KiStAvDL_Zulassungsnummer = "1234567", .KiStAvDL_Zulassungsname = "Test KVG"}.ToXML()
+            .KiStAvDL_AccountID = "1234567890", .KiStAvDL_BZStNr = "BZ123456789", .KiStAvDL_Zulassungsnummer = "1234567", .KiStAvDL_Zulassungsname = "Test KVG"}.ToXML()
         NewRow(xtbl.LD.Table, "08000", "AT", "08805", "2016")
         Dim rdGS = NewRow(xtbl.GS.Table, "2A801", "1234569", "2A6B0", NewAddress("Test CRS KVG").Key)
         NewRow(xtbl.PR.Table, "21000", "FONDSR", "21999", "FONDSR", "216B0", NewAddress("Fonds R").Key)
@@ -108,6 +114,7 @@ Public Class RegulatoryReportingTests
         Next
         Dim strFile As String = Nothing
         Try
+            NewRow(xtbl.RE.Table, "90001", "CRS_Meldung", "90801", 2, "90003", "SELECT ML_ID FROM AIFM_ML_Meldungen")
             strFile = clReporting.CreateDatei(moDB, rdMK.Identifier, clReporting.BZSt_CRS)
         Catch ex As Exception
             IO.File.AppendAllText("/tmp/a1112/trace.log", "TESTEXC CRS " & ex.ToString)
