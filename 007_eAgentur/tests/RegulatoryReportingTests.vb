@@ -62,11 +62,24 @@ Public Class RegulatoryReportingTests
                                                              {New Npgsql.NpgsqlParameter("value", strValue)})
     End Sub
 
-    Private Function NewKiStAMContract(strFonds As String, dBirth As Date?) As clRowData
+    ' A contract of the fund whose holder is a person with a new-style address; returns the address and the contract.
+    Private Function NewKiStAMContract(strFonds As String, dBirth As Date?) As clRowData()
         NewRow(xtbl.PR.Table, "21000", strFonds, "21999", strFonds, "21883", "12345678901", "21884", "Test KVG")
         Dim rdAD = NewRow(xtbl.AD.Table, "B0805", "Mustermann", "B0804", "Erika", "B0833", dBirth, "B0807", "Hauptstr. 1", "B0809", "60311", "B0810", "Frankfurt", "B0808", "DE")
         Dim rdKU = NewRow(xtbl.KU.Table, "106B0", rdAD.Key)
-        Return NewRow(xtbl.VT.Table, xtbl.VT.ProduktName, strFonds, xtbl.VT.MgNr, rdKU.Key, xtbl.VT.t20t10owner, rdKU.Owner, xtbl.VT.Owner, strFonds)
+        Return {rdAD, NewRow(xtbl.VT.Table, xtbl.VT.ProduktName, strFonds, xtbl.VT.MgNr, rdKU.Key, xtbl.VT.t20t10owner, rdKU.Owner, xtbl.VT.Owner, strFonds)}
+    End Function
+
+    ' Runs the campaign action "Verträge zur KiStAM-Anfrage hinzufügen" for the contract.
+    Private Sub RunKiStAMCampaign(riContract As clRowIdentifier)
+        clCampaign.DoAction(moDB, New clProgressCallback(1), Nothing, New List(Of clRowIdentifier) From {riContract}, clCampaign.enCampaignAction.enAddContractsToKiStAMQuery,
+                            True, "20", False, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, False, False, Nothing, False, Nothing, Nothing,
+                            Nothing, Nothing, Nothing, clCampaign.enRecipientSource.List)
+    End Sub
+
+    Private Function GetSpoolRows(rdPerson As clRowData) As DataTable
+        Return moDB.GetDataEngine().ExecLayer.ExecuteDataTable("SELECT SP_JobStatus, SP_AdditionalInfos FROM Config_SP_Spool WHERE SP_QuellobjektID = @person",
+                                                           {New Npgsql.NpgsqlParameter("person", rdPerson.Identifier.FullID)})
     End Function
 
     <Fact>
@@ -126,19 +139,16 @@ Public Class RegulatoryReportingTests
     <Fact>
     Public Sub KiStAMRequestIsBuiltForAPerson()
         SetBZStAccess()
-        Dim rdVT = NewKiStAMContract("FONDSK", New Date(1970, 5, 1))
+        Dim arrRows = NewKiStAMContract("FONDSK", New Date(1970, 5, 1))
         SetUseNewAddresses("1")
         Try
-            ' As the campaign action "Verträge zur KiStAM-Anfrage hinzufügen" does.
-            Dim oManager As New clKiStAMManager(moDB, "1234567890")
-            oManager.AddSingleRequestToQueue(moDB, Meldewesen.clElmaKiStAM.enAbfrageart.KiStAm, False, rdVT.Identifier)
-            Dim oElma = oManager.ProcessAddedEntries(Nothing, Sub(e, b, m)
-                                                              End Sub)
+            RunKiStAMCampaign(arrRows(1).Identifier)
 
-            Assert.Equal(1, oElma.NumRequests)
-            Dim strRequest = CType(oElma, Meldewesen.clELMA).CreateRequestDocument(True).ToString()
-            Assert.Contains("Mustermann", strRequest)
-            Assert.Contains("1970-05-01", strRequest)
+            Dim oSpool = GetSpoolRows(arrRows(0))
+            Assert.Equal("100 - Noch nicht übertragen", CStr(oSpool.Rows.Cast(Of DataRow).Single()("SP_JobStatus")))
+            Dim oRequest As New clKiStAMManager.clKiStAMPersonRequest(CStr(oSpool.Rows(0)("SP_AdditionalInfos")))
+            Assert.Equal({"Mustermann", "Hauptstr.", "1", "12345678901"}, {oRequest.Nachname, oRequest.Strasse, oRequest.Hausnummer, oRequest.AnfragendeGesellschaftKiStaAccountID})
+            Assert.Equal(New Date(1970, 5, 1), oRequest.GebDatum.Value)
         Finally
             SetUseNewAddresses("0")
         End Try
@@ -156,13 +166,12 @@ Public Class RegulatoryReportingTests
     <Fact>
     Public Sub KiStAMRequestWithoutBirthDateIsRefused()
         SetBZStAccess()
-        Dim rdVT = NewKiStAMContract("FONDSL", Nothing)
+        Dim arrRows = NewKiStAMContract("FONDSL", Nothing)
         SetUseNewAddresses("1")
         Try
             Dim oManager As New clKiStAMManager(moDB, "1234567890")
-            Assert.Throws(Of mimevel.common.Exceptions.MimevelException)(Sub() oManager.AddSingleRequestToQueue(moDB, Meldewesen.clElmaKiStAM.enAbfrageart.KiStAm, False, rdVT.Identifier))
-            Assert.Null(oManager.ProcessAddedEntries(Nothing, Sub(e, b, m)
-                                                              End Sub))
+            Assert.Throws(Of mimevel.common.Exceptions.MimevelException)(Sub() oManager.AddSingleRequestToQueue(moDB, Meldewesen.clElmaKiStAM.enAbfrageart.KiStAm, False, arrRows(1).Identifier))
+            Assert.Equal(0, GetSpoolRows(arrRows(0)).Rows.Count)
         Finally
             SetUseNewAddresses("0")
         End Try
