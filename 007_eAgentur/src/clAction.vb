@@ -168,10 +168,9 @@ Public Class clAction
                                oBase As Object, oParent As clElement, Optional strShortcut As String = Nothing) As clElement
         Dim oElement As clElement
         If eType = enElementType.enRibbonElement Then
-            Dim oRibbon = TryCast(oBase, ucRibbon)
-            If oRibbon Is Nothing Then Return Nothing
-            Dim oParentControl = TryCast(oParent, clRibbonElement)?.Control
-            oElement = New clRibbonElement(Me, strType, strText, strIcon, strSize, oRibbon.AddElement(strType, oParentControl, strKey, strText, strIcon, strSize, Sub() Execute()), oParent?.Action.Key)
+            ' Mono has no WPF, so there is no ribbon to show the action in.
+            oElement = If(Type.GetType("Mono.Runtime") Is Nothing, AddRibbonElement(strText, strType, strKey, strIcon, strSize, oBase, oParent), Nothing)
+            If oElement Is Nothing Then Return Nothing
         Else
             Dim oParentItem = TryCast(TryCast(oParent, clToolStripElement)?.BaseElement, ToolStripDropDownItem)
             Dim oItem = CreateToolStripItem(If(oParentItem Is Nothing, eType, enElementType.enMenuElement), strType, strText, strIcon, strSize)
@@ -195,6 +194,14 @@ Public Class clAction
         oElement.SetChecked(mbChecked)
         If mstrToolTipText IsNot Nothing Then oElement.ToolTipText = mstrToolTipText
         Return oElement
+    End Function
+
+    ''' <summary>The ribbon part of AddElement, apart so that Mono (no WPF) never compiles it.</summary>
+    Private Function AddRibbonElement(strText As String, strType As String, strKey As String, strIcon As String, strSize As String, oBase As Object, oParent As clElement) As clElement
+        Dim oRibbon = TryCast(oBase, ucRibbon)
+        If oRibbon Is Nothing Then Return Nothing
+        Dim oParentControl = TryCast(oParent, clRibbonElement)?.Control
+        Return New clRibbonElement(Me, strType, strText, strIcon, strSize, oRibbon.AddElement(strType, oParentControl, strKey, strText, strIcon, strSize, Sub() Execute()), oParent?.Action.Key)
     End Function
 
     Private Shared Function CreateToolStripItem(eType As enElementType, strType As String, strText As String, strIcon As String, strSize As String) As ToolStripItem

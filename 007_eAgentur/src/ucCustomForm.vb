@@ -94,12 +94,14 @@ Public Class ucCustomForm
 
     Public Sub New(DataBlock As clDataBlock)
         MyBase.New(DataBlock)
+        Initialized = True
     End Sub
 
     Public Sub New(DataBlock As clDataBlock, strCustomFormName As String)
         MyBase.New(DataBlock)
         mstrCustomFormName = strCustomFormName
         Name = strCustomFormName
+        Initialized = True
     End Sub
 
 #Region "Loading"

@@ -185,8 +185,8 @@ namespace mimevel.NetCore.Compatibility.Microsoft.CSharp
                 var reference = asmPath;
                 // A bare name gets ".dll" added, so "System.Xml" becomes "System.Xml.dll".
                 // Path.Combine returns a rooted name unchanged, so absolute paths are checked as
-                // given.
-                if (!reference.EndsWith(".dll"))
+                // given. A program (.exe) keeps its name.
+                if (!reference.EndsWith(".dll") && !reference.EndsWith(".exe"))
                     reference += ".dll";
 
                 var referencePath = Path.Combine(mainBin, reference);
