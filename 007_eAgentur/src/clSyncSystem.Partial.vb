@@ -180,15 +180,15 @@ Partial Public Class clSyncSystem
         Dim bDeleted As Boolean = oTask.Action = enSyncType.UploadDeleted
         ' Wie beim Export: die Tabellen 93, H0 und 24 gehören immer dem System.
         Dim strAccessOwner As String = If(oTask.TableID.IsAnyOf("93", "H0", "24"), clDataEngine.constSystemOwner, oTask.Owner)
-        ' Der Besitzer geht als Parameter in die Abfrage.
-        Dim arrParams As System.Data.Common.DbParameter() = {DBLayer.NewParameter("@AccessOwner", strAccessOwner)}
+        ' Besitzer und Änderungskennzeichen gehen als Parameter in die Abfrage.
+        Dim arrParams As System.Data.Common.DbParameter() = {DBLayer.NewParameter("@AccessOwner", strAccessOwner), DBLayer.NewParameter("@Unchanged", False)}
         Dim strWhere As String = " WHERE " & oTable.OwnerField.GetSQL & " = @AccessOwner"
         If bDeleted Then
             strWhere &= " AND 1 = 0"
         ElseIf bOnlyLocalChanges Then
-            strWhere &= " AND " & clDataEngine.GetSQLPart(oTable.ChangedField, 0, False, enClause_Operator.Clause_NotEqual)
+            strWhere &= " AND " & oTable.ChangedField.GetSQL & " <> @Unchanged"
         End If
-        Dim strDeletedWhere As String = If(bOnlyLocalChanges, " AND " & clDataEngine.GetSQLPart(xtbl.DL.Table.ChangedField, 0, False, enClause_Operator.Clause_NotEqual), "")
+        Dim strDeletedWhere As String = If(bOnlyLocalChanges, " AND " & xtbl.DL.Table.ChangedField.GetSQL & " <> @Unchanged", "")
         Dim lstFields As New List(Of mdFieldmap.FieldMap.Entry)
         Dim strSQL As String = oEngine.GetExportTableQueryCore(oTask.TableID, strWhere, strDeletedWhere, oTask.Owner, bDeleted, 0, lstFields)
         Dim strXml As String = DataBlock.ExecLayer.ExportXmltransferServerXml(oTask.TableID, lstFields, strSQL, 0, arrParams)
@@ -264,7 +264,7 @@ Partial Public Class clSyncSystem
                 If Settings IsNot Nothing AndAlso Settings.DBProps IsNot Nothing AndAlso oProperty.GetIndexParameters().Length = 0 Then
                     oInit = TryCast(oProperty.GetValue(Settings.DBProps), clDBProperties.IDBPropertyInit)
                 End If
-                colKeys.Add(If(oInit IsNot Nothing, oInit.GetName(), oProperty.Name).Replace("'", "''"))
+                colKeys.Add(If(oInit IsNot Nothing, oInit.GetName(), oProperty.Name))
             End If
         Next
         Return colKeys
