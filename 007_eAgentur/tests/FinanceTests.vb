@@ -34,4 +34,51 @@ Public Class FinanceTests
         Dim oSet As New clSollTransactionSet(moDataBlock, moDataBlock.QueryRow(New clRowIdentifier(oList.Transaktion, "FONDS1", "6J"), False))
         Assert.Equal(-112.5D, oSet.Amount)
     End Sub
+
+    ''' <summary>A product (accounting mandator) with accounts given as key, description, open-item account.</summary>
+    Private Sub CreateProduct(strProduct As String, ParamArray arrAccounts() As Object)
+        Dim oProduct As New clRowData(New clRowIdentifier(strProduct, strProduct, xtbl.PR.Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+        oProduct.SetFieldData("21001", strProduct, False)
+        oProduct.Save(moDataBlock, Nothing, Nothing)
+        For i = 0 To arrAccounts.Length - 1 Step 3
+            Dim oAccount As New clFondsTransactionType(moDataBlock, New clRowIdentifier(CStr(arrAccounts(i)), strProduct, xtbl.BT.Table))
+            oAccount.Description = CStr(arrAccounts(i + 1))
+            oAccount.OPOS = CBool(arrAccounts(i + 2))
+            oAccount.Save()
+        Next
+    End Sub
+
+    ''' <summary>A new booking as the batch booking's "new" button makes it (AddNew without a current booking).</summary>
+    Private Function NewBooking(strProduct As String, nAccount As Integer, nContraAccount As Integer, nValue As Decimal) As clFondsTransaction_new
+        Dim oTrans = New clFondsTransaction_new(moDataBlock) With {.FondsID = strProduct}.CloneSpecial(clFondsTransaction_new.enFondsTransactionCloneMode.enCloneForNormalAddNew)
+        oTrans.Account = nAccount
+        oTrans.ContraAccount = nContraAccount
+        oTrans.Value = nValue
+        oTrans.Currency = "EUR"
+        oTrans.ValutaDate = Date.Today
+        oTrans.Description = "Buchung " & nValue
+        Return oTrans
+    End Function
+
+    <Fact>
+    Public Sub BatchBookingIsSavedAndUpdatesTheOpenItem()
+        CreateProduct("FONDS2", "1200", "Bank", False, "1400", "Forderungen", True, "8400", "Erlöse", False)
+        Dim oClaim = NewBooking("FONDS2", 1400, 8400, 100D)
+        oClaim.Save()
+        Dim oOpos = clOpos.Factory(moDataBlock, oClaim, oClaim.AccountType)
+        oOpos.Save()
+        oClaim.Save()
+
+        ' The payment is booked against the open item; saving it recalculates the open amount
+        ' (frmStapelBuchung.Save).
+        Dim oPayment = NewBooking("FONDS2", 1200, 1400, 40D)
+        oPayment.OposID = oOpos.Key
+        oPayment.Save()
+        Dim oOpen As New clOpos(moDataBlock, oPayment.OposID, oPayment.Owner)
+        Assert.True(oOpen.UpdateOpenAmount(Nothing))
+        oOpen.Save()
+
+        Assert.Equal(60D, New clOpos(moDataBlock, oOpos.Key, "FONDS2").OpenAmount)
+        Assert.Equal(2L, CLng(moDataBlock.ExecLayer.ExecuteScalar("SELECT COUNT(*) FROM Fonds_BD_Buchungsdaten WHERE BD_Owner = 'FONDS2'")))
+    End Sub
 End Class
