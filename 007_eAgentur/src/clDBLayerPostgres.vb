@@ -410,6 +410,7 @@ stable language sql as 'SELECT now()';"
 		moDataEngine.ExecuteStoredSQL("LookupPsql", False)
 		moDataEngine.ExecuteStoredSQL("MetaphonePsql", False)
 		moDataEngine.ExecuteStoredSQL("OffenePostenPsql", False)
+		moDataEngine.ExecuteStoredSQL("OffenePostenWithTargetPsql", False)
 		moDataEngine.ExecuteStoredSQL("SaldoPsql", False)
 		moDataEngine.ExecuteStoredSQL("SaldoListPsql", False)
 		moDataEngine.ExecuteStoredSQL("SaldoBetPsql", False)

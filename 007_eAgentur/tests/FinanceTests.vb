@@ -37,6 +37,9 @@ Public Class FinanceTests
 
     ''' <summary>A product (accounting mandator) with accounts given as key, description, open-item account.</summary>
     Private Sub CreateProduct(strProduct As String, ParamArray arrAccounts() As Object)
+        Dim oMandator As New clRowData(New clRowIdentifier(strProduct, xtbl.MN.Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+        oMandator.SetFieldData(xtbl.MN.Currency, "EUR", False)
+        oMandator.Save(moDataBlock, Nothing, Nothing)
         Dim oProduct As New clRowData(New clRowIdentifier(strProduct, strProduct, xtbl.PR.Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
         oProduct.SetFieldData("21001", strProduct, False)
         oProduct.Save(moDataBlock, Nothing, Nothing)
@@ -80,5 +83,49 @@ Public Class FinanceTests
 
         Assert.Equal(60D, New clOpos(moDataBlock, oOpos.Key, "FONDS2").OpenAmount)
         Assert.Equal(2L, CLng(moDataBlock.ExecLayer.ExecuteScalar("SELECT COUNT(*) FROM Fonds_BD_Buchungsdaten WHERE BD_Owner = 'FONDS2'")))
+    End Sub
+
+    <Fact>
+    Public Sub Mt940StatementIsImportedAndMatchedToItsOpenItem()
+        CreateProduct("FONDS3", "1200", "Bank", False, "1400", "Forderungen", True, "8400", "Erlöse", False)
+        Dim oBank As New clFondsTransactionType(moDataBlock, New clRowIdentifier("1200", "FONDS3", xtbl.BT.Table))
+        oBank.FintsAccountNo = "532013000"
+        oBank.Save()
+        ' The open item: a receivable of 100 on contract V1.
+        Dim oContract As New clRowData(New clRowIdentifier("V1", "FONDS3", xtbl.VT.Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+        oContract.Save(moDataBlock, Nothing, Nothing)
+        Dim oClaim = NewBooking("FONDS3", 1400, 8400, 100D)
+        oClaim.VertragsNr = "V1"
+        oClaim.Save()
+        Dim oOpos = clOpos.Factory(moDataBlock, oClaim, oClaim.AccountType)
+        oOpos.Save()
+        oClaim.Save()
+
+        Dim strDate = Date.Today.ToString("yyMMdd")
+        Dim strStatement = String.Join(vbCrLf, {
+            ":20:STARTUMS", ":25:37040044/0532013000", ":28C:1/1", ":60F:C" & strDate & "EUR1000,00",
+            ":61:" & strDate & Date.Today.ToString("MMdd") & "CR100,00NTRFNONREF",
+            ":86:166?00GUTSCHRIFT?20EREF+65501?21SVWZ+Beitrag V1?32Max Mustermann",
+            ":62F:C" & strDate & "EUR1100,00", "-"})
+
+        Assert.Equal(1, clImport.ImportMT940Data(moDataBlock, strStatement, 1200, "FONDS3"))
+        ' The contract is entered for the bank entry in the assignment window (frmImportAssign), then
+        ' "zuordnen" proposes the open items it covers (cmdAssign_Click).
+        Dim oEntry = clAccountAssign.QueryOpenTransactions(moDataBlock, False, {"FONDS3"}, Nothing).Single()
+        Dim oTrans As New clAccountTransaction(moDataBlock, moDataBlock.GetRow(oEntry.Identifier, True, False))
+        oTrans.VertragsNr = "V1"
+        Dim oAssign As New clAccountAssign(moDataBlock, New clBindingListView(Of clSplitTransaction), New clRowIdentifier(oTrans.Owner, oTrans.Owner, xtbl.PR.Table),
+                                           oTrans, {"FONDS3"}, New clExchangeRateManager(moDataBlock, Nothing))
+        oTrans.TryAssignWorker({"FONDS3"})
+        ' The proposal is loaded through the UI thread's context, which Boot keeps
+        ' (clSystemBoot: gmSynchronizationContext); this test's thread stands for that thread.
+        If Threading.SynchronizationContext.Current Is Nothing Then Threading.SynchronizationContext.SetSynchronizationContext(New Threading.SynchronizationContext)
+        GetType(clDataBlock).Assembly.GetType("eAgentur.mdGlobals").GetProperty("gmSynchronizationContext", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Threading.SynchronizationContext.Current)
+        oAssign.AddOpos(New clProgressCallback(1), Nothing, False)
+
+        Dim oPart = Assert.Single(oAssign.Parts)
+        Assert.True(oPart.Checked)
+        Assert.Equal(100D, oPart.Summe)
+        Assert.Equal(oOpos.Key, oPart.OPOSTrans.OposID)
     End Sub
 End Class

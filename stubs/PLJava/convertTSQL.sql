@@ -187,6 +187,7 @@ BEGIN
   -- 3. Plain renames.
   s := regexp_replace(s, '\s*\mWITH\s*\(\s*NOLOCK\s*(,\s*\w+\s*)*\)', '', 'gi');
   s := regexp_replace(s, '\s*\(\s*NOLOCK\s*\)', '', 'gi');
+  s := regexp_replace(s, '\s*\mOPTION\s*\(\s*RECOMPILE\s*\)', '', 'gi');
   s := regexp_replace(s, '(\m\w+\.)?\mdbo\.', '', 'gi');
   s := regexp_replace(s, '\s+\m(NON)?CLUSTERED\M', '', 'gi');
   s := regexp_replace(s, '\mISNULL\s*\(', 'COALESCE(', 'gi');
