@@ -128,4 +128,58 @@ Public Class FinanceTests
         Assert.Equal(100D, oPart.Summe)
         Assert.Equal(oOpos.Key, oPart.OPOSTrans.OposID)
     End Sub
+
+    Private Shared Function Statement(strAccount As String, nValue As Decimal, strText As String) As String
+        Dim strDate = Date.Today.ToString("yyMMdd")
+        Return String.Join(vbCrLf, {
+            ":20:STARTUMS", ":25:37040044/" & strAccount, ":28C:1/1", ":60F:C" & strDate & "EUR1000,00",
+            ":61:" & strDate & Date.Today.ToString("MMdd") & "CR" & nValue.ToString("0.00", Globalization.CultureInfo.InvariantCulture).Replace(".", ",") & "NTRFNONREF",
+            ":86:166?00GUTSCHRIFT?20" & strText, ":62F:C" & strDate & "EUR" & (1000D + nValue).ToString("0.00", Globalization.CultureInfo.InvariantCulture).Replace(".", ","), "-"})
+    End Function
+
+    <Fact>
+    Public Sub Mt940StatementImportedTwiceAddsItsEntriesOnce()
+        CreateProduct("FONDS4", "1200", "Bank", False)
+        Dim oBank As New clFondsTransactionType(moDataBlock, New clRowIdentifier("1200", "FONDS4", xtbl.BT.Table))
+        oBank.FintsAccountNo = "4711"
+        oBank.Save()
+        Dim strStatement = Statement("4711", 25D, "Miete Mai")
+
+        Assert.Equal(1, clImport.ImportMT940Data(moDataBlock, strStatement, 1200, "FONDS4"))
+        Assert.Equal(0, clImport.ImportMT940Data(moDataBlock, strStatement, 1200, "FONDS4"))
+    End Sub
+
+    <Fact>
+    Public Sub Mt940EntryOfAnotherAccountIsSkipped()
+        CreateProduct("FONDS5", "1200", "Bank", False)
+        Dim oBank As New clFondsTransactionType(moDataBlock, New clRowIdentifier("1200", "FONDS5", xtbl.BT.Table))
+        oBank.FintsAccountNo = "4712"
+        oBank.Save()
+
+        Assert.Equal(0, clImport.ImportMT940Data(moDataBlock, Statement("9999", 25D, "Miete Mai"), 1200, "FONDS5"))
+    End Sub
+
+    <Fact>
+    Public Sub PaymentFileIsSplitAtTheMaximumNumberOfRecords()
+        Dim lstTrans As New List(Of clPaymentTransaction) From {
+            New clPaymentTransaction(Account("Max Müller", "DE02120300000000202051", "BYLADEM1001"), Date.Today, 10D, "EUR", {"R1"}, Nothing),
+            New clPaymentTransaction(Account("Erika Mustermann", "DE89370400440532013000", "COBADEFFXXX"), Date.Today, 20D, "EUR", {"R2"}, Nothing)}
+        Dim oFile As New clPaymentFile(True, enZahlungsverkehrsart.SEPA_UEBERWEISUNG, Account("Fonds GmbH", "DE89370400440532013000", "COBADEFFXXX"), lstTrans, Date.Today.AddDays(3), "", False)
+        Dim strDir = Path.Combine(Path.GetTempPath(), "sepa_" & Guid.NewGuid().ToString("N"))
+        Settings.DBProps.ArchivePath.Value = strDir & "_archive"
+        Dim nMax = Settings.DBProps.DTAMaxRecords.Value
+        Settings.DBProps.DTAMaxRecords.Value = 1
+        Try
+            Dim lstLists = clPaymentFileWorker.SaveFiles(moDataBlock, oFile, "FONDS6", strDir, False)
+
+            Assert.Equal(2, lstLists.Count)
+            Assert.Equal({10D, 20D}, lstLists.Select(Function(l) l.PaymentFile.TotalValue))
+            For Each oList In lstLists
+                Directory.Delete(strDir & "_" & oList.Transaktion, True)
+            Next
+            Directory.Delete(strDir & "_archive", True)
+        Finally
+            Settings.DBProps.DTAMaxRecords.Value = nMax
+        End Try
+    End Sub
 End Class
