@@ -100,12 +100,12 @@ Public Class clPossibleObjectsList
                         ' Without a key column a table yields no recipients, but its empty group
                         ' was already added above.
                         If oItem.Value.Key IsNot Nothing Then
-                            Dim strObjectKey = oRow(oItem.Value.Key).MakeText
+                            Dim strObjectKey = MakeText(oRow(oItem.Value.Key))
                             Dim strObjectOwner = ""
                             If oItem.Value.Owner Is Nothing Then
                                 strObjectOwner = oItem.Key.DefaultOwner
                             Else
-                                strObjectOwner = oRow(oItem.Value.Owner).MakeText
+                                strObjectOwner = MakeText(oRow(oItem.Value.Owner))
                             End If
 
                             ' Rows with an empty owner are skipped. DefaultOwner is used only when
@@ -113,19 +113,19 @@ Public Class clPossibleObjectsList
                             If Not String.IsNullOrEmpty(strObjectOwner) Then
                                 Dim strObjectName = ""
                                 If intName.HasValue Then
-                                    strObjectName = oRow(intName.Value).MakeText
+                                    strObjectName = MakeText(oRow(intName.Value))
                                 Else
                                     For i = 0 To oItem.Value.NameCol.Count - 1
                                         ' Name columns are joined with ", " in column order, e.g.
                                         ' "Müller, Hans, Berlin". Empty values still leave their
                                         ' separator.
-                                        strObjectName &= IIf(i > 0, ", ", "") & oRow(oItem.Value.NameCol(i)).MakeText
+                                        strObjectName &= IIf(i > 0, ", ", "") & MakeText(oRow(oItem.Value.NameCol(i)))
                                     Next
                                 End If
                                 ' Only the first two ZusInfo_ columns, in result column order, are
                                 ' shown as extra info.
-                                Dim strZusatzBezeichnung1 = If(mlstZusatzInfos.Count > 0, oRow(mlstZusatzInfos(0)).MakeText, Nothing)
-                                Dim strZusatzBezeichnung2 = If(mlstZusatzInfos.Count > 1, oRow(mlstZusatzInfos(1)).MakeText, Nothing)
+                                Dim strZusatzBezeichnung1 = If(mlstZusatzInfos.Count > 0, MakeText(oRow(mlstZusatzInfos(0))), Nothing)
+                                Dim strZusatzBezeichnung2 = If(mlstZusatzInfos.Count > 1, MakeText(oRow(mlstZusatzInfos(1))), Nothing)
                                 Dim oObject As New clRecipient(strObjectKey, strObjectOwner, oItem.Key, strObjectName, strZusatzBezeichnung1, strZusatzBezeichnung2)
                                 ' Joined queries can repeat an object in several rows. The first
                                 ' row with a given FullID wins and later ones are ignored.

@@ -186,7 +186,7 @@ namespace mimevel.NetCore.Compatibility.Microsoft.CSharp
                 // A bare name gets ".dll" added, so "System.Xml" becomes "System.Xml.dll".
                 // Path.Combine returns a rooted name unchanged, so absolute paths are checked as
                 // given.
-                if (!reference.EndsWith(".dll"))
+                if (!reference.EndsWith(".dll") && !reference.EndsWith(".exe"))
                     reference += ".dll";
 
                 var referencePath = Path.Combine(mainBin, reference);

@@ -263,8 +263,9 @@ namespace mimevel.NetCore.Compatibility.Microsoft.VisualBasic
                     continue;
                 var reference = reference_raw;
                 // The check is case-sensitive, so "Foo.DLL" becomes "Foo.DLL.dll" and is then
-                // found only by the case-insensitive lookups further down.
-                if (!reference.EndsWith(".dll"))
+                // found only by the case-insensitive lookups further down. A program (.exe) is
+                // referenced as it is.
+                if (!reference.EndsWith(".dll") && !reference.EndsWith(".exe"))
                 {
                     reference += ".dll";
                 }
