@@ -197,6 +197,20 @@ Public Class clCampaign
             Case enCampaignAction.enExecuteScript
                 Dim oVBA As New clVBA(oDataBlock, "clCampaign.DoAction", oParameterCache)
                 ForEachRecipient(oProgress, listItems, Sub(oID) oVBA.ExecuteScript(oMisc.ScriptModuleName, oMisc.ScriptMethod, oID))
+            Case enCampaignAction.enCreateTag
+                ForEachRecipient(oProgress, listItems, Sub(oID)
+                                                           Dim oTag As New clTag(oDataBlock) With {.Type = oMisc.TagType, .Comment = oMisc.TagComment, .Target = oID}
+                                                           oTag.Save()
+                                                       End Sub)
+            Case enCampaignAction.enCreateProperty
+                ForEachRecipient(oProgress, listItems, Sub(oID)
+                                                           Dim oProperty = clProperty.SetPropertyByPropertyID(oDataBlock, oID, oMisc.PropertyType, oMisc.PropertyValidFrom.GetValueOrDefault(), oMisc.PropertyValidTo.GetValueOrDefault(),
+                                                                                                              oCampaignID, If(IsEmpty(oMisc.PropertyValue), Nothing, oMisc.PropertyValue))
+                                                           If IsNotEmpty(oMisc.PropertyDescription) Then
+                                                               oProperty.Description = oMisc.PropertyDescription
+                                                               oProperty.Save()
+                                                           End If
+                                                       End Sub)
             Case Else
                 Throw New mimevel.common.Exceptions.MimevelException(_TF("Die Kampagnenart {0} kann hier nicht ausgeführt werden.", GetDescription(nAction)))
         End Select

@@ -155,6 +155,20 @@ Public Class CampaignMailArchiveScriptTests
     End Sub
 
     <Fact>
+    Public Sub TagCampaignTagsEachRecipient()
+        AddCustomer("TG1", "Markiert")
+        AddCustomer("TG2", "Markiert")
+        Exec("DELETE FROM Agentur_HI_HI WHERE HI_Customer IN ('TG1', 'TG2')")
+        Dim oCampaign As New clCampaign(moDataBlock) With {
+            .RecipientTable = "10", .RecipientSource = clCampaign.enRecipientSource.SQL,
+            .RecipientQuery = "SELECT KU_MgNr, KU_Owner FROM Agentur_KU_Kunden WHERE KU_Name = 'Markiert'",
+            .Action = clCampaign.enCampaignAction.enCreateTag,
+            .MiscSettings = New clCampaign.clMiscSettings(Nothing) With {.TagType = "VIP", .TagComment = "Kampagne"}.GetXml()}
+        oCampaign.Run(Nothing)
+        Assert.Equal(2L, CLng(Scalar("SELECT COUNT(*) FROM Agentur_HI_HI WHERE HI_Type = 'VIP' AND HI_Customer IN ('TG1', 'TG2')")))
+    End Sub
+
+    <Fact>
     Public Sub BatchJobRefusesACampaignOfAnotherKind()
         Dim oCampaign As New clCampaign(moDataBlock) With {
             .Key = xtbl.KP.Table.GetCounterValue(moDataBlock), .Name = "Druck", .Action = clCampaign.enCampaignAction.enPrintReport}
