@@ -197,6 +197,11 @@ Public Class clCampaign
             Case enCampaignAction.enExecuteScript
                 Dim oVBA As New clVBA(oDataBlock, "clCampaign.DoAction", oParameterCache)
                 ForEachRecipient(oProgress, listItems, Sub(oID) oVBA.ExecuteScript(oMisc.ScriptModuleName, oMisc.ScriptMethod, oID))
+            Case enCampaignAction.enAddContractsToKiStAMQuery
+                Dim oKiStAM As New clKiStAMManager(oDataBlock, clKiStAMManager.clElmaAccountConfiguration.GetConfiguration(Nothing).KiStAvDL_AccountID)
+                oKiStAM.Begin()
+                ForEachRecipient(oProgress, listItems, Sub(oID) oKiStAM.AddSingleRequestToQueue(oDataBlock, Meldewesen.clElmaKiStAM.enAbfrageart.KiStAm, oMisc.Anlassanfrage, oID))
+                oKiStAM.Commit()
             Case enCampaignAction.enCreateTag
                 ForEachRecipient(oProgress, listItems, Sub(oID)
                                                            Dim oTag As New clTag(oDataBlock) With {.Type = oMisc.TagType, .Comment = oMisc.TagComment, .Target = oID}
