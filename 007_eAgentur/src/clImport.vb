@@ -900,9 +900,9 @@ ORDER BY t.IB_Currency, t.rn, t.IB_BuchungsDatum DESC, t.IB_ID DESC
                 Dim strName As String = oRow.Table.Columns(j).ColumnName
 
                 If oCols.ContainsKey(strName) Then
-                    strFeld = mdTypes.MakeText(oCols(strName))
+                    strFeld = MakeText(oCols(strName))
                 ElseIf Not String.IsNullOrEmpty(strTableName) AndAlso oCols.ContainsKey(strTableName + "." + strName) Then
-                    strFeld = mdTypes.MakeText(oCols(strTableName + "." + strName))
+                    strFeld = MakeText(oCols(strTableName + "." + strName))
                 End If
 
                 If strFeld = cstrIDKundeVertrag Then '20120531

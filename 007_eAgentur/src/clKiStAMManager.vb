@@ -781,7 +781,7 @@ Public Class clKiStAMManager
             Me.Vorname = strVorname
             Me.Nachname = strNachname
             ' Hausnummer auseinanderfriemeln.
-            Dim groups = New Regex("(.*)[ \.]([0-9]+)(?:/[0-9])? *([a-z])*").Match(mdTypes.MakeText(strStrasse)).Groups
+            Dim groups = New Regex("(.*)[ \.]([0-9]+)(?:/[0-9])? *([a-z])*").Match(MakeText(strStrasse)).Groups
             ' No match throws, which aborts queuing the request for this person.
             If Not groups(0).Success Then Throw New ELMAException("Die Hausnummer konnte nicht aus der Straßenangabe ermittelt werden")
             Me.Strasse = groups(1).Value

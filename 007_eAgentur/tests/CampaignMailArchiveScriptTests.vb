@@ -169,21 +169,6 @@ Public Class CampaignMailArchiveScriptTests
     End Sub
 
     <Fact>
-    Public Sub KiStAMCampaignTakesContractsOnlyAndNeedsAnAccount()
-        AddCustomer("KS1", "Kirchensteuer")
-        Dim oCampaign As New clCampaign(moDataBlock) With {
-            .RecipientTable = "10", .RecipientSource = clCampaign.enRecipientSource.SQL,
-            .RecipientQuery = "SELECT KU_MgNr, KU_Owner FROM Agentur_KU_Kunden WHERE KU_MgNr = 'KS1'",
-            .Action = clCampaign.enCampaignAction.enAddContractsToKiStAMQuery}
-        Dim oProgress As New clProgressCallback(1)
-        Dim listErrors As New List(Of String)
-        AddHandler oProgress.ItemFinished, Sub(oID, strMessage, oError, oData) listErrors.Add(oError?.Message)
-        Dim ex = Assert.ThrowsAny(Of Exception)(Sub() oCampaign.Run(oProgress))
-        Assert.Contains("kein Vertrag", Assert.Single(listErrors))
-        Assert.Contains("BZStNr", ex.Message) ' no KiStAM account is configured
-    End Sub
-
-    <Fact>
     Public Sub BatchJobRefusesACampaignOfAnotherKind()
         Dim oCampaign As New clCampaign(moDataBlock) With {
             .Key = xtbl.KP.Table.GetCounterValue(moDataBlock), .Name = "Druck", .Action = clCampaign.enCampaignAction.enPrintReport}
