@@ -363,7 +363,7 @@ Partial Public Module mdTools
         If lstOptions.Count = 0 Then lstOptions.Add(New KeyValuePair(Of String, Integer)("OK", enButtons.Button1))
 
         If ConsoleOnly Then
-            LogInfo(strTitle, strMainMessage, String.Join(vbCrLf, {strSubMessage, strDetails}.Where(Function(s) IsNotEmpty(s))))
+            LogInfo(strTitle, If(strMainMessage, ""), String.Join(vbCrLf, {strSubMessage, strDetails}.Where(Function(s) IsNotEmpty(s))))
             Return lstOptions(0).Value
         End If
 
@@ -500,12 +500,17 @@ Partial Public Module mdTools
 #Region "Pfade und Dateien"
 
     ''' <summary>
-    ''' Passt die Trennzeichen eines Dateipfades an das Betriebssystem an. URLs und Ablagen mit
-    ''' Präfix (s3:, elodms:) bleiben unverändert.
+    ''' Setzt für %DataPath% das Basisverzeichnis der Datenablagen ein und passt die Trennzeichen eines
+    ''' Dateipfades an das Betriebssystem an. URLs und Ablagen mit Präfix (s3:, elodms:) bleiben unverändert.
     ''' </summary>
     Public Function FixPath(ByVal strPath As String) As String
         If strPath Is Nothing Then Return Nothing
         strPath = strPath.Trim
+        Dim strDataPath = Settings?.DBProps?.DataPath.Value
+        If IsNotEmpty(strDataPath) AndAlso strPath.IndexOf("%DataPath%", StringComparison.OrdinalIgnoreCase) >= 0 Then
+            If Not strDataPath.EndsWith("\") AndAlso Not strDataPath.EndsWith("/") Then strDataPath &= "\"
+            strPath = Regex.Replace(strPath, "%DataPath%", strDataPath.Replace("$", "$$"), RegexOptions.IgnoreCase)
+        End If
         If Regex.IsMatch(strPath, "^[A-Za-z][A-Za-z0-9+.-]+:") Then Return strPath
         If Path.DirectorySeparatorChar = "/"c Then Return strPath.Replace("\"c, "/"c)
         Return strPath.Replace("/"c, "\"c)
@@ -614,6 +619,8 @@ Partial Public Module mdTools
     ''' <summary> Öffnet eine Datei oder URL mit dem zugeordneten Programm.
     ''' </summary>
     Public Sub ShowFile(ByVal strFileName As String)
+        ' Without a user interface there is no one to show the file to: it is only logged.
+        If ConsoleOnly Then LogInfo("ShowFile", strFileName) : Return
         Process.Start(New ProcessStartInfo(FixPath(strFileName)) With {.UseShellExecute = True})
     End Sub
 

@@ -26,6 +26,10 @@ Public Module TestDatabase
             Dim strSettings = Path.Combine(Path.GetTempPath(), DatabaseName & ".settings.xml")
             File.Delete(strSettings)
             Settings.Init(strSettings)
+            ' Files that the jobs write (exports, archive) go to a folder of this run.
+            Dim strData = Path.Combine(Path.GetTempPath(), DatabaseName & ".data")
+            If Directory.Exists(strData) Then Directory.Delete(strData, True)
+            Settings.DataPath = strData & Path.DirectorySeparatorChar
             Settings.DBType = clDataEngine.enDBType.SQL_Postgres
             Using oServer As New clExecLayer(ServerDSN & ";Database=postgres", "Tests", 60, False)
                 Dim oFunctions = oServer.GetDBFunctions()

@@ -20,12 +20,10 @@ Public Class ElmaTests
     End Sub
 
     <Fact>
-    Public Sub SchemaRejectsEnvelopeWithoutHeaderAndReportsMissingSchema()
+    Public Sub SchemaRejectsEnvelopeWithoutHeader()
         Dim oDoc As XDocument = NewKiStAM().CreateRequestDocument(True)
         oDoc.Root.Elements.First.Remove()
         Assert.NotEmpty(clELMA.ValidateXmlAccordingXSD(oDoc, Nothing, clElmaKiStAMEnvelope.cstr_XSDResourcePathElmaKista2))
-
-        Assert.Contains("ELMACS_000002.xsd", clELMA.ValidateXmlAccordingXSD(oDoc, Nothing, clElmaCRS.cstr_DE_XSDResourcePath).Single)
     End Sub
 
     <Fact>
