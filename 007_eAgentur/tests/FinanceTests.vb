@@ -17,9 +17,11 @@ Public Class FinanceTests
         Dim oFile As New clPaymentFile(True, enZahlungsverkehrsart.SEPA_UEBERWEISUNG, Account("Fonds GmbH", "DE89370400440532013000", "COBADEFFXXX"), lstTrans, Date.Today.AddDays(3), "", False)
         Dim strDir = Path.Combine(Path.GetTempPath(), "sepa_" & Guid.NewGuid().ToString("N"))
         ' The archive copy of each payment file goes to the archive path of the settings.
+        Dim strArchive = Settings.DBProps.ArchivePath.Value
         Settings.DBProps.ArchivePath.Value = strDir & "_archive"
 
         Dim lstLists = clPaymentFileWorker.SaveFiles(moDataBlock, oFile, "FONDS1", strDir, False)
+        Settings.DBProps.ArchivePath.Value = strArchive
 
         Dim oList = Assert.Single(lstLists)
         ' The dialog's target name gets the number of the payment set as a folder.
@@ -166,6 +168,7 @@ Public Class FinanceTests
             New clPaymentTransaction(Account("Erika Mustermann", "DE89370400440532013000", "COBADEFFXXX"), Date.Today, 20D, "EUR", {"R2"}, Nothing)}
         Dim oFile As New clPaymentFile(True, enZahlungsverkehrsart.SEPA_UEBERWEISUNG, Account("Fonds GmbH", "DE89370400440532013000", "COBADEFFXXX"), lstTrans, Date.Today.AddDays(3), "", False)
         Dim strDir = Path.Combine(Path.GetTempPath(), "sepa_" & Guid.NewGuid().ToString("N"))
+        Dim strArchive = Settings.DBProps.ArchivePath.Value
         Settings.DBProps.ArchivePath.Value = strDir & "_archive"
         Dim nMax = Settings.DBProps.DTAMaxRecords.Value
         Settings.DBProps.DTAMaxRecords.Value = 1
@@ -180,6 +183,7 @@ Public Class FinanceTests
             Directory.Delete(strDir & "_archive", True)
         Finally
             Settings.DBProps.DTAMaxRecords.Value = nMax
+            Settings.DBProps.ArchivePath.Value = strArchive
         End Try
     End Sub
 End Class
