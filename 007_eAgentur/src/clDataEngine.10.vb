@@ -260,7 +260,7 @@ Partial Public Class clDataEngine
     ''' <param name="Parameters">Optional können die Formatwerten angegeben werden, die im SQL-String verwendet werden.</param>
     ''' <returns>Die Ergebniszelle der Abfrage als String. <see cref="mdTypes.MakeText"/></returns>
     Public Function GetStrFromQuery(oQuery As Object, Optional ByVal bUseCache As Boolean = False, Optional arrParams() As DBA.DbParameter = Nothing) As String
-        Return mdTypes.MakeText(GetValueFromQuery(oQuery, bUseCache, arrParams))
+        Return MakeText(GetValueFromQuery(oQuery, bUseCache, arrParams))
     End Function
     ''' <summary>
     ''' Führt eine Abfrage durch.
