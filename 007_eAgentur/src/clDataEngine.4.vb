@@ -447,7 +447,7 @@ Partial Public Class clDataEngine
 
     Public Shared Function GetObjectsByKeyAndOwnerQuery(Of T As clRowObjectsBase)(ByVal oDataBlock As clDataBlock, ByVal strSql As String, Optional createInstanceFunction As Func(Of clRowIdentifier, T) = Nothing, Optional ByVal arrParams() As DbParameter = Nothing) As IEnumerable(Of T)
         If createInstanceFunction Is Nothing Then createInstanceFunction = Function(oRowIdentifier As clRowIdentifier) As T
-                                                                                Return CType(Activator.CreateInstance(GetType(T), oRowIdentifier), T)
+                                                                                Return CType(Activator.CreateInstance(GetType(T), oDataBlock, oRowIdentifier), T)
                                                                             End Function
 
         Dim strTableId As String = CType(GetType(T).GetCustomAttributes(GetType(TableID), False)(0), TableID).Id

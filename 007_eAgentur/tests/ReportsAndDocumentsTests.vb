@@ -150,4 +150,29 @@ Public Class ReportsAndDocumentsTests
 
         Assert.Equal({Path.GetFileName(strPdf)}, Directory.GetFiles(strFolder).Select(Function(f) Path.GetFileName(f)).ToArray())
     End Sub
+    ''' <summary>An address of type 0 (Einzelperson) for usage 0, below strParent where one is given.</summary>
+    Private Function AddAddress(strParent As String, bLocked As Boolean) As clRowData
+        Dim oAddress As New clRowData(xtbl.AD.Table) With {.Key = xtbl.AD.Table.GetCounterValue(moDataBlock), .Owner = xtbl.AD.Table.DefaultOwner(), .Status = clRowData.enRowStatus.enPreparedForAdding}
+        oAddress.SetFieldData("B06B0", strParent, False)
+        oAddress.SetFieldData("B0891", 0, False)
+        oAddress.SetFieldData("B0893", 1, False)
+        oAddress.SetFieldData("B0889", bLocked, False)
+        oAddress.Save(moDataBlock, Nothing, Nothing)
+        Return oAddress
+    End Function
+
+    <Fact>
+    Public Sub ReportForRecipientAddressListsItsUnlockedDistributionAddresses()
+        CreateRecords("test_recipient_names", "Gerda Sommer")
+        AddNameListReport("Adressbrief", "SELECT name FROM test_recipient_names")
+        Dim oRecipient = AddAddress(Nothing, False)
+        Dim oCopy = AddAddress(oRecipient.Key, False)
+        AddAddress(oRecipient.Key, True)
+
+        Dim oJob = clPrintJob.PrintReport(moDataBlock, "Adressbrief", clPrintJob.PDFExport, oRecipient:=oRecipient.Identifier, bShowFile:=False)
+
+        Assert.Contains("Gerda Sommer", PdfText(oJob.ExportFileName))
+        ' The distribution list holds the recipient and each unlocked address below it that serves the report's usage.
+        Assert.Equal({oRecipient.Key, oCopy.Key}, oJob.ResultLetterRecipientsList.Where(Function(x) x.RecipientType = clPrintJob.enLetterRecipientType.Verteiler).Select(Function(x) x.RecipientAddress.Key).OrderBy(Function(k) k).ToArray())
+    End Sub
 End Class
