@@ -186,4 +186,36 @@ Public Class FinanceTests
             Settings.DBProps.ArchivePath.Value = strArchive
         End Try
     End Sub
+    <Fact>
+    Public Sub CommissionIsCalculatedForAContract()
+        CreateProduct("FONDS7")
+        Dim oContract As New clRowData(New clRowIdentifier("V7", "FONDS7", xtbl.VT.Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+        oContract.SetFieldData(xtbl.VT.VersSumme, 10000D, False)
+        oContract.Save(moDataBlock, Nothing, Nothing)
+        ' The commission type's script books the rate of the insured sum less what was paid out.
+        Dim oType As New clRowData(New clRowIdentifier("ABSCHLUSS", xtbl.PT.Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+        oType.SetFieldData(xtbl.PT.Prozedur, String.Join(vbCrLf, {"'VB.NET",
+            "Public Class ProvAbschluss", "    Inherits BaseProvCalculation",
+            "    Public Overrides Sub PreCalculation()", "    End Sub",
+            "    Public Overrides Sub ProvCalculation()",
+            "        For Each oP As clProvision In oProvisionListe",
+            "            Dim oProvTrans As clProvTransaction = oBuchungen.add_Special()",
+            "            oProvTrans.BetreuerNr = oP.BetreuerNr",
+            "            oProvTrans.ProvisionsID = oP.lID",
+            "            oProvTrans.PayValue = oVertrag.Verssumme * oP.CalcValue / 100 - oP.PayedValue(-1, Nothing)",
+            "        Next", "    End Sub", "End Class"}), False)
+        oType.Save(moDataBlock, Nothing, Nothing)
+        Dim oProv As New clProvision(moDataBlock) With {.VertragsNr = "V7", .ProduktName = "FONDS7", .BetreuerNr = "VP1",
+            .ProvType = "ABSCHLUSS", .CalcValue = 3, .CalcUnit = "%", .Go = True}
+        oProv.Save(False)
+
+        ' The test run of frmProvTest (RunProcedure) for the contract.
+        Dim oData As New mdProvision.clProvMassActionRunner.ProvRunnerData With {.Stichtag = Date.Today, .Type = mdProvision.clProvMassActionRunner.enCalcMode.enTempProv}
+        Dim oResult = New mdProvision.clProvMassAction(moDataBlock, New clProgressCallback(1), {New clRowIdentifier("V7", "FONDS7", xtbl.VT.Table)}, oData, True).Start()
+
+        Dim oTrans = Assert.Single(DirectCast(oResult, List(Of clProvTransaction)))
+        Assert.Equal(300D, CDec(oTrans.PayValue))
+        Assert.Equal("VP1", CStr(oTrans.BetreuerNr))
+        Assert.Equal("V7", oTrans.VertragsNr)
+    End Sub
 End Class
