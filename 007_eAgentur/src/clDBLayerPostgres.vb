@@ -263,6 +263,8 @@ Public Class clDBLayerPostgres
 		Return New Npgsql.NpgsqlParameter()
 	End Function
 	Public Overrides Function NewParameter(strParameterName As String, oObj As Object) As Data.Common.DbParameter
+		' Npgsql writes no enum values: an enum goes as its number, as SqlClient sends it.
+		If TypeOf oObj Is [Enum] Then oObj = Convert.ChangeType(oObj, [Enum].GetUnderlyingType(oObj.GetType()))
 		Return New Npgsql.NpgsqlParameter(strParameterName, oObj)
 	End Function
 	''' <summary>

@@ -218,4 +218,55 @@ Public Class FinanceTests
         Assert.Equal("VP1", CStr(oTrans.BetreuerNr))
         Assert.Equal("V7", oTrans.VertragsNr)
     End Sub
+    <Fact>
+    Public Sub FundCalculationDistributesTheProfitByTheShareOfTwoPayments()
+        CreateProduct("FONDS8", "1000", "Kapital", False, "1200", "Bank", False)
+        ' The capital account belongs to the group of balance type 1.
+        Dim oCapital As New clFondsTransactionType(moDataBlock, New clRowIdentifier("1000", "FONDS8", xtbl.BT.Table))
+        oCapital.Gruppe = 1
+        oCapital.Save()
+        Dim oSaldo As New clRowData(New clRowIdentifier("1", "FONDS8", "6C")) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+        oSaldo.SetFieldData("6C800", "Kapital", False)
+        oSaldo.Save(moDataBlock, Nothing, Nothing)
+        Dim oGroup As New clRowData(New clRowIdentifier("1", "FONDS8", "6D")) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+        oGroup.SetFieldData("6D66B", "1", False)
+        oGroup.SetFieldData("6D66C", "1", False)
+        oGroup.Save(moDataBlock, Nothing, Nothing)
+        ' Two contracts, each in its own holding, each paying in on the capital account.
+        For Each oPay In {Tuple.Create("V81", 1000D), Tuple.Create("V82", 3000D)}
+            Dim oHolding As New clRowData(New clRowIdentifier("B" & oPay.Item1, "FONDS8", xtbl.BN.Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+            oHolding.Save(moDataBlock, Nothing, Nothing)
+            Dim oContract As New clRowData(New clRowIdentifier(oPay.Item1, "FONDS8", xtbl.VT.Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+            oContract.SetFieldData(xtbl.VT.MgNr, "B" & oPay.Item1, False)
+            oContract.Save(moDataBlock, Nothing, Nothing)
+            Dim oPayment = NewBooking("FONDS8", 1200, 1000, oPay.Item2)
+            oPayment.VertragsNr = oPay.Item1
+            oPayment.BeteiligungsNr = "B" & oPay.Item1
+            oPayment.Save()
+        Next
+
+        ' A profit of 400 on the closing balance, run as frmFondsCalculation.RunAction runs it.
+        Dim strTerm = New clCalcTerms(clCalcTerms.enCalcTermTypes.enYearly, Date.Today).Term
+        Dim oRun = clFondsCalcRun.FindRun(moDataBlock, "P1", strTerm)
+        With oRun.AddItem("FONDS8", strTerm)
+            .Name = "Gewinn"
+            .WertArt = "GEW"
+            .Modus = mdFondsCalc.enGewinnMode.enGewinnVerteilung
+            .Typ = mdFondsCalc.enGewinnCalcType.enSaldo
+            .SaldoType = CType(1, clContract.enSaldoArt)
+            .Methode = mdFondsCalc.enGewinnCalcMode.enSaldoEnd
+            .GewinnWert = 400D
+        End With
+        oRun.Save()
+        ' The page reloads the saved run (LoadData) before it runs its items.
+        Dim oItem = New clFondsCalcRun(moDataBlock, moDataBlock.GetRow(oRun.Identifier, True, False)).Items.Single()
+        Assert.Equal(2, oItem.QueryRecipients())
+        oItem.CalcDateDiffs()
+        oItem.PrepareRun(Nothing)
+        oItem.Save()
+        Call New clFondsCalcMassAction(moDataBlock, New clProgressCallback(1), oItem.Recipients, oItem, False, Nothing).Start()
+
+        Assert.Equal({1000D, 3000D}, oItem.Werte.OrderBy(Function(v) v.VertragsNr).Select(Function(v) v.Bewertung.Value))
+        Assert.Equal({100D, 300D}, oItem.Werte.OrderBy(Function(v) v.VertragsNr).Select(Function(v) v.BuchungsSumme))
+    End Sub
 End Class

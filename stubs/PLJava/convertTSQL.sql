@@ -125,7 +125,7 @@ DECLARE
   operand text := '(?:\x01\d+\x02|[\w.@]+(?:\([^()]*\))?|\([^()]*\))';
 BEGIN
   IF sql IS NULL THEN RETURN NULL; END IF;
-  -- 1. Literals and comments are set aside (\x01<n>\x02), so that no rule below touches them;
+  -- 1. Literals and block comments are set aside (\x01<n>\x02), so that no rule below touches them;
   --    N'...' loses its N, [name] becomes name (or "name" where it isn't a plain identifier).
   WHILE i <= n LOOP
     c := substr(sql, i, 1);
@@ -152,8 +152,7 @@ BEGIN
     ELSIF c = '-' AND substr(sql, i + 1, 1) = '-' THEN
       j := strpos(substr(sql, i), chr(10));
       j := CASE WHEN j = 0 THEN n ELSE i + j - 2 END;
-      kept := kept || substr(sql, i, j - i + 1);
-      s := s || chr(1) || cardinality(kept) || chr(2);
+      -- a line comment is dropped, so that what a rule below appends (" AS alias") stays outside it
       i := j + 1;
     ELSIF c = '[' THEN
       j := strpos(substr(sql, i), ']');
@@ -263,6 +262,13 @@ BEGIN
     EXIT WHEN s = prev;
   END LOOP;
 
+  -- "(column) != ''" (a field not empty) also holds for a date column in T-SQL: its text is compared.
+  FOR m IN SELECT regexp_matches(s, '(\(\s*[\w."]+\s*\))(\s*!=\s*)\x01(\d+)\x02', 'g') LOOP
+    IF kept[m[3]::int] = '''''' THEN
+      s := replace(s, m[1] || m[2] || chr(1) || m[3] || chr(2), 'CAST(' || m[1] || ' AS text)' || m[2] || chr(1) || m[3] || chr(2));
+    END IF;
+  END LOOP;
+
   -- 7. alias = expression in select lists.
   s := tsql_select_aliases(s);
 
@@ -361,5 +367,16 @@ BEGIN
     CREATE OPERATOR public.<> (LEFTARG = integer, RIGHTARG = boolean, FUNCTION = public.tsql_int_ne_bool, COMMUTATOR = OPERATOR(public.<>));
   END IF;
   UPDATE pg_cast SET castcontext = 'a' WHERE castsource = 'integer'::regtype AND casttarget = 'boolean'::regtype;
+END
+$f$;
+-- T-SQL compares an integer with a string column by converting the string to integer.
+CREATE OR REPLACE FUNCTION public.tsql_int_eq_text(integer, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 = $2::integer';
+CREATE OR REPLACE FUNCTION public.tsql_text_eq_int(text, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1::integer = $2';
+DO $f$
+BEGIN
+  IF to_regoperator('public.=(integer,text)') IS NULL THEN
+    CREATE OPERATOR public.= (LEFTARG = integer, RIGHTARG = text, FUNCTION = public.tsql_int_eq_text, COMMUTATOR = OPERATOR(public.=));
+    CREATE OPERATOR public.= (LEFTARG = text, RIGHTARG = integer, FUNCTION = public.tsql_text_eq_int, COMMUTATOR = OPERATOR(public.=));
+  END IF;
 END
 $f$;
