@@ -218,6 +218,7 @@ Public Class FinanceTests
         Assert.Equal("VP1", CStr(oTrans.BetreuerNr))
         Assert.Equal("V7", oTrans.VertragsNr)
     End Sub
+
     <Fact>
     Public Sub FundCalculationDistributesTheProfitByTheShareOfTwoPayments()
         CreateProduct("FONDS8", "1000", "Kapital", False, "1200", "Bank", False)
@@ -253,7 +254,7 @@ Public Class FinanceTests
             .WertArt = "GEW"
             .Modus = mdFondsCalc.enGewinnMode.enGewinnVerteilung
             .Typ = mdFondsCalc.enGewinnCalcType.enSaldo
-            .SaldoType = CType(1, clContract.enSaldoArt)
+            .SaldoType = clContract.enSaldoArt.enEinzahlungOhneAgio
             .Methode = mdFondsCalc.enGewinnCalcMode.enSaldoEnd
             .GewinnWert = 400D
         End With
