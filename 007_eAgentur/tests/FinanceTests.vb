@@ -186,4 +186,88 @@ Public Class FinanceTests
             Settings.DBProps.ArchivePath.Value = strArchive
         End Try
     End Sub
+    <Fact>
+    Public Sub CommissionIsCalculatedForAContract()
+        CreateProduct("FONDS7")
+        Dim oContract As New clRowData(New clRowIdentifier("V7", "FONDS7", xtbl.VT.Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+        oContract.SetFieldData(xtbl.VT.VersSumme, 10000D, False)
+        oContract.Save(moDataBlock, Nothing, Nothing)
+        ' The commission type's script books the rate of the insured sum less what was paid out.
+        Dim oType As New clRowData(New clRowIdentifier("ABSCHLUSS", xtbl.PT.Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+        oType.SetFieldData(xtbl.PT.Prozedur, String.Join(vbCrLf, {"'VB.NET",
+            "Public Class ProvAbschluss", "    Inherits BaseProvCalculation",
+            "    Public Overrides Sub PreCalculation()", "    End Sub",
+            "    Public Overrides Sub ProvCalculation()",
+            "        For Each oP As clProvision In oProvisionListe",
+            "            Dim oProvTrans As clProvTransaction = oBuchungen.add_Special()",
+            "            oProvTrans.BetreuerNr = oP.BetreuerNr",
+            "            oProvTrans.ProvisionsID = oP.lID",
+            "            oProvTrans.PayValue = oVertrag.Verssumme * oP.CalcValue / 100 - oP.PayedValue(-1, Nothing)",
+            "        Next", "    End Sub", "End Class"}), False)
+        oType.Save(moDataBlock, Nothing, Nothing)
+        Dim oProv As New clProvision(moDataBlock) With {.VertragsNr = "V7", .ProduktName = "FONDS7", .BetreuerNr = "VP1",
+            .ProvType = "ABSCHLUSS", .CalcValue = 3, .CalcUnit = "%", .Go = True}
+        oProv.Save(False)
+
+        ' The test run of frmProvTest (RunProcedure) for the contract.
+        Dim oData As New mdProvision.clProvMassActionRunner.ProvRunnerData With {.Stichtag = Date.Today, .Type = mdProvision.clProvMassActionRunner.enCalcMode.enTempProv}
+        Dim oResult = New mdProvision.clProvMassAction(moDataBlock, New clProgressCallback(1), {New clRowIdentifier("V7", "FONDS7", xtbl.VT.Table)}, oData, True).Start()
+
+        Dim oTrans = Assert.Single(DirectCast(oResult, List(Of clProvTransaction)))
+        Assert.Equal(300D, CDec(oTrans.PayValue))
+        Assert.Equal("VP1", CStr(oTrans.BetreuerNr))
+        Assert.Equal("V7", oTrans.VertragsNr)
+    End Sub
+
+    <Fact>
+    Public Sub FundCalculationDistributesTheProfitByTheShareOfTwoPayments()
+        CreateProduct("FONDS8", "1000", "Kapital", False, "1200", "Bank", False)
+        ' The capital account belongs to the group of balance type 1.
+        Dim oCapital As New clFondsTransactionType(moDataBlock, New clRowIdentifier("1000", "FONDS8", xtbl.BT.Table))
+        oCapital.Gruppe = 1
+        oCapital.Save()
+        Dim oSaldo As New clRowData(New clRowIdentifier("1", "FONDS8", "6C")) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+        oSaldo.SetFieldData("6C800", "Kapital", False)
+        oSaldo.Save(moDataBlock, Nothing, Nothing)
+        Dim oGroup As New clRowData(New clRowIdentifier("1", "FONDS8", "6D")) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+        oGroup.SetFieldData("6D66B", "1", False)
+        oGroup.SetFieldData("6D66C", "1", False)
+        oGroup.Save(moDataBlock, Nothing, Nothing)
+        ' Two contracts, each in its own holding, each paying in on the capital account.
+        For Each oPay In {Tuple.Create("V81", 1000D), Tuple.Create("V82", 3000D)}
+            Dim oHolding As New clRowData(New clRowIdentifier("B" & oPay.Item1, "FONDS8", xtbl.BN.Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+            oHolding.Save(moDataBlock, Nothing, Nothing)
+            Dim oContract As New clRowData(New clRowIdentifier(oPay.Item1, "FONDS8", xtbl.VT.Table)) With {.Status = clRowData.enRowStatus.enPreparedForAdding}
+            oContract.SetFieldData(xtbl.VT.MgNr, "B" & oPay.Item1, False)
+            oContract.Save(moDataBlock, Nothing, Nothing)
+            Dim oPayment = NewBooking("FONDS8", 1200, 1000, oPay.Item2)
+            oPayment.VertragsNr = oPay.Item1
+            oPayment.BeteiligungsNr = "B" & oPay.Item1
+            oPayment.Save()
+        Next
+
+        ' A profit of 400 on the closing balance, run as frmFondsCalculation.RunAction runs it.
+        Dim strTerm = New clCalcTerms(clCalcTerms.enCalcTermTypes.enYearly, Date.Today).Term
+        Dim oRun = clFondsCalcRun.FindRun(moDataBlock, "P1", strTerm)
+        With oRun.AddItem("FONDS8", strTerm)
+            .Name = "Gewinn"
+            .WertArt = "GEW"
+            .Modus = mdFondsCalc.enGewinnMode.enGewinnVerteilung
+            .Typ = mdFondsCalc.enGewinnCalcType.enSaldo
+            .SaldoType = clContract.enSaldoArt.enEinzahlungOhneAgio
+            .Methode = mdFondsCalc.enGewinnCalcMode.enSaldoEnd
+            .GewinnWert = 400D
+        End With
+        oRun.Save()
+        ' The page reloads the saved run (LoadData) before it runs its items.
+        Dim oItem = New clFondsCalcRun(moDataBlock, moDataBlock.GetRow(oRun.Identifier, True, False)).Items.Single()
+        Assert.Equal(2, oItem.QueryRecipients())
+        oItem.CalcDateDiffs()
+        oItem.PrepareRun(Nothing)
+        oItem.Save()
+        Call New clFondsCalcMassAction(moDataBlock, New clProgressCallback(1), oItem.Recipients, oItem, False, Nothing).Start()
+
+        Assert.Equal({1000D, 3000D}, oItem.Werte.OrderBy(Function(v) v.VertragsNr).Select(Function(v) v.Bewertung.Value))
+        Assert.Equal({100D, 300D}, oItem.Werte.OrderBy(Function(v) v.VertragsNr).Select(Function(v) v.BuchungsSumme))
+    End Sub
 End Class
