@@ -167,7 +167,15 @@ Public MustInherit Class clSystemBoot
         DBLayer.CheckDBSchema(oEngine)
         DBLayer.CheckKompatibilityLevel(oEngine.ExecLayer)
 
-        If Not oEngine.Init(bCheckDB, CommandLine.SwitchUsed(clCommandLineArgs.Switch_CheckFieldMap), StartupProgress) Then Return Nothing
+        ' Init rebuilds the global field and table maps; until it is through, settings and log entries
+        ' must not be written through them (a reopen in a running session).
+        Dim bSessionOpen = mbDataEngineInitialized
+        mbDataEngineInitialized = False
+        Try
+            If Not oEngine.Init(bCheckDB, CommandLine.SwitchUsed(clCommandLineArgs.Switch_CheckFieldMap), StartupProgress) Then Return Nothing
+        Finally
+            mbDataEngineInitialized = bSessionOpen
+        End Try
         Return New clDataBlock(oEngine, New clCache, ExeName)
     End Function
 

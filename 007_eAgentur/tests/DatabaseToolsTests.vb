@@ -5,11 +5,11 @@ Public Class DatabaseToolsTests
 
     ''' <summary>
     ''' The database that TestDatabase created new (Init with CheckDB on an empty database) is opened
-    ''' again the way Boot opens an existing one, and every table of the field map stands in it.
+    ''' again with the schema check that Boot runs on a changed database, and every table of the field map stands in it.
     ''' </summary>
     <Fact>
     Public Sub NewDatabaseIsReopenedWithEveryTableOfTheFieldMap()
-        Dim oReopened = clSystemBoot.OpenDatabase(False)
+        Dim oReopened = clSystemBoot.OpenDatabase(True)
         Assert.NotNull(oReopened)
         Dim lstTables = oReopened.ExecLayer.ExecuteDataTable("SELECT lower(table_name) FROM information_schema.tables WHERE table_catalog = @db",
                                                              {New NpgsqlParameter("db", TestDatabase.DatabaseName)}).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToList()
