@@ -128,6 +128,26 @@ Public Class MainWindowAndRightsTests
     End Sub
 
     <Fact>
+    Public Sub CampaignFrameOpensWithItsShippedTabs()
+        AsAdministrator(
+            Sub()
+                Dim oMain = frmMain.GetInstance(moDB)
+                Dim frm As frmDataExplorerForm = Nothing
+                Try
+                    ' The main window's campaign entry opens the frame with its default configuration.
+                    oMain.Actions("mnuEditCampaign").InvokeAction(oMain)
+                    frm = frmFrameCampaign.GetInstance()
+                    Assert.True(frm.Visible)
+                    Assert.NotNull(frm.DataExplorer.GetTab("9E"))
+                    Assert.NotNull(frm.DataExplorer.GetTab("9G"))
+                Finally
+                    frm?.Close()
+                    oMain.Close()
+                End Try
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ExplorerShowsNoTabWithoutItsRight()
         Dim frm = frmDataExplorerForm.GetForm(moDB, xtbl.US.TableID)
         Try
