@@ -7,6 +7,7 @@ Imports System.ComponentModel
 ''' </summary>
 Public Class ucSplitter
     Inherits UserControl
+    Implements ISupportInitialize
 
     Public Enum enSplitMode
         enFirst
@@ -40,6 +41,14 @@ Public Class ucSplitter
         AddHandler Splitter.MouseUp, AddressOf Splitter_MouseUp
         AddHandler Splitter.Paint, AddressOf Splitter_Paint
         UpdateCursor()
+    End Sub
+
+    ''' <summary>The designer brackets its settings with BeginInit and EndInit; the panels are laid out at the end.</summary>
+    Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+    End Sub
+
+    Public Sub EndInit() Implements ISupportInitialize.EndInit
+        RepositionPanels()
     End Sub
 
     Private ReadOnly Property Length As Integer
