@@ -129,6 +129,10 @@ Public Class FinanceTests
         Assert.True(oPart.Checked)
         Assert.Equal(100D, oPart.Summe)
         Assert.Equal(oOpos.Key, oPart.OPOSTrans.OposID)
+
+        ' The window's save (frmImportAssign.cmdSave_Click) books the proposal and marks the entry done.
+        Assert.Equal(2, oAssign.Save(New clProgressCallback(1)).Count)
+        Assert.Empty(clAccountAssign.QueryOpenTransactions(moDataBlock, False, {"FONDS3"}, Nothing))
     End Sub
 
     Private Shared Function Statement(strAccount As String, nValue As Decimal, strText As String) As String
