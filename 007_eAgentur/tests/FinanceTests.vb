@@ -130,8 +130,11 @@ Public Class FinanceTests
         Assert.Equal(100D, oPart.Summe)
         Assert.Equal(oOpos.Key, oPart.OPOSTrans.OposID)
 
-        ' The window's save (frmImportAssign.cmdSave_Click) books the proposal and marks the entry done.
+        ' The window's save (frmImportAssign.cmdSave_Click) books the proposal against the open item,
+        ' which closes it, and marks the entry done.
+        Assert.Equal(100D, New clOpos(moDataBlock, oOpos.Key, "FONDS3").OpenAmount)
         Assert.Equal(2, oAssign.Save(New clProgressCallback(1)).Count)
+        Assert.Equal(0D, New clOpos(moDataBlock, oOpos.Key, "FONDS3").OpenAmount)
         Assert.Empty(clAccountAssign.QueryOpenTransactions(moDataBlock, False, {"FONDS3"}, Nothing))
     End Sub
 
